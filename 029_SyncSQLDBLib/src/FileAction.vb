@@ -1,0 +1,14 @@
+Public Class FileAction
+    Public Property ArchiveVersion As Int32
+    Public Property FileId As Int32
+    Public Property FileName As String
+    Public Property Flags As Int32
+    ''' <summary>
+    ''' Byte, so the stored method code must lie between 0 and 255.
+    ''' </summary>
+    Public Property Method As Byte
+    Public Property NodeId As Int32
+    Public Property RelationId As Int32
+    Public Property RuleNumber As Int16
+    Public Property SaveHistory As Boolean
+End Class

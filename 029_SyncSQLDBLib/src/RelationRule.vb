@@ -1,0 +1,5 @@
+''' <summary>
+''' Members are added by the Partial RelationRule declaration in this namespace.
+''' </summary>
+Public Class RelationRule
+End Class
