@@ -82,6 +82,30 @@ Public Class EntityHelper
     End Function
 
     ''' <summary>
+    ''' Turns an exception from a query, command or save into the exception to throw: the SQL
+    ''' errors found under it (ProcessSQLException also decides on a retry) and, for a failed save,
+    ''' the entities that were being saved.
+    ''' </summary>
+    Private Shared Function ProcessEntityException(ex As Exception, ByRef RetryCommand As Boolean, RetryTimeout As DateTime, DBProviderConnectionString As String) As MELRADEXException
+        Dim msg As New StringBuilder(4096)
+        msg.Append(ex.GetBaseException.Message)
+        Dim Inner As Exception = ex
+        Do While Inner IsNot Nothing AndAlso TypeOf Inner IsNot SqlException
+            Inner = Inner.InnerException
+        Loop
+        If Inner IsNot Nothing Then
+            msg.Append(Environment.NewLine)
+            msg.Append(ProcessSQLException(CType(Inner, SqlException), RetryCommand, RetryTimeout, DBProviderConnectionString))
+        End If
+        If TypeOf ex Is DbUpdateException AndAlso CType(ex, DbUpdateException).Entries.Any Then
+            msg.Append(Environment.NewLine)
+            msg.Append(DisplayEntityList(CType(ex, DbUpdateException).Entries))
+        End If
+        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(msg.ToString, True, True)
+        Return New MELRADEXException(msg.ToString, ex)
+    End Function
+
+    ''' <summary>
     ''' Receives the full message for errors of class 20 or higher, from both EntityHelper and
     ''' SPIDBExecutionStrategy.
     ''' </summary>

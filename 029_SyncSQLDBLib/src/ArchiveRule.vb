@@ -47,9 +47,9 @@ Public Class ArchiveRule
         End Set
     End Property
 
-    Private _ArchiveRuleId As Integer
+    Private _ArchiveRuleId As Guid
 
-    Public Property ArchiveRuleId() As Integer
+    Public Property ArchiveRuleId() As Guid
         Get
             Return _ArchiveRuleId
         End Get

@@ -30,9 +30,9 @@ Public Class ArchiveRuleInterval
     ''' Nullable, unlike ArchiveRule.ArchiveRuleId, so an interval can exist with no rule. HasValue
     ''' is False in that case.
     ''' </summary>
-    Private _ArchiveRuleId As Integer?
+    Private _ArchiveRuleId As Guid?
 
-    Public Property ArchiveRuleId() As Integer?
+    Public Property ArchiveRuleId() As Guid?
         Get
             Return _ArchiveRuleId
         End Get

@@ -4,7 +4,7 @@ Public Class FileHistory
     Public Property CreateDate As Decimal
     Public Property DirAction As Byte
     Public Property FileAction As Byte
-    Public Property FileId As Int32
+    Public Property FileId As Int64
     Public Property FileName As String
     ''' <summary>
     ''' Decimal rather than Int32, so sizes above 2,147,483,647 bytes still fit.
@@ -21,4 +21,5 @@ Public Class FileHistory
     ''' Int16: values outside -32768 to 32767 cannot be stored.
     ''' </summary>
     Public Property RootNumber As Int16
+    Public Property RootPathId As Guid
 End Class

@@ -2,7 +2,7 @@ Partial Public Class RelationRule
 
     public Property AlterDate As Date
     Public Property AlterUser As String
-    public Property ArchiveRuleId As Integer
+    public Property ArchiveRuleId As Guid
     ''' <summary>
     ''' Date is not nullable, so an unset DateHigh or DateLow holds Date.MinValue, never Nothing.
     ''' </summary>

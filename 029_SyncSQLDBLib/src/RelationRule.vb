@@ -1,5 +1,5 @@
 ''' <summary>
 ''' Members are added by the Partial RelationRule declaration in this namespace.
 ''' </summary>
-Public Class RelationRule
+Partial Public Class RelationRule
 End Class

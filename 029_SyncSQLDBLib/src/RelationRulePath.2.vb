@@ -9,6 +9,7 @@ Partial Public Class RelationRulePath
     ''' RootNumber and RuleNumber pair a root with a rule within RelationId.
     ''' </summary>
     Public Property RootNumber As Short
+    Public Property RootPathId As Guid
     Public Property RuleNumber As Short
     Public Overridable Property RelationRoot As RelationRoot
 

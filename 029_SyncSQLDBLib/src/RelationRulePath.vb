@@ -1,5 +1,5 @@
 ''' <summary>
 ''' Properties come from the Partial RelationRulePath declaration sharing this namespace.
 ''' </summary>
-Public Class RelationRulePath
+Partial Public Class RelationRulePath
 End Class

@@ -30,9 +30,12 @@ Partial Public Class RootPath
     public Property PriorityAdjust As Short
     public Property RelationId As Integer
     public Property RootNumber As Short
-    Public Property RootPath1 As String
+    Public Property RootPathId As Guid
+    Public Property Path As String
     public Property Security As Integer
     public Property ServerId As Integer
+    Public Property SQLDatabase As String
+    Public Property SQLInstance As String
     ''' <summary>
     ''' StorageType defaults to Nothing, not zero, when no value is set.
     ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
 ''' Properties come from the Partial RootPath declaration sharing this namespace.
 ''' </summary>
-Public Class RootPath
+Partial Public Class RootPath
 End Class

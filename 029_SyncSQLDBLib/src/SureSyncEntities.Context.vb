@@ -65,5 +65,21 @@ Public Class SureSyncEntities
     Public Overridable Property RelationRoots() As DbSet(Of RelationRoot)
     Public Overridable Property Schedules() As DbSet(Of Schedule)
     Public Overridable Property JobStatistics() As DbSet(Of JobStatistic)
+    Public Overridable Property RootCheckpoints() As DbSet(Of RootCheckpoint)
+    Public Overridable Property QueuedScans() As DbSet(Of QueuedScan)
+
+    ''' <summary>
+    ''' Older names of two of the sets above: the control values and the jobs (relation roots).
+    ''' </summary>
+    Public ReadOnly Property SPI_Controls() As DbSet(Of MELRADEX_Control)
+        Get
+            Return MELRADEX_Controls
+        End Get
+    End Property
+    Public ReadOnly Property RelationJobs() As DbSet(Of RelationRoot)
+        Get
+            Return RelationRoots
+        End Get
+    End Property
 
 End Class

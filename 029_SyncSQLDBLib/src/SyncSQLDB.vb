@@ -10,7 +10,7 @@ Imports System.Data.Entity.Infrastructure
 Imports System.Data.SqlClient
 Imports System.Windows
 
-Public Class SyncSQLDB
+Partial Public Class SyncSQLDB
     Private Shared ModuleName As String = "SyncSQLDB"
     Public Shared DefaultTimeout As Integer = 120
     Friend Shared Property g_WPFThemes As WPFTheme
@@ -288,9 +288,9 @@ SkipTheLock:
         Try
             Pop = cSPI.SPI_RoutinePush(ModuleName & ".New")
             cSPI.TraceDLLVersion()
-            EntityHelper.SetSPICommon(clsSPI)
+            EntityHelper.SetMELRADEXCommon(clsSPI)
             g_WPFThemes = clsWPFThemes
-            If g_WPFThemes Is Nothing Then g_WPFThemes = New WPFTheme(clsSPI)
+            If g_WPFThemes Is Nothing Then g_WPFThemes = New WPFTheme(clsSPI, Application.Current)
             If Len(DBConnectionString) > 0 Then _DBProviderConnectionString = DBConnectionString
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
