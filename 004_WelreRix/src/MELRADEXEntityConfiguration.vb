@@ -24,6 +24,10 @@ Public Class MELRADEXEntityConfiguration
     End Property
 
     Public Sub New()
+        ' SQL Server is the only database the models use; its provider is registered here, not in
+        ' each program's config file.
+        SetProviderFactory("System.Data.SqlClient", System.Data.SqlClient.SqlClientFactory.Instance)
+        SetProviderServices("System.Data.SqlClient", System.Data.Entity.SqlServer.SqlProviderServices.Instance)
         ' The factory runs per operation, so the switch is read at execution time; suspended flows
         ' get the non-retrying default strategy.
         SetExecutionStrategy("System.Data.SqlClient",
