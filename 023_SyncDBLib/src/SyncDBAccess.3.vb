@@ -3,32 +3,32 @@ Imports System.Data.SqlClient
 Partial Public Class SyncDBAccess
 
     ''' <summary>
-    ''' SPI_Control holds one row per ItemName with a column for each value type. Each getter reads
+    ''' MELRADEX_Control holds one row per ItemName with a column for each value type. Each getter reads
     ''' only its own column. Integer and Boolean share IntegerValue, Decimal and the Long overloads
     ''' share CurrencyValue, and a value written through one overload is read back only through an
     ''' overload that uses the same column.
     ''' </summary>
-    Const m_SQLGetInt = "SELECT IntegerValue FROM SPI_Control WHERE ItemName = @ItemName"
-    Const m_SQLGetDate = "SELECT DateValue FROM SPI_Control WHERE ItemName = @ItemName"
-    Const m_SQLGetDec = "SELECT CurrencyValue FROM SPI_Control WHERE ItemName = @ItemName"
-    Const m_SQLGetFloat = "SELECT FloatValue FROM SPI_Control WHERE ItemName = @ItemName"
-    Const m_SQLGetString = "SELECT StringValue FROM SPI_Control WHERE ItemName = @ItemName"
+    Const m_SQLGetInt = "SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName = @ItemName"
+    Const m_SQLGetDate = "SELECT DateValue FROM MELRADEX_Control WHERE ItemName = @ItemName"
+    Const m_SQLGetDec = "SELECT CurrencyValue FROM MELRADEX_Control WHERE ItemName = @ItemName"
+    Const m_SQLGetFloat = "SELECT FloatValue FROM MELRADEX_Control WHERE ItemName = @ItemName"
+    Const m_SQLGetString = "SELECT StringValue FROM MELRADEX_Control WHERE ItemName = @ItemName"
 
     ''' <summary>
     ''' The insert always writes every column. Columns the caller is not setting get 0, an empty
     ''' string or 1/1/1900.
     ''' </summary>
     Const m_SQLInsertCtl = _
-        "INSERT INTO [SPI_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [Integer2Value], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @Integer2Value, @ItemDescription, @ItemName, @AlterDate, @AlterUser, @StringValue)"
+        "INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [Integer2Value], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @Integer2Value, @ItemDescription, @ItemName, @AlterDate, @AlterUser, @StringValue)"
     ''' <summary>
     ''' Optimistic update: the WHERE clause includes the value read just before, so zero rows
     ''' affected means another writer changed the value in between. Callers then read again and
     ''' retry. The integer, Boolean and increment methods share this statement.
     ''' </summary>
     Const m_SQLIncrCtl = _
-        "UPDATE SPI_Control SET IntegerValue = @IntegerValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue"
+        "UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue"
     Const m_SQLIncrDecCtl = _
-        "UPDATE SPI_Control SET CurrencyValue = @CurrencyValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and CurrencyValue = @Original_CurrencyValue"
+        "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and CurrencyValue = @Original_CurrencyValue"
 
 #Region "SPI_Control Methods"
 
@@ -242,7 +242,7 @@ Partial Public Class SyncDBAccess
             Entry_Level = cSPI.SPI_RoutinePush(ModuleName & "." & ProcName)
             cADONet.LockAdoNet.WaitOne()
 
-            cADONet.FillDataTable("SELECT CurrencyValue, IntegerValue, DateValue, AlterDate FROM SPI_Control WHERE ItemName=@ItemName",
+            cADONet.FillDataTable("SELECT CurrencyValue, IntegerValue, DateValue, AlterDate FROM MELRADEX_Control WHERE ItemName=@ItemName",
                                   Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, DT)
             With DT
                 If .Rows.Count > 0 Then
@@ -319,7 +319,7 @@ Partial Public Class SyncDBAccess
                         Exit Do
                     End If
                     'Update. Avoid an update conflict on rows found or original value parameters.
-                    RowsAffected = cADONet.ExecuteCmd("UPDATE SPI_Control SET StringValue = @StringValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600,
+                    RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600,
                                                 New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, cSPI.SPI_StringFromObj(RowsFound)},
                                                 New String() {"@StringValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_StringValue"}, Nothing, False)
                 End If
@@ -505,7 +505,7 @@ Partial Public Class SyncDBAccess
                         RowsAffected = 1    'No change, pretend the update happened.
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
-                        RowsAffected = cADONet.ExecuteCmd("UPDATE SPI_Control SET DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and DateValue = @Original_DateValue", CommandType.Text, 600,
+                        RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and DateValue = @Original_DateValue", CommandType.Text, 600,
                                                 New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CDate(RowsFound)},
                                                 New String() {"@DateValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_DateValue"}, Nothing, False)
                     End If
@@ -565,7 +565,7 @@ Partial Public Class SyncDBAccess
                         RowsAffected = 1    'No change, pretend the update happened.
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
-                        RowsAffected = cADONet.ExecuteCmd("UPDATE SPI_Control SET FloatValue = @FloatValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and FloatValue = @Original_FloatValue", CommandType.Text, 600,
+                        RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET FloatValue = @FloatValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and FloatValue = @Original_FloatValue", CommandType.Text, 600,
                                                 New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CDbl(RowsFound)},
                                                 New String() {"@FloatValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_FloatValue"}, Nothing, False)
                     End If
@@ -675,7 +675,7 @@ Partial Public Class SyncDBAccess
             ' The loop repeats until an insert, a skipped no-change write or a successful UPDATE
             ' counts as one row.
             Do While RowsAffected < 1
-                Sql = "SELECT * FROM SPI_Control WHERE ItemName = @ItemName"
+                Sql = "SELECT * FROM MELRADEX_Control WHERE ItemName = @ItemName"
                 cADONet.FillDataTable(Sql, Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, DT)
                 With DT
                     If .Rows.Count = 0 Then
@@ -699,7 +699,7 @@ Partial Public Class SyncDBAccess
                             RowsAffected = 1    'No change, pretend the update happened.
                         Else
                             'Update. Avoid an update conflict on rows found or original value parameters.
-                            RowsAffected = cADONet.ExecuteCmd("UPDATE SPI_Control SET IntegerValue = @IntegerValue, CurrencyValue = @CurrencyValue, DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue and CurrencyValue = @Original_CurrencyValue", CommandType.Text, 600,
+                            RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, CurrencyValue = @CurrencyValue, DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue and CurrencyValue = @Original_CurrencyValue", CommandType.Text, 600,
                                         New Object() {iNewValue, CDec(iNewValue2), DateValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName,
                                                         CInt(.Rows(0)("IntegerValue")), CDec(.Rows(0)("CurrencyValue"))},
                                         New String() {"@IntegerValue", "@CurrencyValue", "@DateValue", "@AlterDate", "@AlterUser", "@ItemName",

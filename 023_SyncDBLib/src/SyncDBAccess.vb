@@ -135,7 +135,7 @@ Public Class SyncDBAccess
             DataAdapterFree(Tables.Security)
             DataAdapterFree(Tables.Servers)
             DataAdapterFree(Tables.SmtpProfiles)
-            DataAdapterFree(Tables.SPI_Control)
+            DataAdapterFree(Tables.MELRADEX_Control)
             Tables.Dispose()
             ' Clearing Tables is what makes a repeated call return early.
             Tables = Nothing
@@ -248,7 +248,7 @@ Public Class SyncDBAccess
             Case "SmtpProfiles"
                 daSQL = daSQLSmtpProfiles
                 daOle = daOleSmtpProfiles
-            Case "SPI_Control"
+            Case "MELRADEX_Control"
                 daSQL = daSQLSPI_Control
                 daOle = daOleSPI_Control
             Case Else
@@ -357,7 +357,7 @@ Public Class SyncDBAccess
             Case "SmtpProfiles"
                 daSQLSmtpProfiles = daSQL
                 daOleSmtpProfiles = daOle
-            Case "SPI_Control"
+            Case "MELRADEX_Control"
                 daSQLSPI_Control = daSQL
                 daOleSPI_Control = daOle
             Case Else
