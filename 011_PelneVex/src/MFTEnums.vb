@@ -1,5 +1,6 @@
 Imports DorleTra
 Imports DorleTra.MELRADEXExtensions
+Namespace Global.PelneVex
 ''' <summary>
 ''' Holds only Shared members and nested enums, so callers use MFTEnums.X without creating an
 ''' instance. Flags enums combine single-bit members with Or and test them with And. Renumbering any
@@ -904,3 +905,4 @@ Public Class MFTEnums
   End Enum
 
 End Class
+End Namespace

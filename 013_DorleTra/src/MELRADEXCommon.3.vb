@@ -18,7 +18,6 @@ Partial Public Class MELRADEXCommon
     Implements IDisposable
 
 #Region "Constants"
-    Private Const QS_ALLINPUT As Integer = &HFF
 
 #End Region
 

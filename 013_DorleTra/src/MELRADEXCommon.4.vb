@@ -465,7 +465,7 @@ Partial Public Class MELRADEXCommon
 			Select Case SPIex.EventSeverity
 				Case EventSeverity.Event_Warning, EventSeverity.Event_Exception
 					OptIcon = MsgBoxStyle.Exclamation
-				Case Is < 30
+				Case Is < EventSeverity.Event_Exception
 					OptIcon = MsgBoxStyle.Information
 			End Select
 		End If

@@ -25,6 +25,7 @@ Partial Public Class MELRADEXCommon
     ''' </summary>
     Public Enum ProductCategories
         None = 0
+        NotInitialized = None
         MFTServer = 1
         MFTClient = 2
         SureSync = 3
@@ -43,6 +44,7 @@ Partial Public Class MELRADEXCommon
     ''' </summary>
     Public Enum ProductIds
         None = 0
+        NotInitialized = None
         SureSync = 1
         SyncRT3 = 2
         SureSync3 = 3
@@ -367,6 +369,7 @@ Partial Public Class MELRADEXCommon
         WaitingOnTrigger = 71
         CanceledByUser = 72
         Trace = 73
+        Path = 74
         Monitor = 77
         StreamSkip = 78
         Compare = 102

@@ -12,25 +12,9 @@ Imports System.ServiceModel
 Imports System.Diagnostics
 
 
-Partial Public Class SPICommon
+Partial Public Class MELRADEXCommon
     Implements IDisposable
 
-#Region "Member variables"
-    Private m_TrappingUnhandledExceptions As Boolean
-
-    Private m_SPILog As SPILog
-    Private m_ProductName As String
-    Private m_ProgramName As String
-
-    Private m_ThreadList As Dictionary(Of Int32, ThreadStatus)
-
-    Private m_TaskLogs As Dictionary(Of String, TaskLogStatus)
-
-    Private Const EVENTLOG_AUDIT_FAILURE As Integer = 10
-    Private Const QS_TIMER As Integer = 16
-    Private Const QS_HOTKEY As Integer = 128
-
-#End Region
 
     '----------------------------------------------------------------------------
     ' - Helpful hex routines that use my knowledge and access to C++ style pointers 
@@ -73,7 +57,7 @@ Partial Public Class SPICommon
         Next
         Return sb.ToString
     End Function
-    Public Function SPI_DumpMemory(ByVal ptrMemory As IntPtr,
+    Public Function MELRADEX_DumpMemory(ByVal ptrMemory As IntPtr,
                                    ByVal NumBytes As Integer) As String
         Return DisplayMemory(ptrMemory, NumBytes, False)
     End Function
@@ -209,17 +193,17 @@ Partial Public Class SPICommon
         Dim ptrMemory As IntPtr = IntPtr.Zero
 
         Try
-            ptrMemory = SPI_MemoryAllocate(NumBytes)
+            ptrMemory = MELRADEX_MemoryAllocate(NumBytes)
             ' DisplayMemory reads through a pointer, so the managed bytes are first copied into
             ' unmanaged memory.
             System.Runtime.InteropServices.Marshal.Copy(Bytes, StartIndex, ptrMemory, NumBytes)
             sb &= DisplayMemory(ptrMemory, NumBytes, True)
         Catch ex As Exception
             ' Failures are logged, not thrown, and the caller then gets only the header line.
-            SPI_ErrAttach(0, "", True, False, -1, False, EventSeverity.Event_None, EventCategory.None, ex, "")
+            MELRADEX_ErrAttach(0, "", True, False, -1, False, EventSeverity.Event_None, EventCategory.None, ex, "")
         Finally
             ' Freed in Finally so the block is released even when the copy or the dump fails.
-            If ptrMemory <> IntPtr.Zero Then SPI_MemoryFree(ptrMemory)
+            If ptrMemory <> IntPtr.Zero Then MELRADEX_MemoryFree(ptrMemory)
         End Try
         Return sb
 
@@ -268,11 +252,11 @@ Partial Public Class SPICommon
         If Interval.Ticks < 0 Then Interval = New TimeSpan(-Interval.Ticks)
 
         If Interval.TotalSeconds <= 0 Then
-            Return SPI_Msg(5719)
+            Return MELRADEX_Msg(5719)
         Else
             ' A nonzero count converts to True in these conditions.
             If Interval.Days Then
-                If SPI_MsgEnabled = False Then
+                If MELRADEX_MsgEnabled = False Then
                     If Interval.Days > 1 Then
                         sb.AppendFormat("{0:n0} days", Interval.Days)
                     Else
@@ -280,9 +264,9 @@ Partial Public Class SPICommon
                     End If
                 Else
                     If Interval.Days > 1 Then
-                        sb.AppendFormat(SPI_Msg(6964), Interval.Days) 'ff " & Interval.Days & " days"
+                        sb.AppendFormat(MELRADEX_Msg(6964), Interval.Days) 'ff " & Interval.Days & " days"
                     Else
-                        sb.Append(SPI_Msg(6965))
+                        sb.Append(MELRADEX_Msg(6965))
                     End If
                 End If
             End If
@@ -293,7 +277,7 @@ Partial Public Class SPICommon
             If Interval.TotalDays < 2 OrElse ShowSeconds Then
                 If Interval.Hours Then
                     If sb.Length > 1 Then sb = sb.Append(", ")
-                    If SPI_MsgEnabled = False Then
+                    If MELRADEX_MsgEnabled = False Then
                         If Interval.Hours <> 1 Then
                             sb = sb.AppendFormat("{0:n0} hours", Interval.Hours)
                         Else
@@ -301,9 +285,9 @@ Partial Public Class SPICommon
                         End If
                     Else
                         If Interval.Hours <> 1 Then
-                            sb = sb.AppendFormat(SPI_Msg(6966), Interval.Hours) 'ff " & Interval.Hours & " hours "
+                            sb = sb.AppendFormat(MELRADEX_Msg(6966), Interval.Hours) 'ff " & Interval.Hours & " hours "
                         Else
-                            sb = sb.Append(SPI_Msg(6967))
+                            sb = sb.Append(MELRADEX_Msg(6967))
                         End If
                     End If
                 End If
@@ -313,7 +297,7 @@ Partial Public Class SPICommon
                 ' written even when it is zero.
                 If Interval.Minutes <> 0 OrElse Interval.Minutes = 0 AndAlso ShowSeconds = False Then
                     If sb.Length > 1 Then sb = sb.Append(", ")
-                    If SPI_MsgEnabled = False Then
+                    If MELRADEX_MsgEnabled = False Then
                         ' Under five minutes without ShowSeconds, the seconds are folded into one
                         ' decimal of minutes. For example, 2 min 30 s gives "2.5 minutes".
                         If ShowSeconds = False AndAlso Interval.TotalMinutes < 5 Then
@@ -327,11 +311,11 @@ Partial Public Class SPICommon
                     Else
                         If ShowSeconds = False AndAlso Interval.TotalMinutes < 5 Then
                             FractSeconds = Interval.Minutes + (Interval.Seconds / 60)
-                            sb = sb.AppendFormat(SPI_Msg(6968), FractSeconds)
+                            sb = sb.AppendFormat(MELRADEX_Msg(6968), FractSeconds)
                         ElseIf Interval.Minutes <> 1 Then
-                            sb = sb.AppendFormat(SPI_Msg(6969), Interval.Minutes) 'ff " & Interval.Minutes & " minutes"
+                            sb = sb.AppendFormat(MELRADEX_Msg(6969), Interval.Minutes) 'ff " & Interval.Minutes & " minutes"
                         Else
-                            sb = sb.Append(SPI_Msg(6970))
+                            sb = sb.Append(MELRADEX_Msg(6970))
                         End If
                     End If
                 End If
@@ -343,7 +327,7 @@ Partial Public Class SPICommon
                     If FractSeconds Then
                         If sb.Length > 1 Then sb.Append(", ")
                         sb.Append(FractSeconds.ToString("0.000"))
-                        If SPI_MsgEnabled = False Then
+                        If MELRADEX_MsgEnabled = False Then
                             If FractSeconds <> 1.0 Then
                                 sb.Append(" seconds")
                             Else
@@ -351,9 +335,9 @@ Partial Public Class SPICommon
                             End If
                         Else
                             If FractSeconds <> 1.0 Then
-                                sb.Append(SPI_Msg(3880)) 'ff " seconds"
+                                sb.Append(MELRADEX_Msg(3880)) 'ff " seconds"
                             Else
-                                sb.Append(SPI_Msg(3881)) 'ff " second"
+                                sb.Append(MELRADEX_Msg(3881)) 'ff " second"
                             End If
                         End If
                     End If
@@ -361,7 +345,7 @@ Partial Public Class SPICommon
                     If Interval.Seconds Then
                         If sb.Length > 1 Then sb.Append(", ")
                         sb.Append(Interval.Seconds.ToString)
-                        If SPI_MsgEnabled = False Then
+                        If MELRADEX_MsgEnabled = False Then
                             If Interval.Seconds <> 1 Then
                                 sb.Append(" seconds")
                             Else
@@ -369,9 +353,9 @@ Partial Public Class SPICommon
                             End If
                         Else
                             If Interval.Seconds <> 1 Then
-                                sb.Append(SPI_Msg(3880)) 'ff " seconds"
+                                sb.Append(MELRADEX_Msg(3880)) 'ff " seconds"
                             Else
-                                sb.Append(SPI_Msg(3881)) 'ff " second"
+                                sb.Append(MELRADEX_Msg(3881)) 'ff " second"
                             End If
                         End If
                     End If
@@ -383,43 +367,43 @@ Partial Public Class SPICommon
     ''' <summary>
     ''' Reports the estimate in the largest unit whose count exceeds one, with larger units carried
     ''' down into it. For example, 1 day 5 hours has Days = 1, so it becomes 29 hours. Estimates at
-    ''' or below SPI_MinimumEstimate give "".
+    ''' or below MELRADEX_MinimumEstimate give "".
     ''' </summary>
     Public Function SPI_DescribeEstimate(ByRef Estimate As TimeSpan) As String
         Dim Days As Integer, Hours As Integer
         Dim Minutes As Integer, Seconds As Integer
 
-        If Estimate <= SPI_MinimumEstimate Then Return ""
+        If Estimate <= MELRADEX_MinimumEstimate Then Return ""
         ' Both branches yield the same kind of text. The first formats the message string here;
-        ' the second passes the value to SPI_Msg.
-        If SPI_MsgEnabled = False Then
+        ' the second passes the value to MELRADEX_Msg.
+        If MELRADEX_MsgEnabled = False Then
             Days = Estimate.Days
-            If Days > 1 Then Return String.Format(SPI_Msg(2353), Days)
+            If Days > 1 Then Return String.Format(MELRADEX_Msg(2353), Days)
             Hours = Estimate.Hours + (Days * 24)
-            If Hours > 1 Then Return String.Format(SPI_Msg(2354), Hours)
+            If Hours > 1 Then Return String.Format(MELRADEX_Msg(2354), Hours)
             Minutes = Estimate.Minutes + (Hours * 60)
-            If Minutes > 1 Then Return String.Format(SPI_Msg(2355), Minutes)
+            If Minutes > 1 Then Return String.Format(MELRADEX_Msg(2355), Minutes)
             Seconds = Estimate.Seconds + (Minutes * 60) '--poised at eminent system crash? ;)
             ' Integer division rounds half up: 44 seconds gives 40, and 45 gives 50.
             Seconds = ((Seconds + 5) \ 10) * 10 '--Round to nearest 10
-            Return String.Format(SPI_Msg(2356), Seconds)
+            Return String.Format(MELRADEX_Msg(2356), Seconds)
         Else
             Days = Estimate.Days
-            If Days > 1 Then Return SPI_Msg(2353, Days)
+            If Days > 1 Then Return MELRADEX_Msg(2353, Days)
             Hours = Estimate.Hours + (Days * 24)
-            If Hours > 1 Then Return SPI_Msg(2354, Hours)
+            If Hours > 1 Then Return MELRADEX_Msg(2354, Hours)
             Minutes = Estimate.Minutes + (Hours * 60)
-            If Minutes > 1 Then Return SPI_Msg(2355, Minutes)
+            If Minutes > 1 Then Return MELRADEX_Msg(2355, Minutes)
             Seconds = Estimate.Seconds + (Minutes * 60) '--poised at eminent system crash? ;)
             Seconds = ((Seconds + 5) \ 10) * 10 '--Round to nearest 10
-            Return SPI_Msg(2356, Seconds)
+            Return MELRADEX_Msg(2356, Seconds)
         End If
     End Function
     ''' <summary>
     ''' Keeps the parentheses but drops what is inside them, so "a(bc)d" gives "a()d". Text after a
     ''' "(" with no closing ")" is kept, so "a(bc" is unchanged. Empty or Nothing gives "".
     ''' </summary>
-    Public Shared Function SPI_RemoveStringsInParens(ByVal InString As String) As String
+    Public Shared Function MELRADEX_RemoveStringsInParens(ByVal InString As String) As String
 
         If Len(InString) = 0 Then Return ""
 
@@ -501,12 +485,12 @@ Partial Public Class SPICommon
                         If Not m_ThreadList.TryGetValue(GetCurrentThreadId, Status) Then
                             Status = New ThreadStatus
                             With Status
-                                .cSPILog = Nothing
+                                .cMELRADEXLog = Nothing
                                 .LogTaskId = ""
                                 .ProgFlow = New List(Of ProgFlowStackEntry)
                                 .ProgFlow.Capacity = 30
                                 .SessionId = ""
-                                .ThreadException = New SPIException(Me, "", False, 0)
+                                .ThreadException = New MELRADEXException(Me, "", False, 0)
                             End With
                             m_ThreadList.Add(GetCurrentThreadId, Status)
                         End If
@@ -544,16 +528,16 @@ Partial Public Class SPICommon
         ' A thread that never had an entry has nothing to release.
         If Status Is Nothing Then Exit Sub
 
-        If Status.cSPILog IsNot Nothing Then
+        If Status.cMELRADEXLog IsNot Nothing Then
             If Len(Status.LogTaskId) = 0 Then
-                Dim cLog As SPILog = Status.cSPILog
-                Status.cSPILog = Nothing
+                Dim cLog As MELRADEXLog = Status.cMELRADEXLog
+                Status.cMELRADEXLog = Nothing
                 cLog.Dispose()
             Else
-                Status.cSPILog.ThreadRelease()
+                Status.cMELRADEXLog.ThreadRelease()
             End If
         Else
-            cSPILog.ThreadRelease()
+            cMELRADEXLog.ThreadRelease()
         End If
 
     End Sub
@@ -570,28 +554,28 @@ Partial Public Class SPICommon
             For Each ProcThread As System.Diagnostics.ProcessThread In CurrentProcess.Threads
                 KnownThreads.Add(ProcThread.Id)
             Next
-            Dim lstCSPILogToClose As New List(Of SPILog)
-            Dim lstLogTaskIds As New List(Of Tuple(Of Int32, SPILog))
+            Dim lstCMELRADEXLogToClose As New List(Of MELRADEXLog)
+            Dim lstLogTaskIds As New List(Of Tuple(Of Int32, MELRADEXLog))
             SyncLock m_ThreadList
                 Dim lstToRemove As New List(Of Int32)
                 For Each kvp As KeyValuePair(Of Int32, ThreadStatus) In m_ThreadList
                     If Not KnownThreads.Contains(kvp.Key) Then
                         lstToRemove.Add(kvp.Key)
-                        If kvp.Value.cSPILog IsNot Nothing Then
+                        If kvp.Value.cMELRADEXLog IsNot Nothing Then
                             If Len(kvp.Value.LogTaskId) = 0 Then
-                                lstCSPILogToClose.Add(kvp.Value.cSPILog)
+                                lstCMELRADEXLogToClose.Add(kvp.Value.cMELRADEXLog)
                             Else
-                                '-When we release SPILog with a LogTaskId, the SPILog ThreadRelease marks
+                                '-When we release MELRADEXLog with a LogTaskId, the MELRADEXLog ThreadRelease marks
                                 '- it as eligible for later termination and being released from memory when
                                 '- no longer being accessed by other threads.
-                                lstLogTaskIds.Add(New Tuple(Of Int32, SPILog)(kvp.Key, kvp.Value.cSPILog))
+                                lstLogTaskIds.Add(New Tuple(Of Int32, MELRADEXLog)(kvp.Key, kvp.Value.cMELRADEXLog))
                             End If
                         Else
-                            ' A thread with no log of its own used the default m_SPILog, which is
+                            ' A thread with no log of its own used the default m_MELRADEXLog, which is
                             ' told that the thread is gone.
-                            If m_SPILog IsNot Nothing Then
-                                '-This represents the default SPILog that gets used for unassigned threads
-                                lstLogTaskIds.Add(New Tuple(Of Int32, SPILog)(kvp.Key, m_SPILog))
+                            If m_MELRADEXLog IsNot Nothing Then
+                                '-This represents the default MELRADEXLog that gets used for unassigned threads
+                                lstLogTaskIds.Add(New Tuple(Of Int32, MELRADEXLog)(kvp.Key, m_MELRADEXLog))
                             End If
                         End If
                     End If
@@ -600,11 +584,11 @@ Partial Public Class SPICommon
                     m_ThreadList.Remove(ThreadId)
                 Next
             End SyncLock
-            For Each tplTaskId As Tuple(Of Int32, SPILog) In lstLogTaskIds
+            For Each tplTaskId As Tuple(Of Int32, MELRADEXLog) In lstLogTaskIds
                 tplTaskId.Item2.ThreadRelease(tplTaskId.Item1)
             Next
-            For Each cSPILog As SPILog In lstCSPILogToClose
-                cSPILog.Dispose()
+            For Each cMELRADEXLog As MELRADEXLog In lstCMELRADEXLogToClose
+                cMELRADEXLog.Dispose()
             Next
         Catch ex As Exception
             '-Should never happen
@@ -719,7 +703,7 @@ Partial Public Class SPICommon
         End With
         Return sb.ToString
     End Function
-    Public Function SPI_GetComputerName() As String
+    Public Function MELRADEX_GetComputerName() As String
         Return MachineName.LocalMachine.ComputerName
     End Function
 
@@ -728,13 +712,13 @@ Partial Public Class SPICommon
         Get
             ' Computed on first read. Setting "" or Nothing makes the next read compute it again.
             If Len(m_ProductName) = 0 Then
-                If (SPI_ProductId = ProductIds.SPI_InvalidProduct) Then
+                If (MELRADEX_ProductId = ProductIds.NotInitialized) Then
                     m_ProductName = "SPI"
                 ElseIf (ProductCategory = ProductCategories.MFTHub) OrElse _
                     (ProductCategory = ProductCategories.MFTServer) Then
                     m_ProductName = "SureSync MFT"
                 Else
-                    m_ProductName = SPI_ProductNameFromId(SPI_ProductId)
+                    m_ProductName = MELRADEX_ProductNameFromId(MELRADEX_ProductId)
                 End If
             End If
             Return m_ProductName
@@ -744,7 +728,7 @@ Partial Public Class SPICommon
         End Set
     End Property
     '---ProgramName functions---
-    Public ReadOnly Property SPI_ProgramName() As String
+    Public ReadOnly Property MELRADEX_ProgramName() As String
         Get
             Return m_ProgramName
         End Get
@@ -763,20 +747,20 @@ Partial Public Class SPICommon
         '-Whatever can be done from the finalizer method (also called by this method-
         Try
             If FromFinalize = False Then
-                Dim CallDepth As Integer = SPIEnter("SPICommon.Dispose",
+                Dim CallDepth As Integer = MELRADEXEnter("MELRADEXCommon.Dispose",
                                                       EnterExitTraceLevels.Normal)
-                SPIExit(CallDepth)
+                MELRADEXExit(CallDepth)
                 '-Do stuff here (And don't throw unhandled exceptions)-
-                If DebugMode OrElse cSPILog.MemoryStatsActive Then
+                If DebugMode OrElse cMELRADEXLog.MemoryStatsActive Then
                     ' The report is written before any log below is disposed.
-                    cSPILog.InsertMsg(SPI_MemoryReport(), True, True)
+                    cMELRADEXLog.InsertMsg(MELRADEX_MemoryReport(), True, True)
                 End If
                 '-Also release any thread that were spawned but for various reasons did not get released-
 
                 ReleaseInactiveThreads()
 
-                '-Release all SPILog files with ThreadTaskId (Multi-process Task ID)-
-                Dim cLog As SPILog
+                '-Release all MELRADEXLog files with ThreadTaskId (Multi-process Task ID)-
+                Dim cLog As MELRADEXLog
 
                 ' Each pass removes thread entries from the end until it finds one whose task log
                 ' is still in m_TaskLogs. Removing the task id from m_TaskLogs makes a log shared
@@ -789,10 +773,10 @@ Partial Public Class SPICommon
                             Dim status As ThreadStatus
                             status = m_ThreadList.Values(IdxThread)
                             m_ThreadList.Remove(m_ThreadList.Keys(IdxThread))
-                            If status.cSPILog IsNot Nothing AndAlso
+                            If status.cMELRADEXLog IsNot Nothing AndAlso
                                Len(status.LogTaskId) > 0 AndAlso
                                m_TaskLogs.ContainsKey(status.LogTaskId) Then
-                                cLog = status.cSPILog
+                                cLog = status.cMELRADEXLog
                                 m_TaskLogs.Remove(status.LogTaskId)
                                 Exit For
                             End If
@@ -802,24 +786,24 @@ Partial Public Class SPICommon
                     cLog.Dispose()
                 End While
 
-                '-Release any orphaned SPILogs w/o thread status held (Task Logs)
+                '-Release any orphaned MELRADEXLogs w/o thread status held (Task Logs)
                 '- Threads may all be  completed and released but within those threads, the Dispose method
                 '- may not have been done. Apparently, when it comes to classes that implement IDisposable,
                 '- quite a few programmers take shortcuts. Results in potential (and sometimes prolonged)
                 '- resource leaks.
                 While True
-                    ' Disposes task logs that no thread entry still pointed to. Clearing m_SPILog
+                    ' Disposes task logs that no thread entry still pointed to. Clearing m_MELRADEXLog
                     ' when it is the same object keeps it from being disposed a second time below.
                     cLog = Nothing
                     SyncLock m_ThreadList
                         For IdxThread As Int32 = m_TaskLogs.Count - 1 To 0 Step -1
-                            cLog = m_TaskLogs.Values(IdxThread).cSPILog
+                            cLog = m_TaskLogs.Values(IdxThread).cMELRADEXLog
                             m_TaskLogs.Remove(m_TaskLogs.Keys(IdxThread))
                             If cLog IsNot Nothing Then Exit For
                         Next IdxThread
                     End SyncLock
                     If cLog Is Nothing Then Exit While
-                    If cLog Is m_SPILog Then m_SPILog = Nothing
+                    If cLog Is m_MELRADEXLog Then m_MELRADEXLog = Nothing
                     cLog.Dispose()
                 End While
 
@@ -834,17 +818,17 @@ Partial Public Class SPICommon
                         '--Just ignore--
                     End Try
                 End If
-                If m_SPILog IsNot Nothing Then
-                    Dim cLogToClose As SPILog = m_SPILog
-                    m_SPILog = Nothing
+                If m_MELRADEXLog IsNot Nothing Then
+                    Dim cLogToClose As MELRADEXLog = m_MELRADEXLog
+                    m_MELRADEXLog = Nothing
                     cLogToClose.Dispose()
                 End If
 
                 '--END of disposible objs cleanup--
 
-                If IsSPICommonInitialized AndAlso Me Is cSPI Then
-                    ' Clears the shared cSPI reference only when it points to this instance.
-                    cSPI = Nothing
+                If IsMELRADEXCommonInitialized AndAlso Me Is cMELRADEX Then
+                    ' Clears the shared cMELRADEX reference only when it points to this instance.
+                    cMELRADEX = Nothing
                 End If
 
             End If
@@ -856,17 +840,17 @@ Partial Public Class SPICommon
     ''' Returns this thread's task log if one is set. Otherwise it returns the shared default log,
     ''' created on first use.
     ''' </summary>
-    Public ReadOnly Property cSPILog() As SPILog
+    Public ReadOnly Property cMELRADEXLog() As MELRADEXLog
         Get
             Dim Status As ThreadStatus = CurrentThreadStatus
-            Dim CloseLog As SPILog
-            If Status.cSPILog Is Nothing Then
-                If m_SPILog Is Nothing Then
-                    m_SPILog = New SPILog(Me, "", "AppLog", ".SPI_Log")
+            Dim CloseLog As MELRADEXLog
+            If Status.cMELRADEXLog Is Nothing Then
+                If m_MELRADEXLog Is Nothing Then
+                    m_MELRADEXLog = New MELRADEXLog(Me, "", "AppLog", ".MELRADEX_Log")
                 End If
-                CloseLog = m_SPILog
+                CloseLog = m_MELRADEXLog
             Else
-                CloseLog = Status.cSPILog
+                CloseLog = Status.cMELRADEXLog
             End If
             Return CloseLog
         End Get
@@ -891,7 +875,7 @@ Partial Public Class SPICommon
             '- multiple threads using the same thread context id.
             Dim log As ThreadStatus = CurrentThreadStatus
 
-            ' Threads that set the same non-empty id share one SPILog, created on first use with
+            ' Threads that set the same non-empty id share one MELRADEXLog, created on first use with
             ' the id as its file-name prefix. Clearing the id only detaches this thread; the
             ' setter does not dispose the task log, and it stays in m_TaskLogs.
             If Len(value) > 0 Then
@@ -899,15 +883,15 @@ Partial Public Class SPICommon
                     Dim cLogInfo As TaskLogStatus = Nothing
                     If Not m_TaskLogs.TryGetValue(value, cLogInfo) Then
                         cLogInfo = New TaskLogStatus()
-                        cLogInfo.cSPILog = New SPILog(Me, "", "AppLog", ".SPI_Log")
-                        cLogInfo.cSPILog.LogFileNamePrefix = value
+                        cLogInfo.cMELRADEXLog = New MELRADEXLog(Me, "", "AppLog", ".MELRADEX_Log")
+                        cLogInfo.cMELRADEXLog.LogFileNamePrefix = value
                         m_TaskLogs.Add(value, cLogInfo)
                     End If
-                    log.cSPILog = cLogInfo.cSPILog
+                    log.cMELRADEXLog = cLogInfo.cMELRADEXLog
                     cLogInfo.LogTaskId_LastAccess = DateTime.UtcNow
                 End SyncLock
             ElseIf Len(log.LogTaskId) > 0 Then
-                log.cSPILog = Nothing
+                log.cMELRADEXLog = Nothing
             End If
 
             ' Nothing is stored as "".

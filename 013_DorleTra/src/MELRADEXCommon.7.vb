@@ -1,0 +1,7 @@
+' Members of MELRADEXCommon that its other files use and none of them declares.
+Partial Public Class MELRADEXCommon
+
+    ''' <summary>The program's folder, cached by MELRADEX_GetAppPath.</summary>
+    Private m_AppPath As String
+
+End Class
