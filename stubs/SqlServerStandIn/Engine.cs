@@ -441,6 +441,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             if ((x = Regex.Match(m, "NOT NULL constraint failed: (\\w+)\\.(\\w+)")).Success) return new SqlError(515, 16, $"Cannot insert the value NULL into column '{x.Groups[2].Value}', table '{x.Groups[1].Value}'; column does not allow nulls.");
             if (m.Contains("FOREIGN KEY constraint failed")) return new SqlError(547, 16, "The statement conflicted with a FOREIGN KEY constraint.");
             if ((x = Regex.Match(m, "(?:table|index) \"?(\\w+)\"? already exists")).Success) return new SqlError(2714, 16, $"There is already an object named '{x.Groups[1].Value}' in the database.");
+            if ((x = Regex.Match(m, "duplicate column name: (\\w+)")).Success) return new SqlError(2705, 16, $"Column names in each table must be unique. Column name '{x.Groups[1].Value}' is specified more than once.");
             if (se.SqliteErrorCode is 5 or 6) return new SqlError(1222, 16, "Lock request time out period exceeded.");
             if ((x = Regex.Match(m, "near \"(.*)\": syntax error")).Success) return new SqlError(102, 15, $"Incorrect syntax near '{x.Groups[1].Value}'.");
             if (m.Contains("cannot start a transaction within a transaction")) return new SqlError(3902, 16, m);
@@ -960,7 +961,12 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
                 }
                 var c = TableConstraint(item);
                 if (c.Any(x => x.Is("FOREIGN")) || c.Any(x => x.Is("CHECK")))
+                {
+                    int refAt = c.FindIndex(x => x.Is("REFERENCES"));
+                    if (refAt >= 0 && (refAt + 1 >= c.Count || !tableNames.Contains(c[refAt + 1].T, StringComparer.OrdinalIgnoreCase)))
+                        throw new SqlError(1767, 16, $"Foreign key '{(c[0].Is("CONSTRAINT") ? c[1].T : "")}' references invalid table '{Sql.Near(c, refAt + 1)}'.");
                     EditTable(table.T, list => list.Add(c));
+                }
                 else if (c.Any(x => x.IsAny("PRIMARY", "UNIQUE")))
                 {
                     int open = c.FindIndex(x => x.IsOp("("));
