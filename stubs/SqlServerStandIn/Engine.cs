@@ -533,28 +533,86 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
 
     static readonly Regex PlainName = new("^[A-Za-z_][A-Za-z0-9_]*$");
 
-    /// <summary>Declared types of the select list's CAST/CONVERT, COUNT and date items (SQLite
-    /// has none for expressions).</summary>
-    static List<string> TypeHints(List<Tok> t)
+    /// <summary>Declared types of the select list's expression items (SQLite has none for them):
+    /// CAST/CONVERT, COUNT, date functions, CASE, MIN/MAX/SUM of a column, and columns of derived
+    /// tables that are such items.</summary>
+    List<string> TypeHints(List<Tok> t)
     {
-        int a = 1;
-        if (a < t.Count && t[a].IsAny("DISTINCT", "ALL")) a++;
-        int end = Sql.FindTop(t, a, x => x.IsAny("FROM", "INTO", "WHERE", "GROUP", "ORDER", "LIMIT", "HAVING", "UNION", "EXCEPT", "INTERSECT"));
-        var items = Sql.SplitCommas(t.GetRange(a, (end < 0 ? t.Count : end) - a));
+        var aliases = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+        List<List<Tok>> outer = null;
+        for (int s = t.Count - 1; s >= 0; s--)
+        {
+            if (!t[s].Is("SELECT")) continue;
+            var items = SelectItems(t, s);
+            foreach (var it in items)
+            {
+                if (it.Count < 3 || !it[^2].Is("AS")) continue;
+                var h = HintOf(it, 0, aliases);
+                if (h != null) aliases[it[^1].T] = h;
+            }
+            if (s == 0) outer = items;
+        }
+        if (outer == null) return null;
         var hints = new List<string>();
-        foreach (var it in items)
+        foreach (var it in outer)
         {
             if (it.Count == 0 || it[^1].IsOp("*")) return null;
-            var f = it[0];
-            bool call = it.Count > 1 && it[1].IsOp("(");
-            hints.Add(!call ? null
-                : f.Is("tsql_convert") && it.Count > 2 && it[2].K == TK.Str ? it[2].T
-                : f.IsAny("count", "len", "datediff", "datepart", "db_id") ? "int"
-                : f.Is("count_big") ? "bigint"
-                : f.IsAny("getutcdate", "getdate", "sysdatetime", "sysutcdatetime", "dateadd") ? "datetime"
-                : null);
+            hints.Add(HintOf(it, 0, aliases));
         }
         return hints;
+    }
+
+    static List<List<Tok>> SelectItems(List<Tok> t, int s)
+    {
+        int a = s + 1;
+        if (a < t.Count && t[a].IsAny("DISTINCT", "ALL")) a++;
+        int d = 0, end = t.Count;
+        for (int i = a; i < t.Count; i++)
+        {
+            if (t[i].IsOp("(")) d++;
+            else if (t[i].IsOp(")")) { if (d == 0) { end = i; break; } d--; }
+            else if (d == 0 && t[i].IsAny("FROM", "INTO", "WHERE", "GROUP", "ORDER", "LIMIT", "HAVING", "UNION", "EXCEPT", "INTERSECT")) { end = i; break; }
+        }
+        return Sql.SplitCommas(t.GetRange(a, end - a));
+    }
+
+    string ColumnType(string col)
+    {
+        foreach (var tn in tableNames)
+            if (TableInfo(tn).TryGetValue(col, out var info)) return info.Type;
+        return null;
+    }
+
+    string HintOf(List<Tok> it, int i, Dictionary<string, string> aliases)
+    {
+        if (i >= it.Count) return null;
+        var f = it[i];
+        if (f.IsOp("(")) return HintOf(it, i + 1, aliases);
+        if (f.Is("CASE"))
+        {
+            int then = Sql.FindTop(it, i + 1, x => x.Is("THEN"));
+            return then < 0 ? null : HintOf(it, then + 1, aliases);
+        }
+        if (f.IsName && (i + 1 >= it.Count || !it[i + 1].IsOp("(")))
+        {
+            // a column: alias.col or col, maybe of a derived table
+            var col = i + 2 < it.Count && it[i + 1].IsOp(".") ? it[i + 2] : f;
+            return aliases.TryGetValue(col.T, out var h) ? h : null;
+        }
+        if (i + 1 >= it.Count || !it[i + 1].IsOp("(")) return null;
+        if (f.IsAny("max", "min", "sum"))
+        {
+            int j = i + 2;
+            var col = j + 2 < it.Count && it[j + 1].IsOp(".") ? it[j + 2] : it[j];
+            string h = col.IsName ? (aliases.TryGetValue(col.T, out var ah) ? ah : ColumnType(col.T)) : HintOf(it, j, aliases);
+            if (h != null && f.Is("sum") && Col.FromDecl(h)?.Kind == Kind.Int && !h.Contains("bigint")) h = "int";
+            return h;
+        }
+        return f.Is("tsql_convert") && i + 2 < it.Count && it[i + 2].K == TK.Str ? it[i + 2].T
+            : f.IsAny("count", "len", "datediff", "datepart", "db_id") ? "int"
+            : f.Is("count_big") ? "bigint"
+            : f.IsAny("getutcdate", "getdate", "sysdatetime", "sysutcdatetime", "dateadd") ? "datetime"
+            : null;
     }
 
     void Query(string sql, TokenWriter w, bool inProc, List<string> hints = null)
@@ -905,10 +963,10 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
                 }
                 else
                 {
-                    // identity that is not the key: numbered after insert
+                    // identity that is not the whole key: takes the row's rowid after insert, so scope_identity() gives it
                     for (int j = 0; j + 1 < d.Count; j++) if (d[j].Is("NOT") && d[j + 1].Is("NULL")) { d.RemoveRange(j, 2); break; }
                     string c = item[0].Render(), tn = name.Render();
-                    triggers.Add($"CREATE TRIGGER {Tok.I("__standin_identity_" + name.T).Render()} AFTER INSERT ON {tn} FOR EACH ROW WHEN NEW.{c} IS NULL BEGIN UPDATE {tn} SET {c} = (SELECT ifnull(max({c}), 0) + 1 FROM {tn}) WHERE rowid = NEW.rowid; END");
+                    triggers.Add($"CREATE TRIGGER {Tok.I("__standin_identity_" + name.T).Render()} AFTER INSERT ON {tn} FOR EACH ROW WHEN NEW.{c} IS NULL BEGIN UPDATE {tn} SET {c} = NEW.rowid WHERE rowid = NEW.rowid; END");
                 }
             }
             defs.Add(d);
