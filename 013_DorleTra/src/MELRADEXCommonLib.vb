@@ -287,6 +287,8 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
     End Enum
 
     ''' <summary>
@@ -415,6 +417,7 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        Bug = 150
     End Enum
 
 
@@ -757,6 +760,15 @@ Partial Public Class MELRADEXCommon
         LOCALE_USER_DEFAULT = 1024
     End Enum
 
+
+    ''' <summary>
+    ''' The levels the WPF theme passes to MELRADEX_RoutinePush; both leave the trace flag as the
+    ''' system default (-2) sets it.
+    ''' </summary>
+    Public Enum TraceLevel
+        TraceLevelProcedure = -2
+        TraceLevelMethodArgs = -2
+    End Enum
 
     Public Enum EnterExitTraceLevels
         NoTracing = 0

@@ -79,6 +79,16 @@ Public Class MELRADEXException
         End If
     End Sub
 
+    ''' <summary>Puts Text in front of the message.</summary>
+    Public Sub AddMessagePrefix(ByVal Text As String)
+        m_Message = If(Text, "") & m_Message
+    End Sub
+
+    ''' <summary>Adds Text on a new line after the message.</summary>
+    Public Sub AddMessage(ByVal Text As String)
+        m_Message = If(Len(m_Message) > 0, m_Message & Environment.NewLine, "") & If(Text, "")
+    End Sub
+
     Public Function Clone() As MELRADEXException
         Return CType(MemberwiseClone(), MELRADEXException)
     End Function
