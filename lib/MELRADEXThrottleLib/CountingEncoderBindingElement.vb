@@ -32,7 +32,14 @@ Public Class CountingEncoderBindingElement
         End Set
     End Property
 
+    ''' <summary>
+    ''' Under Mono the TCP transport frames only its own encoder types, so there the inner
+    ''' encoder is handed out as it is and nothing is counted.
+    ''' </summary>
+    Private Shared ReadOnly RunsOnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
     Public Overrides Function CreateMessageEncoderFactory() As MessageEncoderFactory
+        If RunsOnMono Then Return m_Inner.CreateMessageEncoderFactory
         Return New CountingEncoderFactory(Me, m_Inner.CreateMessageEncoderFactory)
     End Function
 
