@@ -55,6 +55,10 @@ Partial Public Class MELRADEXStatus
 
     Dim m_LockLicenseCheck As New MELRADEXReaderWriterLockSlim("m_LockLicenseCheck", Threading.LockRecursionPolicy.SupportsRecursion)
 
+    ''' <summary>
+    ''' Keyed by upper-cased machine name and guarded by SyncLock on the dictionary itself; every
+    ''' lookup must upper-case its key the same way.
+    ''' </summary>
     Private m_ServiceStatusOperationContexts As New Dictionary(Of String, System.ServiceModel.OperationContext)
 
     Dim m_RemoteToLocalScheduleId As New Dictionary(Of Guid, Integer)

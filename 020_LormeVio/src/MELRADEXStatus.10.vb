@@ -2,32 +2,19 @@ Imports System.Reflection
 Imports System.Runtime.ExceptionServices
 Imports System.ServiceModel
 Imports System.Threading
-Imports DorleTra.SPICommon
-Imports SPICommonSource.cSPI
-Imports SPIComConfigLib
-Imports AltaNix.SPIServiceBase
-Imports SPIComServiceSetLib.ComServiceSet
-Imports SPIFileIOShared
-Imports SPIFileIOShared.SPIMsgHeader(Of String)
-Imports SPIFileIOShared.StatusServiceStatus
-Imports SPILicenseLib4.cLicense
-Imports LormeVio.SPIStatus
+Imports DorleTra
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXComConfigLib
+Imports AltaNix.MELRADEXServiceBase
+Imports MELRADEXComServiceSetLib.ComServiceSet
+Imports MELRADEXFileIOShared
+Imports MELRADEXFileIOShared.MELRADEXMsgHeader(Of String)
+Imports MELRADEXFileIOShared.StatusServiceStatus
+Imports MELRADEXLicenseLib4.MELRADEXLicense
+Imports LormeVio.MELRADEXStatus
 
-Partial Public Class SPIStatus
-    Inherits AltaNix.SPIServiceBase
-
-    Private m_ServiceStartTime As DateTime
-    Private m_LimitSendWorkers As Semaphore
-    Private m_WorkPending As ManualResetEvent
-
-    Private m_clsSPIComConfig As SPIComConfig
-    Private m_NeedClientLicenseExchange As Boolean
-
-    ''' <summary>
-    ''' Keyed by upper-cased machine name and guarded by SyncLock on the dictionary itself; every
-    ''' lookup must upper-case its key the same way.
-    ''' </summary>
-    Private m_ServiceStatusOperationContexts As Dictionary(Of String, OperationContext)
+Partial Public Class MELRADEXStatus
+    Inherits AltaNix.MELRADEXServiceBase
 
 #Region "ISPIStatus Implementation"
 
@@ -37,25 +24,25 @@ Partial Public Class SPIStatus
     ''' before starting it. A failed send drops the subscription instead of retrying.
     ''' </summary>
     Private Sub SendPkgsToDest(
-                Pkgs As List(Of StatusPackage), SubscriberType As SPIProgramIds, SubscriberJobId As Guid, SubscriberUser As String,
+                Pkgs As List(Of StatusPackage), SubscriberType As MELRADEXProgramIds, SubscriberJobId As Guid, SubscriberUser As String,
                 SubscriberMachine As String, SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, SubscriberComServiceId As Guid,
-                ClientSupportsTwoWayCallbacks As Boolean, ClientSupportsSPISerialize As Boolean,
+                ClientSupportsTwoWayCallbacks As Boolean, ClientSupportsMELRADEXSerialize As Boolean,
                 Callback As ISPIStatusCallback, OpContext As OperationContext)
 
         Dim LocalRoutinePopLevel As Integer
         Try
 
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            LocalRoutinePopLevel = cSPI.SPI_RoutinePush(ModuleName & ".SendPkgsToDest", EventLogging.PushLogging.LimitedOrUseGlobal)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            LocalRoutinePopLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendPkgsToDest", EventLogging.PushLogging.LimitedOrUseGlobal)
 
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(
                     String.Format("CallbackStatusPackages to SubscriberType={0}, JobId={1}" & Environment.NewLine &
                                   "SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}, Pkgs={5:n0}",
                                   SubscriberType.ToString, SubscriberJobId.ToString,
                                   SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString, Pkgs.Count), True, True)
                 For Each Pkg In Pkgs
-                    cSPI.cSPILog.InsertMsg(Pkg.ToString, True, True)
+                    cMELRADEX.cMELRADEXLog.InsertMsg(Pkg.ToString, True, True)
                 Next
             End If
 
@@ -73,37 +60,37 @@ Partial Public Class SPIStatus
 
                         ' Fill in the message headers to include for each message.
 
-                        SPIMsgHeader(Of Guid).Current("JobId") = SubscriberJobId
+                        MELRADEXMsgHeader(Of Guid).Current("JobId") = SubscriberJobId
                         ' Headers are set inside the OperationContextScope and before the callback
                         ' call, so they travel on this outgoing message only.
                         Current("DestMachine") = SubscriberMachine.ToUpperInvariant
                         Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                        SPIMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
+                        MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                         ' The serialized form takes precedence over the reply form when the client
                         ' supports both.
-                        If ClientSupportsSPISerialize Then
+                        If ClientSupportsMELRADEXSerialize Then
                             Current("Action") = "CallbackStatusPackages"
                             Dim spispd As New StatusPackages With {
                                 .ComServiceId = SubscriberComServiceId,
                                 .Packages = Pkgs.ToArray}
-                            Dim spism As New SPISerialized With {
-                                .Method = SPISerialized.Methods.ProtoBuf,
-                                .ObjectType = SPISerialized.ObjectTypes.StatusPackages}
+                            Dim spism As New MELRADEXSerialized With {
+                                .Method = MELRADEXSerialized.Methods.ProtoBuf,
+                                .ObjectType = MELRADEXSerialized.ObjectTypes.StatusPackages}
                             spism.SerializeObjectWithProtoBuf(spispd)
-                            If cSPI.cSPILog.LogIsActive Then
-                                cSPI.cSPILog.InsertMsg(spism.ToString, True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg(spism.ToString, True, True)
                             End If
                             ' Set after SerializeObjectWithProtoBuf, because the size belongs to
                             ' the serialized object.
-                            SPIMsgHeader(Of Integer).Current("ClassSize") = spism.ClassSize
-                            Call Callback.CallbackSPISerialized(spism)
+                            MELRADEXMsgHeader(Of Integer).Current("ClassSize") = spism.ClassSize
+                            Call Callback.CallbackMELRADEXSerialized(spism)
                         ElseIf ClientSupportsTwoWayCallbacks Then
                             Current("Action") = "CallbackStatusPackagesWithReply"
                             Call Callback.CallbackStatusPackagesWithReply(Pkgs.ToArray, SubscriberComServiceId)
                         Else
                             Current("Action") = "CallbackStatusPackages"
                             Call Callback.CallbackStatusPackages(Pkgs.ToArray, SubscriberComServiceId)
-                        End If ' If ClientSupportsSPISerialize
+                        End If ' If ClientSupportsMELRADEXSerialize
 
 
                     End Using
@@ -112,18 +99,18 @@ Partial Public Class SPIStatus
             Catch ex As Exception
                 ' The error is recorded before the subscription is dropped, so the failure is
                 ' logged even if the drop throws.
-                Call SPI_ErrAttach(, , , , , , , , ex)
+                Call MELRADEX_ErrAttach(, , , , , , , , ex)
                 Call DropSubscription(SubscriberJobId, SubscriberType)
             End Try
 
         Catch ex As Exception
-            Call SPI_AssertNotify(ex)
+            Call MELRADEX_AssertNotify(ex)
         Finally
-            Call cSPI.SPI_RoutinePop(LocalRoutinePopLevel)
+            Call cMELRADEX.MELRADEX_RoutinePop(LocalRoutinePopLevel)
             ' Runs in Finally so that an exception cannot leak a slot and stall the other send
             ' workers.
             Call m_LimitSendWorkers.Release()
-            Call cSPI.ThreadRelease()
+            Call cMELRADEX.ThreadRelease()
         End Try
 
     End Sub
@@ -140,8 +127,8 @@ Partial Public Class SPIStatus
 
         Try
 
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            LocalRoutinePopLevel = cSPI.SPI_RoutinePush(ModuleName & ".GetServiceStatus", EventLogging.PushLogging.LimitedOrUseGlobal)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            LocalRoutinePopLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetServiceStatus", EventLogging.PushLogging.LimitedOrUseGlobal)
 
             Dim requestFlags As Status_Flags = CType(ClientFlags, Status_Flags)
 
@@ -159,7 +146,7 @@ Partial Public Class SPIStatus
 
                 ' These items it's ok to tack on each time. '
                 .ServiceStartTime = m_ServiceStartTime
-                .ServiceVersionString = SPI_AssemblyFileVersion()
+                .ServiceVersionString = MELRADEX_AssemblyFileVersion()
                 .ServiceVersion = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileMajorPart
                 .ServiceRelease = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly.Location).FileMinorPart
                 ' BaseUtcOffset leaves out daylight saving, so this is the standard offset all
@@ -175,9 +162,9 @@ Partial Public Class SPIStatus
                     ' Finally still logs and the result is still returned with ClientTooOld set.
                     Exit Try
                 Else
-                    Dim tClientVersion = cSPI.ParseVersionString(ClientVersionString)
-                    Dim myClientVersion As Integer = cSPI.BytesToInt(tClientVersion)
-                    Dim myClientVersionTarget As Integer = cSPI.BytesToInt({8, 0, 1, 1})
+                    Dim tClientVersion = cMELRADEX.ParseVersionString(ClientVersionString)
+                    Dim myClientVersion As Integer = cMELRADEX.BytesToInt(tClientVersion)
+                    Dim myClientVersionTarget As Integer = cMELRADEX.BytesToInt({8, 0, 1, 1})
                     If myClientVersion < myClientVersionTarget Then
                         .Flags = .Flags Or Status_Flags.ClientTooOld
                         Exit Try
@@ -192,7 +179,7 @@ Partial Public Class SPIStatus
                 End If
 
                 ' Each caller gets a random delay between 3 and 8.
-                .JobRequestDelay = cSPI.GetRandomNumber(JobRequestDelayMin, JobRequestDelayMax)
+                .JobRequestDelay = cMELRADEX.GetRandomNumber(JobRequestDelayMin, JobRequestDelayMax)
 
             End With
 
@@ -207,8 +194,8 @@ Partial Public Class SPIStatus
                         ' We know about this machine already.
                         If opContext.SessionId <> oc.SessionId Then
                             ' Session has changed. Replace our connection with the new one.
-                            If cSPILog.LogIsActive Then
-                                cSPILog.InsertMsg("OperationContext changed. Removing old reference.", True, True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                cMELRADEX.cMELRADEXLog.InsertMsg("OperationContext changed. Removing old reference.", True, True)
                             End If
 
                             oc = Nothing
@@ -219,8 +206,8 @@ Partial Public Class SPIStatus
                             ' A dropped client leaves the channel Opened until a send fails, so
                             ' only Faulted or Closed channels are caught here.
                             If comm.State <> CommunicationState.Opened AndAlso comm.State <> CommunicationState.Opening Then
-                                If cSPILog.LogIsActive Then
-                                    cSPILog.InsertMsg("Removing callback connection that is not open. ", True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                                    cMELRADEX.cMELRADEXLog.InsertMsg("Removing callback connection that is not open. ", True, True)
                                 End If
 
                                 ' Clearing opContext stops the current context from being stored
@@ -237,9 +224,9 @@ Partial Public Class SPIStatus
 
                     If (opContext IsNot Nothing) AndAlso (oc Is Nothing) Then
                         ' Is a new connection.
-                        If ProgramType = SPIProgramIds.EventLogViewer OrElse ProgramType = SPIProgramIds.SOAPAnalyzer Then
+                        If ProgramType = MELRADEXProgramIds.EventLogViewer OrElse ProgramType = MELRADEXProgramIds.SOAPAnalyzer Then
                             ' If the computer tells us they can create callbacks...
-                            Dim ccfg = m_clsSPIComConfig.FindOrCreateComputerConfig(RequestorMachine)
+                            Dim ccfg = m_clsMELRADEXComConfig.FindOrCreateComputerConfig(RequestorMachine)
                             ' Only EventLogViewer and SOAPAnalyzer clients on machines set to
                             ' ClientCreatesConnection get a stored context.
                             If ccfg.ClientCreatesConnection Then
@@ -258,7 +245,7 @@ Partial Public Class SPIStatus
                 Dim svitm = m_ServiceSet.FindServiceByComputerName(RequestorMachine)
                 If svitm IsNot Nothing Then
                     ' We know the client is there...
-                    m_ServiceSet.SignalConnectionRecovered(svitm, m_ServiceSet.clsSPIComConfig.ServiceName_StatusService)
+                    m_ServiceSet.SignalConnectionRecovered(svitm, m_ServiceSet.clsMELRADEXComConfig.ServiceName_StatusService)
                 End If
             End If
 
@@ -272,17 +259,17 @@ Partial Public Class SPIStatus
             End If
 
         Catch ex As Exception
-            Call SPI_AssertNotify(ex)
+            Call MELRADEX_AssertNotify(ex)
         Finally
             ' Logged in Finally so that too-old and failed requests are recorded too.
-            If cSPI.cSPILog.LogIsActive Then
-                cSPI.cSPILog.InsertMsg(result.ToString & Environment.NewLine &
-                                       String.Format("RequestorProgramType={0}, RequestorMachine={1}, RequestorJobId={2}", CType(ProgramType, SPIProgramIds).ToString, RequestorMachine, JobId.ToString) & Environment.NewLine &
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                cMELRADEX.cMELRADEXLog.InsertMsg(result.ToString & Environment.NewLine &
+                                       String.Format("RequestorProgramType={0}, RequestorMachine={1}, RequestorJobId={2}", CType(ProgramType, MELRADEXProgramIds).ToString, RequestorMachine, JobId.ToString) & Environment.NewLine &
                                        String.Format("ClientVersionString={0}, ClientFlags={1}", ClientVersionString, ClientFlags.ToString) _
                                        , True,
                                        True)
             End If
-            Call cSPI.SPI_RoutinePop(LocalRoutinePopLevel)
+            Call cMELRADEX.MELRADEX_RoutinePop(LocalRoutinePopLevel)
         End Try
 
         Return result
@@ -299,7 +286,7 @@ Partial Public Class SPIStatus
             End SyncLock
 
         Catch ex As Exception
-            Call SPI_AssertNotify(ex)
+            Call MELRADEX_AssertNotify(ex)
         End Try
 
         Return result

@@ -1,31 +1,13 @@
 Imports System.ServiceModel
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports PelneVex
-Imports SPIFileIOShared
+Imports MELRADEXFileIOShared
 
-Partial Public Class SPIStatus
-    Inherits AltaNix.SPIServiceBase
+Partial Public Class MELRADEXStatus
+    Inherits AltaNix.MELRADEXServiceBase
     Implements ISPIStatus, IDisposable
 
-#Region "Member Variables"
-    ''' <summary>
-    ''' Copied to cSPI.LogTaskId at the start of each send so that log entries from worker threads
-    ''' are tagged with this service's task.
-    ''' </summary>
-    Private m_ServiceLogTaskId As String
-    ''' <summary>
-    ''' Supplies the SourceMachine and SourceId values written into every routing header.
-    ''' </summary>
-    Private m_ServiceSet As SPIComServiceSetLib.ComServiceSet
-
-    ''' <summary>
-    ''' Client version threshold. Subscribers reporting a lower SubscriberClientVersion get a 500 ms
-    ''' pause between text segments.
-    ''' </summary>
-    Private m_MultiSegmentSupported As Integer
-
-#End Region
 #Region "Private Methods"
     ''' <summary>
     ''' Sends one publisher request to one subscriber callback. Any failure drops that subscriber's
@@ -38,8 +20,8 @@ Partial Public Class SPIStatus
         Try
             ' The log task id is set before the push so that this routine's log entries carry the
             ' service's id.
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            Status = cSPI.SPI_RoutinePush(ModuleName & ".CallbackToPublisher", SPICommon.EventCategory.Undefined)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            Status = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CallbackToPublisher", MELRADEXCommon.EventCategory.Undefined)
 
             ' The publisher's job id is stamped on the request as its RuleSetId before sending.
             StatusNeedChangeInfo.RuleSetId = PublisherJobId
@@ -49,7 +31,7 @@ Partial Public Class SPIStatus
                 StatusNeedChangeInfo.RequestId = Guid.NewGuid
             End If
 
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackStatusPublisherRequest PublisherMachineName={0}", PublisherMachineName) & Environment.NewLine & StatusNeedChangeInfo.ToString, True, True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackStatusPublisherRequest PublisherMachineName={0}", PublisherMachineName) & Environment.NewLine & StatusNeedChangeInfo.ToString, True, True)
 
             ' Without an operation context the callback is invoked directly and no routing headers
             ' are attached.
@@ -65,16 +47,16 @@ Partial Public Class SPIStatus
                 Using scope As New OperationContextScope(OpContext.Channel)
                     ' Machine names are upper-cased with the invariant culture so the routing
                     ' comparison does not depend on the local culture.
-                    SPIMsgHeader(Of Guid).Current("JobId") = PublisherJobId
-                    SPIMsgHeader(Of Guid).Current("RequestId") = StatusNeedChangeInfo.RequestId
-                    SPIMsgHeader(Of String).Current("DestMachine") = PublisherMachineName.ToUpperInvariant
-                    SPIMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                    SPIMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
+                    MELRADEXMsgHeader(Of Guid).Current("JobId") = PublisherJobId
+                    MELRADEXMsgHeader(Of Guid).Current("RequestId") = StatusNeedChangeInfo.RequestId
+                    MELRADEXMsgHeader(Of String).Current("DestMachine") = PublisherMachineName.ToUpperInvariant
+                    MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
+                    MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                     If ClientSupportsTwoWayCallbacks Then
-                        SPIMsgHeader(Of String).Current("Action") = "CallbackStatusPublisherRequestWithReply"
+                        MELRADEXMsgHeader(Of String).Current("Action") = "CallbackStatusPublisherRequestWithReply"
                         Callback.CallbackStatusPublisherRequestWithReply(StatusNeedChangeInfo)
                     Else
-                        SPIMsgHeader(Of String).Current("Action") = "CallbackStatusPublisherRequest"
+                        MELRADEXMsgHeader(Of String).Current("Action") = "CallbackStatusPublisherRequest"
                         Callback.CallbackStatusPublisherRequest(StatusNeedChangeInfo)
                     End If
 
@@ -82,7 +64,7 @@ Partial Public Class SPIStatus
             End If
 
         Catch ex As Exception
-            cSPI.SPI_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
+            cMELRADEX.MELRADEX_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
             ' The subscription is looked up again because it may already be gone, and only one
             ' that is still registered is dropped.
             Subscription = FindSubscription(PublisherJobId)
@@ -92,8 +74,8 @@ Partial Public Class SPIStatus
         Finally
             ' Pop pairs with the push above and must run on every exit, including after an
             ' exception.
-            cSPI.SPI_RoutinePop(Status)
-            cSPI.ThreadRelease()
+            cMELRADEX.MELRADEX_RoutinePop(Status)
+            cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
@@ -102,12 +84,12 @@ Partial Public Class SPIStatus
     ''' items. A delivery failure drops the subscriber. A failed non-response command is also sent
     ''' back to its requester.
     ''' </summary>
-    Private Sub SendCommandToDest(ByVal Cmds As Queue(Of CommandRequest), ByVal SubscriberType As SPIProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal SubscriberClientVersion As Integer, ByVal ClientSupportsTwoWayCallbacks As Boolean, ByVal Callback As ISPIStatusCallback, ByVal OpContext As OperationContext)
+    Private Sub SendCommandToDest(ByVal Cmds As Queue(Of CommandRequest), ByVal SubscriberType As MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal SubscriberClientVersion As Integer, ByVal ClientSupportsTwoWayCallbacks As Boolean, ByVal Callback As ISPIStatusCallback, ByVal OpContext As OperationContext)
         Dim Status As Integer
 
         Try
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            Status = cSPI.SPI_RoutinePush(ModuleName & ".SendCommandToDest", SPICommon.EventCategory.Undefined)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            Status = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendCommandToDest", MELRADEXCommon.EventCategory.Undefined)
 
             Do Until Cmds.Count = 0
                 Dim Cmd As CommandRequest = Cmds.Dequeue
@@ -159,7 +141,7 @@ Partial Public Class SPIStatus
                                         .Flags = .Flags Or CommandRequest.CommandFlags.MoreSegments
                                     End If
 
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackCommandCompletedWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackCommandCompletedWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
 
                                     SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, SegmentSize)
 
@@ -201,7 +183,7 @@ Partial Public Class SPIStatus
                                         .Flags = .Flags Or CommandRequest.CommandFlags.MoreSegments
                                     End If
 
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackCommandCompletedWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackCommandCompletedWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
 
                                     SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, SegmentSize)
 
@@ -232,10 +214,10 @@ Partial Public Class SPIStatus
                                 End If
 
                                 If ClientSupportsTwoWayCallbacks Then
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackCommandCompletedWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackCommandCompletedWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
                                     SendCommandCompleted(OpContext, Callback, Cmd, SubscriberComServiceId, Len(.CommandText))
                                 Else
-                                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackCommandCompleted to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackCommandCompleted to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
                                     Callback.CallbackCommandCompleted(Cmd, SubscriberComServiceId)
                                 End If
 
@@ -244,12 +226,12 @@ Partial Public Class SPIStatus
                                 ' m_MultiSegmentSupported.
                                 If Len(cmdtext) > 0 AndAlso SubscriberClientVersion < m_MultiSegmentSupported Then
                                     ' V70x does not handle file segments well. Wait until file is saved before sending next segment
-                                    cSPI.SPI_Sleep(500, 0)
+                                    cMELRADEX.MELRADEX_Sleep(500, 0)
                                 End If
                             Loop Until Len(cmdtext) = 0
                         End With
                     Catch ex As Exception
-                        cSPI.SPI_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
+                        cMELRADEX.MELRADEX_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
                         ' A failed response is not returned to anyone. Only the subscription is
                         ' dropped.
                         DropSubscription(SubscriberJobId, SubscriberType)
@@ -275,7 +257,7 @@ Partial Public Class SPIStatus
                                     .Flags = .Flags And Not CommandRequest.CommandFlags.MoreSegments
                                 End If
 
-                                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackCommandWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackCommandWithReply to SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
 
                                 If OpContext Is Nothing Then
                                     If ClientSupportsTwoWayCallbacks Then
@@ -285,19 +267,19 @@ Partial Public Class SPIStatus
                                     End If
                                 Else
                                     Using scope As New OperationContextScope(OpContext.Channel)
-                                        SPIMsgHeader(Of Guid).Current("JobId") = Cmd.JobId
-                                        SPIMsgHeader(Of Guid).Current("RequestId") = Cmd.RequestId
+                                        MELRADEXMsgHeader(Of Guid).Current("JobId") = Cmd.JobId
+                                        MELRADEXMsgHeader(Of Guid).Current("RequestId") = Cmd.RequestId
                                         ' ClassSize is the length of this segment's text only, not
                                         ' the whole command.
-                                        SPIMsgHeader(Of Integer).Current("ClassSize") = Len(Cmd.CommandText)
-                                        SPIMsgHeader(Of String).Current("DestMachine") = Cmd.RequesterMachine.ToUpperInvariant
-                                        SPIMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                                        SPIMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
+                                        MELRADEXMsgHeader(Of Integer).Current("ClassSize") = Len(Cmd.CommandText)
+                                        MELRADEXMsgHeader(Of String).Current("DestMachine") = Cmd.RequesterMachine.ToUpperInvariant
+                                        MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
+                                        MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                                         If ClientSupportsTwoWayCallbacks Then
-                                            SPIMsgHeader(Of String).Current("Action") = "CallbackCommandWithReply"
+                                            MELRADEXMsgHeader(Of String).Current("Action") = "CallbackCommandWithReply"
                                             Callback.CallbackCommandWithReply(Cmd, SubscriberComServiceId)
                                         Else
-                                            SPIMsgHeader(Of String).Current("Action") = "CallbackCommand"
+                                            MELRADEXMsgHeader(Of String).Current("Action") = "CallbackCommand"
                                             Callback.CallbackCommand(Cmd, SubscriberComServiceId)
                                         End If
 
@@ -306,19 +288,19 @@ Partial Public Class SPIStatus
 
                                 If Len(cmdtext) > 0 AndAlso SubscriberClientVersion < m_MultiSegmentSupported Then
                                     ' V70x does not handle file segments well. Wait until file is saved before sending next segment
-                                    cSPI.SPI_Sleep(500, 0)
+                                    cMELRADEX.MELRADEX_Sleep(500, 0)
                                 End If
                             Loop Until Len(cmdtext) = 0
                         End With
                     Catch ex As Exception
-                        cSPI.SPI_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
-                        If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Failed command/reply for SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
+                        cMELRADEX.MELRADEX_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Failed command/reply for SubscriberType={0}, JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & Cmd.ToString, True, True)
                         ' The subscriber is dropped before the command is returned, so the return
                         ' does not go back through this failed callback.
                         DropSubscription(SubscriberJobId, SubscriberType)
 
                         ' return to requester
-                        Cmd.ExData = New SPIExceptionData(ex)
+                        Cmd.ExData = New MELRADEXExceptionData(ex)
                         ' The failed command goes back as a Response with the exception attached,
                         ' and JobId is switched to the requester's job so it routes to the
                         ' requester instead of this subscriber. Cmd still holds the segment that
@@ -334,10 +316,10 @@ Partial Public Class SPIStatus
             Loop
         Catch ex As Exception
             ' Errors outside the per-command handlers are reported and not rethrown.
-            SPI_AssertNotify(ex, "", "")
+            MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPI_RoutinePop(Status)
-            cSPI.ThreadRelease()
+            cMELRADEX.MELRADEX_RoutinePop(Status)
+            cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
@@ -358,13 +340,13 @@ Partial Public Class SPIStatus
             Callback.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)
         Else
             Using scope As New OperationContextScope(OpContext.Channel)
-                SPIMsgHeader(Of Guid).Current("JobId") = CommandRequest.JobId
-                SPIMsgHeader(Of Guid).Current("RequestId") = CommandRequest.RequestId
-                SPIMsgHeader(Of String).Current("Action") = "CallbackCommandCompletedWithReply"
-                SPIMsgHeader(Of Integer).Current("ClassSize") = BytesToSend
-                SPIMsgHeader(Of String).Current("DestMachine") = CommandRequest.RequesterMachine.ToUpperInvariant
-                SPIMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                SPIMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
+                MELRADEXMsgHeader(Of Guid).Current("JobId") = CommandRequest.JobId
+                MELRADEXMsgHeader(Of Guid).Current("RequestId") = CommandRequest.RequestId
+                MELRADEXMsgHeader(Of String).Current("Action") = "CallbackCommandCompletedWithReply"
+                MELRADEXMsgHeader(Of Integer).Current("ClassSize") = BytesToSend
+                MELRADEXMsgHeader(Of String).Current("DestMachine") = CommandRequest.RequesterMachine.ToUpperInvariant
+                MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
+                MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                 Callback.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)
             End Using
         End If
@@ -374,21 +356,21 @@ Partial Public Class SPIStatus
     ''' Forwards each object change to one subscriber. A failed delivery drops that subscriber's
     ''' subscription.
     ''' </summary>
-    Private Sub SendObjChangeToDest(ByVal ObjChanges As List(Of ObjectChange), ByVal SubscriberType As SPIProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal ClientSupportsTwoWayCallbacks As Boolean, ByVal OpContext As OperationContext, ByVal Callback As ISPIStatusCallback)
+    Private Sub SendObjChangeToDest(ByVal ObjChanges As List(Of ObjectChange), ByVal SubscriberType As MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal ClientSupportsTwoWayCallbacks As Boolean, ByVal OpContext As OperationContext, ByVal Callback As ISPIStatusCallback)
         Dim Status As Integer
         Dim ObjChg As ObjectChange
 
         Try
-            cSPI.LogTaskId = m_ServiceLogTaskId
-            Status = cSPI.SPI_RoutinePush(ModuleName & ".SendObjChangeToDest", SPICommon.EventCategory.Undefined)
+            cMELRADEX.LogTaskId = m_ServiceLogTaskId
+            Status = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendObjChangeToDest", MELRADEXCommon.EventCategory.Undefined)
 
             For Each ObjChg In ObjChanges
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("CallbackObjectChanged to SubscriberType={0}, Subscriber JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & ObjChg.ToString, True, True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackObjectChanged to SubscriberType={0}, Subscriber JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & ObjChg.ToString, True, True)
 
                 ' Subscribers of type SureSyncEndpoint on another machine get only Server and
                 ' ComService property changes. On the local machine they get every change.
-                If SubscriberType = SPIProgramIds.SureSyncEndpoint AndAlso SubscriberMachine.ToUpperInvariant <> MachineName.LocalMachine.ComputerNameUpper AndAlso ObjChg.PropertyType <> SPIEnums.PropertyPageTypes.Server AndAlso ObjChg.PropertyType <> SPIEnums.PropertyPageTypes.ComService Then
-                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Ignoring ObjectChange event that is not for a SureSync Endpoint client. ", True, True)
+                If SubscriberType = MELRADEXProgramIds.SureSyncEndpoint AndAlso SubscriberMachine.ToUpperInvariant <> MachineName.LocalMachine.ComputerNameUpper AndAlso ObjChg.PropertyType <> MELRADEXEnums.PropertyPageTypes.Server AndAlso ObjChg.PropertyType <> MELRADEXEnums.PropertyPageTypes.ComService Then
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring ObjectChange event that is not for a SureSync Endpoint client. ", True, True)
                     Continue For
                 End If
 
@@ -401,33 +383,33 @@ Partial Public Class SPIStatus
                         End If
                     Else
                         Using scope As New OperationContextScope(OpContext.Channel)
-                            SPIMsgHeader(Of Guid).Current("JobId") = ObjChg.JobId
+                            MELRADEXMsgHeader(Of Guid).Current("JobId") = ObjChg.JobId
                             ' ClassSize here is the change object's own ClassSize.
-                            SPIMsgHeader(Of Integer).Current("ClassSize") = ObjChg.ClassSize
-                            SPIMsgHeader(Of String).Current("DestMachine") = SubscriberMachine.ToUpperInvariant
-                            SPIMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
-                            SPIMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
+                            MELRADEXMsgHeader(Of Integer).Current("ClassSize") = ObjChg.ClassSize
+                            MELRADEXMsgHeader(Of String).Current("DestMachine") = SubscriberMachine.ToUpperInvariant
+                            MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
+                            MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                             If ClientSupportsTwoWayCallbacks Then
-                                SPIMsgHeader(Of String).Current("Action") = "CallbackObjectChangedWithReply"
+                                MELRADEXMsgHeader(Of String).Current("Action") = "CallbackObjectChangedWithReply"
                                 Callback.CallbackObjectChangedWithReply(ObjChg, SubscriberComServiceId)
                             Else
-                                SPIMsgHeader(Of String).Current("Action") = "CallbackObjectChanged"
+                                MELRADEXMsgHeader(Of String).Current("Action") = "CallbackObjectChanged"
                                 Callback.CallbackObjectChanged(ObjChg, SubscriberComServiceId)
                             End If
 
                         End Using
                     End If
                 Catch ex As Exception
-                    cSPI.SPI_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
+                    cMELRADEX.MELRADEX_ErrAttach(0, "", 1, 0, -1, 0, 0, 0, ex, "")
                     DropSubscription(SubscriberJobId, SubscriberType)
                 End Try
             Next
         Catch ex As Exception
             ' Errors outside the per-change handler are reported and not rethrown.
-            SPI_AssertNotify(ex, "", "")
+            MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPI_RoutinePop(Status)
-            cSPI.ThreadRelease()
+            cMELRADEX.MELRADEX_RoutinePop(Status)
+            cMELRADEX.ThreadRelease()
         End Try
     End Sub
 
