@@ -156,6 +156,43 @@ Public Class MELRADEXComConfig
         Next
     End Sub
 
+    ''' <summary>
+    ''' Takes the rows of another configuration into this one: rows with a known key replace
+    ''' the current ones, new rows are added. Source names the sender (for the log).
+    ''' </summary>
+    Public Sub MergeConfiguration(Config As DBAgentConfig, Source As String)
+        Dim Changes As List(Of String) = Nothing
+        UpdateConfiguration(Config, Changes)
+        If m_clsMELRADEX IsNot Nothing AndAlso m_clsMELRADEX.cMELRADEXLog.LogIsActive Then
+            m_clsMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Configuration from {0}: {1}", Source, String.Join(", ", Changes)), True, True)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' As MergeConfiguration; ConfigChanges lists each row taken ("table key").
+    ''' </summary>
+    Public Sub UpdateConfiguration(Config As DBAgentConfig, ByRef ConfigChanges As List(Of String))
+        ConfigChanges = New List(Of String)
+        SyncLock m_Lock
+            For Each Table As DataTable In Config.Tables
+                For Each Row As DataRow In Table.Rows
+                    If Row.RowState = DataRowState.Deleted Then Continue For
+                    Dim Target As DataTable = m_DB.Tables(Table.TableName)
+                    Dim Current As DataRow = Target.Rows.Find(Row(Target.PrimaryKey(0).ColumnName))
+                    If Current Is Nothing Then
+                        Target.ImportRow(Row)
+                        Target.Rows(Target.Rows.Count - 1).SetAdded()
+                    ElseIf Not Current.ItemArray.SequenceEqual(Row.ItemArray) Then
+                        Current.ItemArray = Row.ItemArray
+                    Else
+                        Continue For
+                    End If
+                    ConfigChanges.Add(Table.TableName & " " & Row(Target.PrimaryKey(0).ColumnName).ToString)
+                Next
+            Next
+        End SyncLock
+    End Sub
+
     Private Function FindServiceRow(ComputerName As String) As DBAgentConfig.ServiceConfigsRow
         Return (From s In m_DB.ServiceConfigs Where s.RowState <> DataRowState.Deleted AndAlso
                 String.Compare(s.ComputerName, ComputerName, True) = 0 Select s).FirstOrDefault
