@@ -181,7 +181,8 @@ Public Class MELRADEXComConfig
                     Dim Current As DataRow = Target.Rows.Find(Row(Target.PrimaryKey(0).ColumnName))
                     If Current Is Nothing Then
                         Target.ImportRow(Row)
-                        Target.Rows(Target.Rows.Count - 1).SetAdded()
+                        Dim Imported As DataRow = Target.Rows(Target.Rows.Count - 1)
+                        If Imported.RowState = DataRowState.Unchanged Then Imported.SetAdded()
                     ElseIf Not Current.ItemArray.SequenceEqual(Row.ItemArray) Then
                         Current.ItemArray = Row.ItemArray
                     Else

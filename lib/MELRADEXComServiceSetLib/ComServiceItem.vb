@@ -243,6 +243,36 @@ Public Class ComServiceItem
     Public Function CallbackMELRADEXSerializedWithReply(MELRADEXSerialized As MELRADEXSerialized) As MELRADEXSerialized Implements ISPIStatusCallback.CallbackMELRADEXSerializedWithReply
         Return Nothing
     End Function
+    ''' <summary>A configuration that the service sends is merged into this program's configuration.</summary>
+    Public Function MergeConfigCallback(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ISPIStatusCallback.MergeConfigCallback
+        Try
+            Dim Config As New DBAgentConfig
+            Using Reader As New IO.StringReader(ConnectionDB)
+                Config.ReadXml(Reader, XmlReadMode.IgnoreSchema)
+            End Using
+            ParentClass.clsMELRADEXComConfig.MergeConfiguration(Config, DisplayName)
+            ParentClass.clsMELRADEXComConfig.WriteXMLDatabase()
+            Return Nothing
+        Catch ex As Exception
+            Return New MELRADEXExceptionData(ex)
+        End Try
+    End Function
+    ''' <summary>The service starts or stops this program's trace.</summary>
+    Public Function CallbackTraceRequest(Request As RequestTrace) As MELRADEXExceptionData Implements ISPIStatusCallback.CallbackTraceRequest
+        Select Case Request.RequestType
+            Case RequestTrace.RequestTypes.TraceStart
+                ParentClass.m_clsMELRADEX.cMELRADEXLog.LogStart(True, True)
+            Case RequestTrace.RequestTypes.TraceStop
+                ParentClass.m_clsMELRADEX.cMELRADEXLog.LogStop()
+        End Select
+        Return Nothing
+    End Function
+    ''' <summary>Service-to-service calls: a program runs no service to report on or restart.</summary>
+    Public Function CallbackGetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String, ClientVersionString As String, ClientFlags As Integer) As StatusServiceStatus Implements ISPIStatusCallback.CallbackGetServiceStatus
+        Return Nothing
+    End Function
+    Public Sub CallbackRestartService(AuthKey As String) Implements ISPIStatusCallback.CallbackRestartService
+    End Sub
 #End Region
 
     Public Sub Dispose() Implements IDisposable.Dispose
