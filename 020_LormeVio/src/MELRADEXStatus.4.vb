@@ -34,7 +34,6 @@ Partial Public Class MELRADEXStatus
     Dim m_PublishQueue As New Queue(Of PubInfoWrapper)
     Dim m_PublishQueueByKey As New Dictionary(Of Guid, PubInfoWrapper)
     Dim m_WorkPending As New Threading.ManualResetEvent(False)
-    Private Property m_NextSendToSubscribers As DateTime = New DateTime(599266080000000000)
 
     '===========================================================================
     ' Physical service session id to use per copy on this host

@@ -12,11 +12,6 @@ Partial Public Class MELRADEXStatus
     Inherits AltaNix.MELRADEXServiceBase
     Implements MELRADEXFileIOShared.ISPIStatus, IDisposable
 
-    ''' <summary>
-    ''' #1/1/1900# means send on the next pass. StatusWorker then waits only 15 ms, and the
-    ''' comparison with UtcNow is always true.
-    ''' </summary>
-    Private Property m_NextSendToSubscribers As Date
 
     ''' <summary>
     ''' Dispatcher loop: dequeues one publish per pass onto a worker task, and runs the send to

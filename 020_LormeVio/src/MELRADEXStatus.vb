@@ -21,7 +21,7 @@ Partial Public Class MELRADEXStatus
 
     Private m_WorkerThread As System.Threading.Thread
     Private m_NumActiveWorkers As Integer ' number of workers currently sending publishes to the subscribers.
-    Private _m_NextSendToSubscribers As DateTime
+    Private _m_NextSendToSubscribers As DateTime = New DateTime(599266080000000000)
     Private m_ServiceTraceFlags As PelneVex.MELRADEXEnums.LogDetailLevels
     Private m_clsMELRADEXComConfig As MELRADEXComConfigLib.MELRADEXComConfig
     Private m_ServiceSet As MELRADEXComServiceSetLib.ComServiceSet
@@ -33,6 +33,10 @@ Partial Public Class MELRADEXStatus
     Private m_LocalDBGuid As Guid              ' Take on the DatabaseGuid that the H1.mdb matches with. We only publish this DB for SSMA.
     Private disposedValue As Boolean
 
+    ''' <summary>
+    ''' #1/1/1900# (its first value) means send on the next pass. StatusWorker then waits only
+    ''' 15 ms, and the comparison with UtcNow is always true.
+    ''' </summary>
     Private Property m_NextSendToSubscribers As DateTime
         Get
             Return _m_NextSendToSubscribers
