@@ -1,0 +1,23 @@
+' Data of the file-IO service's connection and progress calls (016/017 FileIOService).
+
+''' <summary>What a client and the file-IO service exchange on ConnectToService.</summary>
+<DataContract()> Public Class FileIOConnectData
+    <DataMember()> Public ViaServiceBus As Boolean
+End Class
+
+''' <summary>The state of a connection between file-IO services.</summary>
+<DataContract()> Public Class ConnectionStatus
+    Public Function Clone() As ConnectionStatus
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>A request for the progress of running copies.</summary>
+<DataContract()> Public Class CopyProgressRequest
+    <DataMember()> Public ViaServiceBus As Boolean
+End Class
+
+''' <summary>A browse request (folders, SQL servers, databases) and its answer.</summary>
+<DataContract()> Public Class BrowseRequest
+    <DataMember()> Public ViaServiceBus As Boolean
+End Class

@@ -1,0 +1,698 @@
+Imports DorleTra
+
+' Requests of the file-IO service (016/017 FileIOService, FileTask) and the paths they act on.
+
+''' <summary>A request to the file-IO service: one action (FileAction) over a set of paths.</summary>
+<DataContract(), KnownType(GetType(FileBuffer))> Public Class FileTaskRequest
+    Implements IDisposable
+
+    Public Enum ActionRequests As Integer
+        ActionResult
+        Add
+        AddItem
+        AddItemWithAlt
+        AddRootPath
+        AddSQLImage
+        AddSubfolder
+        Append
+        ArchiveCopy
+        ArchiveCreate
+        ArchiveMove
+        BackupFile
+        CREATE_ARCH_FOLDER
+        CancelJob
+        CancelJobTasks
+        CancelRequest
+        CloseCopyErrorFile
+        Copy
+        CopyBlock
+        CopyBlockComplete
+        CopyBlockError
+        CopyCancel
+        CopyClose
+        CopyFile
+        CopyFileBlock
+        CopyFileReplaceExisting
+        CopyFiles
+        CopyFilesReverse
+        CopyToNetwork
+        CreateFolder
+        CreateOrUpdate
+        CreateUpdateFile
+        Delete
+        DeleteFile
+        DeleteFiles
+        DeleteFolder
+        Delete_Tempfiles
+        DeltaBlock
+        DeltaCopyRequest
+        DeltaRequestError
+        DestinationByteRequestError
+        DestinationTaskRestarted
+        DirectoryScan
+        ExecuteEndingScript
+        ExecuteScript
+        ExecuteScriptEx
+        FileBlockWrite
+        FileCopy
+        FileCopyDelta
+        FileDeleteFinal
+        FileForwardingRequest
+        FileOperationDeleteOrphans
+        FileRestoreDelete
+        FileSetAttributes
+        FileWriteBlock
+        FolderCreate
+        FolderSecurityChanged
+        GetVolumeInfo
+        IsFileAlreadyOnFile
+        Journal
+        JournalEvent
+        JrnlWork
+        ListDirectory
+        ListFilesForDetails
+        MapAccessName
+        MkDir
+        ModifyItem
+        ModifyItemForceMirror
+        MoveResult
+        PassThrough
+        PauseDestCopyBlockSend
+        PauseMigration
+        PostCopyBlockError
+        QueuePowerMode
+        ReSendFileBlock
+        RemoveFolderSQL
+        RemoveItem
+        RemoveSubfolder
+        RenameFile
+        RenameFiles
+        RenameFolder
+        ReplOnDemand
+        RequestBytesFromSource
+        RequestForFileBlockResend
+        Request_Script
+        Request_StartScript
+        ResumeDestCopyBlockSend
+        ResumeMigration
+        RouteRequest
+        SPI_FileAction_Browse
+        SPI_FileAction_Delete
+        SQLBackup
+        SQLBackupDb
+        SQLDBackup
+        SQLDBackupGetMedia
+        SQLDBackupIsFinished
+        SQLDBackupVerifyHeader
+        SQLDDropDatabase
+        SQLDGetDriveInfo
+        SQLDRestore
+        SQLDTransactionLogBackup
+        SQLRestore
+        SQLRestoreDb
+        SQLRestoreFile
+        ScanRel
+        Select_
+        SetAttr
+        ShellDelete
+        SyncFolderContent
+        Synchronize
+        TouchItem
+        Transceive
+        TrimTempFiles
+        UnDelete
+        UndoDeleteFolder
+        Unload
+        UpdateArchvSec
+        WaitForNotify
+        WaitForScanNotify
+        WriteData
+        actionCopy
+        actionCreateDir
+        actionDelete
+        actionDeleteToArchive
+        actionMove
+        actionRename
+        actionSkip
+        actionSkipArchive
+        eCancelTask
+        eCopyWithHash
+        eProcessSQLLog
+        eScanFile
+        eSqlCreateBackup
+        eValidateCopy
+        eValidateCopyDir
+        eValidateDir
+        eValidateRename
+        eValidateRenameCopy
+        file_Request_DestDeleteAtCopyError
+        file_Request_DestTransfer
+    End Enum
+
+    <Flags()> Public Enum FileActionsFlags As Long
+        Actions = &H1L
+        COLLISION_CHECK = &H2L
+        DelayFolderCreate = &H4L
+        DontScan = &H8L
+        FAF_RecurseDelete = &H10L
+        FAF_RecursePurge = &H20L
+        ForceMasterDirectory = &H40L
+        HISTORY_USED = &H80L
+        IGNORE_UNC_ROOTS = &H100L
+        IsDeleted = &H200L
+        Mismatch = &H400L
+        PENDING = &H800L
+        RULE_NO_DEST_ACT = &H1000L
+        RuleParent = &H2000L
+        SUCCESS = &H4000L
+        SessionPathsExplicit = &H8000L
+        TempAction = &H10000L
+        UnNestDir = &H20000L
+        VerifyBackupDelete = &H40000L
+        eLooksLikeCopy = &H80000L
+        scActnArchiveVersion = &H100000L
+        scActnArchiveWithAttr = &H200000L
+        scRequestActionNextLevel = &H400000L
+        eOneFileOnly = &H800000L
+    End Enum
+
+    <Flags()> Public Enum FileTaskRequestFlags As Integer
+        QueueImmediately = &H1
+    End Enum
+
+    ' Flags take one bit each in the low 48 bits; the scan reason (bits 48-55) and the queued
+    ' event (bits 56-62) are numbers in their own fields, read through their masks. The flags
+    ' past the 48th (none of them tested bitwise by the callers) share the top flag bit.
+    <Flags()> Public Enum RequestFlags As Long
+        None = 0
+        eNone = 0
+        AlwaysCopyFromBeginning = &H1L
+        ApplyBackupTimesToSource = &H2L
+        Archived = &H4L
+        Attributes = &H8L
+        CheckPointGetRequests = &H10L
+        ConsiderDeletedFiles = &H20L
+        CopyBlockError = &H40L
+        CopyWithPrompting = &H80L
+        DeleteFiles = &H100L
+        DontSaveHistory = &H200L
+        ExplicitActionType = &H400L
+        FileCopyActive = &H800L
+        FileLockHeld = &H1000L
+        FromSnapshotCreate = &H2000L
+        HasDelayedLocalAction = &H4000L
+        HasFilesDelayedForCopyThrottle = &H8000L
+        HasPendingLockClose = &H10000L
+        IncludeSharedFiles = &H20000L
+        IsAbortRequest = &H40000L
+        IsMultiVolume = &H80000L
+        LockHeld = &H100000L
+        NoRequestAutoSplit = &H200000L
+        OpenReparsePoint = &H400000L
+        PathDroppedDuringProcessing = &H800000L
+        PrismProtection = &H1000000L
+        ReQueueAsFull = &H2000000L
+        ReplaceExistingDestination = &H4000000L
+        RequestForwarded = &H8000000L
+        ReverseActionOverride = &H10000000L
+        RootPathsOffline = &H20000000L
+        SQLAuthenticationCancel = &H40000000L
+        SnapshotCreate = &H80000000L
+        SourceFileIsLocked = &H100000000L
+        SourcePathIsPrimaryDest = &H200000000L
+        SplitItemRequest = &H400000000L
+        SuperOpenRequest = &H800000000L
+        Test_Locks = &H1000000000L
+        Tested_Open_File = &H2000000000L
+        WaitForSQLTransBackup = &H4000000000L
+        WriteDataByPassOpen = &H8000000000L
+        eFirstUse = &H10000000000L
+        eIncludeDirectories = &H20000000000L
+        eMonitorDir = &H40000000000L
+        eMustScanRel = &H80000000000L
+        eSilencedConsole = &H100000000000L
+        AdvOpenFileRetry = &H200000000000L
+        AnySourceTimerExpired = &H400000000000L
+        ArchiveThinningRequest = &H800000000000L
+        BackupRootThin = &H800000000000L
+        ChangedDuringProcessing = &H800000000000L
+        CheckpointTimerExpired = &H800000000000L
+        DeleteHasNoFlagUpdate = &H800000000000L
+        Encrypted = &H800000000000L
+        ErrorRetry = &H800000000000L
+        FileSizeRetryTimerExpired = &H800000000000L
+        FilesNotReady = &H800000000000L
+        FolderChangedDuringProcessing = &H800000000000L
+        FolderDelete = &H800000000000L
+        FolderModeChange = &H800000000000L
+        FolderTruncateDelete = &H800000000000L
+        FolderTruncateDeleteScan = &H800000000000L
+        FullScanExpired = &H800000000000L
+        JrnlScanForced = &H800000000000L
+        LastEventTimerExpired = &H800000000000L
+        ModeChangeScan = &H800000000000L
+        MonitorExpired = &H800000000000L
+        OpenFileRetryTimerExpired = &H800000000000L
+        OverDue = &H800000000000L
+        PickupPrevFailedTask = &H800000000000L
+        Planner_Control = &H800000000000L
+        RequestedScan = &H800000000000L
+        ResumeTruncateDelete = &H800000000000L
+        RetryPath = &H800000000000L
+        RetryTimerExpired = &H800000000000L
+        SourceChecksumTimer = &H800000000000L
+        SourceTimerExpired = &H800000000000L
+        VerifyHashDeleteBadToo = &H800000000000L
+        eScanForAnyChanges = &H800000000000L
+        ScanReasonChangeNoUSN = &H1000000000000L
+        ScanReasonFirstUse = &H2000000000000L
+        ScanReasonJournalDampRange = &H3000000000000L
+        ScanReasonJournalTooDamp = &H4000000000000L
+        ScanReasonMightHaveMissedEvents = &H5000000000000L
+        ScanReasonNameChangeFolder = &H6000000000000L
+        ScanReasonNoJournal = &H7000000000000L
+        ScanReasonNormal = &H8000000000000L
+        ScanReasonNotEnoughHistory = &H9000000000000L
+        ScanReasonRuleType = &HA000000000000L
+        ScanReasonScanEfficientSmallReads = &HB000000000000L
+        ScanReasonScanFirstUseNewJournal = &HC000000000000L
+        ScanReasonScanOutsideLocation = &HD000000000000L
+        ScanReasonThinningArchive = &HE000000000000L
+        ScanReasonTypeIsPreview = &HF000000000000L
+        RequestScanReasonMask = &HFF000000000000L
+        AllScanReasons = RequestScanReasonMask
+        Scan_Reason = RequestScanReasonMask
+        EventQueued_ActiveWatchCycle = &H100000000000000L
+        EventQueued_ArchiveVersionsChanged = &H200000000000000L
+        EventQueued_BackupFailed = &H300000000000000L
+        EventQueued_DependentAction = &H400000000000000L
+        EventQueued_EventFilterLost = &H500000000000000L
+        EventQueued_FolderMissing = &H600000000000000L
+        EventQueued_FolderModified = &H700000000000000L
+        EventQueued_FolderSkipped = &H800000000000000L
+        EventQueued_JournalLost = &H900000000000000L
+        EventQueued_JournalMissing = &HA00000000000000L
+        EventQueued_JournalUnwanted = &HB00000000000000L
+        EventQueued_JournalWrapped = &HC00000000000000L
+        EventQueued_LockConflict = &HD00000000000000L
+        EventQueued_MakeFullSyncCopy = &HE00000000000000L
+        EventQueued_NewJob = &HF00000000000000L
+        EventQueued_NewSourceRoot = &H1000000000000000L
+        EventQueued_RescanArchiveThin = &H1100000000000000L
+        EventQueued_RescanGroupArchiveVersion = &H1200000000000000L
+        EventQueued_RescanSourceFolder = &H1300000000000000L
+        EventQueued_RescanThinBackups = &H1400000000000000L
+        EventQueued_RootPathRecovered = &H1500000000000000L
+        EventQueued_ScheduledScan = &H1600000000000000L
+        EventQueued_SecurityChanged = &H1700000000000000L
+        EventQueued_UserRequest = &H1800000000000000L
+        AnyEventQueuedMask = &H7F00000000000000L
+    End Enum
+
+    ''' <summary>Bytes a serialized request takes besides its buffers' data.</summary>
+    Public Const SerializedOverheadSize As Integer = 4096
+
+    <DataMember()> Public RequestId As Guid
+    <DataMember()> Public ParentRequestId As Guid
+    <DataMember()> Public RequestOrder As Integer
+    <DataMember()> Public RelationId As Integer
+    <DataMember()> Public JobId As Guid
+    <DataMember()> Public JobDisplayId As String
+    <DataMember()> Public SourceId As Guid
+    <DataMember()> Public RootIndex As Integer
+    <DataMember()> Public RootPath As String
+    <DataMember()> Public Subfolder As String
+    <DataMember()> Public PrimaryFileName As String
+    <DataMember()> Public IsFolder As Boolean
+    <DataMember()> Public Rules As List(Of MonitorRule)
+    <DataMember()> Public StartUSN As Long
+    <DataMember()> Public StopUSN As Long
+    <DataMember()> Public StartJournalId As Long
+    <DataMember()> Public FileAction As ActionRequests
+    <DataMember()> Public ForwardedFileAction As ActionRequests
+    <DataMember()> Public Flags As RequestFlags
+    <DataMember()> Public FileActnFlags As FileActionsFlags
+    <DataMember()> Public TaskFlags As FileTaskRequestFlags
+    <DataMember()> Public ActionPaths() As ActionPath
+    <DataMember()> Public SourcePathIdx As Integer
+    <DataMember()> Public TriggerPathIdx As Integer = -1
+    <DataMember()> Public Buffer As FileBuffer
+    <DataMember()> Public FileBuffers As List(Of FileBuffer)
+    <DataMember()> Public ComServerName As String
+    <DataMember()> Public ComServiceAccessName As String
+    <DataMember()> Public OriginComServerName As String
+    <DataMember()> Public OriginFileTaskId As Guid
+    <DataMember()> Public DestinationFileTaskId As Guid
+    <DataMember()> Public AgentReg1 As String
+    <DataMember()> Public AgentReg2 As String
+    <DataMember()> Public AgentCompressLevel As Integer
+    <DataMember()> Public MaxNetLoad As Integer
+    <DataMember()> Public PeakBandwidth As Integer
+    <DataMember()> Public MaxDataBlocksize As Integer
+    <DataMember()> Public WhenCreated As DateTime = DateTime.UtcNow
+    <DataMember()> Public WhenToProcess As DateTime
+    <DataMember()> Public TaskQueueTime As DateTime
+    <DataMember()> Public TaskStartTime As DateTime
+    <DataMember()> Public TaskFinishTime As DateTime
+    <DataMember()> Public ViaServiceBus As Boolean
+    ''' <summary>The error as it crosses the wire.</summary>
+    <DataMember()> Public exData As MELRADEXExceptionData
+    ''' <summary>The error on this side (not sent; exData carries it).</summary>
+    <IgnoreDataMember()> Public ex As Exception
+
+    Public ReadOnly Property ComServerNameUpper As String
+        Get
+            Return If(ComServerName, "").ToUpperInvariant()
+        End Get
+    End Property
+
+    ''' <summary>An exact copy: same RequestId, paths and buffers.</summary>
+    Public Function CloneExact() As FileTaskRequest
+        Return DeepCopy(Me)
+    End Function
+
+    ''' <summary>
+    ''' A copy made into a new request: a fresh RequestId and RequestOrder 1. Callers pass three
+    ''' options whose meaning the callers do not show; the copy is the same for all of them.
+    ''' </summary>
+    Public Function Clone(Optional Option1 As Boolean = False, Optional Option2 As Boolean = False, Optional Option3 As Boolean = False) As FileTaskRequest
+        Dim Copy As FileTaskRequest = DeepCopy(Me)
+        Copy.RequestId = Guid.NewGuid()
+        Copy.RequestOrder = 1
+        Return Copy
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Buffer = Nothing
+        FileBuffers = Nothing
+    End Sub
+End Class
+
+''' <summary>The file-IO service's answer to a request sent with reply.</summary>
+<DataContract()> Public Class FileTaskRequestReply
+    <DataMember()> Public RequestId As Guid
+    <DataMember()> Public exData As MELRADEXExceptionData
+End Class
+
+''' <summary>One path of a FileTaskRequest and the result of the action on it.</summary>
+<DataContract()> Public Class ActionPath
+    Public Enum ActionResults As Integer
+        None = 0
+        AR_Failed
+        Accepted
+        AccessDenied
+        ActionNeeded
+        AttrOnly
+        BTASKOFFLINE
+        Blocked
+        Busy
+        Canceled
+        Completed
+        CopyComplete
+        CopyError
+        CopyToDelayed
+        Created
+        DestinationIsSource
+        EncryptOk
+        Err_DirectConnect
+        Err_Network
+        ErrorActionAborted
+        ErrorDetected
+        Errored
+        Executed
+        ExistsProcessNow
+        FAILED
+        FATALERROR
+        FailedAllRetries
+        FailedAndStop
+        FailedWarn
+        Failure
+        Failure_can_be_retried
+        FileCopied
+        FileCopy
+        FileInUse
+        FileNotFound
+        Found
+        Ignored
+        InProcess
+        InProgress
+        Initial
+        InvalidatePath
+        MkDirOk
+        MkDirPending
+        MoveComplete
+        NetworkFault
+        NoActionYet
+        NoLongerNeeded
+        NotCopyRequired
+        NotNeeded
+        NotPerformed
+        NotProcessed
+        NotRemoved
+        NotSet
+        NotYetProcessed
+        NotifySourceNotFound
+        OK
+        OpenReadError
+        OpenReadSharingViolation
+        PathIsActive
+        PathIsBusy
+        PathIsError
+        PathNotFound
+        PathVerified
+        Pending
+        PendingThread
+        Queued
+        Removed
+        Requeued
+        Required
+        ResultsActive
+        SOURCENEWER
+        SPI_ActionResult_None
+        SPI_ActionResult_Success
+        SUCCESS
+        SharingViolation
+        SkipAttr
+        Skipped
+        SkippedDueToError
+        SkippedInUse
+        SourceRuleChanged
+        Started
+        Succeeded
+        Success_Compare
+        TargetOfflineRetryListed
+        TaskCompleted
+        TaskPending
+        TimedOut
+        Undefined
+        Unknown
+        UsnNotFound
+        Valid
+        Waiting
+        Warning
+        actionBeforeRenameCreateDir
+        eCompleted
+        eNone
+        eOpenerr
+        eSkipped
+        eSourceNotFound
+        eTransferErr
+    End Enum
+
+    <Flags()> Public Enum ActionPathFlags As Long
+        ArchSrcFolderParam = &H1L
+        ArchiveUseThisVerPath = &H2L
+        ArchivedVersParam = &H4L
+        BackupNeedsVerification = &H8L
+        CheckDbExists = &H10L
+        DoNotUseCurrentFileLocation = &H20L
+        FtpDirExists = &H40L
+        GetAllHashesOnScan = &H80L
+        GetArchiveVersion = &H100L
+        IgnoreSecurityRestore = &H200L
+        IsHSMRoot = &H400L
+        IsNTFSVolumeFlag = &H800L
+        NewFile = &H1000L
+        OverwriteExistingSQLDB = &H2000L
+        RestoreNeedsVerificationDbExists = &H4000L
+        SKIP_ROOT_FILE_BACKUP = &H8000L
+        SPI_FileAction_IsMultiInstance = &H10000L
+        SPI_FileAction_UseChangeJournal = &H20000L
+        SQLOverwriteDb = &H40000L
+        SQLRemotePath = &H80000L
+        SQLRestoreNoRecovery = &H100000L
+        SQLRestoreToDateTime = &H200000L
+        SQLRestoreToLsn = &H400000L
+        SQLRestoreToMostRecentDbBkupSet = &H800000L
+        SaveAuditing = &H1000000L
+        SnapshotCapable = &H2000000L
+        StreamsLogicalFlag = &H4000000L
+        SupportsSuperOpen = &H8000000L
+        USE_CHANGE_JOURNAL = &H10000000L
+        UseChangeJournal = &H20000000L
+        UseChangeJournal_GetFileInfo = &H40000000L
+        UseEPSV = &H80000000L
+        UseUSN = &H100000000L
+        W2kJrnlSupported = &H200000000L
+        WriteOnlyArchAttr = &H400000000L
+        WrtSecurityAfter = &H800000000L
+        WrtSecurityAttr = &H1000000000L
+        eArchiveFileEntry = &H2000000000L
+        truncateDel = &H4000000000L
+        FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+    End Enum
+
+    <Flags()> Public Enum FileHistoryFlags As Long
+        None = 0
+        FileAuditDestination = &H1L
+        FileIOError = &H2L
+        FileSecurityDestination = &H4L
+        FileSecurityUnknDestination = &H8L
+        FileSizeFiltered = &H10L
+        Invalid = &H20L
+        Migrated = &H40L
+        Mismatch = &H80L
+        NoOvrWrite = &H100L
+        NoRule = &H200L
+        OvrMultHist = &H400L
+        Renamed = &H800L
+        eCreatingSubDir = &H1000L
+        eIndividualFile = &H2000L
+        eTouchSubFiles = &H4000L
+        eTouched = &H8000L
+        NewestHist = &H10000L
+        NoSrc = &H20000L
+        eFileSizeDiffers = &H40000L
+        ePathDifference = &H80000L
+        fhfNone = &H100000L
+    End Enum
+
+    <Flags()> Public Enum DestinationTypeFlags As Integer
+        ArchiveFlag = &H1
+        CompressFlag = &H2
+        EncryptFlag = &H4
+        Unknown = 1000
+    End Enum
+
+    Public Enum SQLBackupFileTypes
+        Full_0 = 0
+        Differential_1 = 1
+        Log_2 = 2
+    End Enum
+
+    <DataMember()> Public IdxPath As Integer
+    <DataMember()> Public IsSourcePath As Boolean
+    <DataMember()> Public IsFTP As Boolean
+    <DataMember()> Public IsSQLDb As Boolean
+    <DataMember()> Public RootIndex As Integer
+    <DataMember()> Public RootPath As String
+    <DataMember()> Public FileName As String
+    <DataMember()> Public NewFileName As String
+    <DataMember()> Public ServerName As String
+    <DataMember()> Public ComServerName As String
+    <DataMember()> Public ComServiceAccessName As String
+    <DataMember()> Public PathUserId As String
+    <DataMember()> Public PathPassword As String
+    <DataMember()> Public AgentReg1 As String
+    <DataMember()> Public AgentReg2 As String
+    <DataMember()> Public VolumeKey As String
+    <DataMember()> Public ActionResult As ActionResults
+    <DataMember()> Public Flags As ActionPathFlags
+    <DataMember()> Public FileHistFlags As FileHistoryFlags
+    <DataMember()> Public DestinationTypeFlag As DestinationTypeFlags
+    <DataMember()> Public SQLBackupFileType As SQLBackupFileTypes
+    <DataMember()> Public USN As Long
+    <DataMember()> Public ArchiveVersion As Integer
+    <DataMember()> Public ParentFolderId As Integer
+    <DataMember()> Public BytesDeleted As Long
+    <DataMember()> Public FileRecoverySize As Long
+    <DataMember()> Public DestLimitBytesPerMS As Single
+    <DataMember()> Public CopyStats As CopyStats
+    <DataMember()> Public ResultExData As MELRADEXExceptionData
+    <IgnoreDataMember()> Public ResultEx As Exception
+
+    Public ReadOnly Property ComServerNameUpper As String
+        Get
+            Return If(ComServerName, "").ToUpperInvariant()
+        End Get
+    End Property
+
+    Public Function Clone() As ActionPath
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>Counters of the copy of one path.</summary>
+<DataContract()> Public Class CopyStats
+    <DataMember()> Public BytesCopied As Long
+End Class
+
+''' <summary>The results of a request's paths, sent back without the request.</summary>
+<DataContract()> Public Class ActionPathResults
+End Class
+
+''' <summary>The state of one file action, as the status hub and the progress calls show it.</summary>
+<DataContract()> Public Class FileActionStatus
+    Public Function Clone() As FileActionStatus
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>The kind of block in FileBuffer.BlockType's low byte (the ordinal) and its retransmit bit.</summary>
+Public Enum BlockTypes
+    DataBlock = 1
+    IdentifyDataBlock = 2
+    RetransmitRequest = &H80
+    OrdinalMask = &H7F
+End Enum
+
+''' <summary>A block of file data on its way between file-IO services.</summary>
+<DataContract()> Public Class FileBuffer
+    ''' <summary>Bits of BlockType above the ordinal byte.</summary>
+    <Flags()> Public Enum sectDescFlags
+        None = 0
+        EndOfFile = &H100
+        LastBlock = &H200
+        FileStream = &H400
+        FinalStreamBlock = &H800
+        BackupSemantics = &H1000
+        Compressed = &H2000
+        sectcompressed = Compressed
+        Signatures = &H4000
+        Retry = &H8000
+        ResumeWriter = &H10000
+        SourceWriterSuspended = &H20000
+        HasRemoteOriginalData = &H40000
+        AllSourceProcessed = &H80000
+        hiPriority = &H100000
+        SECTION33 = &H200000
+        sectInflatedSegmentPaddedFlag = &H400000
+        sectInflatedSourceEOS = &H800000
+    End Enum
+
+    ''' <summary>The same field's bits under their stream names.</summary>
+    <Flags()> Public Enum SectionFlags
+        None = 0
+        EndOfFile = sectDescFlags.EndOfFile
+        CompressedData = sectDescFlags.Compressed
+        EndOfStream = &H1000000
+        Streaming = &H2000000
+        ComponentSymKeyEncrypt = &H4000000
+    End Enum
+
+    <DataMember()> Public BlockType As Integer
+    <DataMember()> Public SequenceNumber As Long
+    <DataMember()> Public BlockOffset As Long
+    <DataMember()> Public BufferOffset As Integer
+    <DataMember()> Public DataInBuffer As Integer
+    <DataMember()> Public HeaderBytesInBuffer As Integer
+    <DataMember()> Public BytesProcessed As Long
+    <DataMember()> Public SignatureRecursionLevel As Integer
+    <DataMember()> Public StreamId As Integer
+    <DataMember()> Public StreamName As String
+    <DataMember()> Public Buffer As Byte()
+
+    Public Function Clone() As FileBuffer
+        Return DeepCopy(Me)
+    End Function
+End Class

@@ -1,0 +1,137 @@
+' Data of the change-journal service (018 MELRADEXFileJrnl).
+
+''' <summary>The journal service's answer to GetServiceStatus.</summary>
+<DataContract()> Public Class JrnlServiceStatus
+    <Flags()> Public Enum JrnlStatusRq_ClientFlags
+        None = 0
+        ReturnStatistics = &H1
+    End Enum
+
+    <Flags()> Public Enum JrnlStatus_Flags
+        None = 0
+        InvalidClientVersion = &H1
+    End Enum
+
+    <DataMember()> Public Flags As JrnlStatus_Flags
+    <DataMember()> Public ServiceVersion As Integer
+    <DataMember()> Public ServiceRelease As Integer
+    <DataMember()> Public ServiceVersionString As String
+    <DataMember()> Public ServiceStartTime As DateTime
+    <DataMember()> Public CurrentUTCTime As DateTime
+    <DataMember()> Public DBDateZero As DateTime
+    <DataMember()> Public TimeZoneUtcOffset As Integer
+    <DataMember()> Public Volumes As List(Of JrnlVolumeStatistics)
+    <DataMember()> Public Jobs As List(Of JrnlJobStatistics)
+End Class
+
+''' <summary>Counters of one journaled volume.</summary>
+<DataContract()> Public Class JrnlVolumeStatistics
+End Class
+
+''' <summary>Counters of one job that the journal service watches for.</summary>
+<DataContract()> Public Class JrnlJobStatistics
+End Class
+
+''' <summary>A rule of a monitored root: which subfolders and file masks it covers.</summary>
+<DataContract()> Public Class MonitorRule
+    <DataContract()> Public Class TSubfolder
+        <DataMember()> Public SubfolderMask As String
+    End Class
+
+    <DataContract()> Public Class TFileMask
+        <DataMember()> Public Mask As String
+    End Class
+
+    <DataMember()> Public Subfolders As List(Of TSubfolder)
+    <DataMember()> Public FileMasks As List(Of TFileMask)
+End Class
+
+''' <summary>Flags of a CurrentState request (RequestMonitor.Flags).</summary>
+<Flags()> Public Enum CurrentState_RequestorFlags
+    None = 0
+    StartEndMessages = &H10000
+End Enum
+
+''' <summary>A job's request to the journal service: start or stop watching a root, query its state.</summary>
+<DataContract()> Public Class RequestMonitor
+    Public Enum RequestTypes
+        None = 0
+        StartMonitoring
+        EndRelation
+        CurrentState
+        GetJournalMonitor
+        GetSpecificFiles
+        JournalResize
+        RoleReversal
+        eQueryJournal
+        requestcore_Remove
+    End Enum
+
+    <Flags()> Public Enum RequestFlags
+        None = 0
+        Flags_None = 0
+        IncludeAclChanges = &H1
+        ReturnAgeOldest = &H2
+        ReturnAllLocalDirs = &H4
+        ReturnLockMsgs = &H8
+        SeparateAdmin = &H10
+        UseLockController = &H20
+        UseReducedUSNQueueSize = &H40
+    End Enum
+
+    <DataMember()> Public RequestId As Guid
+    <DataMember()> Public RequestType As RequestTypes
+    <DataMember()> Public Flags As RequestFlags
+    <DataMember()> Public JobId As Guid
+    <DataMember()> Public JobKey As Guid
+    <DataMember()> Public JobDisplayId As String
+    <DataMember()> Public ComServiceId As Guid
+    <DataMember()> Public RequesterMachine As String
+    <DataMember()> Public RootKey As String
+    <DataMember()> Public RootPath As String
+    <DataMember()> Public Rules As List(Of MonitorRule)
+    <DataMember()> Public ViaServiceBus As Boolean
+
+    Public Function Clone() As RequestMonitor
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>The locks that a job holds, exchanged with the journal service block by block.</summary>
+<DataContract()> Public Class LockList
+    <DataMember()> Public RequestId As Guid
+    <DataMember()> Public JobKey As Guid
+    <DataMember()> Public BlockNumber As Integer
+    <DataMember()> Public ClientVersion As Integer
+
+    Public Function Clone() As LockList
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>The journal service's answer to a request.</summary>
+<DataContract()> Public Class ResponseToRequest
+    <DataMember()> Public RequestId As Guid
+
+    Public Function Clone() As ResponseToRequest
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>The journal's changes for a job, sent back to it.</summary>
+<DataContract()> Public Class ResponseQueryJournal
+    <DataMember()> Public RequestId As Guid
+
+    Public Function Clone() As ResponseQueryJournal
+        Return DeepCopy(Me)
+    End Function
+End Class
+
+''' <summary>Monitor events for a job.</summary>
+<DataContract()> Public Class ResponseMonitorEvents
+    <DataMember()> Public RequestId As Guid
+
+    Public Function Clone() As ResponseMonitorEvents
+        Return DeepCopy(Me)
+    End Function
+End Class

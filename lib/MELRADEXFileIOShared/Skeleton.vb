@@ -1,0 +1,67 @@
+' Skeleton: types not yet written out (moved to their own files as they are written).
+
+
+
+
+
+
+
+<DataContract()> Public Class DeltaRequest
+End Class
+
+
+<DataContract()> Public Class MonitorEvent
+End Class
+
+
+
+<DataContract()> Public Class LogTraceItems
+End Class
+
+
+
+
+
+
+
+
+
+
+
+
+<DataContract()> Public Class MELRADEXCredentials
+End Class
+
+
+
+
+
+
+
+
+<DataContract()> Public Class IOServiceStatus
+End Class
+
+
+
+<DataContract()> Public Class JrnlQueueItem
+End Class
+
+<DataContract()> Public Class FRN
+End Class
+
+
+<DataContract()> Public Class MELRADEXSerialized
+End Class
+
+<DataContract()> Public Class MELRADEXSqlBackupFile
+End Class
+
+<DataContract()> Public Class MELRADEXSqlDatabase
+End Class
+
+<DataContract()> Public Class SqlFileItem
+End Class
+
+<DataContract()> Public Class SPISQLServer
+End Class
