@@ -1,0 +1,39 @@
+Imports Xunit
+
+' Rules that the callers rely on.
+Public Class RuleTests
+    <Fact>
+    Public Sub PublisherInfoCloneKeepsOnlyTheNamedParts()
+        ' The hub seeds a job's current status with All And Not LockStatus: locks are kept apart.
+        Dim Publisher As New PublisherInfo With {
+            .JobId = Guid.NewGuid, .Messages = "m", .JobStatus = New JobStatus With {.JobName = "J"},
+            .LockStatuses = {New LockStatus()}, .StatusChange = StatusPackage.StatusChangeFlags.LockStatus Or StatusPackage.StatusChangeFlags.JobStatus}
+
+        Dim Seed = Publisher.Clone(PublisherInfo.StatusChangeFlags.All And Not PublisherInfo.StatusChangeFlags.LockStatus)
+
+        Assert.Null(Seed.LockStatuses)
+        Assert.Equal("J", Seed.JobStatus.JobName)
+        Assert.Equal(StatusPackage.StatusChangeFlags.JobStatus, Seed.StatusChange)
+        Assert.NotSame(Publisher.JobStatus, Seed.JobStatus)
+        Assert.NotNull(Publisher.LockStatuses)
+        ' AllStatus leaves the locks out too.
+        Assert.Null(Publisher.Clone(PublisherInfo.StatusChangeFlags.AllStatus).LockStatuses)
+        Assert.Equal(1, Publisher.Clone(PublisherInfo.StatusChangeFlags.All).LockStatuses.Length)
+    End Sub
+
+    <Fact>
+    Public Sub FileTaskRequestCloneIsANewRequestCloneExactIsTheSame()
+        Dim Request As New FileTaskRequest With {.RequestId = Guid.NewGuid, .RequestOrder = 5,
+            .ActionPaths = {New ActionPath With {.FileName = "x"}}}
+
+        Dim Resend = Request.Clone(False, False, False)
+        Dim Exact = Request.CloneExact()
+
+        Assert.NotEqual(Request.RequestId, Resend.RequestId)
+        Assert.Equal(1, Resend.RequestOrder)
+        Assert.Equal("x", Resend.ActionPaths(0).FileName)
+        Assert.NotSame(Request.ActionPaths(0), Resend.ActionPaths(0))
+        Assert.Equal(Request.RequestId, Exact.RequestId)
+        Assert.Equal(5, Exact.RequestOrder)
+    End Sub
+End Class
