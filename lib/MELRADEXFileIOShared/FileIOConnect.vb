@@ -17,7 +17,3 @@ End Class
     <DataMember()> Public ViaServiceBus As Boolean
 End Class
 
-''' <summary>A browse request (folders, SQL servers, databases) and its answer.</summary>
-<DataContract()> Public Class BrowseRequest
-    <DataMember()> Public ViaServiceBus As Boolean
-End Class

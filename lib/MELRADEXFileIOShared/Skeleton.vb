@@ -54,14 +54,6 @@ End Class
 <DataContract()> Public Class MELRADEXSerialized
 End Class
 
-<DataContract()> Public Class MELRADEXSqlBackupFile
-End Class
 
-<DataContract()> Public Class MELRADEXSqlDatabase
-End Class
 
-<DataContract()> Public Class SqlFileItem
-End Class
 
-<DataContract()> Public Class SPISQLServer
-End Class
