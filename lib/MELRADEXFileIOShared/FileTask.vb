@@ -633,6 +633,32 @@ End Class
 
 ''' <summary>The state of one file action, as the status hub and the progress calls show it.</summary>
 <DataContract()> Public Class FileActionStatus
+    <Flags()> Public Enum FileActionFlags
+        None = 0
+        Folder = &H1
+        ConnectionFailure = &H2
+        DestinationPathIsBackupOnly = &H4
+        DestinationPathIsSQLDBOnly = &H8
+        FileSizeInitialized = &H10
+        FileVSSEnabled = &H20
+        NeedsLargeBufferCount = &H40
+        NewerAtDest = &H80
+        OlderAtDest = &H100
+        PrepWithDeltas = &H200
+        SizeDifferenceAtDest = &H400
+    End Enum
+
+    <DataMember()> Public FileAction As FileTaskRequest.ActionRequests
+    <DataMember()> Public Flags As FileActionFlags
+    <DataMember()> Public FileName As String
+    <DataMember()> Public SubFolder As String
+    <DataMember()> Public SourceRoot As String
+    <DataMember()> Public DestRoots As String()
+    <DataMember()> Public FileSize As Long
+    <DataMember()> Public BytesCopied As Long
+    <DataMember()> Public BytesTransmitted As Long
+    <DataMember()> Public StartTime As DateTime
+
     Public Function Clone() As FileActionStatus
         Return DeepCopy(Me)
     End Function

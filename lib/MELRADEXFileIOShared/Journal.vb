@@ -103,6 +103,7 @@ End Class
     <DataMember()> Public JobKey As Guid
     <DataMember()> Public BlockNumber As Integer
     <DataMember()> Public ClientVersion As Integer
+    <DataMember()> Public ViaServiceBus As Boolean
 
     Public Function Clone() As LockList
         Return DeepCopy(Me)

@@ -423,6 +423,10 @@ End Class
     <DataMember()> Public Flags As CommandFlags
     <DataMember()> Public CommandText As String
     <DataMember()> Public JobId As Guid
+    <DataMember()> Public JobKey As Guid
+    <DataMember()> Public DBGuid As Guid
+    <DataMember()> Public ScheduleId As Integer
+    <DataMember()> Public ExData As MELRADEXExceptionData
     <DataMember()> Public RequestorJobId As Guid
     <DataMember()> Public RequestorMachine As String
     <DataMember()> Public RequestorUserId As String
