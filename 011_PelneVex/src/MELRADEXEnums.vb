@@ -1,0 +1,132 @@
+' Added by the contracts helper (issue 5): the members of MELRADEXEnums that the contracts
+' library's data carry, as their callers name them; the rest of MELRADEXEnums is the base's.
+Namespace Global.PelneVex
+Public Class MELRADEXEnums
+  Public Enum PropertyPageTypes As Integer
+    Uninitialized = 0
+    CaseSettings
+    ComService
+    Continuous
+    eFolderStatus
+    eJobGroupStatus
+    eJobStatus
+    eMonitorInterval
+    eSchedule
+    eTaskStatus
+    Execute
+    FasterReplacements
+    RelationDefn
+    Schedule
+    Server
+  End Enum
+  <Flags> Public Enum LogDetailLevels As Long
+    None = 0
+    ClientIrp = &H1L
+    ClientServer = &H2L
+    DateAttrib = &H4L
+    DebugTrace = &H8L
+    Driver = &H10L
+    Errors = &H20L
+    Full = &H40L
+    InternalStatus = &H80L
+    IODetail = &H100L
+    ItemStatus = &H200L
+    JobLogDetail = &H400L
+    JournalDetail = &H800L
+    JournalSkips = &H1000L
+    ldConnStatus = &H2000L
+    ldTraceFunctionCalls = &H4000L
+    ldTraceMemoryStats = &H8000L
+    ldTraceReqRsp = &H10000L
+    LockDetail = &H20000L
+    LockFiles = &H40000L
+    logDeamon = &H80000L
+    logDetail = &H100000L
+    logMemory = &H200000L
+    logQMgr = &H400000L
+    logService = &H800000L
+    logWriteMsgs = &H1000000L
+    Memory = &H2000000L
+    MemoryStats = &H4000000L
+    MetadataStats = &H8000000L
+    Minutia = &H10000000L
+    NetworkTraffic = &H20000000L
+    ReceiveHeadersDetail = &H40000000L
+    Records = &H80000000L
+    SecurityDescriptors = &H100000000L
+    SendHeadersDetail = &H200000000L
+    Service = &H400000000L
+    ServiceLogging = &H800000000L
+    SizesSerializedIO = &H1000000000L
+    SnapDirs = &H2000000000L
+    System = &H4000000000L
+    TextLog = &H8000000000L
+    TextLog31 = &H10000000000L
+    Timing = &H20000000000L
+    TraceIOSvc = &H40000000000L
+    TraceJournal = &H80000000000L
+    TraceMemory = &H100000000000L
+    TraceServiceIO = &H200000000000L
+    TraceTransStarts = &H400000000000L
+    TraceTransStopped = &H800000000000L
+    TraceULMFS = &H1000000000000L
+    UseIndividualJobLogFiles = &H2000000000000L
+  End Enum
+  <Flags> Public Enum PermissionGrantedFlags As Integer
+    None = 0
+    Administer = &H1
+    AllowAdministerCancel = &H2
+    AllowAdministerDelete = &H4
+    AllowAdministerHold = &H8
+    AllowAdministerResume = &H10
+    AllowAdministerSuspend = &H20
+    CanAdminObject = &H40
+    CanCreateObject = &H80
+    CanRunObject = &H100
+    CanStatusObject = &H200
+    CanViewObject = &H400
+    DenyAdminister = &H800
+    DenyAdministerCancel = &H1000
+    DenyAdministerHold = &H2000
+    DenyAdministerSuspend = &H4000
+    DenyView = &H8000
+    DenyViewDetails = &H10000
+    DisplayJobs = &H20000
+    eCanBrowseFolders = &H40000
+    eCanCancelSyncsB = &H80000
+    Enable = &H100000
+    eRequestTimedOut = &H200000
+    FullControl = &H400000
+    OverrideAdd = &H800000
+    OverrideDelete = &H1000000
+    Read = &H2000000
+    View = &H4000000
+    ViewDetails = &H8000000
+    Write = &H10000000
+  End Enum
+  Public Enum JobObjectStatus As Integer
+    Unknown = 0
+    Active
+    Busy
+    Canceled
+    CancelledByClient
+    CancelledByScheduler
+    Delayed
+    eActivated
+    eDeactivated
+    eNotSet
+    [Error]
+    Idle
+    Manual
+    OnHold
+    Paused
+    Qualified
+    Queued
+    Ready
+    Running
+    Stopping
+    Waiting
+    Warning
+  End Enum
+End Class
+End Namespace
