@@ -136,7 +136,7 @@ Public Class MELRADEXComConfig
         End If
         Throw New MELRADEXException(m_clsMELRADEX, Nothing, 0,
                                     String.Format("The request from {0} does not come from an address of {1}. ", SenderIPAddress, ComputerName),
-                                    MELRADEXCommon.EventSeverity.Critical, MELRADEXCommon.EventCategory.SecurityIdentityCheck)
+                                    MELRADEXCommon.EventSeverity.Event_AppFail, MELRADEXCommon.EventCategory.MachineAuthentication)
     End Sub
 
     ''' <summary>
@@ -310,10 +310,7 @@ Public Class MELRADEXComConfig
                 SetQuotas(Pipe.ReaderQuotas, MaxMessageSize)
                 Result = Pipe
             Case BindingTypes.WcfUdp
-                Dim Udp As New UdpBinding
-                Udp.MaxReceivedMessageSize = MaxMessageSize
-                SetQuotas(Udp.ReaderQuotas, MaxMessageSize)
-                Result = Udp
+                Result = CreateUdpBinding(MaxMessageSize)
             Case Else
                 Dim Tcp As New NetTcpBinding(If(Secure, SecurityMode.Message, SecurityMode.None))
                 If Secure Then Tcp.Security.Message.ClientCredentialType = MessageCredentialType.None
@@ -330,6 +327,17 @@ Public Class MELRADEXComConfig
         ' Subscriptions stay open between publishes: an idle session is not dropped.
         Result.ReceiveTimeout = TimeSpan.MaxValue
         Return Result
+    End Function
+
+    ''' <summary>
+    ''' Apart from CreateBinding because UdpBinding's assembly (System.ServiceModel.Channels) does
+    ''' not exist under Mono: there only this method fails, when a UDP endpoint is configured.
+    ''' </summary>
+    Private Shared Function CreateUdpBinding(MaxMessageSize As Integer) As Binding
+        Dim Udp As New UdpBinding
+        Udp.MaxReceivedMessageSize = MaxMessageSize
+        SetQuotas(Udp.ReaderQuotas, MaxMessageSize)
+        Return Udp
     End Function
 
     Private Shared Sub SetQuotas(Quotas As System.Xml.XmlDictionaryReaderQuotas, MaxMessageSize As Integer)

@@ -128,14 +128,14 @@ Public Class CountingEncoderBindingElement
         Public Overrides Function GetProperty(Of T As Class)() As T
             Return m_Inner.GetProperty(Of T)()
         End Function
-        Public Overloads Overrides Function ReadMessage(buffer As ArraySegment(Of Byte), bufferManager As BufferManager, contentType As String) As Message
+        Public Overloads Overrides Function ReadMessage(buffer As ArraySegment(Of Byte), bufferManager As System.ServiceModel.Channels.BufferManager, contentType As String) As Message
             Owner.Counted(buffer.Count, True)
             Return m_Inner.ReadMessage(buffer, bufferManager, contentType)
         End Function
         Public Overloads Overrides Function ReadMessage(stream As IO.Stream, maxSizeOfHeaders As Integer, contentType As String) As Message
             Return m_Inner.ReadMessage(stream, maxSizeOfHeaders, contentType)
         End Function
-        Public Overloads Overrides Function WriteMessage(message As Message, maxMessageSize As Integer, bufferManager As BufferManager, messageOffset As Integer) As ArraySegment(Of Byte)
+        Public Overloads Overrides Function WriteMessage(message As Message, maxMessageSize As Integer, bufferManager As System.ServiceModel.Channels.BufferManager, messageOffset As Integer) As ArraySegment(Of Byte)
             Dim Result = m_Inner.WriteMessage(message, maxMessageSize, bufferManager, messageOffset)
             Owner.Counted(Result.Count, False)
             Return Result
