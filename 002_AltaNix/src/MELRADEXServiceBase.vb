@@ -1,7 +1,6 @@
 Imports System.ServiceModel
 Imports DorleTra
 Imports MELRADEXComConfigLib
-Imports PelneVex.MFTEnums
 Imports MELRADEXThrottleLib
 
 Public MustInherit Class MELRADEXServiceBase
