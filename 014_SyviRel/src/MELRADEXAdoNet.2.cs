@@ -231,7 +231,7 @@ namespace SyviRel
                         // HandleDataException returns true when it has dealt with the error,
                         // possibly setting Retry to run the loop again. If it returns false, the
                         // original exception is rethrown unchanged.
-                        if (HandleDataException(TempException, DT, ref Retry, RetryTimeOutAt: RetryTimeOutAt, ReadOnly: false, ErrMsg: ref ErrMsg, SQLErrorNumber: ref SQLErrorNumber, SaveDBCorrupt: ref SaveDBCorrupt, CloseThisTransaction: ref CloseThisTransaction))
+                        if (HandleDataException(TempException, DT, ref Retry, RetryTimeOutAt, false, ref ErrMsg, ref SQLErrorNumber, ref SaveDBCorrupt, ref CloseThisTransaction))
                         {
                             // When the error is handled but no retry is allowed, it is rethrown
                             // wrapped with the SQL text. The original exception is kept as
@@ -466,7 +466,7 @@ namespace SyviRel
                         ProjectData.SetProjectError(CaughtException);
                         Exception TempException = CaughtException;
                         string ErrMsg = "";
-                        if (HandleDataException(TempException, null, ref Retry, RetryTimeOutAt: RetryTimeOutAt, ReadOnly: false, ErrMsg: ref ErrMsg, SQLErrorNumber: ref SQLErrorNumber, SaveDBCorrupt: ref SaveDBCorrupt, CloseThisTransaction: ref CloseThisTransaction))
+                        if (HandleDataException(TempException, null, ref Retry, RetryTimeOutAt, false, ref ErrMsg, ref SQLErrorNumber, ref SaveDBCorrupt, ref CloseThisTransaction))
                         {
                             if (Retry == false)
                             {
@@ -699,7 +699,7 @@ namespace SyviRel
                         ProjectData.SetProjectError(CaughtException);
                         Exception TempException = CaughtException;
                         string ErrMsg = "";
-                        if (HandleDataException(TempException, null, ref Retry, RetryTimeOutAt: RetryTimeOutAt, ReadOnly: false, ErrMsg: ref ErrMsg, SQLErrorNumber: ref SQLErrorNumber, SaveDBCorrupt: ref SaveDBCorrupt, CloseThisTransaction: ref CloseThisTransaction))
+                        if (HandleDataException(TempException, null, ref Retry, RetryTimeOutAt, false, ref ErrMsg, ref SQLErrorNumber, ref SaveDBCorrupt, ref CloseThisTransaction))
                         {
                             if (Retry == false)
                             {

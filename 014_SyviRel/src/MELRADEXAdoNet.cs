@@ -474,7 +474,7 @@ namespace SyviRel
 					OleDbCommand OleCmd = null;
 					// This reads into the local dt, not into ReturnTable, and dt is disposed in
 					// the finally block.
-					FillDataTable("SELECT CurrencyValue, IntegerValue, LastAltered FROM MELRADEX_Control WHERE ItemName=@ItemName", ref ReturnTable, CommandType.Text, 600, new object[]
+					FillDataTable("SELECT CurrencyValue, IntegerValue, LastAltered FROM MELRADEX_Control WHERE ItemName=@ItemName", false, ref ReturnTable, CommandType.Text, 600, new object[]
 					{
 						ItemName
 					}, new string[]
