@@ -58,14 +58,14 @@ namespace SyviRel
 		private const string m_SQLGetString = "SELECT StringValue FROM MELRADEX_Control WHERE ItemName = @ItemName";
 		private SqlCommand m_CmdSQLGetString;
 		private OleDbCommand m_CmdOleGetString;
-		private const string m_SQLInsertCtl = "INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [LastAltered], [LastUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)";
-		private const string m_SQLUpdateCtl = "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, DateValue = @DateValue, FloatValue = @FloatValue, IntegerValue = @IntegerValue, ItemDescription = @ItemDescription, LastAltered = @LastAltered, LastUser = @LastUser, StringValue = @StringValue WHERE (ItemName = @ItemName)";
+		private const string m_SQLInsertCtl = "INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)";
+		private const string m_SQLUpdateCtl = "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, DateValue = @DateValue, FloatValue = @FloatValue, IntegerValue = @IntegerValue, ItemDescription = @ItemDescription, AlterDate = @LastAltered, AlterUser = @LastUser, StringValue = @StringValue WHERE (ItemName = @ItemName)";
 		private SqlCommand m_CmdSQLUpdateCtl;
 		private OleDbCommand m_CmdOleUpdateCtl;
-		private const string m_SQLIncrCtl = "UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, LastAltered = @LastAltered, LastUser = @LastUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue";
+		private const string m_SQLIncrCtl = "UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, AlterDate = @LastAltered, AlterUser = @LastUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue";
 		private SqlCommand m_CmdSQLIncrCtl;
 		private OleDbCommand m_CmdOleIncrCtl;
-		private const string m_SQLIncrDecCtl = "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, LastAltered = @LastAltered, LastUser = @LastUser WHERE ItemName = @ItemName and CurrencyValue = @Original_CurrencyValue";
+		private const string m_SQLIncrDecCtl = "UPDATE MELRADEX_Control SET CurrencyValue = @CurrencyValue, AlterDate = @LastAltered, AlterUser = @LastUser WHERE ItemName = @ItemName and CurrencyValue = @Original_CurrencyValue";
 		private SqlCommand m_CmdSQLIncrDecCtl;
 		private OleDbCommand m_CmdOleIncrDecCtl;
 		private StringBuilder m_StmtCache;
@@ -474,7 +474,7 @@ namespace SyviRel
 					OleDbCommand OleCmd = null;
 					// This reads into the local dt, not into ReturnTable, and dt is disposed in
 					// the finally block.
-					FillDataTable("SELECT CurrencyValue, IntegerValue, LastAltered FROM MELRADEX_Control WHERE ItemName=@ItemName", false, ref ReturnTable, CommandType.Text, 600, new object[]
+					FillDataTable("SELECT CurrencyValue, IntegerValue, AlterDate FROM MELRADEX_Control WHERE ItemName=@ItemName", false, ref ReturnTable, CommandType.Text, 600, new object[]
 					{
 						ItemName
 					}, new string[]
@@ -490,7 +490,7 @@ namespace SyviRel
 							// fraction, or one outside the int range, is rounded or throws rather
 							// than being kept whole.
 							ValueGet = MELRADEXCommon.MELRADEX_IntegersToLong(Conversions.ToInteger(dt.Rows[0]["IntegerValue"]), Conversions.ToInteger(dt.Rows[0]["CurrencyValue"]));
-							LastAltered = Conversions.ToDate(dt.Rows[0]["LastAltered"]);
+							LastAltered = Conversions.ToDate(dt.Rows[0]["AlterDate"]);
 						}
 						else
 						{
@@ -534,7 +534,7 @@ namespace SyviRel
 					LockAdoNet.WaitOne();
 					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
 					// NetUserId is filled in here, but the INSERT and UPDATE below record
-					// MELRADEX_GetLogonId() in LastUser.
+					// MELRADEX_GetLogonId() in AlterUser.
 					if (Strings.Len(NetUserId) == 0)
 					{
 						NetUserId = cMELRADEX.MELRADEX_GetLogonId();
@@ -567,7 +567,7 @@ namespace SyviRel
 						if (ValueEx == null)
 						{
 							object Value3 = null;
-							Rows = ExecuteCmd("INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [LastAltered], [LastUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)", CommandType.Text, 600, new object[]
+							Rows = ExecuteCmd("INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)", CommandType.Text, 600, new object[]
 							{
 								decimal.Zero,
 								new DateTime(599266080000000000L),
@@ -618,7 +618,7 @@ namespace SyviRel
 							// changed it between the SELECT and this UPDATE, zero rows match and
 							// the loop reads again and retries. The loop has no attempt limit, so
 							// it repeats as long as the row keeps changing underneath it.
-							Rows = ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, LastAltered = @LastAltered, LastUser = @LastUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600, new object[]
+							Rows = ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, AlterDate = @LastAltered, AlterUser = @LastUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600, new object[]
 							{
 								NewValue,
 								DateTime.UtcNow,
@@ -683,7 +683,7 @@ namespace SyviRel
 						if (ValueEx == null)
 						{
 							object Value3 = null;
-							Rows = ExecuteCmd("INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [LastAltered], [LastUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)", CommandType.Text, 600, new object[]
+							Rows = ExecuteCmd("INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)", CommandType.Text, 600, new object[]
 							{
 								decimal.Zero,
 								new DateTime(599266080000000000L),
@@ -728,8 +728,8 @@ namespace SyviRel
 								result = false;
 								return result;
 							}
-							// Writing the same value again would still change LastAltered and
-							// LastUser; skipping the UPDATE keeps those columns unchanged when the
+							// Writing the same value again would still change AlterDate and
+							// AlterUser; skipping the UPDATE keeps those columns unchanged when the
 							// value has not changed.
 							if (Conversions.ToInteger(ValueEx) == NewValue)
 							{
@@ -739,7 +739,7 @@ namespace SyviRel
 							else
 							{
 								object Value4 = null;
-								Rows = ExecutePreparedCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, LastAltered = @LastAltered, LastUser = @LastUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue", ref m_CmdSQLIncrCtl, ref m_CmdOleIncrCtl, 60, new object[]
+								Rows = ExecutePreparedCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, AlterDate = @LastAltered, AlterUser = @LastUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue", ref m_CmdSQLIncrCtl, ref m_CmdOleIncrCtl, 60, new object[]
 								{
 									NewValue,
 									DateTime.UtcNow,
@@ -807,7 +807,7 @@ namespace SyviRel
 							object Value3 = null;
 							// The flag is stored as an integer: true becomes 1 and false becomes 0
 							// in IntegerValue.
-							Rows = ExecuteCmd("INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [LastAltered], [LastUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)", CommandType.Text, 600, new object[]
+							Rows = ExecuteCmd("INSERT INTO [MELRADEX_Control] ([CurrencyValue], [DateValue], [FloatValue], [IntegerValue], [ItemDescription], [ItemName], [AlterDate], [AlterUser], [StringValue]) VALUES (@CurrencyValue, @DateValue, @FloatValue, @IntegerValue, @ItemDescription, @ItemName, @LastAltered, @LastUser, @StringValue)", CommandType.Text, 600, new object[]
 							{
 								decimal.Zero,
 								new DateTime(599266080000000000L),
@@ -858,7 +858,7 @@ namespace SyviRel
 							else
 							{
 								object Value4 = null;
-								Rows = ExecutePreparedCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, LastAltered = @LastAltered, LastUser = @LastUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue", ref m_CmdSQLIncrCtl, ref m_CmdOleIncrCtl, 60, new object[]
+								Rows = ExecutePreparedCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, AlterDate = @LastAltered, AlterUser = @LastUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue", ref m_CmdSQLIncrCtl, ref m_CmdOleIncrCtl, 60, new object[]
 								{
 									Math.Abs(-(NewValue ? 1 : 0)),
 									DateTime.UtcNow,
