@@ -30,7 +30,6 @@ using DorleTra;
 namespace SyviRel
 {
     using static MELRADEXCommonSource;
-    using static MELRADEXCommonSource.cMELRADEX;
 
     public partial class MELRADEXAdoNet : System.IDisposable
     {
@@ -302,7 +301,7 @@ namespace SyviRel
                 // One option to avoid this is to set the Enlist parameter to False in the connection string.
                 //**********************************************************
             } catch (TransactionManagerCommunicationException eTMC) {
-                MELRADEX_ErrAttach(1010, "Probably a DB Open/Close within a transaction. ", eSeverity: MELRADEXCommon.EventSeverity.HardExcThrowHard, ChainException: eTMC);
+                MELRADEX_ErrAttach(1010, "Probably a DB Open/Close within a transaction. ", EventSeverity: MELRADEXCommon.EventSeverity.Event_Exception, Exception: eTMC);
                 DBOpenFails += 1;
                 if (SQLDBConnection != null) {
                     SQLDBConnection.Dispose();
@@ -345,7 +344,7 @@ namespace SyviRel
                 int SqlErrState = 0;
                 //** DisplayDataException sets Err.Number to the last number number for reasons unknown. Preserving here so routines don't need it.
                 string sSqlMsg = DisplayDataException(e3, ref sReport, ref SqlErrState);
-                MELRADEX_ErrAttach(1010, sSqlMsg, eSeverity: MELRADEXCommon.EventSeverity.HardExcThrowHard, ChainException: e3);
+                MELRADEX_ErrAttach(1010, sSqlMsg, EventSeverity: MELRADEXCommon.EventSeverity.Event_Exception, Exception: e3);
                 DBOpenFails += 1;
 
                 if (SQLDBConnection != null) {
@@ -371,7 +370,7 @@ namespace SyviRel
                 int SqlErrState = 0;
                 //** DisplayDataException sets Err.Number to the last number number for reasons unknown. Preserving here so routines don't need it.
                 string sSqlMsg = DisplayDataException(eO, ref sReport, ref SqlErrState);
-                MELRADEX_ErrAttach(1010, sSqlMsg, eSeverity: MELRADEXCommon.EventSeverity.HardExcThrowHard, ChainException: eO);
+                MELRADEX_ErrAttach(1010, sSqlMsg, EventSeverity: MELRADEXCommon.EventSeverity.Event_Exception, Exception: eO);
                 DBOpenFails += 1;
                 if (SQLDBConnection != null) {
                     SQLDBConnection.Dispose();
@@ -391,7 +390,7 @@ namespace SyviRel
                 }
                 return r;
             } catch (Exception eOpen) {
-                MELRADEX_ErrAttach(1010, "", ChainException: eOpen);
+                MELRADEX_ErrAttach(1010, "", Exception: eOpen);
                 DBOpenFails += 1;
                 if (SQLDBConnection != null) {
                     SQLDBConnection.Dispose();

@@ -922,7 +922,7 @@ namespace SyviRel
             // Handle CRITICAL DATABASE errors.
             if ((PrimaryKeyError))
             {
-                string ErrMsg = string.Format(MELRADEXCommonSource.MELRADEX_Msg(MELRADEXMsgCode.MSG_DB_WARN_PRIMARYKEY), DatabasePath) + Constants.vbNewLine + ExMessage;
+                string ErrMsg = string.Format(MELRADEXCommonSource.MELRADEX_Msg(7038), DatabasePath) + Constants.vbNewLine + ExMessage;
                 cMELRADEX.MELRADEX_LogEvent(ErrMsg, EventLogEntryType.Error, 0);
                 if (!(SevereDBErrorCallback is null))
                 {

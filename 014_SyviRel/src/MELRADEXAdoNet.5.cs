@@ -20,7 +20,6 @@ using DorleTra;
 namespace SyviRel
 {
     using static MELRADEXCommonSource;
-    using static MELRADEXCommonSource.cMELRADEX;
 
     public partial class MELRADEXAdoNet : IDisposable
     {
@@ -29,6 +28,23 @@ namespace SyviRel
 
         private bool m_TransOpenedDB;
         private bool m_Disposed;
+
+        #region Members of cMELRADEX that the slices call unqualified
+        private static int MELRADEX_RoutinePush(string RoutineName, int Trace = -2) { return cMELRADEX.MELRADEX_RoutinePush(RoutineName, Trace); }
+        private static void MELRADEX_RoutinePop(int RoutinePushLevel) { cMELRADEX.MELRADEX_RoutinePop(RoutinePushLevel); }
+        private static string MELRADEX_StringFromObj(object ObjVal) { return cMELRADEX.MELRADEX_StringFromObj(ObjVal); }
+        private static string MELRADEX_BackslashAtEnd(string Path, string DirSep = "\\") { return cMELRADEX.MELRADEX_BackslashAtEnd(Path, DirSep); }
+        private static string MELRADEX_GetDirFromPath(string Path, bool BackSlashAtEnd = false) { return cMELRADEX.MELRADEX_GetDirFromPath(Path, BackSlashAtEnd); }
+        private static string MELRADEX_UNCPath(string Path) { return cMELRADEX.MELRADEX_UNCPath(Path); }
+        private static void MELRADEX_SleepRandom(int MinDuration, int MaxDuration, bool ReturnOnAnyEvent = false) { cMELRADEX.MELRADEX_SleepRandom(MinDuration, MaxDuration, ReturnOnAnyEvent); }
+        private static void MELRADEX_LogEvent(string LogMessage, System.Diagnostics.EventLogEntryType EventType, int EventID = 0) { cMELRADEX.MELRADEX_LogEvent(LogMessage, EventType, EventID); }
+        private static int MELRADEXErr_Number { get { return cMELRADEX.MELRADEXErr_Number; } }
+        private static void MELRADEX_ErrAttach(int Number = 0, string Desc = "", bool ClearIt = true, bool RaiseIt = false, int DLLErrorCode = -1, bool AddToSaved = false,
+            MELRADEXCommon.EventSeverity EventSeverity = MELRADEXCommon.EventSeverity.Event_None, MELRADEXCommon.EventCategory EventCategory = MELRADEXCommon.EventCategory.None, Exception Exception = null, string Suffix = "")
+        {
+            cMELRADEX.MELRADEX_ErrAttach(Number, Desc, ClearIt, RaiseIt, DLLErrorCode, AddToSaved, EventSeverity, EventCategory, Exception, Suffix);
+        }
+        #endregion
 
         public MELRADEXAdoNet(MELRADEXCommon clsMELRADEX)
         {
