@@ -367,6 +367,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
     public bool Execute(string sql, IDictionary<string, object> parameters, TokenWriter w, bool inProc)
     {
         prms = parameters;
+        // SET options made inside sp_executesql end with it, as in SQL Server
+        var saved = (FmtOnly, NoBrowse, NoCount);
         try
         {
             CheckAlive();
@@ -379,6 +381,10 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             w.Error(err);
             w.Done(inProc ? (byte)0xFF : (byte)0xFD, ErrorBit | More, 0, 0);
             return false;
+        }
+        finally
+        {
+            if (inProc) (FmtOnly, NoBrowse, NoCount) = saved;
         }
     }
 
