@@ -610,7 +610,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         {
             int j = i + 2;
             var col = j + 2 < it.Count && it[j + 1].IsOp(".") ? it[j + 2] : it[j];
-            string h = col.IsName ? (aliases.TryGetValue(col.T, out var ah) ? ah : ColumnType(col.T)) : HintOf(it, j, aliases);
+            bool call = j + 1 < it.Count && it[j + 1].IsOp("(");
+            string h = col.IsName && !call ? (aliases.TryGetValue(col.T, out var ah) ? ah : ColumnType(col.T)) : HintOf(it, j, aliases);
             if (h != null && f.Is("sum") && Col.FromDecl(h)?.Kind == Kind.Int && !h.Contains("bigint")) h = "int";
             return h;
         }

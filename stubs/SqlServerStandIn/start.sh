@@ -4,6 +4,7 @@
 #   start.sh [start|stop]
 # Environment (all optional):
 #   SQLSTANDIN_PORT      TCP port (default 1433)
+#   SQLSTANDIN_BROWSER_PORT  UDP port answering instance look-ups (default 1434, 0 = off)
 #   SQLSTANDIN_DATA      folder of the database files (default /tmp/sqlstandin/data)
 #   SQLSTANDIN_USER      SQL login (default sa)
 #   SQLSTANDIN_PASSWORD  its password (default StandIn_Pass1)
@@ -12,6 +13,7 @@ set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
 run=/tmp/sqlstandin
 port="${SQLSTANDIN_PORT:-1433}"
+browser="${SQLSTANDIN_BROWSER_PORT:-1434}"
 data="${SQLSTANDIN_DATA:-$run/data}"
 user="${SQLSTANDIN_USER:-sa}"
 password="${SQLSTANDIN_PASSWORD:-StandIn_Pass1}"
@@ -34,7 +36,7 @@ esac
 
 stop
 dotnet build "$here/SqlServerStandIn.csproj" -c Release -o "$run/bin" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log" >&2; exit 1; }
-nohup dotnet "$run/bin/SqlServerStandIn.dll" --port "$port" --data "$data" --user "$user:$password" >"$run/sqlstandin.log" 2>&1 &
+nohup dotnet "$run/bin/SqlServerStandIn.dll" --port "$port" --browser-port "$browser" --data "$data" --user "$user:$password" >"$run/sqlstandin.log" 2>&1 &
 echo $! >"$pidfile"
 for _ in $(seq 1 100); do
   if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then
