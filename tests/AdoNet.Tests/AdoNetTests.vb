@@ -10,9 +10,10 @@ Imports Xunit
 ''' the saved connection file (SQL login) that every test's wrapper is opened from.
 ''' </summary>
 Public Class AdoNetDatabase
-    Public ReadOnly Server As String = If(Environment.GetEnvironmentVariable("MELRADEX_SQL_SERVER"), "127.0.0.1")
-    Public ReadOnly User As String = If(Environment.GetEnvironmentVariable("MELRADEX_SQL_USER"), "sa")
-    Public ReadOnly Password As String = If(Environment.GetEnvironmentVariable("MELRADEX_SQL_PASSWORD"), "StandIn#1")
+    ' The stand-in's start script (stubs/SqlServerStandIn/start.sh) takes the same variables and defaults.
+    Public ReadOnly Server As String = "127.0.0.1," & If(Environment.GetEnvironmentVariable("SQLSTANDIN_PORT"), "1433")
+    Public ReadOnly User As String = If(Environment.GetEnvironmentVariable("SQLSTANDIN_USER"), "sa")
+    Public ReadOnly Password As String = If(Environment.GetEnvironmentVariable("SQLSTANDIN_PASSWORD"), "StandIn_Pass1")
     Public Const DBName As String = "AdoNetTests"
     Public ReadOnly InfoFolder As String = Path.Combine(Path.GetTempPath(), "AdoNetTests" & Process.GetCurrentProcess().Id) & Path.DirectorySeparatorChar
 
