@@ -94,7 +94,7 @@ namespace SyviRel
         }
 
         
-        public int get_MaxTextLengthNum(bool AsIndex = false) {
+        public int MaxTextLengthNum(bool AsIndex = false) {
             if (m_SqlVersionNum >= 9) {
                 if (AsIndex) {
                     return 400;
