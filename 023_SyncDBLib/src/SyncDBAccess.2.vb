@@ -55,7 +55,7 @@ Partial Public Class SyncDBAccess
                     Do
                         cADONet.FillDataTable("Select top 5000 * from FileHistory " &
                                               "WHERE RelationId=" & RelationId.ToString & " and RootNumber=" & RootNumber & " Order by FileId ",
-                                              Nothing,
+                                              False, Nothing,
                                               System.Data.CommandType.Text, 600, Nothing, Nothing, False, FileHistoryTbl)
                         If FileHistoryTbl.Rows.Count = 0 Then Exit Do
                         RecordsDeleted += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileHistory " &
@@ -71,7 +71,7 @@ Partial Public Class SyncDBAccess
                 Do
                     cADONet.FillDataTable("Select top 5000 * from FileHistory " &
                                           "WHERE RelationId=" & RelationId.ToString & " Order by FileId ",
-                                          Nothing,
+                                          False, Nothing,
                                           System.Data.CommandType.Text, 600, Nothing, Nothing, False, FileHistoryTbl)
                     If FileHistoryTbl.Rows.Count = 0 Then Exit Do
                     RecordsDeleted += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileHistory " &
@@ -84,7 +84,7 @@ Partial Public Class SyncDBAccess
                 Do
                     cADONet.FillDataTable("Select top 5000 * from FileActions " &
                                           "WHERE RelationId=" & RelationId.ToString & " Order by FileId ",
-                                          Nothing,
+                                          False, Nothing,
                                           System.Data.CommandType.Text, 600, Nothing, Nothing, False, FileActionsTbl)
                     If FileActionsTbl.Rows.Count = 0 Then Exit Do
                     RecordsDeleted += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM FileActions " &
@@ -98,7 +98,7 @@ Partial Public Class SyncDBAccess
                 Do
                     cADONet.FillDataTable("Select top 5000 * from Nodes " &
                                           "WHERE RelationId=" & RelationId.ToString & " Order by NodeId ",
-                                          Nothing,
+                                          False, Nothing,
                                           System.Data.CommandType.Text, 600, Nothing, Nothing, False, NodesTbl)
                     If NodesTbl.Rows.Count = 0 Then Exit Do
                     RecordsDeleted += cADONet.ExecuteCmd(cADONet.FormatSQLCommands("<DELETE *> FROM Nodes " &

@@ -243,10 +243,10 @@ Partial Public Class SyncDBAccess
             cADONet.LockAdoNet.WaitOne()
 
             cADONet.FillDataTable("SELECT CurrencyValue, IntegerValue, DateValue, AlterDate FROM MELRADEX_Control WHERE ItemName=@ItemName",
-                                  Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, DT)
+                                  False, Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, DT)
             With DT
                 If .Rows.Count > 0 Then
-                    ControlValueGet = DorleTra.SPICommon.SPI_IntegersToLong(CInt(.Rows(0)("IntegerValue")), CInt(.Rows(0)("CurrencyValue")))
+                    ControlValueGet = DorleTra.MELRADEXCommon.SPI_IntegersToLong(CInt(.Rows(0)("IntegerValue")), CInt(.Rows(0)("CurrencyValue")))
                     DateValue = CDate(.Rows(0)("DateValue"))
                     AlterDate = CDate(.Rows(0)("AlterDate"))
                 Else
@@ -671,12 +671,12 @@ Partial Public Class SyncDBAccess
             ' A DateValue at or before 1/1/1900 is replaced with the current UTC time, so every
             ' write through this overload stamps DateValue.
             If DateValue <= #1/1/1900# Then DateValue = DateTime.UtcNow
-            DorleTra.SPICommon.SPI_LongToIntegers(iNewValue, iNewValue2, NewValue)
+            DorleTra.MELRADEXCommon.SPI_LongToIntegers(iNewValue, iNewValue2, NewValue)
             ' The loop repeats until an insert, a skipped no-change write or a successful UPDATE
             ' counts as one row.
             Do While RowsAffected < 1
                 Sql = "SELECT * FROM MELRADEX_Control WHERE ItemName = @ItemName"
-                cADONet.FillDataTable(Sql, Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, DT)
+                cADONet.FillDataTable(Sql, False, Nothing, CommandType.Text, 600, New Object() {ItemName}, New String() {"@ItemName"}, False, DT)
                 With DT
                     If .Rows.Count = 0 Then
                         'Insert, retry if the insert fails. Another process might have beaten us to it.
@@ -687,7 +687,7 @@ Partial Public Class SyncDBAccess
                     Else
                         ' The stored halves are joined the same way the getter joins them, so the
                         ' comparison with NewValue uses the full 64-bit value.
-                        Dim RecordFoundValue As Long = DorleTra.SPICommon.SPI_IntegersToLong(CInt(.Rows(0)("IntegerValue")), CInt(.Rows(0)("CurrencyValue")))
+                        Dim RecordFoundValue As Long = DorleTra.MELRADEXCommon.SPI_IntegersToLong(CInt(.Rows(0)("IntegerValue")), CInt(.Rows(0)("CurrencyValue")))
                         'Check if the original value is what the user thought it was when the edit began
                         If OriginalValue <> Long.MinValue AndAlso OriginalValue <> RecordFoundValue Then
                             OriginalValue = RecordFoundValue

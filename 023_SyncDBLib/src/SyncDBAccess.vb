@@ -525,8 +525,8 @@ Public Class SyncDBAccess
     ''' cSPI is assigned first because the trace calls and the folder lookups all go through it.
     ''' When clsAdo is Nothing, the cADONet property creates and owns an instance on first use.
     ''' </summary>
-    Public Sub New(clsSPI As DorleTra.SPICommon,
-                   Optional clsAdo As SyviRel.SPIAdoNet = Nothing)
+    Public Sub New(clsSPI As DorleTra.MELRADEXCommon,
+                   Optional clsAdo As SyviRel.MELRADEXAdoNet = Nothing)
 
         Const ProcName As String = "New"
         Dim Entry_Level As Integer
@@ -576,23 +576,23 @@ Public Class SyncDBAccess
     ''' that SetAdoNet and Dispose dispose it. An instance passed in by the caller is never disposed
     ''' here.
     ''' </summary>
-    Public ReadOnly Property cADONet() As SyviRel.SPIAdoNet
+    Public ReadOnly Property cADONet() As SyviRel.MELRADEXAdoNet
         Get
             If m_cADONet Is Nothing Then
                 m_LocalAdoNetClass = True
-                m_cADONet = New SyviRel.SPIAdoNet(cSPI)
+                m_cADONet = New SyviRel.MELRADEXAdoNet(cSPI)
                 m_cADONet.SaveConnectionInfo()
             End If
             Return m_cADONet
         End Get
     End Property
-    <ThreadStatic> Private m_cADONet As SyviRel.SPIAdoNet
+    <ThreadStatic> Private m_cADONet As SyviRel.MELRADEXAdoNet
     <ThreadStatic> Private m_LocalAdoNetClass As Boolean
     ''' <summary>
     ''' Replaces the ADO.NET helper. A locally created instance is disposed first. The new one is
     ''' treated as caller-owned and is not disposed by this class.
     ''' </summary>
-    Public Sub SetAdoNet(clsAdoNet As SyviRel.SPIAdoNet)
+    Public Sub SetAdoNet(clsAdoNet As SyviRel.MELRADEXAdoNet)
 
         Const ProcName As String = "SetAdoNet"
         Dim Entry_Level As Integer
