@@ -414,7 +414,9 @@ static class Values
 {
     public const string DateFormat = "yyyy-MM-dd HH:mm:ss.fff";
 
-    public static string FormatDate(DateTime d) => d.ToString(DateFormat, CultureInfo.InvariantCulture);
+    // Kept on SQL Server's datetime grid (1/300 s), the precision datetime columns are sent back
+    // with, so a value read back compares equal to the one stored.
+    public static string FormatDate(DateTime d) => d.Date.AddTicks((long)Math.Round(Math.Round(d.TimeOfDay.Ticks * 3e-5) / 3e-5)).ToString(DateFormat, CultureInfo.InvariantCulture);
 
     public static DateTime ToDateTime(object v) => v switch
     {
