@@ -2556,6 +2556,8 @@ Partial Public Class DBTables
 
         Private columnNextSecurityId As Global.System.Data.DataColumn
 
+        Private columnParentDesktopFolderId As Global.System.Data.DataColumn
+
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
         Public Sub New()
@@ -2648,6 +2650,14 @@ Partial Public Class DBTables
         End Property
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public ReadOnly Property ParentDesktopFolderIdColumn() As Global.System.Data.DataColumn
+            Get
+                Return Me.columnParentDesktopFolderId
+            End Get
+        End Property
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0"),  _
          Global.System.ComponentModel.Browsable(false)>  _
         Public ReadOnly Property Count() As Integer
@@ -2684,9 +2694,9 @@ Partial Public Class DBTables
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
-        Public Overloads Function AddDesktopFoldersRow(ByVal AlterDate As Date, ByVal AlterUser As String, ByVal DesktopFolderId As Integer, ByVal Flags As Integer, ByVal FolderDescription As String, ByVal FolderName As String, ByVal NextSecurityId As Integer) As DesktopFoldersRow
+        Public Overloads Function AddDesktopFoldersRow(ByVal AlterDate As Date, ByVal AlterUser As String, ByVal DesktopFolderId As Integer, ByVal Flags As Integer, ByVal FolderDescription As String, ByVal FolderName As String, ByVal NextSecurityId As Integer, ByVal ParentDesktopFolderId As Integer) As DesktopFoldersRow
             Dim rowDesktopFoldersRow As DesktopFoldersRow = CType(Me.NewRow,DesktopFoldersRow)
-            Dim columnValuesArray() As Object = New Object() {AlterDate, AlterUser, DesktopFolderId, Flags, FolderDescription, FolderName, NextSecurityId}
+            Dim columnValuesArray() As Object = New Object() {AlterDate, AlterUser, DesktopFolderId, Flags, FolderDescription, FolderName, NextSecurityId, ParentDesktopFolderId}
             rowDesktopFoldersRow.ItemArray = columnValuesArray
             Me.Rows.Add(rowDesktopFoldersRow)
             Return rowDesktopFoldersRow
@@ -2722,6 +2732,7 @@ Partial Public Class DBTables
             Me.columnFolderDescription = MyBase.Columns("FolderDescription")
             Me.columnFolderName = MyBase.Columns("FolderName")
             Me.columnNextSecurityId = MyBase.Columns("NextSecurityId")
+            Me.columnParentDesktopFolderId = MyBase.Columns("ParentDesktopFolderId")
         End Sub
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
@@ -2741,6 +2752,8 @@ Partial Public Class DBTables
             MyBase.Columns.Add(Me.columnFolderName)
             Me.columnNextSecurityId = New Global.System.Data.DataColumn("NextSecurityId", GetType(Integer), Nothing, Global.System.Data.MappingType.Element)
             MyBase.Columns.Add(Me.columnNextSecurityId)
+            Me.columnParentDesktopFolderId = New Global.System.Data.DataColumn("ParentDesktopFolderId", GetType(Integer), Nothing, Global.System.Data.MappingType.Element)
+            MyBase.Columns.Add(Me.columnParentDesktopFolderId)
             Me.Constraints.Add(New Global.System.Data.UniqueConstraint("Constraint1", New Global.System.Data.DataColumn() {Me.columnDesktopFolderId}, true))
             Me.columnDesktopFolderId.AllowDBNull = false
         End Sub
@@ -3322,6 +3335,8 @@ Partial Public Class DBTables
 
         Private columnFlags As Global.System.Data.DataColumn
 
+        Private columnModificationDate As Global.System.Data.DataColumn
+
         Private columnNodeId As Global.System.Data.DataColumn
 
         Private columnOrigAttr As Global.System.Data.DataColumn
@@ -3447,6 +3462,14 @@ Partial Public Class DBTables
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public ReadOnly Property ModificationDateColumn() As Global.System.Data.DataColumn
+            Get
+                Return Me.columnModificationDate
+            End Get
+        End Property
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
         Public ReadOnly Property NodeIdColumn() As Global.System.Data.DataColumn
             Get
                 Return Me.columnNodeId
@@ -3546,9 +3569,9 @@ Partial Public Class DBTables
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
-        Public Overloads Function AddFileHistoryRow(ByVal AlterDate As Decimal, ByVal Attributes As Integer, ByVal CreateDate As Decimal, ByVal DirAction As Byte, ByVal FileAction As Byte, ByVal FileId As Long, ByVal FileName As String, ByVal FileSize As Decimal, ByVal Flags As Integer, ByVal NodeId As Integer, ByVal OrigAttr As Integer, ByVal OrigDate As Decimal, ByVal OrigDirAction As Byte, ByVal OrigFileAction As Byte, ByVal RelationId As Integer, ByVal RootNumber As Short, ByVal RootPathId As Global.System.Guid) As FileHistoryRow
+        Public Overloads Function AddFileHistoryRow(ByVal AlterDate As Decimal, ByVal Attributes As Integer, ByVal CreateDate As Decimal, ByVal DirAction As Byte, ByVal FileAction As Byte, ByVal FileId As Long, ByVal FileName As String, ByVal FileSize As Decimal, ByVal Flags As Integer, ByVal ModificationDate As Date, ByVal NodeId As Integer, ByVal OrigAttr As Integer, ByVal OrigDate As Decimal, ByVal OrigDirAction As Byte, ByVal OrigFileAction As Byte, ByVal RelationId As Integer, ByVal RootNumber As Short, ByVal RootPathId As Global.System.Guid) As FileHistoryRow
             Dim rowFileHistoryRow As FileHistoryRow = CType(Me.NewRow,FileHistoryRow)
-            Dim columnValuesArray() As Object = New Object() {AlterDate, Attributes, CreateDate, DirAction, FileAction, FileId, FileName, FileSize, Flags, NodeId, OrigAttr, OrigDate, OrigDirAction, OrigFileAction, RelationId, RootNumber, RootPathId}
+            Dim columnValuesArray() As Object = New Object() {AlterDate, Attributes, CreateDate, DirAction, FileAction, FileId, FileName, FileSize, Flags, ModificationDate, NodeId, OrigAttr, OrigDate, OrigDirAction, OrigFileAction, RelationId, RootNumber, RootPathId}
             rowFileHistoryRow.ItemArray = columnValuesArray
             Me.Rows.Add(rowFileHistoryRow)
             Return rowFileHistoryRow
@@ -3586,6 +3609,7 @@ Partial Public Class DBTables
             Me.columnFileName = MyBase.Columns("FileName")
             Me.columnFileSize = MyBase.Columns("FileSize")
             Me.columnFlags = MyBase.Columns("Flags")
+            Me.columnModificationDate = MyBase.Columns("ModificationDate")
             Me.columnNodeId = MyBase.Columns("NodeId")
             Me.columnOrigAttr = MyBase.Columns("OrigAttr")
             Me.columnOrigDate = MyBase.Columns("OrigDate")
@@ -3617,6 +3641,8 @@ Partial Public Class DBTables
             MyBase.Columns.Add(Me.columnFileSize)
             Me.columnFlags = New Global.System.Data.DataColumn("Flags", GetType(Integer), Nothing, Global.System.Data.MappingType.Element)
             MyBase.Columns.Add(Me.columnFlags)
+            Me.columnModificationDate = New Global.System.Data.DataColumn("ModificationDate", GetType(Date), Nothing, Global.System.Data.MappingType.Element)
+            MyBase.Columns.Add(Me.columnModificationDate)
             Me.columnNodeId = New Global.System.Data.DataColumn("NodeId", GetType(Integer), Nothing, Global.System.Data.MappingType.Element)
             MyBase.Columns.Add(Me.columnNodeId)
             Me.columnOrigAttr = New Global.System.Data.DataColumn("OrigAttr", GetType(Integer), Nothing, Global.System.Data.MappingType.Element)

@@ -1750,6 +1750,21 @@ Partial Public Class DBTables
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public Property ParentDesktopFolderId() As Integer
+            Get
+                Try 
+                    Return CType(Me(Me.tableDesktopFolders.ParentDesktopFolderIdColumn),Integer)
+                Catch e As Global.System.InvalidCastException
+                    Throw New Global.System.Data.StrongTypingException("The value for column 'ParentDesktopFolderId' in table 'DesktopFolders' is DBNull.", e)
+                End Try
+            End Get
+            Set
+                Me(Me.tableDesktopFolders.ParentDesktopFolderIdColumn) = value
+            End Set
+        End Property
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
         Public Function IsAlterDateNull() As Boolean
             Return Me.IsNull(Me.tableDesktopFolders.AlterDateColumn)
         End Function
@@ -1818,6 +1833,18 @@ Partial Public Class DBTables
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
         Public Sub SetNextSecurityIdNull()
             Me(Me.tableDesktopFolders.NextSecurityIdColumn) = Global.System.Convert.DBNull
+        End Sub
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public Function IsParentDesktopFolderIdNull() As Boolean
+            Return Me.IsNull(Me.tableDesktopFolders.ParentDesktopFolderIdColumn)
+        End Function
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public Sub SetParentDesktopFolderIdNull()
+            Me(Me.tableDesktopFolders.ParentDesktopFolderIdColumn) = Global.System.Convert.DBNull
         End Sub
     End Class
 
@@ -2325,6 +2352,21 @@ Partial Public Class DBTables
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public Property ModificationDate() As Date
+            Get
+                Try 
+                    Return CType(Me(Me.tableFileHistory.ModificationDateColumn),Date)
+                Catch e As Global.System.InvalidCastException
+                    Throw New Global.System.Data.StrongTypingException("The value for column 'ModificationDate' in table 'FileHistory' is DBNull.", e)
+                End Try
+            End Get
+            Set
+                Me(Me.tableFileHistory.ModificationDateColumn) = value
+            End Set
+        End Property
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
         Public Property NodeId() As Integer
             Get
                 Try 
@@ -2529,6 +2571,18 @@ Partial Public Class DBTables
          Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
         Public Sub SetFlagsNull()
             Me(Me.tableFileHistory.FlagsColumn) = Global.System.Convert.DBNull
+        End Sub
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public Function IsModificationDateNull() As Boolean
+            Return Me.IsNull(Me.tableFileHistory.ModificationDateColumn)
+        End Function
+
+        <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Data.Design.TypedDataSetGenerator", "16.0.0.0")>  _
+        Public Sub SetModificationDateNull()
+            Me(Me.tableFileHistory.ModificationDateColumn) = Global.System.Convert.DBNull
         End Sub
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _

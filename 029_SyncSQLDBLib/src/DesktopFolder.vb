@@ -93,6 +93,8 @@ Public Class DesktopFolder
         End Set
     End Property
 
+    Public Property ParentDesktopFolderId() As Integer?
+
     Private _RelationRoots As ICollection(Of RelationRoot)
 
     ''' <summary>

@@ -11,6 +11,7 @@ Public Class FileHistory
     ''' </summary>
     Public Property FileSize As Decimal
     Public Property Flags As Int32
+    Public Property ModificationDate As DateTime
     Public Property NodeId As Int32
     Public Property OrigAttr As Int32
     Public Property OrigDate As Decimal

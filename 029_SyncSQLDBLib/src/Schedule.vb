@@ -44,6 +44,7 @@ Partial Public Class Schedule
     Public Property NextSchedExec As Date
     Public Property NextSecurityId As Integer
     Public Property PriorityId As Integer
+    Public Property PrimaryScheduleId As Integer?
     Public Property Repeat As Byte
     Public Property RepeatInterval As Double
     Public Property RepeatUntil As Double
