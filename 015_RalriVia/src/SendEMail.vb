@@ -420,7 +420,7 @@ Public Class SendEMail
 
                     Catch ex As System.Exception
                         ' EVENT: Send Email: Failed to add Send-To Person: "{0}"
-                        MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(ex:=ex)
+                        MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(Exception:=ex)
                         ErrorMessage = ErrorMessage & String.Format(MELRADEX_Msg(4420), strAddress) & vbNewLine
                     End Try
                 End If
@@ -450,7 +450,7 @@ Public Class SendEMail
                     Catch ex As System.Exception
                         MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("Recipient exception caught", True)
                         ' EVENT: Send Email: Failed to add Send-To Person: "{0}"
-                        MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(ex:=ex)
+                        MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(Exception:=ex)
                         ErrorMessage = ErrorMessage & String.Format(MELRADEX_Msg(4420), strAddress) & vbNewLine
                     End Try
                 End If
@@ -606,16 +606,16 @@ Public Class SendEMail
     ''' KnownCertThumbprint, or any certificate when IgnoreCertificateErrors is set. The problem
     ''' is logged before either override is tested.
     ''' </summary>
-    Private Function RemoteCertificateValidationCallback(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As Net.Security.SslPolicyErrors) As Boolean
+    Private Function RemoteCertificateValidationCallback(sender As Object, certificate As System.Security.Cryptography.X509Certificates.X509Certificate, chain As System.Security.Cryptography.X509Certificates.X509Chain, sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
 
-        If sslPolicyErrors = Net.Security.SslPolicyErrors.None Then
+        If sslPolicyErrors = System.Net.Security.SslPolicyErrors.None Then
             'No certificate errors to deal with. Return True so no errors are reported.
             Return True
         End If
 
         If MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.LogIsActive Then
             'Trace info about the problem.
-            Dim sb As New Text.StringBuilder(4096)
+            Dim sb As New System.Text.StringBuilder(4096)
             sb.AppendFormat("RemoteCertificateValidationCallback Certificate is not valid. sslPolicyErrors={0}", sslPolicyErrors.ToString)
             sb.Append(Environment.NewLine)
             sb.AppendFormat("Certificate Subject={0}", certificate.Subject)
@@ -939,7 +939,7 @@ Public Class SendEMail
                     Exit Do
                 Catch ex As Exception
                     If intConnTry > 3 Then Throw
-                    MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(0, "Attempt to connect failed. Retrying connection. ", ex:=ex)
+                    MELRADEXCommonSource.cMELRADEX.MELRADEX_ErrAttach(0, "Attempt to connect failed. Retrying connection. ", Exception:=ex)
                     Thread.Sleep(3000)
                 End Try
             Loop
@@ -1149,7 +1149,7 @@ Public Class SendEMail
             'We know we have a Base-64 encoded image when we find: src="data:image/
             'The string builder will be created in such a way that there is enough space for an emded image to be saved
             'in place of each Base-64 embedded image.
-            Dim sbHTMLText As New Text.StringBuilder(Len(HTMLText) + 4096)
+            Dim sbHTMLText As New System.Text.StringBuilder(Len(HTMLText) + 4096)
             Dim intCid As Integer = 0
             Dim intCopyPtr As Integer = 0
             Dim strBase64Start As String = "src=""data:image/"
