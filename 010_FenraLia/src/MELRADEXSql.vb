@@ -15,7 +15,7 @@ Imports MELRADEXLicenseLib4.MELRADEXCrypto
 Imports MELRADEXFileIOShared
 Imports PelneVex
 Imports PelneVex.MELRADEXEnums
-Imports System.Data.SqlClient
+Imports Microsoft.Data.SqlClient
 Imports System.Threading
 
 ''' <summary>

@@ -287,6 +287,8 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ' 010's spelling
+        [Exception] = Event_Exception
     End Enum
 
     ''' <summary>
@@ -415,6 +417,9 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        ' 010's spellings
+        Informational = Info
+        SystemFailure = ProcessFault
     End Enum
 
 
