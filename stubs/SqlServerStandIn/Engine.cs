@@ -740,16 +740,32 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         return t;
     }
 
-    /// <summary>Table whose alias (or name) is target in a FROM clause.</summary>
-    static Tok ResolveAlias(List<Tok> from, Tok target)
+    static readonly string[] NotAlias = { "LEFT", "RIGHT", "INNER", "OUTER", "FULL", "CROSS", "JOIN", "ON", "WHERE", "GROUP", "ORDER", "WITH", "AS", "HAVING", "UNION" };
+
+    /// <summary>The table of a DELETE/UPDATE target in its FROM clause and the name that refers to
+    /// that row there: the target is an alias of a table in FROM, or a table in FROM (maybe aliased).</summary>
+    static (Tok Table, Tok Ref) ResolveTarget(List<Tok> from, Tok target)
     {
+        int d = 0;
+        for (int i = 0; i < from.Count; i++)
+        {
+            if (from[i].IsOp("(")) d++;
+            else if (from[i].IsOp(")")) d--;
+            if (d != 0 || !from[i].IsName || !(i == 0 || from[i - 1].Is("JOIN") || from[i - 1].IsOp(",") || from[i - 1].IsOp("("))) continue;
+            int a = i + 1 < from.Count && from[i + 1].Is("AS") ? i + 2 : i + 1;
+            Tok alias = a < from.Count && from[a].IsName && !from[a].IsAny(NotAlias) ? from[a] : null;
+            bool same(Tok x) => x != null && x.T.Equals(target.T, StringComparison.OrdinalIgnoreCase);
+            if (same(alias)) return (from[i], alias);
+            if (same(from[i])) return (from[i], alias ?? from[i]);
+        }
+        // an alias inside parentheses (joins in brackets): the name before it
         for (int i = 1; i < from.Count; i++)
         {
             if (!from[i].IsName || !from[i].T.Equals(target.T, StringComparison.OrdinalIgnoreCase)) continue;
             int j = from[i - 1].Is("AS") ? i - 2 : i - 1;
-            if (j >= 0 && from[j].IsName && !from[j].IsAny("FROM", "JOIN", "ON", "AND", "OR", "WHERE", "AS", "SELECT")) return from[j];
+            if (j >= 0 && from[j].IsName && !from[j].IsAny(NotAlias) && !from[j].IsAny("FROM", "AND", "OR", "SELECT")) return (from[j], target);
         }
-        return target;
+        return (target, target);
     }
 
     static int SkipName(List<Tok> t, int i)
@@ -776,8 +792,9 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         if (i < st.Count && st[i].Is("FROM"))
         {
             var from = st.GetRange(i + 1, st.Count - i - 1);
-            res.Add(ResolveAlias(from, target));
-            res.AddRange(new[] { Tok.W("WHERE"), Tok.W("rowid"), Tok.W("IN"), Tok.O("("), Tok.W("SELECT"), target, Tok.O("."), Tok.W("rowid"), Tok.W("FROM") });
+            var (table, rf) = ResolveTarget(from, target);
+            res.Add(table);
+            res.AddRange(new[] { Tok.W("WHERE"), Tok.W("rowid"), Tok.W("IN"), Tok.O("("), Tok.W("SELECT"), rf, Tok.O("."), Tok.W("rowid"), Tok.W("FROM") });
             res.AddRange(from);
             if (limit != null) { res.Add(Tok.W("LIMIT")); res.AddRange(limit); }
             res.Add(Tok.O(")"));
@@ -818,7 +835,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         }
         int fromEnd = where > from ? where : st.Count;
         var fromClause = st.GetRange(from + 1, fromEnd - from - 1);
-        res.Add(ResolveAlias(fromClause, target));
+        var (utable, uref) = ResolveTarget(fromClause, target);
+        res.Add(utable);
         res.AddRange(new[] { Tok.W("AS"), Tok.W("__t"), Tok.W("SET") });
         res.AddRange(Join(assigns));
         res.Add(Tok.W("FROM"));
@@ -831,7 +849,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             res.Add(Tok.O(")"));
             res.Add(Tok.W("AND"));
         }
-        res.AddRange(new[] { Tok.W("__t"), Tok.O("."), Tok.W("rowid"), Tok.O("="), target, Tok.O("."), Tok.W("rowid") });
+        res.AddRange(new[] { Tok.W("__t"), Tok.O("."), Tok.W("rowid"), Tok.O("="), uref, Tok.O("."), Tok.W("rowid") });
         return res;
     }
 
@@ -915,7 +933,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             }
             res.Add(k);
         }
-        if (IsTextType(type)) { res.Add(Tok.W("COLLATE")); res.Add(Tok.W("NOCASE")); }
+        if (IsTextType(type) || type == "uniqueidentifier") { res.Add(Tok.W("COLLATE")); res.Add(Tok.W("NOCASE")); }
         return res;
     }
 

@@ -8,6 +8,8 @@
 #   SQLSTANDIN_DATA      folder of the database files (default /tmp/sqlstandin/data)
 #   SQLSTANDIN_USER      SQL login (default sa)
 #   SQLSTANDIN_PASSWORD  its password (default StandIn_Pass1)
+#   SQLSTANDIN_KEEP_DATA 1 keeps the databases of an earlier start (default: each start begins
+#                        with only master)
 # Writes its pid to /tmp/sqlstandin/sqlstandin.pid and its output to /tmp/sqlstandin/sqlstandin.log.
 set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
@@ -35,6 +37,9 @@ case "${1:-start}" in
 esac
 
 stop
+if [ "${SQLSTANDIN_KEEP_DATA:-0}" != 1 ] && [ -d "$data" ]; then
+  rm -f "$data"/*.sqlite "$data"/*.sqlite-wal "$data"/*.sqlite-shm
+fi
 dotnet build "$here/SqlServerStandIn.csproj" -c Release -o "$run/bin" -nologo -v q >"$run/build.log" 2>&1 || { cat "$run/build.log" >&2; exit 1; }
 nohup dotnet "$run/bin/SqlServerStandIn.dll" --port "$port" --browser-port "$browser" --data "$data" --user "$user:$password" >"$run/sqlstandin.log" 2>&1 &
 echo $! >"$pidfile"
