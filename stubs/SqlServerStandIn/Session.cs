@@ -173,7 +173,7 @@ sealed class Session
             if (nameLen == 0xFFFF) { int id = r.U16(); proc = id < ProcIds.Length ? ProcIds[id] : "#" + id; }
             else proc = Encoding.Unicode.GetString(r.Bytes(nameLen * 2));
             r.U16(); // option flags
-            var ps = new List<(string Name, object Value)>();
+            var args = new List<(string Name, object Value)>();
             bool ok = true;
             try
             {
@@ -181,7 +181,7 @@ sealed class Session
                 {
                     string name = r.BVarChar();
                     r.U8(); // status flags
-                    ps.Add((name, r.ParamValue()));
+                    args.Add((name, r.ParamValue()));
                 }
             }
             catch (SqlError e)
@@ -193,10 +193,10 @@ sealed class Session
             {
                 string p = proc.StartsWith("[") ? proc.Trim('[', ']') : proc;
                 if (p.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase)) p = p[4..];
-                if (p.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) && ps.Count > 0 && ps[0].Value is string stmt)
+                if (p.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) && args.Count > 0 && args[0].Value is string stmt)
                 {
                     var prms = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
-                    foreach (var (n, v) in ps.Skip(2)) prms[n.ToLowerInvariant()] = v;
+                    foreach (var (n, v) in args.Skip(2)) prms[n.ToLowerInvariant()] = v;
                     ok = engine.Execute(stmt, prms, w, inProc: true);
                 }
                 else
