@@ -120,7 +120,8 @@ End Class
     <DataMember()> Public ServerId As Integer
     <DataMember()> Public FolderId As Integer
     <DataMember()> Public RuleNumber As Integer
-    <DataMember()> Public JobGroup As JobGroup
+    <DataMember()> Public JobGroup As JobGroupStatus
+    <DataMember()> Public NewStatus As MELRADEXEnums.JobObjectStatus
     <DataMember()> Public PublisherType As MELRADEXProgramIds
     <DataMember()> Public EndpointClients As List(Of String)
 
@@ -220,6 +221,17 @@ End Class
         StatusPkg_Flags_Restore = &H40000
     End Enum
 
+    ''' <summary>The monitor's names for bits of the same Flags field.</summary>
+    <Flags()> Public Enum StatusPackageFlags
+        None = 0
+        PromptForStartComment = StatusPkg_Flags.PromptBeforeRun
+        PromptForStopComment = StatusPkg_Flags.PromptAfterRun
+        FinalStatus = &H80000
+        IsGroup = &H100000
+        IsSQLProtect = &H200000
+        IsSyncEndpoint = &H400000
+    End Enum
+
     ''' <summary>Which parts of the status changed (and which a Clone keeps).</summary>
     <Flags()> Public Enum StatusChangeFlags As Long
         None = 0
@@ -296,6 +308,13 @@ End Class
     <DataMember()> Public LockStatuses() As LockStatus
     <DataMember()> Public ObjectChangeList As List(Of ObjectChange)
     <DataMember()> Public DBConnectInfo As DBConnectInfo
+
+    ''' <summary>One line for the log: who published what, and which parts changed.</summary>
+    Public Function StatusPackageSummary() As String
+        Return String.Format("{0} JobId={1} from {2} ({3}), Flags={4}, StatusChange={5}, Status={6}",
+                             Me.GetType().Name, JobId, PublisherMachine, PublisherType, Flags, StatusChange,
+                             If(JobStatus Is Nothing, "", JobStatus.JobStatus.ToString()))
+    End Function
 End Class
 
 ''' <summary>A publisher's report to the status hub.</summary>
@@ -426,6 +445,7 @@ End Class
     <DataMember()> Public JobKey As Guid
     <DataMember()> Public DBGuid As Guid
     <DataMember()> Public ScheduleId As Integer
+    <DataMember()> Public RelationId As Integer
     <DataMember()> Public ExData As MELRADEXExceptionData
     <DataMember()> Public RequestorJobId As Guid
     <DataMember()> Public RequestorMachine As String
@@ -483,13 +503,45 @@ End Class
     <DataMember()> Public MFTExecId As Integer
     <DataMember()> Public RelationId As Integer
     <DataMember()> Public CurStep As Integer
+    <DataMember()> Public NumSteps As Integer
+    <DataMember()> Public JobType As Integer
+    <DataMember()> Public FolderId As Integer
+    <DataMember()> Public DesktopFolderId As Guid
+    <DataMember()> Public RelationName As String
+    <DataMember()> Public RuleSetSeq As Short
+    <DataMember()> Public PreferredSchedulerName As String
+    <DataMember()> Public JobStartTime As DateTime
+    <DataMember()> Public RelationStartTime As DateTime
+    <DataMember()> Public NextExecution As DateTime
     <DataMember()> Public JobCompletedTime As DateTime
+    <DataMember()> Public PromptForStartMessage As String
+    <DataMember()> Public PromptForStopMessage As String
+
+    ''' <summary>
+    ''' Takes the start and stop prompt messages out of a job's or folder's description: a line
+    ''' beginning "Start:" gives the start message, one beginning "Stop:" the stop message. A
+    ''' description with neither leaves both as they were.
+    ''' </summary>
+    Public Sub ParseStartStopMessages(Description As String)
+        If String.IsNullOrEmpty(Description) Then Return
+        For Each Line As String In Description.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.RemoveEmptyEntries)
+            Dim Text As String = Line.Trim()
+            If Text.StartsWith("Start:", StringComparison.OrdinalIgnoreCase) Then
+                PromptForStartMessage = Text.Substring(6).Trim()
+            ElseIf Text.StartsWith("Stop:", StringComparison.OrdinalIgnoreCase) Then
+                PromptForStopMessage = Text.Substring(5).Trim()
+            End If
+        Next
+    End Sub
 End Class
 
 ''' <summary>Counters of a job run.</summary>
 <DataContract()> Public Class JobStatistics
     <DataMember()> Public BytesCopied As Long
     <DataMember()> Public FilesScanned As Long
+    <DataMember()> Public NumAlerts As Integer
+    <DataMember()> Public NumResolvedAlerts As Integer
+    <DataMember()> Public TotalAlerts As Integer
     <DataMember()> Public BytesTransmitted As Long
     <DataMember()> Public FilesAdded As Long
     <DataMember()> Public FilesAltered As Long
@@ -554,6 +606,12 @@ End Class
 ''' <summary>The database a publisher works on, and the permissions granted on it.</summary>
 <DataContract()> Public Class DBConnectInfo
     <DataMember()> Public DBGuid As Guid
+    <DataMember()> Public SQLServerName As String
+    <DataMember()> Public SQLFailServer As String
+    <DataMember()> Public SQLDBName As String
+    <DataMember()> Public JetPath As String
+    <DataMember()> Public Register1 As String
+    <DataMember()> Public Register2 As String
     <DataMember()> Public PermissionsGroups As String()
     <DataMember()> Public PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags()
 
@@ -571,6 +629,19 @@ End Class
 End Class
 
 ''' <summary>The group a job belongs to.</summary>
-<DataContract()> Public Class JobGroup
+<DataContract()> Public Class JobGroupStatus
+    <Flags()> Public Enum GroupObjectStatusFlags
+        None = 0
+        Deleted = &H1
+        IsScheduled = &H2
+    End Enum
+
+    <DataMember()> Public DBGuid As Guid
+    <DataMember()> Public GroupId As Integer
     <DataMember()> Public GroupIdGuid As Guid
+    <DataMember()> Public GroupName As String
+    <DataMember()> Public ParentGroupId As Integer
+    <DataMember()> Public ParentGroupIdGuid As Guid
+    <DataMember()> Public ObjectStatus As MELRADEXEnums.JobObjectStatus
+    <DataMember()> Public Flags As GroupObjectStatusFlags
 End Class

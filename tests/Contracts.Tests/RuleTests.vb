@@ -37,3 +37,26 @@ Public Class RuleTests
         Assert.Equal(5, Exact.RequestOrder)
     End Sub
 End Class
+
+Public Class PathInfoTests
+    <Fact>
+    Public Sub PathIsTakenApartAndTurnedIntoTheFormsTheCallsNeed()
+        ' FenraLia builds a staging path from DriveOrShare & Directory; the archive code compares FileExt.
+        Dim Local As New MELRADEXPathInfo("C:\Backups\Sql\db1.~~A", False, False, 0, False, 0, "")
+        Assert.Equal("C:\Backups\Sql\", Local.DriveOrShare & Local.Directory)
+        Assert.Equal("db1.~~A", Local.FileNameAndExt)
+        Assert.Equal(".~~A", Local.FileExt)
+        Assert.Equal("db1", Local.FileName)
+        Assert.Equal("\\?\C:\Backups\Sql\db1.~~A", Local.InternalPath(False))
+
+        Local.SetServerName("HOST9")
+        Assert.Equal("\\HOST9\C$\Backups\Sql\db1.~~A", Local.UNCPath)
+        Dim Remote As New MELRADEXPathInfo(Local.UNCPath)
+        Assert.True(Remote.IsUNC)
+        Assert.Equal("HOST9", Remote.ServerName())
+        Assert.Equal("\\HOST9\C$", Remote.DriveOrShare)
+        Assert.Equal("C:\Backups\Sql\db1.~~A", Remote.LocalPath)
+        Assert.Equal("\\?\UNC\HOST9\C$\Backups\Sql\db1.~~A", Remote.InternalPath(False))
+        Assert.Equal("\", New MELRADEXPathInfo("D:\file.txt").Directory)
+    End Sub
+End Class
