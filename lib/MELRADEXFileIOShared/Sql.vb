@@ -37,6 +37,8 @@ Public Class BrowseRequest
     <DataMember()> Public NumberToReturn As Integer
     <DataMember()> Public AgentReg1 As String
     <DataMember()> Public AgentReg2 As String
+    <DataMember()> Public SQLReg1 As String
+    <DataMember()> Public SQLReg2 As String
     ''' <summary>What was found: an array of SPISQLServer, MELRADEXSqlDatabase, ... (see KnownType).</summary>
     <DataMember()> Public EnumeratedObjects As Object
     <DataMember()> Public ExceptionData As MELRADEXExceptionData

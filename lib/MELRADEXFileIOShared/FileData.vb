@@ -1,0 +1,153 @@
+' Data of the file-IO calls (016/017 FileIO, FileIOItem, FileTask): file requests, find data,
+' security descriptors, volume information. The nested enums hold the members their callers name.
+
+''' <summary>How a file is to be opened and copied.</summary>
+<DataContract()> Public Class MELRADEXFileRequest
+    <Flags()> Public Enum MELRADEX_File_Request_Flags As Long
+        None = 0
+        AttributeChanged = &H1L
+        BackupAndRestore = &H2L
+        BackupRead = &H4L
+        BackupSecurity = &H8L
+        BackupWrite = &H10L
+        CopyDeltaIfPossible = &H20L
+        CopyDest = &H40L
+        CopySecurity = &H80L
+        CreateFileNoOverwrite = &H100L
+        DeltaCopyOption = &H200L
+        Do_Not_Overwrite_Folder_or_File = &H400L
+        DoNotBackup = &H800L
+        EFS = &H1000L
+        EnableFSCTL_SET_SPARSE = &H2000L
+        EnableVSS = &H4000L
+        File_Is_Seed = &H8000L
+        File_Version_Not_Same_As_Source = &H10000L
+        Has_EAStreams = &H20000L
+        Is_MT_Enabled = &H40000L
+        MELRADEX_DESTINATION_FILE = &H80000L
+        Melradex_File_Request_Expired_Snapshot_On_Success = &H100000L
+        MELRADEX_NO_VSS_WAIT = &H200000L
+        Optional_File_Does_Not_Exist = &H400000L
+        Overwrite_Archive_Files = &H800000L
+        Overwrite_Read_Only_Files = &H1000000L
+        PreserveOutputRedFile = &H2000000L
+        ReadOnlySource = &H4000000L
+        RestoreSecurity = &H8000000L
+        RetryShareFlags = &H10000000L
+        ReturnedFileInfo = &H20000000L
+        SecurityInfoOnly = &H40000000L
+        Shareable = &H80000000L
+        SharingViolation = &H100000000L
+        SparseFile = &H200000000L
+        TempDestWillExist = &H400000000L
+        TempFileRename = &H800000000L
+        Use_VSS_Snapshot_One_Time = &H1000000000L
+        UseBackupWrite = &H2000000000L
+        UseNonBackupIO = &H4000000000L
+        UseNonBufferedIO = &H8000000000L
+        UseTempName = &H10000000000L
+        UseVSS = &H20000000000L
+        Verify_On_Close = &H40000000000L
+        VerifyDests = &H80000000000L
+        WriteNewStreams = &H100000000000L
+        WriteToTempFile = &H200000000000L
+        HistoryErrorCount = &H400000000000L
+        MELRADEX_BACKUP_SEMANTICS = &H800000000000L
+        Melradex_File_Request_Snapshot_requested = &H1000000000000L
+        NeedSavePassword_ToCache = &H2000000000000L
+        NonBlocking = &H4000000000000L
+        ReturnedCRC = &H8000000000000L
+        Use_VSS_Snapshot = &H10000000000000L
+    End Enum
+End Class
+
+''' <summary>The second set of open flags of a file request.</summary>
+<DataContract()> Public Class MELRADEXFileRequest2
+    <Flags()> Public Enum MELRADEX_File_Request_Flags2 As Long
+        None = 0
+        BackupCreationTime = &H1L
+        CanRetryShareFlags = &H2L
+        DestinationIsDir = &H4L
+        FailIfExists = &H8L
+        IsEncrypted = &H10L
+        MaybeTransientFileErr = &H20L
+        MELRADEX_COMPRESSED_DISABLE_BACKUP = &H40L
+        MELRADEX_COMPRESSED_RESET_TIMES = &H80L
+        MELRADEX_COMPRESSED_SET = &H100L
+        MELRADEX_COPY_FILE_ATTRIB_SOURCE_FOLDER = &H200L
+        MELRADEX_COPYFILE_COPY_SEC_ALL = &H400L
+        MELRADEX_DISABLE_COPY_SPARSE = &H800L
+        MELRADEX_GEN_SAME_VOLUME_NAME = &H1000L
+        MELRADEX_IGNORE_OPEN = &H2000L
+        MELRADEX_PRESERVE_ATTRIBUTES = &H4000L
+        MELRADEX_READ_ONLY_LAST_ACCESS = &H8000L
+        MELRADEX_RENAME = &H10000L
+        MELRADEX_SECURITY_DESC_IS_DACL = &H20000L
+        MELRADEX_SECURITY_DESC_IS_SACL = &H40000L
+        NeedsVSSLocks = &H80000L
+        NewFile = &H100000L
+        OpenReparsePoint = &H200000L
+        OverwriteFile = &H400000L
+        ReplaceFile = &H800000L
+        SourceIsDir = &H1000000L
+        UseBackupRestore = &H2000000L
+        Melradex_File_Request2_Use_VSSNetworkPath = &H4000000L
+        Use_VS_Snapshot_Optional = &H8000000L
+        UseThroughput = &H10000000L
+    End Enum
+End Class
+
+''' <summary>A file's security descriptor as it travels between services.</summary>
+<DataContract()> Public Class MELRADEXSecurityDescriptor
+    <Flags()> Public Enum MELRADEX_SecurityDescriptor_Flags
+        None = 0
+        AllStreamsRequired = &H1
+        Exists = &H2
+        Native = &H4
+        NativeOnly = &H8
+        NoAPI = &H10
+        NoFCOpen = &H20
+        NoMelradexLogging = &H40
+        NoSTM = &H80
+        SkipTraceLogging = &H100
+        Streamed = &H200
+        Encrypted = &H400
+    End Enum
+End Class
+
+''' <summary>A file utility request (close, delete, delta final).</summary>
+<DataContract()> Public Class MELRADEXFileUtility
+    <Flags()> Public Enum MELRADEX_File_Utility_Flags
+        None = 0
+        CloseSuccess = &H1
+        DeleteFile = &H2
+        DeltaFinal = &H4
+    End Enum
+End Class
+
+''' <summary>A directory listing in progress and the entries it returned.</summary>
+<DataContract()> Public Class MELRADEXFindData
+    Public Enum MELRADEXFindData_Requests
+        FindClose
+        FindFirst
+        FindNext
+        GetFiles
+        GetFindData
+    End Enum
+End Class
+
+''' <summary>One entry of a directory listing.</summary>
+<DataContract()> Public Class MELRADEXFindDataMember
+End Class
+
+''' <summary>What a volume reports of itself.</summary>
+<DataContract()> Public Class MELRADEXVolumeInfoData
+End Class
+
+''' <summary>The connection settings of an FTP path.</summary>
+<DataContract()> Public Class MELRADEXFtpProperties
+End Class
+
+''' <summary>The FTP connections in use.</summary>
+Public Class MELRADEXFtp
+End Class
