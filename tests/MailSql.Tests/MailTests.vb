@@ -9,6 +9,7 @@ Imports Xunit
 ''' on 127.0.0.1:2525 (smtp/start-smtp.sh): it accepts the login mailuser/mailpass and writes every
 ''' message it receives into its spool folder.
 ''' </summary>
+<Collection("cMELRADEX")>
 Public Class MailTests
     Private Const Port As Integer = 2525
     Private Shared ReadOnly Spool As String = If(Environment.GetEnvironmentVariable("MAILSQL_SMTP_SPOOL"), "/tmp/MailSql.smtp")
@@ -36,7 +37,7 @@ Public Class MailTests
         Return Found
     End Function
 
-    <Fact>
+    <TracingFact>
     Public Sub AlertBatchOfTwoMessagesWithAttachmentArrivesAsSent()
         Dim Subject As String = "MELRADEX Alert: 'Nightly' " & Guid.NewGuid().ToString("N")
         Dim Attachment As String = Path.Combine(Path.GetTempPath(), "alert-" & Guid.NewGuid().ToString("N") & ".txt")
@@ -68,7 +69,7 @@ Public Class MailTests
         Next
     End Sub
 
-    <Fact>
+    <TracingFact>
     Public Sub RefusedLoginIsReportedInTheStatus()
         Dim Subject As String = "Refused " & Guid.NewGuid().ToString("N")
         Dim Status As String = Nothing
@@ -79,7 +80,7 @@ Public Class MailTests
         Assert.Empty(Received(Subject))
     End Sub
 
-    <Fact>
+    <TracingFact>
     Public Sub UnreachableServerIsReportedAfterTheRetries()
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
@@ -93,5 +94,33 @@ Public Class MailTests
         Assert.Contains("refused", Status, StringComparison.OrdinalIgnoreCase)
         ' four tries, three seconds apart
         Assert.True(Watch.Elapsed.TotalSeconds >= 9, Watch.Elapsed.ToString())
+    End Sub
+
+    ' The rules SendEmail applies before anything is sent: recipients are cleaned of prefixes,
+    ' brackets and quotes (a name before "<" becomes the display name), then checked.
+    <Theory>
+    <InlineData("SMTP:ops@dest.example", "ops@dest.example", "")>
+    <InlineData("mailto:'ops@dest.example'", "ops@dest.example", "")>
+    <InlineData("""Night Ops"" <ops@dest.example>", "ops@dest.example", "Night Ops")>
+    Public Sub AddressIsCleanedBeforeItIsChecked(Given As String, Expected As String, ExpectedName As String)
+        Dim Name As String = ""
+        Assert.Equal(Expected, SendEMail.FixEMailAddress(Given, Name))
+        Assert.Equal(ExpectedName, Name)
+        Assert.True(SendEMail.IsValidEMailFormat(Expected))
+    End Sub
+
+    <Theory>
+    <InlineData("ops@dest..example")>
+    <InlineData("ops at dest.example")>
+    <InlineData("ops@dest@example")>
+    <InlineData("")>
+    Public Sub MalformedAddressIsRefused(Address As String)
+        Assert.False(SendEMail.IsValidEMailFormat(Address))
+    End Sub
+
+    <Fact>
+    Public Sub SubjectLosesMarkupAndIsCutTo255()
+        Assert.Equal("[b]Job[/b] __169;", SendEMail.ValidSubject(" <b>Job</b> &#169; "))
+        Assert.Equal(255, SendEMail.ValidSubject(New String("x"c, 300)).Length)
     End Sub
 End Class

@@ -11,13 +11,14 @@ Imports Xunit
 ''' Framework build needs its Windows network library (SNI): under Mono every connection fails
 ''' there, so what a request gets here is the code's own report of that failure.
 ''' </summary>
+<Collection("cMELRADEX")>
 Public Class SqlTests
     Private Shared ReadOnly Server As String = If(Environment.GetEnvironmentVariable("MELRADEX_SQL_SERVER"), "127.0.0.1")
     Private Shared ReadOnly Reg1 As String = MELRADEXCrypto.Symmetric.TranslateTo(If(Environment.GetEnvironmentVariable("MELRADEX_SQL_USER"), "sa"), 1)
     Private Shared ReadOnly Reg2 As String = MELRADEXCrypto.Symmetric.TranslateTo(If(Environment.GetEnvironmentVariable("MELRADEX_SQL_PASSWORD"), "StandIn_Pass1"), 2)
 
     ' The enumerators record their failure in the request, which still goes back through the delegate.
-    <Fact>
+    <TracingFact>
     Public Sub DatabaseBrowseComesBackThroughTheDelegateWithTheConnectionError()
         Dim Answer As BrowseRequest = Nothing
         Dim Sql As MELRADEXSql = Behind.Construct(Of MELRADEXSql)(Behind.Common, New MELRADEXSql.ReturnDelegate(Sub(r) Answer = r))
@@ -30,7 +31,7 @@ Public Class SqlTests
     End Sub
 
     ' A backup's failure reaches the caller (016 FileTask) as the exception.
-    <Fact>
+    <TracingFact>
     Public Sub BackupRequestThrowsTheConnectionError()
         Dim Sql As MELRADEXSql = Behind.Construct(Of MELRADEXSql)(Behind.Common, CType(Nothing, MELRADEXSql.ReturnDelegate))
         Dim ex As ConnectionFailureException = Assert.Throws(Of ConnectionFailureException)(
