@@ -39,7 +39,7 @@ Public Class MailTests
 
     <TracingFact>
     Public Sub AlertBatchOfTwoMessagesWithAttachmentArrivesAsSent()
-        Dim Subject As String = "MELRADEX Alert: 'Nightly' " & Guid.NewGuid().ToString("N")
+        Dim Subject As String = "Alert: 'Nightly' " & Guid.NewGuid().ToString("N")
         Dim Attachment As String = Path.Combine(Path.GetTempPath(), "alert-" & Guid.NewGuid().ToString("N") & ".txt")
         File.WriteAllText(Attachment, "alert details")
         Dim Status As String = Nothing
