@@ -306,6 +306,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         conn.CreateFunction<string, string, bool?>("like", (p, v) => Like(v, p, null));
         conn.CreateFunction<string, string, string, bool?>("like", (p, v, e) => Like(v, p, string.IsNullOrEmpty(e) ? null : e[0]));
         conn.CreateFunction<object, long?>("len", v => v == null || v is DBNull ? null : Values.ToText(v).TrimEnd(' ').Length);
+        conn.CreateFunction<string, string, long?>("charindex", (n, h) => n == null || h == null ? null : h.IndexOf(n, StringComparison.OrdinalIgnoreCase) + 1);
+        conn.CreateFunction<string, string, long, long?>("charindex", (n, h, st) => n == null || h == null ? null : st > h.Length ? 0 : h.IndexOf(n, (int)Math.Max(0, st - 1), StringComparison.OrdinalIgnoreCase) + 1);
         conn.CreateFunction<object, long?>("datalength", v => v switch { null or DBNull => null, byte[] b => b.Length, string s => s.Length * 2, _ => 8 });
         conn.CreateFunction<string, long, object, object>("dateadd", (p, n, d) => d == null || d is DBNull ? null : Values.FormatDate(DateAdd(p, n, AsDate(d))));
         conn.CreateFunction<string, object, object, long?>("datediff", (p, a, b) => a == null || a is DBNull || b == null || b is DBNull ? null : DateDiff(p, AsDate(a), AsDate(b)));
@@ -1002,6 +1004,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         foreach (var tr in triggers) Exec(tr);
     }
 
+    static readonly string[] DatabaseOptions = { "AUTO_CLOSE", "AUTO_SHRINK", "SINGLE_USER", "MULTI_USER", "RESTRICTED_USER", "READ_COMMITTED_SNAPSHOT", "ALLOW_SNAPSHOT_ISOLATION", "RECOVERY", "AUTO_CREATE_STATISTICS", "AUTO_UPDATE_STATISTICS", "AUTO_UPDATE_STATISTICS_ASYNC", "PAGE_VERIFY", "COMPATIBILITY_LEVEL", "ANSI_NULLS", "ANSI_PADDING", "ANSI_WARNINGS", "ARITHABORT", "QUOTED_IDENTIFIER", "CONCAT_NULL_YIELDS_NULL" };
+
     void Alter(List<Tok> st)
     {
         if (st.Count < 3) throw Sql.Syntax(st, 1);
@@ -1009,7 +1013,12 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         {
             var db = st[2].T;
             var path = Databases.Find(db) ?? throw new SqlError(5011, 14, $"User does not have permission to alter database '{db}', the database does not exist, or the database is not in a state that allows access checks.");
-            if (st.Count > 3 && st[3].Is("SET")) return; // options (AUTO_CLOSE, AUTO_SHRINK, ...) have no meaning for a SQLite file
+            if (st.Count > 4 && st[3].Is("SET"))
+            {
+                // options that have no meaning for a SQLite file
+                if (st[4].IsAny(DatabaseOptions)) return;
+                throw new SqlError(5058, 16, $"Option '{st[4].T}' cannot be set in database '{db}'. (not supported by the SQL Server stand-in)");
+            }
             if (st.Count == 5 && st[3].Is("COLLATE"))
             {
                 using var c = Databases.OpenFile(path);
@@ -1024,9 +1033,13 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         int i = 3;
         if (i < t.Count && t[i].Is("WITH") && i + 1 < t.Count && t[i + 1].IsAny("CHECK", "NOCHECK")) i += 2;
         if (i >= t.Count) throw Sql.Syntax(t, i);
-        if (t[i].IsAny("CHECK", "NOCHECK") && i + 1 < t.Count && t[i + 1].Is("CONSTRAINT"))
+        if (t[i].Is("CHECK") && i + 2 < t.Count && t[i + 1].Is("CONSTRAINT"))
         {
-            // foreign keys here are always checked
+            // foreign keys here are always checked; the constraint must exist
+            string cname = t[i + 2].T;
+            bool found = cname.Equals("ALL", StringComparison.OrdinalIgnoreCase);
+            found |= TableItems(table.T, out _, out _, out _).Any(x => x.Count > 1 && x[0].Is("CONSTRAINT") && x[1].T.Equals(cname, StringComparison.OrdinalIgnoreCase));
+            if (!found) throw new SqlError(4917, 16, $"Constraint '{cname}' does not exist.");
             return;
         }
         if (t[i].Is("ADD"))
@@ -1110,14 +1123,20 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
 
     /// <summary>Changes a table's definition in place (SQLite keeps values untyped, so a changed
     /// declaration or an added constraint needs no copy of the rows).</summary>
-    void EditTable(string table, Action<List<List<Tok>>> edit)
+    /// <summary>The column definitions and constraints of a table, as SQLite keeps them.</summary>
+    List<List<Tok>> TableItems(string table, out List<Tok> t, out int open, out int close)
     {
         var sql = Scalar("SELECT sql FROM sqlite_master WHERE type = 'table' AND name = $n COLLATE NOCASE", ("$n", table)) as string
             ?? throw new SqlError(4902, 16, $"Cannot find the object \"{table}\" because it does not exist or you do not have permissions.");
-        var t = Sql.Tokenize(sql);
-        int open = t.FindIndex(x => x.IsOp("("));
-        int close = Sql.MatchParen(t, open);
-        var items = Sql.SplitCommas(t.GetRange(open + 1, close - open - 1));
+        t = Sql.Tokenize(sql);
+        open = t.FindIndex(x => x.IsOp("("));
+        close = Sql.MatchParen(t, open);
+        return Sql.SplitCommas(t.GetRange(open + 1, close - open - 1));
+    }
+
+    void EditTable(string table, Action<List<List<Tok>>> edit)
+    {
+        var items = TableItems(table, out var t, out int open, out _);
         edit(items);
         var cols = items.Where(x => !IsConstraint(x));
         var cons = items.Where(IsConstraint);
