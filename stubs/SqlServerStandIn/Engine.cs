@@ -435,7 +435,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         finally { prms = outer; }
     }
 
-    static SqlError Map(Exception e)
+    public static SqlError Map(Exception e)
     {
         if (e is SqlError s) return s;
         string m = e.Message;
@@ -450,6 +450,9 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             if (m.Contains("FOREIGN KEY constraint failed")) return new SqlError(547, 16, "The statement conflicted with a FOREIGN KEY constraint.");
             if ((x = Regex.Match(m, "(?:table|index) \"?(\\w+)\"? already exists")).Success) return new SqlError(2714, 16, $"There is already an object named '{x.Groups[1].Value}' in the database.");
             if ((x = Regex.Match(m, "duplicate column name: (\\w+)")).Success) return new SqlError(2705, 16, $"Column names in each table must be unique. Column name '{x.Groups[1].Value}' is specified more than once.");
+            // a transaction whose snapshot another writer has overtaken must be run again: SQL
+            // Server reports that as a deadlock victim
+            if (se.SqliteExtendedErrorCode == 517) return new SqlError(1205, 13, "Transaction was deadlocked on lock resources with another process and has been chosen as the deadlock victim. Rerun the transaction.");
             if (se.SqliteErrorCode is 5 or 6) return new SqlError(1222, 16, "Lock request time out period exceeded.");
             if ((x = Regex.Match(m, "near \"(.*)\": syntax error")).Success) return new SqlError(102, 15, $"Incorrect syntax near '{x.Groups[1].Value}'.");
             if (m.Contains("cannot start a transaction within a transaction")) return new SqlError(3902, 16, m);
@@ -677,7 +680,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
     public void Begin(TokenWriter w)
     {
         if (TranCount++ > 0) return;
-        Exec("BEGIN IMMEDIATE");
+        // deferred: a transaction takes the database's write lock at its first write
+        Exec("BEGIN");
         TxDescriptor = ((long)Spid << 32) | ++txCounter;
         w.EnvChangeBytes(8, Descriptor(), Array.Empty<byte>());
     }

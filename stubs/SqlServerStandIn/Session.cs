@@ -253,7 +253,7 @@ sealed class Session
         }
         catch (Microsoft.Data.Sqlite.SqliteException e)
         {
-            w.Message(true, e.SqliteErrorCode is 5 or 6 ? 1222 : 50000, 1, 16, e.SqliteErrorCode is 5 or 6 ? "Lock request time out period exceeded." : e.Message);
+            w.Error(Engine.Map(e));
             w.Done(0xFD, 0x02, 0, 0);
         }
     }
