@@ -5,15 +5,16 @@
 # Environment (all optional):
 #   SQLSTANDIN_PORT      TCP port (default 1433)
 #   SQLSTANDIN_BROWSER_PORT  UDP port answering instance look-ups (default 1434, 0 = off)
-#   SQLSTANDIN_DATA      folder of the database files (default /tmp/sqlstandin/data)
+#   SQLSTANDIN_RUN       folder of the build, pid file and log (default /tmp/sqlstandin)
+#   SQLSTANDIN_DATA      folder of the database files (default $SQLSTANDIN_RUN/data)
 #   SQLSTANDIN_USER      SQL login (default sa)
 #   SQLSTANDIN_PASSWORD  its password (default StandIn_Pass1)
 #   SQLSTANDIN_KEEP_DATA 1 keeps the databases of an earlier start (default: each start begins
 #                        with only master)
-# Writes its pid to /tmp/sqlstandin/sqlstandin.pid and its output to /tmp/sqlstandin/sqlstandin.log.
+# Writes its pid to $SQLSTANDIN_RUN/sqlstandin.pid and its output to $SQLSTANDIN_RUN/sqlstandin.log.
 set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
-run=/tmp/sqlstandin
+run="${SQLSTANDIN_RUN:-/tmp/sqlstandin}"
 port="${SQLSTANDIN_PORT:-1433}"
 browser="${SQLSTANDIN_BROWSER_PORT:-1434}"
 data="${SQLSTANDIN_DATA:-$run/data}"
@@ -25,7 +26,10 @@ mkdir -p "$run"
 stop() {
   if [ -f "$pidfile" ]; then
     pid="$(cat "$pidfile")"
-    if kill -0 "$pid" 2>/dev/null; then kill "$pid"; fi
+    if kill -0 "$pid" 2>/dev/null; then
+      kill "$pid"
+      for _ in $(seq 1 50); do kill -0 "$pid" 2>/dev/null || break; sleep 0.1; done
+    fi
     rm -f "$pidfile"
   fi
 }
