@@ -382,7 +382,7 @@ sealed class Rewriter
         }
     }
 
-    static readonly HashSet<string> TextFuncs = new(StringComparer.OrdinalIgnoreCase) { "substring", "substr", "upper", "lower", "ltrim", "rtrim", "trim", "replace", "left", "right", "db_name", "getutcdate", "getdate", "newid" };
+    static readonly HashSet<string> TextFuncs = new(StringComparer.OrdinalIgnoreCase) { "substring", "substr", "upper", "lower", "ltrim", "rtrim", "trim", "replace", "db_name", "newid" };
     static readonly HashSet<string> NotOperand = new(StringComparer.OrdinalIgnoreCase) { "SELECT", "WHERE", "AND", "OR", "NOT", "ON", "SET", "WHEN", "THEN", "ELSE", "CASE", "LIKE", "IN", "BETWEEN", "IS", "AS", "FROM", "BY", "RETURN" };
 
     bool AtomText(Tok k) => k.K switch
