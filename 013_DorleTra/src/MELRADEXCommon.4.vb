@@ -59,17 +59,18 @@ Partial Public Class MELRADEXCommon
 			Initialized = True
 			' Queried once per process. If no performance counter exists, every later call uses
 			' the tick-count path.
-			Exists = (QueryPerformanceFrequency(Frequency) <> 0)
+			Exists = Stopwatch.IsHighResolution
+			Frequency = Stopwatch.Frequency
 		End If
 		If Exists Then
-			Call QueryPerformanceCounter(ThisTime)
+			ThisTime = Stopwatch.GetTimestamp()
 			' Multiplying by the Double 1000.0 before dividing keeps the math in floating point,
 			' so the Long count cannot overflow and sub-millisecond precision is kept. For
 			' example, 25,000,000 counts at 10,000,000 per second give 2500 ms.
 			Return (ThisTime * 1000.0 / Frequency)
 		Else
 			'Since GetTickCount is only accurate to 15ms, maintain a rollover count which adds 2^32 ms every time the Tick rolls over.
-			Dim NewTick As Integer = GetTickCount
+			Dim NewTick As Integer = Environment.TickCount
 			' A tick below the previous one means the counter wrapped, so 2^32 ms are carried into
 			' RolloverMS. A wrap is only detected if the timer is read at least once per wrap
 			' period.

@@ -501,12 +501,14 @@ Partial Public Class MELRADEXCommon
      ByVal nNameBufSize As Integer) _
     As Integer
 
-    <DllImport("kernel32.dll")> _
     Friend Shared Function GetCurrentProcessId() As Integer
+        Return Process.GetCurrentProcess().Id
     End Function
 
-    <DllImport("kernel32.dll")> _
     Friend Shared Function GetCurrentThreadId() As Integer
+#Disable Warning BC40000 ' the operating system's thread id, as kernel32's GetCurrentThreadId gives it
+        Return AppDomain.GetCurrentThreadId()
+#Enable Warning BC40000
     End Function
 
 #End Region
