@@ -296,8 +296,11 @@ namespace SyviRel
                 return;
             }
             m_Disposed = true;
-            StmtCacheFlush();
-            CloseDB(true);
+            try {
+                StmtCacheFlush();
+            } finally {
+                CloseDB(true);
+            }
             foreach (IDisposable Cmd in new IDisposable[] { m_CmdSQLGetInt, m_CmdOleGetInt, m_CmdSQLGetDate, m_CmdOleGetDate, m_CmdSQLGetDec, m_CmdOleGetDec, m_CmdSQLGetString, m_CmdOleGetString, m_CmdSQLUpdateCtl, m_CmdOleUpdateCtl, m_CmdSQLIncrCtl, m_CmdOleIncrCtl, m_CmdSQLIncrDecCtl, m_CmdOleIncrDecCtl }) {
                 if (Cmd != null) {
                     Cmd.Dispose();
