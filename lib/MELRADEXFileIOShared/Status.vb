@@ -472,9 +472,22 @@ End Class
 
 ''' <summary>A lock that a job holds on a file or folder.</summary>
 <DataContract()> Public Class LockStatus
+    <Flags()> Public Enum LockStatus_Flags
+        None = 0
+        IsFolder = &H1
+        Closed = &H2
+        CreatedByAgent = &H4
+        DoingRename = &H8
+        ExcludeMove = &H10
+        InstalledByDisk = &H20
+        IsForceRelease = &H40
+        NotifyJrnlServices = &H80
+    End Enum
+
+    ''' <summary>The status hub's name for another bit of the same Flags field.</summary>
     <Flags()> Public Enum LockStatusFlags
         None = 0
-        CanStartCheckBlocker = &H1
+        CanStartCheckBlocker = &H100
     End Enum
 
     <DataMember()> Public LockId As Guid
@@ -483,7 +496,7 @@ End Class
     <DataMember()> Public FileName As String
     <DataMember()> Public LockOwner As String
     <DataMember()> Public BlockedUsers As String()
-    <DataMember()> Public Flags As LockStatusFlags
+    <DataMember()> Public Flags As LockStatus_Flags
     <DataMember()> Public NextLockTestTime As DateTime
 
     Public Function Clone() As LockStatus

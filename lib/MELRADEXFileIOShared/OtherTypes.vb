@@ -1,48 +1,20 @@
-' Skeleton: types not yet written out (moved to their own files as they are written).
-
-
-
-
-
-
+' Types that the callers name in declarations but whose members no caller in the build uses yet
+' (their users, 009, 016 and 017, do not compile yet).
 
 <DataContract()> Public Class DeltaRequest
 End Class
 
-
 <DataContract()> Public Class MonitorEvent
 End Class
-
-
 
 <DataContract()> Public Class LogTraceItems
 End Class
 
-
-
-
-
-
-
-
-
-
-
-
 <DataContract()> Public Class MELRADEXCredentials
 End Class
 
-
-
-
-
-
-
-
 <DataContract()> Public Class IOServiceStatus
 End Class
-
-
 
 <DataContract()> Public Class JrnlQueueItem
 End Class
@@ -50,10 +22,8 @@ End Class
 <DataContract()> Public Class FRN
 End Class
 
-
 <DataContract()> Public Class MELRADEXSerialized
 End Class
 
-
-
-
+<DataContract()> Public Class FileVersion
+End Class
