@@ -178,6 +178,7 @@ Imports DorleTra
 
     <Flags()> Public Enum FileTaskRequestFlags As Integer
         QueueImmediately = &H1
+        TaskNeedsLock = &H2
     End Enum
 
     ' Flags take one bit each in the low 48 bits; the scan reason (bits 48-55) and the queued
@@ -309,6 +310,17 @@ Imports DorleTra
         AnyEventQueuedMask = &H7F00000000000000L
     End Enum
 
+    ''' <summary>The queue manager's name for a bit of Flags (above the RequestFlags bits in use).</summary>
+    <Flags()> Public Enum Flagged As Long
+        None = 0
+        CollisionCopyOnFromside = &H800000000000L
+    End Enum
+
+    <Flags()> Public Enum FTRFlags
+        None = 0
+        LockFile = &H1
+    End Enum
+
     ''' <summary>Bytes a serialized request takes besides its buffers' data.</summary>
     Public Const SerializedOverheadSize As Integer = 4096
 
@@ -355,6 +367,26 @@ Imports DorleTra
     <DataMember()> Public TaskStartTime As DateTime
     <DataMember()> Public TaskFinishTime As DateTime
     <DataMember()> Public ViaServiceBus As Boolean
+    ' The worker's queue (028, 009): where the request stands in the journal and scan queues.
+    <DataMember()> Public IdxRel As Integer
+    <DataMember()> Public QID As Guid
+    <DataMember()> Public NodeItemId As String
+    <DataMember()> Public JrnlItemNumber As Integer
+    <DataMember()> Public JrnlStartTime As DateTime
+    <DataMember()> Public MonReason As Integer
+    <DataMember()> Public ChangeEvent As Integer
+    <DataMember()> Public RetryReason As MELRADEXCommon.EventCategory
+    <DataMember()> Public QueuePriority As Integer
+    <DataMember()> Public IsFolderScan As Boolean
+    <DataMember()> Public FromQueuedScan As Boolean
+    <DataMember()> Public InQueueTable As Boolean
+    <DataMember()> Public HasFtpActionPath As Boolean
+    <DataMember()> Public OpenRetryDelay As Integer
+    <DataMember()> Public OpenRetriesAllowed As Integer
+    <DataMember()> Public OpenRetriesAttempted As Integer
+    <DataMember()> Public FileRetriesAttempted As Integer
+    ''' <summary>The worker's database row of this action (stays on this side).</summary>
+    <IgnoreDataMember()> Public FileActionsRow As Object
     ''' <summary>The error as it crosses the wire.</summary>
     <DataMember()> Public exData As MELRADEXExceptionData
     ''' <summary>The error on this side (not sent; exData carries it).</summary>
@@ -365,6 +397,34 @@ Imports DorleTra
             Return If(ComServerName, "").ToUpperInvariant()
         End Get
     End Property
+
+    ''' <summary>True for the actions that copy a file (the queue manager limits how many run at once).</summary>
+    Public ReadOnly Property IsCopyAction As Boolean
+        Get
+            Select Case FileAction
+                Case ActionRequests.Copy, ActionRequests.CopyFile, ActionRequests.CopyFiles, ActionRequests.CopyFilesReverse,
+                     ActionRequests.CopyFileReplaceExisting, ActionRequests.FileCopy, ActionRequests.FileCopyDelta,
+                     ActionRequests.ArchiveCopy, ActionRequests.actionCopy, ActionRequests.eCopyWithHash, ActionRequests.CopyToNetwork
+                    Return True
+            End Select
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A request that came back over the wire lacks what stays on this side (database rows, local
+    ''' errors): take them from the request that was sent.
+    ''' </summary>
+    Public Sub MergeUnSerializedMembers(Original As FileTaskRequest)
+        If Original Is Nothing Then Return
+        If FileActionsRow Is Nothing Then FileActionsRow = Original.FileActionsRow
+        If ex Is Nothing Then ex = Original.ex
+        If ActionPaths IsNot Nothing AndAlso Original.ActionPaths IsNot Nothing Then
+            For Idx As Integer = 0 To Math.Min(ActionPaths.Length, Original.ActionPaths.Length) - 1
+                If ActionPaths(Idx) IsNot Nothing Then ActionPaths(Idx).MergeUnSerializedMembers(Original.ActionPaths(Idx))
+            Next
+        End If
+    End Sub
 
     ''' <summary>An exact copy: same RequestId, paths and buffers.</summary>
     Public Function CloneExact() As FileTaskRequest
@@ -564,7 +624,8 @@ End Class
         NoSrc = &H20000L
         eFileSizeDiffers = &H40000L
         ePathDifference = &H80000L
-        fhfNone = &H100000L
+        fhfNone = 0
+        HistoryItemRestrictChildItems = &H200000L
     End Enum
 
     <Flags()> Public Enum DestinationTypeFlags As Integer
@@ -572,6 +633,28 @@ End Class
         CompressFlag = &H2
         EncryptFlag = &H4
         Unknown = 1000
+    End Enum
+
+    <Flags()> Public Enum ItemProperties
+        None = 0
+        FileNotFound = &H1
+        RecycleAttempted = &H2
+    End Enum
+
+    ''' <summary>The Windows file attribute bits, as SuperOpenParams carries them.</summary>
+    <Flags()> Public Enum ItemAttributes
+        None = 0
+        [ReadOnly] = IO.FileAttributes.ReadOnly
+        Hidden = IO.FileAttributes.Hidden
+        System = IO.FileAttributes.System
+        Directory = IO.FileAttributes.Directory
+        Archive = IO.FileAttributes.Archive
+    End Enum
+
+    <Flags()> Public Enum eAction_Flags
+        None = 0
+        CopySecurity = &H1
+        TruncateDelete = &H2
     End Enum
 
     Public Enum SQLBackupFileTypes
@@ -610,6 +693,17 @@ End Class
     <DataMember()> Public CopyStats As CopyStats
     <DataMember()> Public ResultExData As MELRADEXExceptionData
     <IgnoreDataMember()> Public ResultEx As Exception
+    <DataMember()> Public FRN As FRN
+    <DataMember()> Public SuperOpenParams As SuperOpenParams
+    ''' <summary>The worker's history row of this path (stays on this side).</summary>
+    <IgnoreDataMember()> Public FileHistoryRow As Object
+
+    ''' <summary>What stays on this side, taken from the path that was sent.</summary>
+    Public Sub MergeUnSerializedMembers(Original As ActionPath)
+        If Original Is Nothing Then Return
+        If FileHistoryRow Is Nothing Then FileHistoryRow = Original.FileHistoryRow
+        If ResultEx Is Nothing Then ResultEx = Original.ResultEx
+    End Sub
 
     Public ReadOnly Property ComServerNameUpper As String
         Get
@@ -721,4 +815,37 @@ End Enum
     Public Function Clone() As FileBuffer
         Return DeepCopy(Me)
     End Function
+End Class
+
+''' <summary>A file's id on its NTFS volume (the 128-bit file reference, in two halves).</summary>
+<DataContract()> Public Class FRN
+    <DataMember()> Public FRN1 As Long
+    <DataMember()> Public FRN2 As Long
+
+    Public Overrides Function ToString() As String
+        Return String.Format("{0:X16}{1:X16}", FRN2, FRN1)
+    End Function
+End Class
+
+''' <summary>What an open of a path found (Cur*) and what the copy is to give it (New*).</summary>
+<DataContract()> Public Class SuperOpenParams
+    <DataMember()> Public Flags As ActionPath.ItemProperties
+    <DataMember()> Public NetType As Short
+    <DataMember()> Public CurAttributes As ActionPath.ItemAttributes
+    <DataMember()> Public CurIOAttributes As IO.FileAttributes
+    <DataMember()> Public CurFileSize As Long
+    <DataMember()> Public CurLastWriteTime As Long
+    <DataMember()> Public CurModificationDate As DateTime
+    <DataMember()> Public NewAttributes As ActionPath.ItemAttributes
+    <DataMember()> Public NewIOAttributes As IO.FileAttributes
+    <DataMember()> Public NewFileSize As Long
+    <DataMember()> Public NewLastWriteTime As Long
+    <DataMember()> Public NewCreationTime As Long
+    <DataMember()> Public NewCreateDate As DateTime
+    <DataMember()> Public NewModificationDate As DateTime
+    <DataMember()> Public NewLastAccessDate As DateTime
+    <DataMember()> Public BkupFileCreateDate As DateTime
+    <DataMember()> Public SecurityDescriptor As MELRADEXSecurityDescriptor
+    <DataMember()> Public SecFlags As MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags
+    <DataMember()> Public SecInfo As Integer
 End Class

@@ -19,9 +19,6 @@ End Class
 <DataContract()> Public Class JrnlQueueItem
 End Class
 
-<DataContract()> Public Class FRN
-End Class
-
 <DataContract()> Public Class MELRADEXSerialized
 End Class
 

@@ -36,6 +36,23 @@ Public Class RuleTests
         Assert.Equal(Request.RequestId, Exact.RequestId)
         Assert.Equal(5, Exact.RequestOrder)
     End Sub
+
+    <Fact>
+    Public Sub ReturnedRequestTakesBackWhatStaysOnThisSide()
+        ' The queue manager merges a request that came back from the file-IO service with the one it
+        ' sent: the database rows never cross the wire.
+        Dim Row As New Object, HistoryRow As New Object
+        Dim Sent As New FileTaskRequest With {.RequestId = Guid.NewGuid, .FileActionsRow = Row,
+            .ActionPaths = {New ActionPath With {.FileHistoryRow = HistoryRow}}}
+
+        Dim Returned = Sent.CloneExact()
+        Assert.Null(Returned.FileActionsRow)
+        Assert.Null(Returned.ActionPaths(0).FileHistoryRow)
+
+        Returned.MergeUnSerializedMembers(Sent)
+        Assert.Same(Row, Returned.FileActionsRow)
+        Assert.Same(HistoryRow, Returned.ActionPaths(0).FileHistoryRow)
+    End Sub
 End Class
 
 Public Class PathInfoTests
