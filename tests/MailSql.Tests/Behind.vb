@@ -1,6 +1,5 @@
 Imports System.Reflection
 Imports System.Runtime.Serialization
-Imports Xunit
 
 ''' <summary>
 ''' The constructors of MELRADEXCommon, SendEMail and MELRADEXSql end with the assembly-signature
@@ -31,20 +30,3 @@ Friend Module Behind
         End Get
     End Property
 End Module
-
-''' <summary>
-''' A test that runs where the base library's routine tracing runs. Every routine of 010 and 015
-''' starts with MELRADEX_RoutinePush, which keys the thread's state by kernel32's GetCurrentThreadId
-''' and times it with kernel32's performance counter; those stay as written, so under Mono (no
-''' kernel32) the test is skipped with the reason.
-''' </summary>
-Public Class TracingFactAttribute
-    Inherits FactAttribute
-    Public Sub New()
-        Try
-            Behind.Common.MELRADEX_RoutinePop(Behind.Common.MELRADEX_RoutinePush("TracingFact"))
-        Catch ex As Exception
-            Skip = "needs the base library's routine tracing, which calls kernel32 (Windows): " & ex.GetType().Name & " " & ex.Message
-        End Try
-    End Sub
-End Class

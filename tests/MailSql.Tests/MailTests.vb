@@ -37,7 +37,7 @@ Public Class MailTests
         Return Found
     End Function
 
-    <TracingFact>
+    <Fact>
     Public Sub AlertBatchOfTwoMessagesWithAttachmentArrivesAsSent()
         Dim Subject As String = "Alert: 'Nightly' " & Guid.NewGuid().ToString("N")
         Dim Attachment As String = Path.Combine(Path.GetTempPath(), "alert-" & Guid.NewGuid().ToString("N") & ".txt")
@@ -69,7 +69,7 @@ Public Class MailTests
         Next
     End Sub
 
-    <TracingFact>
+    <Fact>
     Public Sub RefusedLoginIsReportedInTheStatus()
         Dim Subject As String = "Refused " & Guid.NewGuid().ToString("N")
         Dim Status As String = Nothing
@@ -80,7 +80,7 @@ Public Class MailTests
         Assert.Empty(Received(Subject))
     End Sub
 
-    <TracingFact>
+    <Fact>
     Public Sub UnreachableServerIsReportedAfterTheRetries()
         Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Listener.Start()
