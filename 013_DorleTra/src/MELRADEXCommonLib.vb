@@ -289,6 +289,8 @@ Partial Public Class MELRADEXCommon
         Event_AppFail = 90
         ''' <summary>The WPF theme's name for Event_Warning.</summary>
         ErrorWarning = Event_Warning
+        ' 010's spelling
+        [Exception] = Event_Exception
     End Enum
 
     ''' <summary>
@@ -418,6 +420,9 @@ Partial Public Class MELRADEXCommon
         Completion = 148
         CommFailure = 149
         Bug = 150
+        ' 010's spellings
+        Informational = Info
+        SystemFailure = ProcessFault
     End Enum
 
 
