@@ -9,7 +9,7 @@ Imports SyncDBLib
 <Collection("cMELRADEX")>
 Public Class SyncSQLDBTests
 
-    <WindowsFact>
+    <ComputerNameFact>
     Public Sub CreateNewDatabase_WritesTheControlValues()
         Init()
         Dim Name As String = NewDatabaseName()
@@ -21,7 +21,7 @@ Public Class SyncSQLDBTests
         Assert.Equal(cMELRADEX.ProductName, db.ControlValueGet("ProductName", ""))
     End Sub
 
-    <WindowsFact>
+    <Fact>
     Public Sub CreateNewDatabase_OverUserTables_IsRefused()
         Init()
         Dim Name As String = NewModelDatabase()
@@ -29,7 +29,7 @@ Public Class SyncSQLDBTests
         Assert.Contains("contains user tables", ex.Message)
     End Sub
 
-    <WindowsFact>
+    <Fact>
     Public Sub DataSet_FillsAndUpdatesATable_AndReadsAControlValue()
         Init()
         Dim Name As String = NewModelDatabase()

@@ -72,13 +72,17 @@ Public Module TestBase
 End Module
 
 ''' <summary>
-''' Runs only on Windows: SyncSQLDB and SyncDBAccess push every routine on the common library's
-''' routine stack, which reads kernel32's timers and thread id and the computer name; those calls stay
-''' as written and do not exist elsewhere.
+''' Skipped where the common library cannot read this computer's name (MachineName.LocalMachineName
+''' calls kernel32's GetComputerNameEx, which stays as written and exists on Windows only); the
+''' database class stamps every control value it writes with the user and computer names.
 ''' </summary>
-Public Class WindowsFactAttribute
+Public Class ComputerNameFactAttribute
     Inherits FactAttribute
     Public Sub New()
-        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Skip = "needs kernel32 (Windows)"
+        Try
+            Dim Names As String = MELRADEXCommon.UserAndMachineNames
+        Catch ex As Exception
+            Skip = "this computer's name cannot be read here (kernel32 GetComputerNameEx)"
+        End Try
     End Sub
 End Class

@@ -1,0 +1,80 @@
+// Stand-in for WPF's PresentationCore and PresentationFramework at run time under Mono, which has
+// no WPF. Code built against the real WPF reference assemblies loads these instead, so its
+// non-window paths run: a signature that names a Window, and the theme object a library builds
+// when no WPF application runs (Application.Current is Nothing). They hold plain data; nothing is
+// drawn. Never referenced at compile time; built twice from this file, once per assembly name, and
+// copied next to the test assemblies. On Windows the real, strong-named WPF is loaded instead.
+using System;
+using System.Collections;
+using System.Collections.ObjectModel;
+
+#if CORE
+namespace System.Windows.Media
+{
+    public struct Color
+    {
+        public byte A, R, G, B;
+        public static Color FromArgb(byte a, byte r, byte g, byte b) { return new Color { A = a, R = r, G = g, B = b }; }
+        public static Color FromRgb(byte r, byte g, byte b) { return FromArgb(255, r, g, b); }
+    }
+
+    public static class Colors
+    {
+        public static Color Black { get { return Color.FromRgb(0, 0, 0); } }
+        public static Color White { get { return Color.FromRgb(255, 255, 255); } }
+        public static Color LightPink { get { return Color.FromRgb(255, 182, 193); } }
+    }
+
+    public abstract class Brush
+    {
+        public double Opacity { get; set; } = 1.0;
+        public Brush Clone() { return (Brush)MemberwiseClone(); }
+    }
+
+    public sealed class SolidColorBrush : Brush
+    {
+        public SolidColorBrush() { }
+        public SolidColorBrush(Color color) { Color = color; }
+        public Color Color { get; set; }
+    }
+}
+
+namespace System.Windows.Input
+{
+    public class Cursor { }
+}
+#endif
+
+#if FRAMEWORK
+namespace System.Windows
+{
+    public class ResourceDictionary
+    {
+        private readonly Hashtable m_Items = new Hashtable();
+        public Uri Source { get; set; }
+        public Collection<ResourceDictionary> MergedDictionaries { get; } = new Collection<ResourceDictionary>();
+        public object this[object key] { get { return m_Items[key]; } set { m_Items[key] = value; } }
+        public void Add(object key, object value) { m_Items.Add(key, value); }
+    }
+
+    public class Application
+    {
+        /// <summary>No WPF application runs under Mono.</summary>
+        public static Application Current { get { return null; } }
+        public ResourceDictionary Resources { get; set; } = new ResourceDictionary();
+    }
+
+    public class Window : System.Windows.Controls.ContentControl { }
+
+    public static class SystemParameters
+    {
+        public static bool HighContrast { get { return false; } }
+    }
+}
+
+namespace System.Windows.Controls
+{
+    public class ContentControl { }
+    public class TextBlock { }
+}
+#endif
