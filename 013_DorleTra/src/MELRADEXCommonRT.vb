@@ -631,7 +631,9 @@ Public Class MachineName
       If _LocalMachineName Is Nothing Then
         Dim NameBuffer As New StringBuilder(1024)
         ' On failure the name becomes "(unknown)" and is cached like a real one.
-        If Not GetComputerNameEx(COMPUTER_NAME_FORMAT.ComputerNamePhysicalDnsHostname, NameBuffer, NameBuffer.Capacity) Then
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+          NameBuffer.Append(System.Net.Dns.GetHostName()) ' no kernel32 off Windows: the host name
+        ElseIf Not GetComputerNameEx(COMPUTER_NAME_FORMAT.ComputerNamePhysicalDnsHostname, NameBuffer, NameBuffer.Capacity) Then
           NameBuffer.Append("(unknown)")
         End If
         _LocalMachineName = NameBuffer.ToString
@@ -647,7 +649,9 @@ Public Class MachineName
         Dim NameBuffer As New StringBuilder(1024)
         ' The non-physical DNS host name can be the virtual name under a cluster. It is empty when
         ' the call fails.
-        If GetComputerNameEx(COMPUTER_NAME_FORMAT.ComputerNameDnsHostname, NameBuffer, NameBuffer.Capacity) Then
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then
+          _LocalMachineClusterName = System.Net.Dns.GetHostName()
+        ElseIf GetComputerNameEx(COMPUTER_NAME_FORMAT.ComputerNameDnsHostname, NameBuffer, NameBuffer.Capacity) Then
           _LocalMachineClusterName = NameBuffer.ToString
         Else
           _LocalMachineClusterName = ""
