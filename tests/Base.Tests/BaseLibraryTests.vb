@@ -4,13 +4,13 @@ Imports Xunit
 Imports DorleTra
 
 ''' <summary>
-''' Runs only on Windows: the per-thread state of MELRADEXCommon (log, routine stack, thread error)
-''' is keyed by kernel32's GetCurrentThreadId, which stays as written and does not exist elsewhere.
+''' Runs only on Windows: the log names its file after the computer, which it asks kernel32
+''' (GetComputerNameEx); that call stays as written and does not exist elsewhere.
 ''' </summary>
 Public Class WindowsFactAttribute
     Inherits FactAttribute
     Public Sub New()
-        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Skip = "needs kernel32 GetCurrentThreadId (Windows)"
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Skip = "needs kernel32 GetComputerNameEx (Windows)"
     End Sub
 End Class
 
@@ -98,40 +98,38 @@ Public Class BaseLibraryTests
     End Sub
 
     <WindowsFact>
-    Public Sub Log_WritesMessageIntoItsFile()
-        Dim Folder As String = NewLogFolder()
-        Dim Log As New MELRADEXLog(RefusedCommon(), Folder, "BaseTests", ".MELRADEX_Log")
-        Assert.True(Log.LogStart(False, False, 0))
-        Assert.True(Log.LogIsActive)
-        Log.InsertMsg("hello from the base tests")
-        Log.LogStop()
-        Assert.False(Log.LogIsActive)
-        Assert.Contains("hello from the base tests", LogText(Folder))
-    End Sub
-
-    <WindowsFact>
-    Public Sub Tracing_EnterExit_KeepsRoutineStackAndLogsBoth()
+    Public Sub Log_WritesMessageAndRoutineTraceIntoItsFile()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim Folder As String = NewLogFolder()
         Dim Log As MELRADEXLog = c.cMELRADEXLog
         Log.LogFolder = Folder
-        Log.LogStart(False, False, 0)
+        Assert.True(Log.LogStart(False, False, 0))
+        Assert.True(Log.LogIsActive)
+        Log.InsertMsg("hello from the base tests")
+        c.MELRADEXExit(c.MELRADEXEnter("Tests.Routine"))
+        Log.LogStop()
+        Assert.False(Log.LogIsActive)
+        Dim Text As String = LogText(Folder)
+        Assert.Contains("hello from the base tests", Text)
+        Assert.Contains("Enter Tests.Routine", Text)
+        Assert.Contains("Exit  Tests.Routine", Text)
+    End Sub
+
+    <Fact>
+    Public Sub Tracing_ExitOfARoutineAlsoDropsTheRoutinesItCalled()
+        Dim c As MELRADEXCommon = RefusedCommon()
         Dim Before As Integer = c.MELRADEX_StackEntries
         Dim Outer As Integer = c.MELRADEXEnter("Tests.Outer")
         Dim Inner As Integer = c.MELRADEXEnter("Tests.Inner")
         Assert.Equal(Before + 2, c.MELRADEX_StackEntries)
-        ' Leaving the outer routine also drops the inner one that never exited.
         c.MELRADEXExit(Outer)
         Assert.Equal(Before, c.MELRADEX_StackEntries)
+        ' The inner routine's own exit, come late, leaves the stack alone.
         c.MELRADEXExit(Inner)
         Assert.Equal(Before, c.MELRADEX_StackEntries)
-        Log.LogStop()
-        Dim Text As String = LogText(Folder)
-        Assert.Contains("Enter Tests.Outer", Text)
-        Assert.Contains("Exit  Tests.Outer", Text)
     End Sub
 
-    <WindowsFact>
+    <Fact>
     Public Sub TracedMutex_TakenAndReleasedAcrossThreads()
         RefusedCommon()
         Dim Mtx As New MELRADEXMutexTraced("BaseTests")
@@ -153,7 +151,7 @@ Public Class BaseLibraryTests
         Owner.Join()
     End Sub
 
-    <WindowsFact>
+    <Fact>
     Public Sub ErrAttach_RaisesThreadErrorWithCodeAndText_AddToSavedAppends()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim ex = Assert.Throws(Of MELRADEXException)(Sub() c.MELRADEX_ErrAttach(1234, "first", RaiseIt:=True))
