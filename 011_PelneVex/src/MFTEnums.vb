@@ -803,6 +803,18 @@ Public Class MFTEnums
     ClientCreatesConnection = 16777216
     OpenHandlesOnLockedReplicaFiles = 33554432
     TraceTransmissionHeaders = 67108864
+    ' The same flags under the names that the services' callers use.
+    TraceIOService = TraceIO
+    TraceIOServiceWrap = TraceIOWrap
+    TraceJrnlService = TraceJournal
+    TraceJrnlServiceWrap = TraceJournalWrap
+    TraceStatusService = TraceStatus
+    TraceStatusServiceWrap = TraceStatusWrap
+    TraceServiceDriver = TraceDriver
+    RunsScheduler = Scheduler
+    TraceIOServiceForAllRuleSets = TraceIOForAllRuleSets
+    TraceJournalServiceForAllRuleSets = TraceJournalForAllRuleSets
+    ServiceFlag_AlwaysPromptUserForElevation = DisplayUACPrompt
   End Enum 'Server_ServiceConfigsFlags
 
   <Flags> Public Enum SmtpProfile_Flags
