@@ -4,17 +4,6 @@ Imports Xunit
 Imports DorleTra
 
 ''' <summary>
-''' Runs only on Windows: the log names its file after the computer, which it asks kernel32
-''' (GetComputerNameEx); that call stays as written and does not exist elsewhere.
-''' </summary>
-Public Class WindowsFactAttribute
-    Inherits FactAttribute
-    Public Sub New()
-        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Skip = "needs kernel32 GetComputerNameEx (Windows)"
-    End Sub
-End Class
-
-''' <summary>
 ''' The library as its callers reach it. Our unsigned build is refused by the signature check in the
 ''' MELRADEXCommon constructor, which runs after the constructor made the instance the process-wide
 ''' cMELRADEX; the tests use that instance, as every caller does through cMELRADEX.
@@ -35,13 +24,13 @@ Public Class BaseLibraryTests
     Private Shared Function NewLogFolder() As String
         Dim Folder As String = Path.Combine(Path.GetTempPath(), "BaseTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
-        ' The log takes drive-letter or UNC folders only.
-        Return If(Folder.StartsWith("/"), "C:" & Folder.Replace("/"c, "\"c), Folder)
+        ' The log takes drive-letter or UNC folders only: under Mono, files in "\\tmp\x\" open in /tmp/x.
+        Return If(Path.DirectorySeparatorChar = "/"c, "\\" & Folder.TrimStart("/"c).Replace("/"c, "\"c), Folder)
     End Function
 
     Private Shared Function LogText(ByVal Folder As String) As String
-        Dim Dir As String = If(Folder.StartsWith("C:\") AndAlso Path.DirectorySeparatorChar = "/"c, Folder.Substring(2).Replace("\"c, "/"c), Folder)
-        Return String.Join(vbLf, Directory.GetFiles(Dir).Select(Function(f) File.ReadAllText(f)))
+        If Path.DirectorySeparatorChar = "/"c Then Folder = "/" & Folder.TrimStart("\"c).Replace("\"c, "/"c)
+        Return String.Join(vbLf, Directory.GetFiles(Folder).Select(Function(f) File.ReadAllText(f)))
     End Function
 
     <Fact>
@@ -97,13 +86,13 @@ Public Class BaseLibraryTests
         Assert.Equal("1 hour, 5 minutes, 7 seconds", MELRADEXCommon.TimeSpanDisplay(New TimeSpan(1, 5, 7), True))
     End Sub
 
-    <WindowsFact>
+    <Fact>
     Public Sub Log_WritesMessageAndRoutineTraceIntoItsFile()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim Folder As String = NewLogFolder()
         Dim Log As MELRADEXLog = c.cMELRADEXLog
         Log.LogFolder = Folder
-        Assert.True(Log.LogStart(False, False, 0))
+        Assert.True(Log.LogStart(False, False, False, 0)) ' no header: it reads Windows-only facts (OS version, deployment)
         Assert.True(Log.LogIsActive)
         Log.InsertMsg("hello from the base tests")
         c.MELRADEXExit(c.MELRADEXEnter("Tests.Routine"))
