@@ -119,6 +119,26 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
+    Public Sub LogTaskId_ThreadsOfOneTaskShareItsLog_UntilTheTaskIsClosed()
+        Dim c As MELRADEXCommon = RefusedCommon()
+        Dim Own As MELRADEXLog = c.cMELRADEXLog
+        c.LogTaskId = "TaskA"
+        Dim Task As MELRADEXLog = c.cMELRADEXLog
+        Assert.NotSame(Own, Task)
+        Dim Other As MELRADEXLog = Nothing
+        Dim t As New Thread(Sub()
+                                c.LogTaskId = "taska" ' task ids match regardless of case
+                                Other = c.cMELRADEXLog
+                            End Sub)
+        t.Start()
+        t.Join()
+        Assert.Same(Task, Other)
+        c.LogTaskIdClose()
+        Assert.Equal("", c.LogTaskId)
+        Assert.Same(Own, c.cMELRADEXLog)
+    End Sub
+
+    <Fact>
     Public Sub TracedMutex_TakenAndReleasedAcrossThreads()
         RefusedCommon()
         Dim Mtx As New MELRADEXMutexTraced("BaseTests")
