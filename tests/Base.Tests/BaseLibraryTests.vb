@@ -42,34 +42,20 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
-    Public Sub Exception_CarriesCodeAndText()
+    Public Sub Exception_TextOfItsOwnOrOfTheInner_CodeAndTextCrossTheServiceBoundary()
         Dim Inner As New IOException("disk gone")
-        Dim ex As MELRADEXException = Nothing
-        Try
-            Throw New MELRADEXException(RefusedCommon(), Inner, 1005, "Copy failed", MELRADEXCommon.EventSeverity.Event_JobFail, MELRADEXCommon.EventCategory.Path)
-        Catch e As MELRADEXException
-            ex = e
-        End Try
-        Assert.Equal(1005, ex.ErrNumber)
-        Assert.Equal("Copy failed", ex.Message)
-        Assert.Equal(MELRADEXCommon.EventSeverity.Event_JobFail, ex.EventSeverity)
-        Assert.Equal(MELRADEXCommon.EventCategory.Path, ex.EventCategory)
+        Dim ex As New MELRADEXException(RefusedCommon(), Inner, 1005, "Copy failed", MELRADEXCommon.EventSeverity.Event_JobFail, MELRADEXCommon.EventCategory.Path)
         Assert.Equal("Copy failed" & Environment.NewLine & "disk gone", MELRADEXException.MELRADEX_ExceptionMessage(ex))
-        ' No text of its own: the inner exception's text.
         Assert.Equal("disk gone", New MELRADEXException("", Inner).Message)
-        ' Across a service boundary the code and text survive.
         Dim Back As MELRADEXException = New MELRADEXExceptionData(ex).CreateMELRADEXException(cMELRADEX)
         Assert.Equal(1005, Back.ErrNumber)
-        Assert.Equal(MELRADEX_ExceptionText(ex), Back.Message)
-        ' A plain exception goes over as an Exception-category warning.
+        Assert.Equal(MELRADEXCommon.EventSeverity.Event_JobFail, Back.EventSeverity)
+        Assert.Equal(MELRADEXException.MELRADEX_ExceptionMessage(ex), Back.Message)
+        ' A plain exception goes over as an Exception-category warning, as MELRADEX_ErrAttach records it.
         Dim Plain As New MELRADEXExceptionData(Inner)
         Assert.Equal(MELRADEXCommon.EventSeverity.Event_Warning, Plain.EventSeverity)
         Assert.Equal(MELRADEXCommon.EventCategory.Exception, Plain.EventCategory)
     End Sub
-
-    Private Shared Function MELRADEX_ExceptionText(ex As Exception) As String
-        Return MELRADEXException.MELRADEX_ExceptionMessage(ex)
-    End Function
 
     <Fact>
     Public Sub Msg_WithoutTexts_IsUndefinedWithInsertsAppended()
@@ -161,7 +147,7 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
-    Public Sub ErrAttach_RaisesThreadErrorWithCodeAndText_AddToSavedAppends()
+    Public Sub Exception_CarriesCodeAndText_ErrAttachRaisesIt_AddToSavedAppends()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim ex = Assert.Throws(Of MELRADEXException)(Sub() c.MELRADEX_ErrAttach(1234, "first", RaiseIt:=True))
         Assert.Equal(1234, ex.ErrNumber)
