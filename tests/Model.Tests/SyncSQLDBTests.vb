@@ -9,7 +9,7 @@ Imports SyncDBLib
 <Collection("cMELRADEX")>
 Public Class SyncSQLDBTests
 
-    <ComputerNameFact>
+    <Fact>
     Public Sub CreateNewDatabase_WritesTheControlValues()
         Init()
         Dim Name As String = NewDatabaseName()

@@ -70,19 +70,3 @@ Public Module TestBase
         Return Name
     End Function
 End Module
-
-''' <summary>
-''' Skipped where the common library cannot read this computer's name (MachineName.LocalMachineName
-''' calls kernel32's GetComputerNameEx, which stays as written and exists on Windows only); the
-''' database class stamps every control value it writes with the user and computer names.
-''' </summary>
-Public Class ComputerNameFactAttribute
-    Inherits FactAttribute
-    Public Sub New()
-        Try
-            Dim Names As String = MELRADEXCommon.UserAndMachineNames
-        Catch ex As Exception
-            Skip = "this computer's name cannot be read here (kernel32 GetComputerNameEx)"
-        End Try
-    End Sub
-End Class
