@@ -3,6 +3,7 @@ Option Explicit On
 
 Imports PelneVex.MELRADEXEnums
 Imports MELRADEXFileIOShared
+Imports Microsoft.WindowsAzure.Storage.Blob
 
 Public Class AzureBlobStorage
     Private Const ModuleName As String = "AzureBlobStorage"
@@ -12,7 +13,7 @@ Public Class AzureBlobStorage
     ''' <summary>
     ''' Returns an empty string for any arguments.
     ''' </summary>
-    Public Shared Function BlobFileName(ActnPath As ActionPath, FileName As String) As String
+    Public Shared Function BlobFileName(ActnPath As ActionPath, Subfolder As String, FileName As String) As String
         Return ""
     End Function
 
@@ -66,10 +67,6 @@ Public Class AzureBlobStorage
     Private Sub EnumerateContainer(Request As BrowseRequest)
         Throw New NotSupportedException()
     End Sub
-
-    Public Class CloudBlockBlob
-
-    End Class
 
     ''' <summary>
     ''' The only member, dummy, is also the default value of any BlobType.

@@ -1,0 +1,73 @@
+Imports Xunit
+Imports ValnoVel
+
+''' <summary>012 ValnoVel: the wrapper of the outside file-transfer command-line client.</summary>
+Public Class FileTransferClientTests
+
+    ''' <summary>The client set up as the file-IO service's BuildClient does (upload, TCP/auto mode).</summary>
+    Private Shared Function ServiceClient() As FCClient
+        Dim c As New FCClient("files.example")
+        With c
+            .AutoResume = True
+            .CompLevel = 6
+            .CompStrategy = 1
+            .FileToTransfer = "report 1.txt"
+            .LocalWorkingDirectory = "C:\in\"
+            .LogLocation = "C:/logs"
+            .MaintainLastModified = True
+            .Mode = 2
+            .NumThreads = 10
+            .UserName = "user"
+            .Password = "p""w"
+            .RemoteDirectory = "out/sub"
+            .RemotePort = 8021
+            .StartRate = 10000
+            .TargetRate = 10000
+            .TransferWithTempName = True
+            .UseCompression = True
+            .VerifyMode = 1
+        End With
+        Return c
+    End Function
+
+    <Fact>
+    Public Sub CommandLine_FromSettings()
+        Assert.Equal("-host ""files.example"" -port 8021 -file ""report 1.txt"" -bandwidth 10000 -user ""user"" -passwd ""p\""w"" " &
+                     "-mode AUTO -numencoders 10 -numFTPStreams 1 -blocksize 2048000 -unitsize 1024 -download -remotedir ""out/sub"" " &
+                     "-logloc ""C:/logs"" -congestionControl -startRate 10000 -preserve -localdir ""C:\in\\"" -autoresume -useTempName " &
+                     "-connecttimeoutsec 30000 -readtimeoutsec 30000 -readextendedtimeoutsec 1800000 -dotnetapi -compression -compLevel 6 ",
+                     ServiceClient().CommandLineArgs)
+    End Sub
+End Class
+
+Public Class FileTransferRunTests
+    ''' <summary>
+    ''' A run checks its settings first, then starts the outside client on a thread of its own and
+    ''' reports through the hook. The client (java) is kept off the search path, so it cannot start.
+    ''' </summary>
+    <Fact>
+    Public Sub Upload_ChecksSettings_AndReportsAClientThatCannotStart()
+        Dim c As New FCClient("files.example")
+        c.FileToTransfer = "a.txt"
+        Dim ex = Assert.Throws(Of Exception)(Sub() c.Upload(New TransferHook()))
+        Assert.StartsWith("Username cannot be blank", ex.Message)
+
+        c.UserName = "user"
+        Dim hook As New TransferHook()
+        Dim path = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", IO.Path.GetTempPath())
+        Try
+            c.Upload(hook)
+            Dim until = Date.Now.AddSeconds(20)
+            Do While hook.ErrorCode = 0 AndAlso Date.Now < until
+                Threading.Thread.Sleep(50)
+            Loop
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+        End Try
+        Assert.Equal(99, hook.ErrorCode)
+        Assert.True(hook.TransferError)
+        Assert.False(hook.TransferComplete)
+        Assert.StartsWith("Java was not detected", hook.ErrorMessage)
+    End Sub
+End Class
