@@ -36,6 +36,10 @@ Partial Public Class MELRADEXCommon
         SyncEndpoint = 9
         MFTHub = 10
         MELRADEXSyncWeb = 11
+        ' Names that the status hub (020) reads; numbers beyond the first commit's.
+        Maestro = 12
+        SyncScheduler = 13
+        SyncSchedulerJobServiceBusOffline = 14
     End Enum
 
     ''' <summary>
@@ -96,6 +100,17 @@ Partial Public Class MELRADEXCommon
         MELRADEXComService9 = 54
         SQLProtect9 = 55
         SyncEndpoint9 = 56
+        ' Names that the service base (002) and the status hub (020) read; numbers beyond the
+        ' first commit's.
+        FileMover = 60
+        FileMoverPlus = 61
+        FileMoverStandard = 62
+        FileMoverEnterprise = 63
+        FileMoverExpress = 64
+        ClientService_SureSync = 65
+        ClientStandAlone_SureSync = 66
+        ClientService_SureSync_v8 = 67
+        ClientStandAlone_SureSync_v8 = 68
     End Enum
 
     ''' <summary>
@@ -145,6 +160,51 @@ Partial Public Class MELRADEXCommon
         Website = 21
         Communications = 22
         ClientAgentConfig = 23
+        ' Programs that the status hub (020) names as subscribers and publishers; numbers beyond
+        ' the first commit's.
+        AppHost = 100
+        AutoIngestWizard = 101
+        AutomateStateService = 102
+        CPMAdmin = 103
+        CPMObserver = 104
+        CalendarFinishedTrigger = 105
+        ClientGUI = 106
+        EventLogViewer = 107
+        EyeOnFiles = 108
+        FileProcessor_ActiveSyncServer = 109
+        JobAgent = 110
+        MELRADEXCalendar = 111
+        MELRADEXCallback_Bus = 112
+        MELRADEXComFinishedTrigger = 113
+        MELRADEXJobMgr_Bus = 114
+        MELRADEXLaunchAgent = 115
+        MELRADEXProgramDetailReview = 116
+        MELRADEXScheduler_Bus = 117
+        MELRADEXSysObjMgr_Bus = 118
+        MELRADEXVerify_Bus = 119
+        MediaFilesWizard = 120
+        Replicator = 121
+        ReplicatorService = 122
+        SOAPAnalyzer = 123
+        SPIUIAdmin_Bus = 124
+        SSEndpoint = 125
+        ScheduleWizard = 126
+        Scheduler = 127
+        ServiceGUI = 128
+        ServicePublisherMFT = 129
+        StatusMonitor = 130
+        SureSyncAdministrator = 131
+        SureSyncEndpoint = 132
+        SureSyncEndpointClient = 133
+        SureSyncLive = 134
+        SureSyncStatus = 135
+        SureSyncWizard = 136
+        SyncDriverStatus = 137
+        SyncDriverWizard = 138
+        SyncSchedulerEnterprise = 139
+        SyncSchedulerHub = 140
+        WebApp = 141
+        WebConsole = 142
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -287,6 +347,14 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ' Names that the services (002, 020) use: None, the plain error, a refusal that is fatal
+        ' to the caller only (FatalSubordinate), a notice not to be taken as an error
+        ' (NonFatalOverride), and Critical.
+        None = Event_None
+        [Error] = Event_Exception
+        NonFatalOverride = Event_Warning
+        FatalSubordinate = Event_JobFail
+        Critical = Event_AppFail
     End Enum
 
     ''' <summary>
@@ -415,6 +483,11 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        ' Categories that the services (002, 020) use.
+        Undefined = None
+        Service = 150
+        ServiceConnect = 151
+        ServiceValidation = 152
     End Enum
 
 

@@ -104,7 +104,7 @@ Public Class ComServiceItem
                                                                        ParentClass.m_clsMELRADEX.AssemblyVersion, 0), False)
             Catch ex As Exception
                 exMELRADEX = New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, String.Format("Unable to connect to the status service on {0}. ", DisplayName),
-                                                   MELRADEXCommon.EventSeverity.Error_, MELRADEXCommon.EventCategory.Service, "")
+                                                   MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Service, "")
                 StatusDropConnection()
                 Return False
             End Try
@@ -123,7 +123,7 @@ Public Class ComServiceItem
             StatusDropConnection()
         End SyncLock
         ParentClass.OnConnectionLost(Me, New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, String.Format("The connection to the status service on {0} was lost. ", DisplayName),
-                                                               MELRADEXCommon.EventSeverity.Error_, MELRADEXCommon.EventCategory.Service, ""),
+                                                               MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Service, ""),
                                      ParentClass.clsMELRADEXComConfig.ServiceName_StatusService)
     End Sub
 
@@ -163,7 +163,7 @@ Public Class ComServiceItem
 
     Private Function Refused(Result As MELRADEXExceptionData) As MELRADEXExceptionData
         If Result IsNot Nothing AndAlso Result.EventSeverity >= MELRADEXCommon.EventSeverity.FatalSubordinate Then
-            Throw New MELRADEXException(Result)
+            Throw Result.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
         End If
         Return Result
     End Function
