@@ -26,7 +26,7 @@ Partial Public Class MELRADEXStatus
     ''' Ends a subscriber's subscription (it shut down, or a send to it failed): the subscription
     ''' goes, and no publisher keeps it among its subscribers.
     ''' </summary>
-    Private Sub DropSubscription(SubscriptionKey As Guid, SubscriberType As MELRADEXProgramIds)
+    Private Sub DropSubscription(SubscriptionKey As Guid, SubscriberType As MELRADEXCommon.MELRADEXProgramIds)
         DeleteSubscription(SubscriptionKey, String.Format("Subscription of {0} dropped. ", SubscriberType))
         For Each Publisher As Subscription In SubscriptionDictionary.Values
             If Publisher.SubscriptionLock Is Nothing Then Continue For
