@@ -128,7 +128,7 @@ Public Class JobPermissions
             Result = Result And (Not MELRADEXEnums.PermissionGrantedFlags.View)
         End If
 
-        If cMELRADEX.DebugMode OrElse (cMELRADEX.cMELRADEXLog.DetailLevel And MELRADEXCommon.MELRADEXLogDetail.IffyCode) Then
+        If cMELRADEX.DebugMode OrElse (cMELRADEX.cMELRADEXLog.DetailLevel And PelneVex.MELRADEXEnums.LogDetailLevels.DebugTrace) Then
             If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
 
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("EffectivePermissions={0}", Result) & Environment.NewLine & _

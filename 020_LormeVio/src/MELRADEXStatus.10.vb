@@ -33,7 +33,7 @@ Partial Public Class MELRADEXStatus
         Try
 
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            LocalRoutinePopLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendPkgsToDest", EventLogging.PushLogging.LimitedOrUseGlobal)
+            LocalRoutinePopLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendPkgsToDest", -2)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg(
@@ -99,7 +99,7 @@ Partial Public Class MELRADEXStatus
             Catch ex As Exception
                 ' The error is recorded before the subscription is dropped, so the failure is
                 ' logged even if the drop throws.
-                Call MELRADEX_ErrAttach(, , , , , , , , ex)
+                Call cMELRADEX.MELRADEX_ErrAttach(, , , , , , , , ex)
                 Call DropSubscription(SubscriberJobId, SubscriberType)
             End Try
 
@@ -128,7 +128,7 @@ Partial Public Class MELRADEXStatus
         Try
 
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            LocalRoutinePopLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetServiceStatus", EventLogging.PushLogging.LimitedOrUseGlobal)
+            LocalRoutinePopLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetServiceStatus", -2)
 
             Dim requestFlags As Status_Flags = CType(ClientFlags, Status_Flags)
 

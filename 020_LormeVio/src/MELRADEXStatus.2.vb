@@ -116,7 +116,7 @@ Partial Public Class MELRADEXStatus
                                                     PublisherInfo.RuleSetId, PublisherInfo.ScheduleId, SubscriptionsEffectiveSubscriberPermissions) & Environment.NewLine &
                                                     SubItem.Request.ToString(), True, True)
                         ' add debug info here
-                        If cMELRADEX.DebugMode OrElse ((cMELRADEX.cMELRADEXLog.DetailLevel And DetailedInfoFlags.Type_Permissions) <> 0) Then
+                        If cMELRADEX.DebugMode OrElse ((cMELRADEX.cMELRADEXLog.DetailLevel And LogDetailLevels.SecurityDescriptors) <> 0) Then
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("RequestorGroups=" & SubItem.Request.RequestorGroups, True, True)
                         End If
                         Exit Sub

@@ -267,7 +267,7 @@ Partial Public Class MELRADEXStatus
             ' so calls arriving through either find them set.
             MELRADEXStatusBus.ptrGetServiceStatus = AddressOf GetServiceStatus
             MELRADEXStatusBus.ptrPublish = AddressOf Publish
-            MELRADEXStatusBus.ptrRestartService = AddressOf RestartService
+            MELRADEXStatusBus.ptrRestartService = AddressOf RestartServices
 
             MELRADEXStatusBus.ptrSendCommand = AddressOf SendCommand
             MELRADEXStatusBus.ptrSendCommandResponse = AddressOf SendCommandOrResponse

@@ -650,7 +650,7 @@ SkipExpiredCheck:
                 Dim SubscriberJobId4 = SubscriberJobId
                 Dim SubscriberMachine4 = SubscriberMachine
                 Dim SubscriberSupportsTwoWayCallbacks4 = SubscriberSupportsTwoWayCallbacks
-                Task.Factory.StartNew(Sub() SetPublisherDetailLevel(PubSubRequest, SubscriberCallbackContext1, SubscriberOpContext1, SubscriberJobId4, SubscriberMachine4, SubscriberSupportsTwoWayCallbacks4))
+                Task.Factory.StartNew(Sub() CallbackToPublisher(PubSubRequest, SubscriberCallbackContext1, SubscriberOpContext1, SubscriberJobId4, SubscriberMachine4, SubscriberSupportsTwoWayCallbacks4))
             End While
         Catch ex As Exception
             MELRADEXCommonSource.MELRADEX_AssertNotify(ex, "", "")

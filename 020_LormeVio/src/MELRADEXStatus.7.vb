@@ -534,7 +534,7 @@ Partial Public Class MELRADEXStatus
                     Dim NewLockStatus As New Dictionary(Of Guid, LockStatus)
 
                     If StatusPkg.LockStatuses IsNot Nothing Then
-                        For Each Lock In StatusPkg.LockStatuses
+                        For Each Lock As LockStatus In StatusPkg.LockStatuses
                             If Not NewLockStatus.ContainsKey(Lock.LockId) Then
                                 NewLockStatus.Add(Lock.LockId, Lock)
                             End If

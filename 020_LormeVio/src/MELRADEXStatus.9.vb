@@ -272,7 +272,7 @@ Partial Public Class MELRADEXStatus
                                         ' ClassSize is the length of this segment's text only, not
                                         ' the whole command.
                                         MELRADEXMsgHeader(Of Integer).Current("ClassSize") = Len(Cmd.CommandText)
-                                        MELRADEXMsgHeader(Of String).Current("DestMachine") = Cmd.RequesterMachine.ToUpperInvariant
+                                        MELRADEXMsgHeader(Of String).Current("DestMachine") = Cmd.RequestorMachine.ToUpperInvariant
                                         MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
                                         MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                                         If ClientSupportsTwoWayCallbacks Then
@@ -344,7 +344,7 @@ Partial Public Class MELRADEXStatus
                 MELRADEXMsgHeader(Of Guid).Current("RequestId") = CommandRequest.RequestId
                 MELRADEXMsgHeader(Of String).Current("Action") = "CallbackCommandCompletedWithReply"
                 MELRADEXMsgHeader(Of Integer).Current("ClassSize") = BytesToSend
-                MELRADEXMsgHeader(Of String).Current("DestMachine") = CommandRequest.RequesterMachine.ToUpperInvariant
+                MELRADEXMsgHeader(Of String).Current("DestMachine") = CommandRequest.RequestorMachine.ToUpperInvariant
                 MELRADEXMsgHeader(Of String).Current("SourceMachine") = m_ServiceSet.LocalServiceItem.ComServerNameUpper
                 MELRADEXMsgHeader(Of Guid).Current("SourceId") = m_ServiceSet.SourceId
                 Callback.CallbackCommandCompletedWithReply(CommandRequest, ComServiceId)

@@ -44,3 +44,31 @@ Public Class General
         TraceHubStartupLimit = &H80000000
     End Enum
 End Class
+
+''' <summary>Flags of a ServiceConfigs row (a computer in the configuration).</summary>
+<Flags> Public Enum ServerFlags As Integer
+    None = 0
+    ''' <summary>The computer is a source of routed connections.</summary>
+    Source = &H1000000
+    ''' <summary>The computer's configuration was approved in its own database (not valid in a copy).</summary>
+    ApprovalValid = &H2000000
+End Enum
+
+''' <summary>Flags of an AgentConfigs row (a connection) beyond MFTEnums.AgentConfig_Flags.</summary>
+<Flags> Public Enum AgentConfigFlags As Integer
+    None = 0
+    ''' <summary>Other computers may route their connections through this one.</summary>
+    Routable = &H1000
+    ''' <summary>The connection was copied in to configure a route.</summary>
+    RoutingConfiged = &H2000
+End Enum
+
+Public Class MELRADEXComServicesEnums
+    ''' <summary>The status service's bits of ServiceConfigsFlags (as MFTEnums.Server_ServiceConfigsFlags).</summary>
+    <Flags> Public Enum ComConfigServiceConfigsFlags As Integer
+        None = 0
+        TraceStatus = 16
+        ''' <summary>A limited (wrapping) trace: the TraceStatusWrap bit.</summary>
+        TraceLite = 32
+    End Enum
+End Class

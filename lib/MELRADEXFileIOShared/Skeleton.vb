@@ -51,7 +51,7 @@ End Class
 End Class
 
 
-<DataContract()> Public Class MELRADEXSerialized
+<DataContract()> Partial Public Class MELRADEXSerialized
 End Class
 
 

@@ -109,7 +109,7 @@ End Class
 
     <DataMember()> Public JobId As Guid
     <DataMember()> Public RuleSetId As Guid
-    <DataMember()> Public ScheduleId As Guid
+    <DataMember()> Public ScheduleId As Integer
     <DataMember()> Public DBGuid As Guid
     <DataMember()> Public Flags As ObjectChangeFlags
     <DataMember()> Public PropertyType As MELRADEXEnums.PropertyPageTypes
@@ -197,7 +197,7 @@ End Class
 ''' What the status hub sends its subscribers: the publisher's state, with StatusChange telling
 ''' which parts changed. A PublisherInfo is the same with what only the publisher sends.
 ''' </summary>
-<DataContract(), KnownType(GetType(PublisherInfo))> Public Class StatusPackage
+<DataContract(), KnownType(GetType(PublisherInfo))> Partial Public Class StatusPackage
     <Flags()> Public Enum StatusPkg_Flags
         None = 0
         Service = &H1
@@ -345,7 +345,7 @@ End Class
     <DataMember()> Public NumSystemUnresolvedAlerts As Integer
     <DataMember()> Public ObjectChange As ObjectChange
     <DataMember()> Public PermissionsDictionary As Dictionary(Of String, MELRADEXEnums.PermissionGrantedFlags)
-    <DataMember()> Public RemoteToLocalScheduleId As Dictionary(Of Integer, Integer)
+    <DataMember()> Public RemoteToLocalScheduleId As Dictionary(Of Guid, Integer)
     <DataMember()> Public RemoteToLocalExecId As Dictionary(Of Guid, Integer)
 
     ''' <summary>A copy that keeps only the parts named in Which.</summary>
@@ -375,7 +375,7 @@ End Class
 End Class
 
 ''' <summary>A command to a program or service, passed on by the status hub; long ones travel in segments.</summary>
-<DataContract()> Public Class CommandRequest
+<DataContract()> Partial Public Class CommandRequest
     Public Enum CommandTypes
         None = 0
         Start
@@ -463,11 +463,11 @@ End Class
 End Class
 
 ''' <summary>An alert carried by a command.</summary>
-<DataContract()> Public Class StatusAlert
+<DataContract()> Partial Public Class StatusAlert
 End Class
 
 ''' <summary>A log record carried by a command.</summary>
-<DataContract()> Public Class LogRecord
+<DataContract()> Partial Public Class LogRecord
 End Class
 
 ''' <summary>A lock that a job holds on a file or folder.</summary>
@@ -625,7 +625,7 @@ End Class
 End Class
 
 ''' <summary>The status hub's answer to GetServiceStatus.</summary>
-<DataContract()> Public Class StatusServiceStatus
+<DataContract()> Partial Public Class StatusServiceStatus
 End Class
 
 ''' <summary>The group a job belongs to.</summary>
