@@ -133,14 +133,18 @@ Public MustInherit Class MELRADEXServiceBase
                 m_ServiceHost.AddServiceEndpoint(GetType(Description.IMetadataExchange), ServiceModel.Description.MetadataExchangeBindings.CreateMexHttpBinding(), "http://localhost:8000/" + ServiceName + "/mex")
             End If
 
-            Dim audit As New Description.ServiceSecurityAuditBehavior
-            audit.AuditLogLocation = AuditLogLocation.Application
-            audit.MessageAuthenticationAuditLevel = AuditLevel.Failure
-            audit.ServiceAuthorizationAuditLevel = AuditLevel.Failure
-            audit.SuppressAuditFailure = True
+            ' Mono has no security audit (its behaviour throws NotImplementedException when the
+            ' host opens), so there the host runs without it.
+            If Type.GetType("Mono.Runtime") Is Nothing Then
+                Dim audit As New Description.ServiceSecurityAuditBehavior
+                audit.AuditLogLocation = AuditLogLocation.Application
+                audit.MessageAuthenticationAuditLevel = AuditLevel.Failure
+                audit.ServiceAuthorizationAuditLevel = AuditLevel.Failure
+                audit.SuppressAuditFailure = True
 
-            m_ServiceHost.Description.Behaviors.Remove(Of Description.ServiceSecurityAuditBehavior)()
-            m_ServiceHost.Description.Behaviors.Add(audit)
+                m_ServiceHost.Description.Behaviors.Remove(Of Description.ServiceSecurityAuditBehavior)()
+                m_ServiceHost.Description.Behaviors.Add(audit)
+            End If
 
             Dim lError As Integer = 0
             Dim localMachineSid As String = m_clsMELRADEX.MELRADEX_GetLocalComputerSID(lError)

@@ -6,6 +6,7 @@ Imports Xunit
 Public Class BusTests
     <Fact>
     Public Sub JournalBusForwardsACopyToTheRegisteredHandler()
+        Common()
         Dim Received As RequestTrace = Nothing
         MELRADEXJrnlBus.ptrExecuteRequest = Function(r)
                                                 Received = r
