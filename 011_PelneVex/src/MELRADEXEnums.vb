@@ -80,11 +80,14 @@ Public Class MELRADEXEnums
     AllowAdministerHold = &H8
     AllowAdministerResume = &H10
     AllowAdministerSuspend = &H20
-    CanAdminObject = &H40
+    ' The status hub's names of the same grants: viewing a job (View), its status details
+    ' (ViewDetails) and administering it (Administer); JobPermissions grants View and
+    ' ViewDetails where no permission table applies, and the hub sends status on CanStatusObject.
+    CanAdminObject = Administer
     CanCreateObject = &H80
     CanRunObject = &H100
-    CanStatusObject = &H200
-    CanViewObject = &H400
+    CanStatusObject = ViewDetails
+    CanViewObject = View
     DenyAdminister = &H800
     DenyAdministerCancel = &H1000
     DenyAdministerHold = &H2000

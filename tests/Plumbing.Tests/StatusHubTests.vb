@@ -34,6 +34,8 @@ Public Class StatusHubTests
     <Fact>
     Public Sub HubRelaysStatusAndCommandsAndLosesConnectionWhenStopped()
         Dim Config = WrittenConfig()
+        ' As the agent starts its services: the service bus first.
+        Dim Bus As RalveTec.ServiceBus = If(RalveTec.ServiceBus.cServiceBus, New RalveTec.ServiceBus(Common))
         Dim Hub As New MELRADEXStatus(RequestTrace.RequestTypes.None, 0, False, Config, Common, New ComServiceSet(Common, Config))
         Try
             Assert.Equal(TestPort, Hub.ComputerConfig.ListenPorts.Single.PortResolved)
@@ -59,7 +61,7 @@ Public Class StatusHubTests
             Assert.True(Publisher.LocalServiceItem.StatusConnectToService())
             Dim JobId As Guid = Guid.NewGuid
             Publisher.LocalServiceItem.StatusPublish(New PublisherInfo With {
-                .JobId = JobId, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.MELRADEXJobMgr_Bus,
+                .JobId = JobId, .DBGuid = Guid.NewGuid, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.MELRADEXJobMgr_Bus,
                 .PublisherMachine = MachineName.LocalMachine.ComputerName, .Messages = "Job started",
                 .StatusChange = StatusPackage.StatusChangeFlags.JobStatus})
             Dim Received As StatusPackage = Nothing
