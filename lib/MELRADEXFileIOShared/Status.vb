@@ -54,6 +54,14 @@ End Enum
         RetryQueue = &H4000000000L
         StatusClientDetails = &H8000000000L
         StatusServersDetails = &H10000000000L
+        ' The bits of PublishChangeFlags, which travel in DetailsNeeded: members here so that
+        ' a request carrying them can be serialized.
+        Status = PublishChangeFlags.Status
+        FileInfos = PublishChangeFlags.FileInfos
+        ScheduleDriven = PublishChangeFlags.ScheduleDriven
+        DesktopFolderName = PublishChangeFlags.DesktopFolderName
+        WhoAmI = PublishChangeFlags.WhoAmI
+        SubscriberTraceShutdown = PublishChangeFlags.SubscriberTraceShutdown
     End Enum
 
     <DataMember()> Public RequestId As Guid

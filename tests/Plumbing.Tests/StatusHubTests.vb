@@ -87,4 +87,24 @@ Public Class StatusHubTests
             Hub.Dispose()
         End Try
     End Sub
+    <Fact>
+    Public Sub EndpointSubscriberWithoutLicenceIsRefused()
+        Dim Config = WrittenConfig()
+        Dim Bus As RalveTec.ServiceBus = If(RalveTec.ServiceBus.cServiceBus, New RalveTec.ServiceBus(Common))
+        Dim Hub As New MELRADEXStatus(RequestTrace.RequestTypes.None, 0, False, Config, Common, New ComServiceSet(Common, Config))
+        Try
+            Dim Endpoint = Client(Config)
+            Assert.True(Endpoint.LocalServiceItem.StatusConnectToService())
+            ' No scheduler has handed the hub endpoint licences: the endpoint's subscription is refused.
+            Dim Refusal = Assert.Throws(Of MELRADEXException)(Function() Endpoint.LocalServiceItem.StatusSubscribe(New SubscribeRequest With {
+                .SubscriberType = MELRADEXCommon.MELRADEXProgramIds.SSEndpoint,
+                .DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary Or SubscribeRequest.StatusDetailFlags.WhoAmI}))
+            Assert.Equal(MELRADEXCommon.EventSeverity.FatalSubordinate, Refusal.EventSeverity)
+            ' A status monitor needs no licence of its own.
+            Assert.Null(Endpoint.LocalServiceItem.StatusSubscribe(New SubscribeRequest With {
+                .SubscriberType = MELRADEXCommon.MELRADEXProgramIds.StatusMonitor, .DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary}))
+        Finally
+            Hub.Dispose()
+        End Try
+    End Sub
 End Class
