@@ -355,6 +355,8 @@ Partial Public Class MELRADEXCommon
         NonFatalOverride = Event_Warning
         FatalSubordinate = Event_JobFail
         Critical = Event_AppFail
+        ' 010's spelling
+        [Exception] = Event_Exception
     End Enum
 
     ''' <summary>
@@ -488,6 +490,9 @@ Partial Public Class MELRADEXCommon
         Service = 150
         ServiceConnect = 151
         ServiceValidation = 152
+        ' 010's spellings
+        Informational = Info
+        SystemFailure = ProcessFault
     End Enum
 
 

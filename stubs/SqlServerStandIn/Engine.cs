@@ -306,6 +306,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         conn.CreateFunction<string, string, bool?>("like", (p, v) => Like(v, p, null));
         conn.CreateFunction<string, string, string, bool?>("like", (p, v, e) => Like(v, p, string.IsNullOrEmpty(e) ? null : e[0]));
         conn.CreateFunction<object, long?>("len", v => v == null || v is DBNull ? null : Values.ToText(v).TrimEnd(' ').Length);
+        conn.CreateFunction<string, string, long?>("charindex", (n, h) => n == null || h == null ? null : h.IndexOf(n, StringComparison.OrdinalIgnoreCase) + 1);
+        conn.CreateFunction<string, string, long, long?>("charindex", (n, h, st) => n == null || h == null ? null : st > h.Length ? 0 : h.IndexOf(n, (int)Math.Max(0, st - 1), StringComparison.OrdinalIgnoreCase) + 1);
         conn.CreateFunction<object, long?>("datalength", v => v switch { null or DBNull => null, byte[] b => b.Length, string s => s.Length * 2, _ => 8 });
         conn.CreateFunction<string, long, object, object>("dateadd", (p, n, d) => d == null || d is DBNull ? null : Values.FormatDate(DateAdd(p, n, AsDate(d))));
         conn.CreateFunction<string, object, object, long?>("datediff", (p, a, b) => a == null || a is DBNull || b == null || b is DBNull ? null : DateDiff(p, AsDate(a), AsDate(b)));
@@ -433,7 +435,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         finally { prms = outer; }
     }
 
-    static SqlError Map(Exception e)
+    public static SqlError Map(Exception e)
     {
         if (e is SqlError s) return s;
         string m = e.Message;
@@ -448,6 +450,9 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             if (m.Contains("FOREIGN KEY constraint failed")) return new SqlError(547, 16, "The statement conflicted with a FOREIGN KEY constraint.");
             if ((x = Regex.Match(m, "(?:table|index) \"?(\\w+)\"? already exists")).Success) return new SqlError(2714, 16, $"There is already an object named '{x.Groups[1].Value}' in the database.");
             if ((x = Regex.Match(m, "duplicate column name: (\\w+)")).Success) return new SqlError(2705, 16, $"Column names in each table must be unique. Column name '{x.Groups[1].Value}' is specified more than once.");
+            // a transaction whose snapshot another writer has overtaken must be run again: SQL
+            // Server reports that as a deadlock victim
+            if (se.SqliteExtendedErrorCode == 517) return new SqlError(1205, 13, "Transaction was deadlocked on lock resources with another process and has been chosen as the deadlock victim. Rerun the transaction.");
             if (se.SqliteErrorCode is 5 or 6) return new SqlError(1222, 16, "Lock request time out period exceeded.");
             if ((x = Regex.Match(m, "near \"(.*)\": syntax error")).Success) return new SqlError(102, 15, $"Incorrect syntax near '{x.Groups[1].Value}'.");
             if (m.Contains("cannot start a transaction within a transaction")) return new SqlError(3902, 16, m);
@@ -675,7 +680,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
     public void Begin(TokenWriter w)
     {
         if (TranCount++ > 0) return;
-        Exec("BEGIN IMMEDIATE");
+        // deferred: a transaction takes the database's write lock at its first write
+        Exec("BEGIN");
         TxDescriptor = ((long)Spid << 32) | ++txCounter;
         w.EnvChangeBytes(8, Descriptor(), Array.Empty<byte>());
     }
@@ -740,16 +746,32 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         return t;
     }
 
-    /// <summary>Table whose alias (or name) is target in a FROM clause.</summary>
-    static Tok ResolveAlias(List<Tok> from, Tok target)
+    static readonly string[] NotAlias = { "LEFT", "RIGHT", "INNER", "OUTER", "FULL", "CROSS", "JOIN", "ON", "WHERE", "GROUP", "ORDER", "WITH", "AS", "HAVING", "UNION" };
+
+    /// <summary>The table of a DELETE/UPDATE target in its FROM clause and the name that refers to
+    /// that row there: the target is an alias of a table in FROM, or a table in FROM (maybe aliased).</summary>
+    static (Tok Table, Tok Ref) ResolveTarget(List<Tok> from, Tok target)
     {
+        int d = 0;
+        for (int i = 0; i < from.Count; i++)
+        {
+            if (from[i].IsOp("(")) d++;
+            else if (from[i].IsOp(")")) d--;
+            if (d != 0 || !from[i].IsName || !(i == 0 || from[i - 1].Is("JOIN") || from[i - 1].IsOp(",") || from[i - 1].IsOp("("))) continue;
+            int a = i + 1 < from.Count && from[i + 1].Is("AS") ? i + 2 : i + 1;
+            Tok alias = a < from.Count && from[a].IsName && !from[a].IsAny(NotAlias) ? from[a] : null;
+            bool same(Tok x) => x != null && x.T.Equals(target.T, StringComparison.OrdinalIgnoreCase);
+            if (same(alias)) return (from[i], alias);
+            if (same(from[i])) return (from[i], alias ?? from[i]);
+        }
+        // an alias inside parentheses (joins in brackets): the name before it
         for (int i = 1; i < from.Count; i++)
         {
             if (!from[i].IsName || !from[i].T.Equals(target.T, StringComparison.OrdinalIgnoreCase)) continue;
             int j = from[i - 1].Is("AS") ? i - 2 : i - 1;
-            if (j >= 0 && from[j].IsName && !from[j].IsAny("FROM", "JOIN", "ON", "AND", "OR", "WHERE", "AS", "SELECT")) return from[j];
+            if (j >= 0 && from[j].IsName && !from[j].IsAny(NotAlias) && !from[j].IsAny("FROM", "AND", "OR", "SELECT")) return (from[j], target);
         }
-        return target;
+        return (target, target);
     }
 
     static int SkipName(List<Tok> t, int i)
@@ -776,8 +798,9 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         if (i < st.Count && st[i].Is("FROM"))
         {
             var from = st.GetRange(i + 1, st.Count - i - 1);
-            res.Add(ResolveAlias(from, target));
-            res.AddRange(new[] { Tok.W("WHERE"), Tok.W("rowid"), Tok.W("IN"), Tok.O("("), Tok.W("SELECT"), target, Tok.O("."), Tok.W("rowid"), Tok.W("FROM") });
+            var (table, rf) = ResolveTarget(from, target);
+            res.Add(table);
+            res.AddRange(new[] { Tok.W("WHERE"), Tok.W("rowid"), Tok.W("IN"), Tok.O("("), Tok.W("SELECT"), rf, Tok.O("."), Tok.W("rowid"), Tok.W("FROM") });
             res.AddRange(from);
             if (limit != null) { res.Add(Tok.W("LIMIT")); res.AddRange(limit); }
             res.Add(Tok.O(")"));
@@ -818,7 +841,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         }
         int fromEnd = where > from ? where : st.Count;
         var fromClause = st.GetRange(from + 1, fromEnd - from - 1);
-        res.Add(ResolveAlias(fromClause, target));
+        var (utable, uref) = ResolveTarget(fromClause, target);
+        res.Add(utable);
         res.AddRange(new[] { Tok.W("AS"), Tok.W("__t"), Tok.W("SET") });
         res.AddRange(Join(assigns));
         res.Add(Tok.W("FROM"));
@@ -831,7 +855,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             res.Add(Tok.O(")"));
             res.Add(Tok.W("AND"));
         }
-        res.AddRange(new[] { Tok.W("__t"), Tok.O("."), Tok.W("rowid"), Tok.O("="), target, Tok.O("."), Tok.W("rowid") });
+        res.AddRange(new[] { Tok.W("__t"), Tok.O("."), Tok.W("rowid"), Tok.O("="), uref, Tok.O("."), Tok.W("rowid") });
         return res;
     }
 
@@ -915,7 +939,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
             }
             res.Add(k);
         }
-        if (IsTextType(type)) { res.Add(Tok.W("COLLATE")); res.Add(Tok.W("NOCASE")); }
+        if (IsTextType(type) || type == "uniqueidentifier") { res.Add(Tok.W("COLLATE")); res.Add(Tok.W("NOCASE")); }
         return res;
     }
 
@@ -984,6 +1008,8 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         foreach (var tr in triggers) Exec(tr);
     }
 
+    static readonly string[] DatabaseOptions = { "AUTO_CLOSE", "AUTO_SHRINK", "SINGLE_USER", "MULTI_USER", "RESTRICTED_USER", "READ_COMMITTED_SNAPSHOT", "ALLOW_SNAPSHOT_ISOLATION", "RECOVERY", "AUTO_CREATE_STATISTICS", "AUTO_UPDATE_STATISTICS", "AUTO_UPDATE_STATISTICS_ASYNC", "PAGE_VERIFY", "COMPATIBILITY_LEVEL", "ANSI_NULLS", "ANSI_PADDING", "ANSI_WARNINGS", "ARITHABORT", "QUOTED_IDENTIFIER", "CONCAT_NULL_YIELDS_NULL" };
+
     void Alter(List<Tok> st)
     {
         if (st.Count < 3) throw Sql.Syntax(st, 1);
@@ -991,7 +1017,12 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         {
             var db = st[2].T;
             var path = Databases.Find(db) ?? throw new SqlError(5011, 14, $"User does not have permission to alter database '{db}', the database does not exist, or the database is not in a state that allows access checks.");
-            if (st.Count > 3 && st[3].Is("SET")) return; // options (AUTO_CLOSE, AUTO_SHRINK, ...) have no meaning for a SQLite file
+            if (st.Count > 4 && st[3].Is("SET"))
+            {
+                // options that have no meaning for a SQLite file
+                if (st[4].IsAny(DatabaseOptions)) return;
+                throw new SqlError(5058, 16, $"Option '{st[4].T}' cannot be set in database '{db}'. (not supported by the SQL Server stand-in)");
+            }
             if (st.Count == 5 && st[3].Is("COLLATE"))
             {
                 using var c = Databases.OpenFile(path);
@@ -1006,9 +1037,13 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         int i = 3;
         if (i < t.Count && t[i].Is("WITH") && i + 1 < t.Count && t[i + 1].IsAny("CHECK", "NOCHECK")) i += 2;
         if (i >= t.Count) throw Sql.Syntax(t, i);
-        if (t[i].IsAny("CHECK", "NOCHECK") && i + 1 < t.Count && t[i + 1].Is("CONSTRAINT"))
+        if (t[i].Is("CHECK") && i + 2 < t.Count && t[i + 1].Is("CONSTRAINT"))
         {
-            // foreign keys here are always checked
+            // foreign keys here are always checked; the constraint must exist
+            string cname = t[i + 2].T;
+            bool found = cname.Equals("ALL", StringComparison.OrdinalIgnoreCase);
+            found |= TableItems(table.T, out _, out _, out _).Any(x => x.Count > 1 && x[0].Is("CONSTRAINT") && x[1].T.Equals(cname, StringComparison.OrdinalIgnoreCase));
+            if (!found) throw new SqlError(4917, 16, $"Constraint '{cname}' does not exist.");
             return;
         }
         if (t[i].Is("ADD"))
@@ -1092,14 +1127,20 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
 
     /// <summary>Changes a table's definition in place (SQLite keeps values untyped, so a changed
     /// declaration or an added constraint needs no copy of the rows).</summary>
-    void EditTable(string table, Action<List<List<Tok>>> edit)
+    /// <summary>The column definitions and constraints of a table, as SQLite keeps them.</summary>
+    List<List<Tok>> TableItems(string table, out List<Tok> t, out int open, out int close)
     {
         var sql = Scalar("SELECT sql FROM sqlite_master WHERE type = 'table' AND name = $n COLLATE NOCASE", ("$n", table)) as string
             ?? throw new SqlError(4902, 16, $"Cannot find the object \"{table}\" because it does not exist or you do not have permissions.");
-        var t = Sql.Tokenize(sql);
-        int open = t.FindIndex(x => x.IsOp("("));
-        int close = Sql.MatchParen(t, open);
-        var items = Sql.SplitCommas(t.GetRange(open + 1, close - open - 1));
+        t = Sql.Tokenize(sql);
+        open = t.FindIndex(x => x.IsOp("("));
+        close = Sql.MatchParen(t, open);
+        return Sql.SplitCommas(t.GetRange(open + 1, close - open - 1));
+    }
+
+    void EditTable(string table, Action<List<List<Tok>>> edit)
+    {
+        var items = TableItems(table, out var t, out int open, out _);
         edit(items);
         var cols = items.Where(x => !IsConstraint(x));
         var cons = items.Where(IsConstraint);
