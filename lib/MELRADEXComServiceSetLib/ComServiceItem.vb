@@ -11,7 +11,7 @@ Imports MELRADEXFileIOShared
 ''' the channel drops the connection and raises ConnectionLost.
 ''' </summary>
 <CallbackBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, UseSynchronizationContext:=False)>
-Public Class ComServiceItem
+Partial Public Class ComServiceItem
     Implements ISPIStatusCallback
     Implements IDisposable
 
@@ -20,7 +20,8 @@ Public Class ComServiceItem
     Private m_StatusChannel As ISPIStatus
 
     Public ReadOnly Property ParentClass As ComServiceSet
-    Public ReadOnly Property ComServiceId As Guid = Guid.NewGuid
+    ''' <summary>The item's key in its set: the computer's configuration id.</summary>
+    Public ReadOnly Property ComServiceId As Guid
     Public ReadOnly Property ComServerName As String
     Public ReadOnly Property AccessName As String
     Public Property ComputerConfig As ComputerConfig
@@ -31,6 +32,7 @@ Public Class ComServiceItem
         _ComServerName = ComputerName
         _AccessName = If(AccessName, "")
         _ServiceConfig = Config
+        _ComServiceId = Config.ServiceConfigId
         ComputerConfig = Parent.clsMELRADEXComConfig.FindOrCreateComputerConfig(ComputerName)
     End Sub
 
@@ -39,15 +41,16 @@ Public Class ComServiceItem
             Return ComServerName.ToUpperInvariant
         End Get
     End Property
-    ''' <summary>The computer's configuration id, which identifies the agent across programs.</summary>
+    ''' <summary>The agent's id, as requests to it name it (the same as ComServiceId).</summary>
     Public ReadOnly Property ComServerGuid As Guid
         Get
-            Return ServiceConfig.ServiceConfigId
+            Return ComServiceId
         End Get
     End Property
-    Public ReadOnly Property DisplayName As String
+    ''' <summary>The computer's name, with the name it is reached by when that differs.</summary>
+    Public ReadOnly Property DisplayName(Optional WithAccessName As Boolean = True) As String
         Get
-            If Len(AccessName) > 0 AndAlso String.Compare(AccessName, ComServerName, True) <> 0 Then Return String.Format("{0} ({1})", ComServerName, AccessName)
+            If WithAccessName AndAlso Len(AccessName) > 0 AndAlso String.Compare(AccessName, ComServerName, True) <> 0 Then Return String.Format("{0} ({1})", ComServerName, AccessName)
             Return ComServerName
         End Get
     End Property
@@ -82,6 +85,27 @@ Public Class ComServiceItem
     End Function
 
     ''' <summary>
+    ''' The channel factory for one of the agent's services, with the binding that the service's
+    ''' host built for the same connection; Callback takes the service's calls back.
+    ''' </summary>
+    Private Function OpenFactory(Of TChannel)(ServiceName As String, Callback As Object) As DuplexChannelFactory(Of TChannel)
+        Dim Port As OutboundConnection = Nothing
+        Dim Address As EndpointAddress = ServiceEndpoint(ServiceName, Port)
+        Dim Encryption As EncryptionTypes = If(Port.BindingType = BindingTypes.WcfIPCDuplex, EncryptionTypes.Both, Port.EncryptionTypeResolved)
+        Dim Timeout As Integer = Math.Max(Port.TimeoutSeconds, ParentClass.MinTimeOutForRequest)
+        Dim Binding As Binding = ParentClass.clsMELRADEXComConfig.CreateBinding(Port.BindingType, Encryption, ParentClass.clsMELRADEXComConfig.DefaultMaxBuffSize, False, Timeout)
+        Dim Factory As New DuplexChannelFactory(Of TChannel)(New InstanceContext(Callback), Binding, Address)
+        Factory.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = Security.X509CertificateValidationMode.None
+        Return Factory
+    End Function
+
+    ''' <summary>Sets this program's headers (SourceMachine, SourceId) on the current outgoing message.</summary>
+    Private Sub SetSourceHeaders()
+        MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
+        MELRADEXMsgHeader(Of Guid).Current("SourceId") = ParentClass.SourceId
+    End Sub
+
+    ''' <summary>
     ''' Opens the channel to the agent's status service and asks for the service's status. True
     ''' when connected (at once when already connected); on failure exMELRADEX tells why.
     ''' RaiseEvents raises ConnectionEstablished for a new connection.
@@ -90,13 +114,7 @@ Public Class ComServiceItem
         SyncLock m_StatusLock
             If StatusConnected Then Return True
             Try
-                Dim Port As OutboundConnection = Nothing
-                Dim Address As EndpointAddress = ServiceEndpoint(ParentClass.clsMELRADEXComConfig.ServiceName_StatusService, Port)
-                Dim Encryption As EncryptionTypes = If(Port.BindingType = BindingTypes.WcfIPCDuplex, EncryptionTypes.Both, Port.EncryptionTypeResolved)
-                Dim Timeout As Integer = Math.Max(Port.TimeoutSeconds, ParentClass.MinTimeOutForRequest)
-                Dim Binding As Binding = ParentClass.clsMELRADEXComConfig.CreateBinding(Port.BindingType, Encryption, ParentClass.clsMELRADEXComConfig.DefaultMaxBuffSize, False, Timeout)
-                m_StatusFactory = New DuplexChannelFactory(Of ISPIStatus)(New InstanceContext(Me), Binding, Address)
-                m_StatusFactory.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = Security.X509CertificateValidationMode.None
+                m_StatusFactory = OpenFactory(Of ISPIStatus)(ParentClass.clsMELRADEXComConfig.ServiceName_StatusService, Me)
                 m_StatusChannel = m_StatusFactory.CreateChannel
                 AddHandler CType(m_StatusChannel, ICommunicationObject).Faulted, AddressOf StatusChannelFaulted
                 CType(m_StatusChannel, ICommunicationObject).Open()
@@ -151,8 +169,7 @@ Public Class ComServiceItem
         If Channel Is Nothing Then Throw New CommunicationObjectFaultedException(String.Format("Not connected to the status service on {0}. ", DisplayName))
         Try
             Using New OperationContextScope(CType(Channel, IContextChannel))
-                MELRADEXMsgHeader(Of String).Current("SourceMachine") = MachineName.LocalMachine.ComputerNameUpper
-                MELRADEXMsgHeader(Of Guid).Current("SourceId") = ParentClass.SourceId
+                SetSourceHeaders()
                 Return ServiceCall(Channel)
             End Using
         Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
@@ -277,5 +294,6 @@ Public Class ComServiceItem
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StatusDropConnection()
+        JrnlDropConnection()
     End Sub
 End Class

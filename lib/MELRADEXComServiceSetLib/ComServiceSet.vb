@@ -18,6 +18,10 @@ Public Class ComServiceSet
     Public Event StatusPackages(StatusPackages() As StatusPackage, ComServiceId As Guid)
     Public Event StatusObjectChange(ObjectChange As ObjectChange, ComServiceId As Guid)
     Public Event StatusPublisherRequest(StatusNeedChangeInfo As PublisherRequest)
+    Public Event MonitorEvents(ResponseMon As ResponseMonitorEvents, ByRef SendMoreEvents As Boolean)
+    Public Event QueryJournal(ResponseQuery As ResponseQueryJournal)
+    Public Event Response(ResponseReq As ResponseToRequest)
+    Public Event LockListFromService(LockList As LockList)
 
     Friend ReadOnly m_clsMELRADEX As MELRADEXCommon
     Private ReadOnly m_LocalServiceItem As ComServiceItem
@@ -100,6 +104,22 @@ Public Class ComServiceSet
     End Sub
     Friend Sub OnStatusPublisherRequest(StatusNeedChangeInfo As PublisherRequest)
         RaiseEvent StatusPublisherRequest(StatusNeedChangeInfo)
+    End Sub
+
+    ''' <summary>Journal events for this program; the answer tells the service whether to send more.</summary>
+    Friend Function OnMonitorEvents(ResponseMon As ResponseMonitorEvents) As Boolean
+        Dim SendMoreEvents As Boolean = True
+        RaiseEvent MonitorEvents(ResponseMon, SendMoreEvents)
+        Return SendMoreEvents
+    End Function
+    Friend Sub OnQueryJournal(ResponseQuery As ResponseQueryJournal)
+        RaiseEvent QueryJournal(ResponseQuery)
+    End Sub
+    Friend Sub OnResponse(ResponseReq As ResponseToRequest)
+        RaiseEvent Response(ResponseReq)
+    End Sub
+    Friend Sub OnLockListFromService(LockList As LockList)
+        RaiseEvent LockListFromService(LockList)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
