@@ -98,16 +98,6 @@ Public Class MELRADEXComConfig
     End Sub
 
     ''' <summary>
-    ''' The configuration as XML text (the form GetConfiguration hands to other computers).
-    ''' </summary>
-    Public Function CloneDBtoXML() As String
-        Using Writer As New StringWriter
-            CloneConfigDataset.WriteXml(Writer, XmlWriteMode.IgnoreSchema)
-            Return Writer.ToString
-        End Using
-    End Function
-
-    ''' <summary>
     ''' Checks that a request naming ComputerName really comes from that computer: the sender's
     ''' address must be one of the computer's configured send addresses or one that its name
     ''' resolves to (a loopback address only for this computer). Throws when it is not.

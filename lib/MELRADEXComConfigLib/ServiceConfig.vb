@@ -213,6 +213,46 @@ Public Class ServiceConfig
             FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceDriver) = value
         End Set
     End Property
+    Public Property TraceClientJob As Boolean
+        Get
+            Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientJob)
+        End Get
+        Set(value As Boolean)
+            FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientJob) = value
+        End Set
+    End Property
+    Public Property TraceClientIO As Boolean
+        Get
+            Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientIO)
+        End Get
+        Set(value As Boolean)
+            FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientIO) = value
+        End Set
+    End Property
+    Public Property TraceClientJournal As Boolean
+        Get
+            Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientJournal)
+        End Get
+        Set(value As Boolean)
+            FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientJournal) = value
+        End Set
+    End Property
+    Public Property TraceClientWrap As Boolean
+        Get
+            Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientWrap)
+        End Get
+        Set(value As Boolean)
+            FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceClientWrap) = value
+        End Set
+    End Property
+    Public Property TraceTrayApp As Boolean
+        Get
+            Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceTrayApp)
+        End Get
+        Set(value As Boolean)
+            FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceTrayApp) = value
+        End Set
+    End Property
     Public ReadOnly Property ClientCreatesConnection As Boolean
         Get
             Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.ClientCreatesConnection)

@@ -39,7 +39,21 @@ Public Class ComServiceSet
     Public Property JobKey As Guid
     Public Property JobId As Guid
     Public Property JobDisplayId As String = ""
-    Public Property LogDetailLevel As Integer
+    ''' <summary>The detail this program traces at, and asks the services to trace its requests at.</summary>
+    Public Property LogDetailLevel As PelneVex.MELRADEXEnums.LogDetailLevels
+    ''' <summary>The traces this program asks of the services: of its own job's requests (…Job) and of the whole service (…Services).</summary>
+    Public Property TraceIOJob As RequestTrace.RequestTypes
+    Public Property TraceJrnlJob As RequestTrace.RequestTypes
+    Public Property TraceIOServices As RequestTrace.RequestTypes
+    Public Property TraceJrnlServices As RequestTrace.RequestTypes
+    Public Property TraceStatusServices As RequestTrace.RequestTypes
+    Public Property TraceLockDriver As Boolean
+    ''' <summary>The name this program's traces carry.</summary>
+    Public Property TraceTitle As String = ""
+    ''' <summary>The share of the network (a fraction, 1 = all) this program's copies may use.</summary>
+    Public Property SystemLimitPercentOfNet As Double = 1.0#
+    ''' <summary>The job whose lock status this program asks of a remote service.</summary>
+    Public Property RemoteLPStatusJobId As Guid
     ''' <summary>The shortest time, in seconds, that a request to a service may take before it fails.</summary>
     Public Property MinTimeOutForRequest As Integer = 30
 
@@ -76,6 +90,14 @@ Public Class ComServiceSet
             Return Item
         End SyncLock
     End Function
+
+    ''' <summary>Takes an agent out of the set and closes its channels.</summary>
+    Public Sub RemoveComServiceItem(ServiceItem As ComServiceItem)
+        SyncLock Me
+            Remove(ServiceItem.ComServiceId)
+        End SyncLock
+        ServiceItem.Dispose()
+    End Sub
 
     Public Function CloneAgentList() As List(Of ComServiceItem)
         SyncLock Me
