@@ -23,7 +23,8 @@ Partial Public Class DBAgentConfig
     End Sub
 
     Public Class SourceDatabasesDataTable
-        Inherits TypedTableBase(Of SourceDatabasesRow)
+        Inherits DataTable
+        Implements IEnumerable(Of SourceDatabasesRow)
         Public Sub New()
             TableName = "SourceDatabases"
             AddColumn(Me, "DBGUID", GetType(Guid), Guid.Empty)
@@ -46,6 +47,17 @@ Partial Public Class DBAgentConfig
         Default Public ReadOnly Property Item(Index As Integer) As SourceDatabasesRow
             Get
                 Return CType(Rows(Index), SourceDatabasesRow)
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator(Of SourceDatabasesRow) Implements IEnumerable(Of SourceDatabasesRow).GetEnumerator
+            Return Rows.Cast(Of SourceDatabasesRow).GetEnumerator
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Rows.Count
             End Get
         End Property
         Protected Overrides Function CreateInstance() As DataTable
@@ -133,7 +145,8 @@ Partial Public Class DBAgentConfig
     End Class
 
     Public Class ServiceConfigsDataTable
-        Inherits TypedTableBase(Of ServiceConfigsRow)
+        Inherits DataTable
+        Implements IEnumerable(Of ServiceConfigsRow)
         Public Sub New()
             TableName = "ServiceConfigs"
             AddColumn(Me, "ServiceConfigId", GetType(Guid), Guid.Empty)
@@ -171,6 +184,17 @@ Partial Public Class DBAgentConfig
         Default Public ReadOnly Property Item(Index As Integer) As ServiceConfigsRow
             Get
                 Return CType(Rows(Index), ServiceConfigsRow)
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator(Of ServiceConfigsRow) Implements IEnumerable(Of ServiceConfigsRow).GetEnumerator
+            Return Rows.Cast(Of ServiceConfigsRow).GetEnumerator
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Rows.Count
             End Get
         End Property
         Protected Overrides Function CreateInstance() As DataTable
@@ -426,7 +450,8 @@ Partial Public Class DBAgentConfig
     End Class
 
     Public Class AgentConfigsDataTable
-        Inherits TypedTableBase(Of AgentConfigsRow)
+        Inherits DataTable
+        Implements IEnumerable(Of AgentConfigsRow)
         Public Sub New()
             TableName = "AgentConfigs"
             AddColumn(Me, "AgentConfigId", GetType(Guid), Guid.Empty)
@@ -455,6 +480,17 @@ Partial Public Class DBAgentConfig
         Default Public ReadOnly Property Item(Index As Integer) As AgentConfigsRow
             Get
                 Return CType(Rows(Index), AgentConfigsRow)
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator(Of AgentConfigsRow) Implements IEnumerable(Of AgentConfigsRow).GetEnumerator
+            Return Rows.Cast(Of AgentConfigsRow).GetEnumerator
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Rows.Count
             End Get
         End Property
         Protected Overrides Function CreateInstance() As DataTable
@@ -608,7 +644,8 @@ Partial Public Class DBAgentConfig
     End Class
 
     Public Class AgentConnectionsDataTable
-        Inherits TypedTableBase(Of AgentConnectionsRow)
+        Inherits DataTable
+        Implements IEnumerable(Of AgentConnectionsRow)
         Public Sub New()
             TableName = "AgentConnections"
             AddColumn(Me, "ConnectionId", GetType(Guid), Guid.Empty)
@@ -642,6 +679,17 @@ Partial Public Class DBAgentConfig
         Default Public ReadOnly Property Item(Index As Integer) As AgentConnectionsRow
             Get
                 Return CType(Rows(Index), AgentConnectionsRow)
+            End Get
+        End Property
+        Public Function GetEnumerator() As IEnumerator(Of AgentConnectionsRow) Implements IEnumerable(Of AgentConnectionsRow).GetEnumerator
+            Return Rows.Cast(Of AgentConnectionsRow).GetEnumerator
+        End Function
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
+        Public ReadOnly Property Count As Integer
+            Get
+                Return Rows.Count
             End Get
         End Property
         Protected Overrides Function CreateInstance() As DataTable
