@@ -347,6 +347,8 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
         ' Names that the services (002, 020) use: None, the plain error, a refusal that is fatal
         ' to the caller only (FatalSubordinate), a notice not to be taken as an error
         ' (NonFatalOverride), and Critical.
@@ -485,11 +487,12 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        Bug = 150
         ' Categories that the services (002, 020) use.
         Undefined = None
-        Service = 150
-        ServiceConnect = 151
-        ServiceValidation = 152
+        Service = 151
+        ServiceConnect = 152
+        ServiceValidation = 153
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
@@ -835,6 +838,15 @@ Partial Public Class MELRADEXCommon
         LOCALE_USER_DEFAULT = 1024
     End Enum
 
+
+    ''' <summary>
+    ''' The levels the WPF theme passes to MELRADEX_RoutinePush; both leave the trace flag as the
+    ''' system default (-2) sets it.
+    ''' </summary>
+    Public Enum TraceLevel
+        TraceLevelProcedure = -2
+        TraceLevelMethodArgs = -2
+    End Enum
 
     Public Enum EnterExitTraceLevels
         NoTracing = 0

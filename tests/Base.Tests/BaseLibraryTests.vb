@@ -4,17 +4,6 @@ Imports Xunit
 Imports DorleTra
 
 ''' <summary>
-''' Runs only on Windows: the log names its file after the computer, which it asks kernel32
-''' (GetComputerNameEx); that call stays as written and does not exist elsewhere.
-''' </summary>
-Public Class WindowsFactAttribute
-    Inherits FactAttribute
-    Public Sub New()
-        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Skip = "needs kernel32 GetComputerNameEx (Windows)"
-    End Sub
-End Class
-
-''' <summary>
 ''' The library as its callers reach it. Our unsigned build is refused by the signature check in the
 ''' MELRADEXCommon constructor, which runs after the constructor made the instance the process-wide
 ''' cMELRADEX; the tests use that instance, as every caller does through cMELRADEX.
@@ -35,13 +24,13 @@ Public Class BaseLibraryTests
     Private Shared Function NewLogFolder() As String
         Dim Folder As String = Path.Combine(Path.GetTempPath(), "BaseTests", Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Folder)
-        ' The log takes drive-letter or UNC folders only.
-        Return If(Folder.StartsWith("/"), "C:" & Folder.Replace("/"c, "\"c), Folder)
+        ' The log takes drive-letter or UNC folders only: under Mono, files in "\\tmp\x\" open in /tmp/x.
+        Return If(Path.DirectorySeparatorChar = "/"c, "\\" & Folder.TrimStart("/"c).Replace("/"c, "\"c), Folder)
     End Function
 
     Private Shared Function LogText(ByVal Folder As String) As String
-        Dim Dir As String = If(Folder.StartsWith("C:\") AndAlso Path.DirectorySeparatorChar = "/"c, Folder.Substring(2).Replace("\"c, "/"c), Folder)
-        Return String.Join(vbLf, Directory.GetFiles(Dir).Select(Function(f) File.ReadAllText(f)))
+        If Path.DirectorySeparatorChar = "/"c Then Folder = "/" & Folder.TrimStart("\"c).Replace("\"c, "/"c)
+        Return String.Join(vbLf, Directory.GetFiles(Folder).Select(Function(f) File.ReadAllText(f)))
     End Function
 
     <Fact>
@@ -53,34 +42,20 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
-    Public Sub Exception_CarriesCodeAndText()
+    Public Sub Exception_TextOfItsOwnOrOfTheInner_CodeAndTextCrossTheServiceBoundary()
         Dim Inner As New IOException("disk gone")
-        Dim ex As MELRADEXException = Nothing
-        Try
-            Throw New MELRADEXException(RefusedCommon(), Inner, 1005, "Copy failed", MELRADEXCommon.EventSeverity.Event_JobFail, MELRADEXCommon.EventCategory.Path)
-        Catch e As MELRADEXException
-            ex = e
-        End Try
-        Assert.Equal(1005, ex.ErrNumber)
-        Assert.Equal("Copy failed", ex.Message)
-        Assert.Equal(MELRADEXCommon.EventSeverity.Event_JobFail, ex.EventSeverity)
-        Assert.Equal(MELRADEXCommon.EventCategory.Path, ex.EventCategory)
+        Dim ex As New MELRADEXException(RefusedCommon(), Inner, 1005, "Copy failed", MELRADEXCommon.EventSeverity.Event_JobFail, MELRADEXCommon.EventCategory.Path)
         Assert.Equal("Copy failed" & Environment.NewLine & "disk gone", MELRADEXException.MELRADEX_ExceptionMessage(ex))
-        ' No text of its own: the inner exception's text.
         Assert.Equal("disk gone", New MELRADEXException("", Inner).Message)
-        ' Across a service boundary the code and text survive.
         Dim Back As MELRADEXException = New MELRADEXExceptionData(ex).CreateMELRADEXException(cMELRADEX)
         Assert.Equal(1005, Back.ErrNumber)
-        Assert.Equal(MELRADEX_ExceptionText(ex), Back.Message)
-        ' A plain exception goes over as an Exception-category warning.
+        Assert.Equal(MELRADEXCommon.EventSeverity.Event_JobFail, Back.EventSeverity)
+        Assert.Equal(MELRADEXException.MELRADEX_ExceptionMessage(ex), Back.Message)
+        ' A plain exception goes over as an Exception-category warning, as MELRADEX_ErrAttach records it.
         Dim Plain As New MELRADEXExceptionData(Inner)
         Assert.Equal(MELRADEXCommon.EventSeverity.Event_Warning, Plain.EventSeverity)
         Assert.Equal(MELRADEXCommon.EventCategory.Exception, Plain.EventCategory)
     End Sub
-
-    Private Shared Function MELRADEX_ExceptionText(ex As Exception) As String
-        Return MELRADEXException.MELRADEX_ExceptionMessage(ex)
-    End Function
 
     <Fact>
     Public Sub Msg_WithoutTexts_IsUndefinedWithInsertsAppended()
@@ -97,13 +72,13 @@ Public Class BaseLibraryTests
         Assert.Equal("1 hour, 5 minutes, 7 seconds", MELRADEXCommon.TimeSpanDisplay(New TimeSpan(1, 5, 7), True))
     End Sub
 
-    <WindowsFact>
+    <Fact>
     Public Sub Log_WritesMessageAndRoutineTraceIntoItsFile()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim Folder As String = NewLogFolder()
         Dim Log As MELRADEXLog = c.cMELRADEXLog
         Log.LogFolder = Folder
-        Assert.True(Log.LogStart(False, False, 0))
+        Assert.True(Log.LogStart(False, False, False, 0)) ' no header: it reads Windows-only facts (OS version, deployment)
         Assert.True(Log.LogIsActive)
         Log.InsertMsg("hello from the base tests")
         c.MELRADEXExit(c.MELRADEXEnter("Tests.Routine"))
@@ -130,6 +105,26 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
+    Public Sub LogTaskId_ThreadsOfOneTaskShareItsLog_UntilTheTaskIsClosed()
+        Dim c As MELRADEXCommon = RefusedCommon()
+        Dim Own As MELRADEXLog = c.cMELRADEXLog
+        c.LogTaskId = "TaskA"
+        Dim Task As MELRADEXLog = c.cMELRADEXLog
+        Assert.NotSame(Own, Task)
+        Dim Other As MELRADEXLog = Nothing
+        Dim t As New Thread(Sub()
+                                c.LogTaskId = "taska" ' task ids match regardless of case
+                                Other = c.cMELRADEXLog
+                            End Sub)
+        t.Start()
+        t.Join()
+        Assert.Same(Task, Other)
+        c.LogTaskIdClose()
+        Assert.Equal("", c.LogTaskId)
+        Assert.Same(Own, c.cMELRADEXLog)
+    End Sub
+
+    <Fact>
     Public Sub TracedMutex_TakenAndReleasedAcrossThreads()
         RefusedCommon()
         Dim Mtx As New MELRADEXMutexTraced("BaseTests")
@@ -152,7 +147,7 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
-    Public Sub ErrAttach_RaisesThreadErrorWithCodeAndText_AddToSavedAppends()
+    Public Sub Exception_CarriesCodeAndText_ErrAttachRaisesIt_AddToSavedAppends()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim ex = Assert.Throws(Of MELRADEXException)(Sub() c.MELRADEX_ErrAttach(1234, "first", RaiseIt:=True))
         Assert.Equal(1234, ex.ErrNumber)
