@@ -18,6 +18,10 @@ Public Class ComServiceSet
     Public Event StatusPackages(StatusPackages() As StatusPackage, ComServiceId As Guid)
     Public Event StatusObjectChange(ObjectChange As ObjectChange, ComServiceId As Guid)
     Public Event StatusPublisherRequest(StatusNeedChangeInfo As PublisherRequest)
+    Public Event MonitorEvents(ResponseMon As ResponseMonitorEvents, ByRef SendMoreEvents As Boolean)
+    Public Event QueryJournal(ResponseQuery As ResponseQueryJournal)
+    Public Event Response(ResponseReq As ResponseToRequest)
+    Public Event LockListFromService(LockList As LockList)
 
     Friend ReadOnly m_clsMELRADEX As MELRADEXCommon
     Private ReadOnly m_LocalServiceItem As ComServiceItem
@@ -35,7 +39,21 @@ Public Class ComServiceSet
     Public Property JobKey As Guid
     Public Property JobId As Guid
     Public Property JobDisplayId As String = ""
-    Public Property LogDetailLevel As Integer
+    ''' <summary>The detail this program traces at, and asks the services to trace its requests at.</summary>
+    Public Property LogDetailLevel As PelneVex.MELRADEXEnums.LogDetailLevels
+    ''' <summary>The traces this program asks of the services: of its own job's requests (…Job) and of the whole service (…Services).</summary>
+    Public Property TraceIOJob As RequestTrace.RequestTypes
+    Public Property TraceJrnlJob As RequestTrace.RequestTypes
+    Public Property TraceIOServices As RequestTrace.RequestTypes
+    Public Property TraceJrnlServices As RequestTrace.RequestTypes
+    Public Property TraceStatusServices As RequestTrace.RequestTypes
+    Public Property TraceLockDriver As Boolean
+    ''' <summary>The name this program's traces carry.</summary>
+    Public Property TraceTitle As String = ""
+    ''' <summary>The share of the network (a fraction, 1 = all) this program's copies may use.</summary>
+    Public Property SystemLimitPercentOfNet As Double = 1.0#
+    ''' <summary>The job whose lock status this program asks of a remote service.</summary>
+    Public Property RemoteLPStatusJobId As Guid
     ''' <summary>The shortest time, in seconds, that a request to a service may take before it fails.</summary>
     Public Property MinTimeOutForRequest As Integer = 30
 
@@ -73,6 +91,14 @@ Public Class ComServiceSet
         End SyncLock
     End Function
 
+    ''' <summary>Takes an agent out of the set and closes its channels.</summary>
+    Public Sub RemoveComServiceItem(ServiceItem As ComServiceItem)
+        SyncLock Me
+            Remove(ServiceItem.ComServiceId)
+        End SyncLock
+        ServiceItem.Dispose()
+    End Sub
+
     Public Function CloneAgentList() As List(Of ComServiceItem)
         SyncLock Me
             Return Values.ToList
@@ -100,6 +126,22 @@ Public Class ComServiceSet
     End Sub
     Friend Sub OnStatusPublisherRequest(StatusNeedChangeInfo As PublisherRequest)
         RaiseEvent StatusPublisherRequest(StatusNeedChangeInfo)
+    End Sub
+
+    ''' <summary>Journal events for this program; the answer tells the service whether to send more.</summary>
+    Friend Function OnMonitorEvents(ResponseMon As ResponseMonitorEvents) As Boolean
+        Dim SendMoreEvents As Boolean = True
+        RaiseEvent MonitorEvents(ResponseMon, SendMoreEvents)
+        Return SendMoreEvents
+    End Function
+    Friend Sub OnQueryJournal(ResponseQuery As ResponseQueryJournal)
+        RaiseEvent QueryJournal(ResponseQuery)
+    End Sub
+    Friend Sub OnResponse(ResponseReq As ResponseToRequest)
+        RaiseEvent Response(ResponseReq)
+    End Sub
+    Friend Sub OnLockListFromService(LockList As LockList)
+        RaiseEvent LockListFromService(LockList)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
