@@ -355,6 +355,8 @@ Partial Public Class MELRADEXCommon
         NonFatalOverride = Event_Warning
         FatalSubordinate = Event_JobFail
         Critical = Event_AppFail
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
     End Enum
 
     ''' <summary>
@@ -488,6 +490,7 @@ Partial Public Class MELRADEXCommon
         Service = 150
         ServiceConnect = 151
         ServiceValidation = 152
+        Bug = 153
     End Enum
 
 
@@ -830,6 +833,15 @@ Partial Public Class MELRADEXCommon
         LOCALE_USER_DEFAULT = 1024
     End Enum
 
+
+    ''' <summary>
+    ''' The levels the WPF theme passes to MELRADEX_RoutinePush; both leave the trace flag as the
+    ''' system default (-2) sets it.
+    ''' </summary>
+    Public Enum TraceLevel
+        TraceLevelProcedure = -2
+        TraceLevelMethodArgs = -2
+    End Enum
 
     Public Enum EnterExitTraceLevels
         NoTracing = 0
