@@ -357,6 +357,8 @@ Partial Public Class MELRADEXCommon
         Critical = Event_AppFail
         ''' <summary>The WPF theme's name for Event_Warning.</summary>
         ErrorWarning = Event_Warning
+        ' 010's spelling
+        [Exception] = Event_Exception
     End Enum
 
     ''' <summary>
@@ -491,6 +493,9 @@ Partial Public Class MELRADEXCommon
         ServiceConnect = 151
         ServiceValidation = 152
         Bug = 153
+        ' 010's spellings
+        Informational = Info
+        SystemFailure = ProcessFault
     End Enum
 
 
