@@ -236,11 +236,30 @@ Public Class MFTEnums
     ''' Enum.GetName on 18 may return either name.
     ''' </summary>
     LastEnumValue = 18   'add new enum values as needed but do not change LastEnumValue 
+    ' 022's names of the types an alert can be sent at once
+    RootOffline = Offline
+    JobCompletes = Completion
+    JobWarnings = Warning
+    JobErrors = Exception
   End Enum
 
   <Flags> Public Enum AlertFilter_Flags
     None = 0
     BlockAlert = 1       'it True this rule overrides an allow and blocks the alert
+    SuppressMostSpecific = 2 ' 022: the most specific filter of a definition sends nothing
+  End Enum
+
+  ''' <summary>AlertDefns.Flags (022).</summary>
+  <Flags> Public Enum AlertDefns_Flags
+    None = 0
+    WriteEventLogEntry = 1
+    SuppressMessage = 2
+  End Enum
+
+  ''' <summary>SmtpProfiles.Flags (022).</summary>
+  <Flags> Public Enum SmtpProfiles_Flags
+    None = 0
+    EnableSsl = 1
   End Enum
 
   Public Enum AlertFilter_States

@@ -205,6 +205,9 @@ Partial Public Class MELRADEXCommon
         SyncSchedulerHub = 140
         WebApp = 141
         WebConsole = 142
+        ' 022's names: the unattended log clean-up program and the agent (the service host).
+        AutoLogDBCleanup = 143
+        GE_Agent = ComService
     End Enum
 
     Public Enum MELRADEXAppOption

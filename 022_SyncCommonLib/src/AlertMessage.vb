@@ -199,9 +199,9 @@ Public Class AlertMessage
   Public Sub LoadAlertFilters(RelationIds As List(Of Integer))
     Dim StackLevel As Integer
     Try
-      StackLevel = cSPI.SPI_RoutinePush(ModuleName & ".LoadAlertFilters", SPIExceptionLevel.InfoErrorLevel)
+      StackLevel = cSPI.SPI_RoutinePush(ModuleName & ".LoadAlertFilters", -2)
       With m_cSyncCommon.cSyncDBAccess
-        .DataAdapterInit(.Tables.AlertFilters)
+        .DataAdapterInit(.Tables.AlertFilters, False)
         Call .DataAdapterFill(.Tables.AlertFilters, False)
         ' An empty list loads every filter. Otherwise only filters for the given relations, global
         ' filters, and those of the current non-zero schedule are loaded.
@@ -229,7 +229,7 @@ Public Class AlertMessage
         If m_AlertDestinations Is Nothing OrElse RelationIds.Count = 0 Then
           m_AlertDestinations = New Dictionary(Of String, AlertDestination)
 
-          .DataAdapterInit(.Tables.AlertDefns)
+          .DataAdapterInit(.Tables.AlertDefns, False)
           Call .DataAdapterFill(.Tables.AlertDefns, False)
           .DataAdapterFree(.Tables.AlertDefns)
 
@@ -462,7 +462,7 @@ Public Class AlertMessage
               End If
               ' The event log gets one entry per alert with the detailed body, written even when
               ' mail is suppressed.
-              If (d.AlertDefn.Flags And AlertDefns_Flags.WriteEventLogEntry) <> 0 Then cSPI.SPI_LogEvent(DetailedBody.ToString, LogEntryType, a.AlertType)
+              If (d.AlertDefn.Flags And AlertDefns_Flags.WriteEventLogEntry) <> 0 Then cSPI.MELRADEX_LogEvent(DetailedBody.ToString, LogEntryType, a.AlertType)
               .Append(ControlChars.Tab)
               .Append(vbCrLf)
               .Append(vbCrLf)
@@ -479,7 +479,7 @@ Public Class AlertMessage
               cSPI.cSPILog.InsertMsg("Sending alert to: " & EMailAlertRow.AlertAddress & ", Subject=" & Subject & vbCrLf & "Msg=" & QuickBody.ToString, True)
               ' SMTP profiles are loaded once and reused while the table holds rows.
               If .Tables.SmtpProfiles.Rows.Count = 0 Then
-                .DataAdapterInit(.Tables.SmtpProfiles)
+                .DataAdapterInit(.Tables.SmtpProfiles, False)
                 Call .DataAdapterFill(.Tables.SmtpProfiles, False)
               End If
 
@@ -541,7 +541,7 @@ Public Class AlertMessage
             Call .cADONet.FillDataTable("Select sum(IIF(EventTime >= ? and IsResolved=0, 1, 0)) AS NumAlerts, " &
                                         "sum(IIF(EventTime >= ? and IsResolved=1, 1, 0)) AS NumResolvedAlerts, " &
                                         "sum(IIF(EventTime < ? and IsResolved=0, 1, 0)) AS PriorAlerts " &
-                                        "from Alerts Where ScheduleId=? ", Nothing, CommandType.Text, 600,
+                                        "from Alerts Where ScheduleId=? ", False, Nothing, CommandType.Text, 600,
                                              {LastStartTime, LastStartTime, LastStartTime, ScheduleId},
                                              New String() {"@LastStartTime1", "@LastStartTime2", "@LastStartTime3", "@ScheduleId"},
                                         False, dtSummary)
@@ -549,7 +549,7 @@ Public Class AlertMessage
             Call .cADONet.FillDataTable("Select NumAlerts = sum(case when EventTime >= @LastStartTime and IsResolved=0 then 1 else 0 end), " &
                                         "NumResolvedAlerts = sum(case when EventTime >= @LastStartTime and IsResolved=1 then 1 else 0 end), " &
                                         "PriorAlerts = sum(case when EventTime < @LastStartTime and IsResolved=0 then 1 else 0 end) " &
-                                        "from Alerts Where ScheduleId=@ScheduleId ", Nothing, CommandType.Text, 600,
+                                        "from Alerts Where ScheduleId=@ScheduleId ", False, Nothing, CommandType.Text, 600,
                                         {ScheduleId, LastStartTime},
                                         New String() {"@ScheduleId", "@LastStartTime"},
                                         False, dtSummary)

@@ -29,7 +29,7 @@ Public Class SPISyncBusy
       LockFilePath = cSyncCommon.LockPathBasePath(False) & "_R" & L_Rel.ToString & ".tmp"
       ' A non-Nothing stream counts as holding the job lock. The caller keeps it and passes it
       ' back to JobMakeAvailable, which closes it.
-      FileStream = cSPI.SPI_FileLockSet(LockFilePath)
+      FileStream = cSPI.MELRADEX_FileLockSet(LockFilePath)
       If Not FileStream Is Nothing Then
         'We have exclusive access, so just do an update, not a lock.
         RowLooksGood = False
@@ -217,7 +217,7 @@ Public Class SPISyncBusy
               .Tables.EnforceConstraints = False
               ' Only this one row is reloaded, not the whole table. RefilledTable tells the caller
               ' the table contents changed.
-              .cADONet.FillDataTable("Select * from RelationRoots Where RelationId=" & L_Rel, Nothing, CommandType.Text, 600, Nothing, Nothing, True, .Tables.RelationRoots, 0, Nothing, Nothing, False)
+              .cADONet.FillDataTable("Select * from RelationRoots Where RelationId=" & L_Rel, False, Nothing, CommandType.Text, 600, Nothing, Nothing, True, .Tables.RelationRoots, 0, Nothing, Nothing, False)
               .Tables.EnforceConstraints = EnforceConstraintSave
               RelationRootsRow = cSyncDBAccess.Tables.RelationRoots.FindByRelationId(L_Rel)
               RefilledTable = True
@@ -230,7 +230,7 @@ Public Class SPISyncBusy
               ' 10-second limit allows about 20 passes before the abort message.
               If DateTime.Compare(DateTime.UtcNow, TimeOutTime) < 0 Then
                 'We need to wait a little longer until our extender moves on to the next task.
-                cSPI.SPI_Sleep(500, False)
+                cSPI.MELRADEX_Sleep(500, False)
               Else
                 cSPI.cSPILog.InsertMsg("Aborting reset because it took too long. ", True, True)
                 RowLooksGood = True
@@ -269,7 +269,7 @@ Public Class SPISyncBusy
       L_Sched = SchedulesRow.ScheduleId
       'Determine the path of the lock file.
       LockFilePath = cSyncCommon.LockPathBasePath(False) & "_S" & L_Sched.ToString & ".tmp"
-      FileStream = cSPI.SPI_FileLockSet(LockFilePath)
+      FileStream = cSPI.MELRADEX_FileLockSet(LockFilePath)
       If Not FileStream Is Nothing Then
         'We have exclusive access, so just do an update, not a lock.
         RowLooksGood = False
@@ -347,8 +347,8 @@ Public Class SPISyncBusy
     Const RoutineName As String = "ScheduleMakeAvailable"
     Dim LockFilePath As String
     Dim L_Sched As Integer
-    Dim Severity As DorleTra.SPICommon.EventSeverity
-    Dim Category As DorleTra.SPICommon.EventCategory
+    Dim Severity As DorleTra.MELRADEXCommon.EventSeverity
+    Dim Category As DorleTra.MELRADEXCommon.EventCategory
     Dim EntryText As String = ""
     Dim RowLooksGood As Boolean
     Dim RoutineDepth As Integer
@@ -394,12 +394,12 @@ Public Class SPISyncBusy
         End Try
       Loop
       'Set the Logfile Status Event.
-      If Severity <> EventSeverity.Unknown Then
-        If cSPI.SPIProgramId = SPIProgramIds.GE_Agent Then
-          cSPI.SPI_ErrClear()
+      If Severity <> EventSeverity.Event_None Then
+        If cSPI.MELRADEXProgramId = MELRADEXProgramIds.GE_Agent Then
+          cSPI.MELRADEX_ErrClear()
           cSyncCommon.LogEvent(Severity, Category, EntryText, #1/1/1900#, "", False, "", False, 0L, 0, -1, False, True, -1, -1, 0, "", Nothing)
         Else
-          cSPI.SPI_LogEvent(EntryText, EventLogEntryType.Information, 0)
+          cSPI.MELRADEX_LogEvent(EntryText, EventLogEntryType.Information, 0)
         End If
       End If
       ' A Nothing stream throws here, and the error is swallowed, so the function still returns
@@ -486,7 +486,7 @@ Public Class SPISyncBusy
             With cSyncDBAccess
               Dim EnforceConstraintSave As Boolean = .Tables.EnforceConstraints
               .Tables.EnforceConstraints = False
-              .cADONet.FillDataTable("Select * from Schedules Where ScheduleId=" & L_Sched, Nothing, CommandType.Text, 600, Nothing, Nothing, True, .Tables.Schedules, 0, Nothing, Nothing, False)
+              .cADONet.FillDataTable("Select * from Schedules Where ScheduleId=" & L_Sched, False, Nothing, CommandType.Text, 600, Nothing, Nothing, True, .Tables.Schedules, 0, Nothing, Nothing, False)
               .Tables.EnforceConstraints = EnforceConstraintSave
               SchedulesRow = cSyncDBAccess.Tables.Schedules.FindByScheduleId(L_Sched)
               RefilledTable = True
@@ -502,7 +502,7 @@ Public Class SPISyncBusy
             ' sleep. At 500 ms per pass, the 5-second limit allows about 10 passes.
             If DateTime.Compare(DateTime.UtcNow, TimeOutTime) < 0 Then
               'We need to wait a little longer until our schedule mover moves on to the next task.
-              cSPI.SPI_Sleep(500, False)
+              cSPI.MELRADEX_Sleep(500, False)
             Else
               cSPI.cSPILog.InsertMsg("Aborting reset because it took too long. ", True, True)
               RowLooksGood = True
