@@ -104,6 +104,24 @@ Public Class MELRADEXEnums
     ViewDetails = &H8000000
     Write = &H10000000
   End Enum
+  ''' <summary>
+  ''' Security.Permissions (027): the allow bits are those of PermissionGrantedFlags, so one
+  ''' value serves a security row and a granted set; the deny bits lie below them.
+  ''' </summary>
+  <Flags> Public Enum Permissions_ As Integer
+    DenyEnable = &H1
+    DenyRead = &H2
+    DenyWrite = &H4
+    DenyFullControl = &H8
+    DenyOverrideAdd = &H10
+    DenyOverrideDelete = &H20
+    Enable = PermissionGrantedFlags.Enable
+    Read = PermissionGrantedFlags.Read
+    Write = PermissionGrantedFlags.Write
+    FullControl = PermissionGrantedFlags.FullControl
+    OverrideAdd = PermissionGrantedFlags.OverrideAdd
+    OverrideDelete = PermissionGrantedFlags.OverrideDelete
+  End Enum
   Public Enum JobObjectStatus As Integer
     Unknown = 0
     Active

@@ -208,6 +208,8 @@ Partial Public Class MELRADEXCommon
         ' 022's names: the unattended log clean-up program and the agent (the service host).
         AutoLogDBCleanup = 143
         GE_Agent = ComService
+        ' 027's name of the mover program
+        SyncMover4 = 144
     End Enum
 
     Public Enum MELRADEXAppOption

@@ -49,7 +49,7 @@ Public Class SyncCommon
 
   <Flags> Public Enum SchedulesFlags As Integer
     ssschedOnHold = &H1
-    ssschedDeleted = &H2
+    ssschedDeleted = SyncDBLib.DBTables.SchedulesRow.FlagsEnum.MaskDeleted
     ssschedHoldCancelsLastInterval = &H4
     ssschedUseDailyTerminateTime = &H8
     ssschedTraceJob = &H10

@@ -7,20 +7,20 @@ Imports System.Threading
 Public Class SyncObjSecurity
     Implements IDisposable
     Const ModuleName = "SyncObjSecurity"
-    Dim m_LockSecurity As New DorleTra.SPIMutexTraced("m_LockSecurity")
+    Dim m_LockSecurity As New DorleTra.MELRADEXMutexTraced("m_LockSecurity")
     Private cSyncCommon As SyncCommonLib.SyncCommon
     Private cSyncDBAccess As SyncDBLib.SyncDBAccess
 
-    Function EffectiveRights(ByVal FolderId As Int32, ByVal ScheduleId As Int32, ByVal RelationId As Int32, ByVal SecurityTbl As SyncDBLib.DBTables.SecurityDataTable, ByVal Inherit As Boolean, Optional ByVal GroupString As String = Nothing) As PelneVex.SPIEnums.PermissionGrantedFlags
+    Function EffectiveRights(ByVal FolderId As Int32, ByVal ScheduleId As Int32, ByVal RelationId As Int32, ByVal SecurityTbl As SyncDBLib.DBTables.SecurityDataTable, ByVal Inherit As Boolean, Optional ByVal GroupString As String = Nothing) As PelneVex.MELRADEXEnums.PermissionGrantedFlags
 
         Static LastGroupString As String = ""
         Static LastScheduleId As Int32
         Static LastRelationId As Int32
         Static LastFolderId As Int32
 
-        Static LastPermissionsGranted As PelneVex.SPIEnums.PermissionGrantedFlags
-        Dim PermissionsGranted As PelneVex.SPIEnums.PermissionGrantedFlags
-        Dim DenyGranted As PelneVex.SPIEnums.PermissionGrantedFlags
+        Static LastPermissionsGranted As PelneVex.MELRADEXEnums.PermissionGrantedFlags
+        Dim PermissionsGranted As PelneVex.MELRADEXEnums.PermissionGrantedFlags
+        Dim DenyGranted As PelneVex.MELRADEXEnums.PermissionGrantedFlags
 
         Dim DV As DataView = Nothing
         'now we retrieve all of the permissions that are exist,
@@ -87,21 +87,21 @@ Public Class SyncObjSecurity
                     If DomainUserGroup.Contains(Match1) OrElse DomainUserGroup.Contains(Match2) Then
                         With SecurityRow  'use this to reduce the length of statements below
                             If RelationId = 0 Then
-                                If (.Permissions And PelneVex.SPIEnums.Permissions_.OverrideAdd) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideAdd
-                                If (.Permissions And PelneVex.SPIEnums.Permissions_.OverrideDelete) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideDelete
+                                If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.OverrideAdd) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideAdd
+                                If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.OverrideDelete) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete
 
-                                If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyOverrideAdd) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideAdd
-                                If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyOverrideDelete) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideDelete
+                                If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyOverrideAdd) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideAdd
+                                If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyOverrideDelete) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete
                             End If
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.Enable) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Enable
-                            If (CInt(DataRow("Permissions")) And PelneVex.SPIEnums.Permissions_.Read) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Read
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.Write) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Write
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.FullControl) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.FullControl
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.Enable) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Enable
+                            If (CInt(DataRow("Permissions")) And PelneVex.MELRADEXEnums.Permissions_.Read) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Read
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.Write) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Write
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.FullControl) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl
 
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyEnable) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Enable
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyRead) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Read
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyWrite) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Write
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyFullControl) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.FullControl
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyEnable) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Enable
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyRead) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Read
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyWrite) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Write
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyFullControl) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl
                         End With
                     End If
                 Next
@@ -136,26 +136,26 @@ Public Class SyncObjSecurity
                 If DomainUserGroup.Contains(Match1) OrElse DomainUserGroup.Contains(Match2) Then
                     With SecurityRow 'use this to reduce the length of statements below
                         If RelationId = 0 Then
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.OverrideAdd) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideAdd
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.OverrideDelete) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideDelete
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.OverrideAdd) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideAdd
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.OverrideDelete) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete
 
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyOverrideAdd) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideAdd
-                            If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyOverrideDelete) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.OverrideDelete
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyOverrideAdd) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideAdd
+                            If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyOverrideDelete) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete
                         End If
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.Enable) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Enable
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.Read) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Read
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.Write) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Write
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.FullControl) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.FullControl
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.Enable) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Enable
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.Read) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Read
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.Write) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Write
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.FullControl) <> 0 Then PermissionsGranted = PermissionsGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl
 
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyEnable) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Enable
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyRead) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Read
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyWrite) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.Write
-                        If (.Permissions And PelneVex.SPIEnums.Permissions_.DenyFullControl) <> 0 Then DenyGranted = DenyGranted Or PelneVex.SPIEnums.PermissionGrantedFlags.FullControl
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyEnable) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Enable
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyRead) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Read
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyWrite) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Write
+                        If (.Permissions And PelneVex.MELRADEXEnums.Permissions_.DenyFullControl) <> 0 Then DenyGranted = DenyGranted Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl
                     End With
                 End If
             Next
             EffectiveRights = PermissionsGranted And Not DenyGranted
-            If (EffectiveRights And PelneVex.SPIEnums.PermissionGrantedFlags.FullControl) Then
+            If (EffectiveRights And PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl) Then
                 EffectiveRights = cSPI.SPI_CONST_ENABLE_ALL_RIGHTS
             End If
 
@@ -175,7 +175,7 @@ Public Class SyncObjSecurity
         End Try
 
     End Function
-    Sub JobPermissions(ByVal FolderId As Int32, ByVal ScheduleId As Int32, ByVal RelationId As Int32, ByVal Inherit As Boolean, ByRef PermissionGroups() As String, ByRef PermissionsGranted() As PelneVex.SPIEnums.PermissionGrantedFlags, ByVal SecurityTbl As SyncDBLib.DBTables.SecurityDataTable)
+    Sub JobPermissions(ByVal FolderId As Int32, ByVal ScheduleId As Int32, ByVal RelationId As Int32, ByVal Inherit As Boolean, ByRef PermissionGroups() As String, ByRef PermissionsGranted() As PelneVex.MELRADEXEnums.PermissionGrantedFlags, ByVal SecurityTbl As SyncDBLib.DBTables.SecurityDataTable)
         Dim DomainName As String = ""
         Dim SID As String = ""
 
@@ -190,7 +190,7 @@ Public Class SyncObjSecurity
             m_LockSecurity.WaitOne()
             DV = New DataView(SecurityTbl)
 
-            Dim Permissions As Dictionary(Of String, PelneVex.SPIEnums.PermissionGrantedFlags) = New Dictionary(Of String, PelneVex.SPIEnums.PermissionGrantedFlags)(256, StringComparer.OrdinalIgnoreCase)
+            Dim Permissions As Dictionary(Of String, PelneVex.MELRADEXEnums.PermissionGrantedFlags) = New Dictionary(Of String, PelneVex.MELRADEXEnums.PermissionGrantedFlags)(256, StringComparer.OrdinalIgnoreCase)
             Dim Filter As New System.Text.StringBuilder(512)
 
             '--- inherit the folder permissions
@@ -210,8 +210,8 @@ Public Class SyncObjSecurity
                         DomainName = ""
                     End If
                     SID = SecurityRow.SID.Split("|".ToCharArray)(0).ToUpperInvariant
-                    Dim Granted As PelneVex.SPIEnums.PermissionGrantedFlags = SecurityRow.Permissions
-                    If (Granted And PelneVex.SPIEnums.PermissionGrantedFlags.FullControl) Then
+                    Dim Granted As PelneVex.MELRADEXEnums.PermissionGrantedFlags = SecurityRow.Permissions
+                    If (Granted And PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl) Then
                         Granted = cSPI.SPI_CONST_ENABLE_ALL_RIGHTS
                     End If
                     ' we take the first occurance of the Domain/SID
@@ -241,8 +241,8 @@ Public Class SyncObjSecurity
                     DomainName = ""
                 End If
                 SID = SecurityRow.SID.Split("|".ToCharArray)(0).ToUpperInvariant
-                Dim Granted As PelneVex.SPIEnums.PermissionGrantedFlags = SecurityRow.Permissions
-                If (Granted And PelneVex.SPIEnums.PermissionGrantedFlags.FullControl) Then
+                Dim Granted As PelneVex.MELRADEXEnums.PermissionGrantedFlags = SecurityRow.Permissions
+                If (Granted And PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl) Then
                     Granted = cSPI.SPI_CONST_ENABLE_ALL_RIGHTS
                 End If
                 If Not Permissions.ContainsKey(Domain) Then
@@ -289,7 +289,7 @@ L1:
             rowFolderDesktop.AlterUser = Environment.UserDomainName & "\" & Environment.UserName
             rowFolderDesktop.NextSecurityId = 1
             Dim Security As New SyncDBLib.DBTables.SecurityDataTable
-            cSyncDBAccess.cADONet.FillDataTable(String.Format("Select * from Security Where DesktopFolderId={0}", ComputerFolderId), , , , , , , Security)
+            cSyncDBAccess.cADONet.FillDataTable(String.Format("Select * from Security Where DesktopFolderId={0}", ComputerFolderId), False, , , , , , , Security)
             rowFolderDesktop.NextSecurityId = (From s In Security Order By s.SecurityId Descending Select s.SecurityId).FirstOrDefault + 1
             AddDefaultSecurity(rowFolderDesktop)
 
@@ -393,7 +393,7 @@ L1:
                 SecurityRow.SID = EncryptSID(GetAccountSIDFromDE(SecurityRow.GroupName), SecurityRow)
                 CreateDefaultSecurityRows.Add(SecurityRow)
             End If
-            If cSPI.SPIProgramId = DorleTra.SPICommon.SPIProgramIds.SyncMover4 Then
+            If cSPI.MELRADEXProgramId = DorleTra.MELRADEXCommon.MELRADEXProgramIds.SyncMover4 Then
 
                 Dim Everyone As String = "Everyone"
                 If Everyone.Length AndAlso Not SecurityRecordExists(Everyone, cSPI.SPI_CONST_ENABLE_ALL_RIGHTS, DesktopFolderRow.DesktopFolderId) Then
@@ -689,7 +689,7 @@ L1:
                     'if we got a concurrancy error, filltable with the latest information and try again
                     cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.DesktopFolders, False)
                     FolderRow = cSyncDBAccess.Tables.DesktopFolders.FindByDesktopFolderId(DeskFolderRow.DesktopFolderId)
-                    If FolderRow Is Nothing Then Throw New Exception(SPICommonSource.SPI_Msg(DorleTra.SPICommon.MsgNums.DeskTopFolderRowNotFound) & DeskFolderRow.DesktopFolderId)
+                    If FolderRow Is Nothing Then Throw New Exception(SPICommonSource.SPI_Msg(DorleTra.MELRADEXCommon.MsgNums.DeskTopFolderRowNotFound) & DeskFolderRow.DesktopFolderId)
                 Catch ex As Exception
                     Throw
                 End Try
@@ -757,7 +757,7 @@ L1:
             Dim UserName As New System.Text.StringBuilder(255)
             Dim DomainName2 As New System.Text.StringBuilder(255)
             Dim PeUse As PelneVex.WinAPIs.SID_NAME_USE = PelneVex.WinAPIs.SID_NAME_USE.SidTypeInvalid
-            sidPtr = cSPI.SPI_MemoryAllocate(SidLength)
+            sidPtr = cSPI.MELRADEX_MemoryAllocate(SidLength)
             If PelneVex.WinAPIs.CreateWellKnownSid(SidType, infoBuf.ptrDomainId, sidPtr, SidLength) Then
 
                 If PelneVex.WinAPIs.LookupAccountSid(vbNullString, sidPtr, UserName, 255, DomainName2, 255, PeUse) Then
@@ -783,7 +783,7 @@ L1:
             Throw
         Finally
             If infoPtr <> IntPtr.Zero Then PelneVex.WinAPIs.NetApiBufferFree(infoPtr) : infoPtr = IntPtr.Zero
-            If sidPtr <> IntPtr.Zero Then cSPI.SPI_MemoryFree(sidPtr) : sidPtr = IntPtr.Zero
+            If sidPtr <> IntPtr.Zero Then cSPI.MELRADEX_MemoryFree(sidPtr) : sidPtr = IntPtr.Zero
             cSPI.SPI_RoutinePop(SPI_RoutineNumber)
         End Try
 
@@ -883,7 +883,7 @@ L1:
                             End If
                         End If
                     Catch ex As Exception
-                        cSPI.SPI_ErrAttach(ex:=ex)
+                        cSPI.SPI_ErrAttach(Exception:=ex)
                     End Try
 
                 Next
@@ -921,7 +921,7 @@ L1:
                             End If
                         End If
                     Catch ex As Exception
-                        cSPI.SPI_ErrAttach(0, $"Unable to translate GroupIdentity from {group.Value}.", ex:=ex)
+                        cSPI.SPI_ErrAttach(0, $"Unable to translate GroupIdentity from {group.Value}.", Exception:=ex)
                     End Try
                 Next
             End If
@@ -952,7 +952,7 @@ L1:
                 If Not DecryptSID(CurrentSid, row) Then 'an invalid row
                     cSPI.cSPILog.LogStart()
                     If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Invalid SecurityRow.SID={0}, GroupName={1}", row.SID, row.GroupName))
-                    cSPI.SPI_LogEvent(SPICommonSource.SPI_Msg(DorleTra.SPICommon.MsgNums.DisplayInvalidSecurityRecord) & "Group=" & row.GroupName, EventLogEntryType.Warning)
+                    cSPI.MELRADEX_LogEvent(SPICommonSource.SPI_Msg(DorleTra.MELRADEXCommon.MsgNums.DisplayInvalidSecurityRecord) & "Group=" & row.GroupName, EventLogEntryType.Warning)
                     row.Delete()
                 Else
                     If Len(row.SID) = 0 OrElse row.SID.IndexOf("|") < 0 Then row.SID = EncryptSID(CurrentSid, row)
@@ -1008,7 +1008,12 @@ L1:
         End Try
     End Function
 
-    Public Sub New(clsSPI As DorleTra.SPICommon, clsSyncCommon As SyncCommonLib.SyncCommon)
+    ''' <summary>The worker's form (009): the Windows helper object it passes is not used here.</summary>
+    Public Sub New(clsSPI As DorleTra.MELRADEXCommon, clsSPIW As Object, clsSyncCommon As SyncCommonLib.SyncCommon)
+        Me.New(clsSPI, clsSyncCommon)
+    End Sub
+
+    Public Sub New(clsSPI As DorleTra.MELRADEXCommon, clsSyncCommon As SyncCommonLib.SyncCommon)
         Dim SPI_RoutineNumber As Int32
 
         Try

@@ -1,0 +1,75 @@
+Imports System.Runtime.InteropServices
+Imports System.Text
+
+' Added by the runtime helper (issue 9): the Win32 account and SID declarations that 027
+' SyncObjSecurityLib uses (well-known SIDs, account look-up, domain controller), as Windows
+' defines them, and the record GetAccountBySIDType fills.
+Namespace Global.PelneVex
+Partial Public Class WinAPIs
+  Public Enum SID_NAME_USE As Integer
+    SidTypeUser = 1
+    SidTypeGroup
+    SidTypeDomain
+    SidTypeAlias
+    SidTypeWellKnownGroup
+    SidTypeDeletedAccount
+    SidTypeInvalid
+    SidTypeUnknown
+    SidTypeComputer
+    SidTypeLabel
+  End Enum
+
+  ''' <summary>The members of Windows' WELL_KNOWN_SID_TYPE that the code names, with Windows' values.</summary>
+  Public Enum WELL_KNOWN_SID_TYPE As Integer
+    WinBuiltinAdministratorsSid = 26
+    WinAccountDomainAdminsSid = 41
+  End Enum
+
+  <StructLayout(LayoutKind.Sequential)>
+  Public Structure USER_MODALS_INFO_2
+    <MarshalAs(UnmanagedType.LPWStr)> Public usrmod2_domain_name As String
+    Public ptrDomainId As IntPtr
+  End Structure
+
+  ''' <summary>An account found for a well-known SID: its name, domain, string SID and kind.</summary>
+  Public Structure WellKnownSidInfo
+    Public UserName As String
+    Public RefDomainName As String
+    Public SIDString As String
+    Public PeUse As SID_NAME_USE
+  End Structure
+
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function CreateWellKnownSid(ByVal WellKnownSidType As WELL_KNOWN_SID_TYPE, ByVal DomainSid As IntPtr, ByVal pSid As IntPtr, ByRef cbSid As Integer) As Boolean
+  End Function
+
+  <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+  Public Shared Function LookupAccountSid(ByVal lpSystemName As String, ByVal Sid As IntPtr, ByVal lpName As StringBuilder, ByRef cchName As Integer,
+                                          ByVal ReferencedDomainName As StringBuilder, ByRef cchReferencedDomainName As Integer, ByRef peUse As SID_NAME_USE) As Boolean
+  End Function
+
+  <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+  Public Shared Function ConvertSidToStringSid(ByVal Sid As IntPtr, ByRef StringSid As IntPtr) As Boolean
+  End Function
+
+  <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+  Public Shared Function ConvertStringSidToSid(ByVal StringSid As String, ByRef Sid As IntPtr) As Boolean
+  End Function
+
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetGetDCName(ByVal ServerName As String, ByVal DomainName As String, ByRef Buffer As IntPtr) As Integer
+  End Function
+
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetUserModalsGet(ByVal ServerName As String, ByVal Level As Integer, ByRef Buffer As IntPtr) As Integer
+  End Function
+
+  <DllImport("netapi32.dll")>
+  Public Shared Function NetApiBufferFree(ByVal Buffer As IntPtr) As Integer
+  End Function
+
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function LocalFree(ByVal hMem As IntPtr) As IntPtr
+  End Function
+End Class
+End Namespace

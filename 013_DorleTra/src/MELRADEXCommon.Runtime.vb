@@ -1,0 +1,18 @@
+' Added by the runtime helper (issue 9): members of the common class that 027 SyncObjSecurityLib
+' names and nobody holds.
+Partial Public Class MELRADEXCommon
+    ''' <summary>Every right a security row can grant: enable, read, write, full control and both overrides.</summary>
+    Public Const SPI_CONST_ENABLE_ALL_RIGHTS As Integer = PelneVex.MELRADEXEnums.PermissionGrantedFlags.Enable Or
+        PelneVex.MELRADEXEnums.PermissionGrantedFlags.Read Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Write Or
+        PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideAdd Or
+        PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete
+
+    ''' <summary>
+    ''' Message numbers 027 names; their texts are not among the message resources of the first
+    ''' commit, so MELRADEX_Msg answers them with its undefined-message text.
+    ''' </summary>
+    Public Enum MsgNums As Integer
+        DeskTopFolderRowNotFound = 90001
+        DisplayInvalidSecurityRecord = 90002
+    End Enum
+End Class
