@@ -217,12 +217,12 @@ Public Class SyncCommon
             End If
             m_EventNum += 1
             Dim Row As SyncDBLib.DBTables.JobLogRow = Tbl.NewJobLogRow
-            Row.EventDesc = Left(EventDesc, Tbl.EventDescColumn.MaxLength)
-            Row.EventDesc2 = Left(Mid(EventDesc, Tbl.EventDescColumn.MaxLength + 1), Tbl.EventDesc2Column.MaxLength)
-            Row.AgentName = Left(AgentName, Tbl.AgentNameColumn.MaxLength)
-            Row.FileName = Left(FileName, Tbl.FileNameColumn.MaxLength)
-            Row.FileName2 = Left(Mid(FileName, Tbl.FileNameColumn.MaxLength + 1), Tbl.FileName2Column.MaxLength)
-            Row.UserId = Left(cMELRADEX.MELRADEX_GetLogonId, Tbl.UserIdColumn.MaxLength)
+            Row.EventDesc = Fit(EventDesc, Tbl.EventDescColumn)
+            Row.EventDesc2 = Fit(Rest(EventDesc, Tbl.EventDescColumn), Tbl.EventDesc2Column)
+            Row.AgentName = Fit(AgentName, Tbl.AgentNameColumn)
+            Row.FileName = Fit(FileName, Tbl.FileNameColumn)
+            Row.FileName2 = Fit(Rest(FileName, Tbl.FileNameColumn), Tbl.FileName2Column)
+            Row.UserId = Fit(cMELRADEX.MELRADEX_GetLogonId, Tbl.UserIdColumn)
             Row.MsgNum = If(MsgNum Is Nothing, 0, CInt(MsgNum))
             Row.BytesCopied = BytesCopied
             Row.Duration = Duration
@@ -234,7 +234,8 @@ Public Class SyncCommon
             Row.ErrNum = ErrNum
             Row.ScheduleId = ScheduleId
             Row.RelationId = RelationId
-            Row.EventSource = Right(cMELRADEX.MELRADEX_ProgramName, Tbl.EventSourceColumn.MaxLength)
+            Row.EventSource = cMELRADEX.MELRADEX_ProgramName
+            If Tbl.EventSourceColumn.MaxLength > 0 Then Row.EventSource = Right(Row.EventSource, Tbl.EventSourceColumn.MaxLength)
             Row.Flags = 0
             Tbl.AddJobLogRow(Row)
             .DataAdapterUpdate(Tbl)
@@ -262,9 +263,9 @@ Public Class SyncCommon
           .SourceRootId = If(SourceRootId Is Nothing, 0, CInt(SourceRootId))
           .DestRootId = DestRootId
           .NodeId = CInt(NodeId)
-          .FileName = Left(FileName, cSyncDBAccess.Tables.Alerts.FileNameColumn.MaxLength)
-          .DisplayPath = Left(DisplayPath, cSyncDBAccess.Tables.Alerts.DisplayPathColumn.MaxLength)
-          .Message = Left(EventDesc, cSyncDBAccess.Tables.Alerts.MessageColumn.MaxLength)
+          .FileName = Fit(FileName, cSyncDBAccess.Tables.Alerts.FileNameColumn)
+          .DisplayPath = Fit(DisplayPath, cSyncDBAccess.Tables.Alerts.DisplayPathColumn)
+          .Message = Fit(EventDesc, cSyncDBAccess.Tables.Alerts.MessageColumn)
           .EventSeverity = CByte(EventSeverity)
           .EventCategory = CShort(EventCategory)
           .EventTime = EventTime
@@ -437,6 +438,18 @@ Public Class SyncCommon
       End If
     End With
   End Sub
+
+  ''' <summary>Text cut to a column's length (a column without a length takes it whole).</summary>
+  Private Shared Function Fit(ByVal Text As String, ByVal Column As DataColumn) As String
+    If Text Is Nothing Then Return ""
+    Return If(Column.MaxLength < 0 OrElse Text.Length <= Column.MaxLength, Text, Text.Substring(0, Column.MaxLength))
+  End Function
+
+  ''' <summary>What is left of a text past a column's length (for its second column).</summary>
+  Private Shared Function Rest(ByVal Text As String, ByVal Column As DataColumn) As String
+    If Text Is Nothing OrElse Column.MaxLength < 0 OrElse Text.Length <= Column.MaxLength Then Return ""
+    Return Text.Substring(Column.MaxLength)
+  End Function
 
   Public Sub Dispose() Implements IDisposable.Dispose
     If m_LocalDBAccess AndAlso cSyncDBAccess IsNot Nothing Then cSyncDBAccess.Dispose()
