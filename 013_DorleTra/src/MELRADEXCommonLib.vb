@@ -364,6 +364,8 @@ Partial Public Class MELRADEXCommon
         ErrorWarning = Event_Warning
         ' 010's spelling
         [Exception] = Event_Exception
+        ' 028's spelling
+        Information = Event_Detail
     End Enum
 
     ''' <summary>
@@ -498,6 +500,12 @@ Partial Public Class MELRADEXCommon
         ServiceConnect = 151
         ServiceValidation = 152
         Bug = 153
+        ' 028's categories (queue manager)
+        ConnectionAttempt = 154
+        WaitingForTwinPath = 155
+        FileSystem = 156
+        FileIsOpen = 157
+        AgentsCom = 158
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault

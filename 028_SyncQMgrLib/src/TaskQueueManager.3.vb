@@ -471,7 +471,7 @@ Partial Public Class TaskQueueManager
                     ' Like characters are removed so that characters in the folder name are not
                     ' read as pattern syntax. The trailing "*" then matches the folder and
                     ' everything below it.
-                    Dim SearchNodeName As String = cMELRADEX.MELRADEX_RemoveLikeCharacters(.Subfolder).ToUpperInvariant & "*"
+                    Dim SearchNodeName As String = cMELRADEX.SPI_RemoveLikeCharacters(.Subfolder).ToUpperInvariant & "*"
                     ' The loop runs backwards because RemoveAt shifts every later index down by
                     ' one.
                     For idx As Integer = m_JrnlWorkQueue.Count - 1 To 0 Step -1
@@ -540,7 +540,7 @@ Partial Public Class TaskQueueManager
             ' The pattern is IdxRel, "|", the subfolder (with its like characters removed and
             ' upper-cased) and "*". It matches every NodeItemId of that relation under the
             ' subfolder.
-            Dim SearchNodeItemId = IdxRel.ToString & "|" & cMELRADEX.MELRADEX_RemoveLikeCharacters(cMELRADEX.MELRADEX_BackslashAtEnd(Subfolder, "\")).ToUpperInvariant & "*"
+            Dim SearchNodeItemId = IdxRel.ToString & "|" & cMELRADEX.SPI_RemoveLikeCharacters(cMELRADEX.MELRADEX_BackslashAtEnd(Subfolder, "\")).ToUpperInvariant & "*"
             For idx As Integer = m_JrnlWorkQueue.Count - 1 To 0 Step -1
                 With m_JrnlWorkQueue.Values(idx)
                     If .IdxRel = IdxRel Then

@@ -26,7 +26,7 @@ Partial Public Class TaskQueueManager
 
         ' On shutdown, or once the lock object is gone, the request is dropped without filter
         ' updates or queueing.
-        If cSPI.SPI_TerminateProgram OrElse LockJrnlQueues Is Nothing Then
+        If cSPI.MELRADEX_TerminateProgram OrElse LockJrnlQueues Is Nothing Then
             'DiTTO co-existence aborts without unlocking the journal
             Exit Sub
         End If
@@ -176,7 +176,7 @@ Partial Public Class TaskQueueManager
             ' Any unexpected error here ends the whole program, not just this thread.
             SPI_AssertNotify(ex, "", "")
             cSPI.cSPILog.DumpWrapTrace(False)
-            cSPI.SPI_TerminateProgram = True
+            cSPI.MELRADEX_TerminateProgram = True
             m_Terminating = True
         Finally
             cSPI.SPI_RoutinePop(Indx)
@@ -391,7 +391,7 @@ Partial Public Class TaskQueueManager
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
             cSPI.cSPILog.DumpWrapTrace(False)
-            cSPI.SPI_TerminateProgram = True
+            cSPI.MELRADEX_TerminateProgram = True
             m_Terminating = True
         Finally
             cSPI.SPI_RoutinePop(Indx)
@@ -531,7 +531,7 @@ Partial Public Class TaskQueueManager
 
                 ' Keys are upper-cased with no trailing backslash, the same form
                 ' SetEventFilter stores.
-                SelfSubPath = cSPI.SPI_NoBackslashAtEnd(Subpath, "").ToUpperInvariant
+                SelfSubPath = cSPI.MELRADEX_NoBackslashAtEnd(Subpath, "").ToUpperInvariant
                 ' Expired entries are pruned lazily here, and the event is then treated as a
                 ' real change. ExpireTime is UTC, so EventTime must be UTC too.
                 If SelfGenEventRoot.SelfGenChangeEvents.TryGetValue(SelfSubPath, SelfGenChangeEvent) Then
@@ -556,7 +556,7 @@ Partial Public Class TaskQueueManager
                     ' Ancestor entries suppress the event only when flagged as a folder
                     ' truncation or a matching security change; a plain ancestor entry does
                     ' not. The walk stops at the root, once one character or less remains.
-                    SelfSubPath = cSPI.SPI_GetDirFromPath(SelfSubPath, False)
+                    SelfSubPath = cSPI.MELRADEX_GetDirFromPath(SelfSubPath, False)
                     'Have we reached the Root?
                     If Len(SelfSubPath) <= 1 Then Exit Do
 
@@ -689,14 +689,14 @@ Partial Public Class TaskQueueManager
                                                     (.SuperOpenParams.CurAttributes And ActionPath.ItemAttributes.Directory) <> 0),
                                   (ftRequest.IsFolder AndAlso ftRequest.FileAction = FileTaskRequest.ActionRequests.FolderSecurityChanged AndAlso .SuperOpenParams.SecurityDescriptor IsNot Nothing))
 
-                                SelfSubPath = cSPI.SPI_NoBackslashAtEnd(ftRequest.Subfolder, "").ToUpperInvariant
+                                SelfSubPath = cSPI.MELRADEX_NoBackslashAtEnd(ftRequest.Subfolder, "").ToUpperInvariant
                                 UpdateFilterItem(SelfGenEventRoot, SelfSubPath, ExpireTime, IsAllowed, False, False)
 
                                 If Len(.NewFileName) > 0 Then
-                                    SelfSubPath = cSPI.SPI_NoBackslashAtEnd(.NewFileName, "").ToUpperInvariant
+                                    SelfSubPath = cSPI.MELRADEX_NoBackslashAtEnd(.NewFileName, "").ToUpperInvariant
                                     UpdateFilterItem(SelfGenEventRoot, SelfSubPath, ExpireTime, IsAllowed, False, False)
 
-                                    SelfSubPath = cSPI.SPI_GetDirFromPath(.NewFileName, False).ToUpperInvariant
+                                    SelfSubPath = cSPI.MELRADEX_GetDirFromPath(.NewFileName, False).ToUpperInvariant
                                     UpdateFilterItem(SelfGenEventRoot, SelfSubPath, ExpireTime, IsAllowed, False, False)
                                 End If
                             End If

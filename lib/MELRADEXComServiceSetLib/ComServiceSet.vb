@@ -7,7 +7,7 @@ Imports MELRADEXFileIOShared
 ''' item opens the channels to its agent's services; the callbacks of those services arrive here
 ''' as events.
 ''' </summary>
-Public Class ComServiceSet
+Partial Public Class ComServiceSet
     Inherits Dictionary(Of Guid, ComServiceItem)
     Implements IDisposable
 

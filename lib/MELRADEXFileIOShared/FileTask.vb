@@ -557,6 +557,13 @@ End Class
         eSkipped
         eSourceNotFound
         eTransferErr
+        ' 028's results (queue manager)
+        PendingProcessing
+        NodeTypeNotFound
+        NodeDisabled
+        NodeAlreadyProcessed
+        ActionWaiting
+        ActionOffline
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
