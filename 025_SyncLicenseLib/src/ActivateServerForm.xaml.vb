@@ -8,7 +8,7 @@ Imports System.Windows.Input
 Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Controls.GridView
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SPILicenseLib4
 Imports SPILicenseLib4.SPILicense
 Imports GalbeTec

@@ -16,14 +16,13 @@ Imports Telerik.Windows.Data
 Imports Telerik.Windows.Controls
 Imports Telerik.Windows.Controls.GridView
 
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SPILicenseLib4
 Imports DorleTra.SPICommonTools
 Imports PelneVex
 Imports GalbeTec.DeferredActionTimers
 Imports QuaroTo
 
-<Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Public Class LicenseForm
     Inherits Window
 
@@ -500,7 +499,7 @@ Partial Public Class LicenseForm
                 Exit Try
             End If
 
-            Dim eProductId As DorleTra.SPICommon.ProductIds = CType(Me.rgvLicenses.SelectedItem, LicenseItem).ProductId
+            Dim eProductId As DorleTra.MELRADEXCommon.ProductIds = CType(Me.rgvLicenses.SelectedItem, LicenseItem).ProductId
             If (eProductId < 0) Then
                 'it is a header
                 Exit Try

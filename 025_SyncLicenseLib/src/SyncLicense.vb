@@ -13,7 +13,7 @@ Public Class SyncLicense
 
     Private Const ModuleName As String = "SyncLicense"
     Private m_cSPILicense As SPILicense
-    Private Shared m_LockLicAccess As New DorleTra.SPIMutexTraced("m_LockLicAccess")
+    Private Shared m_LockLicAccess As New DorleTra.MELRADEXMutexTraced("m_LockLicAccess")
 
     ''' <summary>
     ''' These fields are Shared: each constructor overwrites them for every instance.
@@ -33,7 +33,7 @@ Public Class SyncLicense
         Get
             If m_cSPILicense Is Nothing Then
                 m_cSPILicense = New SPILicense(SPICommonSource.cSPI)
-                Dim tSummary As SPILicense.SPI_LicenseSummary = m_cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SyncPlus)
+                Dim tSummary As SPILicense.SPI_LicenseSummary = m_cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SyncPlus)
             End If
             Return m_cSPILicense
         End Get
@@ -54,7 +54,7 @@ Public Class SyncLicense
         Dim _Rtn As Integer
         Dim bGotUpdates As Boolean
         Dim DoNeedDialog As Boolean
-        Dim ProductId As DorleTra.SPICommon.ProductIds
+        Dim ProductId As DorleTra.MELRADEXCommon.ProductIds
         Dim LicenseFolder As String
         Dim LicFileName As String
         Dim TempLicString As String
@@ -230,39 +230,39 @@ Public Class SyncLicense
             End If
 
             ' Each listed summary is looked up with its Servers value left unchanged.
-            If cSPILicense.ProductsAllowingActivation.Contains(DorleTra.SPICommon.ProductIds.SyncPlus) Then
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.ArchiveSourcePlus)
+            If cSPILicense.ProductsAllowingActivation.Contains(DorleTra.MELRADEXCommon.ProductIds.SyncPlus) Then
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.ComAgentPlus)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.LockingPlus)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.LockingPlus)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SyncSQLDriver)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SyncSQLDriver)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SureSyncEndpointSource)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource)
                     .Servers += 0
                 End With
 
             End If
 
-            If cSPILicense.ProductsAllowingActivation.Contains(DorleTra.SPICommon.ProductIds.SQLProtectSuite) Then
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SQLProtectMigrate)
+            If cSPILicense.ProductsAllowingActivation.Contains(DorleTra.MELRADEXCommon.ProductIds.SQLProtectSuite) Then
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SQLProtectMigrate)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SQLProtectMonitor)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SQLProtectMonitor)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SQLProtectSourceControl)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SQLProtectSourceControl)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SQLProtectSync)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SQLProtectSync)
                     .Servers += 0
                 End With
-                With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SQLProtectSecureCopy)
+                With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SQLProtectSecureCopy)
                     .Servers += 0
                 End With
             End If
@@ -333,7 +333,7 @@ Public Class SyncLicense
             ' No exception leaves this method; each failure is appended to LicMsgs after a line
             ' break.
             SPICommonSource.SPI_AssertErrAttach(ex)
-            LicMsgs = LicMsgs & vbCrLf & DorleTra.SPIException.SPI_ExceptionMessage(ex)
+            LicMsgs = LicMsgs & vbCrLf & DorleTra.MELRADEXException.SPI_ExceptionMessage(ex)
         Finally
             SPICommonSource.cSPI.SPI_RoutinePop(_Rtn)
             If bGotMutex Then
@@ -347,7 +347,7 @@ Public Class SyncLicense
     ''' Stores the collaborators in the Shared fields and creates a new shared cSyncDBAccess,
     ''' replacing the one used by existing instances.
     ''' </summary>
-    Public Sub New(ByVal clsSPI As DorleTra.SPICommon, ByVal clsSyncCommon As SyncCommonLib.SyncCommon, ByVal clsServiceSet As SPIComServiceSetLib.ComServiceSet, ByVal clsServerSet As QuaroTo.SPIServerSet, ByVal ThemesClass As GalbeTec.WPFTheme)
+    Public Sub New(ByVal clsSPI As DorleTra.MELRADEXCommon, ByVal clsSyncCommon As SyncCommonLib.SyncCommon, ByVal clsServiceSet As SPIComServiceSetLib.ComServiceSet, ByVal clsServerSet As QuaroTo.SPIServerSet, ByVal ThemesClass As GalbeTec.WPFTheme)
 
         Const _RtnName As String = "New"
         Dim _Rtn As Integer
@@ -412,7 +412,7 @@ Public Class SyncLicense
         Dim ServerSetForThread As QuaroTo.SPIServerSet = Nothing
         Dim ActiveMachine As SPILicense.SPI_ActiveMachine
         Dim SchedulerServerList As List(Of Integer)
-        Dim ActivationProducts As List(Of DorleTra.SPICommon.ProductIds)
+        Dim ActivationProducts As List(Of DorleTra.MELRADEXCommon.ProductIds)
         Dim tNumActivated As Integer
         Dim tNumNeedActivation As Integer
 
@@ -561,7 +561,7 @@ Public Class SyncLicense
             ' Temporary-license activations whose machine is gone from the server set, or has no
             ' root path in a relation that is not skipped, get their counts set to zero.
             ' UpdatePending marks them for saving.
-            For Each LicRec As KeyValuePair(Of DorleTra.SPICommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
+            For Each LicRec As KeyValuePair(Of DorleTra.MELRADEXCommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
                 Dim LicSummary As SPILicense.SPI_LicenseSummary = LicRec.Value
                 'Handle any workstations associated with a local server defined via literal name
                 If UsesServersTable(LicRec.Key) Then
@@ -605,7 +605,7 @@ Public Class SyncLicense
 
             ' Used counts are rebuilt from scratch: first from existing activations here, then
             ' from CountUsage calls further down.
-            For Each LicRec As KeyValuePair(Of DorleTra.SPICommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
+            For Each LicRec As KeyValuePair(Of DorleTra.MELRADEXCommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
                 Dim LicSummary As SPILicense.SPI_LicenseSummary = LicRec.Value
                 LicSummary.UsedServers = 0
                 LicSummary.UsedWrksta = 0
@@ -632,7 +632,7 @@ Public Class SyncLicense
                             Dim ThisServer As QuaroTo.SPIServerItem = ServerSetForThread.FindServer(ActiveMachine.ComputerName)
                             If ThisServer IsNot Nothing Then
                                 'Move the count between server and workstation when the host type differs from the activation
-                                If ThisServer.ServerType <> PelneVex.WinAPIs.SV_101_TYPES.None AndAlso LicRec.Key <> DorleTra.SPICommon.ProductIds.SureSyncDesktop AndAlso LicRec.Key <> DorleTra.SPICommon.ProductIds.SQLServerProtect AndAlso LicRec.Key <> DorleTra.SPICommon.ProductIds.SureSyncEndpointTarget AndAlso LicRec.Key <> DorleTra.SPICommon.ProductIds.SureSyncEndpointSource Then
+                                If ThisServer.ServerType <> PelneVex.WinAPIs.SV_101_TYPES.None AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SureSyncDesktop AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointTarget AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource Then
                                     If ThisServer.IsServer Then
                                         If ActiveMachine.WorkstationCount > 0 Then
                                             ActiveMachine.ServerCount = 1
@@ -652,7 +652,7 @@ Public Class SyncLicense
                                 LicSummary.UsedServers += ActiveMachine.ServerCount
 
                                 'Only count the local SureSync Client machine's workstation count if the workstation is licensed as an agent
-                                If ActiveMachine.FromPrimaryLicense OrElse LicRec.Key <> DorleTra.SPICommon.ProductIds.SyncPlus OrElse ActiveMachine.ComputerName.ToUpperInvariant = DorleTra.MachineName.LocalMachine.ComputerNameUpper Then
+                                If ActiveMachine.FromPrimaryLicense OrElse LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SyncPlus OrElse ActiveMachine.ComputerName.ToUpperInvariant = DorleTra.MachineName.LocalMachine.ComputerNameUpper Then
                                     LicSummary.UsedWrksta += ActiveMachine.WorkstationCount
                                 End If
 
@@ -682,19 +682,19 @@ Public Class SyncLicense
                                     If ActiveMachine.FromPrimaryLicense Then
 
                                         Select Case LicRec.Key
-                                            Case DorleTra.SPICommon.ProductIds.MigratePlus
+                                            Case DorleTra.MELRADEXCommon.ProductIds.MigratePlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.Migrate
-                                            Case DorleTra.SPICommon.ProductIds.ArchiveSourcePlus
+                                            Case DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.ArchiveSource
-                                            Case DorleTra.SPICommon.ProductIds.ComAgentPlus
+                                            Case DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.Agent
-                                            Case DorleTra.SPICommon.ProductIds.SyncPlus
+                                            Case DorleTra.MELRADEXCommon.ProductIds.SyncPlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SureSync
-                                            Case DorleTra.SPICommon.ProductIds.LockingPlus
+                                            Case DorleTra.MELRADEXCommon.ProductIds.LockingPlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.Locking
-                                            Case DorleTra.SPICommon.ProductIds.SQLServerProtect
+                                            Case DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SQLProtect
-                                            Case DorleTra.SPICommon.ProductIds.SureSyncEndpointSource
+                                            Case DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint
                                         End Select
 
@@ -903,9 +903,9 @@ Public Class SyncLicense
                     ' known type or with a provider are counted.
                     If .SvrInfo.SV_Type <> 0 OrElse Len(.SvrInfo.Provider) Then
 
-                        If .RootRefCount > 0 OrElse (cSPILicense.PrimaryProductId = DorleTra.SPICommon.ProductIds.SyncPlus AndAlso Not .IsServer AndAlso cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Workstations > 0 AndAlso .ServerName.Equals(DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase)) Then
+                        If .RootRefCount > 0 OrElse (cSPILicense.PrimaryProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus AndAlso Not .IsServer AndAlso cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Workstations > 0 AndAlso .ServerName.Equals(DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase)) Then
                             Dim tServerCt As Object
-                            If cSPILicense.PrimaryProductId = DorleTra.SPICommon.ProductIds.SyncPlus Then
+                            If cSPILicense.PrimaryProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus Then
                                 ' Without server licenses, a workstation counts for the primary
                                 ' product only when a relation is busy on it. Failing that, it
                                 ' counts when one of its relations is not busy and has never
@@ -947,22 +947,22 @@ Public Class SyncLicense
                         End If
 
                         If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.Migrate) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.SPICommon.ProductIds.MigratePlus, QuaroTo.SPIServerItem.ProductFlags.Migrate)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.MigratePlus, QuaroTo.SPIServerItem.ProductFlags.Migrate)
                         End If
                         If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.Locking) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.SPICommon.ProductIds.LockingPlus, QuaroTo.SPIServerItem.ProductFlags.Locking)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.LockingPlus, QuaroTo.SPIServerItem.ProductFlags.Locking)
                         End If
                         If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.LazySync) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.SPICommon.ProductIds.ComAgentPlus, QuaroTo.SPIServerItem.ProductFlags.Agent)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus, QuaroTo.SPIServerItem.ProductFlags.Agent)
                         End If
                         If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.ArchiveSource) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.SPICommon.ProductIds.ArchiveSourcePlus, QuaroTo.SPIServerItem.ProductFlags.ArchiveSource)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus, QuaroTo.SPIServerItem.ProductFlags.ArchiveSource)
                         End If
                         If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.SQLProtect) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.SPICommon.ProductIds.SQLServerProtect, QuaroTo.SPIServerItem.ProductFlags.SQLProtect)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect, QuaroTo.SPIServerItem.ProductFlags.SQLProtect)
                         End If
                         If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.SPICommon.ProductIds.SureSyncEndpointSource, QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource, QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint)
                         End If
 
                         If SPICommonSource.cSPI.cSPILog.LogIsActive Then
@@ -1008,8 +1008,8 @@ Public Class SyncLicense
 
             'Clear SureSync workstation usage when the local computer is a licensed server.
 
-            If ActivationProducts.Contains(DorleTra.SPICommon.ProductIds.SyncPlus) AndAlso ServerSetForThread.LocalServer IsNot Nothing AndAlso ServerSetForThread.LocalServer.IsServer AndAlso cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SyncPlus).Servers > 0 Then
-                cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.SyncPlus).UsedWrksta = 0
+            If ActivationProducts.Contains(DorleTra.MELRADEXCommon.ProductIds.SyncPlus) AndAlso ServerSetForThread.LocalServer IsNot Nothing AndAlso ServerSetForThread.LocalServer.IsServer AndAlso cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SyncPlus).Servers > 0 Then
+                cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.SyncPlus).UsedWrksta = 0
             End If
 
 
@@ -1029,7 +1029,7 @@ Public Class SyncLicense
             ' columns must hold UTC for the skip test to work. When an exception occurs before
             ' this line, LastMSR stays old and the next call scans again.
             cSyncDBAccess.ControlValueSet("LastMSR", Date.UtcNow)
-            If SPICommonSource.cSPI.SPIProgramId = DorleTra.SPICommon.SPIProgramIds.Agent Then
+            If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Agent Then
                 cSyncDBAccess.ControlValueSet("LastLocal", DorleTra.MachineName.LocalMachine.ComputerName)
             End If
             If bServersUpdated Then
@@ -1065,16 +1065,16 @@ Public Class SyncLicense
     ''' when a required activation is missing or expired. Results depend on the UsedServers and
     ''' UsedWrksta totals so far, so machines counted earlier take licenses first.
     ''' </summary>
-    Private Sub CountUsage(ByVal ServerItem As QuaroTo.SPIServerItem, ByVal ProductId As DorleTra.SPICommon.ProductIds, ByVal ValidLicFlag As QuaroTo.SPIServerItem.ProductFlags)
+    Private Sub CountUsage(ByVal ServerItem As QuaroTo.SPIServerItem, ByVal ProductId As DorleTra.MELRADEXCommon.ProductIds, ByVal ValidLicFlag As QuaroTo.SPIServerItem.ProductFlags)
         Dim LicSummary As SPILicense.SPI_LicenseSummary = cSPILicense.LicenseSummary(ProductId)
 
         Dim ThisIsServer As Boolean = ServerItem.IsServer
         ' SQLServerProtect always counts as a server and SureSyncEndpointSource always as a
         ' workstation, whatever the host type.
-        If ProductId = DorleTra.SPICommon.ProductIds.SQLServerProtect Then
+        If ProductId = DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect Then
             'Always counted as a server
             ThisIsServer = True
-        ElseIf ProductId = DorleTra.SPICommon.ProductIds.SureSyncEndpointSource Then
+        ElseIf ProductId = DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource Then
             ThisIsServer = False
         End If
 
@@ -1127,7 +1127,7 @@ Public Class SyncLicense
         ' for remote workstations when there are no server licenses. It is also waived for all
         ' workstations when server licenses exist, except the local computer when workstation
         ' licenses need activation.
-        If ProductId = DorleTra.SPICommon.ProductIds.SyncPlus Then
+        If ProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus Then
             If LicSummary.Servers = 0 AndAlso ThisIsServer Then
                 'Ignore machine not to be licensed for SureSync agent when running on the server
                 ActivationRequired = False
@@ -1232,7 +1232,7 @@ Public Class SyncLicense
                 tThisMachine.IsLicensed = True
             Else
 
-                If ProductId = DorleTra.SPICommon.ProductIds.SyncPlus Then
+                If ProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus Then
                     If ThisIsServer Then
                         ' AndAlso binds tighter than OrElse. The server is unlicensed when it
                         ' exceeds a nonzero server count, when there are neither server nor
@@ -1292,7 +1292,7 @@ Public Class SyncLicense
 
     'This function returns a list of computers for which the licensing is 
     'either clipped or validated.
-    Friend Function MachineList(ByVal ProductId As DorleTra.SPICommon.ProductIds, ByVal ReturnLicensed As Boolean, ByVal ReturnUnlicensed As Boolean, ByVal ReturnDeactivated As Boolean, ByVal ReturnExpiring As Boolean) As String
+    Friend Function MachineList(ByVal ProductId As DorleTra.MELRADEXCommon.ProductIds, ByVal ReturnLicensed As Boolean, ByVal ReturnUnlicensed As Boolean, ByVal ReturnDeactivated As Boolean, ByVal ReturnExpiring As Boolean) As String
 
         Dim rVal As New Text.StringBuilder(512)
         ' This local Today hides DateAndTime.Today inside this function.
@@ -1301,8 +1301,8 @@ Public Class SyncLicense
         ' not.
         Dim FiveDays As Date = Today.AddDays(5)
 
-        For Each LicRec As KeyValuePair(Of DorleTra.SPICommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
-            If ProductId = DorleTra.SPICommon.ProductIds.NoProduct OrElse LicRec.Key = ProductId Then
+        For Each LicRec As KeyValuePair(Of DorleTra.MELRADEXCommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
+            If ProductId = DorleTra.MELRADEXCommon.ProductIds.NoProduct OrElse LicRec.Key = ProductId Then
                 Dim LicSummary As SPILicense.SPI_LicenseSummary = LicRec.Value
                 If ReturnExpiring Then
                     ' 1/1/1900 means no expiration; products with no server or workstation
@@ -1384,7 +1384,7 @@ Public Class SyncLicense
                                     End If
                                     tServersForHeader.Append(ThisActiveMachine.ComputerName)
                                     If (ThisActiveMachine.Flags And SPILicense.Activations_Flags.ClientLic) <> 0 AndAlso Not ThisActiveMachine.FromPrimaryLicense Then
-                                        If LicRec.Key = DorleTra.SPICommon.ProductIds.SyncPlus AndAlso LicRec.Value.Workstations > 0 AndAlso Not WantsServers AndAlso Not ThisActiveMachine.ComputerName.Equals(DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) Then
+                                        If LicRec.Key = DorleTra.MELRADEXCommon.ProductIds.SyncPlus AndAlso LicRec.Value.Workstations > 0 AndAlso Not WantsServers AndAlso Not ThisActiveMachine.ComputerName.Equals(DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) Then
                                             tServersForHeader.Append(SPICommonSource.SPI_Msg(5351))
                                         Else
                                             tServersForHeader.Append(SPICommonSource.SPI_Msg(4175))
@@ -1397,7 +1397,7 @@ Public Class SyncLicense
                                         ' A SyncPlus workstation is listed as unlicensed only when
                                         ' it is the local computer, there are no server licenses
                                         ' and some workstation use was counted.
-                                        If WantsServers OrElse LicRec.Key <> DorleTra.SPICommon.ProductIds.SyncPlus OrElse (LicRec.Value.Servers = 0 AndAlso ThisActiveMachine.ComputerName.Equals(DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) AndAlso LicRec.Value.UsedWrksta > 0) Then
+                                        If WantsServers OrElse LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SyncPlus OrElse (LicRec.Value.Servers = 0 AndAlso ThisActiveMachine.ComputerName.Equals(DorleTra.MachineName.LocalMachine.ComputerName, StringComparison.InvariantCultureIgnoreCase) AndAlso LicRec.Value.UsedWrksta > 0) Then
 
 
                                             If tUnlicensedForHeader.Length > 0 Then
@@ -1422,7 +1422,7 @@ Public Class SyncLicense
                                                 tUnlicensedForHeader.Append(ControlChars.CrLf)
                                             End If
                                             tUnlicensedForHeader.Append(ThisActiveMachine.ComputerName)
-                                            If LicRec.Key = DorleTra.SPICommon.ProductIds.SyncPlus AndAlso LicRec.Value.Workstations > 0 AndAlso Not WantsServers Then
+                                            If LicRec.Key = DorleTra.MELRADEXCommon.ProductIds.SyncPlus AndAlso LicRec.Value.Workstations > 0 AndAlso Not WantsServers Then
                                                 tUnlicensedForHeader.Append(SPICommonSource.SPI_Msg(5353))
                                             End If
                                             ' A machine listed as unlicensed is not also tested
@@ -1492,7 +1492,7 @@ Public Class SyncLicense
         Try
             _Rtn = SPICommonSource.cSPI.SPI_RoutinePush(ModuleName & "." & _RtnName, -2)
 
-            For Each LicRec As KeyValuePair(Of DorleTra.SPICommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
+            For Each LicRec As KeyValuePair(Of DorleTra.MELRADEXCommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
                 If LicRec.Value.UpdatePending Then
                     UpdatePending = True
                     Exit For
@@ -1633,7 +1633,7 @@ Public Class SyncLicense
     ''' Counts primary-license activations that have a server or workstation count.
     ''' NumNeedActivation and NumDeactivated are reset to 0 and then filled.
     ''' </summary>
-    Friend Function NumActivated(ByVal ProdId As DorleTra.SPICommon.ProductIds, ByRef NumNeedActivation As Integer, ByRef NumDeactivated As Integer) As Integer
+    Friend Function NumActivated(ByVal ProdId As DorleTra.MELRADEXCommon.ProductIds, ByRef NumNeedActivation As Integer, ByRef NumDeactivated As Integer) As Integer
         Const _RtnName As String = "NumActivated"
         Dim _Rtn As Integer
 
@@ -1689,7 +1689,7 @@ Public Class SyncLicense
 
     Public ReadOnly Property ArchiveLicense As Boolean
         Get
-            With cSPILicense.LicenseSummary(DorleTra.SPICommon.ProductIds.ArchiveSourcePlus)
+            With cSPILicense.LicenseSummary(DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus)
                 Return .Servers > 0 OrElse .Workstations > 0
             End With
         End Get
@@ -1750,7 +1750,7 @@ Public Class SyncLicense
             cSyncCommon.WaitForToken(tDBToken)
 
             If Not bHasLicenses Then
-                If SPICommonSource.cSPI.SPIProgramId = DorleTra.SPICommon.SPIProgramIds.Migrate Then
+                If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Migrate Then
                     bGetSSLic = True
                     MsgToLog = String.Format(SPICommonSource.SPI_Msg(6446), SPICommonSource.cSPI.ProductName) & ControlChars.CrLf & ControlChars.CrLf & SPICommonSource.SPI_Msg(6447) & SPICommonSource.SPI_Msg(6448)
                 Else
@@ -1773,7 +1773,7 @@ Public Class SyncLicense
                 ' unread value is treated the same way. There, SyncPlus and MigratePlus need at
                 ' least one server license.
                 If UCase(OSType) <> "WINNT" Then
-                    If SPICommonSource.cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.SyncPlus OrElse SPICommonSource.cSPI.SPI_ProductId = DorleTra.SPICommon.ProductIds.MigratePlus Then
+                    If SPICommonSource.cSPI.SPI_ProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus OrElse SPICommonSource.cSPI.SPI_ProductId = DorleTra.MELRADEXCommon.ProductIds.MigratePlus Then
                         bHasLicenses = 0 < cSPILicense.LicenseSummary(SPICommonSource.cSPI.SPI_ProductId).Servers
                         If Not bHasLicenses Then
                             MsgToLog = String.Format(SPICommonSource.SPI_Msg(1962), SPICommonSource.cSPI.ProductName, SPICommonSource.cSPI.ProductName) & SPICommonSource.SPI_Msg(1963)
@@ -1793,12 +1793,12 @@ Public Class SyncLicense
                 ' The agent logs a Warning while it still counts as licensed and a Caution
                 ' otherwise. Other programs write to the event log and raise a status alert when
                 ' unlicensed.
-                If SPICommonSource.cSPI.SPIProgramId = DorleTra.SPICommon.SPIProgramIds.Agent Then
+                If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Agent Then
                     SPICommonSource.cSPI.SPI_ErrClear()
                     If bHasLicenses Then
-                        cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.Warning, DorleTra.SPICommon.EventCategory.Licensing, MsgToLog)
+                        cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Warning, DorleTra.MELRADEXCommon.EventCategory.Licensing, MsgToLog)
                     Else
-                        cSyncCommon.LogEvent(DorleTra.SPICommon.EventSeverity.Caution, DorleTra.SPICommon.EventCategory.Licensing, MsgToLog)
+                        cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Caution, DorleTra.MELRADEXCommon.EventCategory.Licensing, MsgToLog)
                     End If
                 Else
                     SPICommonSource.cSPI.SPI_LogEvent(MsgToLog, EventLogEntryType.Warning)
@@ -1876,7 +1876,7 @@ Public Class SyncLicense
                 cSyncDBAccess.cADONet.ExecuteCmd("delete Licenses where Serial='TL-1'")
             End If
 
-            If SPICommonSource.cSPI.ProductCategory = DorleTra.SPICommon.ProductCategories.Sync Then
+            If SPICommonSource.cSPI.ProductCategory = DorleTra.MELRADEXCommon.ProductCategories.Sync Then
                 cSyncDBAccess.cADONet.ExecuteCmd("Update RelationRoots Set BusyMachine='', AlterDate=" & cSyncDBAccess.cADONet.SQLDateTime(Date.UtcNow))
             End If
 
@@ -1895,9 +1895,9 @@ Public Class SyncLicense
         RaiseEvent GettingServerInfo(ServerName)
     End Sub
 
-    Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As DorleTra.SPICommon.EventSeverity, ByVal EventCategory As DorleTra.SPICommon.EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal SPIException As DorleTra.SPIException)
+    Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As DorleTra.MELRADEXCommon.EventSeverity, ByVal EventCategory As DorleTra.MELRADEXCommon.EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal SPIException As DorleTra.MELRADEXException)
         If SPIException Is Nothing Then
-            SPIException = New DorleTra.SPIException(SPICommonSource.cSPI,
+            SPIException = New DorleTra.MELRADEXException(SPICommonSource.cSPI,
                                                           SPIException, 0, EventDesc, EventSeverity, EventCategory, "")
         Else
             ' An existing exception keeps the higher severity, gets the category only if it has
@@ -1907,19 +1907,19 @@ Public Class SyncLicense
             If Len(EventDesc) > 0 Then SPIException.AddMessage(EventDesc)
         End If
 
-        If SPICommonSource.cSPI.SPIProgramId = DorleTra.SPICommon.SPIProgramIds.Agent Then
+        If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Agent Then
             cSyncCommon.LogEvent(SPIException, AgentName, FileName, ForceEntry)
         Else
-            SPICommonSource.cSPI.SPI_LogEvent(DorleTra.SPIException.SPI_ExceptionMessage(SPIException), EventLogEntryType.Warning)
+            SPICommonSource.cSPI.SPI_LogEvent(DorleTra.MELRADEXException.SPI_ExceptionMessage(SPIException), EventLogEntryType.Warning)
         End If
     End Sub
 
     ''' <summary>
     ''' Only SyncSQLDriver is kept out of the server-based counting.
     ''' </summary>
-    Private Function UsesServersTable(ByVal ProductId As DorleTra.SPICommon.ProductIds) As Boolean
+    Private Function UsesServersTable(ByVal ProductId As DorleTra.MELRADEXCommon.ProductIds) As Boolean
         Select Case ProductId
-            Case DorleTra.SPICommon.ProductIds.SyncSQLDriver
+            Case DorleTra.MELRADEXCommon.ProductIds.SyncSQLDriver
                 Return False
         End Select
         Return True
@@ -1931,7 +1931,7 @@ Public Class SyncLicense
     Public Function DisplayLicenses() As String
         Dim sb As New Text.StringBuilder(8192)
 
-        For Each LicSummaryRec As KeyValuePair(Of DorleTra.SPICommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
+        For Each LicSummaryRec As KeyValuePair(Of DorleTra.MELRADEXCommon.ProductIds, SPILicense.SPI_LicenseSummary) In cSPILicense.LicenseSummaries
             sb.AppendFormat("Product={0}", LicSummaryRec.Key.ToString)
             sb.Append(ControlChars.CrLf)
             sb.AppendLine(LicSummaryRec.Value.ToString)
