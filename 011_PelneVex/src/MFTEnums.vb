@@ -197,6 +197,9 @@ Public Class MFTEnums
     Defaulted = 32      'Set if this is the default client machine config
     UseForConfiguration = 64    'Set if this is the config that the agent will use to connect to the Hub
     OmitAsDefaultConnection = 128 'Set if this connection is not to be used in the DefaultConnection Collection
+    ' 019: the agent scans its files when it starts; the configuration serves FTP
+    ScanFilesAtStart = 256
+    SupportsFTP = 512
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags

@@ -2,10 +2,18 @@ Imports System.Runtime.InteropServices
 Imports System.Text
 
 ' Added by the runtime helper (issue 9): the Win32 account and SID declarations that 027
-' SyncObjSecurityLib uses (well-known SIDs, account look-up, domain controller), as Windows
+' SyncObjSecurityLib and 019 QuaroTo use (well-known SIDs, account look-up, domain controller), as Windows
 ' defines them, and the record GetAccountBySIDType fills.
 Namespace Global.PelneVex
 Partial Public Class WinAPIs
+  ''' <summary>Server types of SERVER_INFO_101 (sv101_type), with Windows' values.</summary>
+  <Flags> Public Enum SV_101_TYPES As Integer
+    None = 0
+    SV_TYPE_WORKSTATION = &H1
+    SV_TYPE_SERVER = &H2
+    SV_TYPE_NT = &H1000
+  End Enum
+
   Public Enum SID_NAME_USE As Integer
     SidTypeUser = 1
     SidTypeGroup

@@ -337,6 +337,10 @@ Partial Public Class MELRADEXCommon
         WNNC_NET_HOB_NFS = &H320000      '   Hob NFS
         WNNC_NET_SHIVA = &H330000        '   Shiva
         WNNC_NET_IBMAL = &H340000        '   IBMAL
+        ' 019: servers mounted through NFS (Unix, Mac OS X, a Unix shell)
+        net_NFSxxx = &H1000000
+        net_MacOSX_xx = &H1010000
+        net_UnixShell_xx = &H1020000
     End Enum
 
     ''' <summary>

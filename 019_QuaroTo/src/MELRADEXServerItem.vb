@@ -14,6 +14,8 @@ Imports MELRADEXComServiceSetLib.ComServiceSet
 Imports MELRADEXComConfigLib
 Imports MELRADEXLicenseLib4
 Imports System.Text
+Imports BindingTypes = MELRADEXComConfigLib.BindingTypes
+Imports EncryptionTypes = MELRADEXComConfigLib.EncryptionTypes
 
 ''' <summary>
 ''' Wraps one Servers row together with its server information, listen configurations and outgoing
@@ -2290,7 +2292,7 @@ Public Class MELRADEXServerItem
     Try
       ' The table is refilled with this server's database row. If no matching row comes back,
       ' ServersRow is set to Nothing.
-      cAdoNet.FillDataTable("Select * From Servers Where ServerId=" & m_ServerId, g_ServersTables.Servers, _
+      cAdoNet.FillDataTable("Select * From Servers Where ServerId=" & m_ServerId, False, g_ServersTables.Servers, _
                 CommandType.Text, 600)
       ' Assigning through the property copies the refreshed columns into the server information.
       Me.ServersRow = (From fn As ServersRow In g_ServersTables.Servers Where fn.ServerId = m_ServerId).FirstOrDefault

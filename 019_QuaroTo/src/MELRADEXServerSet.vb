@@ -12,6 +12,7 @@ Imports PelneVex.MELRADEXEnums
 Imports PelneVex.MFTEnums
 Imports SyviRel
 Imports MELRADEXFileIOShared
+Imports BindingTypes = MELRADEXComConfigLib.BindingTypes
 
 Public Class MELRADEXServerSet
     Implements IDisposable
@@ -718,7 +719,7 @@ Public Class MELRADEXServerSet
         Try
             Routine = cMELRADEX.MELRADEX_RoutinePush("MELRADEXServerSet.UpdateDatabase", -2)
             If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then
-                Dim oResult = Dispatcher.Invoke(Function() Me.UpdateDatabase())
+                Dim oResult As Object = Dispatcher.Invoke(Function() Me.UpdateDatabase())
                 If oResult IsNot Nothing Then UpdateDatabase = CBool(oResult)
                 Exit Function
             End If
@@ -944,6 +945,22 @@ Public Class MELRADEXServerSet
         End If
         RaiseEvent ServerSet_LogEvent(EventSeverity, EventCategory, EventDesc, FileName, ForceEntry, AgentName, MELRADEXException)
     End Sub
+
+    ''' <summary>
+    ''' The worker's form (009 passes its database class): the ADO.NET wrapper of a DataSet
+    ''' access, or else one on the saved connection.
+    ''' </summary>
+    Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal ComServiceSet As ComServiceSet, ByVal DBAccess As Object)
+        Me.New(clsMELRADEX, ComServiceSet, AdoNetOf(clsMELRADEX, DBAccess))
+    End Sub
+
+    Private Shared Function AdoNetOf(ByVal clsMELRADEX As MELRADEXCommon, ByVal DBAccess As Object) As MELRADEXAdoNet
+        If TypeOf DBAccess Is MELRADEXAdoNet Then Return DirectCast(DBAccess, MELRADEXAdoNet)
+        If TypeOf DBAccess Is SyncDBLib.SyncDBAccess Then Return DirectCast(DBAccess, SyncDBLib.SyncDBAccess).cADONet
+        Dim Ado As New MELRADEXAdoNet(clsMELRADEX)
+        Ado.SaveConnectionInfo()
+        Return Ado
+    End Function
 
     Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal ComServiceSet As ComServiceSet, ByVal clsAdo As MELRADEXAdoNet)
         Dim Routine As Integer

@@ -15,6 +15,10 @@ Public Enum BindingTypes As Integer
     ' the outbound connections of a route.
     Inbound = &H10000
     Outbound = &H20000
+    ' 019's names: the TCP binding, an FTP agent configuration and a listening configuration.
+    TCP = WcfNetTcp
+    FTP = 16
+    Listen = Inbound
 End Enum
 
 ''' <summary>

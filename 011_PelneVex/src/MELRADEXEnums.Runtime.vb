@@ -1,5 +1,6 @@
 ' Added by the runtime helper (issue 9): the change-journal reasons that 028 SyncQMgrLib names,
-' with the values of Windows' USN_REASON_* flags.
+' with the values of Windows' USN_REASON_* flags, and the token privileges a server item (019)
+' keeps and the file-IO service (016) enables.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
   <Flags> Public Enum USN_ReasonCodes As Integer
@@ -10,6 +11,15 @@ Partial Public Class MELRADEXEnums
     BasicInfoChange = &H8000
     Close = &H80000000
     USN_ReasonClose = Close
+  End Enum
+
+  <Flags> Public Enum TokenPrivileges As Integer
+    None = 0
+    SE_BACKUP_PRIVILEGE = &H1
+    SE_RESTORE_PRIVILEGE = &H2
+    SE_SECURITY_PRIVILEGE = &H4
+    SE_TAKE_OWNERSHIP_PRIVILEGE = &H8
+    SE_CHANGE_NOTIFY_PRIVILEGE = &H10
   End Enum
 End Class
 End Namespace
