@@ -147,7 +147,8 @@ Public MustInherit Class MELRADEXServiceBase
             End If
 
             Dim lError As Integer = 0
-            Dim localMachineSid As String = m_clsMELRADEX.MELRADEX_GetLocalComputerSID(lError)
+            ' The computer SID is logged only; advapi32 is there on Windows alone.
+            Dim localMachineSid As String = If(Environment.OSVersion.Platform = PlatformID.Win32NT, m_clsMELRADEX.MELRADEX_GetLocalComputerSID(lError), "")
             If String.IsNullOrEmpty(localMachineSid) AndAlso m_clsMELRADEX.cMELRADEXLog.LogIsActive Then _
                 m_clsMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error obtaining local machine SID - {0}", lError), True, True)
             If m_clsMELRADEX.cMELRADEXLog.LogIsActive Then _
