@@ -40,6 +40,14 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' Names that the licence library (025) uses: two older spellings, then numbers beyond the
+        ' first commit's.
+        Sync = SureSync
+        MigPro = MigratePro
+        ServeredPlus = 15
+        ServeredNetworkPlus = 16
+        ServeredLocalPlus = 17
+        CloudPlus = 18
     End Enum
 
     ''' <summary>
@@ -111,6 +119,42 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' Names that the licence library (025) uses: older spellings, then the licensed products
+        ' and add-ons on numbers beyond the first commit's.
+        NoProduct = None
+        NoSet = None
+        MIGPRO = MigratePro
+        SyncPlus = 200
+        ArchiveSourcePlus = 201
+        ComAgentPlus = 202
+        LockingPlus = 203
+        MigratePlus = 204
+        SyncSQLDriver = 205
+        SQLServerProtect = 206
+        SQLProtectSuite = 207
+        SQLProtectMigrate = 208
+        SQLProtectMonitor = 209
+        SQLProtectSourceControl = 210
+        SQLProtectSync = 211
+        SQLProtectSecureCopy = 212
+        SureSyncDesktop = 213
+        SureSyncEndpointSource = 214
+        SureSyncEndpointTarget = 215
+        EndPoint = 216
+        WorkstationUpdate = 217
+        ActivationServers = 218
+        ServerSaver = 219
+        PerformanceMonitor = 220
+        AutoAlert = 221
+        SPIShield = 222
+        ICMFully = 223
+        SUREMIG = 224
+        MIGPROSERVER = 225
+        MIGPROWORKSTATION = 226
+        ADMCEnhacedExtenderQB = 227
+        DistributionEnhacedExtenderQB = 228
+        FileSysEnhacedExtenderQB = 229
+        ProdIntelEnhacedExtenderQB = 230
     End Enum
 
     ''' <summary>
@@ -198,6 +242,10 @@ Partial Public Class MELRADEXCommon
         SureSyncEndpointClient = 133
         SureSyncLive = 134
         SureSyncStatus = 135
+        ' The licence library's (025) names: the agent is the com service; no program of the repo
+        ' is the migration program.
+        Agent = ComService
+        Migrate = 136
         SureSyncWizard = 136
         SyncDriverStatus = 137
         SyncDriverWizard = 138
@@ -370,6 +418,8 @@ Partial Public Class MELRADEXCommon
         [Exception] = Event_Exception
         ' 028's spelling
         Information = Event_Detail
+        ' 025: an unlicensed agent, whose jobs do not run
+        Caution = Event_JobFail
     End Enum
 
     ''' <summary>
@@ -863,6 +913,8 @@ Partial Public Class MELRADEXCommon
     Public Enum TraceLevel
         TraceLevelProcedure = -2
         TraceLevelMethodArgs = -2
+        ' 025's name
+        Verbose = -2
     End Enum
 
     Public Enum EnterExitTraceLevels

@@ -192,7 +192,7 @@ Public Class ActivateServerForm
                                 If .Limit1Current >= .Limit1 Then
                                     server.BytesRemaining = SPI_Msg(SPI_Msg_IDs.ksTRMsgBytesExceeded)
                                 Else
-                                    server.BytesRemaining = cSPI.SPI_ByteCountToString(.Limit1 - .Limit1Current)
+                                    server.BytesRemaining = cSPI.MELRADEX_ByteCountToString(.Limit1 - .Limit1Current)
                                 End If
 
                             End If

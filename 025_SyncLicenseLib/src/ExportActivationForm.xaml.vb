@@ -68,7 +68,7 @@ Public Class ExportActivationForm
             ' A trailing backslash is needed because DoWork appends the file name directly to this
             ' path. For example, "C:\Exports" becomes "C:\Exports\", and the file is written as
             ' "C:\Exports\SPIActivationRequest.lic".
-            Me.txtPath.Text = cSPI.SPI_BackslashAtEnd(Me.txtPath.Text, "\")
+            Me.txtPath.Text = cSPI.MELRADEX_BackslashAtEnd(Me.txtPath.Text, "\")
             If Directory.Exists(Me.txtPath.Text) = False Then
                 SyncLicense.g_WPFThemes.DisplayAlert(SPI_Msg(4157), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Me.BusyIndicator.IsBusy = False

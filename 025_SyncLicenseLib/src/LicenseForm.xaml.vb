@@ -201,9 +201,9 @@ Partial Public Class LicenseForm
                             ' When activation servers are allowed, all three product ids are shown
                             ' under the EndPoint name. Rows can then share one product name while
                             ' keeping their own ProductId for the double click lookup.
-                            ProductType = cSPI.SPI_ProductNameAndVersionFromId(ProductIds.EndPoint)
+                            ProductType = cSPI.MELRADEX_ProductNameAndVersionFromId(ProductIds.EndPoint)
                         Else
-                            ProductType = cSPI.SPI_ProductNameAndVersionFromId(kvp.Key)
+                            ProductType = cSPI.MELRADEX_ProductNameAndVersionFromId(kvp.Key)
                         End If
 
                         Lic = New LicenseItem
@@ -256,7 +256,7 @@ Partial Public Class LicenseForm
                             If (kvp.Value.Limit1TotalCurrent >= kvp.Value.Limit1Total) Then
                                 Lic.BytesLeft = SPI_Msg(4137) 'bytes available
                             Else
-                                Lic.BytesLeft = cSPI.SPI_ByteCountToString(kvp.Value.Limit1Total - kvp.Value.Limit1TotalCurrent)
+                                Lic.BytesLeft = cSPI.MELRADEX_ByteCountToString(kvp.Value.Limit1Total - kvp.Value.Limit1TotalCurrent)
                             End If
                         Else
                             Lic.BytesLeft = ""
@@ -512,7 +512,7 @@ Partial Public Class LicenseForm
             s.Append(m_cSyncLicense.MachineList(eProductId, True, True, True, True))
 
             If (s.Length = 0) Then
-                s.AppendFormat(SPI_Msg(6181), cSPI.SPI_ProductNameAndVersionFromId(eProductId))
+                s.AppendFormat(SPI_Msg(6181), cSPI.MELRADEX_ProductNameAndVersionFromId(eProductId))
             End If
 
             SyncLicense.g_WPFThemes.DisplayAlert(s.ToString, Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)

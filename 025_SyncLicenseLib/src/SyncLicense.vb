@@ -1,6 +1,6 @@
 Imports SPILicenseLib4
 
-Imports QuaroTo.SPIServerItem
+Imports QuaroTo.MELRADEXServerItem
 Imports Telerik.Windows.Controls
 Imports PelneVex.MFTEnums
 
@@ -24,7 +24,7 @@ Public Class SyncLicense
 
     Friend Shared ServiceSet As SPIComServiceSetLib.ComServiceSet
 
-    Friend Shared ServerSet As QuaroTo.SPIServerSet
+    Friend Shared ServerSet As QuaroTo.MELRADEXServerSet
     Friend Shared g_WPFThemes As GalbeTec.WPFTheme
 
     Public Event GettingServerInfo(ByVal ServerName As String)
@@ -121,12 +121,12 @@ Public Class SyncLicense
                     If Len(LicenseString) = 0 Then
                         Dim TrialLicFile As String = "SPITrialLicense.lic"
 
-                        If Not System.IO.File.Exists(SPICommonSource.AppPath & TrialLicFile) Then
+                        If Not System.IO.File.Exists(AppPath & TrialLicFile) Then
                             Throw New ApplicationException("No licensing information is present. ")
                         Else
-                            LicenseString = System.IO.File.ReadAllText(SPICommonSource.AppPath & TrialLicFile)
+                            LicenseString = System.IO.File.ReadAllText(AppPath & TrialLicFile)
                             If Not LicenseString.StartsWith("<?") Then
-                                LicenseString = System.IO.File.ReadAllText(SPICommonSource.AppPath & TrialLicFile, New System.Text.UnicodeEncoding)
+                                LicenseString = System.IO.File.ReadAllText(AppPath & TrialLicFile, New System.Text.UnicodeEncoding)
                             End If
                         End If
                     End If
@@ -333,7 +333,7 @@ Public Class SyncLicense
             ' No exception leaves this method; each failure is appended to LicMsgs after a line
             ' break.
             SPICommonSource.SPI_AssertErrAttach(ex)
-            LicMsgs = LicMsgs & vbCrLf & DorleTra.MELRADEXException.SPI_ExceptionMessage(ex)
+            LicMsgs = LicMsgs & vbCrLf & DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)
         Finally
             SPICommonSource.cSPI.SPI_RoutinePop(_Rtn)
             If bGotMutex Then
@@ -347,7 +347,7 @@ Public Class SyncLicense
     ''' Stores the collaborators in the Shared fields and creates a new shared cSyncDBAccess,
     ''' replacing the one used by existing instances.
     ''' </summary>
-    Public Sub New(ByVal clsSPI As DorleTra.MELRADEXCommon, ByVal clsSyncCommon As SyncCommonLib.SyncCommon, ByVal clsServiceSet As SPIComServiceSetLib.ComServiceSet, ByVal clsServerSet As QuaroTo.SPIServerSet, ByVal ThemesClass As GalbeTec.WPFTheme)
+    Public Sub New(ByVal clsSPI As DorleTra.MELRADEXCommon, ByVal clsSyncCommon As SyncCommonLib.SyncCommon, ByVal clsServiceSet As SPIComServiceSetLib.ComServiceSet, ByVal clsServerSet As QuaroTo.MELRADEXServerSet, ByVal ThemesClass As GalbeTec.WPFTheme)
 
         Const _RtnName As String = "New"
         Dim _Rtn As Integer
@@ -359,7 +359,7 @@ Public Class SyncLicense
             _Rtn = SPICommonSource.cSPI.SPI_RoutinePush(ModuleName & "." & _RtnName, -2)
             SPICommonSource.cSPI.TraceDLLVersion()
 
-            SPICommonSource.SPI_MsgToken(-2566561341408069056L, True)
+            MELRADEX_MsgToken(-2566561341408069056L, True)
 
             cSyncCommon = clsSyncCommon
             ServiceSet = clsServiceSet
@@ -375,7 +375,7 @@ Public Class SyncLicense
                 End If
             End If
 
-            SPICommonSource.SPI_MsgToken(-2566561341408069056L, True)
+            MELRADEX_MsgToken(-2566561341408069056L, True)
 
             cSyncDBAccess = New SyncDBLib.SyncDBAccess(clsSPI, cSyncCommon.cADONet)
 
@@ -409,7 +409,7 @@ Public Class SyncLicense
         Dim bLicenseChanged As Boolean
         Dim bFoundLicensedServer As Boolean
         Dim ComputerList As String
-        Dim ServerSetForThread As QuaroTo.SPIServerSet = Nothing
+        Dim ServerSetForThread As QuaroTo.MELRADEXServerSet = Nothing
         Dim ActiveMachine As SPILicense.SPI_ActiveMachine
         Dim SchedulerServerList As List(Of Integer)
         Dim ActivationProducts As List(Of DorleTra.MELRADEXCommon.ProductIds)
@@ -495,7 +495,7 @@ Public Class SyncLicense
             ' database, and Finally disposes it only in that case.
             ServerSetForThread = ServerSet
             If ServerSetForThread Is Nothing Then
-                ServerSetForThread = New QuaroTo.SPIServerSet(SPICommonSource.cSPI, ServiceSet, cSyncDBAccess.cADONet)
+                ServerSetForThread = New QuaroTo.MELRADEXServerSet(SPICommonSource.cSPI, ServiceSet, cSyncDBAccess.cADONet)
                 ServerSetForThread.InitializeFromDatabase()
             End If
 
@@ -510,7 +510,7 @@ Public Class SyncLicense
 
             ActivationProducts = cSPILicense.ProductsAllowingActivation
 
-            For Each ServerItem As QuaroTo.SPIServerItem In ServerSetForThread.Servers
+            For Each ServerItem As QuaroTo.MELRADEXServerItem In ServerSetForThread.Servers
                 ' A server of undetermined type is attached to the agent of its first RootPaths
                 ' row that resolves to a service. An agent id not in the server set maps to the
                 ' local service item.
@@ -522,7 +522,7 @@ Public Class SyncLicense
                             Dim tRootRow As SyncDBLib.DBTables.RootPathsRow = RootRows(cCtr)
                             'Find the service item found from the RootPaths table
                             AgentItem = Nothing
-                            Dim tServerItem As QuaroTo.SPIServerItem = ServerSetForThread(tRootRow.AgentId)
+                            Dim tServerItem As QuaroTo.MELRADEXServerItem = ServerSetForThread(tRootRow.AgentId)
                             If tServerItem Is Nothing Then
                                 AgentItem = ServiceSet.LocalServiceItem
                             Else
@@ -537,14 +537,14 @@ Public Class SyncLicense
                 End If
 
                 'Clear the licensed use and product use information
-                ServerItem.Flags = ServerItem.Flags And Not (QuaroTo.SPIServerItem.ServersFlags.ClippedLicense Or QuaroTo.SPIServerItem.ServersFlags.Workstation)
+                ServerItem.Flags = ServerItem.Flags And Not (QuaroTo.MELRADEXServerItem.ServersFlags.ClippedLicense Or QuaroTo.MELRADEXServerItem.ServersFlags.Workstation)
 
                 If Not ServerItem.IsServer Then
-                    ServerItem.Flags = ServerItem.Flags Or (QuaroTo.SPIServerItem.ServersFlags.Workstation)
+                    ServerItem.Flags = ServerItem.Flags Or (QuaroTo.MELRADEXServerItem.ServersFlags.Workstation)
                 End If
 
                 ServerItem.LicensedUse = 0
-                ServerItem.ProductUse = ServerItem.ProductUse And Not (QuaroTo.SPIServerItem.ProductFlags.SureSync Or QuaroTo.SPIServerItem.ProductFlags.ArchiveSource Or QuaroTo.SPIServerItem.ProductFlags.SQLProtect Or QuaroTo.SPIServerItem.ProductFlags.Locking Or QuaroTo.SPIServerItem.ProductFlags.LazySync)
+                ServerItem.ProductUse = ServerItem.ProductUse And Not (QuaroTo.MELRADEXServerItem.ProductFlags.SureSync Or QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource Or QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect Or QuaroTo.MELRADEXServerItem.ProductFlags.Locking Or QuaroTo.MELRADEXServerItem.ProductFlags.LazySync)
 
                 'Count workflows
                 ServerItem.RootRefCount = (From rp In tDbTables.RootPaths
@@ -553,7 +553,7 @@ Public Class SyncLicense
                                            Select rp.ServerId).Count()
 
                 If ServerItem.RootRefCount > 0 Then
-                    ServerItem.ProductUse = ServerItem.ProductUse Or QuaroTo.SPIServerItem.ProductFlags.SureSync
+                    ServerItem.ProductUse = ServerItem.ProductUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SureSync
                 End If
 
             Next
@@ -567,7 +567,7 @@ Public Class SyncLicense
                 If UsesServersTable(LicRec.Key) Then
                     If LicSummary.ActiveMachines IsNot Nothing Then
                         For Each ActiveMachine In LicSummary.ActiveMachines.Values
-                            Dim WorkstationServer As QuaroTo.SPIServerItem = Nothing
+                            Dim WorkstationServer As QuaroTo.MELRADEXServerItem = Nothing
                             If ActiveMachine.FromTempLicense Then
 
                                 WorkstationServer = ServerSetForThread.FindServer(ActiveMachine.ComputerName)
@@ -629,7 +629,7 @@ Public Class SyncLicense
                                 Continue For
                             End If
 
-                            Dim ThisServer As QuaroTo.SPIServerItem = ServerSetForThread.FindServer(ActiveMachine.ComputerName)
+                            Dim ThisServer As QuaroTo.MELRADEXServerItem = ServerSetForThread.FindServer(ActiveMachine.ComputerName)
                             If ThisServer IsNot Nothing Then
                                 'Move the count between server and workstation when the host type differs from the activation
                                 If ThisServer.ServerType <> PelneVex.WinAPIs.SV_101_TYPES.None AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SureSyncDesktop AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointTarget AndAlso LicRec.Key <> DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource Then
@@ -683,19 +683,19 @@ Public Class SyncLicense
 
                                         Select Case LicRec.Key
                                             Case DorleTra.MELRADEXCommon.ProductIds.MigratePlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.Migrate
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.Migrate
                                             Case DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.ArchiveSource
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource
                                             Case DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.Agent
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.Agent
                                             Case DorleTra.MELRADEXCommon.ProductIds.SyncPlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SureSync
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SureSync
                                             Case DorleTra.MELRADEXCommon.ProductIds.LockingPlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.Locking
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.Locking
                                             Case DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SQLProtect
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect
                                             Case DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint
                                         End Select
 
                                         ' Licensed products also count as used, so the counting
@@ -721,12 +721,12 @@ Public Class SyncLicense
                         RootRows = tDbTables.RootPaths.Select("RelationId=" & JobRow.RelationId.ToString)
                         For RootNum As Integer = 0 To RootRows.Length - 1
                             Dim tRootRow As SyncDBLib.DBTables.RootPathsRow = RootRows(RootNum)
-                            Dim tServerItem As QuaroTo.SPIServerItem = ServerSetForThread(tRootRow.AgentId)
+                            Dim tServerItem As QuaroTo.MELRADEXServerItem = ServerSetForThread(tRootRow.AgentId)
 
-                            tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.SPIServerItem.ProductFlags.LazySync
+                            tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.MELRADEXServerItem.ProductFlags.LazySync
 
                             If (Sched.Flags And SyncDBLib.DBTables.SchedulesRow.ScheduleFlags.LocalBest) <> 0 Then
-                                tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.SPIServerItem.ProductFlags.Locking Or QuaroTo.SPIServerItem.ProductFlags.LazySync
+                                tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.MELRADEXServerItem.ProductFlags.Locking Or QuaroTo.MELRADEXServerItem.ProductFlags.LazySync
                             End If
                         Next
                     Next
@@ -743,8 +743,8 @@ Public Class SyncLicense
                                 Where p.RelationId = tRootRow.RelationId And p.RootNumber = tRootRow.RootNumber And p.Action = SyncDBLib.DBTables.RelationRulePathsRow.ActionType.ArchiveSource
                                 Select p).FirstOrDefault IsNot Nothing Then
 
-                                Dim tServerItem As QuaroTo.SPIServerItem = ServerSetForThread(tRootRow.AgentId)
-                                tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.SPIServerItem.ProductFlags.SQLProtect
+                                Dim tServerItem As QuaroTo.MELRADEXServerItem = ServerSetForThread(tRootRow.AgentId)
+                                tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect
 
                             End If
                         Next
@@ -762,7 +762,7 @@ Public Class SyncLicense
 
             For Each RelationRootRow As SyncDBLib.DBTables.RelationRootsRow In tDbTables.RelationRoots.Rows
 
-                Dim ServerListForThisRule As System.Collections.Generic.List(Of QuaroTo.SPIServerItem)
+                Dim ServerListForThisRule As System.Collections.Generic.List(Of QuaroTo.MELRADEXServerItem)
                 Dim AgentIdsForThisRule As List(Of Integer)
 
                 If Not ScheduledRelationList.Contains(RelationRootRow.RelationId) Then
@@ -803,14 +803,14 @@ Public Class SyncLicense
                         If bSetArchiveSourceFlag Then
                             For Each RootRow As SyncDBLib.DBTables.RootPathsRow In RootRows
 
-                                Dim tServerItem As QuaroTo.SPIServerItem = ServerSetForThread(RootRow.ServerId)
+                                Dim tServerItem As QuaroTo.MELRADEXServerItem = ServerSetForThread(RootRow.ServerId)
                                 Dim RuleRows() As SyncDBLib.DBTables.RelationRulePathsRow = tDbTables.RelationRulePaths.Select("RelationId=" & RelationRootRow.RelationId & " and RootNumber=" & RootRow.RootNumber)
 
                                 For Each RuleRow As SyncDBLib.DBTables.RelationRulePathsRow In RuleRows
                                     ' Rule paths flagged RuleBaseVariable do not mark the server.
                                     If (RuleRow.Flags And SyncDBLib.DBTables.RelationRulePathsRow.PathFlags.RuleBaseVariable) = 0 Then
                                         If bSetArchiveSourceFlag Then
-                                            tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.SPIServerItem.ProductFlags.ArchiveSource
+                                            tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource
                                         End If
                                     End If
                                 Next
@@ -848,8 +848,8 @@ Public Class SyncLicense
 
                     If bFoundAgentWorkflowServer Then
 
-                        For Each tServerItem As QuaroTo.SPIServerItem In ServerListForThisRule
-                            tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.SPIServerItem.ProductFlags.LazySync
+                        For Each tServerItem As QuaroTo.MELRADEXServerItem In ServerListForThisRule
+                            tServerItem.ProductUse = tServerItem.ProductUse Or QuaroTo.MELRADEXServerItem.ProductFlags.LazySync
                         Next
 
                     End If
@@ -859,12 +859,12 @@ Public Class SyncLicense
             'Clear the scheduler agent use if no other agent workflow server is present
             If cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Servers = 0 AndAlso cSPILicense.LicenseSummary(cSPILicense.PrimaryProductId).Workstations > 0 Then
                 If Not (From s In ServerSetForThread.Servers
-                        Where (s.ProductUse And QuaroTo.SPIServerItem.ProductFlags.LazySync) <> 0 AndAlso (SchedulerServerList.Count > 1 OrElse Not SchedulerServerList.Contains(s.ServerId))
+                        Where (s.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.LazySync) <> 0 AndAlso (SchedulerServerList.Count > 1 OrElse Not SchedulerServerList.Contains(s.ServerId))
                         Select True).FirstOrDefault Then
-                    For Each tServerItem As QuaroTo.SPIServerItem In (From s In ServerSetForThread.Servers
+                    For Each tServerItem As QuaroTo.MELRADEXServerItem In (From s In ServerSetForThread.Servers
                                                                              Where SchedulerServerList.Contains(s.ServerId)
                                                                              Select s).ToList
-                        tServerItem.ProductUse = tServerItem.ProductUse And Not QuaroTo.SPIServerItem.ProductFlags.LazySync
+                        tServerItem.ProductUse = tServerItem.ProductUse And Not QuaroTo.MELRADEXServerItem.ProductFlags.LazySync
                     Next
                 End If
             End If
@@ -872,7 +872,7 @@ Public Class SyncLicense
 
             For Each ServerRec In ServerSetForThread.Servers
 
-                Dim ServerItem As QuaroTo.SPIServerItem = ServerRec
+                Dim ServerItem As QuaroTo.MELRADEXServerItem = ServerRec
                 With ServerItem
 
                     ' A local record of undetermined type is attached to the local service only
@@ -889,14 +889,14 @@ Public Class SyncLicense
                     ' The Workstation flag ends up decided by IsServer alone; this first clear is
                     ' overridden below whenever IsServer is False.
                     If .SvrInfo.SV_Type = PelneVex.WinAPIs.SV_101_TYPES.None Then
-                        .Flags = .Flags And Not (QuaroTo.SPIServerItem.ServersFlags.Workstation)
+                        .Flags = .Flags And Not (QuaroTo.MELRADEXServerItem.ServersFlags.Workstation)
                     End If
 
                     If .IsServer Then
                         'Make sure the servers don't have the workstation bit on
-                        .Flags = .Flags And Not (QuaroTo.SPIServerItem.ServersFlags.Workstation)
+                        .Flags = .Flags And Not (QuaroTo.MELRADEXServerItem.ServersFlags.Workstation)
                     Else
-                        .Flags = .Flags Or QuaroTo.SPIServerItem.ServersFlags.Workstation
+                        .Flags = .Flags Or QuaroTo.MELRADEXServerItem.ServersFlags.Workstation
                     End If
 
                     ' Len returns a number, which counts as True when nonzero. Only machines of
@@ -929,11 +929,11 @@ Public Class SyncLicense
 
 
                                     If tServerCt IsNot Nothing AndAlso CInt(tServerCt) > 0 Then
-                                        CountUsage(ServerRec, cSPILicense.PrimaryProductId, QuaroTo.SPIServerItem.ProductFlags.SureSync)
+                                        CountUsage(ServerRec, cSPILicense.PrimaryProductId, QuaroTo.MELRADEXServerItem.ProductFlags.SureSync)
                                     End If
                                 Else
                                     If ServerItem.RootRefCount > 0 Then
-                                        CountUsage(ServerRec, cSPILicense.PrimaryProductId, QuaroTo.SPIServerItem.ProductFlags.SureSync)
+                                        CountUsage(ServerRec, cSPILicense.PrimaryProductId, QuaroTo.MELRADEXServerItem.ProductFlags.SureSync)
                                     Else
                                         ' A zero flag records the machine but skips the count
                                         ' checks, so it is always marked licensed.
@@ -946,23 +946,23 @@ Public Class SyncLicense
 
                         End If
 
-                        If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.Migrate) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.MigratePlus, QuaroTo.SPIServerItem.ProductFlags.Migrate)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.Migrate) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.MigratePlus, QuaroTo.MELRADEXServerItem.ProductFlags.Migrate)
                         End If
-                        If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.Locking) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.LockingPlus, QuaroTo.SPIServerItem.ProductFlags.Locking)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.Locking) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.LockingPlus, QuaroTo.MELRADEXServerItem.ProductFlags.Locking)
                         End If
-                        If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.LazySync) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus, QuaroTo.SPIServerItem.ProductFlags.Agent)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.LazySync) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus, QuaroTo.MELRADEXServerItem.ProductFlags.Agent)
                         End If
-                        If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.ArchiveSource) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus, QuaroTo.SPIServerItem.ProductFlags.ArchiveSource)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus, QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource)
                         End If
-                        If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.SQLProtect) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect, QuaroTo.SPIServerItem.ProductFlags.SQLProtect)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect, QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect)
                         End If
-                        If (.ProductUse And QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource, QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource, QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint)
                         End If
 
                         If SPICommonSource.cSPI.cSPILog.LogIsActive Then
@@ -977,25 +977,25 @@ Public Class SyncLicense
                                 sb.Append(" is licensed as a Workstation for: ")
                             End If
 
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.SureSync) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSync) <> 0 Then
                                 sb.Append("SureSync, ")
                             End If
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.Agent) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.Agent) <> 0 Then
                                 sb.Append("ComAgent, ")
                             End If
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.ArchiveSource) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource) <> 0 Then
                                 sb.Append("Archive Source, ")
                             End If
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.Migrate) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.Migrate) <> 0 Then
                                 sb.Append("MigratePro, ")
                             End If
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.Locking) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.Locking) <> 0 Then
                                 sb.Append("Locking, ")
                             End If
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
                                 sb.Append("SureSync Endpoint, ")
                             End If
-                            If (.LicensedUse And QuaroTo.SPIServerItem.ProductFlags.SQLProtect) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect) <> 0 Then
                                 sb.Append("SQL Protect, ")
                             End If
                             SPICommonSource.cSPI.cSPILog.InsertMsg(sb.ToString.TrimEnd({" "c}).TrimEnd({","c}), True)
@@ -1029,7 +1029,7 @@ Public Class SyncLicense
             ' columns must hold UTC for the skip test to work. When an exception occurs before
             ' this line, LastMSR stays old and the next call scans again.
             cSyncDBAccess.ControlValueSet("LastMSR", Date.UtcNow)
-            If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Agent Then
+            If SPICommonSource.cSPI.MELRADEXProgramId = DorleTra.MELRADEXCommon.MELRADEXProgramIds.Agent Then
                 cSyncDBAccess.ControlValueSet("LastLocal", DorleTra.MachineName.LocalMachine.ComputerName)
             End If
             If bServersUpdated Then
@@ -1065,7 +1065,7 @@ Public Class SyncLicense
     ''' when a required activation is missing or expired. Results depend on the UsedServers and
     ''' UsedWrksta totals so far, so machines counted earlier take licenses first.
     ''' </summary>
-    Private Sub CountUsage(ByVal ServerItem As QuaroTo.SPIServerItem, ByVal ProductId As DorleTra.MELRADEXCommon.ProductIds, ByVal ValidLicFlag As QuaroTo.SPIServerItem.ProductFlags)
+    Private Sub CountUsage(ByVal ServerItem As QuaroTo.MELRADEXServerItem, ByVal ProductId As DorleTra.MELRADEXCommon.ProductIds, ByVal ValidLicFlag As QuaroTo.MELRADEXServerItem.ProductFlags)
         Dim LicSummary As SPILicense.SPI_LicenseSummary = cSPILicense.LicenseSummary(ProductId)
 
         Dim ThisIsServer As Boolean = ServerItem.IsServer
@@ -1217,7 +1217,7 @@ Public Class SyncLicense
                 ' expiration is set and falls on or before today). Exiting here leaves IsLicensed
                 ' False and LicensedUse unchanged.
                 If LicSummary.TempActivationDays = 0 AndAlso Not tThisMachine.FromPrimaryLicense OrElse tThisMachine.Expiration <> #1/1/1900# AndAlso tThisMachine.Expiration <= Today Then
-                    ServerItem.Flags = (ServerItem.Flags Or QuaroTo.SPIServerItem.ServersFlags.ClippedLicense)
+                    ServerItem.Flags = (ServerItem.Flags Or QuaroTo.MELRADEXServerItem.ServersFlags.ClippedLicense)
                     Exit Sub
                 End If
             End If
@@ -1312,7 +1312,7 @@ Public Class SyncLicense
                             rVal.Append(ControlChars.CrLf)
                             rVal.Append(ControlChars.CrLf)
                         End If
-                        rVal.AppendFormat("You have licenses for {0} that will expire on {1:d}. ", SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key), LicSummary.Expiration.Date)
+                        rVal.AppendFormat("You have licenses for {0} that will expire on {1:d}. ", SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key), LicSummary.Expiration.Date)
                     End If
 
                     If LicSummary.ActiveMachines IsNot Nothing Then
@@ -1337,10 +1337,10 @@ Public Class SyncLicense
                             rVal.Append(ControlChars.CrLf)
                             rVal.Append(ControlChars.CrLf)
                             If cSPILicense.AllProductsAllowingActivation.Contains(LicRec.Key) Then
-                                rVal.AppendFormat("You have licenses expiring or activations required soon for {0} on the following machines. ", SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key))
+                                rVal.AppendFormat("You have licenses expiring or activations required soon for {0} on the following machines. ", SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key))
                                 rVal.Append("To activate licenses, click on the Licenses button in the SureSync Desktop ribbon bar and click on the ""Activations…"" button. ")
                             Else
-                                rVal.AppendFormat("You have licenses expiring soon for {0} on the following machines: ", SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key))
+                                rVal.AppendFormat("You have licenses expiring soon for {0} on the following machines: ", SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key))
                             End If
                             rVal.Append(Environment.NewLine)
                             rVal.Append(tExpired.ToString)
@@ -1376,9 +1376,9 @@ Public Class SyncLicense
                                         tServersForHeader.Append(ControlChars.CrLf)
                                         tServersForHeader.Append(ControlChars.CrLf)
                                         If WantsServers Then
-                                            tServersForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4151), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key)))
+                                            tServersForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4151), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key)))
                                         Else
-                                            tServersForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4152), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key)))
+                                            tServersForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4152), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key)))
                                         End If
                                         tServersForHeader.Append(ControlChars.CrLf)
                                     End If
@@ -1408,15 +1408,15 @@ Public Class SyncLicense
                                                 tUnlicensedForHeader.Append(ControlChars.CrLf)
                                                 If WantsServers Then
                                                     If (ThisActiveMachine.Flags And SPILicense.Activations_Flags.ClientLic) <> 0 Then
-                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4176), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key)))
+                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4176), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key)))
                                                     Else
-                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4153), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key)))
+                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4153), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key)))
                                                     End If
                                                 Else
                                                     If (ThisActiveMachine.Flags And SPILicense.Activations_Flags.ClientLic) <> 0 Then
-                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(5352), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key)))
+                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(5352), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key)))
                                                     Else
-                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4154), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key)))
+                                                        tUnlicensedForHeader.Append(String.Format(SPICommonSource.SPI_Msg(4154), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key)))
                                                     End If
                                                 End If
                                                 tUnlicensedForHeader.Append(ControlChars.CrLf)
@@ -1438,9 +1438,9 @@ Public Class SyncLicense
                                             tDeactivatedForHeader.Append(ControlChars.CrLf)
                                             tDeactivatedForHeader.Append(ControlChars.CrLf)
                                             If WantsServers Then
-                                                tDeactivatedForHeader.AppendFormat(SPICommonSource.SPI_Msg(6182), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key))
+                                                tDeactivatedForHeader.AppendFormat(SPICommonSource.SPI_Msg(6182), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key))
                                             Else
-                                                tDeactivatedForHeader.AppendFormat(SPICommonSource.SPI_Msg(6183), SPICommonSource.cSPI.SPI_ProductNameAndVersionFromId(LicRec.Key))
+                                                tDeactivatedForHeader.AppendFormat(SPICommonSource.SPI_Msg(6183), SPICommonSource.cSPI.MELRADEX_ProductNameAndVersionFromId(LicRec.Key))
                                             End If
                                             tDeactivatedForHeader.Append(ControlChars.CrLf)
                                         End If
@@ -1750,7 +1750,7 @@ Public Class SyncLicense
             cSyncCommon.WaitForToken(tDBToken)
 
             If Not bHasLicenses Then
-                If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Migrate Then
+                If SPICommonSource.cSPI.MELRADEXProgramId = DorleTra.MELRADEXCommon.MELRADEXProgramIds.Migrate Then
                     bGetSSLic = True
                     MsgToLog = String.Format(SPICommonSource.SPI_Msg(6446), SPICommonSource.cSPI.ProductName) & ControlChars.CrLf & ControlChars.CrLf & SPICommonSource.SPI_Msg(6447) & SPICommonSource.SPI_Msg(6448)
                 Else
@@ -1773,8 +1773,8 @@ Public Class SyncLicense
                 ' unread value is treated the same way. There, SyncPlus and MigratePlus need at
                 ' least one server license.
                 If UCase(OSType) <> "WINNT" Then
-                    If SPICommonSource.cSPI.SPI_ProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus OrElse SPICommonSource.cSPI.SPI_ProductId = DorleTra.MELRADEXCommon.ProductIds.MigratePlus Then
-                        bHasLicenses = 0 < cSPILicense.LicenseSummary(SPICommonSource.cSPI.SPI_ProductId).Servers
+                    If SPICommonSource.cSPI.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.SyncPlus OrElse SPICommonSource.cSPI.MELRADEX_ProductId = DorleTra.MELRADEXCommon.ProductIds.MigratePlus Then
+                        bHasLicenses = 0 < cSPILicense.LicenseSummary(SPICommonSource.cSPI.MELRADEX_ProductId).Servers
                         If Not bHasLicenses Then
                             MsgToLog = String.Format(SPICommonSource.SPI_Msg(1962), SPICommonSource.cSPI.ProductName, SPICommonSource.cSPI.ProductName) & SPICommonSource.SPI_Msg(1963)
                             bHasLicenses = Not SPICommonSource.cSPI.NoUserInterface
@@ -1793,15 +1793,15 @@ Public Class SyncLicense
                 ' The agent logs a Warning while it still counts as licensed and a Caution
                 ' otherwise. Other programs write to the event log and raise a status alert when
                 ' unlicensed.
-                If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Agent Then
-                    SPICommonSource.cSPI.SPI_ErrClear()
+                If SPICommonSource.cSPI.MELRADEXProgramId = DorleTra.MELRADEXCommon.MELRADEXProgramIds.Agent Then
+                    SPICommonSource.cSPI.MELRADEX_ErrClear()
                     If bHasLicenses Then
-                        cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Warning, DorleTra.MELRADEXCommon.EventCategory.Licensing, MsgToLog)
+                        cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Event_Warning, DorleTra.MELRADEXCommon.EventCategory.License, MsgToLog)
                     Else
-                        cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Caution, DorleTra.MELRADEXCommon.EventCategory.Licensing, MsgToLog)
+                        cSyncCommon.LogEvent(DorleTra.MELRADEXCommon.EventSeverity.Caution, DorleTra.MELRADEXCommon.EventCategory.License, MsgToLog)
                     End If
                 Else
-                    SPICommonSource.cSPI.SPI_LogEvent(MsgToLog, EventLogEntryType.Warning)
+                    SPICommonSource.cSPI.MELRADEX_LogEvent(MsgToLog, EventLogEntryType.Warning)
                     If Not bHasLicenses Then
                         cSyncCommon.SyncStatus = SyncCommonLib.SyncCommon.SyncStsTypes.UserLicenseFileAlert
                     End If
@@ -1907,10 +1907,10 @@ Public Class SyncLicense
             If Len(EventDesc) > 0 Then SPIException.AddMessage(EventDesc)
         End If
 
-        If SPICommonSource.cSPI.SPIProgramId = DorleTra.MELRADEXCommon.SPIProgramIds.Agent Then
+        If SPICommonSource.cSPI.MELRADEXProgramId = DorleTra.MELRADEXCommon.MELRADEXProgramIds.Agent Then
             cSyncCommon.LogEvent(SPIException, AgentName, FileName, ForceEntry)
         Else
-            SPICommonSource.cSPI.SPI_LogEvent(DorleTra.MELRADEXException.SPI_ExceptionMessage(SPIException), EventLogEntryType.Warning)
+            SPICommonSource.cSPI.MELRADEX_LogEvent(DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(SPIException), EventLogEntryType.Warning)
         End If
     End Sub
 
