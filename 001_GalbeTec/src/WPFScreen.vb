@@ -40,7 +40,7 @@ Public Class WPFScreen
     ''' After a window changed size, moves it back inside the working area of its display, and
     ''' shrinks it where it is larger than that area.
     ''' </summary>
-    Public Shared Sub FitOntoScreen(Win As Window, e As SizeChangedEventArgs)
+    Public Shared Sub FitOntoScreen(Win As Window, Optional e As SizeChangedEventArgs = Nothing)
         Dim Area As Rect = GetScreenFromElement(Win).WorkingArea
         If Win.ActualWidth > Area.Width Then Win.Width = Area.Width
         If Win.ActualHeight > Area.Height Then Win.Height = Area.Height

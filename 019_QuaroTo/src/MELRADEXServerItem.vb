@@ -1218,6 +1218,8 @@ Public Class MELRADEXServerItem
     CompressTransmissions = 16384 'Introduced with connection performance test
     IsLogReceiver = &H8000
     RequiresActivation = &H800000
+    ' 025: the licence count found a required activation missing or expired.
+    ClippedLicense = &H1000000
   End Enum
 
   Public Property Flags() As ServersFlags
@@ -1242,6 +1244,8 @@ Public Class MELRADEXServerItem
     ArchiveSource = 8
     Locking = 16
     SQLProtect = 32
+    ' 025: the server runs agent workflows (rules or schedules not run by the scheduler alone).
+    LazySync = 64
     SyncEndpoint = 128
     ComAgentLicenseRequired = 256
   End Enum

@@ -245,6 +245,7 @@ Public Class ServerActivationItem
     ''' </summary>
     <Flags()> _
     Enum ActivationDisplayOptions
+        None = 0
         Activated = 1
         Deactivated = 2
         Unactivated = 4

@@ -475,13 +475,13 @@ Public Class SyncLicense
             ' Only some related tables are loaded. Constraints referring to tables that are not
             ' loaded would otherwise fail the fills.
             tDbTables.EnforceConstraints = False
-            cSyncDBAccess.cADONet.FillDataTable("Select * from DesktopFolders", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.DesktopFolders)
-            cSyncDBAccess.cADONet.FillDataTable("Select * from Schedules", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.Schedules)
-            cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRoots", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RelationRoots)
-            cSyncDBAccess.cADONet.FillDataTable("Select * from JobDefinitions", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.JobDefinitions)
-            cSyncDBAccess.cADONet.FillDataTable("Select * from RootPaths", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RootPaths)
-            cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRules", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RelationRules)
-            cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRulePaths", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RelationRulePaths)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from DesktopFolders", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.DesktopFolders)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from Schedules", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.Schedules)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRoots", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RelationRoots)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from JobDefinitions", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.JobDefinitions)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from RootPaths", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RootPaths)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRules", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RelationRules)
+            cSyncDBAccess.cADONet.FillDataTable("Select * from RelationRulePaths", True, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tDbTables.RelationRulePaths)
 
             ' When the shared Tables is Nothing, the local tables are lent to it. Finally sets
             ' Tables back to Nothing before tDbTables is disposed.
@@ -683,11 +683,11 @@ Public Class SyncLicense
 
                                         Select Case LicRec.Key
                                             Case DorleTra.MELRADEXCommon.ProductIds.MigratePlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.Migrate
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.MigratePro
                                             Case DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource
                                             Case DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.Agent
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.ComAgent
                                             Case DorleTra.MELRADEXCommon.ProductIds.SyncPlus
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SureSync
                                             Case DorleTra.MELRADEXCommon.ProductIds.LockingPlus
@@ -695,7 +695,7 @@ Public Class SyncLicense
                                             Case DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect
                                                 ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect
                                             Case DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource
-                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint
+                                                ThisServer.LicensedUse = ThisServer.LicensedUse Or QuaroTo.MELRADEXServerItem.ProductFlags.SyncEndpoint
                                         End Select
 
                                         ' Licensed products also count as used, so the counting
@@ -946,14 +946,14 @@ Public Class SyncLicense
 
                         End If
 
-                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.Migrate) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.MigratePlus, QuaroTo.MELRADEXServerItem.ProductFlags.Migrate)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.MigratePro) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.MigratePlus, QuaroTo.MELRADEXServerItem.ProductFlags.MigratePro)
                         End If
                         If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.Locking) <> 0 Then
                             CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.LockingPlus, QuaroTo.MELRADEXServerItem.ProductFlags.Locking)
                         End If
                         If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.LazySync) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus, QuaroTo.MELRADEXServerItem.ProductFlags.Agent)
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ComAgentPlus, QuaroTo.MELRADEXServerItem.ProductFlags.ComAgent)
                         End If
                         If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource) <> 0 Then
                             CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.ArchiveSourcePlus, QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource)
@@ -961,8 +961,8 @@ Public Class SyncLicense
                         If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect) <> 0 Then
                             CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SQLServerProtect, QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect)
                         End If
-                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
-                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource, QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint)
+                        If (.ProductUse And QuaroTo.MELRADEXServerItem.ProductFlags.SyncEndpoint) <> 0 Then
+                            CountUsage(ServerRec, DorleTra.MELRADEXCommon.ProductIds.SureSyncEndpointSource, QuaroTo.MELRADEXServerItem.ProductFlags.SyncEndpoint)
                         End If
 
                         If SPICommonSource.cSPI.cSPILog.LogIsActive Then
@@ -980,19 +980,19 @@ Public Class SyncLicense
                             If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSync) <> 0 Then
                                 sb.Append("SureSync, ")
                             End If
-                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.Agent) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.ComAgent) <> 0 Then
                                 sb.Append("ComAgent, ")
                             End If
                             If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource) <> 0 Then
                                 sb.Append("Archive Source, ")
                             End If
-                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.Migrate) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.MigratePro) <> 0 Then
                                 sb.Append("MigratePro, ")
                             End If
                             If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.Locking) <> 0 Then
                                 sb.Append("Locking, ")
                             End If
-                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSyncEndpoint) <> 0 Then
+                            If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SyncEndpoint) <> 0 Then
                                 sb.Append("SureSync Endpoint, ")
                             End If
                             If (.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect) <> 0 Then

@@ -22,6 +22,9 @@ Public Class MELRADEXLicense
         ActivationDeleteAuthorization = 32
         OpLicenseNotAllowed = 64
         OfflineRenweal = 128
+        ' The activation dialog's (025) requests: add or delete this machine's activation.
+        ActivationAddServerKey = 256
+        ActivationDeleteServerKey = 512
     End Enum
 
     ''' <summary>The older name of Activations_Flags, for the members its callers use.</summary>
