@@ -12,5 +12,5 @@ Module AgentConfigGlobals
     Public g_WPFThemes As GalbeTec.WPFTheme
 
     Public g_MainWindow As MainWindow
-    Public g_clsSPIComConfig As SPIComConfigLib.SPIComConfig
+    Public g_clsSPIComConfig As MELRADEXComConfigLib.MELRADEXComConfig
 End Module
