@@ -23,6 +23,7 @@ namespace System.Windows.Media
         public static Color Black { get { return Color.FromRgb(0, 0, 0); } }
         public static Color White { get { return Color.FromRgb(255, 255, 255); } }
         public static Color LightPink { get { return Color.FromRgb(255, 182, 193); } }
+        public static Color Linen { get { return Color.FromRgb(250, 240, 230); } }
     }
 
     public abstract class Brush
@@ -42,6 +43,11 @@ namespace System.Windows.Media
 namespace System.Windows.Input
 {
     public class Cursor { }
+}
+
+namespace System.Windows
+{
+    public enum Visibility { Visible, Hidden, Collapsed }
 }
 #endif
 
@@ -66,6 +72,8 @@ namespace System.Windows
 
     public class Window : System.Windows.Controls.ContentControl { }
 
+    public enum WindowStartupLocation { Manual, CenterScreen, CenterOwner }
+
     public static class SystemParameters
     {
         public static bool HighContrast { get { return false; } }
@@ -76,5 +84,27 @@ namespace System.Windows.Controls
 {
     public class ContentControl { }
     public class TextBlock { }
+    public class Grid { }
+    public class Label { }
+}
+
+namespace System.Windows.Controls.Primitives
+{
+    public class MultiSelector { }
+}
+
+namespace System.Windows.Data
+{
+    public interface IValueConverter
+    {
+        object Convert(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture);
+        object ConvertBack(object value, Type targetType, object parameter, System.Globalization.CultureInfo culture);
+    }
+
+    public interface IMultiValueConverter
+    {
+        object Convert(object[] values, Type targetType, object parameter, System.Globalization.CultureInfo culture);
+        object[] ConvertBack(object value, Type[] targetTypes, object parameter, System.Globalization.CultureInfo culture);
+    }
 }
 #endif
