@@ -557,13 +557,13 @@ End Class
         eSkipped
         eSourceNotFound
         eTransferErr
-        ' 028's results (queue manager)
-        PendingProcessing
+        ' 028's results (queue manager); PendingProcessing is 028's name of Pending
         NodeTypeNotFound
         NodeDisabled
         NodeAlreadyProcessed
         ActionWaiting
         ActionOffline
+        PendingProcessing = Pending
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long

@@ -9,9 +9,9 @@ Imports SyncQMgrLib
 Public Class QueueManagerTests
 
     Private Shared Function NewRequest(FileName As String, WhenToProcess As Date) As FileTaskRequest
-        Return New FileTaskRequest With {.RequestId = Guid.NewGuid, .NodeItemId = "1|DOCS\", .PrimaryFileName = FileName, .ComServerName = "NO-SUCH-AGENT",
+        Return New FileTaskRequest With {.RequestId = Guid.NewGuid, .NodeItemId = "1|DOCS\", .PrimaryFileName = FileName, .SourcePathIdx = -1,
                                          .FileAction = FileTaskRequest.ActionRequests.CopyFiles, .WhenToProcess = WhenToProcess,
-                                         .ActionPaths = {New ActionPath With {.IdxPath = 0, .ActionResult = ActionPath.ActionResults.Pending}}}
+                                         .ActionPaths = {New ActionPath With {.IdxPath = 0, .ComServerName = "NO-SUCH-AGENT", .ActionResult = ActionPath.ActionResults.Pending}}}
     End Function
 
     ''' <summary>The worker finds no agent of the request's name: its path comes back marked for a retry.</summary>

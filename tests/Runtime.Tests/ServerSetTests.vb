@@ -1,0 +1,43 @@
+Imports Xunit
+Imports DorleTra
+Imports MELRADEXComServiceSetLib
+Imports QuaroTo
+Imports SyncSQLDBLib
+
+''' <summary>019: the servers known to the database.</summary>
+<Collection("cMELRADEX")>
+Public Class ServerSetTests
+
+    ''' <summary>
+    ''' The set as its constructor leaves it: the constructor ends in the assembly-signature check,
+    ''' which our build fails by design, after it has registered the instance (g_ServerSet).
+    ''' </summary>
+    Private Shared Function NewServerSet(Name As String) As MELRADEXServerSet
+        Dim Services As New ComServiceSet(cMELRADEX, New MELRADEXComConfigLib.MELRADEXComConfig(cMELRADEX))
+        Try
+            Return New MELRADEXServerSet(cMELRADEX, Services, NewDBAccess(Name).cADONet)
+        Catch ex As Exception
+        End Try
+        Return CType(GetType(MELRADEXServerSet).GetField("g_ServerSet", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), MELRADEXServerSet)
+    End Function
+
+    <ComputerNameFact>
+    Public Sub ServerSet_LoadsServers_AddsOneAndWritesItBack_FindsItByName()
+        Init()
+        Dim Name As String = NewModelDatabase()
+        Using ctx = NewContext(Name)
+            ctx.Servers.Add(New Server With {.ServerId = 3, .ServerName = "SERVER3", .AlterDate = Date.UtcNow, .DateChecked = Date.UtcNow, .IsEnabled = True})
+            ctx.SaveChanges()
+        End Using
+        Dim ServerSet As MELRADEXServerSet = NewServerSet(Name)
+        ServerSet.InitializeFromDatabase()
+        Assert.Equal(3, ServerSet.FindServer("server3").ServerId)
+
+        Dim Added As MELRADEXServerItem = ServerSet.FindOrAddServer("NEWPC", 0, "")
+        Assert.True(ServerSet.UpdateDatabase())
+        Using ctx = NewContext(Name)
+            Assert.Equal(Added.ServerId, ctx.Servers.Single(Function(s) s.ServerName = "NEWPC").ServerId)
+        End Using
+        Assert.Same(Added, ServerSet.FindServer("newpc"))
+    End Sub
+End Class
