@@ -1815,7 +1815,7 @@ Public Class MELRADEXServerItem
       If m_ServerSet.Dispatcher IsNot Nothing AndAlso _
          m_ServerSet.Dispatcher.Thread.ManagedThreadId <> Threading.Thread.CurrentThread.ManagedThreadId Then
         Dim ret As Object = m_ServerSet.Dispatcher.Invoke( _
-            Function() DeleteAllAgentConfigs())
+            CType(Function() DeleteAllAgentConfigs(), Func(Of Boolean)), New Object() {})
         If ret IsNot Nothing Then DeletedConfigs = CType(ret, Boolean)
         Return DeletedConfigs
       End If

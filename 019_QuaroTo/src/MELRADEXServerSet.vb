@@ -116,7 +116,7 @@ Public Class MELRADEXServerSet
             ' When a Dispatcher is set, the whole load is re-run synchronously on its thread, and
             ' this call returns after that run ends.
             If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then
-                Dispatcher.Invoke(CType(Sub() Me.InitializeFromDatabase(OnlySchedulers), Action))
+                Dispatcher.Invoke(CType(Sub() Me.InitializeFromDatabase(OnlySchedulers), Action), New Object() {})
                 Return
             End If
             ' A reload is skipped only when two checks both match the database: the summed
@@ -649,7 +649,7 @@ Public Class MELRADEXServerSet
             ' Creation is re-run on the Dispatcher's thread, so Servers is only added to from that
             ' thread.
             If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then
-                FindOrAddServer = TryCast(Dispatcher.Invoke(Function() Me.FindOrAddServer(ServerName, ServerId, SID, ServersRow, ComService, IsFTP, AllowReload, IsSyncEndpointClient)), MELRADEXServerItem)
+                FindOrAddServer = TryCast(Dispatcher.Invoke(CType(Function() Me.FindOrAddServer(ServerName, ServerId, SID, ServersRow, ComService, IsFTP, AllowReload, IsSyncEndpointClient), Func(Of MELRADEXServerItem)), New Object() {}), MELRADEXServerItem)
                 Exit Function
             End If
             ' A zero id becomes one more than the highest id held. Example: ids 3 and 7 give 8,
@@ -682,7 +682,7 @@ Public Class MELRADEXServerSet
 
             ' Removal is re-run on the Dispatcher's thread when called from another thread.
             If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then
-                Dispatcher.Invoke(CType(Sub() Me.Remove(ServerId, DeleteServerRow), Action))
+                Dispatcher.Invoke(CType(Sub() Me.Remove(ServerId, DeleteServerRow), Action), New Object() {})
                 Return
             End If
 
@@ -719,7 +719,7 @@ Public Class MELRADEXServerSet
         Try
             Routine = cMELRADEX.MELRADEX_RoutinePush("MELRADEXServerSet.UpdateDatabase", -2)
             If Dispatcher IsNot Nothing AndAlso Dispatcher.Thread.ManagedThreadId <> Thread.CurrentThread.ManagedThreadId Then
-                Dim oResult As Object = Dispatcher.Invoke(Function() Me.UpdateDatabase())
+                Dim oResult As Object = Dispatcher.Invoke(CType(Function() Me.UpdateDatabase(), Func(Of Boolean)), New Object() {})
                 If oResult IsNot Nothing Then UpdateDatabase = CBool(oResult)
                 Exit Function
             End If

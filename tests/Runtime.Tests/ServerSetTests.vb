@@ -26,7 +26,9 @@ Public Class ServerSetTests
         Init()
         Dim Name As String = NewModelDatabase()
         Using ctx = NewContext(Name)
-            ctx.Servers.Add(New Server With {.ServerId = 3, .ServerName = "SERVER3", .AlterDate = Date.UtcNow, .DateChecked = Date.UtcNow, .IsEnabled = True})
+            ctx.Servers.Add(New Server With {.ServerId = 3, .ServerName = "SERVER3", .AlterDate = Date.UtcNow, .DateChecked = Date.UtcNow, .IsEnabled = True,
+                            .AgentReg1 = "", .AgentReg2 = "", .AgentTracePath = "", .AlterUser = "", .CertMatchValue = "", .ClientId = "", .DBReg1 = "", .DBReg2 = "",
+                            .DomainName = "", .Provider = "", .Security = "", .SendIPAddress = "", .ServiceVersion = "", .SID = "", .StorageAccessName = "", .LicensedUse = 0, .MonitorId = 0, .ProductUse = 0, .SchedBusyProcessId = 0})
             ctx.SaveChanges()
         End Using
         Dim ServerSet As MELRADEXServerSet = NewServerSet(Name)
