@@ -451,6 +451,16 @@ Public Class SyncCommon
     Return Text.Substring(Column.MaxLength)
   End Function
 
+  ''' <summary>Starts a program (its path and arguments in one command line) without waiting for it.</summary>
+  Public Sub AsyncShell(ByVal CommandLine As String)
+    Shell(CommandLine, AppWinStyle.NormalFocus, False)
+  End Sub
+
+  ''' <summary>Opens the job log viewer (SyncLog, beside this program) with the given arguments, e.g. "/X42 " for execution 42.</summary>
+  Public Sub ShowJobLog(ByVal Arguments As String)
+    AsyncShell(ControlChars.Quote & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyncLog.exe") & ControlChars.Quote & " " & Arguments)
+  End Sub
+
   Public Sub Dispose() Implements IDisposable.Dispose
     If m_LocalDBAccess AndAlso cSyncDBAccess IsNot Nothing Then cSyncDBAccess.Dispose()
     cSyncDBAccess = Nothing
