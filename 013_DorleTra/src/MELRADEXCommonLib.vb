@@ -356,6 +356,8 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
         ' Names that the services (002, 020) use: None, the plain error, a refusal that is fatal
         ' to the caller only (FatalSubordinate), a notice not to be taken as an error
         ' (NonFatalOverride), and Critical.
@@ -364,8 +366,6 @@ Partial Public Class MELRADEXCommon
         NonFatalOverride = Event_Warning
         FatalSubordinate = Event_JobFail
         Critical = Event_AppFail
-        ''' <summary>The WPF theme's name for Event_Warning.</summary>
-        ErrorWarning = Event_Warning
         ' 010's spelling
         [Exception] = Event_Exception
         ' 028's spelling
@@ -498,12 +498,12 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        Bug = 150
         ' Categories that the services (002, 020) use.
         Undefined = None
-        Service = 150
-        ServiceConnect = 151
-        ServiceValidation = 152
-        Bug = 153
+        Service = 151
+        ServiceConnect = 152
+        ServiceValidation = 153
         ' 028's categories (queue manager)
         ConnectionAttempt = 154
         WaitingForTwinPath = 155
