@@ -58,7 +58,30 @@
         NonBlocking = &H4000000000000L
         ReturnedCRC = &H8000000000000L
         Use_VSS_Snapshot = &H10000000000000L
+        ArchiveUsesHardLinks = &H20000000000000L
+        BlockCountSupportedWithHashes = &H40000000000000L
+        CreateArchive = &H80000000000000L
+        CreateSnapShotDest = &H100000000000000L
+        DeltasSupported = &H200000000000000L
+        ReUseOldSnapshot = &H400000000000000L
     End Enum
+
+    <DataMember()> Public Flags As MELRADEX_File_Request_Flags
+    <DataMember()> Public FileName As MELRADEXPathInfo
+    <DataMember()> Public DeltaPath As MELRADEXPathInfo
+    <DataMember()> Public TempName As String
+    <DataMember()> Public FileAccess As Integer
+    <DataMember()> Public FileShareMode As Integer
+    <DataMember()> Public FileDisposition As Integer
+    <DataMember()> Public FileFlagsAttr As Integer
+    <DataMember()> Public FileHTemplate As IntPtr
+    <DataMember()> Public ErrorCode As Integer
+    <DataMember()> Public TotalFileSize As Long
+    <DataMember()> Public RecoveredFileSize As Long
+    <DataMember()> Public LastWriteTime As Long
+    <DataMember()> Public NumStreams As Integer
+    <DataMember()> Public HasNonDataStreams As Boolean
+    <DataMember()> Public FileRequest2 As MELRADEXFileRequest2
 End Class
 
 ''' <summary>The second set of open flags of a file request.</summary>
@@ -95,6 +118,10 @@ End Class
         Use_VS_Snapshot_Optional = &H8000000L
         UseThroughput = &H10000000L
     End Enum
+
+    <DataMember()> Public Flags As MELRADEX_File_Request_Flags2
+    <DataMember()> Public CurFileSize As Long
+    <DataMember()> Public CurLastWriteTime As Long
 End Class
 
 ''' <summary>A file's security descriptor as it travels between services.</summary>
@@ -113,6 +140,37 @@ End Class
         Streamed = &H200
         Encrypted = &H400
     End Enum
+
+    <DataMember()> Public Flags As MELRADEX_SecurityDescriptor_Flags
+    <DataMember()> Public FilePath As MELRADEXPathInfo
+    <DataMember()> Public SecInfo As Integer
+    <DataMember()> Public NetType As Short
+    <DataMember()> Public ErrorCode As Integer
+    <DataMember()> Private m_BinaryForm As Byte()
+    <DataMember()> Private m_IsContainer As Boolean
+
+    ''' <summary>The descriptor; it travels in its binary form.</summary>
+    Public Property SecurityDescriptor As System.Security.AccessControl.CommonSecurityDescriptor
+        Get
+            If m_BinaryForm Is Nothing Then Return Nothing
+            Return New System.Security.AccessControl.CommonSecurityDescriptor(m_IsContainer, False, m_BinaryForm, 0)
+        End Get
+        Set(value As System.Security.AccessControl.CommonSecurityDescriptor)
+            If value Is Nothing Then
+                m_BinaryForm = Nothing
+                Return
+            End If
+            m_IsContainer = value.IsContainer
+            ReDim m_BinaryForm(value.BinaryLength - 1)
+            value.GetBinaryForm(m_BinaryForm, 0)
+        End Set
+    End Property
+
+    ''' <summary>The descriptor in SDDL, for the log.</summary>
+    Public Shared Function TraceSecurityDescriptor(Descriptor As System.Security.AccessControl.GenericSecurityDescriptor) As String
+        If Descriptor Is Nothing Then Return "(no security descriptor)"
+        Return Descriptor.GetSddlForm(System.Security.AccessControl.AccessControlSections.All)
+    End Function
 End Class
 
 ''' <summary>A file utility request (close, delete, delta final).</summary>
@@ -123,6 +181,20 @@ End Class
         DeleteFile = &H2
         DeltaFinal = &H4
     End Enum
+
+    <Flags()> Public Enum MELRADEX_File_Utility_Req
+        None = 0
+        CloseFile = &H1
+        HashSpecifyRange = &H2
+    End Enum
+
+    <DataMember()> Public Request As MELRADEX_File_Utility_Req
+    <DataMember()> Public Flags As MELRADEX_File_Flags
+    <DataMember()> Public EventCategory As DorleTra.MELRADEXCommon.EventCategory
+    <DataMember()> Public ErrorCode As Integer
+    <DataMember()> Public HashValue As Byte()
+    <DataMember()> Public cbDataStream As Long
+    <DataMember()> Public cbAllStreams As Long
 End Class
 
 ''' <summary>A directory listing in progress and the entries it returned.</summary>
@@ -134,20 +206,69 @@ End Class
         GetFiles
         GetFindData
     End Enum
+
+    <DataMember()> Public RequestType As MELRADEXFindData_Requests
+    <DataMember()> Public FileIOGuid As Guid
+    <DataMember()> Public SearchPath As MELRADEXPathInfo
+    <DataMember()> Public ServerName As String
+    <DataMember()> Public PathUserName As String
+    <DataMember()> Public PathPassword As String
+    <DataMember()> Public IsFTPPath As Boolean
+    <DataMember()> Public FtpProperties As MELRADEXFtpProperties
+    <DataMember()> Public StorageType As Integer
+    <DataMember()> Public NetType As Short
+    <DataMember()> Public FilesToReturn As Integer
+    <DataMember()> Public ErrorCode As Integer
+    <DataMember()> Public FindDataMembers As MELRADEXFindDataMember()
+
+    ''' <summary>Bytes a serialized MELRADEXFindData takes besides its entries (what a block has left for entries).</summary>
+    Public ReadOnly Property ClassSizeWithoutDataMembers As Integer
+        Get
+            Dim Copy As MELRADEXFindData = DirectCast(MemberwiseClone(), MELRADEXFindData)
+            Copy.FindDataMembers = Nothing
+            Dim Serializer As New DataContractSerializer(GetType(MELRADEXFindData))
+            Using Buffer As New IO.MemoryStream()
+                Serializer.WriteObject(Buffer, Copy)
+                Return CInt(Buffer.Length)
+            End Using
+        End Get
+    End Property
 End Class
 
 ''' <summary>One entry of a directory listing.</summary>
 <DataContract()> Public Class MELRADEXFindDataMember
+    <DataMember()> Public FileName As String
+    <DataMember()> Public FileSize As Long
+    <DataMember()> Public Created As DateTime
 End Class
 
 ''' <summary>What a volume reports of itself.</summary>
 <DataContract()> Public Class MELRADEXVolumeInfoData
+    <DataMember()> Public Path As String
+    <DataMember()> Public AgentReg1 As String
+    <DataMember()> Public AgentReg2 As String
+    <DataMember()> Public ErrorCode As Integer
 End Class
 
 ''' <summary>The connection settings of an FTP path.</summary>
 <DataContract()> Public Class MELRADEXFtpProperties
+    <DataMember()> Public HostName As String
+    <DataMember()> Public PortNumber As Integer
+    <DataMember()> Public Flags As Integer
+    <DataMember()> Public ForceUDP As Boolean
 End Class
 
-''' <summary>The FTP connections in use.</summary>
-Public Class MELRADEXFtp
-End Class
+''' <summary>Flags of a file utility request.</summary>
+<Flags()> Public Enum MELRADEX_File_Flags
+    None = 0
+    MELRADEX_DELETETARGETONFAILURE = &H1
+    MELRADEX_ARCHIVE_EXTRACT = &H2
+End Enum
+
+''' <summary>The file utility's requests under the service's names (bits above MELRADEX_File_Utility_Req's).</summary>
+<Flags()> Public Enum FileUtilityRequests
+    None = 0
+    FU_CalculateFileHash = &H100
+    FU_CopyFileLocal = &H200
+End Enum
+

@@ -4,7 +4,7 @@ Imports DorleTra
 
 ''' <summary>A request to the file-IO service: one action (FileAction) over a set of paths.</summary>
 <DataContract(), KnownType(GetType(FileBuffer))> Public Class FileTaskRequest
-    Implements IDisposable
+    Implements IDisposable, IComparable(Of FileTaskRequest)
 
     Public Enum ActionRequests As Integer
         ActionResult
@@ -147,6 +147,8 @@ Imports DorleTra
         eValidateRenameCopy
         file_Request_DestDeleteAtCopyError
         file_Request_DestTransfer
+        ConnectPath
+        DisconnectPath
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -181,9 +183,10 @@ Imports DorleTra
         TaskNeedsLock = &H2
     End Enum
 
-    ' Flags take one bit each in the low 48 bits; the scan reason (bits 48-55) and the queued
-    ' event (bits 56-62) are numbers in their own fields, read through their masks. The flags
-    ' past the 48th (none of them tested bitwise by the callers) share the top flag bit.
+    ' Flags take one bit each (bits 0-47 and 59-62); the scan reason (bits 48-52) and the queued
+    ' event (bits 53-58) are numbers in their own fields, read through their masks. There are more
+    ' flag names than bits: the names past the last bit (none of them tested bitwise by the
+    ' callers) share the last bit.
     <Flags()> Public Enum RequestFlags As Long
         None = 0
         eNone = 0
@@ -195,76 +198,82 @@ Imports DorleTra
         ConsiderDeletedFiles = &H20L
         CopyBlockError = &H40L
         CopyWithPrompting = &H80L
-        DeleteFiles = &H100L
-        DontSaveHistory = &H200L
-        ExplicitActionType = &H400L
-        FileCopyActive = &H800L
-        FileLockHeld = &H1000L
-        FromSnapshotCreate = &H2000L
-        HasDelayedLocalAction = &H4000L
-        HasFilesDelayedForCopyThrottle = &H8000L
-        HasPendingLockClose = &H10000L
-        IncludeSharedFiles = &H20000L
-        IsAbortRequest = &H40000L
-        IsMultiVolume = &H80000L
-        LockHeld = &H100000L
-        NoRequestAutoSplit = &H200000L
-        OpenReparsePoint = &H400000L
-        PathDroppedDuringProcessing = &H800000L
-        PrismProtection = &H1000000L
-        ReQueueAsFull = &H2000000L
-        ReplaceExistingDestination = &H4000000L
-        RequestForwarded = &H8000000L
-        ReverseActionOverride = &H10000000L
-        RootPathsOffline = &H20000000L
-        SQLAuthenticationCancel = &H40000000L
-        SnapshotCreate = &H80000000L
-        SourceFileIsLocked = &H100000000L
-        SourcePathIsPrimaryDest = &H200000000L
-        SplitItemRequest = &H400000000L
-        SuperOpenRequest = &H800000000L
-        Test_Locks = &H1000000000L
-        Tested_Open_File = &H2000000000L
-        WaitForSQLTransBackup = &H4000000000L
-        WriteDataByPassOpen = &H8000000000L
-        eFirstUse = &H10000000000L
-        eIncludeDirectories = &H20000000000L
-        eMonitorDir = &H40000000000L
-        eMustScanRel = &H80000000000L
-        eSilencedConsole = &H100000000000L
-        AdvOpenFileRetry = &H200000000000L
-        AnySourceTimerExpired = &H400000000000L
-        ArchiveThinningRequest = &H800000000000L
-        BackupRootThin = &H800000000000L
-        ChangedDuringProcessing = &H800000000000L
-        CheckpointTimerExpired = &H800000000000L
-        DeleteHasNoFlagUpdate = &H800000000000L
-        Encrypted = &H800000000000L
-        ErrorRetry = &H800000000000L
-        FileSizeRetryTimerExpired = &H800000000000L
-        FilesNotReady = &H800000000000L
-        FolderChangedDuringProcessing = &H800000000000L
-        FolderDelete = &H800000000000L
-        FolderModeChange = &H800000000000L
-        FolderTruncateDelete = &H800000000000L
-        FolderTruncateDeleteScan = &H800000000000L
-        FullScanExpired = &H800000000000L
-        JrnlScanForced = &H800000000000L
-        LastEventTimerExpired = &H800000000000L
-        ModeChangeScan = &H800000000000L
-        MonitorExpired = &H800000000000L
-        OpenFileRetryTimerExpired = &H800000000000L
-        OverDue = &H800000000000L
-        PickupPrevFailedTask = &H800000000000L
-        Planner_Control = &H800000000000L
-        RequestedScan = &H800000000000L
-        ResumeTruncateDelete = &H800000000000L
-        RetryPath = &H800000000000L
-        RetryTimerExpired = &H800000000000L
-        SourceChecksumTimer = &H800000000000L
-        SourceTimerExpired = &H800000000000L
-        VerifyHashDeleteBadToo = &H800000000000L
-        eScanForAnyChanges = &H800000000000L
+        CreateHash1 = &H100L
+        CreateHash2 = &H200L
+        DeleteFiles = &H400L
+        DisableExceptionLogging = &H800L
+        DontSaveHistory = &H1000L
+        eFirstUse = &H2000L
+        eIncludeDirectories = &H4000L
+        eMonitorDir = &H8000L
+        eMustScanRel = &H10000L
+        eSilencedConsole = &H20000L
+        ExplicitActionType = &H40000L
+        FileCopyActive = &H80000L
+        FileLockHeld = &H100000L
+        FromSnapshotCreate = &H200000L
+        HasDelayedLocalAction = &H400000L
+        HasFilesDelayedForCopyThrottle = &H800000L
+        HasPendingLockClose = &H1000000L
+        IncludeSharedFiles = &H2000000L
+        IsAbortRequest = &H4000000L
+        IsMultiVolume = &H8000000L
+        LockHeld = &H10000000L
+        NoRequestAutoSplit = &H20000000L
+        OpenReparsePoint = &H40000000L
+        PathDroppedDuringProcessing = &H80000000L
+        PrismProtection = &H100000000L
+        ReadyForNextAction = &H200000000L
+        ReceiveFileBlock_Paused = &H400000000L
+        ReplaceExistingDestination = &H800000000L
+        RequestForwarded = &H1000000000L
+        ReQueueAsFull = &H2000000000L
+        ResponsePending = &H4000000000L
+        ReverseActionOverride = &H8000000000L
+        RootPathsOffline = &H10000000000L
+        SnapshotCreate = &H20000000000L
+        SourceFileIsLocked = &H40000000000L
+        SourcePathIsPrimaryDest = &H80000000000L
+        SplitItemRequest = &H100000000000L
+        SQLAuthenticationCancel = &H200000000000L
+        SuperOpenRequest = &H400000000000L
+        Test_Locks = &H800000000000L
+        Tested_Open_File = &H800000000000000L
+        WaitForSQLTransBackup = &H1000000000000000L
+        WriteDataByPassOpen = &H2000000000000000L
+        AdvOpenFileRetry = &H4000000000000000L
+        AnySourceTimerExpired = &H4000000000000000L
+        ArchiveThinningRequest = &H4000000000000000L
+        BackupRootThin = &H4000000000000000L
+        ChangedDuringProcessing = &H4000000000000000L
+        CheckpointTimerExpired = &H4000000000000000L
+        DeleteHasNoFlagUpdate = &H4000000000000000L
+        Encrypted = &H4000000000000000L
+        ErrorRetry = &H4000000000000000L
+        eScanForAnyChanges = &H4000000000000000L
+        FileSizeRetryTimerExpired = &H4000000000000000L
+        FilesNotReady = &H4000000000000000L
+        FolderChangedDuringProcessing = &H4000000000000000L
+        FolderDelete = &H4000000000000000L
+        FolderModeChange = &H4000000000000000L
+        FolderTruncateDelete = &H4000000000000000L
+        FolderTruncateDeleteScan = &H4000000000000000L
+        FullScanExpired = &H4000000000000000L
+        JrnlScanForced = &H4000000000000000L
+        LastEventTimerExpired = &H4000000000000000L
+        ModeChangeScan = &H4000000000000000L
+        MonitorExpired = &H4000000000000000L
+        OpenFileRetryTimerExpired = &H4000000000000000L
+        OverDue = &H4000000000000000L
+        PickupPrevFailedTask = &H4000000000000000L
+        Planner_Control = &H4000000000000000L
+        RequestedScan = &H4000000000000000L
+        ResumeTruncateDelete = &H4000000000000000L
+        RetryPath = &H4000000000000000L
+        RetryTimerExpired = &H4000000000000000L
+        SourceChecksumTimer = &H4000000000000000L
+        SourceTimerExpired = &H4000000000000000L
+        VerifyHashDeleteBadToo = &H4000000000000000L
         ScanReasonChangeNoUSN = &H1000000000000L
         ScanReasonFirstUse = &H2000000000000L
         ScanReasonJournalDampRange = &H3000000000000L
@@ -280,40 +289,46 @@ Imports DorleTra
         ScanReasonScanOutsideLocation = &HD000000000000L
         ScanReasonThinningArchive = &HE000000000000L
         ScanReasonTypeIsPreview = &HF000000000000L
-        RequestScanReasonMask = &HFF000000000000L
+        RequestScanReasonMask = &H1F000000000000L
         AllScanReasons = RequestScanReasonMask
         Scan_Reason = RequestScanReasonMask
-        EventQueued_ActiveWatchCycle = &H100000000000000L
-        EventQueued_ArchiveVersionsChanged = &H200000000000000L
-        EventQueued_BackupFailed = &H300000000000000L
-        EventQueued_DependentAction = &H400000000000000L
-        EventQueued_EventFilterLost = &H500000000000000L
-        EventQueued_FolderMissing = &H600000000000000L
-        EventQueued_FolderModified = &H700000000000000L
-        EventQueued_FolderSkipped = &H800000000000000L
-        EventQueued_JournalLost = &H900000000000000L
-        EventQueued_JournalMissing = &HA00000000000000L
-        EventQueued_JournalUnwanted = &HB00000000000000L
-        EventQueued_JournalWrapped = &HC00000000000000L
-        EventQueued_LockConflict = &HD00000000000000L
-        EventQueued_MakeFullSyncCopy = &HE00000000000000L
-        EventQueued_NewJob = &HF00000000000000L
-        EventQueued_NewSourceRoot = &H1000000000000000L
-        EventQueued_RescanArchiveThin = &H1100000000000000L
-        EventQueued_RescanGroupArchiveVersion = &H1200000000000000L
-        EventQueued_RescanSourceFolder = &H1300000000000000L
-        EventQueued_RescanThinBackups = &H1400000000000000L
-        EventQueued_RootPathRecovered = &H1500000000000000L
-        EventQueued_ScheduledScan = &H1600000000000000L
-        EventQueued_SecurityChanged = &H1700000000000000L
-        EventQueued_UserRequest = &H1800000000000000L
-        AnyEventQueuedMask = &H7F00000000000000L
+        EventQueued_ActiveWatchCycle = &H20000000000000L
+        EventQueued_ArchiveVersionsChanged = &H40000000000000L
+        EventQueued_BackupFailed = &H60000000000000L
+        EventQueued_DependentAction = &H80000000000000L
+        EventQueued_EventFilterLost = &HA0000000000000L
+        EventQueued_FolderMissing = &HC0000000000000L
+        EventQueued_FolderModified = &HE0000000000000L
+        EventQueued_FolderSkipped = &H100000000000000L
+        EventQueued_JournalLost = &H120000000000000L
+        EventQueued_JournalMissing = &H140000000000000L
+        EventQueued_JournalUnwanted = &H160000000000000L
+        EventQueued_JournalWrapped = &H180000000000000L
+        EventQueued_LockConflict = &H1A0000000000000L
+        EventQueued_MakeFullSyncCopy = &H1C0000000000000L
+        EventQueued_NewJob = &H1E0000000000000L
+        EventQueued_NewSourceRoot = &H200000000000000L
+        EventQueued_RescanArchiveThin = &H220000000000000L
+        EventQueued_RescanGroupArchiveVersion = &H240000000000000L
+        EventQueued_RescanSourceFolder = &H260000000000000L
+        EventQueued_RescanThinBackups = &H280000000000000L
+        EventQueued_RootPathRecovered = &H2A0000000000000L
+        EventQueued_ScheduledScan = &H2C0000000000000L
+        EventQueued_SecurityChanged = &H2E0000000000000L
+        EventQueued_UserRequest = &H300000000000000L
+        AnyEventQueuedMask = &H7E0000000000000L
     End Enum
 
-    ''' <summary>The queue manager's name for a bit of Flags (above the RequestFlags bits in use).</summary>
+    ''' <summary>The queue manager's name for a bit of Flags (the last flag bit, which only names that no caller tests bitwise share).</summary>
     <Flags()> Public Enum Flagged As Long
         None = 0
-        CollisionCopyOnFromside = &H800000000000L
+        CollisionCopyOnFromside = &H4000000000000000L
+    End Enum
+
+    <Flags()> Public Enum MELRADEX_Action_Request_Flags As Long
+        None = 0
+        eMELRADEX_SourceDirPurgeEnabled = &H1000000000000L
+        eMELRADEX_SourceDirPurgeIfOriginalEntry = &H2000000000000L
     End Enum
 
     <Flags()> Public Enum FTRFlags
@@ -367,6 +382,16 @@ Imports DorleTra
     <DataMember()> Public TaskStartTime As DateTime
     <DataMember()> Public TaskFinishTime As DateTime
     <DataMember()> Public ViaServiceBus As Boolean
+    <DataMember()> Public UseUdpTransport As Boolean
+    <DataMember()> Public OriginServiceAccessName As String
+    <DataMember()> Public DeltaRequest As DeltaRequest
+    <DataMember()> Public FindData As MELRADEXFindData
+    <DataMember()> Public VolumeInfo As MELRADEXVolumeInfoData
+    ''' <summary>The file-IO service's job and service objects of this request (stay on this side).</summary>
+    <IgnoreDataMember()> Public JobState As Object
+    <IgnoreDataMember()> Public ServiceItem As Object
+    ''' <summary>The last RequestOrder handed out (the service numbers requests in arrival order).</summary>
+    Public Shared s_RequestOrder As Integer
     ' The worker's queue (028, 009): where the request stands in the journal and scan queues.
     <DataMember()> Public IdxRel As Integer
     <DataMember()> Public QID As Guid
@@ -397,6 +422,18 @@ Imports DorleTra
             Return If(ComServerName, "").ToUpperInvariant()
         End Get
     End Property
+
+    ''' <summary>The full path of one of the request's paths: its root, the request's subfolder, and its
+    ''' file name (the request's primary file name where the path names none).</summary>
+    Public Function FullPath(IdxPath As Integer) As String
+        Dim Path As ActionPath = ActionPaths(IdxPath)
+        Dim Root As String = If(Path.RootPath, "").TrimEnd("\"c)
+        Dim SubDir As String = If(Subfolder, "").Trim("\"c)
+        Dim Name As String = If(String.IsNullOrEmpty(Path.FileName), If(PrimaryFileName, ""), Path.FileName)
+        Dim Result As String = Root & "\"
+        If SubDir.Length > 0 Then Result &= SubDir & "\"
+        Return Result & Name
+    End Function
 
     ''' <summary>True for the actions that copy a file (the queue manager limits how many run at once).</summary>
     Public ReadOnly Property IsCopyAction As Boolean
@@ -440,6 +477,11 @@ Imports DorleTra
         Copy.RequestId = Guid.NewGuid()
         Copy.RequestOrder = 1
         Return Copy
+    End Function
+
+    ''' <summary>The service's queue takes requests in the order it numbered them.</summary>
+    Public Function CompareTo(other As FileTaskRequest) As Integer Implements IComparable(Of FileTaskRequest).CompareTo
+        Return RequestOrder.CompareTo(other.RequestOrder)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -557,6 +599,13 @@ End Class
         eSkipped
         eSourceNotFound
         eTransferErr
+        Complete
+        Complete_True
+        Failed_WillRetry
+        Fatal
+        Fatal_FTPError
+        Timeout_WillRetry
+        UserCancel
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
@@ -651,6 +700,25 @@ End Class
         Archive = IO.FileAttributes.Archive
     End Enum
 
+    <Flags()> Public Enum SuperOpenParamFlags
+        None = 0
+        WaitForExclusiveOnError = &H100
+    End Enum
+
+    ''' <summary>The name of one more OpenFlags bit.</summary>
+    <Flags()> Public Enum OpenFlagOptions As Long
+        None = 0
+        LockOpen = &H4000000000000000L
+    End Enum
+
+    ''' <summary>Kinds of storage in StorageType (with eStorageType's values).</summary>
+    Public Enum StorageTypes
+        AzureBlobStorage = eStorageType.Azure_Blob
+        UNC_AZ = eStorageType.UNC_AZ
+        UNC_S3 = eStorageType.UNC_S3
+        UNC_GS = eStorageType.UNC_GS
+    End Enum
+
     <Flags()> Public Enum eAction_Flags
         None = 0
         CopySecurity = &H1
@@ -694,6 +762,22 @@ End Class
     <DataMember()> Public ResultExData As MELRADEXExceptionData
     <IgnoreDataMember()> Public ResultEx As Exception
     <DataMember()> Public FRN As FRN
+    <DataMember()> Public FileIOGuid As Guid
+    <DataMember()> Public AgentVersion As Integer
+    <DataMember()> Public FileId As Long
+    <DataMember()> Public InstanceId As Integer
+    <DataMember()> Public StorageType As Integer
+    <DataMember()> Public OpenFlags As MELRADEXFileRequest.MELRADEX_File_Request_Flags
+    <DataMember()> Public RequiredPrivileges As Integer
+    <DataMember()> Public FtpProperties As MELRADEXFtpProperties
+    <DataMember()> Public AmazonRegionName As String
+    <DataMember()> Public BackupFolder As String
+    <DataMember()> Public ArchiveVersionPrior As Integer
+    <DataMember()> Public FileRecoveryLastWriteTime As Long
+    <DataMember()> Public MaxDiskBusyForVolume As Double
+    <DataMember()> Public SQLAuthType As Integer
+    <DataMember()> Public SQLSeedFileName As String
+    <DataMember()> Public SQLRelocationFiles As String
     <DataMember()> Public SuperOpenParams As SuperOpenParams
     ''' <summary>The worker's history row of this path (stays on this side).</summary>
     <IgnoreDataMember()> Public FileHistoryRow As Object
@@ -727,6 +811,7 @@ End Class
 
 ''' <summary>The state of one file action, as the status hub and the progress calls show it.</summary>
 <DataContract()> Public Class FileActionStatus
+    <DataMember()> Public LastActionActivityCheck As DateTime
     <Flags()> Public Enum FileActionFlags
         None = 0
         Folder = &H1
@@ -758,6 +843,22 @@ End Class
     End Function
 End Class
 
+''' <summary>Kinds of storage a path lies on (ActionPath.StorageType).</summary>
+Public Enum eStorageType
+    Azure_Blob = 2
+    Azure_File = 3
+    Amazon_S3 = 4
+    UNC_AZ = 5
+    UNC_S3 = 6
+    UNC_GS = 7
+End Enum
+
+''' <summary>The retransmit bit of BlockType under the service's name.</summary>
+<Flags()> Public Enum FileBlockTypes
+    None = 0
+    RetransmitRequest = BlockTypes.RetransmitRequest
+End Enum
+
 ''' <summary>The kind of block in FileBuffer.BlockType's low byte (the ordinal) and its retransmit bit.</summary>
 Public Enum BlockTypes
     DataBlock = 1
@@ -788,6 +889,14 @@ End Enum
         SECTION33 = &H200000
         sectInflatedSegmentPaddedFlag = &H400000
         sectInflatedSourceEOS = &H800000
+        ContainsData = &H1000000
+        IsBackupStream = &H2000000
+        SparsePreceeds = &H4000000
+        Section1 = &H8000000
+        Section2 = &H10000000
+        LastBlockOrMarker = &H20000000
+        LastDeltaBlock = &H40000000
+        ACK = &H80000000
     End Enum
 
     ''' <summary>The same field's bits under their stream names.</summary>
@@ -810,6 +919,13 @@ End Enum
     <DataMember()> Public SignatureRecursionLevel As Integer
     <DataMember()> Public StreamId As Integer
     <DataMember()> Public StreamName As String
+
+    ''' <summary>The block's sequence number (what a resend asks for).</summary>
+    Public ReadOnly Property CurSequenceNumber As Long
+        Get
+            Return SequenceNumber
+        End Get
+    End Property
     <DataMember()> Public Buffer As Byte()
 
     Public Function Clone() As FileBuffer
@@ -845,7 +961,39 @@ End Class
     <DataMember()> Public NewModificationDate As DateTime
     <DataMember()> Public NewLastAccessDate As DateTime
     <DataMember()> Public BkupFileCreateDate As DateTime
-    <DataMember()> Public SecurityDescriptor As MELRADEXSecurityDescriptor
+    <DataMember()> Public SecurityDescriptor As Byte()
     <DataMember()> Public SecFlags As MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags
     <DataMember()> Public SecInfo As Integer
+End Class
+
+''' <summary>A step of a delta copy: the destination's signatures, the blocks it needs, the progress.</summary>
+<DataContract()> Public Class DeltaRequest
+    Implements IComparable(Of DeltaRequest)
+
+    Public Enum RequestTypes
+        None = 0
+        Signatures
+        Needs
+        DeltaProgress
+    End Enum
+
+    <Flags()> Public Enum DeltaRequestFlags
+        None = 0
+        SignatureRequest = &H1
+        NeedRequest = &H2
+        NewBlob = &H4
+        DataProcessingFinished = &H8
+    End Enum
+
+    <DataMember()> Public RequestType As RequestTypes
+    <DataMember()> Public Flags As DeltaRequestFlags
+    <DataMember()> Public ActivityCounter As Integer
+    <DataMember()> Public SignatureLevel As Integer
+    <DataMember()> Public NeedsCount As Integer
+    <DataMember()> Public Needs As Long()
+
+    ''' <summary>Outstanding requests are taken in the order of the copy's steps (ActivityCounter).</summary>
+    Public Function CompareTo(other As DeltaRequest) As Integer Implements IComparable(Of DeltaRequest).CompareTo
+        Return ActivityCounter.CompareTo(other.ActivityCounter)
+    End Function
 End Class

@@ -60,6 +60,13 @@
         End Get
     End Property
 
+    ''' <summary>The root a connection is made to: the drive or the share.</summary>
+    Public ReadOnly Property RootPath As String
+        Get
+            Return DriveOrShare
+        End Get
+    End Property
+
     ''' <summary>The folder between the drive or share and the name, with its backslashes: "\Data\Sub\".</summary>
     Public ReadOnly Property Directory As String
         Get

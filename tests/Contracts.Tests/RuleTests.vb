@@ -38,6 +38,15 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub FullPathJoinsRootSubfolderAndName()
+        ' The SQL backup takes its destination from FullPath(IdxPath); a path without a name takes the request's.
+        Dim Request As New FileTaskRequest With {.Subfolder = "Sub\", .PrimaryFileName = "a.bak",
+            .ActionPaths = {New ActionPath With {.RootPath = "C:\Data\"}, New ActionPath With {.RootPath = "\\HOST\Share", .FileName = "b.bak"}}}
+        Assert.Equal("C:\Data\Sub\a.bak", Request.FullPath(0))
+        Assert.Equal("\\HOST\Share\Sub\b.bak", Request.FullPath(1))
+    End Sub
+
+    <Fact>
     Public Sub ReturnedRequestTakesBackWhatStaysOnThisSide()
         ' The queue manager merges a request that came back from the file-IO service with the one it
         ' sent: the database rows never cross the wire.
