@@ -172,7 +172,8 @@ Public Class SyncCommon
 #Region "Job log"
   ''' <summary>
   ''' Writes one job log entry (a JobLog row of the current execution) when its severity reaches
-  ''' LogEventFilter or ForceEntry is set; counts warnings and severe errors; raises an alert
+  ''' LogEventFilter or ForceEntry is set; counts the errors that fail the job (SevereErrors) and
+  ''' those that do not (WarnErrors); raises an alert
   ''' when the severity reaches AlertThreshold (FilterType chooses the alert type, else it
   ''' follows the severity), an event log entry from NTLogLevel up, and JobFailed from
   ''' Event_JobFail up. Returns True when the entry was written.
@@ -198,7 +199,7 @@ Public Class SyncCommon
       End If
 
       SyncLock m_LockLog
-        If EventSeverity >= EventSeverity.Event_Warning Then
+        If EventSeverity >= EventSeverity.Event_JobFail Then
           SevereErrors += 1
         ElseIf EventSeverity >= EventSeverity.Event_Exception Then
           WarnErrors += 1
