@@ -242,10 +242,6 @@ Partial Public Class MELRADEXCommon
         SureSyncEndpointClient = 133
         SureSyncLive = 134
         SureSyncStatus = 135
-        ' The licence library's (025) names: the agent is the com service; no program of the repo
-        ' is the migration program.
-        Agent = ComService
-        Migrate = 136
         SureSyncWizard = 136
         SyncDriverStatus = 137
         SyncDriverWizard = 138
@@ -258,6 +254,10 @@ Partial Public Class MELRADEXCommon
         GE_Agent = ComService
         ' 027's name of the mover program
         SyncMover4 = 144
+        ' The licence library's (025) names: the agent is the com service; no program of the repo
+        ' is the migration program.
+        Agent = ComService
+        Migrate = 145
     End Enum
 
     Public Enum MELRADEXAppOption
