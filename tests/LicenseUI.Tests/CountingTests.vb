@@ -31,6 +31,33 @@ Public Class CountingTests
         Assert.Equal({1, 2, 1}, {CInt(Activated), CInt(Args(1)), CInt(Args(2))})
     End Sub
 
+    ' With workstation licences and no server licence, two servers are licensed for SyncPlus and
+    ' the third is not; each is recorded as an activation over the count.
+    <Fact>
+    Public Sub CountUsage_LicensesTwoServersWithoutServerLicences()
+        Init()
+        Dim Name As String = NewModelDatabase()
+        Try
+            Dim Unused = New QuaroTo.MELRADEXServerSet(cMELRADEX, New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX, New MELRADEXComConfigLib.MELRADEXComConfig(cMELRADEX)), NewDBAccess(Name).cADONet)
+        Catch ex As Exception
+        End Try
+        ' The set as its constructor registered it before its signature check.
+        Dim ServerSet = CType(GetType(QuaroTo.MELRADEXServerSet).GetField("g_ServerSet", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), QuaroTo.MELRADEXServerSet)
+        Dim Lic = CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(SyncLicense)), SyncLicense)
+        Dim Summary = Lic.cSPILicense.LicenseSummary(ProductIds.SyncPlus)
+        Summary.Workstations = 1
+        Dim CountUsage = GetType(SyncLicense).GetMethod("CountUsage", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Dim Licensed As New List(Of Boolean)
+        For Each Server In {"S1", "S2", "S3"}
+            Dim Item = ServerSet.FindOrAddServer(Server, 0, "", IsFTP:=True)
+            CountUsage.Invoke(Lic, {Item, ProductIds.SyncPlus, QuaroTo.MELRADEXServerItem.ProductFlags.SureSync})
+            Licensed.Add((Item.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSync) <> 0)
+        Next
+        Assert.Equal({True, True, False}, Licensed)
+        Assert.Equal(3, Summary.UsedServers)
+        Assert.All(Summary.ActiveMachines.Values, Sub(m) Assert.NotEqual(0, m.Flags And Flags.NetUsed))
+    End Sub
+
     ' Activation is offered for a machine not yet activated, of known type or on the primary
     ' licence, without a pending approval; product 38 also keeps a workstation awaiting
     ' deletion authorisation from it.
