@@ -205,6 +205,11 @@ Partial Public Class MELRADEXCommon
         SyncSchedulerHub = 140
         WebApp = 141
         WebConsole = 142
+        ' 022's names: the unattended log clean-up program and the agent (the service host).
+        AutoLogDBCleanup = 143
+        GE_Agent = ComService
+        ' 027's name of the mover program
+        SyncMover4 = 144
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -359,6 +364,8 @@ Partial Public Class MELRADEXCommon
         Critical = Event_AppFail
         ' 010's spelling
         [Exception] = Event_Exception
+        ' 028's spelling
+        Information = Event_Detail
     End Enum
 
     ''' <summary>
@@ -493,6 +500,12 @@ Partial Public Class MELRADEXCommon
         Service = 151
         ServiceConnect = 152
         ServiceValidation = 153
+        ' 028's categories (queue manager)
+        ConnectionAttempt = 154
+        WaitingForTwinPath = 155
+        FileSystem = 156
+        FileIsOpen = 157
+        AgentsCom = 158
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
