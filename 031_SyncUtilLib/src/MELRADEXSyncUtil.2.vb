@@ -33,7 +33,7 @@ Partial Public Class MELRADEXSyncUtil
     Private m_CopyFromExistingDB As Boolean
     Private m_BackupDBPath As String
     Private m_BakDatabasePath As String
-    Private m_TruncatedText As String
+    Private m_TruncatedText As String = ""
 
 
     ''' <summary>

@@ -24,7 +24,7 @@ Partial Public Class MELRADEXSyncUtil
     ''' Must be assigned before CopyAlertFiltersTable runs for versions before 80. Count is read
     ''' without a Nothing check.
     ''' </summary>
-    Private m_AlertFiltersToUpgrade As List(Of AlertFilterUpgrade)
+    Private m_AlertFiltersToUpgrade As New List(Of AlertFilterUpgrade)
 #End Region
 
 #Region "Copy JobLog Table"

@@ -16,11 +16,11 @@ Partial Public Class MELRADEXSyncUtil
     ''' Each id becomes the SourceAgentId of one copy of every connection row built from old config
     ''' limits.
     ''' </summary>
-    Private m_SchedulerServerIds As List(Of Integer)
+    Private m_SchedulerServerIds As New List(Of Integer)
     ''' <summary>
     ''' Keys are agent ids whose configs are not copied; the values are not read here.
     ''' </summary>
-    Private m_ServerIdsToReplace As Dictionary(Of Integer, Integer)
+    Private m_ServerIdsToReplace As New Dictionary(Of Integer, Integer)
 
 #Region "Copy Items---------------------------------------------------------------------------------------------------------------------"
 
@@ -38,21 +38,21 @@ Partial Public Class MELRADEXSyncUtil
             iProcId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyArchiveRulesTable", -2)
 
             'Update Welcome Message----------
-            m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(iMsg:=978)
+            m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(978)
 
             'Initialize Loop-------------------------
             Copy_ResetCounter()
 
             'Initialize the Tables-------
             cSyncDBAccess.Tables.ArchiveRules.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRules, bWithinTrans:=True)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRules, True)
 
             ' Below 70, interval rows are derived here from the rules rows and
             ' CopyArchiveRuleIntervalsTable does nothing, so the intervals table is prepared here
             ' as well.
             If UpgradeFrom < 70 Then
                 cSyncDBAccess.Tables.ArchiveRuleIntervals.Clear()
-                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRuleIntervals, bWithinTrans:=True)
+                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRuleIntervals, True)
             End If
 
             'Init the loop Counter-------
@@ -275,14 +275,14 @@ Partial Public Class MELRADEXSyncUtil
             If UpgradeFrom < 70 Then Exit Sub
 
             'Update Welcome Message----------
-            m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(iMsg:=5640)   'Copying ArchiveRuleIntervals Table
+            m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(5640)   'Copying ArchiveRuleIntervals Table
 
             'Initialize Loop-------------------------
             Copy_ResetCounter()
 
             'Initialize the Tables-------
             cSyncDBAccess.Tables.ArchiveRuleIntervals.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRuleIntervals, bWithinTrans:=True)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRuleIntervals, True)
 
             'Init the loop Counter-------
             Copy_ResetCounter()
@@ -387,7 +387,7 @@ Partial Public Class MELRADEXSyncUtil
 
             'Initialize the Tables-------
             cSyncDBAccess.Tables.AgentAdapters.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentAdapters, bWithinTrans:=True)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentAdapters, True)
 
             'Init the loop Counter-------
             Copy_ResetCounter()
@@ -476,14 +476,14 @@ Partial Public Class MELRADEXSyncUtil
             If UpgradeFrom < 70 Then Exit Sub
 
             'Update Welcome Message----------
-            m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(iMsg:=5641)   'Copying AgentConfigs Table
+            m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(5641)   'Copying AgentConfigs Table
 
             'Initialize Loop-------------------------
             Copy_ResetCounter()
 
             'Initialize the Tables-------
             cSyncDBAccess.Tables.AgentConfigs.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConfigs, bWithinTrans:=True)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConfigs, True)
 
             'Init the loop Counter-------
             Copy_ResetCounter()
@@ -666,7 +666,7 @@ Partial Public Class MELRADEXSyncUtil
 
 
             If list.Count > 0 Then
-                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConnections, bWithinTrans:=True)
+                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConnections, True)
                 ' Each collected row is written once per scheduler server id, each time with a
                 ' fresh ConnectionId. For example, 3 collected rows and 2 ids give 6
                 ' AgentConnections rows. With no scheduler ids, nothing is written even when rows
@@ -727,7 +727,7 @@ Partial Public Class MELRADEXSyncUtil
 
             'Initialize the Tables-------
             cSyncDBAccess.Tables.AgentConnections.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConnections, bWithinTrans:=True)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConnections, True)
 
             'Init the loop Counter-------
             Copy_ResetCounter()

@@ -28,12 +28,12 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' changing that step records the higher number on a database converted only to 84.
   ''' </summary>
   Private Const m_CurrentDBVersion As Integer = 84 'current local database version
-  Private m_NewDataSource As String 'path and filename for existing database as entered into MELRADEX UI 
-  Private m_NewSQLServer As String 'server for SQL database as entered into MELRADEX UI
-  Private m_NewSQLFailServer As String
-  Private m_NewSQLDatabase As String 'database name for SQL database as entered into MELRADEX UI 
-  Private m_NewRegister1 As String 'first registry entry if MELRADEX started at startup
-  Private m_NewRegister2 As String 'second registry entry if MELRADEX started at startup
+  Private m_NewDataSource As String = "" 'path and filename for existing database as entered into MELRADEX UI 
+  Private m_NewSQLServer As String = "" 'server for SQL database as entered into MELRADEX UI
+  Private m_NewSQLFailServer As String = ""
+  Private m_NewSQLDatabase As String = "" 'database name for SQL database as entered into MELRADEX UI 
+  Private m_NewRegister1 As String = "" 'first registry entry if MELRADEX started at startup
+  Private m_NewRegister2 As String = "" 'second registry entry if MELRADEX started at startup
   Private m_NewDBFormat As String 'database format
   Private m_MonitorUpgrade As Boolean 'upgrade from presync circa build 821 to at least build 2007 needed
   Private m_MonitorHeld As Boolean
@@ -578,7 +578,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
       ' update empties it again, so existing rows must be loaded before this call or they will not
       ' be seen.
       If cSyncDBAccess.Tables.PriorityDefinitions.Rows.Count > 0 Then Exit Sub
-      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.PriorityDefinitions)
+      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.PriorityDefinitions, True)
       Dim NewPri As DBTables.PriorityDefinitionsRow = cSyncDBAccess.Tables.PriorityDefinitions.NewPriorityDefinitionsRow
       NewPri.PriorityName = "Low"
       ' Ids are drawn from the PriorityId counter in Low, Normal, High order.

@@ -70,7 +70,7 @@ Public Class OpenDatabase
 			txtDbPath.Text = txtDbPath.Text.Trim
 			' The path is trimmed and converted to its UNC form before any check, so all later
 			' tests see the converted text.
-			txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+			txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
 
 			txtAccount.Text = txtAccount.Text.Trim
 			' Passwords are trimmed before comparison and use, so leading and trailing spaces are
@@ -110,7 +110,7 @@ Public Class OpenDatabase
                     m_DBFormat = "Jet"
                     m_DBFilePath = txtDbPath.Text.Trim
 
-                    m_DBFilePath = cSPI.SPI_UNCPath(m_DBFilePath)
+                    m_DBFilePath = cSPI.MELRADEX_UNCPath(m_DBFilePath)
                     m_DBSQLServer = "" ' no server name
                     m_DBSQLFailServer = ""
                     m_DBSQLName = "" ' no database name
@@ -149,7 +149,7 @@ Public Class OpenDatabase
                     m_DBSQLServer = txtServerName.Text.Trim
                     m_DBSQLFailServer = txtFailServerName.Text.Trim
 
-                    m_DBFilePath = cSPI.SPI_UNCPath(txtDbPath.Text.Trim)
+                    m_DBFilePath = cSPI.MELRADEX_UNCPath(txtDbPath.Text.Trim)
 
                     m_Register1 = txtAccount.Text.Trim
                     m_Register2 = txtPassword.Password.Trim
@@ -224,7 +224,7 @@ Public Class OpenDatabase
                             ' created.
                             PoolingNewStateFailed = True
                         Catch ex As Exception
-                            MsgBox(SPI_Msg(3223) & SPIException.SPI_ExceptionMessage(ex))
+                            MsgBox(SPI_Msg(3223) & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                             cAdoNet.JetPath = String.Empty
                             cAdoNet.SQLDBName = String.Empty
                             cAdoNet.SQLFailoverPartner = ""
@@ -251,7 +251,7 @@ Public Class OpenDatabase
                         PoolingNewState = True
 
                     Catch ex As Exception
-                        MsgBox(SPI_Msg(3224) & SPIException.SPI_ExceptionMessage(ex))
+                        MsgBox(SPI_Msg(3224) & MELRADEXException.MELRADEX_ExceptionMessage(ex))
                         cAdoNet.JetPath = String.Empty
                         cAdoNet.SQLDBName = String.Empty
                         cAdoNet.SQLFailoverPartner = ""
@@ -269,7 +269,7 @@ Public Class OpenDatabase
 
                         ' Like jetpath, if UNC path is needed, will not return empty
                         SqlDBPath = txtDbPath.Text.Trim
-                        SqlDBPath = cSPI.SPI_UNCPath(SqlDBPath)
+                        SqlDBPath = cSPI.MELRADEX_UNCPath(SqlDBPath)
 
                         ' The log file sits beside the data file under a derived name. For
                         ' example, "\\srv\data\Sync.mdf" becomes "\\srv\data\Sync_Log.ldf". With
@@ -517,13 +517,13 @@ Public Class OpenDatabase
             ' The default for an empty path is the shared data folder plus ProductName & ".mdb".
             If Len(txtDbPath.Text) = 0 Then txtDbPath.Text = cSPI.SharedDataFolderForProductVersion & cSPI.ProductName & ".mdb"
 
-            txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+            txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
 
             ' A path ending in "\" is treated as a folder and gets the default file name, e.g.
             ' "C:\Data\" becomes "C:\Data\" & ProductName & ".mdb".
             If txtDbPath.Text.EndsWith("\") Then txtDbPath.Text = txtDbPath.Text & cSPI.ProductName & ".mdb"
-            saveDialog.InitialDirectory = cSPI.SPI_GetDirFromPath(txtDbPath.Text, True)
-            saveDialog.FileName = cSPI.SPI_GetFileFromPath(txtDbPath.Text)
+            saveDialog.InitialDirectory = cSPI.MELRADEX_GetDirFromPath(txtDbPath.Text, True)
+            saveDialog.FileName = cSPI.MELRADEX_GetFileFromPath(txtDbPath.Text)
 
             If rbExistingAccess.IsChecked Then
                 saveDialog.DefaultExt = ".mdb"
@@ -547,13 +547,13 @@ Public Class OpenDatabase
                         DeleteFileWithRetry(saveDialog.FileName) 'Remove database prior to having user overwrite it with SaveFileDialog choices()
                     Catch ex As Exception
                         SPI_AssertErrAttach(ex, "", "")
-                        g_WPFThemes.DisplayAlert(SPI_Msg(882) & vbNewLine & SPIException.SPI_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                        g_WPFThemes.DisplayAlert(SPI_Msg(882) & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                         Visibility = Windows.Visibility.Visible
                         Exit Sub
                     End Try
                 End If
                 txtDbPath.Text = saveDialog.FileName
-                txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+                txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
             End If
 
             saveDialog = Nothing
@@ -576,11 +576,11 @@ Public Class OpenDatabase
             txtDbPath.Text = txtDbPath.Text.Trim
             If Len(txtDbPath.Text) = 0 Then txtDbPath.Text = cSPI.SharedDataFolderForProductVersion
 
-            txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+            txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
             If txtDbPath.Text.EndsWith("\") Then txtDbPath.Text = txtDbPath.Text & cSPI.ProductName & ".mdb"
 
-            openDialog.InitialDirectory = cSPI.SPI_GetDirFromPath(txtDbPath.Text, True)
-            openDialog.FileName = cSPI.SPI_GetFileFromPath(txtDbPath.Text)
+            openDialog.InitialDirectory = cSPI.MELRADEX_GetDirFromPath(txtDbPath.Text, True)
+            openDialog.FileName = cSPI.MELRADEX_GetFileFromPath(txtDbPath.Text)
             If rbExistingAccess.IsChecked Then
                 openDialog.DefaultExt = ".mdb"
                 openDialog.Filter = "Jet/Access Database (*.mdb)|*.mdb|All Files (*.*)|*.*"
@@ -597,7 +597,7 @@ Public Class OpenDatabase
 
             If openDialog.ShowDialog(Me) = True Then
                 txtDbPath.Text = openDialog.FileName
-                txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+                txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
             End If
 
             openDialog = Nothing
@@ -634,13 +634,13 @@ Public Class OpenDatabase
                     Try
                         DeleteFileWithRetry(saveDialog.FileName)
                     Catch ex As Exception
-                        g_WPFThemes.DisplayAlert(SPI_Msg(882) & vbNewLine & SPIException.SPI_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                        g_WPFThemes.DisplayAlert(SPI_Msg(882) & vbNewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                         Visibility = Windows.Visibility.Visible
                     End Try
 
                 End If
                 txtDbPath.Text = saveDialog.FileName
-                txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+                txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
             End If
             saveDialog = Nothing
 
@@ -671,7 +671,7 @@ Public Class OpenDatabase
             ' With no stored path, the default is the shared data folder plus ProductName &
             ' ".mdb".
             If String.IsNullOrEmpty(txtDbPath.Text) Then txtDbPath.Text = cSPI.SharedDataFolderForProductVersion & cSPI.ProductName & ".mdb"
-            txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+            txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
 
             txtDbName.Text = cAdoNet.SQLDBName
             txtFailServerName.Text = cAdoNet.SQLFailoverPartner
@@ -725,7 +725,7 @@ Public Class OpenDatabase
             rbExistingAccess.Content = SPI_Msg(3684)
             rbExistingSQL.Content = SPI_Msg(3228)
             txtDbPath.Text = cAdoNet.JetPath
-            txtDbPath.Text = cSPI.SPI_UNCPath(txtDbPath.Text)
+            txtDbPath.Text = cSPI.MELRADEX_UNCPath(txtDbPath.Text)
 
 
             If Not String.IsNullOrEmpty(cAdoNet.SQLDBName) Then ' Assume sql
@@ -789,7 +789,7 @@ Public Class OpenDatabase
             txtAccount.Text = ""
             txtPassword.Password = ""
             txtDbName.Text = m_DBSQLName
-            txtDbPath.Text = cSPI.SPI_UNCPath(m_DBFilePath)
+            txtDbPath.Text = cSPI.MELRADEX_UNCPath(m_DBFilePath)
             If Len(txtDbPath.Text) = 0 Then txtDbPath.Text = cSPI.SharedDataFolderForProductVersion & cSPI.ProductName & ".mdb"
 
             If String.IsNullOrEmpty(txtDbName.Text) Then txtDbName.Text = cSPI.ProductName

@@ -11,7 +11,7 @@ Imports System.ComponentModel
 Imports GalbeTec.ThemeHandler
 Imports SPICommonSource
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
     Implements IDisposable
 
     Private m_PassKeyErrorFlagged As Boolean
@@ -39,7 +39,7 @@ Partial Public Class SPISyncUtil
                     Globals.g_WPFThemes.DisplayAlert(SPI_Msg(SE.SPiUseNameCase3620) & String.Format(SPI_Msg(SE.SPIAlertMsg5656), Me.m_OldDataSource) & String.Format(SPI_Msg(SE.SPIAlertMsg3236), Me.m_NewDataSource, Me.m_OldDataSource), , , WindowStartupLocation.CenterOwner, , 400)
                     Return bAns
                 End If
-                cSPI.SPI_Sleep(1000)
+                cSPI.MELRADEX_Sleep(1000)
 
             End Try
         Loop
@@ -59,7 +59,7 @@ Partial Public Class SPISyncUtil
                     Globals.g_WPFThemes.DisplayAlert(SPI_Msg(SE.SPiUseNameCase3620) & String.Format(SPI_Msg(SE.SPIAlertMsg3235), Me.m_BackupDBPath, cSPI.ProductName) & String.Format(SPI_Msg(SE.SPIAlertMsg3236), Me.m_NewDataSource, Me.m_OldDataSource), , , WindowStartupLocation.CenterOwner, , 400)
                     Exit Do
                 End If
-                cSPI.SPI_Sleep(1000)
+                cSPI.MELRADEX_Sleep(1000)
 
             End Try
         Loop

@@ -11,7 +11,7 @@ Imports SPIFileIOShared
 Imports DorleTra
 
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
     Implements IDisposable
 
 #Region "Class Private Variables"
@@ -19,7 +19,6 @@ Partial Public Class SPISyncUtil
     ''' Versions are compared as whole numbers. A version stored as a decimal is scaled by ten
     ''' first, so a stored 8.4 matches 84.
     ''' </summary>
-    Private Const m_CurrentDBVersion As Integer = 84
 
 #End Region
 #Region "Class Instance Variables"
@@ -113,7 +112,7 @@ Partial Public Class SPISyncUtil
                 If cSPI.NoUserInterface Then
                     Exit Try
                 Else
-                    UtilDialog = cWPFView.ctlType.Upgrader
+                    UtilDialog = UtilDialog_UpgradeDB
                     If m_WelcomeForm Is Nothing Then
                         m_WelcomeForm = New Welcome()
                         SetWinOwner(m_WelcomeForm)
@@ -275,7 +274,7 @@ KeepTrying:
                         cAdoNet.JetPath = JetPath
                         ' Only SPISync creates the file, and only when it is missing; an existing
                         ' .mdb is opened as it is.
-                        If cSPI.SPIProgramId = SPICommon.SPIProgramIds.SPISync AndAlso IO.File.Exists(JetPath) = False Then
+                        If cSPI.MELRADEXProgramId = SPICommon.MELRADEXProgramIds.SyncFiles AndAlso IO.File.Exists(JetPath) = False Then
                             cSPI.cSPILog.InsertMsg("About to create a database.", True, True)
                             cAdoNet.ConnectionPooling = True
                             'Create a new database
@@ -294,7 +293,7 @@ KeepTrying:
                         JetPath = ""
                     End Try
                     'Done creating new database. Check Version
-                    If cSPI.SPI_ProductId <> SPICommon.ProductIds.BNGSync Then
+                    If cSPI.MELRADEX_ProductId <> SPICommon.ProductIds.BNGSync Then
                         Prompt = PromptOptions.PromptAlways
                         g_WPFThemes.DisplayAlert(SPI_Msg(5599) & SPI_Msg(5600) & SPI_Msg(5601),
                                              Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
@@ -306,7 +305,7 @@ KeepTrying:
                     If (Len(JetPath) = 0 AndAlso Len(SQLDBName) = 0 AndAlso Prompt <> PromptOptions.PromptNever) OrElse
                         Prompt = PromptOptions.PromptAlways Then
                         If (newOptions And 16) <> 0 Then
-                            bPrompt = cSPI.SPIMsgBox(SPI_Msg(3233) & Environment.NewLine & Environment.NewLine & SPI_Msg(3234),
+                            bPrompt = cSPI.MELRADEXMsgBox(SPI_Msg(3233) & Environment.NewLine & Environment.NewLine & SPI_Msg(3234),
                                                         MsgBoxStyle.YesNoCancel, "", MsgBoxResult.Cancel)
                             If bPrompt = MsgBoxResult.Cancel Then
                                 errorNum = 1001
@@ -343,21 +342,21 @@ KeepTrying:
                     ' Reset before every attempt; its value is checked again after the version
                     ' test.
                     m_AbortSyncOpen = False
-                    cSPI.SPI_ErrClear()
+                    cSPI.MELRADEX_ErrClear()
                     lReturn = cAdoNet.OpenDatabase("", False, False)
-                    ErrorMsg = cSPI.SPIErr_Description
+                    ErrorMsg = cSPI.MELRADEXErr_Description
                     If lReturn <> 0 Then
                         ' With no user interface nobody can be asked, so the failure is logged and
                         ' 1010 is returned.
                         If cSPI.NoUserInterface Then
-                            cSPI.SPI_LogEvent(String.Format(SPI_Msg(2827), cSPI.ProductName) & ErrorMsg, EventLogEntryType.Warning, 0)
+                            cSPI.MELRADEX_LogEvent(String.Format(SPI_Msg(2827), cSPI.ProductName) & ErrorMsg, EventLogEntryType.Warning, 0)
                             Exit Try
                         End If
                         ' For SPISync the broken Jet file is deleted and the outer loop restarts
                         ' with an empty JetPath. The default branch then recreates the file when
                         ' SQLDBName is also empty and prompting is not forced.
-                        If cSPI.SPIProgramId = SPICommon.SPIProgramIds.SPISync Then
-                            cSPI.SPI_LogEvent(
+                        If cSPI.MELRADEXProgramId = SPICommon.MELRADEXProgramIds.SyncFiles Then
+                            cSPI.MELRADEX_LogEvent(
                                 String.Format(SPI_Msg(2827), cSPI.ProductName) & Environment.NewLine & "The database will be recreated." &
                                 Environment.NewLine & ErrorMsg, EventLogEntryType.Error, 0)
                             If Not String.IsNullOrEmpty(cAdoNet.JetPath) Then
@@ -542,7 +541,7 @@ KeepTrying:
                     frmLock = Nothing
                 Else
                     ' For Jet the lock folder is the database's own directory, stored in UNC form.
-                    cSyncDBAccess.ControlValueSet("LockFolder", cSPI.SPI_GetDirFromPath(cSPI.SPI_UNCPath(cAdoNet.JetPath), True), "", "")
+                    cSyncDBAccess.ControlValueSet("LockFolder", cSPI.MELRADEX_GetDirFromPath(cSPI.MELRADEX_UNCPath(cAdoNet.JetPath), True), "", "")
                 End If
             End If
             errorNum = 0
@@ -550,7 +549,7 @@ KeepTrying:
             SPI_AssertErrAttach(ex, "", "")
             ' errorNum keeps its last assigned value, so an exception is reported under whichever
             ' code was set before it.
-            ErrorMsg = String.Format(SPI_Msg(2827), cSPI.ProductName) & SPI_Msg(1871) & cSPI.SPIErr_Number & ", " & cSPI.SPIErr_Description & "  Connection=" & cAdoNet.DBConnString
+            ErrorMsg = String.Format(SPI_Msg(2827), cSPI.ProductName) & SPI_Msg(1871) & cSPI.MELRADEXErr_Number & ", " & cSPI.MELRADEXErr_Description & "  Connection=" & cAdoNet.DBConnString
         Finally
             Try
                 If errorNum <> 0 Then
@@ -559,7 +558,7 @@ KeepTrying:
                             cSPI.cSPILog.InsertMsg("Error on the DatabaseOpen. ErrNum = " & errorNum & ", " &
                                                    "JetPath='" & cAdoNet.JetPath & ", " & "SQLServerName=" & cAdoNet.SQLServerName & ", " & "SQLDBName=" & cAdoNet.SQLDBName, True, True)
                         Else
-                            cSPI.cSPILog.InsertMsg("Error on the DatabaseOpen. ErrNum = " & errorNum & ", " & "Desc=" & cSPI.SPIErr_Description & ", " &
+                            cSPI.cSPILog.InsertMsg("Error on the DatabaseOpen. ErrNum = " & errorNum & ", " & "Desc=" & cSPI.MELRADEXErr_Description & ", " &
                                                    "JetPath='" & cAdoNet.JetPath & ", " & "SQLServerName=" & cAdoNet.SQLServerName & ", " & "SQLDBName=" & cAdoNet.SQLDBName, True, True)
                         End If
                         JetPath = ""

@@ -8,7 +8,7 @@ Imports SyncObjSecurityLib
 Imports DorleTra.SPICommonSource
 Imports SPILicenseLib4.SPILicense
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
   Implements IDisposable
 
   ''' <summary>
@@ -24,7 +24,7 @@ Partial Public Class SPISyncUtil
 
     ' Add the FtpProfileID field to the RootPaths table, 
     ' and add the 3.2 version FtpProfiles table.
-    Dim myCatalog As SPIAdoXUtility
+    Dim myCatalog As MELRADEXAdoXUtility
 
     Try
       ' The previous timeout returned here is restored in Finally on every exit path, including
@@ -32,14 +32,14 @@ Partial Public Class SPISyncUtil
       PrevDBTimeOut = cSPI.SPI_RoutinePush(ThisMethod, -2)
       Globals.CancelRequested = False
 
-      myCatalog = New SPIAdoXUtility
+      myCatalog = New MELRADEXAdoXUtility
       myCatalog.clsAdoNet = Globals.cAdoNet
       myCatalog.SetADOXCatalog()
 
       Copy_ResetCounter()
       Copy_TestCancel(100)
 
-      SPI_CreateDBStatus(SPI_Msg(Msg.SourceMsg_MERGEIN_CreateTable, "RootPaths"))
+      MELRADEX_CreateDBStatus(SPI_Msg(Msg.SourceMsg_MERGEIN_CreateTable, "RootPaths"))
       ' Alter Table RootPaths Add Column FtpProfileID Int Not Null/Allow Zero Length False Default 0
       SQL = "Alter Table RootPaths "
       SQL += "Add Column FtpProfileID Int Not Null Default 0"
@@ -54,7 +54,7 @@ Partial Public Class SPISyncUtil
 
       Copy_TestCancel(100)
 
-      SPI_CreateDBStatus(SPI_Msg(Msg.SourceMsg_MERGEIN_CreateTable, "FtpProfiles"))
+      MELRADEX_CreateDBStatus(SPI_Msg(Msg.SourceMsg_MERGEIN_CreateTable, "FtpProfiles"))
       myCatalog.CreateTableStart("FtpProfiles", "dbo.")
       myCatalog.CreateColumn("AccessMethod", 3, 0, 1, 0, 10, False, False) 'Id
       myCatalog.CreateColumn("Flags", 3, 0, 1, 0, 10, False, False)
@@ -119,7 +119,7 @@ Partial Public Class SPISyncUtil
     Catch ex As Exception
       ' Error 1001 is not passed to DebugNotify. Every other exception is, and the function still
       ' returns False.
-      If Not cSPI.SPIErr_Number = 1001 Then
+      If Not cSPI.MELRADEXErr_Number = 1001 Then
         g_WPFThemes.DebugNotify(ex)
       End If
     Finally

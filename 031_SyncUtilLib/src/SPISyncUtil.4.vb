@@ -11,7 +11,7 @@ Imports SyncDBLib
 Imports SPILicenseLib4
 #End Region
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
     Implements IDisposable
 
 #Region "ClassLevelVariables"
@@ -22,14 +22,14 @@ Partial Public Class SPISyncUtil
     ''' SPI_CreateDBRelationships
     ''' </summary>
     ''' <param name="clsADOX"></param>
-    Private Sub SPI_CreateDBRelationships(clsADOX As SPIAdoXUtility)
+    Private Sub SPI_CreateDBRelationships(clsADOX As MELRADEXAdoXUtility)
         Const cProc As String = "SPISyncUtil.SPI_CreateDBRelationships"
         Dim RoutineLevel As Integer
         Try
             RoutineLevel = cSPI.SPI_RoutinePush(cProc, -2)
 
             Dim StatusMsg As String = SPI_Msg(2137) & "AgentConfigs"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             ' Each relationship is built in three steps: start, one or more column pairs, then
             ' finish. The status line names the child table.
             clsADOX.CreateRelationshipStart("AgentConfigs", "ServersAgentConfigs", 2, "Servers", 1, 1)
@@ -37,13 +37,13 @@ Partial Public Class SPISyncUtil
             clsADOX.CreateRelationshipFinish()
 
             StatusMsg = SPI_Msg(2137) & "ArchiveRuleIntervals"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             clsADOX.CreateRelationshipStart("ArchiveRuleIntervals", "ArchiveRulesArchiveRuleIntervals", 2, "ArchiveRules", 1, 1)
             clsADOX.CreateRelationshipColumn("ArchiveRuleId", "ArchiveRuleId")
             clsADOX.CreateRelationshipFinish()
 
             StatusMsg = SPI_Msg(2137) & "JobDefinitions"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             clsADOX.CreateRelationshipStart("JobDefinitions", "{58229F12-ACF9-11D3-9BE8-0050DA6BFA5E}", 2, "RelationRoots", 1, 1)
             clsADOX.CreateRelationshipColumn("RelationId", "RelationId")
             clsADOX.CreateRelationshipFinish()
@@ -55,7 +55,7 @@ Partial Public Class SPISyncUtil
             clsADOX.CreateRelationshipFinish()
 
             StatusMsg = SPI_Msg(2137) & "MonitorIntervals"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             clsADOX.CreateRelationshipStart("MonitorIntervals", "{58229F17-ACF9-11D3-9BE8-0050DA6BFA5E}", 2, "Schedules", 1, 1)
             clsADOX.CreateRelationshipColumn("ScheduleId", "ScheduleId")
             clsADOX.CreateRelationshipFinish()
@@ -63,22 +63,22 @@ Partial Public Class SPISyncUtil
             ' RelationRoots only posts a status message; it appears here as a parent table, never
             ' as a child.
             StatusMsg = SPI_Msg(2137) & "RelationRoots"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
 
             StatusMsg = SPI_Msg(2137) & "RelationRulePaths"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             clsADOX.CreateRelationshipStart("RelationRulePaths", "{58229F13-ACF9-11D3-9BE8-0050DA6BFA5E}", 2, "RelationRoots", 1, 1)
             clsADOX.CreateRelationshipColumn("RelationId", "RelationId")
             clsADOX.CreateRelationshipFinish()
 
             StatusMsg = SPI_Msg(2137) & "RelationRules"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             clsADOX.CreateRelationshipStart("RelationRules", "{58229F14-ACF9-11D3-9BE8-0050DA6BFA5E}", 2, "RelationRoots", 1, 1)
             clsADOX.CreateRelationshipColumn("RelationId", "RelationId")
             clsADOX.CreateRelationshipFinish()
 
             StatusMsg = SPI_Msg(2137) & "RootPaths"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
             clsADOX.CreateRelationshipStart("RootPaths", "{58229F15-ACF9-11D3-9BE8-0050DA6BFA5E}", 2, "RelationRoots", 1, 1)
             clsADOX.CreateRelationshipColumn("RelationId", "RelationId")
             clsADOX.CreateRelationshipFinish()
@@ -86,7 +86,7 @@ Partial Public Class SPISyncUtil
             ' Schedules only posts a status message; it appears here as a parent table, never as a
             ' child.
             StatusMsg = SPI_Msg(2137) & "Schedules"
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
         Catch ex As Exception
             ' Errors are attached and rethrown, and the routine level is popped in every case.
             SPI_AssertErrAttach(ex, "", "")
@@ -100,7 +100,7 @@ Partial Public Class SPISyncUtil
     ''' SPI_CreateDBQueries
     ''' </summary>
     ''' <param name="clsADOX"></param>
-    Private Sub SPI_CreateDBQueries(clsADOX As SPIAdoXUtility)
+    Private Sub SPI_CreateDBQueries(clsADOX As MELRADEXAdoXUtility)
         Const cProc As String = "SPISyncUtil.SPI_CreateDBQueries"
         Dim RoutineLevel As Integer
         Try
@@ -114,7 +114,7 @@ Partial Public Class SPISyncUtil
         End Try
     End Sub
 
-    Private Sub SPI_CreateDBStatus(ByRef StatusMsg As String)
+    Private Sub MELRADEX_CreateDBStatus(ByRef StatusMsg As String)
         ' Without a welcome window, status messages are dropped, so the copy can run without a UI.
         If (m_WelcomeForm IsNot Nothing) Then
             m_WelcomeForm.WelcomeMessage = StatusMsg
@@ -281,7 +281,7 @@ Partial Public Class SPISyncUtil
 
                 StatusMsg = SPI_Msg(3241)
                 'Update the copy status message
-                SPI_CreateDBStatus(StatusMsg)
+                MELRADEX_CreateDBStatus(StatusMsg)
 
                 'Create a new database
                 cAdoNet.Register1 = ""
@@ -425,7 +425,7 @@ Partial Public Class SPISyncUtil
 
                 StatusMsg = String.Format(SPI_Msg(3624), m_NewSQLServer)
                 'Update the copy status message
-                SPI_CreateDBStatus(StatusMsg)
+                MELRADEX_CreateDBStatus(StatusMsg)
 
                 ' This connection targets the server only, not a database, because the target
                 ' database may not exist yet.
@@ -476,7 +476,7 @@ Partial Public Class SPISyncUtil
                 If Found Then
                     StatusMsg = SPI_Msg(3242)
                     'Update the copy status message
-                    SPI_CreateDBStatus(StatusMsg)
+                    MELRADEX_CreateDBStatus(StatusMsg)
 
                     ' A closing bracket is doubled so the name stays inside the [..] identifier,
                     ' for example "a]b" becomes [a]]b]. Single quotes are doubled separately for
@@ -510,7 +510,7 @@ Partial Public Class SPISyncUtil
 
                     StatusMsg = SPI_Msg(3623)
                     'Update the copy status message
-                    SPI_CreateDBStatus(StatusMsg)
+                    MELRADEX_CreateDBStatus(StatusMsg)
 
                     cAdoNet.Register1 = m_NewRegister1
                     cAdoNet.Register2 = m_NewRegister2
@@ -568,7 +568,7 @@ Partial Public Class SPISyncUtil
 
             StatusMsg = SPI_Msg(3241)
             'Update the copy status message
-            SPI_CreateDBStatus(StatusMsg)
+            MELRADEX_CreateDBStatus(StatusMsg)
 
             cAdoNet.Register1 = ""
             cAdoNet.Register2 = ""

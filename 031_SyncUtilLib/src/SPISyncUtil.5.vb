@@ -23,7 +23,7 @@ Imports Microsoft.Win32
 Imports System.Windows.Controls.Primitives
 
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
   Implements IDisposable
 
 #Region "Copy tables"
@@ -105,12 +105,12 @@ Partial Public Class SPISyncUtil
       m_SchedulerServerIds.Clear()
 
       cSyncDBAccess.Tables.Servers.Clear()
-      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Servers)
+      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Servers, True)
       ' Agent configs are only generated here for sources below 70. The table is cleared and given
       ' an adapter only in that case, and every later AgentConfigs update uses the same test.
       If UpgradeFrom < 70 Then
         cSyncDBAccess.Tables.AgentConfigs.Clear()
-        cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConfigs)
+        cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.AgentConfigs, True)
       End If
 
       Copy_ResetCounter()
@@ -250,7 +250,7 @@ Partial Public Class SPISyncUtil
             NewServer.VersionMajor = .GetInt32(ServersOrd_VersionMajor)
             NewServer.VersionMinor = .GetInt32(ServersOrd_VersionMinor)
             NewServer.Security2 = .GetInt32(ServersOrd_Security2)
-            NewServer.DateChecked = SPI_UseDBDateZero(.GetValue(ServersOrd_DateChecked))
+            NewServer.DateChecked = MELRADEX_UseDBDateZero(.GetValue(ServersOrd_DateChecked))
             ' A NULL or empty registration value is stored as "" and is not passed to
             ' UpgradeTranslations.
             If .IsDBNull(ServersOrd_AgentReg1) OrElse Len(.GetString(ServersOrd_AgentReg1)) = 0 Then
@@ -598,7 +598,7 @@ Partial Public Class SPISyncUtil
 
       Copy_ResetCounter()
       cSyncDBAccess.Tables.RelationRoots.Clear()
-      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RelationRoots)
+      cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RelationRoots, True)
 
       Copy_ResetCounter()
       Dim SelectStr As String = "SELECT * from RelationRoots"
@@ -749,9 +749,9 @@ Partial Public Class SPISyncUtil
             NewRow.LastCompleted = #1/1/1900#
             ' Below 50 the durations are stored as date values and are converted with
             ' SPI_DBDuration.
-            NewRow.LastDuration = cSPI.SPI_DBDuration(.GetDateTime(RelRtOrd_LastDuration))
-            NewRow.RetryFileWait = cSPI.SPI_DBDuration(.GetDateTime(RelRtOrd_RetryFileWait))
-            NewRow.LastExecuted = SPI_UseDBDateZero(.GetValue(RelRtOrd_LastExecuted))
+            NewRow.LastDuration = cSPI.MELRADEX_DBDuration(.GetDateTime(RelRtOrd_LastDuration))
+            NewRow.RetryFileWait = cSPI.MELRADEX_DBDuration(.GetDateTime(RelRtOrd_RetryFileWait))
+            NewRow.LastExecuted = MELRADEX_UseDBDateZero(.GetValue(RelRtOrd_LastExecuted))
             ' Below 50 there is no ScanSecurDate column, so LastExecuted is used in its place.
             NewRow.ScanSecurDate = NewRow.LastExecuted
             ' Sources below 50 get Flags bits 2048 and 4096 added.

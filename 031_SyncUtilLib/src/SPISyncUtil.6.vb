@@ -10,7 +10,7 @@ Imports QuaroTo
 Imports DorleTra
 Imports SyncDBLib
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
 	Implements IDisposable
 
 
@@ -199,7 +199,7 @@ Partial Public Class SPISyncUtil
 
 				Else
 					RootPathRow.AgentId = Reader.GetInt32(Reader.GetOrdinal("AgentId"))
-					RootPathRow.DateChecked = SPI_UseDBDateZero(Reader.GetValue(Reader.GetOrdinal("DateChecked")))
+					RootPathRow.DateChecked = MELRADEX_UseDBDateZero(Reader.GetValue(Reader.GetOrdinal("DateChecked")))
 					RootPathRow.ServerId = Reader.GetInt32(Reader.GetOrdinal("ServerId"))
 
 				End If
@@ -327,7 +327,7 @@ Partial Public Class SPISyncUtil
 
 		Try
 
-			SPIPathInfo = New SPIPathInfo(cSPI.SPI_BackslashAtEnd(RootPath), False, True)
+			SPIPathInfo = New SPIPathInfo(cSPI.MELRADEX_BackslashAtEnd(RootPath), False, True)
 
 			ServerName = SPIPathInfo.ServerName(False).ToUpperInvariant()
 

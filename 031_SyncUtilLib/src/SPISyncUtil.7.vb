@@ -22,7 +22,7 @@ Imports GalbeTec
 Imports Telerik.Windows.Controls
 
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
     Implements IDisposable
 
     Private Sub CopyLicensesTable(Optional ByVal UpgradeFrom As Integer = m_CurrentDBVersion)
@@ -346,7 +346,7 @@ Partial Public Class SPISyncUtil
                         RuleRow.RestoreDate = #1/1/1900#
                     Else
                         RuleRow.ArchiveRuleId = .GetInt32(ArchiveRuleIdOrd)
-                        RuleRow.RestoreDate = SPI_UseDBDateZero(.GetValue(RestoreDateOrd), False)
+                        RuleRow.RestoreDate = MELRADEX_UseDBDateZero(.GetValue(RestoreDateOrd), False)
                     End If
                     ' From version 50, dates are read as stored and RetryBusyWait is a Double.
                     ' Older databases hold RetryBusyWait as a date/time, which SPI_DBDuration
@@ -362,7 +362,7 @@ Partial Public Class SPISyncUtil
                         If .IsDBNull(DateLowOrd) Then
                             RuleRow.DateLow = #1/1/1900#
                         Else
-                            RuleRow.DateLow = SPI_UseDBDateZero(.GetValue(DateLowOrd), False)
+                            RuleRow.DateLow = MELRADEX_UseDBDateZero(.GetValue(DateLowOrd), False)
                             If RuleRow.DateLow > #12/31/2099# Then
                                 RuleRow.DateLow = #12/31/2099#
                             End If
@@ -370,12 +370,12 @@ Partial Public Class SPISyncUtil
                         If .IsDBNull(DateHighOrd) Then
                             RuleRow.DateHigh = #1/1/1900#
                         Else
-                            RuleRow.DateHigh = SPI_UseDBDateZero(.GetValue(DateHighOrd), False)
+                            RuleRow.DateHigh = MELRADEX_UseDBDateZero(.GetValue(DateHighOrd), False)
                             If RuleRow.DateHigh > #12/31/2099# Then
                                 RuleRow.DateHigh = #12/31/2099#
                             End If
                         End If
-                        RuleRow.RetryBusyWait = SPICommonSource.cSPI.SPI_DBDuration(.GetDateTime(RetryBusyWaitOrd))
+                        RuleRow.RetryBusyWait = SPICommonSource.cSPI.MELRADEX_DBDuration(.GetDateTime(RetryBusyWaitOrd))
                     End If
                     ' These five columns exist only from version 55. Older rules get 0 and empty
                     ' strings.
@@ -470,7 +470,7 @@ Partial Public Class SPISyncUtil
                             ' user "Upgrade" and the current UTC time.
                             If UpgradeFrom >= 50 Then
                                 PathRow.AlterUser = .GetString(PathAlterUserOrd)
-                                PathRow.AlterDate = SPI_UseDBDateZero(.GetValue(PathAlterDateOrd), False)
+                                PathRow.AlterDate = MELRADEX_UseDBDateZero(.GetValue(PathAlterDateOrd), False)
                             Else
                                 PathRow.AlterUser = "Upgrade"
                                 PathRow.AlterDate = DateTime.UtcNow

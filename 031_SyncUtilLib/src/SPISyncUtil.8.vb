@@ -5,7 +5,7 @@ Imports DorleTra
 Imports SyviRel
 Imports SyncDBLib
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
    Implements IDisposable
 
 #Region "Form items"
@@ -360,7 +360,7 @@ Partial Public Class SPISyncUtil
                If UpgradeFrom >= 50 Then
                   NewJobStatsRow.Duration = .GetDouble(DurationIndex)
                Else
-                  NewJobStatsRow.Duration = cSPI.SPI_DBDuration(.GetDateTime(DurationIndex))
+                  NewJobStatsRow.Duration = cSPI.MELRADEX_DBDuration(.GetDateTime(DurationIndex))
                End If
 
                If UpgradeFrom >= 60 Then

@@ -7,7 +7,7 @@ Imports SyncCommonLib
 Imports SyncDBLib
 Imports Telerik.Windows.Controls
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
     Implements IDisposable
 
 #Region "Create Common Tables"
@@ -55,23 +55,23 @@ Partial Public Class SPISyncUtil
             cSyncDBAccess.Tables.Nodes.Clear()
             ' The tables are cleared before their adapters are set up, so batch updates write only
             ' rows added during this copy.
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Nodes)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.Nodes, True)
 
             cSyncDBAccess.Tables.FileActions.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.FileActions)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.FileActions, True)
 
             cSyncDBAccess.Tables.FileHistory.Clear()
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.FileHistory)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.FileHistory, True)
 
-            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RootPaths)
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RootPaths, True)
             cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.RootPaths, False)
 
             'If less than 60 then this is the first time that RelationRules exist
             'Get the new RelationRules table.
             If UpgradeFrom < 60 Then
-                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RelationRules)
+                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RelationRules, True)
                 cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.RelationRules, False)
-                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RelationRoots)
+                cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.RelationRoots, True)
             End If
 
             For Each RelRow As DBTables.RelationRootsRow In cSyncDBAccess.Tables.RelationRoots.Rows

@@ -25,45 +25,20 @@ Imports System.Reflection
 Imports DorleTra.SPICommonSource
 Imports QuaroTo
 
-Public Partial Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
     Implements IDisposable
 
 
     Private Const ModuleName = "SPISyncUtil"
     Private m_AbortSyncOpen As Boolean
     Private m_ChangeSyncOpen As Boolean
-    Private m_WelcomeForm As Welcome
-    Private m_RecCount As Integer
-    Private m_OldDataSource As String
-    Private m_NewDataSource As String = ""
-    Private m_NewSQLServer As String = ""
-    Private m_NewSQLFailServer As String = ""
-    Private m_NewSQLDatabase As String = ""
-    Private m_NewRegister1 As String = ""
-    Private m_NewRegister2 As String = ""
-    Private m_CopyToExistingDB As Boolean
-    Private m_CopyFromExistingDB As Boolean
-    Private m_NewDBFormat As String
-    Private m_BackupDBPath As String
-    Private m_MonitorUpgrade As Boolean
-    Private m_MonitorHeld As Boolean
-    Private m_BakDatabasePath As String
-    Private m_TruncatedText As String = ""
     Private m_TraceRequested As Boolean
-    Private WithEvents m_BackgroundCopy As BackgroundWorker
     Private WithEvents m_UpgradeDatabase As BackgroundWorker
-    Private m_CopyError As Exception = Nothing
-    Private m_V7DefaultAlertThreshold As DorleTra.SPICommon.EventSeverity = DorleTra.SPICommon.EventSeverity.Error
+    Private m_V7DefaultAlertThreshold As SPICommon.EventSeverity = SPICommon.EventSeverity.Error
     ' migrate DefaultAlert filters to Alert Server
     Private m_V7DefaultAlertName As String = ""
     ' store with alert name for notificaiton to alert targets
-    Private m_SchedulerServerIds As New List(Of Integer)
     Private m_LocalAgentId As Integer
-    'Phase Three
-    Private m_ServerIdsToReplace As New Dictionary(Of Integer, Integer)
-    ' used to track which ServerIds need to be replaced by alert server upgrade
-    Private m_AlertFiltersToUpgrade As New List(Of AlertFilterUpgrade)
-
     Public Sub New(clsSPI As SPICommon)
         'deprecated constructor without a themes class passed in.
         cSPI = clsSPI
@@ -103,7 +78,7 @@ Public Partial Class SPISyncUtil
             g_WPFThemes = ThemesClass
             ' A missing theme is accepted only when there is no user interface.
             If ThemesClass Is Nothing AndAlso cSPI.NoUserInterface = False Then Throw New ApplicationException("A reference to GalbeTec.WPFTheme must be passed to SPISyncUtil if there is a user interface. ")
-            SPI_MsgToken(&HF416D8AC6458E313L, True)
+            MELRADEX_MsgToken(&HF416D8AC6458E313L, True)
 
         Catch ex As Exception
             SPI_AssertErrAttach(ex, String.Empty, "")

@@ -7,10 +7,10 @@ Imports SPILicenseLib4
 ''' This is a stateful schema builder holding one current table, index and key. Each Start, Column,
 ''' Finish sequence must finish before another of the same kind begins.
 ''' </summary>
-Friend Class SPIAdoXUtility
+Friend Class MELRADEXAdoXUtility
 	Implements IDisposable
 
-    Const ModuleName As String = "SPIAdoXUtility"
+    Const ModuleName As String = "MELRADEXAdoXUtility"
 
     Public clsAdoNet As SPIAdoNet
     Public DBCatalog As Catalog
