@@ -40,6 +40,8 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
     End Enum
 
     ''' <summary>
@@ -111,6 +113,8 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
     End Enum
 
     ''' <summary>
@@ -506,6 +510,8 @@ Partial Public Class MELRADEXCommon
         FileSystem = 156
         FileIsOpen = 157
         AgentsCom = 158
+        ' The database utility's (031) category of connection set-up failures.
+        Initialization = 159
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault

@@ -261,7 +261,7 @@ Friend Class MELRADEXAdoXUtility
     ''' Defines an index on TableName. Columns are added with CreateIndexColumn, and
     ''' CreateIndexFinish writes it to the database.
     ''' </summary>
-    Public Sub CreateIndexStart(ByRef TableName As String, ByRef IndexName As String, ByRef PrimaryKey As Boolean, ByRef IndexNulls As Integer, ByRef Unique As Boolean, ByRef Clustered As Boolean)
+    Public Sub CreateIndexStart(ByRef TableName As String, ByRef IndexName As String, ByRef PrimaryKey As Boolean, ByRef IndexNulls As Integer, Optional ByRef Unique As Boolean = False, Optional ByRef Clustered As Boolean = False)
         Dim Routine As Integer = cSPI.SPI_RoutinePush(ModuleName & "." & "CreateIndexStart")
         '
         Call SetADOXCatalog()

@@ -94,7 +94,7 @@ Partial Public Class MELRADEXSyncUtil
                 aRows = New DataTable
                 ' GroupId 1 is the primary filegroup, so this picks a data file and never the
                 ' log. With no rows, m_OldDataSource keeps whatever value it already had.
-                cOldAdoNet.FillDataTable("SELECT Name, Filename FROM sysfiles WHERE GroupId=1", , , , , , , aRows)
+                cOldAdoNet.FillDataTable("SELECT Name, Filename FROM sysfiles WHERE GroupId=1", False, , , , , , , aRows)
                 If aRows.Rows.Count > 0 Then
                     m_OldDataSource = CStr(aRows.Rows(0).Item("FileName")).Trim
                 End If
@@ -193,7 +193,7 @@ Partial Public Class MELRADEXSyncUtil
                     ' last one read wins.
                     Cmd = "RESTORE FILELISTONLY FROM DISK = '" & Replace(m_BakDatabasePath, "'", "''") & "'"
                     aRows = New DataTable
-                    cOldAdoNet.FillDataTable(Cmd, , , , , , , aRows)
+                    cOldAdoNet.FillDataTable(Cmd, False, , , , , , , aRows)
 
                     Dim DBName2 As String = ""
                     Dim DBLogName As String = ""

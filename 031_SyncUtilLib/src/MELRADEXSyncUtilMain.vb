@@ -209,7 +209,7 @@ Partial Public Class MELRADEXSyncUtil
                     ' In sysfiles, GroupId 1 is the primary filegroup, so this reads the primary
                     ' data file and never the log. Its path becomes the suggested location of the
                     ' copy.
-                    cAdoNet.FillDataTable("SELECT Name, Filename FROM sysfiles WHERE GroupId=1", Nothing, CommandType.Text, 600, Nothing, Nothing, False, oTable, 0, Nothing, Nothing, False)
+                    cAdoNet.FillDataTable("SELECT Name, Filename FROM sysfiles WHERE GroupId=1", False, Nothing, CommandType.Text, 600, Nothing, Nothing, False, oTable, 0, Nothing, Nothing, False)
                     If oTable.Rows.Count > 0 Then
                         sNewDataSource = CType(oTable.Rows.Item(0)("FileName"), String).Trim
                         ' InStrRev finds the last dot, so only the final extension is replaced,

@@ -451,7 +451,7 @@ Partial Public Class MELRADEXSyncUtil
                 ' The affected jobs are listed before the updates run, so the alert shows the rows
                 ' that are about to change.
                 Dim AgentlessRelations As New DataTable
-                cAdoNet.FillDataTable("Select Distinct rr.RelationName, rr.RelationId, rp.RootNumber, rp.RootPath from RelationRoots as rr inner join RootPaths as rp on rp.RelationId = rr.RelationId Where rp.AgentId = 0 ", , , , , , , AgentlessRelations)
+                cAdoNet.FillDataTable("Select Distinct rr.RelationName, rr.RelationId, rp.RootNumber, rp.RootPath from RelationRoots as rr inner join RootPaths as rp on rp.RelationId = rr.RelationId Where rp.AgentId = 0 ", False, , , , , , , AgentlessRelations)
 
                 Dim sb As New System.Text.StringBuilder(4096)
                 For Each row As System.Data.DataRow In AgentlessRelations.Rows

@@ -45,7 +45,7 @@ Partial Public Class MELRADEXSyncUtil
             If iDatabaseVersion = 0 Then
                 Try
                     Dim tbl As New DataTable
-                    cAdoNet.FillDataTable("Select CurrencyValue from Control Where ItemCode='DBVersion'", Nothing, CommandType.Text, 600, Nothing, Nothing, False, tbl, 0, Nothing, Nothing, False)
+                    cAdoNet.FillDataTable("Select CurrencyValue from Control Where ItemCode='DBVersion'", False, Nothing, CommandType.Text, 600, Nothing, Nothing, False, tbl, 0, Nothing, Nothing, False)
                     ' This reads the CurrencyValue column directly, with the same ten-times
                     ' scaling. Any error is swallowed and leaves the version at 0.
                     If tbl.Rows.Count > 0 Then iDatabaseVersion = CDbl(tbl.Rows(0).Item("CurrencyValue")) * 10.0

@@ -546,7 +546,7 @@ Partial Public Class MELRADEXSyncUtil
                 Dim FilesTable As New DataTable
                 ' GroupId 1 is the primary filegroup, and only the first row is used. If no row
                 ' comes back, m_OldDataSource keeps whatever value it already had.
-                cOldAdoNet.FillDataTable("SELECT Name, Filename FROM sysfiles WHERE GroupId=1",
+                cOldAdoNet.FillDataTable("SELECT Name, Filename FROM sysfiles WHERE GroupId=1", False,
                                          Nothing, CommandType.Text, 600, Nothing, Nothing, False, FilesTable, 0, Nothing, Nothing, False)
                 If FilesTable.Rows.Count > 0 Then
                     m_OldDataSource = CStr(FilesTable.Rows(0).Item("FileName")).Trim

@@ -510,7 +510,7 @@ Partial Public Class MELRADEXSyncUtil
       ' sets it to 0.
       i = cSyncDBAccess.ControlNumIncrement("ServerId")
       Dim cServerIdFixDataTable As DataTable = Nothing
-      cAdoNet.FillDataTable("SELECT Max(ServerId) as MaxServerId FROM Servers ",
+      cAdoNet.FillDataTable("SELECT Max(ServerId) as MaxServerId FROM Servers ", False,
                                cServerIdFixDataTable, CommandType.Text, 600, , , , , , , Nothing)
       If cServerIdFixDataTable Is Nothing OrElse cServerIdFixDataTable.Rows.Count = 0 Then
         i = 0

@@ -650,7 +650,7 @@ Partial Public Class MELRADEXSyncUtil
 			Copy_ResetCounter()
 
 			dtOldServers = New DataTable  ' So as not to confuse with datatable returned in the lower level adapter structure
-			cOldAdoNet.FillDataTable("Select ServerId, AgentAccessName from Servers", , , , , , False, dtOldServers)
+			cOldAdoNet.FillDataTable("Select ServerId, AgentAccessName from Servers", False, , , , , , False, dtOldServers)
 
 
 			' Cleared before filling so the table holds only the servers read from the new

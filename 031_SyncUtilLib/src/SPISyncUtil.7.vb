@@ -392,7 +392,7 @@ Partial Public Class MELRADEXSyncUtil
                         RuleRow.MigratedUserPassword = UpgradeTranslations(.GetString(MigratedUserPasswordOrd), 2)
                         RuleRow.NewGroupName = .GetString(NewGroupNameOrd)
                     End If
-                    Dim FolderAttrMask As FileAttributes
+                    Dim FolderAttrMask As IO.FileAttributes
                     If UpgradeFrom >= 70 Then
                         RuleRow.FolderIncludeAttr = .GetInt32(FolderIncludeAttrOrd)
                         RuleRow.FolderExcludeAttr = .GetInt32(FolderExcludeAttrOrd)
@@ -409,7 +409,7 @@ Partial Public Class MELRADEXSyncUtil
                             RuleRow.FolderIncludeAttr = 134
                             RuleRow.FolderExcludeAttr = 0
                         Else
-                            FolderAttrMask = FileAttributes.Hidden Or FileAttributes.System Or FileAttributes.Normal Or FileAttributes.ReparsePoint Or FileAttributes.Offline Or FileAttributes.NotContentIndexed
+                            FolderAttrMask = IO.FileAttributes.Hidden Or IO.FileAttributes.System Or IO.FileAttributes.Normal Or IO.FileAttributes.ReparsePoint Or IO.FileAttributes.Offline Or IO.FileAttributes.NotContentIndexed
                             RuleRow.FolderIncludeAttr = (RuleRow.IncludeAttr And FolderAttrMask) Or 16
                             RuleRow.FolderExcludeAttr = RuleRow.ExcludeAttr And FolderAttrMask
                         End If

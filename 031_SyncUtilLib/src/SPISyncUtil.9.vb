@@ -296,7 +296,7 @@ Partial Public Class MELRADEXSyncUtil
                             Dim FileHistoryTable As New DBTables.FileHistoryDataTable
                             Do
                                 cAdoNet.FillDataTable("Select top 8000 * from FileHistory " _
-                                                      & "WHERE FileHistory.NodeId = 0 And FileHistory.RelationId=" & RelRow.RelationId & " Order by FileId ", FileHistoryTable)
+                                                      & "WHERE FileHistory.NodeId = 0 And FileHistory.RelationId=" & RelRow.RelationId & " Order by FileId ", False, FileHistoryTable)
                                 If FileHistoryTable.Rows.Count = 0 Then
                                     Exit Do
                                 End If
