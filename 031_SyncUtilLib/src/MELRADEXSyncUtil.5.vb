@@ -113,7 +113,7 @@ Partial Public Class MELRADEXSyncUtil
                 End If
 
 
-                Dim iLastArchiveRuleId As Integer = -1
+                Dim iLastArchiveRuleId As Guid = Guid.Empty
                 Dim rowArchiveRule As SyncDBLib.DBTables.ArchiveRulesRow = Nothing
                 Dim iCount As Integer = 0
 
@@ -125,9 +125,9 @@ Partial Public Class MELRADEXSyncUtil
                     Copy_TestCancel(100)
 
                     'create the Table row----------
-                    If .GetInt32(iArchiveRuleIdOrdinal) <> iLastArchiveRuleId Then
+                    If ArchiveRuleGuid(.GetValue(iArchiveRuleIdOrdinal)) <> iLastArchiveRuleId Then
                         rowArchiveRule = cSyncDBAccess.Tables.ArchiveRules.NewArchiveRulesRow
-                        rowArchiveRule.ArchiveRuleId = .GetInt32(iArchiveRuleIdOrdinal)
+                        rowArchiveRule.ArchiveRuleId = ArchiveRuleGuid(.GetValue(iArchiveRuleIdOrdinal))
                         rowArchiveRule.ArchiveRuleName = .GetString(sArchiveRuleName)
                         rowArchiveRule.Flags = .GetInt32(iFlagsOrdinal)
                         rowArchiveRule.RecentVersions = OldDataReader.GetInt32(iRecentVersions)
@@ -208,8 +208,8 @@ Partial Public Class MELRADEXSyncUtil
                     End If
 
                     'Update the Max ID
-                    If rowArchiveRule.ArchiveRuleId > iMaxArchiveRuleId Then
-                        iMaxArchiveRuleId = rowArchiveRule.ArchiveRuleId
+                    If TypeOf .GetValue(iArchiveRuleIdOrdinal) Is Integer AndAlso .GetInt32(iArchiveRuleIdOrdinal) > iMaxArchiveRuleId Then
+                        iMaxArchiveRuleId = .GetInt32(iArchiveRuleIdOrdinal)
                     End If
 
                     'Every so often, do the update
@@ -321,7 +321,7 @@ Partial Public Class MELRADEXSyncUtil
                     Dim row As SyncDBLib.DBTables.ArchiveRuleIntervalsRow = cSyncDBAccess.Tables.ArchiveRuleIntervals.NewArchiveRuleIntervalsRow
                     With row
                         .ArchiveRuleIntervalId = OldDataReader.GetString(iArchiveRuleIntervalIdOrdinal)
-                        .ArchiveRuleId = OldDataReader.GetInt32(iArchiveRuleIdOrdinal)
+                        .ArchiveRuleId = ArchiveRuleGuid(OldDataReader.GetValue(iArchiveRuleIdOrdinal))
 
                         .IntervalEnd = OldDataReader.GetDouble(iIntervalEnd)
                         .MaxVersions = OldDataReader.GetInt32(iMaxVersions)

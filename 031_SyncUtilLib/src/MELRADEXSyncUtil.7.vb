@@ -44,7 +44,7 @@ Partial Class MELRADEXSyncUtil
             oRule.AlterUser = "System"
             ' 90 * 24 * 3600 = 7,776,000 seconds, which is 90 days.
             oRule.ArchiveRetention = 90 * 24 * 3600
-            oRule.ArchiveRuleId = 1
+            oRule.ArchiveRuleId = Guid.NewGuid
             oRule.ArchiveRuleName = "Normal Documents"
             oRule.Flags = 0
             oRule.RecentVersions = 3
@@ -98,7 +98,7 @@ Partial Class MELRADEXSyncUtil
             oRule.AlterDate = System.DateTime.UtcNow
             oRule.AlterUser = "System"
             oRule.ArchiveRetention = 90 * 24 * 3600
-            oRule.ArchiveRuleId = 2
+            oRule.ArchiveRuleId = Guid.NewGuid
             oRule.ArchiveRuleName = "3-Year Documents"
             oRule.Flags = 0
             oRule.RecentVersions = 2
@@ -146,7 +146,7 @@ Partial Class MELRADEXSyncUtil
             oRule.AlterDate = System.DateTime.UtcNow
             oRule.AlterUser = "System"
             oRule.ArchiveRetention = 90 * 24 * 3600
-            oRule.ArchiveRuleId = 3
+            oRule.ArchiveRuleId = Guid.NewGuid
             oRule.ArchiveRuleName = "7-Year Documents"
             oRule.Flags = 0
             oRule.RecentVersions = 3
@@ -197,7 +197,7 @@ Partial Class MELRADEXSyncUtil
             oRule.AlterUser = "System"
             ' 24 * 3600 = 86,400 seconds, so temporary files are kept for one day.
             oRule.ArchiveRetention = 24 * 3600
-            oRule.ArchiveRuleId = 4
+            oRule.ArchiveRuleId = Guid.NewGuid
             oRule.ArchiveRuleName = "Temporary Files"
             oRule.Flags = 0
             oRule.RecentVersions = 1
@@ -224,7 +224,7 @@ Partial Class MELRADEXSyncUtil
             ' just under Integer.MaxValue (2,147,483,647). A span of about 69 years or more would
             ' overflow.
             oRule.ArchiveRetention = 50 * 365 * 24 * 3600
-            oRule.ArchiveRuleId = 5
+            oRule.ArchiveRuleId = Guid.NewGuid
             oRule.ArchiveRuleName = "All Copies Forever"
             oRule.Flags = 0
             oRule.RecentVersions = 1

@@ -345,7 +345,7 @@ Partial Public Class MELRADEXSyncUtil
 				ServerRow.AgentTracePath = ""
 				ServerRow.AlterDate = DateTime.UtcNow
 				ServerRow.AlterUser = "upgrade"
-				ServerRow.CertFindType = CertFindTypes.SubjectCN
+				ServerRow.CertFindType = Security.Cryptography.X509Certificates.X509FindType.FindBySubjectName
 				ServerRow.CertMatchValue = ""
 				ServerRow.ClientId = ""
 				ServerRow.DateChecked = #1/1/1900#
@@ -355,7 +355,7 @@ Partial Public Class MELRADEXSyncUtil
 
 				ServerFlags = 0
 				If SPIPathInfo.IsFTP Then
-					ServerFlags = ServerFlags Or DorleTra.SPIEnumDefs.ServerFlags.IsFTP
+					ServerFlags = ServerFlags Or QuaroTo.MELRADEXServerItem.ServersFlags.FTP
 				End If
 				ServerRow.Flags = ServerFlags
 

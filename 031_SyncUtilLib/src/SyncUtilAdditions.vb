@@ -42,3 +42,58 @@ Friend Enum UpgradeStringTypes As Integer
     UserName = 1
     Password = 2
 End Enum
+
+' Settings of an FTP profile as the copy of an old FtpProfiles table names them (031
+' MELRADEXSyncUtil.CopyFtpProfilesTable); the rows hold them as integers. The old access methods
+' are those the old schema describes (0 = Internet settings, 1 = direct, 2 and 3 = the two proxy
+' forms); "None" and the plain connection are 0; ASENDProxy is numbered here.
+Friend Enum FtpAccessMethods As Integer
+    FTPMETHOD_DEFAULT = 0
+    FTPMETHOD_DIRECT = 1
+    FTPMETHOD_FIREWALL1 = 2
+    FTPMETHOD_FIREWALL2 = 3
+End Enum
+
+Friend Enum eProxyType As Integer
+    NoProxy = 0
+    ASENDProxy = 1
+End Enum
+
+Friend Enum FtpSecurityTypes As Integer
+    NoSecurity = 0
+End Enum
+
+Friend Enum CertificateStoreTypes As Integer
+    None = 0
+End Enum
+
+Friend Enum CertificateStoreNames As Integer
+    None = 0
+End Enum
+
+Friend Enum TlsCipherSuites As Integer
+    None = 0
+End Enum
+
+Friend Enum TlsProtocols As Integer
+    None = 0
+End Enum
+
+Friend Class DBUtil
+    Friend Enum eConnectionType As Integer
+        Standard = 0
+    End Enum
+End Class
+
+Partial Public Class MELRADEXSyncUtil
+    ''' <summary>
+    ''' The id of an archive rule as the current tables hold it (a Guid): a Guid read from the old
+    ''' database as it is, an older integer id as the Guid whose first field is that number, so
+    ''' that a rule and its intervals, copied apart, still meet.
+    ''' </summary>
+    Private Shared Function ArchiveRuleGuid(ByVal OldId As Object) As Guid
+        If TypeOf OldId Is Guid Then Return CType(OldId, Guid)
+        If TypeOf OldId Is String Then Return New Guid(CStr(OldId))
+        Return New Guid(CInt(OldId), 0, 0, New Byte(7) {})
+    End Function
+End Class
