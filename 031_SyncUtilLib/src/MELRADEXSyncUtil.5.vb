@@ -411,9 +411,6 @@ Partial Public Class MELRADEXSyncUtil
                 Dim AdapterNameOrdinal As Integer = .GetOrdinal("AdapterName")
                 Dim AdapterIdOrdinal As Integer = .GetOrdinal("AdapterId")
                 Dim NetworkInterfaceTypeOrdinal As Integer = .GetOrdinal("NetworkInterfaceType")
-                Dim iFlagsOrdinal As Integer = .GetOrdinal("Flags")
-                Dim iLastAlterDateOrdinal As Integer = .GetOrdinal("AlterDate")
-                Dim iLastAlterUserOrdinal As Integer = .GetOrdinal("AlterUser")
 
                 Do While OldDataReader.Read
                     Copy_TestCancel(100)
@@ -426,9 +423,6 @@ Partial Public Class MELRADEXSyncUtil
                         .AdapterName = OldDataReader.GetString(AdapterNameOrdinal)
                         .AdapterId = OldDataReader.GetString(AdapterIdOrdinal)
                         .NetworkInterfaceType = OldDataReader.GetInt32(NetworkInterfaceTypeOrdinal)
-                        .Flags = OldDataReader.GetInt32(iFlagsOrdinal)
-                        .AlterDate = OldDataReader.GetDateTime(iLastAlterDateOrdinal)
-                        .AlterUser = OldDataReader.GetString(iLastAlterUserOrdinal)
                     End With
 
                     cSyncDBAccess.Tables.AgentAdapters.AddAgentAdaptersRow(row)

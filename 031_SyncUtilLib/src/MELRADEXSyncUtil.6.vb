@@ -261,9 +261,10 @@ Partial Public Class MELRADEXSyncUtil
         ' literal.
         nodeRows = cSyncDBAccess.Tables.Nodes.Select("RelationId=" & RelationId & " and ParentNodeId=" & ParentNodeId & " and NodeName='" & Replace(NodeNameSrch, "'", "''") & "'")
         If nodeRows.Length = 0 Then
-          ' New ids come from the old database's "NodeId" counter for this relation. NumUpdates
+          ' New ids come from the new database's "NodeId" counter for this relation (copied from the
+          ' old one by CopyControlTable), where the rows go. NumUpdates
           ' and MaxId are running totals the caller passes in.
-          NewId = cOldAdoNet.ControlNumIncrement("NodeId" & RelationId, 1)
+          NewId = cSyncDBAccess.ControlNumIncrement("NodeId" & RelationId, 1)
           nodeRow = cSyncDBAccess.Tables.Nodes.NewNodesRow
           nodeRow.RelationId = RelationId
           nodeRow.NodeId = NewId
