@@ -1,3 +1,7 @@
+Imports System.Data.Common
+Imports MELRADEXLicenseLib4
+Imports SyncDBLib
+
 ' Names that the older (SPI) half of the utility uses and that nothing in the repo holds, written
 ' from their callers (031). Message numbers follow the names where a name carries one; the
 ' others are numbers beyond the first commit's (the message catalogue is not in the repo, so any
@@ -96,4 +100,164 @@ Partial Public Class MELRADEXSyncUtil
         If TypeOf OldId Is String Then Return New Guid(CStr(OldId))
         Return New Guid(CInt(OldId), 0, 0, New Byte(7) {})
     End Function
+End Class
+
+' Members of the utility that its conversions and checks call and that no file in the repo holds,
+' written from those callers: the new database's set-up and the copies of the control and
+' schedule tables, which come first in every conversion.
+Partial Public Class MELRADEXSyncUtil
+
+    ''' <summary>
+    ''' Gives the empty database that cAdoNet points at its tables and starting rows (SyncSQLDB's
+    ''' schema, control values and priorities), then makes sure the default priorities are there.
+    ''' CreateDefaults is True for a database created for use (ValidateDB) and False for the target
+    ''' of a copy; both get the same starting rows, which the copies then replace. Returns True
+    ''' once the database is set up. A Jet file's tables have no creator in the repo.
+    ''' </summary>
+    Private Function InitializeNewDB(ByVal CreateDefaults As Boolean) As Boolean
+        Dim RoutineIdentifier As Integer
+        Try
+            RoutineIdentifier = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.InitializeNewDB", -2)
+            If cAdoNet.IsJet Then Throw New NotSupportedException("A new Jet database's tables cannot be created: " & cAdoNet.JetPath)
+
+            Dim UserId As String = ""
+            Dim Password As String = ""
+            If Len(cAdoNet.Register1) > 0 Then
+                Using cLicense As New MELRADEXLicense(cMELRADEX)
+                    UserId = MELRADEXCrypto.Symmetric.TranslateFrom(cAdoNet.Register1, 1)
+                    Password = MELRADEXCrypto.Symmetric.TranslateFrom(cAdoNet.Register2, 2)
+                End Using
+            End If
+            cAdoNet.CloseDB(True)
+            Dim SQLDB As New SyncSQLDBLib.SyncSQLDB(cMELRADEX, g_WPFThemes)
+            SQLDB.CreateNewDatabase(cAdoNet.SQLServerName, cAdoNet.SQLDBName, m_NewDataSource, UserId, Password, Nothing)
+            cAdoNet.OpenDatabase("", False, True)
+
+            cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.PriorityDefinitions, True)
+            cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.PriorityDefinitions)
+            SetDefaultPriorities()
+            cSyncDBAccess.Tables.PriorityDefinitions.Clear()
+            Return True
+        Catch ex As Exception
+            MELRADEX_AssertErrAttach(ex, "", "")
+            Throw
+        Finally
+            cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Copies the old database's control values (counters, options, lock folder) over the new
+    ''' database's, except its version, which stays the current one. Version 3 databases keep them
+    ''' in the older Control table, named by ItemCode.
+    ''' </summary>
+    Private Sub CopyControlTable(Optional ByVal UpgradeFrom As Integer = 84)
+        Dim RoutineIdentifier As Integer
+        Dim Reader As DbDataReader = Nothing
+        Try
+            RoutineIdentifier = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyControlTable", -2)
+            MELRADEX_CreateDBStatus("Copying MELRADEX_Control Table...")
+            Copy_ResetCounter()
+            Dim Control As DBTables.MELRADEX_ControlDataTable = cSyncDBAccess.Tables.MELRADEX_Control
+            Control.Clear()
+            cSyncDBAccess.DataAdapterInit(Control, True)
+            cSyncDBAccess.DataAdapterFill(Control)
+
+            Reader = OldTableReader(If(UpgradeFrom < 40, "SELECT * from Control", "SELECT * from MELRADEX_Control"))
+            While Reader.Read
+                Copy_TestCancel(100)
+                Dim Row As DBTables.MELRADEX_ControlRow = Control.NewMELRADEX_ControlRow
+                CopyColumnsByName(Reader, Row)
+                If String.Equals(Row.ItemName, "DBVersion", StringComparison.OrdinalIgnoreCase) Then Continue While
+                Dim Existing As DBTables.MELRADEX_ControlRow = Control.FindByItemName(Row.ItemName)
+                If Existing IsNot Nothing Then
+                    Existing.ItemArray = Row.ItemArray
+                Else
+                    Control.AddMELRADEX_ControlRow(Row)
+                End If
+            End While
+            Reader.Close()
+            Reader = Nothing
+
+            cSyncDBAccess.DataAdapterUpdate(Control)
+            cSyncDBAccess.DataAdapterFree(Control)
+            Control.Clear()
+        Finally
+            If Reader IsNot Nothing Then Reader.Close()
+            cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
+        End Try
+    End Sub
+
+    ''' <summary>Copies the Schedules rows in batches of 200, column by column.</summary>
+    Private Sub CopySchedulesTable(Optional ByVal UpgradeFrom As Integer = 84)
+        Dim RoutineIdentifier As Integer
+        Dim Reader As DbDataReader = Nothing
+        Try
+            RoutineIdentifier = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopySchedulesTable", -2)
+            MELRADEX_CreateDBStatus("Copying Schedules Table...")
+            Copy_ResetCounter()
+            Dim Schedules As DBTables.SchedulesDataTable = cSyncDBAccess.Tables.Schedules
+            Schedules.Clear()
+            cSyncDBAccess.DataAdapterInit(Schedules, True)
+
+            Reader = OldTableReader("SELECT * from Schedules")
+            While Reader.Read
+                Copy_TestCancel(100)
+                Dim Row As DBTables.SchedulesRow = Schedules.NewSchedulesRow
+                CopyColumnsByName(Reader, Row)
+                Schedules.AddSchedulesRow(Row)
+                If Schedules.Rows.Count >= 200 Then
+                    cSyncDBAccess.DataAdapterUpdate(Schedules)
+                    Schedules.Clear()
+                End If
+            End While
+            Reader.Close()
+            Reader = Nothing
+
+            cSyncDBAccess.DataAdapterUpdate(Schedules)
+            cSyncDBAccess.DataAdapterFree(Schedules)
+            Schedules.Clear()
+        Finally
+            If Reader IsNot Nothing Then Reader.Close()
+            cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
+        End Try
+    End Sub
+
+    ''' <summary>A reader over the old database (the open SQL or OLE DB connection of the copy).</summary>
+    Private Shared Function OldTableReader(ByVal SQL As String) As DbDataReader
+        If OldDB_SQLConnection IsNot Nothing Then
+            Return New SqlClient.SqlCommand(SQL, OldDB_SQLConnection) With {.CommandTimeout = 300}.ExecuteReader()
+        End If
+        Return New OleDb.OleDbCommand(SQL, OldDB_OleConnection) With {.CommandTimeout = 300}.ExecuteReader()
+    End Function
+
+    ''' <summary>
+    ''' Fills a new row from the old row's columns of the same name (AlterDate and AlterUser from
+    ''' LastAlterDate and LastAlterUser, ItemName from ItemCode, where the old tables name them so).
+    ''' An old date/time where a duration in seconds is held now is converted as the other copies
+    ''' do; a column the old table lacks gets its type's empty value.
+    ''' </summary>
+    Private Shared Sub CopyColumnsByName(ByVal Reader As DbDataReader, ByVal Row As DataRow)
+        Dim Ordinals As New Dictionary(Of String, Integer)(StringComparer.OrdinalIgnoreCase)
+        For i As Integer = 0 To Reader.FieldCount - 1
+            Ordinals(Reader.GetName(i)) = i
+        Next
+        For Each Col As DataColumn In Row.Table.Columns
+            Dim Ord As Integer = -1
+            If Not Ordinals.TryGetValue(Col.ColumnName, Ord) AndAlso
+               Not Ordinals.TryGetValue("Last" & Col.ColumnName, Ord) AndAlso
+               Not (Col.ColumnName = "ItemName" AndAlso Ordinals.TryGetValue("ItemCode", Ord)) Then
+                Row(Col) = If(Col.DataType Is GetType(String), CObj(""), If(Col.DataType Is GetType(Date), CObj(#1/1/1900#), Activator.CreateInstance(Col.DataType)))
+                Continue For
+            End If
+            Dim Value As Object = Reader.GetValue(Ord)
+            If IsDBNull(Value) Then Continue For
+            If Col.DataType Is GetType(Double) AndAlso TypeOf Value Is Date Then
+                Value = cMELRADEX.MELRADEX_DBDuration(CDate(Value))
+            ElseIf Col.DataType Is GetType(Guid) AndAlso Not TypeOf Value Is Guid Then
+                Value = New Guid(CStr(Value))
+            End If
+            Row(Col) = Convert.ChangeType(Value, If(Col.DataType Is GetType(Guid), GetType(Object), Col.DataType))
+        Next
+    End Sub
 End Class
