@@ -438,6 +438,12 @@ namespace SyviRel
                                     Scope.Complete();
                                 }
                             }
+                            // Mono's SqlClient keeps an open connection bound to the ended scope's
+                            // transaction and refuses the next command on it; reopening unbinds it.
+                            if (m_TransactionScope.Count == 0 && Type.GetType("Mono.Runtime") != null && SQLDBConnection?.State == ConnectionState.Open) {
+                                SQLDBConnection.Close();
+                                SQLDBConnection.Open();
+                            }
                         } else if (m_SQLServer) {
                             SqlTransaction Trans = m_SQLTransaction[m_SQLTransaction.Count - 1];
                             m_SQLTransaction.RemoveAt(m_SQLTransaction.Count - 1);

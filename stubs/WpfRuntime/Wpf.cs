@@ -64,7 +64,13 @@ namespace System.Windows
         public ResourceDictionary Resources { get; set; } = new ResourceDictionary();
     }
 
-    public class Window : System.Windows.Controls.ContentControl { }
+    public class Window : System.Windows.Controls.ContentControl
+    {
+        /// <summary>No window opens under Mono: a dialog ends at once, with no result.</summary>
+        public bool? ShowDialog() { return null; }
+    }
+
+    public enum WindowStartupLocation { Manual = 0, CenterScreen = 1, CenterOwner = 2 }
 
     public static class SystemParameters
     {
@@ -76,5 +82,14 @@ namespace System.Windows.Controls
 {
     public class ContentControl { }
     public class TextBlock { }
+    // The element types of the database utility's windows (031), so that code naming them loads.
+    public class Panel { }
+    public class StackPanel : Panel { }
+    public class Grid : Panel { }
+    public class Label : ContentControl { }
+    public class Button : ContentControl { }
+    public class RadioButton : ContentControl { }
+    public class TextBox { }
+    public class PasswordBox { }
 }
 #endif
