@@ -57,4 +57,29 @@ Public Class UtilTests
         Assert.Equal(84, CInt(Scalar(Name, "SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName='DBVersion'")))
         Assert.Equal(0, CInt(Scalar(Name, "SELECT COUNT(TimeoutSeconds) FROM Servers")))
     End Sub
+
+    <Fact>
+    Public Sub ValidateDB_OnAVersion80Database_TakesEveryStepTo84()
+        Init()
+        Dim Name As String = NewUtilityDatabase()
+        ExecuteSql(Name, "ALTER TABLE RootPaths DROP COLUMN AltRootPath")
+        ExecuteSql(Name, "ALTER TABLE Servers DROP COLUMN TimeoutSeconds")
+        ExecuteSql(Name, "UPDATE MELRADEX_Control SET IntegerValue=80 WHERE ItemName='DBVersion'")
+        Dim ErrorMsg As String = ""
+        Assert.True(Validate(Name, ErrorMsg) = 0, ErrorMsg)
+        Assert.Equal(84, CInt(Scalar(Name, "SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName='DBVersion'")))
+        Assert.Equal(0, CInt(Scalar(Name, "SELECT COUNT(AltRootPath) FROM RootPaths")))
+        Assert.Equal(0, CInt(Scalar(Name, "SELECT COUNT(TimeoutSeconds) FROM Servers")))
+    End Sub
+
+    <Fact>
+    Public Sub ValidateDB_ReadsAVersionKeptAsADecimal()
+        Init()
+        Dim Name As String = NewUtilityDatabase()
+        ExecuteSql(Name, "ALTER TABLE Servers DROP COLUMN TimeoutSeconds")
+        ExecuteSql(Name, "UPDATE MELRADEX_Control SET IntegerValue=0, FloatValue=8.3 WHERE ItemName='DBVersion'")
+        Dim ErrorMsg As String = ""
+        Assert.True(Validate(Name, ErrorMsg) = 0, ErrorMsg)
+        Assert.Equal(84, CInt(Scalar(Name, "SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName='DBVersion'")))
+    End Sub
 End Class
