@@ -2,8 +2,8 @@ Imports System.Runtime.InteropServices
 
 ' Added by the utility helper (031 SyncUtilLib): names the database utility uses that no file in
 ' the repo holds. The Win32 crypto declarations and constants are Windows' own (advapi32); the
-' flag values of the older job tables and the error number are not in the repo and are numbered
-' here (bits in order of first use), so that the copy of an old database compiles.
+' flag values of the older job tables are not in the repo and are numbered here (bits in order of
+' first use), so that the copy of an old database compiles.
 Namespace Global.PelneVex
 
 Partial Public Class WinAPIs
@@ -55,9 +55,10 @@ Public Enum RelRootConstants As Integer
   Rootconst_SameFileOrigDate = 1
 End Enum
 
+''' <summary>Error numbers of the older code: an error whose message was already shown takes the number MELRADEXCommon.MELRADEXErrCodes leaves free (1035).</summary>
 Public Class ENums
   Public Enum SPIERR_NUMBER As Integer
-    SIError_MsgAlreadyPosted = 1002
+    SIError_MsgAlreadyPosted = 1035
   End Enum
 End Class
 
