@@ -128,10 +128,8 @@ Partial Public Class MELRADEXSyncUtil
                     Password = MELRADEXCrypto.Symmetric.TranslateFrom(cAdoNet.Register2, 2)
                 End Using
             End If
-            cAdoNet.CloseDB(True)
             Dim SQLDB As New SyncSQLDBLib.SyncSQLDB(cMELRADEX, g_WPFThemes)
             SQLDB.CreateNewDatabase(cAdoNet.SQLServerName, cAdoNet.SQLDBName, m_NewDataSource, UserId, Password, Nothing)
-            cAdoNet.OpenDatabase("", False, True)
 
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.PriorityDefinitions, True)
             cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.PriorityDefinitions)
