@@ -43,17 +43,15 @@ End Enum
 
 ''' <summary>The key number of a stored string for UpgradeTranslations (Symmetric.TranslateFrom/To).</summary>
 Friend Enum UpgradeStringTypes As Integer
-    UserName = 1
     Password = 2
 End Enum
 
 ' Settings of an FTP profile as the copy of an old FtpProfiles table names them (031
 ' MELRADEXSyncUtil.CopyFtpProfilesTable); the rows hold them as integers. The old access methods
-' are those the old schema describes (0 = Internet settings, 1 = direct, 2 and 3 = the two proxy
+' are those the old schema describes (0 = Internet settings, 2 and 3 = the two proxy
 ' forms); "None" and the plain connection are 0; ASENDProxy is numbered here.
 Friend Enum FtpAccessMethods As Integer
     FTPMETHOD_DEFAULT = 0
-    FTPMETHOD_DIRECT = 1
     FTPMETHOD_FIREWALL1 = 2
     FTPMETHOD_FIREWALL2 = 3
 End Enum
