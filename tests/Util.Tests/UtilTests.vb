@@ -82,4 +82,12 @@ Public Class UtilTests
         Assert.True(Validate(Name, ErrorMsg) = 0, ErrorMsg)
         Assert.Equal(84, CInt(Scalar(Name, "SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName='DBVersion'")))
     End Sub
+
+    <Fact>
+    Public Sub ValidateDB_OnADatabaseThatCannotBeOpened_Returns1010()
+        Init()
+        Dim ErrorMsg As String = ""
+        Assert.Equal(1010, Validate("Util" & Guid.NewGuid.ToString("N").Substring(0, 12), ErrorMsg))
+        Assert.NotEmpty(ErrorMsg)
+    End Sub
 End Class
