@@ -48,6 +48,8 @@ Partial Public Class MELRADEXCommon
         ServeredNetworkPlus = 16
         ServeredLocalPlus = 17
         CloudPlus = 18
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
     End Enum
 
     ''' <summary>
@@ -155,6 +157,8 @@ Partial Public Class MELRADEXCommon
         DistributionEnhacedExtenderQB = 228
         FileSysEnhacedExtenderQB = 229
         ProdIntelEnhacedExtenderQB = 230
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
     End Enum
 
     ''' <summary>
@@ -560,6 +564,8 @@ Partial Public Class MELRADEXCommon
         FileSystem = 156
         FileIsOpen = 157
         AgentsCom = 158
+        ' The database utility's (031) category of connection set-up failures.
+        Initialization = 159
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
