@@ -12,11 +12,6 @@ Partial Public Class MELRADEXStatus
     Inherits AltaNix.MELRADEXServiceBase
     Implements MELRADEXFileIOShared.ISPIStatus, IDisposable
 
-    ''' <summary>
-    ''' #1/1/1900# means send on the next pass. StatusWorker then waits only 15 ms, and the
-    ''' comparison with UtcNow is always true.
-    ''' </summary>
-    Private Property m_NextSendToSubscribers As Date
 
     ''' <summary>
     ''' Dispatcher loop: dequeues one publish per pass onto a worker task, and runs the send to
@@ -655,7 +650,7 @@ SkipExpiredCheck:
                 Dim SubscriberJobId4 = SubscriberJobId
                 Dim SubscriberMachine4 = SubscriberMachine
                 Dim SubscriberSupportsTwoWayCallbacks4 = SubscriberSupportsTwoWayCallbacks
-                Task.Factory.StartNew(Sub() SetPublisherDetailLevel(PubSubRequest, SubscriberCallbackContext1, SubscriberOpContext1, SubscriberJobId4, SubscriberMachine4, SubscriberSupportsTwoWayCallbacks4))
+                Task.Factory.StartNew(Sub() CallbackToPublisher(PubSubRequest, SubscriberCallbackContext1, SubscriberOpContext1, SubscriberJobId4, SubscriberMachine4, SubscriberSupportsTwoWayCallbacks4))
             End While
         Catch ex As Exception
             MELRADEXCommonSource.MELRADEX_AssertNotify(ex, "", "")
