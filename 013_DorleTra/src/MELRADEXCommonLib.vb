@@ -40,6 +40,11 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' Names that the journal service (018) and the status monitor (021) read.
+        AccessMFT = 15
+        NDS_Professional = 16
+        MirrorService = 17
+        SureSyncMFT = MFTServer
     End Enum
 
     ''' <summary>
@@ -111,6 +116,9 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
     End Enum
 
     ''' <summary>
@@ -355,6 +363,9 @@ Partial Public Class MELRADEXCommon
         NonFatalOverride = Event_Warning
         FatalSubordinate = Event_JobFail
         Critical = Event_AppFail
+        ' Names that the journal service (018) uses.
+        Information = Event_Detail
+        Error_ = Event_Exception
     End Enum
 
     ''' <summary>
@@ -488,6 +499,9 @@ Partial Public Class MELRADEXCommon
         Service = 150
         ServiceConnect = 151
         ServiceValidation = 152
+        ' Categories that the journal service (018) uses.
+        General_Health = 153
+        Connecting = AgentConnecting
     End Enum
 
 

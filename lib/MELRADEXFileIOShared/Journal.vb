@@ -25,11 +25,11 @@
 End Class
 
 ''' <summary>Counters of one journaled volume.</summary>
-<DataContract()> Public Class JrnlVolumeStatistics
+<DataContract()> Partial Public Class JrnlVolumeStatistics
 End Class
 
 ''' <summary>Counters of one job that the journal service watches for.</summary>
-<DataContract()> Public Class JrnlJobStatistics
+<DataContract()> Partial Public Class JrnlJobStatistics
 End Class
 
 ''' <summary>A rule of a monitored root: which subfolders and file masks it covers.</summary>
@@ -98,7 +98,7 @@ End Enum
 End Class
 
 ''' <summary>The locks that a job holds, exchanged with the journal service block by block.</summary>
-<DataContract()> Public Class LockList
+<DataContract()> Partial Public Class LockList
     <DataMember()> Public RequestId As Guid
     <DataMember()> Public JobKey As Guid
     <DataMember()> Public BlockNumber As Integer
@@ -111,7 +111,7 @@ End Class
 End Class
 
 ''' <summary>The journal service's answer to a request.</summary>
-<DataContract()> Public Class ResponseToRequest
+<DataContract()> Partial Public Class ResponseToRequest
     <DataMember()> Public RequestId As Guid
 
     Public Function Clone() As ResponseToRequest

@@ -19,7 +19,7 @@ End Class
 <DataContract()> Public Class JrnlQueueItem
 End Class
 
-<DataContract()> Public Class FRN
+<DataContract()> Partial Public Class FRN
 End Class
 
 <DataContract()> Partial Public Class MELRADEXSerialized

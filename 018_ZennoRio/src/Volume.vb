@@ -1,0 +1,89 @@
+Imports System.Runtime.InteropServices
+Imports Microsoft.Win32.SafeHandles
+Imports DorleTra
+Imports DorleTra.MELRADEXCommon
+Imports MELRADEXFileIOShared
+
+' Written by the journal helper (issue 10) from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
+' one journaled volume, found by its drive letter, with the roots that the jobs watch on it and the
+' Win32 structures of the journal reads.
+''' <summary>
+''' A local NTFS/ReFS volume whose change journal the service reads. MELRADEXFileJrnl keeps one
+''' per drive letter; JournalIO instances and RootPath instances of the jobs share it.
+''' </summary>
+Friend Class Volume
+    Implements IDisposable
+
+    ''' <summary>READ_USN_JOURNAL_DATA_V1 (FSCTL_READ_USN_JOURNAL input).</summary>
+    <StructLayout(LayoutKind.Sequential)>
+    Friend Structure READ_USN_JOURNAL_DATA_V1
+        Public StartUsn As Long
+        Public ReasonMask As UInteger
+        Public ReturnOnlyOnClose As UInteger
+        Public Timeout As Long
+        Public BytesToWaitFor As Long
+        Public UsnJournalID As Long
+        Public MinMajorVersion As UShort
+        Public MaxMajorVersion As UShort
+    End Structure
+
+    ''' <summary>MFT_ENUM_DATA_V1 (FSCTL_ENUM_USN_DATA input).</summary>
+    <StructLayout(LayoutKind.Sequential)>
+    Friend Structure MFT_ENUM_DATA_V1
+        Public StartFileReferenceNumber As Long
+        Public LowUsn As Long
+        Public HighUsn As Long
+        Public MinMajorVersion As UShort
+        Public MaxMajorVersion As UShort
+    End Structure
+
+    Private ModuleName As String = "Volume"
+
+    Friend ReadOnly Property DriveLetter As String
+    ''' <summary>FRN of the volume's root folder; 0/0 until the first JournalIO looks it up.</summary>
+    Friend Property RootFolderFRN As New FRN
+    ''' <summary>The roots of all jobs on this volume (lock the list to use it).</summary>
+    Friend ReadOnly Property RootsOnVolume As New List(Of RootPath)
+
+    Friend Sub New(DriveLetter As String)
+        Me.DriveLetter = DriveLetter.ToUpperInvariant
+        ModuleName &= "[" & Me.DriveLetter & ":]"
+    End Sub
+
+    ''' <summary>
+    ''' The FRN of an open file or folder: its file index (GetFileInformationByHandle). 0/0 when
+    ''' Windows does not answer.
+    ''' </summary>
+    Friend Function FRNFromPath(Path As String, Handle As SafeFileHandle) As FRN
+        Dim Info As New PelneVex.WinAPIs.BY_HANDLE_FILE_INFORMATION
+        Dim Result As New FRN
+        If PelneVex.WinAPIs.GetFileInformationByHandle(Handle, Info) Then
+            Result.FRN1 = CInt(Info.FileIndexLow)
+            Result.FRN2 = CInt(Info.FileIndexHigh)
+        ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
+            cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetFileInformationByHandle failed for {0}, error {1}", Path, Marshal.GetLastWin32Error), True, True)
+        End If
+        Return Result
+    End Function
+
+    Friend Function GetStatistics() As JrnlVolumeStatistics
+        SyncLock RootsOnVolume
+            Return New JrnlVolumeStatistics With {.DriveLetter = DriveLetter, .RootsOnVolume = RootsOnVolume.Count}
+        End SyncLock
+    End Function
+
+    Private disposedValue As Boolean
+    Friend Sub Dispose() Implements IDisposable.Dispose
+        If Not disposedValue Then
+            Dim Roots As List(Of RootPath)
+            SyncLock RootsOnVolume
+                Roots = New List(Of RootPath)(RootsOnVolume)
+            End SyncLock
+            ' RootPath.Dispose takes itself out of RootsOnVolume.
+            For Each Root As RootPath In Roots
+                Root.Dispose()
+            Next
+            disposedValue = True
+        End If
+    End Sub
+End Class
