@@ -1,22 +1,18 @@
 ' Added by the journal helper (issue 10): the members of MELRADEXEnums that 018 ZennoRio (the
 ' journal service) and 021 ObleRen (the status monitor) name: the Win32 flag sets that 018 passes
-' to CreateFile, with Windows' values; the journal service's bits of ServiceConfigsFlags; the
+' to CreateFile (beside AccessFlags), with Windows' values; the journal service's bits of ServiceConfigsFlags; the
 ' kinds of job rows of the status monitor.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
-  <Flags> Public Enum AccessFlags As UInteger
-    GENERIC_READ = &H80000000UI
-    GENERIC_WRITE = &H40000000UI
-  End Enum
-  <Flags> Public Enum ShareFlags As UInteger
+  <Flags> Public Enum ShareFlags As Integer
     FILE_SHARE_READ = &H1
     FILE_SHARE_WRITE = &H2
     FILE_SHARE_DELETE = &H4
   End Enum
-  Public Enum CreationFlags As UInteger
+  Public Enum CreationFlags As Integer
     OPEN_EXISTING = 3
   End Enum
-  <Flags> Public Enum FileAttributes As UInteger
+  <Flags> Public Enum FileAttributes As Integer
     BACKUP_SEMANTICS = &H2000000
     OVERLAPPED = &H40000000
   End Enum

@@ -29,9 +29,9 @@ Partial Public Class WinAPIs
   End Function
 
   <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-  Public Shared Function CreateFile(ByVal lpFileName As String, ByVal dwDesiredAccess As UInteger, ByVal dwShareMode As UInteger,
-                                    ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As UInteger,
-                                    ByVal dwFlagsAndAttributes As UInteger, ByVal hTemplateFile As IntPtr) As SafeFileHandle
+  Public Shared Function CreateFile(ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer,
+                                    ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer,
+                                    ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As SafeFileHandle
   End Function
 
   <DllImport("kernel32.dll", SetLastError:=True)>

@@ -58,8 +58,7 @@ Friend Class Volume
         Dim Info As New PelneVex.WinAPIs.BY_HANDLE_FILE_INFORMATION
         Dim Result As New FRN
         If PelneVex.WinAPIs.GetFileInformationByHandle(Handle, Info) Then
-            Result.FRN1 = CInt(Info.FileIndexLow)
-            Result.FRN2 = CInt(Info.FileIndexHigh)
+            Result.FRN1 = (CLng(Info.FileIndexHigh) << 32) Or Info.FileIndexLow
         ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
             cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetFileInformationByHandle failed for {0}, error {1}", Path, Marshal.GetLastWin32Error), True, True)
         End If

@@ -1,16 +1,6 @@
 ' Added by the journal helper (issue 10): the members of the journal data that 018 ZennoRio
 ' (the change-journal service) and its clients read, beside the contracts helper's Journal.vb.
 
-''' <summary>An NTFS file reference number (the 64-bit index of a file's MFT record, as two halves).</summary>
-Partial Public Class FRN
-    <DataMember()> Public FRN1 As Integer
-    <DataMember()> Public FRN2 As Integer
-
-    Public Overrides Function ToString() As String
-        Return String.Format(" FRN={0:X8}{1:X8}", FRN2, FRN1)
-    End Function
-End Class
-
 ''' <summary>The path of a file that the journal names by its FRN.</summary>
 <DataContract()> Public Class FilePathData
     <DataMember()> Public Path As String
