@@ -109,6 +109,11 @@ Public Class ComServiceSet
         RaiseEvent ConnectionRecovered(ServiceItem, ServiceName)
     End Sub
 
+    ''' <summary>A service of this program took a connection from the agent (the journal service's clients).</summary>
+    Public Sub AgentConnectionEstablished(ServiceItem As ComServiceItem)
+        OnConnectionEstablished(ServiceItem)
+    End Sub
+
     Friend Sub OnConnectionEstablished(ServiceItem As ComServiceItem)
         RaiseEvent ConnectionEstablished(ServiceItem)
     End Sub
