@@ -1,7 +1,8 @@
 ' Added by the journal helper (issue 10): the members of MELRADEXEnums that 018 ZennoRio (the
 ' journal service) and 021 ObleRen (the status monitor) name: the Win32 flag sets that 018 passes
 ' to CreateFile (beside AccessFlags), with Windows' values; the journal service's bits of ServiceConfigsFlags; the
-' kinds of job rows of the status monitor.
+' kinds of job rows of the status monitor and the
+' names of their states.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
   <Flags> Public Enum ShareFlags As Integer
@@ -44,5 +45,34 @@ Partial Public Class MELRADEXEnums
     eRollupJob = 4
     eRestore = 5
   End Enum
+
+  ''' <summary>True for the states of a job that is under way (started and not yet ended).</summary>
+  Public Shared Function JobObjectStatusIsBusy(Status As JobObjectStatus) As Boolean
+    Select Case Status
+      Case JobObjectStatus.Active, JobObjectStatus.Busy, JobObjectStatus.Delayed, JobObjectStatus.Paused,
+           JobObjectStatus.Queued, JobObjectStatus.Running, JobObjectStatus.Stopping, JobObjectStatus.Waiting
+        Return True
+    End Select
+    Return False
+  End Function
+
+  ''' <summary>
+  ''' The names of a status row's icons: returns the status icon's name (the state's name) and
+  ''' gives the job icon's name in JobIconType (the kind of job: SQL protection, endpoint, rule
+  ''' set or the object type).
+  ''' </summary>
+  Public Shared Function StatusIconInfo(JobType As SyncObjectTypes, Status As JobObjectStatus, IsRuleSet As Boolean, IsSQLProtect As Boolean,
+                                        IsSyncEndpoint As Boolean, ByRef JobIconType As String) As String
+    If IsSQLProtect Then
+      JobIconType = "SQLProtect"
+    ElseIf IsSyncEndpoint Then
+      JobIconType = "SyncEndpoint"
+    ElseIf IsRuleSet Then
+      JobIconType = "RuleSet"
+    Else
+      JobIconType = JobType.ToString.Substring(1)
+    End If
+    Return Status.ToString
+  End Function
 End Class
 End Namespace

@@ -197,6 +197,10 @@ Public Class MFTEnums
     Defaulted = 32      'Set if this is the default client machine config
     UseForConfiguration = 64    'Set if this is the config that the agent will use to connect to the Hub
     OmitAsDefaultConnection = 128 'Set if this connection is not to be used in the DefaultConnection Collection
+    ' The status monitor's (021) names: a computer that runs a scheduler (a ServiceConfigs row's
+    ' Flags), and ServiceConfigsFlags' Scheduler bit (Server_ServiceConfigsFlags.Scheduler).
+    HasScheduler = 512
+    HasAgentScheduler = 128
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags

@@ -213,6 +213,12 @@ Partial Public Class MELRADEXCommon
         SyncSchedulerHub = 140
         WebApp = 141
         WebConsole = 142
+        ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
+        ' configuration window and the desktop GUI.
+        MELRADEX_PROGID_SSA = SyncFiles
+        MELRADEX_PROGID_SSS = SyncScheduler
+        MELRADEX_PROGID_CFG = MELRADEXComConfig
+        MELRADEX_PROGID_SSG = SyncDeskTop
     End Enum
 
     Public Enum MELRADEXAppOption

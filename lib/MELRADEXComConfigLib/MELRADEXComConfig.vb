@@ -31,6 +31,8 @@ Public Class MELRADEXComConfig
 
     Public Property ProductId As MELRADEXCommon.ProductIds
     Public ReadOnly Property DBConfigLoaded As Boolean
+    ''' <summary>Set by the status monitor (021) when the configuration window or the GUI reads the local configuration.</summary>
+    Public Property ForLocalConfigUtility As Boolean
 
     Public Sub New(clsMELRADEX As MELRADEXCommon, Optional ProductId As MELRADEXCommon.ProductIds = MELRADEXCommon.ProductIds.None)
         m_clsMELRADEX = clsMELRADEX

@@ -152,6 +152,22 @@ Public Class ServiceConfig
             m_Row.Flags = value
         End Set
     End Property
+    ''' <summary>The status monitor's (021) names: Flags, the upper-case name, the scheduler bit of Flags.</summary>
+    Public ReadOnly Property ConfigFlags As Integer
+        Get
+            Return Flags
+        End Get
+    End Property
+    Public ReadOnly Property ComputerNameUpper As String
+        Get
+            Return ComputerName.ToUpperInvariant
+        End Get
+    End Property
+    Public ReadOnly Property HasScheduler As Boolean
+        Get
+            Return (Flags And PelneVex.MFTEnums.AgentConfig_Flags.HasScheduler) <> 0
+        End Get
+    End Property
     Public Property ServiceConfigsFlags As Integer
         Get
             Return m_Row.ServiceConfigsFlags

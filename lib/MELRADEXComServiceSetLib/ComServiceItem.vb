@@ -55,6 +55,15 @@ Partial Public Class ComServiceItem
         End Get
     End Property
 
+    ''' <summary>The agent's clock less this computer's, as the status service told it when connecting.</summary>
+    Public Property ServerTimeDiff As TimeSpan
+    ''' <summary>The agent runs a scheduler (its configuration's HasScheduler).</summary>
+    Public ReadOnly Property HasScheduler As Boolean
+        Get
+            Return ServiceConfig.HasScheduler
+        End Get
+    End Property
+
     Public ReadOnly Property StatusConnected As Boolean
         Get
             Dim Channel = m_StatusChannel
@@ -118,8 +127,9 @@ Partial Public Class ComServiceItem
                 m_StatusChannel = m_StatusFactory.CreateChannel
                 AddHandler CType(m_StatusChannel, ICommunicationObject).Faulted, AddressOf StatusChannelFaulted
                 CType(m_StatusChannel, ICommunicationObject).Open()
-                StatusCall(Function(Channel) Channel.GetServiceStatus(ParentClass.JobId, 0, MachineName.LocalMachine.ComputerName,
+                Dim Status As StatusServiceStatus = StatusCall(Function(Channel) Channel.GetServiceStatus(ParentClass.JobId, 0, MachineName.LocalMachine.ComputerName,
                                                                        ParentClass.m_clsMELRADEX.AssemblyVersion, 0), False)
+                If Status IsNot Nothing Then ServerTimeDiff = Status.CurrentUTCTime - Date.UtcNow
             Catch ex As Exception
                 exMELRADEX = New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, String.Format("Unable to connect to the status service on {0}. ", DisplayName),
                                                    MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Service, "")

@@ -80,7 +80,7 @@ Public Class ComServiceSet
     ''' The item of the named computer's agent; a computer not yet in the set is added, with its
     ''' configuration found or created in clsMELRADEXComConfig.
     ''' </summary>
-    Public Function FindOrCreateServiceItem(ComputerName As String, AccessName As String, Optional Flags As Integer = 0) As ComServiceItem
+    Public Function FindOrCreateServiceItem(ComputerName As String, Optional AccessName As String = "", Optional Flags As Integer = 0) As ComServiceItem
         SyncLock Me
             Dim Item As ComServiceItem = FindServiceByComputerName(ComputerName)
             If Item Is Nothing Then
@@ -98,6 +98,13 @@ Public Class ComServiceSet
         End SyncLock
         ServiceItem.Dispose()
     End Sub
+
+    ''' <summary>The set itself, as the status monitor (021) names it: the items by ComServiceId.</summary>
+    Public ReadOnly Property dictServices As Dictionary(Of Guid, ComServiceItem)
+        Get
+            Return Me
+        End Get
+    End Property
 
     Public Function CloneAgentList() As List(Of ComServiceItem)
         SyncLock Me
