@@ -23,7 +23,8 @@ End Enum
         JobList = &H2
         JobDetail = &H4
         ExecDetail = &H8
-        HistoryDetail = &H10
+        ' The status monitor's (021) name for the job summaries that the hub sends (Summary).
+        HistoryDetail = Summary
         ScheduleDetail = &H20
         AnyJobChange = &H40
         JobChangeOnlyOnStart = &H80
@@ -37,7 +38,8 @@ End Enum
         DatabaseInfo = &H8000
         MirrorPublishers = &H10000
         MinutesToDetail = &H20000
-        AttributesNeeded = &H40000
+        ' The status monitor's name for the database information (permissions, connection).
+        AttributesNeeded = DatabaseInfo
         BlockedUsers = &H80000
         DetailCommServices = &H100000
         DetailInstanceInfo = &H200000
@@ -50,7 +52,8 @@ End Enum
         LockAgentStatus = &H10000000
         LockStatus = &H20000000
         Locks = &H40000000
-        Requested = &H80000000L
+        ' The status monitor's name for asking the publishers for their status (PublishChangeFlags.Status).
+        Requested = PublishChangeFlags.Status
         RetryQueue = &H4000000000L
         StatusClientDetails = &H8000000000L
         StatusServersDetails = &H10000000000L

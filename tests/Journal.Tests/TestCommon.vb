@@ -7,6 +7,9 @@ Imports MELRADEXComConfigLib
 ''' before the signature check refused our unsigned build (the tests begin behind that check);
 ''' and a configuration of this computer listening on 127.0.0.1, written and read back.
 ''' </summary>
+' The configuration file (MELRADEXComConfig.XMLDatabaseFile) and the common instance are process-wide.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Module TestCommon
     Public Function Common() As MELRADEXCommon
         ' MachineName reads this computer's name through kernel32 (GetComputerNameEx), which

@@ -1,0 +1,76 @@
+Imports DorleTra
+Imports LormeVio
+Imports MELRADEXComServiceSetLib
+Imports MELRADEXFileIOShared
+Imports ObleRen
+Imports PelneVex
+Imports Xunit
+
+''' <summary>
+''' The status monitor of the status windows, subscribed to the status hub as the agent runs it
+''' (on 127.0.0.1, from a configuration of this computer as a scheduler), with a job's publisher
+''' reporting to the same hub.
+''' </summary>
+Public Class StatusMonTests
+    Private Const TestPort As Integer = 18751
+
+    Private Shared Function Row(Monitor As StatusMon, ScheduleId As Integer) As JobStatusItem
+        SyncLock Monitor.JobStatusItems
+            Return Monitor.JobStatusItems.FirstOrDefault(Function(i) i.ScheduleId = ScheduleId)
+        End SyncLock
+    End Function
+
+    Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
+        Dim Until As Date = Date.UtcNow.AddSeconds(20)
+        Do Until Condition()
+            If Date.UtcNow > Until Then Return False
+            Threading.Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    <Fact>
+    Public Sub MonitorShowsAJobRunningThenFinishedAndDropsItsPublisherWhenItGoesAway()
+        Dim Config = WrittenConfig(TestPort, MFTEnums.AgentConfig_Flags.HasScheduler)
+        Dim Bus As RalveTec.ServiceBus = If(RalveTec.ServiceBus.cServiceBus, New RalveTec.ServiceBus(Common))
+        Dim Hub As New MELRADEXStatus(RequestTrace.RequestTypes.None, 0, False, Config, Common, New ComServiceSet(Common, Config))
+        Dim Monitor As New StatusMon(Common)
+        Try
+            ' The monitor connects to the schedulers of its configuration and subscribes.
+            Monitor.AskSchedulersForJobsStatus()
+            Assert.True(Monitor.ServiceSet.LocalServiceItem.StatusConnected)
+            Assert.Equal("", Monitor.StatusErrorMessages)
+
+            ' The job manager publishes job 5 running, then finished.
+            Dim Publisher As New ComServiceSet(Common, Config)
+            Assert.True(Publisher.LocalServiceItem.StatusConnectToService())
+            Dim JobId As Guid = Guid.NewGuid, DBGuid As Guid = Guid.NewGuid
+            Dim Report = Function(Status As MELRADEXEnums.JobObjectStatus) New PublisherInfo With {
+                .JobId = JobId, .DBGuid = DBGuid, .ScheduleId = 5, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.MELRADEXJobMgr_Bus,
+                .PublisherMachine = MachineName.LocalMachine.ComputerName, .StatusChange = StatusPackage.StatusChangeFlags.JobStatus,
+                .JobStatus = New JobStatus With {.JobName = "Nightly", .ScheduleId = 5, .JobStatus = Status, .JobStartTime = Date.UtcNow.AddMinutes(-1),
+                                                 .JobCompletedTime = If(Status = MELRADEXEnums.JobObjectStatus.Running, Nothing, Date.UtcNow)}}
+            Publisher.LocalServiceItem.StatusPublish(Report(MELRADEXEnums.JobObjectStatus.Running))
+            Assert.True(WaitFor(Function() Row(Monitor, 5) IsNot Nothing AndAlso Row(Monitor, 5).IsBusy), "the running job did not show")
+            Assert.Equal("Nightly", Row(Monitor, 5).ScheduleName)
+
+            Publisher.LocalServiceItem.StatusPublish(Report(MELRADEXEnums.JobObjectStatus.Idle))
+            Assert.True(WaitFor(Function() Row(Monitor, 5).JobStatus = MELRADEXEnums.JobObjectStatus.Idle), "the finished job did not show")
+            Assert.False(Row(Monitor, 5).IsBusy)
+
+            ' While the publisher's computer is among the monitor's agents, its job stays; once it
+            ' has gone, the job's row goes with it.
+            Monitor.RemoveDisconnectedSchedulers()
+            Assert.NotNull(Row(Monitor, 5))
+            Dim Agent As ComServiceItem = Monitor.ServiceSet.LocalServiceItem
+            Monitor.ServiceSet.Remove(Agent.ComServiceId)
+            Agent.Dispose()
+            Monitor.RemoveDisconnectedSchedulers()
+            Assert.Null(Row(Monitor, 5))
+            Publisher.Dispose()
+        Finally
+            Monitor.Dispose()
+            Hub.Dispose()
+        End Try
+    End Sub
+End Class
