@@ -34,6 +34,13 @@ Partial Public Class WinAPIs
                                     ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As SafeFileHandle
   End Function
 
+  Public Const FSCTL_QUERY_USN_JOURNAL As Integer = &H900F4
+
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function DeviceIoControl(ByVal hDevice As SafeFileHandle, ByVal dwIoControlCode As Integer, ByVal lpInBuffer As IntPtr, ByVal nInBufferSize As Integer,
+                                         ByVal lpOutBuffer As IntPtr, ByVal nOutBufferSize As Integer, ByRef lpBytesReturned As Integer, ByVal lpOverlapped As IntPtr) As Boolean
+  End Function
+
   <DllImport("kernel32.dll", SetLastError:=True)>
   Public Shared Function CancelIo(ByVal hFile As SafeFileHandle) As Boolean
   End Function

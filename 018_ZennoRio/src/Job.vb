@@ -116,7 +116,8 @@ Friend Class Job
                     Dim JrnlIO As JournalIO = Nothing
                     SyncLock m_JournalIOs
                         If Not m_JournalIOs.TryGetValue(JrnlVolume.DriveLetter, JrnlIO) Then
-                            JrnlIO = New JournalIO(Me, JrnlVolume, 0, Request.RequestType = RequestMonitor.RequestTypes.GetJournalMonitor)
+                            Dim JournalData As Volume.USN_JOURNAL_DATA = JrnlVolume.QueryJournal()
+                            JrnlIO = New JournalIO(Me, JrnlVolume, JournalData.UsnJournalID, False) With {.NextUSN = JournalData.NextUsn}
                             m_JournalIOs.Add(JrnlVolume.DriveLetter, JrnlIO)
                         End If
                     End SyncLock

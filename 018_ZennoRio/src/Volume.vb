@@ -37,6 +37,18 @@ Friend Class Volume
         Public MaxMajorVersion As UShort
     End Structure
 
+    ''' <summary>USN_JOURNAL_DATA_V0 (FSCTL_QUERY_USN_JOURNAL output).</summary>
+    <StructLayout(LayoutKind.Sequential)>
+    Friend Structure USN_JOURNAL_DATA
+        Public UsnJournalID As Long
+        Public FirstUsn As Long
+        Public NextUsn As Long
+        Public LowestValidUsn As Long
+        Public MaxUsn As Long
+        Public MaximumSize As Long
+        Public AllocationDelta As Long
+    End Structure
+
     Private ModuleName As String = "Volume"
 
     Friend ReadOnly Property DriveLetter As String
@@ -63,6 +75,32 @@ Friend Class Volume
             cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetFileInformationByHandle failed for {0}, error {1}", Path, Marshal.GetLastWin32Error), True, True)
         End If
         Return Result
+    End Function
+
+    ''' <summary>
+    ''' The volume's change journal (FSCTL_QUERY_USN_JOURNAL): its id and next USN. A volume
+    ''' without an active journal raises the service's NoJournal error with Windows' code.
+    ''' </summary>
+    Friend Function QueryJournal() As USN_JOURNAL_DATA
+        Dim Data As New USN_JOURNAL_DATA
+        Dim ptrData As IntPtr = cMELRADEX.MELRADEX_MemoryAllocate(Marshal.SizeOf(Data))
+        Try
+            Using VolumeHandle As SafeFileHandle = PelneVex.WinAPIs.CreateFile("\\.\" & DriveLetter & ":", PelneVex.MELRADEXEnums.AccessFlags.GENERIC_READ,
+                                                                               PelneVex.MELRADEXEnums.ShareFlags.FILE_SHARE_READ Or PelneVex.MELRADEXEnums.ShareFlags.FILE_SHARE_WRITE,
+                                                                               IntPtr.Zero, PelneVex.MELRADEXEnums.CreationFlags.OPEN_EXISTING, 0, IntPtr.Zero)
+                Dim Returned As Integer
+                If VolumeHandle.IsInvalid OrElse Not PelneVex.WinAPIs.DeviceIoControl(VolumeHandle, PelneVex.WinAPIs.FSCTL_QUERY_USN_JOURNAL, IntPtr.Zero, 0,
+                                                                                      ptrData, Marshal.SizeOf(Data), Returned, IntPtr.Zero) Then
+                    Dim LastDosError As Integer = Marshal.GetLastWin32Error
+                    Throw New MELRADEXException(cMELRADEX, Nothing, -LastDosError, String.Format("No change journal on Server={0}, Volume={1}:",
+                                                MachineName.LocalMachine.DisplayName, DriveLetter), EventSeverity.Error, EventCategory.NoJournal)
+                End If
+            End Using
+            Data = CType(Marshal.PtrToStructure(ptrData, GetType(USN_JOURNAL_DATA)), USN_JOURNAL_DATA)
+        Finally
+            cMELRADEX.MELRADEX_MemoryFree(ptrData)
+        End Try
+        Return Data
     End Function
 
     Friend Function GetStatistics() As JrnlVolumeStatistics
