@@ -197,9 +197,12 @@ Public Class MFTEnums
     Defaulted = 32      'Set if this is the default client machine config
     UseForConfiguration = 64    'Set if this is the config that the agent will use to connect to the Hub
     OmitAsDefaultConnection = 128 'Set if this connection is not to be used in the DefaultConnection Collection
+    ' 019: the agent scans its files when it starts; the configuration serves FTP
+    ScanFilesAtStart = 256
+    SupportsFTP = 512
     ' The status monitor's (021) names: a computer that runs a scheduler (a ServiceConfigs row's
     ' Flags), and ServiceConfigsFlags' Scheduler bit (Server_ServiceConfigsFlags.Scheduler).
-    HasScheduler = 512
+    HasScheduler = 1024
     HasAgentScheduler = 128
   End Enum
 
@@ -240,11 +243,30 @@ Public Class MFTEnums
     ''' Enum.GetName on 18 may return either name.
     ''' </summary>
     LastEnumValue = 18   'add new enum values as needed but do not change LastEnumValue 
+    ' 022's names of the types an alert can be sent at once
+    RootOffline = Offline
+    JobCompletes = Completion
+    JobWarnings = Warning
+    JobErrors = Exception
   End Enum
 
   <Flags> Public Enum AlertFilter_Flags
     None = 0
     BlockAlert = 1       'it True this rule overrides an allow and blocks the alert
+    SuppressMostSpecific = 2 ' 022: the most specific filter of a definition sends nothing
+  End Enum
+
+  ''' <summary>AlertDefns.Flags (022).</summary>
+  <Flags> Public Enum AlertDefns_Flags
+    None = 0
+    WriteEventLogEntry = 1
+    SuppressMessage = 2
+  End Enum
+
+  ''' <summary>SmtpProfiles.Flags (022).</summary>
+  <Flags> Public Enum SmtpProfiles_Flags
+    None = 0
+    EnableSsl = 1
   End Enum
 
   Public Enum AlertFilter_States

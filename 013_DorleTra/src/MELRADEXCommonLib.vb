@@ -213,6 +213,11 @@ Partial Public Class MELRADEXCommon
         SyncSchedulerHub = 140
         WebApp = 141
         WebConsole = 142
+        ' 022's names: the unattended log clean-up program and the agent (the service host).
+        AutoLogDBCleanup = 143
+        GE_Agent = ComService
+        ' 027's name of the mover program
+        SyncMover4 = 144
         ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
         ' configuration window and the desktop GUI.
         MELRADEX_PROGID_SSA = SyncFiles
@@ -346,6 +351,10 @@ Partial Public Class MELRADEXCommon
         WNNC_NET_HOB_NFS = &H320000      '   Hob NFS
         WNNC_NET_SHIVA = &H330000        '   Shiva
         WNNC_NET_IBMAL = &H340000        '   IBMAL
+        ' 019: servers mounted through NFS (Unix, Mac OS X, a Unix shell)
+        net_NFSxxx = &H1000000
+        net_MacOSX_xx = &H1010000
+        net_UnixShell_xx = &H1020000
     End Enum
 
     ''' <summary>
@@ -373,8 +382,9 @@ Partial Public Class MELRADEXCommon
         Critical = Event_AppFail
         ' 010's spelling
         [Exception] = Event_Exception
-        ' Names that the journal service (018) uses.
+        ' 028's spelling
         Information = Event_Detail
+        ' The journal service's (018) name.
         Error_ = Event_Exception
     End Enum
 
@@ -510,6 +520,12 @@ Partial Public Class MELRADEXCommon
         Service = 151
         ServiceConnect = 152
         ServiceValidation = 153
+        ' 028's categories (queue manager)
+        ConnectionAttempt = 154
+        WaitingForTwinPath = 155
+        FileSystem = 156
+        FileIsOpen = 157
+        AgentsCom = 158
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault

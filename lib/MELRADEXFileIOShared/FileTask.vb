@@ -606,6 +606,13 @@ End Class
         Fatal_FTPError
         Timeout_WillRetry
         UserCancel
+        ' 028's results (queue manager); PendingProcessing is 028's name of Pending
+        NodeTypeNotFound
+        NodeDisabled
+        NodeAlreadyProcessed
+        ActionWaiting
+        ActionOffline
+        PendingProcessing = Pending
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
