@@ -40,10 +40,18 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' Names that the licence library (025) uses: two older spellings, then numbers beyond the
+        ' first commit's.
+        Sync = SureSync
+        MigPro = MigratePro
+        ServeredPlus = 15
+        ServeredNetworkPlus = 16
+        ServeredLocalPlus = 17
+        CloudPlus = 18
         ' Names that the journal service (018) and the status monitor (021) read.
-        AccessMFT = 15
-        NDS_Professional = 16
-        MirrorService = 17
+        AccessMFT = 19
+        NDS_Professional = 20
+        MirrorService = 21
         SureSyncMFT = MFTServer
     End Enum
 
@@ -116,6 +124,42 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' Names that the licence library (025) uses: older spellings, then the licensed products
+        ' and add-ons on numbers beyond the first commit's.
+        NoProduct = None
+        NoSet = None
+        MIGPRO = MigratePro
+        SyncPlus = 200
+        ArchiveSourcePlus = 201
+        ComAgentPlus = 202
+        LockingPlus = 203
+        MigratePlus = 204
+        SyncSQLDriver = 205
+        SQLServerProtect = 206
+        SQLProtectSuite = 207
+        SQLProtectMigrate = 208
+        SQLProtectMonitor = 209
+        SQLProtectSourceControl = 210
+        SQLProtectSync = 211
+        SQLProtectSecureCopy = 212
+        SureSyncDesktop = 213
+        SureSyncEndpointSource = 214
+        SureSyncEndpointTarget = 215
+        EndPoint = 216
+        WorkstationUpdate = 217
+        ActivationServers = 218
+        ServerSaver = 219
+        PerformanceMonitor = 220
+        AutoAlert = 221
+        SPIShield = 222
+        ICMFully = 223
+        SUREMIG = 224
+        MIGPROSERVER = 225
+        MIGPROWORKSTATION = 226
+        ADMCEnhacedExtenderQB = 227
+        DistributionEnhacedExtenderQB = 228
+        FileSysEnhacedExtenderQB = 229
+        ProdIntelEnhacedExtenderQB = 230
         ' The configurations that the status monitor (021) reads in the MFT category.
         SchedulingService = 69
         MFTHubService = 70
@@ -218,6 +262,10 @@ Partial Public Class MELRADEXCommon
         GE_Agent = ComService
         ' 027's name of the mover program
         SyncMover4 = 144
+        ' The licence library's (025) names: the agent is the com service; no program of the repo
+        ' is the migration program.
+        Agent = ComService
+        Migrate = 145
         ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
         ' configuration window and the desktop GUI.
         MELRADEX_PROGID_SSA = SyncFiles
@@ -384,6 +432,8 @@ Partial Public Class MELRADEXCommon
         [Exception] = Event_Exception
         ' 028's spelling
         Information = Event_Detail
+        ' 025: an unlicensed agent, whose jobs do not run
+        Caution = Event_JobFail
         ' The journal service's (018) name.
         Error_ = Event_Exception
     End Enum
@@ -882,6 +932,8 @@ Partial Public Class MELRADEXCommon
     Public Enum TraceLevel
         TraceLevelProcedure = -2
         TraceLevelMethodArgs = -2
+        ' 025's name
+        Verbose = -2
     End Enum
 
     Public Enum EnterExitTraceLevels
