@@ -50,6 +50,11 @@ Partial Public Class MELRADEXCommon
         CloudPlus = 18
         ' The database utility's (031) name for MigratePro.
         Migration = MigratePro
+        ' Names that the journal service (018) and the status monitor (021) read.
+        AccessMFT = 19
+        NDS_Professional = 20
+        MirrorService = 21
+        SureSyncMFT = MFTServer
     End Enum
 
     ''' <summary>
@@ -159,6 +164,9 @@ Partial Public Class MELRADEXCommon
         ProdIntelEnhacedExtenderQB = 230
         ' The database utility's (031) product name; 13 was unassigned.
         BNGSync = 13
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
     End Enum
 
     ''' <summary>
@@ -262,6 +270,12 @@ Partial Public Class MELRADEXCommon
         ' is the migration program.
         Agent = ComService
         Migrate = 145
+        ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
+        ' configuration window and the desktop GUI.
+        MELRADEX_PROGID_SSA = SyncFiles
+        MELRADEX_PROGID_SSS = SyncScheduler
+        MELRADEX_PROGID_CFG = MELRADEXComConfig
+        MELRADEX_PROGID_SSG = SyncDeskTop
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -424,6 +438,8 @@ Partial Public Class MELRADEXCommon
         Information = Event_Detail
         ' 025: an unlicensed agent, whose jobs do not run
         Caution = Event_JobFail
+        ' The journal service's (018) name.
+        Error_ = Event_Exception
     End Enum
 
     ''' <summary>
@@ -569,6 +585,9 @@ Partial Public Class MELRADEXCommon
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
+        ' Categories that the journal service (018) uses.
+        General_Health = 154
+        Connecting = AgentConnecting
     End Enum
 
 

@@ -80,7 +80,7 @@ Partial Public Class ComServiceSet
     ''' The item of the named computer's agent; a computer not yet in the set is added, with its
     ''' configuration found or created in clsMELRADEXComConfig.
     ''' </summary>
-    Public Function FindOrCreateServiceItem(ComputerName As String, AccessName As String, Optional Flags As Integer = 0) As ComServiceItem
+    Public Function FindOrCreateServiceItem(ComputerName As String, Optional AccessName As String = "", Optional Flags As Integer = 0) As ComServiceItem
         SyncLock Me
             Dim Item As ComServiceItem = FindServiceByComputerName(ComputerName)
             If Item Is Nothing Then
@@ -99,6 +99,13 @@ Partial Public Class ComServiceSet
         ServiceItem.Dispose()
     End Sub
 
+    ''' <summary>The set itself, as the status monitor (021) names it: the items by ComServiceId.</summary>
+    Public ReadOnly Property dictServices As Dictionary(Of Guid, ComServiceItem)
+        Get
+            Return Me
+        End Get
+    End Property
+
     Public Function CloneAgentList() As List(Of ComServiceItem)
         SyncLock Me
             Return Values.ToList
@@ -107,6 +114,11 @@ Partial Public Class ComServiceSet
 
     Public Sub SignalConnectionRecovered(ServiceItem As ComServiceItem, ServiceName As String)
         RaiseEvent ConnectionRecovered(ServiceItem, ServiceName)
+    End Sub
+
+    ''' <summary>A service of this program took a connection from the agent (the journal service's clients).</summary>
+    Public Sub AgentConnectionEstablished(ServiceItem As ComServiceItem)
+        OnConnectionEstablished(ServiceItem)
     End Sub
 
     Friend Sub OnConnectionEstablished(ServiceItem As ComServiceItem)
