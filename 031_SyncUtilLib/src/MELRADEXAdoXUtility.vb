@@ -7,10 +7,10 @@ Imports SPILicenseLib4
 ''' This is a stateful schema builder holding one current table, index and key. Each Start, Column,
 ''' Finish sequence must finish before another of the same kind begins.
 ''' </summary>
-Friend Class SPIAdoXUtility
+Friend Class MELRADEXAdoXUtility
 	Implements IDisposable
 
-    Const ModuleName As String = "SPIAdoXUtility"
+    Const ModuleName As String = "MELRADEXAdoXUtility"
 
     Public clsAdoNet As SPIAdoNet
     Public DBCatalog As Catalog
@@ -261,7 +261,7 @@ Friend Class SPIAdoXUtility
     ''' Defines an index on TableName. Columns are added with CreateIndexColumn, and
     ''' CreateIndexFinish writes it to the database.
     ''' </summary>
-    Public Sub CreateIndexStart(ByRef TableName As String, ByRef IndexName As String, ByRef PrimaryKey As Boolean, ByRef IndexNulls As Integer, ByRef Unique As Boolean, ByRef Clustered As Boolean)
+    Public Sub CreateIndexStart(ByRef TableName As String, ByRef IndexName As String, ByRef PrimaryKey As Boolean, ByRef IndexNulls As Integer, Optional ByRef Unique As Boolean = False, Optional ByRef Clustered As Boolean = False)
         Dim Routine As Integer = cSPI.SPI_RoutinePush(ModuleName & "." & "CreateIndexStart")
         '
         Call SetADOXCatalog()
