@@ -66,6 +66,40 @@
         ReUseOldSnapshot = &H400000000000000L
     End Enum
 
+    ' The older engine's flag names (a flag set of their own).
+    <Flags()> Public Enum SPI_File_Request_Flags As Long
+        None = 0
+        DeltaData = &H1L
+        dwFlagsAndAttributes_FILE_FLAG_BACKUP_SEMANTICS = &H2L
+        dwFlagsAndAttributes_SPI_FILE_FLAG_BACKUP_READ = &H4L
+        dwFlagsAndAttributes_SPI_FILE_FLAG_NO_OPLOCK = &H8L
+        dwFlagsAndAttributes_SPI_FILE_FLAG_SQL_BACKUP_WAIT = &H10L
+        FF_dwCreationDisposition_RenameFile_ReplaceIfExists = &H20L
+        File_Action_Create_Hardlink = &H40L
+        SPI_Bkup_operation = &H80L
+        SPI_FileRequest_Action = &H100L
+        SPI_FileRequest_BackupMode = &H200L
+        SPI_FileRequest_CalcChecksum = &H400L
+        SPI_FileRequest_LockDestinationAfterCopy = &H800L
+        SPI_FileRequest_SetDestAttr = &H1000L
+        SPI_FileRequest_SetSourceAttr = &H2000L
+        SPI_FileRequest_SkipIfInUse = &H4000L
+        SPI_Open_Archive = &H8000L
+        SPI_Open_DestAttr = &H10000L
+        SPI_Open_DestChgModFileDate = &H20000L
+        SPI_Open_DestRead_AWO = &H40000L
+        SPI_Open_Encrypted = &H80000L
+        SPI_Open_IsDir = &H100000L
+        SPI_Open_MetaData = &H200000L
+        SPI_Open_NoDelta = &H400000L
+        SPI_Open_PriorArch = &H800000L
+        SPI_Open_ReadDenied_AWO = &H1000000L
+        SPI_Open_SuperDiff = &H2000000L
+        SPI_Open_XferOverFtp = &H4000000L
+        SPIWin32_dwCreationDisposition_AllowRuleChangeOverride = &H8000000L
+        SPIWin32_dwFlagsAndAttributes_SPIFileFlagUseDeltas = &H10000000L
+    End Enum
+
     <DataMember()> Public Flags As MELRADEX_File_Request_Flags
     <DataMember()> Public FileName As MELRADEXPathInfo
     <DataMember()> Public DeltaPath As MELRADEXPathInfo
@@ -84,7 +118,8 @@
     <DataMember()> Public FileRequest2 As MELRADEXFileRequest2
 End Class
 
-''' <summary>The second set of open flags of a file request.</summary>
+''' <summary>The second part of a file request: what an open found (Cur*) and what the copy is to give
+''' the file (New*); an action path carries one as its SuperOpenParams.</summary>
 <DataContract()> Public Class MELRADEXFileRequest2
     <Flags()> Public Enum MELRADEX_File_Request_Flags2 As Long
         None = 0
@@ -119,9 +154,52 @@ End Class
         UseThroughput = &H10000000L
     End Enum
 
+    ' The older engine's flag names (a flag set of their own).
+    <Flags()> Public Enum SPI_File_Request_Flags2 As Long
+        None = 0
+        File_Request2_AttribsNoSecurity = &H1L
+        File_Request2_CopyACL = &H2L
+        File_Request2_CreateTime = &H4L
+        File_Request2_DeleteArchTemp = &H8L
+        File_Request2_IsLargeFile = &H10L
+        File_Request2_KeepCreateDate = &H20L
+        File_Request2_LeaveArchTemp = &H40L
+        File_Request2_LeaveArchTempDest = &H80L
+        File_Request2_QueryModificationTime = &H100L
+        File_Request2_SetArchTemp = &H200L
+        File_Request2_SetTimeAfterAttributes = &H400L
+        File_Request2_SetTimes = &H800L
+        File_Request2_TimeoutBlock = &H1000L
+        File_Request2_TimeoutShareDenyRead = &H2000L
+        GetCurrentArchiveBit = &H4000L
+        PathRelativeToOpenedFolder = &H8000L
+        PerformSourceAndDestinationShadowFileListCFOnly = &H10000L
+        SkipSourceVerify = &H20000L
+        SPIWin_Req2_dwFlags3_AllowChangeForAllFiles = &H40000L
+        SPIWin_Req2_dwFlags3_AllowRuleChangeOverRide = &H80000L
+    End Enum
+
     <DataMember()> Public Flags As MELRADEX_File_Request_Flags2
+    <DataMember()> Public NetType As Short
+    <DataMember()> Public CurAttributes As Integer
+    <DataMember()> Public CurIOAttributes As IO.FileAttributes
     <DataMember()> Public CurFileSize As Long
     <DataMember()> Public CurLastWriteTime As Long
+    <DataMember()> Public CurModificationDate As DateTime
+    <DataMember()> Public NewAttributes As Integer
+    <DataMember()> Public NewIOAttributes As IO.FileAttributes
+    <DataMember()> Public NewFileSize As Long
+    <DataMember()> Public NewLastWriteTime As Long
+    <DataMember()> Public NewCreationTime As Long
+    <DataMember()> Public NewCreateDate As DateTime
+    <DataMember()> Public NewModificationDate As DateTime
+    <DataMember()> Public NewLastAccessDate As DateTime
+    <DataMember()> Public NewEventDate As DateTime
+    <DataMember()> Public BkupFileCreateDate As DateTime
+    <DataMember()> Public BackupCreateDate As DateTime
+    <DataMember()> Public SecurityDescriptor As Byte()
+    <DataMember()> Public SecFlags As MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags
+    <DataMember()> Public SecInfo As Integer
 End Class
 
 ''' <summary>A file's security descriptor as it travels between services.</summary>
@@ -139,6 +217,22 @@ End Class
         SkipTraceLogging = &H100
         Streamed = &H200
         Encrypted = &H400
+    End Enum
+
+    ' The older engine's flag names (a flag set of their own).
+    <Flags()> Public Enum SPI_SecurityDescriptor_Flags
+        None = 0
+        ExcludeStandardDirectoryPermissions = &H10000
+        ExcludeStandardFilePermissions = &H20000
+        GenerateCi = &H40000
+        GenerateEx = &H80000
+        SaveAuditing = &H100000
+        SPI_SD_F_GROUP = &H200000
+        SPI_SD_F_SEARCHINGROUP = &H400000
+        SuppressTrace = &H800000
+        TraceSecurity = &H1000000
+        WriteAltStream = &H2000000
+        WriteSimStream = &H4000000
     End Enum
 
     <DataMember()> Public Flags As MELRADEX_SecurityDescriptor_Flags
@@ -207,6 +301,30 @@ End Class
         GetFindData
     End Enum
 
+    ' The older engine's names.
+    Public Enum SPIFindData_Requests
+        None
+        Close
+        First
+        GetInfo
+        GetNextFindDataMember
+        IO_SearchBegin
+        IO_SearchEnd
+        IO_SearchNext
+    End Enum
+    <Flags()> Public Enum SPIFindData_Flags
+        None = 0
+        IsSnapshotCapable = &H1
+        IsUdf = &H2
+        NoByteCounters = &H4
+    End Enum
+    <Flags()> Public Enum SPIFindData_FilesToReturns
+        None = 0
+        AllFiles = &H1
+        CacheInSuperMembers = &H2
+        Directories = &H4
+    End Enum
+
     <DataMember()> Public RequestType As MELRADEXFindData_Requests
     <DataMember()> Public FileIOGuid As Guid
     <DataMember()> Public SearchPath As MELRADEXPathInfo
@@ -240,6 +358,20 @@ End Class
     <DataMember()> Public FileName As String
     <DataMember()> Public FileSize As Long
     <DataMember()> Public Created As DateTime
+    <DataMember()> Public Modified As DateTime
+    <DataMember()> Public Accessed As DateTime
+    <DataMember()> Public ftLastWriteTime As Long
+    <DataMember()> Public ftLastAccessTime As Long
+    <DataMember()> Public dwFileAttributes As Integer
+    <DataMember()> Public ReparsePath As String
+    <DataMember()> Public Security As Byte()
+    <DataMember()> Public SecurityError As Integer
+
+    Public ReadOnly Property FileIOAttributes As IO.FileAttributes
+        Get
+            Return CType(dwFileAttributes, IO.FileAttributes)
+        End Get
+    End Property
 End Class
 
 ''' <summary>What a volume reports of itself.</summary>
@@ -248,6 +380,16 @@ End Class
     <DataMember()> Public AgentReg1 As String
     <DataMember()> Public AgentReg2 As String
     <DataMember()> Public ErrorCode As Integer
+    <DataMember()> Public ServerName As String
+    <DataMember()> Public VolumeName As String
+    <DataMember()> Public FileSystemType As String
+    <DataMember()> Public DriveType As Integer
+    <DataMember()> Public SerialNumber As Integer
+    <DataMember()> Public MaxNameLength As Integer
+    <DataMember()> Public Flags As Integer
+    <DataMember()> Public RequiredPrivileges As Integer
+    <DataMember()> Public FreeBytesAvailable As Long
+    <DataMember()> Public TotalNumberOfFreeBytes As Long
 End Class
 
 ''' <summary>The connection settings of an FTP path.</summary>
@@ -256,6 +398,7 @@ End Class
     <DataMember()> Public PortNumber As Integer
     <DataMember()> Public Flags As Integer
     <DataMember()> Public ForceUDP As Boolean
+    <DataMember()> Public IsFileCatalystServer As Boolean
 End Class
 
 ''' <summary>Flags of a file utility request.</summary>

@@ -351,7 +351,7 @@ Imports DorleTra
     <DataMember()> Public Subfolder As String
     <DataMember()> Public PrimaryFileName As String
     <DataMember()> Public IsFolder As Boolean
-    <DataMember()> Public Rules As List(Of MonitorRule)
+    <DataMember()> Public Rules As MonitorRule()
     <DataMember()> Public StartUSN As Long
     <DataMember()> Public StopUSN As Long
     <DataMember()> Public StartJournalId As Long
@@ -406,6 +406,12 @@ Imports DorleTra
     <DataMember()> Public FromQueuedScan As Boolean
     <DataMember()> Public InQueueTable As Boolean
     <DataMember()> Public HasFtpActionPath As Boolean
+    <DataMember()> Public EventTime As DateTime
+    <DataMember()> Public RuleNum As Integer
+    <DataMember()> Public BytesCopied As Long
+    <DataMember()> Public BytesTransmitted As Long
+    <DataMember()> Public FileRetriesAllowed As Integer
+    <DataMember()> Public FileRetryDelay As Integer
     <DataMember()> Public OpenRetryDelay As Integer
     <DataMember()> Public OpenRetriesAllowed As Integer
     <DataMember()> Public OpenRetriesAttempted As Integer
@@ -684,10 +690,77 @@ End Class
         Unknown = 1000
     End Enum
 
-    <Flags()> Public Enum ItemProperties
+    ''' <summary>Bits of SuperOpenParams.Flags above MELRADEX_File_Request_Flags2's.</summary>
+    ''' <summary>The worker's names for ActionPathFlags (same values where the names match).</summary>
+    <Flags()> Public Enum PathFlags As Long
         None = 0
-        FileNotFound = &H1
-        RecycleAttempted = &H2
+        ArchSrcFolderParam = ActionPathFlags.ArchSrcFolderParam
+        ArchiveUseThisVerPath = ActionPathFlags.ArchiveUseThisVerPath
+        ArchivedVersParam = ActionPathFlags.ArchivedVersParam
+        DeleteRequested = &H10000000000L
+        FILE_FLAG_BACKUP_SEMANTICS = ActionPathFlags.FILE_FLAG_BACKUP_SEMANTICS
+        FileScanFinished = &H20000000000L
+        Flags_PrimarySource = &H40000000000L
+        FtpDirExists = ActionPathFlags.FtpDirExists
+        GetAllHashesOnScan = ActionPathFlags.GetAllHashesOnScan
+        IgnoreSecurityRestore = ActionPathFlags.IgnoreSecurityRestore
+        IsDeleted = &H80000000000L
+        IsHSMRoot = ActionPathFlags.IsHSMRoot
+        IsLogFile = &H100000000000L
+        IsNTFSVolumeFlag = ActionPathFlags.IsNTFSVolumeFlag
+        MissingFolder = &H200000000000L
+        ModifiedDateZeroed = &H400000000000L
+        PathFirstUse = &H800000000000L
+        RootPathFlagIsMultiInstance = &H1000000000000L
+        SKIP_ROOT_FILE_BACKUP = ActionPathFlags.SKIP_ROOT_FILE_BACKUP
+        SPI_FileAction_IsMultiInstance = ActionPathFlags.SPI_FileAction_IsMultiInstance
+        SPI_FileAction_UseChangeJournal = ActionPathFlags.SPI_FileAction_UseChangeJournal
+        SQLOverwriteDb = ActionPathFlags.SQLOverwriteDb
+        SQLRemotePath = ActionPathFlags.SQLRemotePath
+        SQLRestoreNoRecovery = ActionPathFlags.SQLRestoreNoRecovery
+        SQLRestoreToDateTime = ActionPathFlags.SQLRestoreToDateTime
+        SQLRestoreToLsn = ActionPathFlags.SQLRestoreToLsn
+        SQLRestoreToMostRecentDbBkupSet = ActionPathFlags.SQLRestoreToMostRecentDbBkupSet
+        SaveAuditing = ActionPathFlags.SaveAuditing
+        ServerIsSnapshotCapable = &H2000000000000L
+        SnapshotCapable = ActionPathFlags.SnapshotCapable
+        SqlNoRecovery = &H4000000000000L
+        SqlToDateTime = &H20000000000000L
+        SqlToLsn = &H40000000000000L
+        SqlToMostRecent = &H80000000000000L
+        StreamsLogicalFlag = ActionPathFlags.StreamsLogicalFlag
+        SupportsSuperOpen = ActionPathFlags.SupportsSuperOpen
+        USE_CHANGE_JOURNAL = ActionPathFlags.USE_CHANGE_JOURNAL
+        UseChangeJournal = ActionPathFlags.UseChangeJournal
+        UseChangeJournal_GetFileInfo = ActionPathFlags.UseChangeJournal_GetFileInfo
+        UseEPSV = ActionPathFlags.UseEPSV
+        UseUSN = ActionPathFlags.UseUSN
+        W2kJrnlSupported = ActionPathFlags.W2kJrnlSupported
+        WrtSecurityAfter = ActionPathFlags.WrtSecurityAfter
+        WrtSecurityAttr = ActionPathFlags.WrtSecurityAttr
+        eArchiveFileEntry = ActionPathFlags.eArchiveFileEntry
+        eSkip = &H100000000000000L
+        ptAbsoluteFtpPath = &H200000000000000L
+        ptArchClean = &H400000000000000L
+        ptArchive = &H800000000000000L
+        ptCreateRoot = &H1000000000000000L
+        ptDateCreated = &H2000000000000000L
+        ptIgnoreCase = &H4000000000000000L
+        ptMixedAuthentication = &H4000000000000000L
+        ptNoDates = &H4000000000000000L
+        ptPathFirstUse = &H4000000000000000L
+        ptPermissions = &H4000000000000000L
+        ptSQLProtect = &H4000000000000000L
+        ptSuprsVolCheck = &H4000000000000000L
+        ptWindowsAuthentication = &H4000000000000000L
+        truncateDel = ActionPathFlags.truncateDel
+    End Enum
+
+    ''' <summary>Bits of SuperOpenParams.Flags above MELRADEX_File_Request_Flags2's.</summary>
+    <Flags()> Public Enum ItemProperties As Long
+        None = 0
+        FileNotFound = &H10000000000L
+        RecycleAttempted = &H20000000000L
     End Enum
 
     ''' <summary>The Windows file attribute bits, as SuperOpenParams carries them.</summary>
@@ -700,15 +773,21 @@ End Class
         Archive = IO.FileAttributes.Archive
     End Enum
 
-    <Flags()> Public Enum SuperOpenParamFlags
+    <Flags()> Public Enum SuperOpenParamFlags As Long
         None = 0
-        WaitForExclusiveOnError = &H100
+        WaitForExclusiveOnError = &H40000000000L
     End Enum
 
-    ''' <summary>The name of one more OpenFlags bit.</summary>
+    ''' <summary>The names of more OpenFlags bits.</summary>
     <Flags()> Public Enum OpenFlagOptions As Long
         None = 0
         LockOpen = &H4000000000000000L
+    End Enum
+
+    <Flags()> Public Enum OpenFlagsEnum As Long
+        None = 0
+        ToDestEncrypt = &H2000000000000000L
+        ToDestZip = &H1000000000000000L
     End Enum
 
     ''' <summary>Kinds of storage in StorageType (with eStorageType's values).</summary>
@@ -764,6 +843,10 @@ End Class
     <DataMember()> Public FRN As FRN
     <DataMember()> Public FileIOGuid As Guid
     <DataMember()> Public AgentVersion As Integer
+    <DataMember()> Public AgentTimeDiff As TimeSpan
+    <DataMember()> Public AltRootPath As String
+    <DataMember()> Public VolumeId As Integer
+    <DataMember()> Public USNDate As DateTime
     <DataMember()> Public FileId As Long
     <DataMember()> Public InstanceId As Integer
     <DataMember()> Public StorageType As Integer
@@ -778,7 +861,7 @@ End Class
     <DataMember()> Public SQLAuthType As Integer
     <DataMember()> Public SQLSeedFileName As String
     <DataMember()> Public SQLRelocationFiles As String
-    <DataMember()> Public SuperOpenParams As SuperOpenParams
+    <DataMember()> Public SuperOpenParams As MELRADEXFileRequest2
     ''' <summary>The worker's history row of this path (stays on this side).</summary>
     <IgnoreDataMember()> Public FileHistoryRow As Object
 
@@ -943,28 +1026,6 @@ End Class
     End Function
 End Class
 
-''' <summary>What an open of a path found (Cur*) and what the copy is to give it (New*).</summary>
-<DataContract()> Public Class SuperOpenParams
-    <DataMember()> Public Flags As ActionPath.ItemProperties
-    <DataMember()> Public NetType As Short
-    <DataMember()> Public CurAttributes As ActionPath.ItemAttributes
-    <DataMember()> Public CurIOAttributes As IO.FileAttributes
-    <DataMember()> Public CurFileSize As Long
-    <DataMember()> Public CurLastWriteTime As Long
-    <DataMember()> Public CurModificationDate As DateTime
-    <DataMember()> Public NewAttributes As ActionPath.ItemAttributes
-    <DataMember()> Public NewIOAttributes As IO.FileAttributes
-    <DataMember()> Public NewFileSize As Long
-    <DataMember()> Public NewLastWriteTime As Long
-    <DataMember()> Public NewCreationTime As Long
-    <DataMember()> Public NewCreateDate As DateTime
-    <DataMember()> Public NewModificationDate As DateTime
-    <DataMember()> Public NewLastAccessDate As DateTime
-    <DataMember()> Public BkupFileCreateDate As DateTime
-    <DataMember()> Public SecurityDescriptor As Byte()
-    <DataMember()> Public SecFlags As MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags
-    <DataMember()> Public SecInfo As Integer
-End Class
 
 ''' <summary>A step of a delta copy: the destination's signatures, the blocks it needs, the progress.</summary>
 <DataContract()> Public Class DeltaRequest

@@ -36,14 +36,29 @@ End Class
 <DataContract()> Public Class MonitorRule
     <DataContract()> Public Class TSubfolder
         <DataMember()> Public SubfolderMask As String
+        <DataMember()> Public Exclude As Boolean
     End Class
 
     <DataContract()> Public Class TFileMask
         <DataMember()> Public Mask As String
+        <DataMember()> Public Exclude As Boolean
     End Class
 
-    <DataMember()> Public Subfolders As List(Of TSubfolder)
-    <DataMember()> Public FileMasks As List(Of TFileMask)
+    <Flags()> Public Enum MonitorRule_Flags
+        None = 0
+        DoOnDemandSource = &H1
+        DoSubs = &H2
+        NoSyncRule = &H4
+        UsePermissionMask = &H8
+    End Enum
+
+    <DataMember()> Public RuleNumber As Integer
+    <DataMember()> Public Flags As MonitorRule_Flags
+    <DataMember()> Public IncludeAttr As Integer
+    <DataMember()> Public ExcludeAttr As Integer
+    <DataMember()> Public ReturnPermissionChanges As Boolean
+    <DataMember()> Public Subfolders As TSubfolder()
+    <DataMember()> Public FileMasks As TFileMask()
 End Class
 
 ''' <summary>Flags of a CurrentState request (RequestMonitor.Flags).</summary>
@@ -89,7 +104,13 @@ End Enum
     <DataMember()> Public RequesterMachine As String
     <DataMember()> Public RootKey As String
     <DataMember()> Public RootPath As String
-    <DataMember()> Public Rules As List(Of MonitorRule)
+    <DataMember()> Public Rules As MonitorRule()
+    <DataMember()> Public RelationId As Integer
+    <DataMember()> Public RootIndex As Integer
+    <DataMember()> Public StartJournalId As Long
+    <DataMember()> Public StartUSN As Long
+    <DataMember()> Public StopUSN As Long
+    <DataMember()> Public MaxJournalSize As Long
     <DataMember()> Public ViaServiceBus As Boolean
 
     Public Function Clone() As RequestMonitor
@@ -113,6 +134,7 @@ End Class
 ''' <summary>The journal service's answer to a request.</summary>
 <DataContract()> Public Class ResponseToRequest
     <DataMember()> Public RequestId As Guid
+    <DataMember()> Public ExData As DorleTra.MELRADEXExceptionData
 
     Public Function Clone() As ResponseToRequest
         Return DeepCopy(Me)
@@ -122,6 +144,13 @@ End Class
 ''' <summary>The journal's changes for a job, sent back to it.</summary>
 <DataContract()> Public Class ResponseQueryJournal
     <DataMember()> Public RequestId As Guid
+    <DataMember()> Public ExData As DorleTra.MELRADEXExceptionData
+    <DataMember()> Public JournalId As Long
+    <DataMember()> Public FirstUSN As Long
+    <DataMember()> Public USNCurrentEnd As Long
+    <DataMember()> Public JournalSize As Long
+    <DataMember()> Public MaximumSize As Long
+    <DataMember()> Public AgeOldest As TimeSpan
 
     Public Function Clone() As ResponseQueryJournal
         Return DeepCopy(Me)

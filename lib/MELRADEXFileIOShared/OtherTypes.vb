@@ -20,5 +20,14 @@ End Class
 <DataContract()> Public Class MELRADEXSerialized
 End Class
 
+''' <summary>One version of a file in an archive folder (the worker lists them for a browse).</summary>
 <DataContract()> Public Class FileVersion
+    <DataMember()> Public FileName As String
+    <DataMember()> Public RootPathId As Integer
+    <DataMember()> Public VersionNumber As Integer
+    <DataMember()> Public ArchiveType As Integer
+    <DataMember()> Public FileSize As Long
+    <DataMember()> Public FileAttributes As Integer
+    <DataMember()> Public CreateDate As DateTime
+    <DataMember()> Public ModDate As DateTime
 End Class

@@ -10,6 +10,8 @@
     <DataMember()> Public Property ActionNumber As Integer
     <DataMember()> Public Property ArdFileSpec As String = ""
     <DataMember()> Private m_ServerName As String
+    ''' <summary>The kind of network the path lies on, as the file-IO service found it.</summary>
+    <DataMember()> Public Property NetType As Integer
 
     Public Sub New()
     End Sub

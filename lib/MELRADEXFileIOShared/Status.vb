@@ -107,9 +107,20 @@ End Class
         Scheduler = &H2
     End Enum
 
+    ''' <summary>The worker's names for more bits of the same Flags field.</summary>
+    <Flags()> Public Enum ObjChangeFlags
+        None = 0
+        PubToCentralServer = &H100
+        PubToLogService = &H200
+        PubToSchedEngine = &H400
+    End Enum
+
     <DataMember()> Public JobId As Guid
+    <DataMember()> Public JobKey As Guid
+    <DataMember()> Public JobName As String
+    <DataMember()> Public NextExecution As DateTime
     <DataMember()> Public RuleSetId As Guid
-    <DataMember()> Public ScheduleId As Guid
+    <DataMember()> Public ScheduleId As Integer
     <DataMember()> Public DBGuid As Guid
     <DataMember()> Public Flags As ObjectChangeFlags
     <DataMember()> Public PropertyType As MELRADEXEnums.PropertyPageTypes
@@ -304,7 +315,7 @@ End Class
     <DataMember()> Public RelationStatistics As JobStatistics
     <DataMember()> Public FileActionStatuses() As FileActionStatus
     <DataMember()> Public PendingActions() As FileActionStatus
-    <DataMember()> Public QueuedForRetry() As FileActionStatus
+    <DataMember()> Public QueuedForRetry() As String
     <DataMember()> Public LockStatuses() As LockStatus
     <DataMember()> Public ObjectChangeList As List(Of ObjectChange)
     <DataMember()> Public DBConnectInfo As DBConnectInfo
@@ -345,8 +356,10 @@ End Class
     <DataMember()> Public NumSystemUnresolvedAlerts As Integer
     <DataMember()> Public ObjectChange As ObjectChange
     <DataMember()> Public PermissionsDictionary As Dictionary(Of String, MELRADEXEnums.PermissionGrantedFlags)
-    <DataMember()> Public RemoteToLocalScheduleId As Dictionary(Of Integer, Integer)
+    <DataMember()> Public RemoteToLocalScheduleId As Dictionary(Of Guid, Integer)
     <DataMember()> Public RemoteToLocalExecId As Dictionary(Of Guid, Integer)
+    ''' <summary>All the publisher's locks; sent in parts through LockStatuses.</summary>
+    <IgnoreDataMember()> Public LockStatusList As Dictionary(Of Guid, LockStatus)
 
     ''' <summary>A copy that keeps only the parts named in Which.</summary>
     Public Function Clone(Which As StatusChangeFlags) As PublisherInfo
@@ -455,6 +468,7 @@ End Class
     <DataMember()> Public NumberOfSegments As Short
     <DataMember()> Public StatusAlerts As List(Of StatusAlert)
     <DataMember()> Public LogRecords() As LogRecord
+    <DataMember()> Public FileName As String
     <DataMember()> Public ViaServiceBus As Boolean
 
     Public Function Clone() As CommandRequest
@@ -508,7 +522,10 @@ End Class
 <DataContract()> Public Class JobStatus
     <DataMember()> Public JobStatus As MELRADEXEnums.JobObjectStatus
     <DataMember()> Public JobName As String
+    <DataMember()> Public JobDisplayId As String
     <DataMember()> Public DesktopFolderName As String
+    <DataMember()> Public ParentFolderIds As List(Of Integer)
+    <DataMember()> Public ParentFolderNames As List(Of String)
     <DataMember()> Public ServerName As String
     <DataMember()> Public DBGuid As Guid
     <DataMember()> Public ScheduleId As Integer
@@ -552,6 +569,8 @@ End Class
 <DataContract()> Public Class JobStatistics
     <DataMember()> Public BytesCopied As Long
     <DataMember()> Public FilesScanned As Long
+    <DataMember()> Public ActiveBytesCopied As Long
+    <DataMember()> Public ActiveBytesTransmitted As Long
     <DataMember()> Public NumAlerts As Integer
     <DataMember()> Public NumResolvedAlerts As Integer
     <DataMember()> Public TotalAlerts As Integer
@@ -578,6 +597,10 @@ End Class
     <DataMember()> Public QueuedFolderItems As Long
     <DataMember()> Public QueuedFolderScans As Long
     <DataMember()> Public QueuedJrnlEvents As Long
+
+    Public Function Clone() As JobStatistics
+        Return DeepCopy(Me)
+    End Function
 End Class
 
 ''' <summary>Counters of a job run, the wide set.</summary>
