@@ -9,8 +9,6 @@ using System.Windows.Markup;
 
 namespace Telerik.Windows.Controls
 {
-    public class RadButton : Button { }
-
     /// <summary>A text box with a hint shown while it is empty (kept as WatermarkContent).</summary>
     public class RadWatermarkTextBox : TextBox
     {
