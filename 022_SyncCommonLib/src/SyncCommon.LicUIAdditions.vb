@@ -1,13 +1,5 @@
 ' Added for the licence library (025) and the WPF windows: members of SyncCommon that they call.
 Partial Public Class SyncCommon
-    ''' <summary>The product's web help, which the programs open at a topic.</summary>
-    Private Const HelpSite As String = "http://www.bravador.example/suresync/HelpFile_v7/"
-
-    ''' <summary>Opens the help at the topic numbered TopicId.</summary>
-    Public Sub DisplayHelpTopic(ByVal TopicId As String)
-        Process.Start(New ProcessStartInfo(HelpSite & "#" & TopicId))
-    End Sub
-
     ''' <summary>
     ''' Waits, at most 30 seconds, until the database reads the control number "Token" at DBToken
     ''' or later, so that what was written before the token was issued can be read. 0 is no token.
