@@ -55,6 +55,9 @@ Partial Public Class MELRADEXCommon
         NDS_Professional = 16
         MirrorService = 17
         SureSyncMFT = MFTServer
+        ' The log viewer's (026) names.
+        Migrate = MigratePro
+        Endpoint = SyncEndpoint
     End Enum
 
     ''' <summary>
@@ -167,6 +170,8 @@ Partial Public Class MELRADEXCommon
         ' The configurations that the status monitor (021) reads in the MFT category.
         SchedulingService = 69
         MFTHubService = 70
+        ' The log viewer's (026) name.
+        Sync = SureSync
     End Enum
 
     ''' <summary>
@@ -440,6 +445,23 @@ Partial Public Class MELRADEXCommon
         Caution = Event_JobFail
         ' Names that the journal service (018) uses.
         Error_ = Event_Exception
+        ' The log viewer's (026) names. Its filters keep rows at or above a level, and file
+        ' actions (eAction) are the detail rows; Severity7 and Severity9 are the 70 and 90 levels.
+        Debug = Event_Trace
+        eNotApply = Event_Trace
+        Info = Event_Detail
+        eAction = Event_Detail
+        General = Event_Detail
+        ActionReceived = Event_Detail
+        Success = Event_JobSum
+        ActionExecuted = Event_Exception
+        Warning = Event_Warning
+        ExtWarning = Event_Warning
+        ExtError = Event_JobFail
+        Severity7 = Event_JobFail
+        ExtFatal = Event_AppFail
+        FatalFailure = Event_AppFail
+        Severity9 = Event_AppFail
     End Enum
 
     ''' <summary>
@@ -588,6 +610,28 @@ Partial Public Class MELRADEXCommon
         ' Categories that the journal service (018) uses.
         General_Health = 154
         Connecting = AgentConnecting
+        ' The log viewer's (026) names of the file actions and job lines.
+        Replace = Rep
+        Delete = Del
+        Alter = Stamp
+        ArchiveAdd = ArchAdd
+        ArchiveDelete = ArchDel
+        ArchiveAlter = ArchAttr
+        CopyFile = Add
+        CopyDir = NewFolder
+        AlterFile = Stamp
+        AlterAttrExtFile = Stamp
+        DelFile = Del
+        DelDir = AuditFolderDelete
+        ReplaceFile = Rep
+        fileCopy = Add
+        fileReplace = Rep
+        fileDelete = Del
+        fileMirrorDelete = TruncateDelete
+        fileRename = RenameNew
+        fileSync = Stamp
+        StartJob = JobStart
+        JobSummary = JobCounts
     End Enum
 
 

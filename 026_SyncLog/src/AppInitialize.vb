@@ -162,7 +162,7 @@ Friend Class AppInitialize
 
             ' The loop ends only once lCommandLine has been used up by the parsing call.
             While Len(lCommandLine) <> 0
-                lArg = Trim(cSPI.SPI_ParseDelimitedString(lCommandLine, " "))
+                lArg = Trim(cSPI.MELRADEX_ParseDelimitedString(lCommandLine, " "))
 
                 If Len(lArg) Then
                     ' The switch is the first two characters, upper-cased, and the rest is its
@@ -171,7 +171,7 @@ Friend Class AppInitialize
                     lFlag = UCase(Left(lArg, 2))
 
                     If Len(lArg) > 2 Then
-                        lParam = Trim(cSPI.SPI_ParseDelimitedString(Mid(lArg, 3), " "))
+                        lParam = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(lArg, 3), " "))
                     Else
                         lParam = ""
                     End If
@@ -181,7 +181,7 @@ Friend Class AppInitialize
                     Select Case lFlag
                         Case "/?"
                             With lMsg
-                                .Append(String.Format(SPI_Msg(2810), cSPI.SPI_ProgramName))
+                                .Append(String.Format(SPI_Msg(2810), cSPI.MELRADEX_ProgramName))
                                 .Append(vbNewLine)
                                 .Append(SPI_Msg(2831))
                                 .Append(SPI_Msg(2811))
@@ -251,7 +251,7 @@ Friend Class AppInitialize
 
                         Case "/B"
                             ' No duplicate check is made here, so the last /B wins.
-                            cSPI.SPI_ProductId = lParam
+                            cSPI.MELRADEX_ProductId = lParam
 
                         Case "/C"
                             ' Set the users culture with the limited portions of the.NET 
@@ -268,7 +268,7 @@ Friend Class AppInitialize
                                 lMsg.Append("Unable to set culture to ")
                                 lMsg.Append(lParam)
                                 lMsg.Append(". ")
-                                lMsg.Append(SPI_ExceptionMessage(ex))
+                                lMsg.Append(MELRADEX_ExceptionMessage(ex))
                             End Try
 
                         Case "/T"
@@ -428,7 +428,7 @@ Friend Class AppInitialize
             If cAdoNet.OpenDatabase("", False, True) <> 0 Then
                 ' Any nonzero result from OpenDatabase means failure. The error state is cleared
                 ' so that only the product-specific message is shown.
-                cSPI.SPI_ErrClear()
+                cSPI.MELRADEX_ErrClear()
                 cSPI.SPI_DebugNotify(String.Format(SPI_Msg(2827), cSPI.ProductName), vbExclamation, True)
                 GoTo Routine_Exit
             End If

@@ -164,7 +164,7 @@ Public Class ExportSelectWindow
             Try
                Directory.CreateDirectory(txtExportFolder.Text)
             Catch ex As Exception
-               cSPI.SPIMsgBox("Unable to create the requested export folder: " & txtExportFolder.Text & ". " & ex.Message, MsgBoxStyle.OkOnly, "", MsgBoxResult.Cancel)
+               cSPI.MELRADEXMsgBox("Unable to create the requested export folder: " & txtExportFolder.Text & ". " & ex.Message, MsgBoxStyle.OkOnly, "", MsgBoxResult.Cancel)
                ' Finally still runs here; the window stays open.
                Exit Sub
             End Try

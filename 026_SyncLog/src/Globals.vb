@@ -11,7 +11,7 @@ Module Globals
 
    Friend cSyncCommon As SyncCommonLib.SyncCommon
    Friend cSyncDBAccess As SyncDBLib.SyncDBAccess
-   Friend cAdoNet As SyviRel.SPIAdoNet
+   Friend cAdoNet As SPIAdoNet
    ''' <summary>
    ''' Zero means there is no current run; the export dialog then disables the current-run option.
    ''' </summary>
@@ -45,12 +45,12 @@ Public Class LevelOfDetailsFilterItem
       End Set
    End Property
 
-   Private m_Value As DorleTra.SPICommon.EventSeverity
-   Public Property Value() As DorleTra.SPICommon.EventSeverity
+   Private m_Value As SPICommon.EventSeverity
+   Public Property Value() As SPICommon.EventSeverity
       Get
          Return m_Value
       End Get
-      Set(value As DorleTra.SPICommon.EventSeverity)
+      Set(value As SPICommon.EventSeverity)
          m_Value = value
          RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Value"))
       End Set

@@ -6,7 +6,7 @@ Imports MELRADEXCommonSource.cMELRADEX
 ''' notice for DisplayText.
 ''' </summary>
 Public Class MRUDbItem
-    Implements INotifyPropertyChanged, IEquatable(Of SyncLog.MRUDbItem)
+    Implements INotifyPropertyChanged, IEquatable(Of MRUDbItem)
 
     Private m_MRUOrder As Integer = 0
     Private m_IsSeparator As Boolean = False

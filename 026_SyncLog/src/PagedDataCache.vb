@@ -343,7 +343,7 @@ Friend Class MELRADEXJobLogDataRetriever
         Dim intXactId As Integer
         Dim dtJobLog As DataTable = Nothing
         Try
-            intXactId = MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
+            intXactId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
 
             Dim dt As DBTables.JobLogDataTable = New DBTables.JobLogDataTable()
             sql = ""
@@ -430,7 +430,7 @@ Friend Class MELRADEXJobLogDataRetriever
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            MELRADEX_RoutinePop(intXactId)
+            cMELRADEX.MELRADEX_RoutinePop(intXactId)
         End Try
 
         ' This returns Nothing when any step throws. The exception is reported, not rethrown.

@@ -252,7 +252,7 @@ Partial Public Class SyncLog
 
         ' Set the product control variables for Trace
 
-        cSPI = New SPICommon("SureSync", SPICommon.ProductIds.Sync, SPI_ProductVersion(), SPI_AssemblyFileVersion(), True, SPICommon.SPIProgramIds.SyncLog)
+        cSPI = New SPICommon("SureSync", SPICommon.ProductIds.Sync, MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), True, SPICommon.MELRADEXProgramIds.SyncLog)
         cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncLog"
         cSPI.cSPILog.StartFileNameWithDate = False
         cSPI.cSPILog.LogStart(True, True, 1000)
@@ -607,7 +607,7 @@ Partial Public Class SyncLog
                 LocalKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options")
                 If LocalKey Is Nothing Then
                     cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options", True, False, -1, False, Nothing, Nothing, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -755,7 +755,7 @@ Partial Public Class SyncLog
                 LocalKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\Options")
                 If LocalKey Is Nothing Then
                     cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\Options", True, False, -1, False, Nothing, Nothing, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -900,7 +900,7 @@ Partial Public Class SyncLog
 
             cSyncDBAccess.DataAdapterFreeAll()
             cSyncDBAccess.Tables = New DBTables
-            cSPI.SPI_ErrClear()
+            cSPI.MELRADEX_ErrClear()
 
             'Check if the password can be changed for the current user and get new password if necessary
 
@@ -910,16 +910,16 @@ Partial Public Class SyncLog
             ' location. With a database named, it also asks for the password.
             If Len(NewJetPath) > 0 OrElse Len(NewSQLDBName) > 0 Then DisplayUI = SPISyncUtil.PromptOptions.LocationsWithPw
             Dim Message As String = ""
-            cSPI.SPIErr_Number = cDialog.ValidateDB(Message, NewJetPath, NewSQLServer, NewSQLFailServer, NewSQLDBName, Register1, Register2, "", Options, DisplayUI)
+            cSPI.MELRADEXErr_Number = cDialog.ValidateDB(Message, NewJetPath, NewSQLServer, NewSQLFailServer, NewSQLDBName, Register1, Register2, "", Options, DisplayUI)
 
             'Continue if no new DB or valid DB was selected
-            If cSPI.SPIErr_Number <> 0 Then
+            If cSPI.MELRADEXErr_Number <> 0 Then
                 'Redisplay the database select dialog if db was invalid
-                cSPI.SPIErr_Description = Message
+                cSPI.MELRADEXErr_Description = Message
                 ' These two codes are not shown in an alert. Any nonzero code still falls
                 ' through to reopening the old database.
-                If cSPI.SPIErr_Number <> 1001 AndAlso cSPI.SPIErr_Number <> -2147217842 Then
-                    g_WPFThemes.DisplayAlert(SPI_Msg(4692) & vbCrLf & SPI_Msg(1871) & cSPI.SPIErr_Number & vbCrLf & cSPI.SPIErr_Description, Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                If cSPI.MELRADEXErr_Number <> 1001 AndAlso cSPI.MELRADEXErr_Number <> -2147217842 Then
+                    g_WPFThemes.DisplayAlert(SPI_Msg(4692) & vbCrLf & SPI_Msg(1871) & cSPI.MELRADEXErr_Number & vbCrLf & cSPI.MELRADEXErr_Description, Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 End If
             Else
 
@@ -949,7 +949,7 @@ Partial Public Class SyncLog
             ' database is left open.
             If cAdoNet.OpenDatabase("", False, True) <> 0 Then
                 'Attempt to reopen old database failed- close app
-                g_WPFThemes.DisplayAlert(SPI_Msg(786) & cSPI.SPIErr_Description & vbCrLf & vbCrLf & SPI_Msg(3184), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(SPI_Msg(786) & cSPI.MELRADEXErr_Description & vbCrLf & vbCrLf & SPI_Msg(3184), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Me.Close()
             End If
 
@@ -967,12 +967,12 @@ SkipRestoreOldDatabase:
                 cAdoNet.SaveConnectionInfo("", OldSQLFailServer, OldJetPath, OldSQLServer, OldSQLDBName)
 
                 If cAdoNet.OpenDatabase("", False, True) <> 0 Then
-                    g_WPFThemes.DisplayAlert(SPI_Msg(786) & cSPI.SPIErr_Description & vbCrLf & vbCrLf & SPI_Msg(3184), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                    g_WPFThemes.DisplayAlert(SPI_Msg(786) & cSPI.MELRADEXErr_Description & vbCrLf & vbCrLf & SPI_Msg(3184), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                     Me.Close()
                 End If
 
             Catch ex2 As Exception
-                g_WPFThemes.DisplayAlert(SPI_Msg(786) & SPI_Msg(3184) & vbCrLf & SPIException.SPI_ExceptionMessage(ex2), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                g_WPFThemes.DisplayAlert(SPI_Msg(786) & SPI_Msg(3184) & vbCrLf & SPIException.MELRADEX_ExceptionMessage(ex2), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                 Me.Close()
             End Try
 
@@ -1018,7 +1018,7 @@ SkipRestoreOldDatabase:
     End Sub
 
     Private Sub SyncLog_Activated(sender As Object, e As System.EventArgs) Handles Me.Activated
-        If cSPI.SPI_TerminateProgram Then
+        If cSPI.MELRADEX_TerminateProgram Then
             Me.Close()
         End If
     End Sub
@@ -1035,7 +1035,7 @@ SkipRestoreOldDatabase:
                 LocalKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                 If LocalKey Is Nothing Then
                     cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog", True, False, -1, False, Nothing, Nothing, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -1259,7 +1259,7 @@ SkipRestoreOldDatabase:
                 LocalKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                 If LocalKey Is Nothing Then
                     cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog", True, False, -1, False, Nothing, Nothing, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
             ' Saved so SyncLog_Loaded restores the same detail level at the next start.
@@ -1439,7 +1439,7 @@ SkipRestoreOldDatabase:
 
             If System.IO.File.Exists(AppPath & "MigratePro.exe") Then
                 cSPI.ProductName = "MigratePro"
-                cSPI.SPI_ProductId = SPICommon.ProductIds.MigratePro
+                cSPI.MELRADEX_ProductId = SPICommon.ProductIds.MigratePro
             End If
 
             'Startup the program - attempt to open a prior database or return prompt for a new database
@@ -1449,7 +1449,7 @@ SkipRestoreOldDatabase:
             ' when it sees the flag.
             If CmdInit.AppInit() Then bGoodDB = True
             If Not bGoodDB Then
-                cSPI.SPI_TerminateProgram = True
+                cSPI.MELRADEX_TerminateProgram = True
                 Exit Sub
             End If
 
@@ -1465,7 +1465,7 @@ SkipRestoreOldDatabase:
                 LocalKey = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\JobLog")
                 If LocalKey Is Nothing Then
                     cSPI.SPI_ErrAttach(1010, SPI_Msg(2872) & cSPI.ProductRegBaseKeyWithVer & "\JobLog", True, False, -1, False, Nothing, Nothing, Nothing, "")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -1757,7 +1757,7 @@ SkipRestoreOldDatabase:
             'Start the about dialog.
             Dim cDialog As New About(cSPI)
             cDialog.Owner = Me
-            cDialog.DisplayAbout(cSPI.ProductName, ProductCat, "1997-" & Year(Now).ToString, SPI_ProductVersion() & " (" & FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileBuildPart & ")", "", "", "")
+            cDialog.DisplayAbout(cSPI.ProductName, ProductCat, "1997-" & Year(Now).ToString, MELRADEX_ProductVersion() & " (" & FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly.Location).FileBuildPart & ")", "", "", "")
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
@@ -1914,7 +1914,7 @@ SkipRestoreOldDatabase:
         Try
             Rtn = cSPI.SPI_RoutinePush("MainWindow.ExportLogFiles", -2)
 
-            ExportFolder = cSPI.SPI_BackslashAtEnd(ExportFolder, "\")
+            ExportFolder = cSPI.MELRADEX_BackslashAtEnd(ExportFolder, "\")
 
             Dim dt As New DataTable
 
@@ -2436,7 +2436,7 @@ SkipRestoreOldDatabase:
                     End Select
 
                     If .BytesCopied > 0 Then
-                        clipstring.AppendFormat(SPI_Msg(6191), cSPI.SPI_ByteCountToString(.BytesCopied))
+                        clipstring.AppendFormat(SPI_Msg(6191), cSPI.MELRADEX_ByteCountToString(.BytesCopied))
                         clipstring.Append(ControlChars.CrLf)
                     End If
 
@@ -2542,6 +2542,11 @@ SkipRestoreOldDatabase:
         Finally
             cSPI.SPI_RoutinePop(Rtn)
         End Try
+    End Sub
+
+    ''' <summary>The Copy command (Ctrl+C, the grid's context menu) copies the selected row's details.</summary>
+    Private Sub menuCopyDetails_Executed(sender As Object, e As System.Windows.Input.ExecutedRoutedEventArgs)
+        CopyDetailsToClipboard(TryCast(rgvLog.SelectedItem, JobLogRow))
     End Sub
 
 #Region "Public access routines for toolbars and screen/form status"

@@ -123,11 +123,11 @@ Friend Class AppInitialize
             ' For example "/tTB" gives operator "/T" and value "TB", and a bare "/A" gives an
             ' empty value. A bad option does not stop the loop; it only queues a message in sbMsg.
             Do While Len(CmdOperands)
-                CmdArgument = Trim(cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+                CmdArgument = Trim(cSPI.MELRADEX_ParseDelimitedString(CmdOperands, " "))
                 If Len(CmdArgument) Then
                     CmdOperator = UCase(Left(CmdArgument, 2))
                     If Len(CmdArgument) > 2 Then
-                        CmdValue = Trim(cSPI.SPI_ParseDelimitedString((Mid(CmdArgument, 3)), " "))
+                        CmdValue = Trim(cSPI.MELRADEX_ParseDelimitedString((Mid(CmdArgument, 3)), " "))
                     Else
                         CmdValue = ""
                     End If
@@ -139,7 +139,7 @@ Friend Class AppInitialize
                         ' Help ends processing at once with False. Messages already queued from
                         ' earlier arguments are shown ahead of the help text.
                         Case "/?"
-                            sbMsg.Append(String.Format(SPI_Msg(MsgKey.Msg_SyncStatusPgmTitle), cSPI.SPI_ProgramName))
+                            sbMsg.Append(String.Format(SPI_Msg(MsgKey.Msg_SyncStatusPgmTitle), cSPI.MELRADEX_ProgramName))
                             sbMsg.Append(vbCrLf)
                             sbMsg.Append(SPI_Msg(MsgKey.Msg_SS_CommandSyntax))
                             sbMsg.Append(SPI_Msg(MsgKey.Msg_SS_Command_ShowThisMessage))
@@ -215,7 +215,7 @@ Friend Class AppInitialize
                         Case "/E"
                             ' A non-numeric value makes CInt throw. The outer handler catches it
                             ' and the function returns False without showing the queued messages.
-                            cSPI.SPI_ProductId = CInt(CmdValue)
+                            cSPI.MELRADEX_ProductId = CInt(CmdValue)
 
                         Case "/T"
                             '   Log file start option. 
@@ -472,7 +472,7 @@ Friend Class AppInitialize
                             Catch ex As Exception
 
                                 sbMsg.AppendFormat(SPI_Msg(MsgKey.Msg_SS_InvalidCulture), CmdValue)
-                                sbMsg.Append(SPIException.SPI_ExceptionMessage(ex))
+                                sbMsg.Append(SPIException.MELRADEX_ExceptionMessage(ex))
                             End Try
                         Case "/B"
                             Try
@@ -489,7 +489,7 @@ Friend Class AppInitialize
 
                             Catch ex As Exception
                                 sbMsg.AppendFormat(SPI_Msg(MsgKey.Msg_SS_BindingTypeParseFailure), CmdValue)
-                                sbMsg.Append(SPIException.SPI_ExceptionMessage(ex))
+                                sbMsg.Append(SPIException.MELRADEX_ExceptionMessage(ex))
                             End Try
                         Case "/$"
                             ' A value starting with "*" is stored as given, and any other value
@@ -548,7 +548,7 @@ Friend Class AppInitialize
             End If
 
             If Len(LogFolder) > 0 Then
-                cSPI.cSPILog.LogFolder = cSPI.SPI_BackslashAtEnd(LogFolder, "\")
+                cSPI.cSPILog.LogFolder = cSPI.MELRADEX_BackslashAtEnd(LogFolder, "\")
             End If
 
             ' /TA, a bare /T or the saved option takes precedence over /TW, and with none of them

@@ -173,13 +173,13 @@ Class DetailDisplay
             ' re-queried now instead of waiting for the next input event.
             CommandManager.InvalidateRequerySuggested()
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
         Catch ex As Exception
             SPICommonSource.SPI_AssertErrAttach(ex)
-            g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg5550_UnexpectedException) & vbCrLf & DorleTra.SPIException.SPI_ExceptionMessage(ex), Me)
-            g_FormDataSource.Messages = DorleTra.SPIException.SPI_ExceptionMessage(ex)
+            g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg5550_UnexpectedException) & vbCrLf & SPIException.MELRADEX_ExceptionMessage(ex), Me)
+            g_FormDataSource.Messages = SPIException.MELRADEX_ExceptionMessage(ex)
 
         Finally
 			cSPI.SPI_RoutinePop(spiCtx)
@@ -203,7 +203,7 @@ Class DetailDisplay
                 mClosed = True
                 ' This is set first so a tick already in flight returns False from
                 ' ProcessTimerEvent and does not re-arm the timer.
-                cSPI.SPI_TerminateProgram = True
+                cSPI.MELRADEX_TerminateProgram = True
 
                 spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Closed")
 
@@ -290,8 +290,8 @@ Class DetailDisplay
 
             InitializeForm()
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
             ' Do NOT rethrow.
 
         Catch ex As Exception
@@ -341,8 +341,8 @@ Class DetailDisplay
                 BytesCopiedForDisplay = cSPI.SPI_FormatByteCount(BytesCopied) & " of " & cSPI.SPI_FormatByteCount(BytesCopied)
             End If
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
@@ -531,7 +531,7 @@ Class DetailDisplay
 									.Duration = TimeSpan.Zero
 								End If
 
-								.DurationFormatted = DorleTra.SPICommon.RoundSeconds(.Duration).ToString("g")
+								.DurationFormatted = SPICommon.RoundSeconds(.Duration).ToString("g")
 
 								If .RowState = DataRowState.Detached Then
 									m_GridDataTable.AddFileStatusRow(tableRow)
@@ -582,7 +582,7 @@ Class DetailDisplay
 									' only when the server supplies a LockStartTime.
 									.StartTime = updateTimer
 									.Duration = TimeSpan.Zero
-									.DurationFormatted = DorleTra.SPICommon.RoundSeconds(.Duration).ToString("g")
+									.DurationFormatted = SPICommon.RoundSeconds(.Duration).ToString("g")
 								End With
 							End If
 
@@ -598,7 +598,7 @@ Class DetailDisplay
 								If fileLock.LockStartTime > cSPI.DateNullValue Then
 									.StartTime = fileLock.LockStartTime
 									.Duration = (updateTimer - .StartTime)
-									.DurationFormatted = DorleTra.SPICommon.RoundSeconds(.Duration).ToString("g")
+									.DurationFormatted = SPICommon.RoundSeconds(.Duration).ToString("g")
 								End If
 
 								If .RowState = DataRowState.Detached Then
@@ -627,7 +627,7 @@ Class DetailDisplay
 
 							If .BytesTransmitted >= 0 Then
 								.Duration = updateTimer - .StartTime
-								.DurationFormatted = DorleTra.SPICommon.RoundSeconds(.Duration).ToString("g")
+								.DurationFormatted = SPICommon.RoundSeconds(.Duration).ToString("g")
 							End If
 						End With
 					Next
@@ -637,7 +637,7 @@ Class DetailDisplay
 							If .RowState = DataRowState.Deleted Then Continue For
 
 							.Duration = updateTimer - .StartTime
-							.DurationFormatted = DorleTra.SPICommon.RoundSeconds(.Duration).ToString("g")
+							.DurationFormatted = SPICommon.RoundSeconds(.Duration).ToString("g")
 
 						End With
 					Next
@@ -645,13 +645,13 @@ Class DetailDisplay
 					With g_CurrentStatus.JobStatus
 						If .JobCompletedTime > cSPI.DateNullValue Then
 							If .JobStartTime > cSPI.DateNullValue Then
-								g_FormDataSource.ElapsedTimeDisplay = DorleTra.SPICommon.RoundSeconds(.JobCompletedTime - .JobStartTime).ToString
+								g_FormDataSource.ElapsedTimeDisplay = SPICommon.RoundSeconds(.JobCompletedTime - .JobStartTime).ToString
                             Else
                                 g_FormDataSource.ElapsedTimeDisplay = TimeSpan.Zero.ToString
                             End If
 							CommandManager.InvalidateRequerySuggested()
                         ElseIf .JobStartTime > cSPI.DateNullValue Then
-                            g_FormDataSource.ElapsedTimeDisplay = DorleTra.SPICommon.RoundSeconds(updateTimer - .JobStartTime).ToString
+                            g_FormDataSource.ElapsedTimeDisplay = SPICommon.RoundSeconds(updateTimer - .JobStartTime).ToString
                         Else
                             g_FormDataSource.ElapsedTimeDisplay = TimeSpan.Zero.ToString
                         End If
@@ -666,8 +666,8 @@ Class DetailDisplay
                     End With
 
                 End SyncLock
-            Catch exSPI As DorleTra.SPIException
-                g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+            Catch exSPI As SPIException
+                g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
             Catch ex As Exception
                 g_WPFThemes.DebugNotify(ex)
@@ -698,7 +698,7 @@ Class DetailDisplay
                 regKeyObj = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusD")
                 If regKeyObj Is Nothing Then
                     cSPI.SPI_ErrAttach(ERRUNABLETOWRITEREGISTRYBECAUSE, SPI_Msg(msgs.msg2872_SwitchNotSupported) & cSPI.ProductRegBaseKeyWithVer & "\SyncStatusD")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -753,7 +753,7 @@ Class DetailDisplay
                 regKeyObj = Registry.CurrentUser.CreateSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusD")
                 If regKeyObj Is Nothing Then
                     cSPI.SPI_ErrAttach(ERRUNABLETOWRITEREGISTRYBECAUSE, SPI_Msg(msgs.msg2872_SwitchNotSupported) & cSPI.ProductRegBaseKeyWithVer & "\SyncStatusD")
-                    cSPI.SPI_ErrRaise()
+                    cSPI.MELRADEX_ErrRaise()
                 End If
             End If
 
@@ -847,7 +847,7 @@ Class DetailDisplay
 
         Try
 
-            If cSPI.SPI_TerminateProgram Then
+            If cSPI.MELRADEX_TerminateProgram Then
 
                 ' This flag is set only so that Finally returns False and the timer is not
                 ' re-armed. Exit Function still runs Finally.
@@ -914,7 +914,7 @@ Class DetailDisplay
 
 				If Not jobCompletedNormally AndAlso Not jobKilledDueToTimeout AndAlso jobStartTime > cSPI.DateNullValue Then
 					Dim elapsedTime As TimeSpan
-					elapsedTime = DorleTra.SPICommon.RoundSeconds(System.DateTime.UtcNow - jobStartTime)
+					elapsedTime = SPICommon.RoundSeconds(System.DateTime.UtcNow - jobStartTime)
 					g_FormDataSource.ElapsedTimeDisplay = elapsedTime.ToString
 				End If
 			End If
@@ -924,7 +924,7 @@ Class DetailDisplay
 		Catch ex As Exception
 			SPI_AssertErrAttach(ex)
 			' Transmit error message to a place where it might gain somebody's attention.
-			cSPI.SPI_LogEvent(SPI_Msg(msgs.msg2357_UnresolvedError) & vbCrLf & DorleTra.SPIException.SPI_ExceptionMessage(ex), EventLogEntryType.Warning)
+			cSPI.SPI_LogEvent(SPI_Msg(msgs.msg2357_UnresolvedError) & vbCrLf & SPIException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Warning)
 		Finally
 			' Check for Termination
 			If jobKilledDueToTimeout OrElse jobCompletedNormally Then
@@ -1039,8 +1039,8 @@ Class DetailDisplay
                 End With
             End If
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
@@ -1055,8 +1055,8 @@ Class DetailDisplay
 		SyncLock g_LockCurrentStatus
 			' This handler is also bound to Trace and Rescan in the XAML. All three need a
 			' started, unfinished job that allows termination.
-			e.CanExecute = (m_Initialized AndAlso g_CurrentStatus.JobStatus.JobCompletedTime = DorleTra.SPICommon.DateNullValue) AndAlso
-				(g_CurrentStatus.JobStatus.JobStartTime > DorleTra.SPICommon.DateNullValue) AndAlso
+			e.CanExecute = (m_Initialized AndAlso g_CurrentStatus.JobStatus.JobCompletedTime = SPICommon.DateNullValue) AndAlso
+				(g_CurrentStatus.JobStatus.JobStartTime > SPICommon.DateNullValue) AndAlso
 				(g_CurrentStatus.Flags And StatusFlags.NoTerminateAllowed) = 0
 		End SyncLock
 	End Sub
@@ -1072,8 +1072,8 @@ Class DetailDisplay
             frmTrace.Owner = Me
             frmTrace.ShowDialog()
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg3894_UnableToStartTrace) & DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg3894_UnableToStartTrace) & SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
         Catch ex As Exception
             SPI_AssertNotify(ex, "Unable to send Start Trace request. ")
@@ -1139,8 +1139,8 @@ Class DetailDisplay
                 End If
             End If
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg5572_CantStartRescan) & DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg5572_CantStartRescan) & SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
         Catch ex As Exception
             SPI_AssertNotify(ex, "Unable to send re-scan request. ")
@@ -1180,8 +1180,8 @@ Class DetailDisplay
 
 			cSyncCommon.AsyncShell(strSyncStatusPath & args)
 
-		Catch exSPI As DorleTra.SPIException
-			g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+		Catch exSPI As SPIException
+			g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
 		Catch ex As Exception
 			g_WPFThemes.DebugNotify(ex, Me)
@@ -1224,8 +1224,8 @@ Class DetailDisplay
 			' Probably we can guarantee it is already dbName\Archive\Log, but conceivably the CfgRow's archive folder could be somewhere else...
 			ShowJobLog(" " & SPIStartSwitch & "X" & execId)
 
-		Catch exSPI As DorleTra.SPIException
-			g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg6481_CantGetJobLog) & DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+		Catch exSPI As SPIException
+			g_WPFThemes.DisplayAlert(SPI_Msg(msgs.msg6481_CantGetJobLog) & SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
 		Catch ex As Exception
 			SPI_AssertNotify(ex, SPI_Msg(msgs.msg6481_CantGetJobLog))
@@ -1296,15 +1296,15 @@ Class DetailDisplay
     Public Sub New()
 
         ' cSPI must be initialized once and not freed until WM_CLOSE...
-        cSPI = New DorleTra.SPICommon("SureSync", SPICommon.ProductIds.ProdSureSync,
-            SPI_ProductVersion,
-            SPI_AssemblyFileVersion,
+        cSPI = New SPICommon("SureSync", SPICommon.ProductIds.ProdSureSync,
+            MELRADEX_ProductVersion,
+            MELRADEX_AssemblyFileVersion,
             True,
-            SPICommon.SPIProgramIds.SyncStatusD)
+            SPICommon.MELRADEXProgramIds.SyncStatusD)
 
         If System.IO.File.Exists(AppPath & "MigratePro.exe") Then
             cSPI.ProductName = "MigratePro"
-            cSPI.SPI_ProductId = SPICommon.ProductIds.ProdMigratePro
+            cSPI.MELRADEX_ProductId = SPICommon.ProductIds.ProdMigratePro
         End If
 
         ' The theme object needs cSPI, so it is created after cSPI and before InitializeComponent.
@@ -1440,8 +1440,8 @@ Class DetailDisplay
                 End With
             End If
 
-        Catch exSPI As DorleTra.SPIException
-            g_WPFThemes.DisplayAlert(DorleTra.SPIException.SPI_ExceptionMessage(exSPI), Me)
+        Catch exSPI As SPIException
+            g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(exSPI), Me)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)

@@ -110,7 +110,7 @@ Friend Module Globals
             Dim strPath = SPICommonSource.AppPath + "SyncLog.exe"
             If cSPI.ProductCategory = SPICommon.ProductCategories.SPIReport Then
                 ' Only report products pass their product id to the log viewer.
-                Parameters += " /B" + CInt(cSPI.SPI_ProductId).ToString() + " "
+                Parameters += " /B" + CInt(cSPI.MELRADEX_ProductId).ToString() + " "
             End If
 
             ' With no SQL database name, the job uses a local database at g_JetPath. The log
@@ -175,7 +175,7 @@ Friend Module Globals
 
         ' Returns before the Try, so no routine is pushed and the Finally's pop never runs for
         ' this case.
-        If cSPI.SPI_TerminateProgram Then Return
+        If cSPI.MELRADEX_TerminateProgram Then Return
 
         Try
             Indx = cSPI.SPI_RoutinePush("Globals.ServiceSet_StatusPackages", -2)
@@ -213,7 +213,7 @@ Friend Module Globals
                         OldStatus.Flags = .Flags
                         OldStatus.ScheduleId = .ScheduleId
 
-                        If .PublisherType = SPICommon.SPIProgramIds.SyncMirror Then
+                        If .PublisherType = SPICommon.MELRADEXProgramIds.SyncMirror Then
                             g_FormDataSource.Messages = .Messages
                             g_FormDataSource.ScanFolderName = .ScanSubFolder
                             If (.Flags And SyncPackageFlags.IsEndpointMonitor) Then
@@ -235,7 +235,7 @@ Friend Module Globals
                                     g_FormDataSource.EndpointClientVisibility = Visibility.Visible
                                 End If
                             End If
-                        ElseIf .PublisherType = SPICommon.SPIProgramIds.SyncComparison AndAlso OldStatus.ScheduleId = 0 AndAlso ((OldStatus.Flags And SyncPackageFlags.IsEndpointMonitor) <> 0) Then
+                        ElseIf .PublisherType = SPICommon.MELRADEXProgramIds.SyncComparison AndAlso OldStatus.ScheduleId = 0 AndAlso ((OldStatus.Flags And SyncPackageFlags.IsEndpointMonitor) <> 0) Then
                             ' update the Started Messages for SyncCompare or SyncMerge
                             g_FormDataSource.Messages = .Messages
                         End If
@@ -463,7 +463,7 @@ Friend Module Globals
             Return
 
         Catch ex As SPIException
-            g_WPFThemes.DisplayAlert(SPIException.SPI_ExceptionMessage(ex))
+            g_WPFThemes.DisplayAlert(SPIException.MELRADEX_ExceptionMessage(ex))
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)

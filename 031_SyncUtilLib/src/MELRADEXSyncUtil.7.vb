@@ -377,6 +377,10 @@ Partial Class MELRADEXSyncUtil
         PromptAlways = 1
         PromptNever = 2
         PromptOnError = 3
+        ' The log viewer's (026) names: with no database named it always asks for one; with one
+        ' named it asks only when that database does not open.
+        LocationsOnly = PromptAlways
+        LocationsWithPw = PromptOnError
     End Enum
 
     ''' <summary>

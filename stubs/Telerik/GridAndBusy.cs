@@ -44,7 +44,15 @@ namespace Telerik.Windows.Data
 
 namespace Telerik.Windows.Controls.GridView
 {
-    public class GridViewRow : Control { }
+    public class GridViewRow : Control
+    {
+        public Visibility? DetailsVisibility { get; set; }
+    }
+
+    public class GridViewDataControl : MultiSelector
+    {
+        public GridViewColumnCollection Columns { get; } = new GridViewColumnCollection();
+    }
 }
 
 namespace Telerik.Windows.Controls
@@ -57,20 +65,27 @@ namespace Telerik.Windows.Controls
         public object BusyContent { get; set; }
     }
 
-    public class GridViewDataColumn
+    public class GridViewColumn
     {
         public string UniqueName { get; set; }
         public object Header { get; set; }
-        public Binding DataMemberBinding { get; set; }
         public bool IsVisible { get; set; } = true;
-        public bool IsReadOnly { get; set; }
         public DataTemplate CellTemplate { get; set; }
+        public GridViewLength Width { get; set; } = GridViewLength.Auto;
+        public string SortMemberPath { get; set; }
+    }
+
+    public class GridViewDataColumn : GridViewColumn
+    {
+        public Binding DataMemberBinding { get; set; }
+        public bool IsReadOnly { get; set; }
+        public string DataFormatString { get; set; }
     }
 
     /// <summary>The grid's columns, found by UniqueName.</summary>
-    public class GridViewColumnCollection : ObservableCollection<GridViewDataColumn>
+    public class GridViewColumnCollection : ObservableCollection<GridViewColumn>
     {
-        public GridViewDataColumn this[string uniqueName] => this.FirstOrDefault(c => c.UniqueName == uniqueName);
+        public GridViewColumn this[string uniqueName] => this.FirstOrDefault(c => c.UniqueName == uniqueName);
     }
 
     public enum ExportFormat { ExcelML }
@@ -90,7 +105,7 @@ namespace Telerik.Windows.Controls
         public object Value { get; set; }
     }
 
-    public class RadGridView : MultiSelector
+    public partial class RadGridView : GridViewDataControl
     {
         public RadGridView()
         {
@@ -98,7 +113,6 @@ namespace Telerik.Windows.Controls
                 Items.Filter = FilterDescriptors.Count == 0 ? null : new Predicate<object>(i => FilterDescriptors.All(f => f.Matches(i)));
         }
 
-        public GridViewColumnCollection Columns { get; } = new GridViewColumnCollection();
         public ObservableCollection<FilterDescriptor> FilterDescriptors { get; } = new ObservableCollection<FilterDescriptor>();
         public bool AutoGenerateColumns { get; set; }
         public bool IsReadOnly { get; set; }
@@ -110,7 +124,7 @@ namespace Telerik.Windows.Controls
         /// <summary>Writes the rows shown, in the visible bound columns, as an ExcelML workbook.</summary>
         public void Export(Stream stream, GridViewExportOptions options)
         {
-            var cols = Columns.Where(c => c.IsVisible && c.DataMemberBinding != null).ToList();
+            var cols = Columns.OfType<GridViewDataColumn>().Where(c => c.IsVisible && c.DataMemberBinding != null).ToList();
             var w = new StreamWriter(stream);
             Raise(ExportElement.Table, null);
             w.Write("<?xml version=\"1.0\"?><Workbook xmlns=\"urn:schemas-microsoft-com:office:spreadsheet\" xmlns:ss=\"urn:schemas-microsoft-com:office:spreadsheet\"><Worksheet ss:Name=\"Sheet1\"><Table>");
