@@ -118,6 +118,7 @@ namespace Telerik.Windows.Controls
 {
     public partial class RadGridView
     {
+        public DataTemplate RowDetailsTemplate { get; set; }
         public event EventHandler<GridViewSortingEventArgs> Sorting;
         public event EventHandler<RowEventArgs> RowActivated;
         public event EventHandler<RowLoadedEventArgs> RowLoaded;
