@@ -145,7 +145,7 @@ Public Class PagedDataCache
         Public Shared Function MapToLowerBoundary(rowIndex As Integer) As Integer
             ' Integer division rounds down to the page start. With 50 rows per page, row 123 maps
             ' to 100, and the upper boundary is 149.
-            Return rowIndex \ m_RowsPerPage * m_RowsPerPage
+            Return (rowIndex \ m_RowsPerPage) * m_RowsPerPage
         End Function
 
         Private Shared Function MapToUpperBoundary(rowIndex As Integer) As Integer

@@ -107,4 +107,13 @@ namespace System.Windows.Data
         object[] ConvertBack(object value, Type[] targetTypes, object parameter, System.Globalization.CultureInfo culture);
     }
 }
+
+// The log viewer's (026) window type, named by its globals.
+namespace System.Windows.Markup
+{
+    public interface IStyleConnector
+    {
+        void Connect(int connectionId, object target);
+    }
+}
 #endif
