@@ -245,7 +245,7 @@ Friend Class AppInitialize
                             Dim GridFilePath As String ' CEP0000291
                             ' Removes the saved grid layout so all columns return to defaults. A
                             ' missing file is not an error.
-                            GridFilePath = cSPI.SPI_NoBackslashAtEnd(My.Computer.FileSystem.SpecialDirectories.MyDocuments) + "\BravaDor\SureSync\StatusDGrid.xml"
+                            GridFilePath = cSPI.MELRADEX_NoBackslashAtEnd(My.Computer.FileSystem.SpecialDirectories.MyDocuments) + "\BravaDor\SureSync\StatusDGrid.xml"
                             If System.IO.File.Exists(GridFilePath) Then
                                 System.IO.File.Delete(GridFilePath)
                             End If

@@ -301,7 +301,7 @@ Class DetailDisplay
         Finally
             ' The Closed handler disposes cSPI and sets it to Nothing, so the pop runs only while
             ' cSPI is still initialized.
-            If IsSPICommonInitialized() Then
+            If IsMELRADEXCommonInitialized() Then
                 cSPI.SPI_RoutinePop(spiCtx)
             End If
 
@@ -334,11 +334,11 @@ Class DetailDisplay
             If FileSize = 0 AndAlso BytesCopied = 0 Then
                 BytesCopiedForDisplay = ""
             ElseIf FileSize >= BytesCopied Then
-                BytesCopiedForDisplay = cSPI.SPI_FormatByteCount(BytesCopied) & " of " & cSPI.SPI_FormatByteCount(FileSize)
+                BytesCopiedForDisplay = cSPI.MELRADEX_FormatByteCount(BytesCopied) & " of " & cSPI.MELRADEX_FormatByteCount(FileSize)
             Else
                 ' When more was copied than FileSize, both figures show the copied amount, for
                 ' example "12 MB of 12 MB".
-                BytesCopiedForDisplay = cSPI.SPI_FormatByteCount(BytesCopied) & " of " & cSPI.SPI_FormatByteCount(BytesCopied)
+                BytesCopiedForDisplay = cSPI.MELRADEX_FormatByteCount(BytesCopied) & " of " & cSPI.MELRADEX_FormatByteCount(BytesCopied)
             End If
 
         Catch exSPI As SPIException
@@ -872,7 +872,7 @@ Class DetailDisplay
                 ' thread does not wait on it.
                 Task.Factory.StartNew(
                     Sub()
-                        cSPI.SPI_Sleep(500)
+                        cSPI.MELRADEX_Sleep(500)
                         StatusServer.DropConnections(False)
                     End Sub)
             End If
@@ -924,7 +924,7 @@ Class DetailDisplay
 		Catch ex As Exception
 			SPI_AssertErrAttach(ex)
 			' Transmit error message to a place where it might gain somebody's attention.
-			cSPI.SPI_LogEvent(SPI_Msg(msgs.msg2357_UnresolvedError) & vbCrLf & SPIException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Warning)
+			cSPI.MELRADEX_LogEvent(SPI_Msg(msgs.msg2357_UnresolvedError) & vbCrLf & SPIException.MELRADEX_ExceptionMessage(ex), EventLogEntryType.Warning)
 		Finally
 			' Check for Termination
 			If jobKilledDueToTimeout OrElse jobCompletedNormally Then

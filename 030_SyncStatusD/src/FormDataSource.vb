@@ -192,7 +192,7 @@ Public Class FormDataSource
                     Next
                 End If
             End SyncLock
-            BytesTransmittedFormatted = cSPI.SPI_FormatByteCount(llTotal, False, False, False)
+            BytesTransmittedFormatted = cSPI.MELRADEX_FormatByteCount(llTotal, False, False, False)
         End Get
     End Property
     Public ReadOnly Property BytesTransmittedTooltip As String
@@ -225,7 +225,7 @@ Public Class FormDataSource
                     Next
                 End If
             End SyncLock
-            BytesCopiedFormatted = cSPI.SPI_FormatByteCount(llTotal, False, False, False)
+            BytesCopiedFormatted = cSPI.MELRADEX_FormatByteCount(llTotal, False, False, False)
         End Get
     End Property
     Public Property JournalEventsTotal() As Long
@@ -593,7 +593,7 @@ Public Class FormDataSource
                             ' & "a.txt". The size is shown only when it is above zero. Without a
                             ' source root the first destination root is used, and an action with
                             ' neither adds no line.
-                            .AppendFormat("({0}) {1} {2}", fas.FileAction.ToString, fas.SourceRoot & fas.SubFolder & fas.FileName, cSPI.SPI_FormatByteCount(fas.FileSize))
+                            .AppendFormat("({0}) {1} {2}", fas.FileAction.ToString, fas.SourceRoot & fas.SubFolder & fas.FileName, cSPI.MELRADEX_FormatByteCount(fas.FileSize))
                         ElseIf Len(fas.SourceRoot) > 0 Then
                             .AppendFormat("({0}) {1}", fas.FileAction.ToString, fas.SourceRoot & fas.SubFolder & fas.FileName)
                         ElseIf fas.DestRoots IsNot Nothing AndAlso fas.DestRoots.Length > 0 Then

@@ -122,7 +122,7 @@ Friend Module Globals
                     Parameters &= " /J""" & g_JetPath & """ "
                     ' Shell runs on a task, so a failure to start the viewer is not caught by this
                     ' method's Catch.
-                    Task.Factory.StartNew(Sub() Shell(strPath & " " & Parameters, AppWinStyle.NormalFocus))
+                    Task.Factory.StartNew(Sub() Interaction.Shell(strPath & " " & Parameters, AppWinStyle.NormalFocus))
                 Else
                     g_WPFThemes.DisplayAlert(SPI_Msg(6476) & String.Format(SPI_Msg(4383), g_JetPath))
                 End If
@@ -130,7 +130,7 @@ Friend Module Globals
                 ' Passes the database name, server, failover server and both register values. Each
                 ' is quoted so empty or spaced values keep their position.
                 Parameters &= String.Format(" /D""{0}"" /I""{1}"" /H""{2}"" /$""{3}"" /#""{4}"" ", g_SQLDBName, g_SQLDBServerName, g_SQLFailServer, g_Register1, g_Register2)
-                Task.Factory.StartNew(Sub() Shell(strPath & " " & Parameters, AppWinStyle.NormalFocus))
+                Task.Factory.StartNew(Sub() Interaction.Shell(strPath & " " & Parameters, AppWinStyle.NormalFocus))
             End If
 
             Return
