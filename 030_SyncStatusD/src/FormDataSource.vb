@@ -586,7 +586,7 @@ Public Class FormDataSource
                     For Each fas As FileActionStatus In _PendingActions
                         ' The separator goes in before every line after the first, so skipped
                         ' actions leave no blank lines.
-                        If .Length > 0 Then .Append(vbCrLf)
+                        If .Length > 0 AndAlso (fas.FileSize > 0 OrElse Len(fas.SourceRoot) > 0 OrElse (fas.DestRoots IsNot Nothing AndAlso fas.DestRoots.Length > 0)) Then .Append(vbCrLf)
                         If fas.FileSize > 0 Then
                             ' Paths are root, subfolder and name joined with nothing in between,
                             ' so each part must carry its own separator, e.g. "C:\Data\" & "Docs\"
