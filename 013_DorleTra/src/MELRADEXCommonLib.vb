@@ -172,6 +172,9 @@ Partial Public Class MELRADEXCommon
         MFTHubService = 70
         ' The log viewer's (026) name.
         Sync = SureSync
+        ' The status window's (030) names.
+        ProdSureSync = SureSync
+        ProdMigratePro = MigratePro
     End Enum
 
     ''' <summary>
@@ -462,6 +465,9 @@ Partial Public Class MELRADEXCommon
         ExtFatal = Event_AppFail
         FatalFailure = Event_AppFail
         Severity9 = Event_AppFail
+        ' The status window's (030) names.
+        Errmsg = Event_Exception
+        Trivial = Event_Trace
     End Enum
 
     ''' <summary>

@@ -979,7 +979,7 @@ Class DetailDisplay
             Dim userResp As SyncCancelChoices, isForever As Boolean
 
             userResp = waitBox.GetUserResponse(msg, isForever)
-            If userResp = SyncCancelChoices.DontCancel Then Return
+            If userResp = SyncCancelChoices.IgnoreRequest Then Return
 
             Dim commandReq As New CommandRequest()
 

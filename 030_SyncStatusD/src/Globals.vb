@@ -107,7 +107,7 @@ Friend Module Globals
         Dim Indx As Integer = cSPI.SPI_RoutinePush("Globals.ShowJobLog", -2)
         Try
 
-            Dim strPath = SPICommonSource.AppPath + "SyncLog.exe"
+            Dim strPath = MELRADEXCommonSource.AppPath + "SyncLog.exe"
             If cSPI.ProductCategory = SPICommon.ProductCategories.SPIReport Then
                 ' Only report products pass their product id to the log viewer.
                 Parameters += " /B" + CInt(cSPI.MELRADEX_ProductId).ToString() + " "
