@@ -55,6 +55,9 @@ Partial Public Class MELRADEXCommon
         NDS_Professional = 20
         MirrorService = 21
         SureSyncMFT = MFTServer
+        ' The log viewer's (026) names.
+        Migrate = MigratePro
+        Endpoint = SyncEndpoint
     End Enum
 
     ''' <summary>
@@ -167,6 +170,11 @@ Partial Public Class MELRADEXCommon
         ' The configurations that the status monitor (021) reads in the MFT category.
         SchedulingService = 69
         MFTHubService = 70
+        ' The log viewer's (026) name.
+        Sync = SureSync
+        ' The status window's (030) names.
+        ProdSureSync = SureSync
+        ProdMigratePro = MigratePro
     End Enum
 
     ''' <summary>
@@ -438,8 +446,28 @@ Partial Public Class MELRADEXCommon
         Information = Event_Detail
         ' 025: an unlicensed agent, whose jobs do not run
         Caution = Event_JobFail
-        ' The journal service's (018) name.
+        ' Names that the journal service (018) uses.
         Error_ = Event_Exception
+        ' The log viewer's (026) names. Its filters keep rows at or above a level, and file
+        ' actions (eAction) are the detail rows; Severity7 and Severity9 are the 70 and 90 levels.
+        Debug = Event_Trace
+        eNotApply = Event_Trace
+        Info = Event_Detail
+        eAction = Event_Detail
+        General = Event_Detail
+        ActionReceived = Event_Detail
+        Success = Event_JobSum
+        ActionExecuted = Event_Exception
+        Warning = Event_Warning
+        ExtWarning = Event_Warning
+        ExtError = Event_JobFail
+        Severity7 = Event_JobFail
+        ExtFatal = Event_AppFail
+        FatalFailure = Event_AppFail
+        Severity9 = Event_AppFail
+        ' The status window's (030) names.
+        Errmsg = Event_Exception
+        Trivial = Event_Trace
     End Enum
 
     ''' <summary>
@@ -586,8 +614,30 @@ Partial Public Class MELRADEXCommon
         Informational = Info
         SystemFailure = ProcessFault
         ' Categories that the journal service (018) uses.
-        General_Health = 154
+        General_Health = 160
         Connecting = AgentConnecting
+        ' The log viewer's (026) names of the file actions and job lines.
+        Replace = Rep
+        Delete = Del
+        Alter = Stamp
+        ArchiveAdd = ArchAdd
+        ArchiveDelete = ArchDel
+        ArchiveAlter = ArchAttr
+        CopyFile = Add
+        CopyDir = NewFolder
+        AlterFile = Stamp
+        AlterAttrExtFile = Stamp
+        DelFile = Del
+        DelDir = AuditFolderDelete
+        ReplaceFile = Rep
+        fileCopy = Add
+        fileReplace = Rep
+        fileDelete = Del
+        fileMirrorDelete = TruncateDelete
+        fileRename = RenameNew
+        fileSync = Stamp
+        StartJob = JobStart
+        JobSummary = JobCounts
     End Enum
 
 
