@@ -319,6 +319,8 @@ End Class
     <DataMember()> Public LockStatuses() As LockStatus
     <DataMember()> Public ObjectChangeList As List(Of ObjectChange)
     <DataMember()> Public DBConnectInfo As DBConnectInfo
+    ''' <summary>All the locks, by LockId, as each side keeps them; they travel in parts through LockStatuses.</summary>
+    <IgnoreDataMember()> Public LockStatusList As Dictionary(Of Guid, LockStatus)
 
     ''' <summary>One line for the log: who published what, and which parts changed.</summary>
     Public Function StatusPackageSummary() As String
@@ -358,8 +360,6 @@ End Class
     <DataMember()> Public PermissionsDictionary As Dictionary(Of String, MELRADEXEnums.PermissionGrantedFlags)
     <DataMember()> Public RemoteToLocalScheduleId As Dictionary(Of Guid, Integer)
     <DataMember()> Public RemoteToLocalExecId As Dictionary(Of Guid, Integer)
-    ''' <summary>All the publisher's locks; sent in parts through LockStatuses.</summary>
-    <IgnoreDataMember()> Public LockStatusList As Dictionary(Of Guid, LockStatus)
 
     ''' <summary>A copy that keeps only the parts named in Which.</summary>
     Public Function Clone(Which As StatusChangeFlags) As PublisherInfo
@@ -469,6 +469,11 @@ End Class
     <DataMember()> Public StatusAlerts As List(Of StatusAlert)
     <DataMember()> Public LogRecords() As LogRecord
     <DataMember()> Public FileName As String
+    <DataMember()> Public FolderId As Integer
+    <DataMember()> Public LockId As Guid
+    <DataMember()> Public RequestorGroups As String
+    <DataMember()> Public PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags
+    <DataMember()> Public RequestTrace As RequestTrace
     <DataMember()> Public ViaServiceBus As Boolean
 
     Public Function Clone() As CommandRequest
@@ -512,6 +517,7 @@ End Class
     <DataMember()> Public BlockedUsers As String()
     <DataMember()> Public Flags As LockStatus_Flags
     <DataMember()> Public NextLockTestTime As DateTime
+    <DataMember()> Public LockStartTime As DateTime
 
     Public Function Clone() As LockStatus
         Return DeepCopy(Me)
@@ -662,7 +668,24 @@ End Class
 
 ''' <summary>The status hub's answer to GetServiceStatus.</summary>
 <DataContract()> Public Class StatusServiceStatus
+    ''' <summary>What a client asks for in GetServiceStatus's ClientFlags, and how the hub answers.</summary>
+    <Flags()> Public Enum Status_Flags
+        None = 0
+        Refresh = &H1
+        RefreshLicenses = &H2
+        GetLicense = &H4
+        ClientReady = &H8
+        ClientTooOld = &H10
+    End Enum
 End Class
+
+''' <summary>The status windows' names for bits of StatusPackage.Flags.</summary>
+<Flags()> Public Enum StatusFlags
+    None = 0
+    UsesLocking = StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Locking
+    Grouped = StatusPackage.StatusPackageFlags.IsGroup
+    NoTerminateAllowed = &H800000
+End Enum
 
 ''' <summary>The group a job belongs to.</summary>
 <DataContract()> Public Class JobGroupStatus
