@@ -183,10 +183,10 @@ Imports DorleTra
         TaskNeedsLock = &H2
     End Enum
 
-    ' Flags take one bit each (bits 0-47 and 59-62); the scan reason (bits 48-52) and the queued
-    ' event (bits 53-58) are numbers in their own fields, read through their masks. There are more
-    ' flag names than bits: the names past the last bit (none of them tested bitwise by the
-    ' callers) share the last bit.
+    ' Flags take one bit each (bits 0-47 and 57-62); the scan reason (bits 48-51) and the queued
+    ' event (bits 52-56) are numbers in their own fields, read through their masks. The last flag bit
+    ' is shared by the names that no caller tests bitwise (there are more names than bits), and by
+    ' ActionFlags' name for a bit of this field (Flagged's has a bit of its own).
     <Flags()> Public Enum RequestFlags As Long
         None = 0
         eNone = 0
@@ -227,21 +227,22 @@ Imports DorleTra
         ReceiveFileBlock_Paused = &H400000000L
         ReplaceExistingDestination = &H800000000L
         RequestForwarded = &H1000000000L
-        ReQueueAsFull = &H2000000000L
-        ResponsePending = &H4000000000L
-        ReverseActionOverride = &H8000000000L
-        RootPathsOffline = &H10000000000L
-        SnapshotCreate = &H20000000000L
-        SourceFileIsLocked = &H40000000000L
-        SourcePathIsPrimaryDest = &H80000000000L
-        SplitItemRequest = &H100000000000L
-        SQLAuthenticationCancel = &H200000000000L
-        SuperOpenRequest = &H400000000000L
-        Test_Locks = &H800000000000L
-        Tested_Open_File = &H800000000000000L
-        WaitForSQLTransBackup = &H1000000000000000L
-        WriteDataByPassOpen = &H2000000000000000L
-        AdvOpenFileRetry = &H4000000000000000L
+        RequestorCallback = &H2000000000L
+        ReQueueAsFull = &H4000000000L
+        ResponsePending = &H8000000000L
+        ReverseActionOverride = &H10000000000L
+        RootPathsOffline = &H20000000000L
+        SnapshotCreate = &H40000000000L
+        SourceFileIsLocked = &H80000000000L
+        SourcePathIsPrimaryDest = &H100000000000L
+        SplitItemRequest = &H200000000000L
+        SQLAuthenticationCancel = &H400000000000L
+        SuperOpenRequest = &H800000000000L
+        Test_Locks = &H200000000000000L
+        Tested_Open_File = &H400000000000000L
+        WaitForSQLTransBackup = &H800000000000000L
+        WriteDataByPassOpen = &H1000000000000000L
+        AdvOpenFileRetry = &H2000000000000000L
         AnySourceTimerExpired = &H4000000000000000L
         ArchiveThinningRequest = &H4000000000000000L
         BackupRootThin = &H4000000000000000L
@@ -289,46 +290,52 @@ Imports DorleTra
         ScanReasonScanOutsideLocation = &HD000000000000L
         ScanReasonThinningArchive = &HE000000000000L
         ScanReasonTypeIsPreview = &HF000000000000L
-        RequestScanReasonMask = &H1F000000000000L
+        RequestScanReasonMask = &HF000000000000L
         AllScanReasons = RequestScanReasonMask
         Scan_Reason = RequestScanReasonMask
-        EventQueued_ActiveWatchCycle = &H20000000000000L
-        EventQueued_ArchiveVersionsChanged = &H40000000000000L
-        EventQueued_BackupFailed = &H60000000000000L
-        EventQueued_DependentAction = &H80000000000000L
-        EventQueued_EventFilterLost = &HA0000000000000L
-        EventQueued_FolderMissing = &HC0000000000000L
-        EventQueued_FolderModified = &HE0000000000000L
-        EventQueued_FolderSkipped = &H100000000000000L
-        EventQueued_JournalLost = &H120000000000000L
-        EventQueued_JournalMissing = &H140000000000000L
-        EventQueued_JournalUnwanted = &H160000000000000L
-        EventQueued_JournalWrapped = &H180000000000000L
-        EventQueued_LockConflict = &H1A0000000000000L
-        EventQueued_MakeFullSyncCopy = &H1C0000000000000L
-        EventQueued_NewJob = &H1E0000000000000L
-        EventQueued_NewSourceRoot = &H200000000000000L
-        EventQueued_RescanArchiveThin = &H220000000000000L
-        EventQueued_RescanGroupArchiveVersion = &H240000000000000L
-        EventQueued_RescanSourceFolder = &H260000000000000L
-        EventQueued_RescanThinBackups = &H280000000000000L
-        EventQueued_RootPathRecovered = &H2A0000000000000L
-        EventQueued_ScheduledScan = &H2C0000000000000L
-        EventQueued_SecurityChanged = &H2E0000000000000L
-        EventQueued_UserRequest = &H300000000000000L
-        AnyEventQueuedMask = &H7E0000000000000L
+        EventQueued_ActiveWatchCycle = &H10000000000000L
+        EventQueued_ArchiveVersionsChanged = &H20000000000000L
+        EventQueued_BackupFailed = &H30000000000000L
+        EventQueued_DependentAction = &H40000000000000L
+        EventQueued_EventFilterLost = &H50000000000000L
+        EventQueued_FolderMissing = &H60000000000000L
+        EventQueued_FolderModified = &H70000000000000L
+        EventQueued_FolderSkipped = &H80000000000000L
+        EventQueued_JournalLost = &H90000000000000L
+        EventQueued_JournalMissing = &HA0000000000000L
+        EventQueued_JournalUnwanted = &HB0000000000000L
+        EventQueued_JournalWrapped = &HC0000000000000L
+        EventQueued_LockConflict = &HD0000000000000L
+        EventQueued_MakeFullSyncCopy = &HE0000000000000L
+        EventQueued_NewJob = &HF0000000000000L
+        EventQueued_NewSourceRoot = &H100000000000000L
+        EventQueued_RescanArchiveThin = &H110000000000000L
+        EventQueued_RescanGroupArchiveVersion = &H120000000000000L
+        EventQueued_RescanSourceFolder = &H130000000000000L
+        EventQueued_RescanThinBackups = &H140000000000000L
+        EventQueued_RootPathRecovered = &H150000000000000L
+        EventQueued_ScheduledScan = &H160000000000000L
+        EventQueued_SecurityChanged = &H170000000000000L
+        EventQueued_UserRequest = &H180000000000000L
+        AnyEventQueuedMask = &H1F0000000000000L
     End Enum
 
-    ''' <summary>The queue manager's name for a bit of Flags (the last flag bit, which only names that no caller tests bitwise share).</summary>
+    ''' <summary>The queue manager's name for a bit of Flags.</summary>
     <Flags()> Public Enum Flagged As Long
         None = 0
-        CollisionCopyOnFromside = &H4000000000000000L
+        CollisionCopyOnFromside = &H2000000000000000L
     End Enum
 
     <Flags()> Public Enum MELRADEX_Action_Request_Flags As Long
         None = 0
         eMELRADEX_SourceDirPurgeEnabled = &H1000000000000L
         eMELRADEX_SourceDirPurgeIfOriginalEntry = &H2000000000000L
+    End Enum
+
+    ''' <summary>The file-IO service's name for a bit of Flags.</summary>
+    <Flags()> Public Enum ActionFlags As Long
+        None = 0
+        ForceFileCopyBlockServiceCallback = &H4000000000000000L
     End Enum
 
     <Flags()> Public Enum FTRFlags
@@ -612,6 +619,12 @@ End Class
         Fatal_FTPError
         Timeout_WillRetry
         UserCancel
+        ActionOffline
+        ActionWaiting
+        NodeAlreadyProcessed
+        NodeDisabled
+        NodeTypeNotFound
+        PendingProcessing
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
@@ -655,6 +668,7 @@ End Class
         eArchiveFileEntry = &H2000000000L
         truncateDel = &H4000000000L
         FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+        eSkip = &H100000000000000L
     End Enum
 
     <Flags()> Public Enum FileHistoryFlags As Long
@@ -739,7 +753,7 @@ End Class
         WrtSecurityAfter = ActionPathFlags.WrtSecurityAfter
         WrtSecurityAttr = ActionPathFlags.WrtSecurityAttr
         eArchiveFileEntry = ActionPathFlags.eArchiveFileEntry
-        eSkip = &H100000000000000L
+        eSkip = ActionPathFlags.eSkip
         ptAbsoluteFtpPath = &H200000000000000L
         ptArchClean = &H400000000000000L
         ptArchive = &H800000000000000L
