@@ -109,3 +109,29 @@ Public Class WireTests
         Assert.Equal(CInt(BlockTypes.IdentifyDataBlock), Received.BlockType And BlockTypes.OrdinalMask)
     End Sub
 End Class
+
+Public Class ContractTests
+    ' Every service and callback contract is one WCF can describe, and every type that its
+    ' operations carry (a fresh instance of it) crosses the serializer.
+    <Fact>
+    Public Sub EveryOperationsDataCrossesTheSerializer()
+        For Each Contract In {GetType(ISPIStatus), GetType(ISPIStatusCallback), GetType(ISPIFileJrnl), GetType(ISPIFileJrnlCallback),
+                              GetType(IFileIOService), GetType(IFileIOCallback), GetType(IUdpFileIOService)}
+            Dim Description = System.ServiceModel.Description.ContractDescription.GetContract(Contract)
+            Assert.NotEmpty(Description.Operations)
+            For Each Method In Contract.GetMethods()
+                For Each Param In Method.GetParameters().Select(Function(p) p.ParameterType).Concat({Method.ReturnType})
+                    Dim T As Type = If(Param.IsArray, Param.GetElementType(), Param)
+                    If T Is GetType(Void) OrElse T.IsPrimitive OrElse T Is GetType(String) OrElse T Is GetType(Guid) Then Continue For
+                    Dim Item = Activator.CreateInstance(T)
+                    Dim Serializer As New DataContractSerializer(T)
+                    Using Buffer As New IO.MemoryStream()
+                        Serializer.WriteObject(Buffer, Item)
+                        Buffer.Position = 0
+                        Assert.IsType(T, Serializer.ReadObject(Buffer))
+                    End Using
+                Next
+            Next
+        Next
+    End Sub
+End Class
