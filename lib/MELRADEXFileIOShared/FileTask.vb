@@ -184,9 +184,9 @@ Imports DorleTra
     End Enum
 
     ' Flags take one bit each (bits 0-47 and 57-62); the scan reason (bits 48-51) and the queued
-    ' event (bits 52-56) are numbers in their own fields, read through their masks. The last flag bit
-    ' is shared by the names that no caller tests bitwise (there are more names than bits), and by
-    ' ActionFlags' name for a bit of this field (Flagged's has a bit of its own).
+    ' event (bits 52-56) are numbers in their own fields, read through their masks. There are more
+    ' flag names than bits: the names that no caller tests bitwise share the last bit (with
+    ' ActionFlags.ForceFileCopyBlockServiceCallback), and LockHeld is FileLockHeld's shorter name.
     <Flags()> Public Enum RequestFlags As Long
         None = 0
         eNone = 0
@@ -218,7 +218,7 @@ Imports DorleTra
         IncludeSharedFiles = &H2000000L
         IsAbortRequest = &H4000000L
         IsMultiVolume = &H8000000L
-        LockHeld = &H10000000L
+        LockHeld = FileLockHeld
         NoRequestAutoSplit = &H20000000L
         OpenReparsePoint = &H40000000L
         PathDroppedDuringProcessing = &H80000000L
@@ -336,6 +336,7 @@ Imports DorleTra
     <Flags()> Public Enum ActionFlags As Long
         None = 0
         ForceFileCopyBlockServiceCallback = &H4000000000000000L
+        ForceConnection = &H10000000L
     End Enum
 
     <Flags()> Public Enum FTRFlags
@@ -625,6 +626,7 @@ End Class
         NodeDisabled
         NodeTypeNotFound
         PendingProcessing
+        eSuccess
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
@@ -902,9 +904,6 @@ End Class
     <DataMember()> Public BytesCopied As Long
 End Class
 
-''' <summary>The results of a request's paths, sent back without the request.</summary>
-<DataContract()> Public Class ActionPathResults
-End Class
 
 ''' <summary>The state of one file action, as the status hub and the progress calls show it.</summary>
 <DataContract()> Public Class FileActionStatus

@@ -160,8 +160,51 @@ End Class
 ''' <summary>Monitor events for a job.</summary>
 <DataContract()> Public Class ResponseMonitorEvents
     <DataMember()> Public RequestId As Guid
+    <DataMember()> Public JobId As Guid
+    <DataMember()> Public ComServiceId As Guid
+    <DataMember()> Public NumRecsRead As Integer
+    <DataMember()> Public NumRecsReturned As Integer
+    <DataMember()> Public Events As List(Of MonitorEvent)
 
     Public Function Clone() As ResponseMonitorEvents
         Return DeepCopy(Me)
     End Function
+End Class
+
+''' <summary>One change the journal service saw on a watched root, or a request to scan it.</summary>
+<DataContract()> Public Class MonitorEvent
+    ''' <summary>Single bits, and in ScanRequestMask the number of the scan that is asked for.</summary>
+    <Flags()> Public Enum EventFlags
+        None = 0
+        Checkpoint = &H1
+        FileClosed = &H2
+        StopUSN = &H4
+        ScanArchiveVersionsChanged = &H100
+        ScanJournalUnwanted = &H200
+        ScanEventFilterLost = &H300
+        ScanJournalWrapped = &H400
+        ScanBackupThin = &H500
+        ScanJournalMissing = &H600
+        ScanRequestMask = &HF00
+    End Enum
+
+    <DataMember()> Public Flags As EventFlags
+    <DataMember()> Public RelationId As Integer
+    <DataMember()> Public RootIndex As Integer
+    <DataMember()> Public RuleIndex As Integer
+    <DataMember()> Public Subfolder As String
+    <DataMember()> Public FileName As String
+    <DataMember()> Public FileAttributes As Integer
+    <DataMember()> Public FRN As FRN
+    <DataMember()> Public USN As Long
+    <DataMember()> Public NextUSN As Long
+    <DataMember()> Public USN_ReasonCode As Integer
+    <DataMember()> Public EventTimestamp As DateTime
+    <DataMember()> Public SPIEx As DorleTra.MELRADEXExceptionData
+
+    Public ReadOnly Property FileIOAttributes As IO.FileAttributes
+        Get
+            Return CType(FileAttributes, IO.FileAttributes)
+        End Get
+    End Property
 End Class

@@ -3,11 +3,7 @@
 
 
 
-<DataContract()> Public Class MonitorEvent
-End Class
 
-<DataContract()> Public Class LogTraceItems
-End Class
 
 <DataContract()> Public Class MELRADEXCredentials
 End Class

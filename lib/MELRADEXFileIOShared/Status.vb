@@ -141,6 +141,16 @@ End Class
     End Function
 End Class
 
+''' <summary>Trace items a service can be asked for in RequestTrace.LogDetailLevel (bits above LogDetailLevels').</summary>
+<Flags()> Public Enum LogTraceItems As Long
+    None = 0
+    eTrace = &H100000000000000L
+    eJournalIO = &H200000000000000L
+    eJournalJob = &H400000000000000L
+    eLockDriver = &H800000000000000L
+    eLogMemory = &H1000000000000000L
+End Enum
+
 ''' <summary>A request to trace, sent to a service.</summary>
 <DataContract()> Public Class RequestTrace
     Public Enum RequestTypes
@@ -473,6 +483,18 @@ End Class
     <DataMember()> Public LockId As Guid
     <DataMember()> Public RequestorGroups As String
     <DataMember()> Public PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags
+    ''' <summary>The versions of a file that a browse of an archive folder found (the worker's spelling).</summary>
+    <DataMember()> Public FileVerisons As FileVersion()
+
+    ''' <summary>The other spelling of RequestorGroups.</summary>
+    Public Property RequesterGroups As String
+        Get
+            Return RequestorGroups
+        End Get
+        Set(value As String)
+            RequestorGroups = value
+        End Set
+    End Property
     <DataMember()> Public RequestTrace As RequestTrace
     <DataMember()> Public ViaServiceBus As Boolean
 
