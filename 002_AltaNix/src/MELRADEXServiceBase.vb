@@ -1,7 +1,6 @@
 Imports System.ServiceModel
 Imports DorleTra
 Imports MELRADEXComConfigLib
-Imports PelneVex.MFTEnums
 Imports MELRADEXThrottleLib
 
 Public MustInherit Class MELRADEXServiceBase
@@ -134,17 +133,22 @@ Public MustInherit Class MELRADEXServiceBase
                 m_ServiceHost.AddServiceEndpoint(GetType(Description.IMetadataExchange), ServiceModel.Description.MetadataExchangeBindings.CreateMexHttpBinding(), "http://localhost:8000/" + ServiceName + "/mex")
             End If
 
-            Dim audit As New Description.ServiceSecurityAuditBehavior
-            audit.AuditLogLocation = AuditLogLocation.Application
-            audit.MessageAuthenticationAuditLevel = AuditLevel.Failure
-            audit.ServiceAuthorizationAuditLevel = AuditLevel.Failure
-            audit.SuppressAuditFailure = True
+            ' Mono has no security audit (its behaviour throws NotImplementedException when the
+            ' host opens), so there the host runs without it.
+            If Type.GetType("Mono.Runtime") Is Nothing Then
+                Dim audit As New Description.ServiceSecurityAuditBehavior
+                audit.AuditLogLocation = AuditLogLocation.Application
+                audit.MessageAuthenticationAuditLevel = AuditLevel.Failure
+                audit.ServiceAuthorizationAuditLevel = AuditLevel.Failure
+                audit.SuppressAuditFailure = True
 
-            m_ServiceHost.Description.Behaviors.Remove(Of Description.ServiceSecurityAuditBehavior)()
-            m_ServiceHost.Description.Behaviors.Add(audit)
+                m_ServiceHost.Description.Behaviors.Remove(Of Description.ServiceSecurityAuditBehavior)()
+                m_ServiceHost.Description.Behaviors.Add(audit)
+            End If
 
             Dim lError As Integer = 0
-            Dim localMachineSid As String = m_clsMELRADEX.MELRADEX_GetLocalComputerSID(lError)
+            ' The computer SID is logged only; advapi32 is there on Windows alone.
+            Dim localMachineSid As String = If(Environment.OSVersion.Platform = PlatformID.Win32NT, m_clsMELRADEX.MELRADEX_GetLocalComputerSID(lError), "")
             If String.IsNullOrEmpty(localMachineSid) AndAlso m_clsMELRADEX.cMELRADEXLog.LogIsActive Then _
                 m_clsMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Error obtaining local machine SID - {0}", lError), True, True)
             If m_clsMELRADEX.cMELRADEXLog.LogIsActive Then _

@@ -1,7 +1,7 @@
 ' Added by the contracts helper (issue 5): the members of MELRADEXEnums that the contracts
 ' library's data carry, as their callers name them; the rest of MELRADEXEnums is the base's.
 Namespace Global.PelneVex
-Public Class MELRADEXEnums
+Partial Public Class MELRADEXEnums
   Public Enum PropertyPageTypes As Integer
     Uninitialized = 0
     CaseSettings
@@ -80,11 +80,14 @@ Public Class MELRADEXEnums
     AllowAdministerHold = &H8
     AllowAdministerResume = &H10
     AllowAdministerSuspend = &H20
-    CanAdminObject = &H40
+    ' The status hub's names of the same grants: viewing a job (View), its status details
+    ' (ViewDetails) and administering it (Administer); JobPermissions grants View and
+    ' ViewDetails where no permission table applies, and the hub sends status on CanStatusObject.
+    CanAdminObject = Administer
     CanCreateObject = &H80
     CanRunObject = &H100
-    CanStatusObject = &H200
-    CanViewObject = &H400
+    CanStatusObject = ViewDetails
+    CanViewObject = View
     DenyAdminister = &H800
     DenyAdministerCancel = &H1000
     DenyAdministerHold = &H2000
@@ -103,6 +106,24 @@ Public Class MELRADEXEnums
     View = &H4000000
     ViewDetails = &H8000000
     Write = &H10000000
+  End Enum
+  ''' <summary>
+  ''' Security.Permissions (027): the allow bits are those of PermissionGrantedFlags, so one
+  ''' value serves a security row and a granted set; the deny bits lie below them.
+  ''' </summary>
+  <Flags> Public Enum Permissions_ As Integer
+    DenyEnable = &H1
+    DenyRead = &H2
+    DenyWrite = &H4
+    DenyFullControl = &H8
+    DenyOverrideAdd = &H10
+    DenyOverrideDelete = &H20
+    Enable = PermissionGrantedFlags.Enable
+    Read = PermissionGrantedFlags.Read
+    Write = PermissionGrantedFlags.Write
+    FullControl = PermissionGrantedFlags.FullControl
+    OverrideAdd = PermissionGrantedFlags.OverrideAdd
+    OverrideDelete = PermissionGrantedFlags.OverrideDelete
   End Enum
   Public Enum JobObjectStatus As Integer
     Unknown = 0

@@ -36,6 +36,25 @@ Partial Public Class MELRADEXCommon
         SyncEndpoint = 9
         MFTHub = 10
         MELRADEXSyncWeb = 11
+        ' Names that the status hub (020) reads; numbers beyond the first commit's.
+        Maestro = 12
+        SyncScheduler = 13
+        SyncSchedulerJobServiceBusOffline = 14
+        ' Names that the licence library (025) uses: two older spellings, then numbers beyond the
+        ' first commit's.
+        Sync = SureSync
+        MigPro = MigratePro
+        ServeredPlus = 15
+        ServeredNetworkPlus = 16
+        ServeredLocalPlus = 17
+        CloudPlus = 18
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
+        ' Names that the journal service (018) and the status monitor (021) read.
+        AccessMFT = 19
+        NDS_Professional = 20
+        MirrorService = 21
+        SureSyncMFT = MFTServer
     End Enum
 
     ''' <summary>
@@ -96,6 +115,58 @@ Partial Public Class MELRADEXCommon
         MELRADEXComService9 = 54
         SQLProtect9 = 55
         SyncEndpoint9 = 56
+        ' Names that the service base (002) and the status hub (020) read; numbers beyond the
+        ' first commit's.
+        FileMover = 60
+        FileMoverPlus = 61
+        FileMoverStandard = 62
+        FileMoverEnterprise = 63
+        FileMoverExpress = 64
+        ClientService_SureSync = 65
+        ClientStandAlone_SureSync = 66
+        ClientService_SureSync_v8 = 67
+        ClientStandAlone_SureSync_v8 = 68
+        ' Names that the licence library (025) uses: older spellings, then the licensed products
+        ' and add-ons on numbers beyond the first commit's.
+        NoProduct = None
+        NoSet = None
+        MIGPRO = MigratePro
+        SyncPlus = 200
+        ArchiveSourcePlus = 201
+        ComAgentPlus = 202
+        LockingPlus = 203
+        MigratePlus = 204
+        SyncSQLDriver = 205
+        SQLServerProtect = 206
+        SQLProtectSuite = 207
+        SQLProtectMigrate = 208
+        SQLProtectMonitor = 209
+        SQLProtectSourceControl = 210
+        SQLProtectSync = 211
+        SQLProtectSecureCopy = 212
+        SureSyncDesktop = 213
+        SureSyncEndpointSource = 214
+        SureSyncEndpointTarget = 215
+        EndPoint = 216
+        WorkstationUpdate = 217
+        ActivationServers = 218
+        ServerSaver = 219
+        PerformanceMonitor = 220
+        AutoAlert = 221
+        SPIShield = 222
+        ICMFully = 223
+        SUREMIG = 224
+        MIGPROSERVER = 225
+        MIGPROWORKSTATION = 226
+        ADMCEnhacedExtenderQB = 227
+        DistributionEnhacedExtenderQB = 228
+        FileSysEnhacedExtenderQB = 229
+        ProdIntelEnhacedExtenderQB = 230
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
     End Enum
 
     ''' <summary>
@@ -145,6 +216,66 @@ Partial Public Class MELRADEXCommon
         Website = 21
         Communications = 22
         ClientAgentConfig = 23
+        ' Programs that the status hub (020) names as subscribers and publishers; numbers beyond
+        ' the first commit's.
+        AppHost = 100
+        AutoIngestWizard = 101
+        AutomateStateService = 102
+        CPMAdmin = 103
+        CPMObserver = 104
+        CalendarFinishedTrigger = 105
+        ClientGUI = 106
+        EventLogViewer = 107
+        EyeOnFiles = 108
+        FileProcessor_ActiveSyncServer = 109
+        JobAgent = 110
+        MELRADEXCalendar = 111
+        MELRADEXCallback_Bus = 112
+        MELRADEXComFinishedTrigger = 113
+        MELRADEXJobMgr_Bus = 114
+        MELRADEXLaunchAgent = 115
+        MELRADEXProgramDetailReview = 116
+        MELRADEXScheduler_Bus = 117
+        MELRADEXSysObjMgr_Bus = 118
+        MELRADEXVerify_Bus = 119
+        MediaFilesWizard = 120
+        Replicator = 121
+        ReplicatorService = 122
+        SOAPAnalyzer = 123
+        SPIUIAdmin_Bus = 124
+        SSEndpoint = 125
+        ScheduleWizard = 126
+        Scheduler = 127
+        ServiceGUI = 128
+        ServicePublisherMFT = 129
+        StatusMonitor = 130
+        SureSyncAdministrator = 131
+        SureSyncEndpoint = 132
+        SureSyncEndpointClient = 133
+        SureSyncLive = 134
+        SureSyncStatus = 135
+        SureSyncWizard = 136
+        SyncDriverStatus = 137
+        SyncDriverWizard = 138
+        SyncSchedulerEnterprise = 139
+        SyncSchedulerHub = 140
+        WebApp = 141
+        WebConsole = 142
+        ' 022's names: the unattended log clean-up program and the agent (the service host).
+        AutoLogDBCleanup = 143
+        GE_Agent = ComService
+        ' 027's name of the mover program
+        SyncMover4 = 144
+        ' The licence library's (025) names: the agent is the com service; no program of the repo
+        ' is the migration program.
+        Agent = ComService
+        Migrate = 145
+        ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
+        ' configuration window and the desktop GUI.
+        MELRADEX_PROGID_SSA = SyncFiles
+        MELRADEX_PROGID_SSS = SyncScheduler
+        MELRADEX_PROGID_CFG = MELRADEXComConfig
+        MELRADEX_PROGID_SSG = SyncDeskTop
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -272,6 +403,10 @@ Partial Public Class MELRADEXCommon
         WNNC_NET_HOB_NFS = &H320000      '   Hob NFS
         WNNC_NET_SHIVA = &H330000        '   Shiva
         WNNC_NET_IBMAL = &H340000        '   IBMAL
+        ' 019: servers mounted through NFS (Unix, Mac OS X, a Unix shell)
+        net_NFSxxx = &H1000000
+        net_MacOSX_xx = &H1010000
+        net_UnixShell_xx = &H1020000
     End Enum
 
     ''' <summary>
@@ -287,6 +422,24 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
+        ' Names that the services (002, 020) use: None, the plain error, a refusal that is fatal
+        ' to the caller only (FatalSubordinate), a notice not to be taken as an error
+        ' (NonFatalOverride), and Critical.
+        None = Event_None
+        [Error] = Event_Exception
+        NonFatalOverride = Event_Warning
+        FatalSubordinate = Event_JobFail
+        Critical = Event_AppFail
+        ' 010's spelling
+        [Exception] = Event_Exception
+        ' 028's spelling
+        Information = Event_Detail
+        ' 025: an unlicensed agent, whose jobs do not run
+        Caution = Event_JobFail
+        ' The journal service's (018) name.
+        Error_ = Event_Exception
     End Enum
 
     ''' <summary>
@@ -415,6 +568,26 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        Bug = 150
+        ' Categories that the services (002, 020) use.
+        Undefined = None
+        Service = 151
+        ServiceConnect = 152
+        ServiceValidation = 153
+        ' 028's categories (queue manager)
+        ConnectionAttempt = 154
+        WaitingForTwinPath = 155
+        FileSystem = 156
+        FileIsOpen = 157
+        AgentsCom = 158
+        ' The database utility's (031) category of connection set-up failures.
+        Initialization = 159
+        ' 010's spellings
+        Informational = Info
+        SystemFailure = ProcessFault
+        ' Categories that the journal service (018) uses.
+        General_Health = 154
+        Connecting = AgentConnecting
     End Enum
 
 
@@ -757,6 +930,17 @@ Partial Public Class MELRADEXCommon
         LOCALE_USER_DEFAULT = 1024
     End Enum
 
+
+    ''' <summary>
+    ''' The levels the WPF theme passes to MELRADEX_RoutinePush; both leave the trace flag as the
+    ''' system default (-2) sets it.
+    ''' </summary>
+    Public Enum TraceLevel
+        TraceLevelProcedure = -2
+        TraceLevelMethodArgs = -2
+        ' 025's name
+        Verbose = -2
+    End Enum
 
     Public Enum EnterExitTraceLevels
         NoTracing = 0

@@ -34,7 +34,6 @@ Partial Public Class MELRADEXStatus
     Dim m_PublishQueue As New Queue(Of PubInfoWrapper)
     Dim m_PublishQueueByKey As New Dictionary(Of Guid, PubInfoWrapper)
     Dim m_WorkPending As New Threading.ManualResetEvent(False)
-    Private Property m_NextSendToSubscribers As DateTime = New DateTime(599266080000000000)
 
     '===========================================================================
     ' Physical service session id to use per copy on this host
@@ -55,6 +54,10 @@ Partial Public Class MELRADEXStatus
 
     Dim m_LockLicenseCheck As New MELRADEXReaderWriterLockSlim("m_LockLicenseCheck", Threading.LockRecursionPolicy.SupportsRecursion)
 
+    ''' <summary>
+    ''' Keyed by upper-cased machine name and guarded by SyncLock on the dictionary itself; every
+    ''' lookup must upper-case its key the same way.
+    ''' </summary>
     Private m_ServiceStatusOperationContexts As New Dictionary(Of String, System.ServiceModel.OperationContext)
 
     Dim m_RemoteToLocalScheduleId As New Dictionary(Of Guid, Integer)
@@ -264,7 +267,7 @@ Partial Public Class MELRADEXStatus
             ' so calls arriving through either find them set.
             MELRADEXStatusBus.ptrGetServiceStatus = AddressOf GetServiceStatus
             MELRADEXStatusBus.ptrPublish = AddressOf Publish
-            MELRADEXStatusBus.ptrRestartService = AddressOf RestartService
+            MELRADEXStatusBus.ptrRestartService = AddressOf RestartServices
 
             MELRADEXStatusBus.ptrSendCommand = AddressOf SendCommand
             MELRADEXStatusBus.ptrSendCommandResponse = AddressOf SendCommandOrResponse

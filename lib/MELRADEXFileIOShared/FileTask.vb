@@ -620,12 +620,13 @@ End Class
         Fatal_FTPError
         Timeout_WillRetry
         UserCancel
-        ActionOffline
-        ActionWaiting
-        NodeAlreadyProcessed
-        NodeDisabled
+        ' 028's results (queue manager); PendingProcessing is 028's name of Pending
         NodeTypeNotFound
-        PendingProcessing
+        NodeDisabled
+        NodeAlreadyProcessed
+        ActionWaiting
+        ActionOffline
+        PendingProcessing = Pending
         eSuccess
     End Enum
 

@@ -13,7 +13,7 @@ End Class
 <DataContract()> Public Class JrnlQueueItem
 End Class
 
-<DataContract()> Public Class MELRADEXSerialized
+<DataContract()> Partial Public Class MELRADEXSerialized
 End Class
 
 ''' <summary>One version of a file in an archive folder (the worker lists them for a browse).</summary>

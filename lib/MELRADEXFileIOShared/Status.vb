@@ -23,7 +23,8 @@ End Enum
         JobList = &H2
         JobDetail = &H4
         ExecDetail = &H8
-        HistoryDetail = &H10
+        ' The status monitor's (021) name for the job summaries that the hub sends (Summary).
+        HistoryDetail = Summary
         ScheduleDetail = &H20
         AnyJobChange = &H40
         JobChangeOnlyOnStart = &H80
@@ -37,7 +38,8 @@ End Enum
         DatabaseInfo = &H8000
         MirrorPublishers = &H10000
         MinutesToDetail = &H20000
-        AttributesNeeded = &H40000
+        ' The status monitor's name for the database information (permissions, connection).
+        AttributesNeeded = DatabaseInfo
         BlockedUsers = &H80000
         DetailCommServices = &H100000
         DetailInstanceInfo = &H200000
@@ -50,10 +52,19 @@ End Enum
         LockAgentStatus = &H10000000
         LockStatus = &H20000000
         Locks = &H40000000
-        Requested = &H80000000L
+        ' The status monitor's name for asking the publishers for their status (PublishChangeFlags.Status).
+        Requested = PublishChangeFlags.Status
         RetryQueue = &H4000000000L
         StatusClientDetails = &H8000000000L
         StatusServersDetails = &H10000000000L
+        ' The bits of PublishChangeFlags, which travel in DetailsNeeded: members here so that
+        ' a request carrying them can be serialized.
+        Status = PublishChangeFlags.Status
+        FileInfos = PublishChangeFlags.FileInfos
+        ScheduleDriven = PublishChangeFlags.ScheduleDriven
+        DesktopFolderName = PublishChangeFlags.DesktopFolderName
+        WhoAmI = PublishChangeFlags.WhoAmI
+        SubscriberTraceShutdown = PublishChangeFlags.SubscriberTraceShutdown
     End Enum
 
     <DataMember()> Public RequestId As Guid
@@ -218,7 +229,7 @@ End Class
 ''' What the status hub sends its subscribers: the publisher's state, with StatusChange telling
 ''' which parts changed. A PublisherInfo is the same with what only the publisher sends.
 ''' </summary>
-<DataContract(), KnownType(GetType(PublisherInfo))> Public Class StatusPackage
+<DataContract(), KnownType(GetType(PublisherInfo))> Partial Public Class StatusPackage
     <Flags()> Public Enum StatusPkg_Flags
         None = 0
         Service = &H1
@@ -398,7 +409,7 @@ End Class
 End Class
 
 ''' <summary>A command to a program or service, passed on by the status hub; long ones travel in segments.</summary>
-<DataContract()> Public Class CommandRequest
+<DataContract()> Partial Public Class CommandRequest
     Public Enum CommandTypes
         None = 0
         Start
@@ -504,11 +515,11 @@ End Class
 End Class
 
 ''' <summary>An alert carried by a command.</summary>
-<DataContract()> Public Class StatusAlert
+<DataContract()> Partial Public Class StatusAlert
 End Class
 
 ''' <summary>A log record carried by a command.</summary>
-<DataContract()> Public Class LogRecord
+<DataContract()> Partial Public Class LogRecord
 End Class
 
 ''' <summary>A lock that a job holds on a file or folder.</summary>
@@ -689,16 +700,7 @@ End Class
 End Class
 
 ''' <summary>The status hub's answer to GetServiceStatus.</summary>
-<DataContract()> Public Class StatusServiceStatus
-    ''' <summary>What a client asks for in GetServiceStatus's ClientFlags, and how the hub answers.</summary>
-    <Flags()> Public Enum Status_Flags
-        None = 0
-        Refresh = &H1
-        RefreshLicenses = &H2
-        GetLicense = &H4
-        ClientReady = &H8
-        ClientTooOld = &H10
-    End Enum
+<DataContract()> Partial Public Class StatusServiceStatus
 End Class
 
 ''' <summary>The status windows' names for bits of StatusPackage.Flags.</summary>
