@@ -152,6 +152,16 @@ End Class
     End Function
 End Class
 
+''' <summary>Trace items a service can be asked for in RequestTrace.LogDetailLevel (bits above LogDetailLevels').</summary>
+<Flags()> Public Enum LogTraceItems As Long
+    None = 0
+    eTrace = &H100000000000000L
+    eJournalIO = &H200000000000000L
+    eJournalJob = &H400000000000000L
+    eLockDriver = &H800000000000000L
+    eLogMemory = &H1000000000000000L
+End Enum
+
 ''' <summary>A request to trace, sent to a service.</summary>
 <DataContract()> Public Class RequestTrace
     Public Enum RequestTypes
@@ -330,6 +340,8 @@ End Class
     <DataMember()> Public LockStatuses() As LockStatus
     <DataMember()> Public ObjectChangeList As List(Of ObjectChange)
     <DataMember()> Public DBConnectInfo As DBConnectInfo
+    ''' <summary>All the locks, by LockId, as each side keeps them; they travel in parts through LockStatuses.</summary>
+    <IgnoreDataMember()> Public LockStatusList As Dictionary(Of Guid, LockStatus)
 
     ''' <summary>One line for the log: who published what, and which parts changed.</summary>
     Public Function StatusPackageSummary() As String
@@ -369,8 +381,6 @@ End Class
     <DataMember()> Public PermissionsDictionary As Dictionary(Of String, MELRADEXEnums.PermissionGrantedFlags)
     <DataMember()> Public RemoteToLocalScheduleId As Dictionary(Of Guid, Integer)
     <DataMember()> Public RemoteToLocalExecId As Dictionary(Of Guid, Integer)
-    ''' <summary>All the publisher's locks; sent in parts through LockStatuses.</summary>
-    <IgnoreDataMember()> Public LockStatusList As Dictionary(Of Guid, LockStatus)
 
     ''' <summary>A copy that keeps only the parts named in Which.</summary>
     Public Function Clone(Which As StatusChangeFlags) As PublisherInfo
@@ -480,6 +490,23 @@ End Class
     <DataMember()> Public StatusAlerts As List(Of StatusAlert)
     <DataMember()> Public LogRecords() As LogRecord
     <DataMember()> Public FileName As String
+    <DataMember()> Public FolderId As Integer
+    <DataMember()> Public LockId As Guid
+    <DataMember()> Public RequestorGroups As String
+    <DataMember()> Public PermissionsGranted As MELRADEXEnums.PermissionGrantedFlags
+    ''' <summary>The versions of a file that a browse of an archive folder found (the worker's spelling).</summary>
+    <DataMember()> Public FileVerisons As FileVersion()
+
+    ''' <summary>The other spelling of RequestorGroups.</summary>
+    Public Property RequesterGroups As String
+        Get
+            Return RequestorGroups
+        End Get
+        Set(value As String)
+            RequestorGroups = value
+        End Set
+    End Property
+    <DataMember()> Public RequestTrace As RequestTrace
     <DataMember()> Public ViaServiceBus As Boolean
 
     Public Function Clone() As CommandRequest
@@ -523,6 +550,7 @@ End Class
     <DataMember()> Public BlockedUsers As String()
     <DataMember()> Public Flags As LockStatus_Flags
     <DataMember()> Public NextLockTestTime As DateTime
+    <DataMember()> Public LockStartTime As DateTime
 
     Public Function Clone() As LockStatus
         Return DeepCopy(Me)
@@ -674,6 +702,14 @@ End Class
 ''' <summary>The status hub's answer to GetServiceStatus.</summary>
 <DataContract()> Partial Public Class StatusServiceStatus
 End Class
+
+''' <summary>The status windows' names for bits of StatusPackage.Flags.</summary>
+<Flags()> Public Enum StatusFlags
+    None = 0
+    UsesLocking = StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Locking
+    Grouped = StatusPackage.StatusPackageFlags.IsGroup
+    NoTerminateAllowed = &H800000
+End Enum
 
 ''' <summary>The group a job belongs to.</summary>
 <DataContract()> Public Class JobGroupStatus
