@@ -8,6 +8,7 @@ End Class
 
 ''' <summary>The journal's answer to a RequestMonitor: its RequestId and the error, if any.</summary>
 Partial Public Class ResponseToRequest
+    <DataMember()> Public ExData As DorleTra.MELRADEXExceptionData
 
     Public Overrides Function ToString() As String
         Return String.Format("ResponseToRequest RequestId={0}{1}", RequestId,
