@@ -606,6 +606,13 @@ End Class
         Fatal_FTPError
         Timeout_WillRetry
         UserCancel
+        ' 028's results (queue manager)
+        PendingProcessing
+        NodeTypeNotFound
+        NodeDisabled
+        NodeAlreadyProcessed
+        ActionWaiting
+        ActionOffline
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
