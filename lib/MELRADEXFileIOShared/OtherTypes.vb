@@ -19,7 +19,7 @@ End Class
 <DataContract()> Public Class JrnlQueueItem
 End Class
 
-<DataContract()> Public Class MELRADEXSerialized
+<DataContract()> Partial Public Class MELRADEXSerialized
 End Class
 
 <DataContract()> Public Class FileVersion
