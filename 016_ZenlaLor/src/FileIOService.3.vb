@@ -32,7 +32,6 @@ Partial Public Class FileIOService
     ''' <summary>
     ''' Guarded by the Shared LockFileTaskPool object, not by locking the dictionary itself.
     ''' </summary>
-    Private m_FileTaskPool As Dictionary(Of Guid, FileTask)
 
     Private m_ServiceStartTime As DateTime
 
@@ -41,7 +40,6 @@ Partial Public Class FileIOService
     ''' </summary>
     Private m_CopyBlockTasksForRemotes As Dictionary(Of Guid, CopyBlockTask)
 
-    Friend Shared LockFileTaskPool As Object
 #End Region ' Delcarations
 
 #Region "Public Methods"

@@ -21,27 +21,19 @@ Partial Public Class FileIOService
     ''' Shared lock object that guards m_FileTaskPool. Code reading or changing the pool
     ''' synchronizes on this object, not on the dictionary itself.
     ''' </summary>
-    Friend Shared LockFileTaskPool As Object
     Private m_LockUNCPathConnections As MELRADEXMutexTraced
 
-    Private m_JobStates As Dictionary(Of Guid, JobStateItem)
     Private m_JobIdsToReleaseUNCConnections As HashSet(Of Guid)
 
     'The request queue is a priority queue
-    Private m_ReceivedRequestQueue As PriorityQueue(Of FileTaskRequest)
-    Private m_ReceviedRequestAvailable As ManualResetEvent ' This is set whenever a request is in ReceivedRequestQueue 
     Private m_DelayedFileCopies As Queue(Of FileTaskRequest)
 
-    Private m_FileTaskPool As Dictionary(Of Guid, FileTask)
 
-    Private m_CopyBlockTasksForRemotes As Dictionary(Of Guid, CopyBlockTask)
-    Private WithEvents m_ServiceSet As ComServiceSet
     Private WithEvents m_FileIOTimer As System.Timers.Timer
 
 #End Region
 #Region "Public variables"
 
-    Friend Shared ServiceLogTaskId As String
 
 #End Region
 #Region "Public Methods"

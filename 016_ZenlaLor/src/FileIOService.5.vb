@@ -22,7 +22,6 @@ Partial Public Class FileIOService
    ''' decide when it is disconnected.
    ''' </summary>
    Private m_UNCPathConnections As Dictionary(Of String, UNCPathConnection)
-   Private m_LockUNCPathConnections As MELRADEXMutexTraced
 
 #Region "Methods"
 

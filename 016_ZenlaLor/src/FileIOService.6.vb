@@ -33,14 +33,11 @@ Partial Public Class FileIOService
     Dim m_DelayedCopyProgress As Dictionary(Of String, List(Of FileActionStatus))
 
     'This object is used to signale the wakeup thread that it should check the next 
-    Dim m_ReceviedRequestAvailable As ManualResetEvent
 
     'Stores references to all of the active copy block tasks. 
 
-    Dim m_ServiceTraceFlags As MELRADEXEnums.LogDetailLevels
 
     'This indicates force to use wrap trace.
-    Dim m_ServiceUsingWrapTrace As Boolean
 
     Friend Function GarbageCollect() As Boolean
         ' Static locals persist for this instance between calls. The first call collects as soon

@@ -16,7 +16,6 @@ Partial Public Class FileIOService
     ''' Keyed by JobId and locked on itself. LastJobReference is refreshed on every send and every
     ''' return.
     ''' </summary>
-    Private m_JobStates As Dictionary(Of Guid, JobStateItem)
 
     ''' <summary>
     ''' Holds finished requests waiting to go back to their agents. It is locked on itself.
@@ -26,9 +25,6 @@ Partial Public Class FileIOService
     ''' This stays set while the pool may hold items and is reset only when a dequeue finds the pool
     ''' empty.
     ''' </summary>
-    Private m_RequestsAvailableForReturn As ManualResetEvent
-    Private WithEvents m_ServiceSet As ComServiceSet
-    Friend Shared ServiceLogTaskId As String
 
 #Region "Private Methdos"
     Private Sub FileIORequest(Request As FileTaskRequest, IsOneWay As Boolean)

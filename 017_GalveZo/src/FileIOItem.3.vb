@@ -30,22 +30,6 @@ Partial Friend Class FileIOItem
     Implements IDisposable
 
 #Region "Private Data Members"
-    Private ModuleName As String
-    Private m_FileHandle As Microsoft.Win32.SafeHandles.SafeFileHandle
-    Private m_FileRequest2 As MELRADEXFileRequest2
-    Private m_OpenShareMode As ShareFlags
-    Private m_DestinationPathInfo As MELRADEXPathInfo
-    Private m_FilePathInfo As MELRADEXPathInfo
-    Private m_VSSSnapshotPath As String
-    Private m_UseVSS As Boolean
-    Private m_LastError As APIErrors
-    Private m_LastException As MELRADEXException
-    Private m_IOStartTime As Double
-    Private m_TotalIOMilliSeconds As Double
-    Private m_FtpClass As MELRADEXFtp
-    Private m_IsFtp As Boolean
-    Private _SnapshotExpireSeconds As Integer
-    Private disposedValue As Boolean
 #End Region
 
 #Region "Public Function FileExists"
@@ -108,65 +92,6 @@ Partial Friend Class FileIOItem
 #End Region
 
 #Region "Public Function FolderExists"
-    Public Function FolderExists(ByVal FullPath As MELRADEXPathInfo) As Boolean
-        Dim PreviousModuleName As Integer
-        Dim Success As Boolean = False
-        Dim Attributes As IO.FileAttributes
-
-        Try
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FolderExists")
-            m_LastError = APIErrors.ERROR_SUCCESS
-
-            ' Verify the file name before we do anything else. 
-            If FullPath Is Nothing Then
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                    cMELRADEX.cMELRADEXLog.InsertMsg("Invalid path passed.  Must not be empty or null.", True, True)
-                End If
-                ' A missing path object is recorded as ERROR_FILE_NOT_FOUND, so the closing log
-                ' shows an error.
-                m_LastError = APIErrors.ERROR_FILE_NOT_FOUND
-            Else
-                ' Drive roots such as C:\ are three characters with the trailing backslash. They
-                ' go through Directory.Exists instead of GetFileAttributes.
-                If Len(cMELRADEX.MELRADEX_BackslashAtEnd(FullPath.FullPath)) <= 3 Then            ' C:\    \\UNC\
-                    Success = Directory.Exists(FullPath.FullPath)
-                ElseIf FullPath.IsUNC AndAlso cMELRADEX.MELRADEX_NoBackslashAtEnd(FullPath.FullPath).Split("\"c).Length <= 2 Then
-                    Success = Directory.Exists(FullPath.FullPath)
-                Else
-                    Attributes = CType(WinAPIs.GetFileAttributes(FullPath.InternalPath(False)), IO.FileAttributes)
-                    If Attributes = CType(-1, IO.FileAttributes) Then
-                        m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg($"Error in GetFileAttributes for {FullPath}. ErrorCode={m_LastError} {MELRADEXCommon.DecodeAPIError(CInt(m_LastError))}", True, True)
-                        End If
-                    ElseIf (Attributes And IO.FileAttributes.Directory) <> 0 Then
-                        Success = True
-                    Else
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            cMELRADEX.cMELRADEXLog.InsertMsg($"Passed path {FullPath} is not a folder. Returned attributes={Attributes.ToString}", True, True)
-                        End If
-                    End If
-                End If
-            End If
-        Catch ex As Exception
-            If Not disposedValue Then
-                MELRADEX_AssertErrAttach(ex)
-                Throw
-            End If
-        Finally
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                If m_LastError = APIErrors.ERROR_SUCCESS Then
-                    ' FullPath may be Nothing here, hence the null-conditional access.
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"FolderExists={Success}, Path={FullPath?.InternalPath(False)}", True, True)
-                Else
-                    cMELRADEX.cMELRADEXLog.InsertMsg($"FolderExists={Success}, Path={FullPath?.InternalPath(False)}, m_LastError={m_LastError} {MELRADEXCommon.DecodeAPIError(CInt(m_LastError))}", True, True)
-                End If
-            End If
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
-        End Try
-
-        Return Success
-    End Function
 #End Region
 
 #Region "Private Sub IOStart -- Track the start of a disk IO operation"
