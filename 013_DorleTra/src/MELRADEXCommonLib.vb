@@ -355,6 +355,8 @@ Partial Public Class MELRADEXCommon
         NonFatalOverride = Event_Warning
         FatalSubordinate = Event_JobFail
         Critical = Event_AppFail
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
         ' 010's spelling
         [Exception] = Event_Exception
     End Enum
@@ -490,6 +492,7 @@ Partial Public Class MELRADEXCommon
         Service = 150
         ServiceConnect = 151
         ServiceValidation = 152
+        Bug = 150
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
@@ -835,6 +838,15 @@ Partial Public Class MELRADEXCommon
         LOCALE_USER_DEFAULT = 1024
     End Enum
 
+
+    ''' <summary>
+    ''' The levels the WPF theme passes to MELRADEX_RoutinePush; both leave the trace flag as the
+    ''' system default (-2) sets it.
+    ''' </summary>
+    Public Enum TraceLevel
+        TraceLevelProcedure = -2
+        TraceLevelMethodArgs = -2
+    End Enum
 
     Public Enum EnterExitTraceLevels
         NoTracing = 0
