@@ -1,7 +1,7 @@
 ' Added by the contracts helper (issue 5): the members of MELRADEXEnums that the contracts
 ' library's data carry, as their callers name them; the rest of MELRADEXEnums is the base's.
 Namespace Global.PelneVex
-Public Class MELRADEXEnums
+Partial Public Class MELRADEXEnums
   Public Enum PropertyPageTypes As Integer
     Uninitialized = 0
     CaseSettings
