@@ -134,6 +134,39 @@ Partial Public Class MELRADEXEnums
     FILE_FLAG_OPEN_REPARSE_POINT = &H200000UI
   End Enum
 
+  ''' <summary>How an item is stored or handled inside an archive or a restore.</summary>
+  Public Enum ArchInternalTypes As Integer
+    NormalFile = 0
+    Alter_File
+    Alter_FileMFT
+    Alter_Folder
+    Alter_FolderMFT
+    Cab
+    DateVersion
+    Delete_File
+    Delete_Folder
+    Exe
+    FileCatalystZipz
+    InstallMaster
+    LocalArchive
+    LocalCDWrite
+    LocalDVDWrite
+    MFTDateVersion
+    MTRestoreEmptyFolder
+    MTRestoreTempFile
+    MelradexZipFileStream
+    Obnetra_Custom_Per_File
+    Obnetra_Custom_Per_Folder
+    Reparse
+    RestoreEmptyFolder
+    RestoreTempFile
+    SecuritySimStream
+    SecurityStream
+    WindowsCompressedFolder
+    ZIP
+    ZipFile
+  End Enum
+
   <Flags()> Public Enum TokenPrivileges As Integer
     SE_BACKUP_PRIVILEGE = 1
     SE_RESTORE_PRIVILEGE = 2

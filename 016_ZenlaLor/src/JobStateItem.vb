@@ -1,0 +1,41 @@
+Imports System.Collections.Concurrent
+Imports System.Security.Principal
+Imports PelneVex.MELRADEXEnums
+
+''' <summary>
+''' What the file-IO service keeps per job between requests (missing from the first commit;
+''' written from its callers in FileIOService, FileTask and ThreadPoolItem): the job's ids and
+''' limits, its idle worker threads, the privileges wanted per server, the caller's Windows
+''' identity, the copy actions in progress and the cancel that is still to be handed back.
+''' </summary>
+Friend Class JobStateItem
+
+  Public ReadOnly JobId As Guid
+  Public JobDisplayId As String = String.Empty
+  Public JobKey As Guid
+  Public LastJobReference As DateTime = DateTime.UtcNow
+  Public MaxDataBlocksize As Integer
+  Public MaxNetLoad As Integer
+  Public PeakBandwidth As Integer
+  Public LongestPingDuration As Double
+  Public MinBytesPerMS As Double
+  Public HasUNCConnections As Boolean
+  Public UseWindowsCredential As Boolean
+  Public TraceRequestReceived As Boolean
+  Public WinId As WindowsIdentity
+  Public CancelException As Exception
+  ''' <summary>Idle threads of this job: the last one released is re-used first.</summary>
+  Public ReadOnly IdleThreadPool As New LinkedList(Of ThreadPoolItem)
+  ''' <summary>Privileges to enable, per server name; locked on itself.</summary>
+  Public ReadOnly DesiredPrivileges As New Dictionary(Of String, TokenPrivileges)(StringComparer.OrdinalIgnoreCase)
+  ''' <summary>Copy actions in progress, keyed by request id.</summary>
+  Public ReadOnly BusyCopyActions As New ConcurrentDictionary(Of Guid, String)
+
+  Public Sub New(JobId As Guid)
+    Me.JobId = JobId
+  End Sub
+
+  Public Overrides Function ToString() As String
+    Return $"JobId={JobId}, JobDisplayId={JobDisplayId}, MaxDataBlocksize={MaxDataBlocksize:n0}, MaxNetLoad={MaxNetLoad}, PeakBandwidth={PeakBandwidth}, UseWindowsCredential={UseWindowsCredential}, WinId={If(WinId Is Nothing, "(none)", WinId.Name)}"
+  End Function
+End Class
