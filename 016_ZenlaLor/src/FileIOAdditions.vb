@@ -31,3 +31,32 @@ Friend Class StreamState
   Public BytesToProcess As Integer
   Public LastBlock As Boolean
 End Class
+
+Partial Friend Class FileIOItem
+  ''' <summary>Closes what the item holds open: its stream and file handle, and its compressor.</summary>
+  Protected Overridable Sub Dispose(disposing As Boolean)
+    If Not disposedValue Then
+      If disposing Then
+        If m_FileStream IsNot Nothing Then m_FileStream.Dispose() : m_FileStream = Nothing
+        If m_FileHandle IsNot Nothing Then m_FileHandle.Dispose() : m_FileHandle = Nothing
+        If m_CompressClass IsNot Nothing Then m_CompressClass.Dispose() : m_CompressClass = Nothing
+      End If
+      disposedValue = True
+    End If
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    Dispose(True)
+  End Sub
+End Class
+
+Partial Friend Class FileTask
+  ''' <summary>Disposes the delta copy's file items and the task's wait handles.</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If m_CopyDeltaSource IsNot Nothing Then m_CopyDeltaSource.Dispose() : m_CopyDeltaSource = Nothing
+    If m_CopyDeltaSeed IsNot Nothing Then m_CopyDeltaSeed.Dispose() : m_CopyDeltaSeed = Nothing
+    For Each WaitHandle In {m_SeedBufferAvailable, m_SeedBufferCanAdd, m_BackgroundDestWriterPause, m_DeltaNeedsAvailable, m_InterTaskRequestQueueAvailable, m_DeltaBufferAvailable}
+      If WaitHandle IsNot Nothing Then WaitHandle.Dispose()
+    Next
+  End Sub
+End Class

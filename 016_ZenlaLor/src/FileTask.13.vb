@@ -5,13 +5,13 @@ Imports System.Data.SqlClient
 Imports System.Runtime.InteropServices
 
 Imports PelneVex.WinAPIs
-Imports SPIBrowseLib4.FileBrowse
-Imports DorleTra.SPICommon
+Imports MELRADEXBrowseLib4.FileBrowse
+Imports DorleTra.MELRADEXCommon
 Imports DorleTra.SPIException
-Imports SPILicenseLib4.SPILicense
+Imports MELRADEXLicenseLib4.SPILicense
 Imports JaldaVia.Azure
 
-Imports SPIThrottleLib
+Imports MELRADEXThrottleLib
 
 #End Region
 
@@ -31,7 +31,7 @@ Partial Friend Class FileTask
     Private Sub ProcessRename()
 
         Dim intEntryID As Integer
-        Dim DestPath As SPIFileIOShared.SPIPathInfo, SrcPath As SPIFileIOShared.SPIPathInfo
+        Dim DestPath As MELRADEXFileIOShared.MELRADEXPathInfo, SrcPath As MELRADEXFileIOShared.MELRADEXPathInfo
 
         ' Once set, this stays True for every later path in the same call, so those paths also
         ' skip the existence checks below.
@@ -55,8 +55,8 @@ Partial Friend Class FileTask
                    m_CurActionPath.IsSourcePath Then Continue For
 
                 'Build the path info objects. 
-                SrcPath = New SPIFileIOShared.SPIPathInfo(FullPath(m_CurActionPath), False, False, 0, False)
-                DestPath = New SPIFileIOShared.SPIPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False)
+                SrcPath = New MELRADEXFileIOShared.MELRADEXPathInfo(FullPath(m_CurActionPath), False, False, 0, False)
+                DestPath = New MELRADEXFileIOShared.MELRADEXPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False)
 
                 'Check if file not renamed due to being part of surrogate file 
                 If String.Compare(SrcPath.FullPath, DestPath.FullPath, True) = 0 Then
@@ -173,7 +173,7 @@ Partial Friend Class FileTask
     ''' <param name="NewName">The new path to use for the object</param>
     ''' <param name="ActnPath">The action path of the object being renamed.</param>
     ''' <returns>Returns true if the rename succeeds</returns>
-    Private Function RenameFile(ByVal ExistingName As SPIFileIOShared.SPIPathInfo, ByVal NewName As SPIFileIOShared.SPIPathInfo,
+    Private Function RenameFile(ByVal ExistingName As MELRADEXFileIOShared.MELRADEXPathInfo, ByVal NewName As MELRADEXFileIOShared.MELRADEXPathInfo,
                                 ByVal ActnPath As SPIFileIOShared.ActionPath) As Boolean
         Dim intEntryID As Integer
 
@@ -314,7 +314,7 @@ Partial Friend Class FileTask
     Private Sub ProcessAlter()
 
         Dim intEntryID As Integer
-        Dim ObjectPathInfo As SPIFileIOShared.SPIPathInfo
+        Dim ObjectPathInfo As MELRADEXFileIOShared.MELRADEXPathInfo
         Dim tstJobState As FileIOItem = Nothing
 
         Try
@@ -331,7 +331,7 @@ Partial Friend Class FileTask
                    m_CurActionPath.ActionResult <> SPIFileIOShared.ActionPath.ActionResults.NotProcessed Then Continue For
 
                 'Get the full object path.
-                ObjectPathInfo = New SPIFileIOShared.SPIPathInfo(FullPath(m_CurActionPath), False, False, 0, False)
+                ObjectPathInfo = New MELRADEXFileIOShared.MELRADEXPathInfo(FullPath(m_CurActionPath), False, False, 0, False)
 
                 If m_CurActionPath.IsFTP Then
                     ' With no new name, the FTP path is marked OK without contacting the server.
@@ -343,7 +343,7 @@ Partial Friend Class FileTask
                     Else
                         'Rename FTP object
                         If RenameFile(ObjectPathInfo,
-                                      New SPIFileIOShared.SPIPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False), m_CurActionPath) Then
+                                      New MELRADEXFileIOShared.MELRADEXPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False), m_CurActionPath) Then
                             If m_TaskRequest.IsFolder Then
                                 CreatePathEvent(m_CurActionPath, EventSeverity.Info, EventCategory.FileSystem,
                                                 String.Format(SPI_Msg(msgEnum.FolderRenamed), cSPI.SPI_GetFileFromPath(m_CurActionPath.NewFileName)))
@@ -370,7 +370,7 @@ Partial Friend Class FileTask
                         'The object is a file, and the name is being changed. 
                         If (m_CurActionPath.SuperOpenParams.CurIOAttributes And FileAttributes.ReadOnly) Then
                             'If the object is Read-Only, turn off the read-only attribute so the rename will work.
-                            If Not AlterFileAttributes(New SPIFileIOShared.SPIPathInfo(m_CurActionPath.NewFileName, False, False, 0, False),
+                            If Not AlterFileAttributes(New MELRADEXFileIOShared.MELRADEXPathInfo(m_CurActionPath.NewFileName, False, False, 0, False),
                                                        m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly), m_CurActionPath) Then
                                 m_CurActionPath.ResultEx.AddMessagePrefix(SPI_Msg(msgEnum.FilePermissionFormatStr, m_CurActionPath.NewFileName))
                                 Continue For
@@ -379,15 +379,15 @@ Partial Friend Class FileTask
                             m_CurActionPath.SuperOpenParams.CurIOAttributes = m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly)
                         End If
 
-                        If Not RenameFile(New SPIFileIOShared.SPIPathInfo(FullPath(m_CurActionPath), False, False, 0, False),
-                                          New SPIFileIOShared.SPIPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False), m_CurActionPath) Then
+                        If Not RenameFile(New MELRADEXFileIOShared.MELRADEXPathInfo(FullPath(m_CurActionPath), False, False, 0, False),
+                                          New MELRADEXFileIOShared.MELRADEXPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False), m_CurActionPath) Then
                             'File could not be renamed. RenameFile will log the error. This one is serious.
                             m_CurActionPath.ResultEx.AddMessagePrefix(String.Format(SPI_Msg(msgEnum.RenameFailedDestinationPath0), m_CurActionPath.NewFileName))
                             Continue For
                         Else
                             ' After a successful rename, the security, attribute and time steps
                             ' all target the new name.
-                            ObjectPathInfo = New SPIFileIOShared.SPIPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False)
+                            ObjectPathInfo = New MELRADEXFileIOShared.MELRADEXPathInfo(m_CurActionPath.RootPath & m_CurActionPath.NewFileName, False, False, 0, False)
                             If m_TaskRequest.IsFolder Then
                                 sbDetails.Append(String.Format(SPI_Msg(msgEnum.FolderRenamed), cSPI.SPI_GetFileFromPath(m_CurActionPath.NewFileName)))
                             Else
@@ -516,7 +516,7 @@ Partial Friend Class FileTask
     ''' <param name="FolderPath">The directory or folder to check for existance.</param>
     ''' <param name="ActnPath"></param>
     ''' <returns>True if the directory exists.</returns>
-    Private Function FolderExists(ByVal FolderPath As SPIFileIOShared.SPIPathInfo, ByVal ActnPath As SPIFileIOShared.ActionPath) As Boolean
+    Private Function FolderExists(ByVal FolderPath As MELRADEXFileIOShared.MELRADEXPathInfo, ByVal ActnPath As SPIFileIOShared.ActionPath) As Boolean
         'Special purpose function which queries if the incoming string represents a valid 
         'file object.  Captures errors if they occur - typically path format for the error.
 

@@ -3,20 +3,20 @@ Imports System.Threading
 Imports System.Xml.Serialization
 Imports Rebex.Net
 
-Imports SPIBrowseLib4
+Imports MELRADEXBrowseLib4
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports JaldaVia
 Imports AltaNix
-Imports SPIComServiceSetLib
+Imports MELRADEXComServiceSetLib
 Imports PelneVex
-Imports SPIFileIOShared
-Imports SPIFileIOShared.SPIFileRequest2
+Imports MELRADEXFileIOShared
+Imports MELRADEXFileIOShared.SPIFileRequest2
 
 Partial Friend Class FileTask
    Implements IDisposable
 
-   Private m_SPISql As FenraLia.SPISql
+   Private m_SPISql As FenraLia.MELRADEXSql
 
    Private m_ThreadIdForRequest As Integer
 

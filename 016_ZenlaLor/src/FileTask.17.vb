@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports DorleTra
-Imports SPIFileIOShared.FileBuffer
+Imports MELRADEXFileIOShared.FileBuffer
 
 Partial Friend Class FileTask
 Implements IDisposable

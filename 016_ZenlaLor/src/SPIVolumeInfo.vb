@@ -1,10 +1,10 @@
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SPICommonSource
 Imports PelneVex.WinAPIs
 Imports System.Text
 Imports System.Runtime.InteropServices
-Imports SPIFileIOShared
+Imports MELRADEXFileIOShared
 
 Public Class SPIVolumeInfo
     Private Const ModuleName As String = "SPIVolumeInfo"
@@ -221,7 +221,7 @@ Public Class SPIVolumeInfo
         ''' Fills VolumeData from the last Path assignment plus current free-space figures. Errors
         ''' are not raised to the caller.
         ''' </summary>
-        Public Sub GetVolumeInfo(ByRef VolumeData As SPIFileIOShared.SPIVolumeInfoData)
+        Public Sub GetVolumeInfo(ByRef VolumeData As MELRADEXFileIOShared.MELRADEXVolumeInfoData)
             Dim iRtn As Integer
             Dim lError As Integer
             Try

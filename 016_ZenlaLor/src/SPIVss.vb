@@ -3,13 +3,13 @@ Imports System.Reflection
 Imports System.IO
 Imports System.Threading
 Imports DorleTra
-Imports DorleTra.SPICommon
+Imports DorleTra.MELRADEXCommon
 Imports SPICommonSource
 Imports Microsoft.Win32
-Imports SPIFileIOShared
+Imports MELRADEXFileIOShared
 Imports PelneVex.WinAPIs
 Imports Microsoft.VisualBasic.Strings
-Imports SPIVssLibInterface
+Imports MELRADEXVssLibInterface
 
 ''' <summary>
 ''' Keeps snapshots per volume, reuses the newest one for each, and releases any not used for 10

@@ -3,7 +3,7 @@ Imports DorleTra
 ' Requests of the file-IO service (016/017 FileIOService, FileTask) and the paths they act on.
 
 ''' <summary>A request to the file-IO service: one action (FileAction) over a set of paths.</summary>
-<DataContract(), KnownType(GetType(FileBuffer))> Public Class FileTaskRequest
+<DataContract(), KnownType(GetType(FileBuffer))> Partial Public Class FileTaskRequest
     Implements IDisposable
 
     Public Enum ActionRequests As Integer
