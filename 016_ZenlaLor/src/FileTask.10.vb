@@ -186,7 +186,7 @@ Partial Friend Class FileTask
             If Len(m_TaskRequest.SymKey) > 0 AndAlso (m_TaskRequest.Flags And TaskRequestFlags.AgentToAgent) = 0 Then
                 WriteBuffer1 = New FileBuffer
                 If (m_SymCrypto Is Nothing) Then m_SymCrypto = New MELRADEXCrypto.Symmetric(m_TaskRequest.SymKeyType)
-                FileIOService.cFileIOService.GetSymKey(m_TaskRequest.SymKey)
+                m_SymCrypto.Key = FileIOService.cFileIOService.GetSymKey(m_TaskRequest.SymKey)
             End If
 
             Do
