@@ -3,8 +3,8 @@ Imports DorleTra
 ' Requests of the file-IO service (016/017 FileIOService, FileTask) and the paths they act on.
 
 ''' <summary>A request to the file-IO service: one action (FileAction) over a set of paths.</summary>
-<DataContract(), KnownType(GetType(FileBuffer))> Public Class FileTaskRequest
-    Implements IDisposable, IComparable(Of FileTaskRequest)
+<DataContract(), KnownType(GetType(FileBuffer))> Partial Public Class FileTaskRequest
+    Implements IDisposable
 
     Public Enum ActionRequests As Integer
         ActionResult
@@ -390,8 +390,6 @@ Imports DorleTra
     ''' <summary>The file-IO service's job and service objects of this request (stay on this side).</summary>
     <IgnoreDataMember()> Public JobState As Object
     <IgnoreDataMember()> Public ServiceItem As Object
-    ''' <summary>The last RequestOrder handed out (the service numbers requests in arrival order).</summary>
-    Public Shared s_RequestOrder As Integer
     ' The worker's queue (028, 009): where the request stands in the journal and scan queues.
     <DataMember()> Public IdxRel As Integer
     <DataMember()> Public QID As Guid
@@ -477,11 +475,6 @@ Imports DorleTra
         Copy.RequestId = Guid.NewGuid()
         Copy.RequestOrder = 1
         Return Copy
-    End Function
-
-    ''' <summary>The service's queue takes requests in the order it numbered them.</summary>
-    Public Function CompareTo(other As FileTaskRequest) As Integer Implements IComparable(Of FileTaskRequest).CompareTo
-        Return RequestOrder.CompareTo(other.RequestOrder)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
