@@ -20,7 +20,7 @@ Module Globals
   End Enum
 
   Friend DifferMask As FileDifferences
-  Friend cSPIW As SPIStdBaseWLib.SPIBaseW
+  Friend cSPIW As SPIBaseW
   Friend WithEvents cSyncDBAccess As SyncSQLDBLib.SyncSQLDB
   Friend WithEvents cSyncCommon As SyncCommonLib.SyncCommon
   Friend WithEvents ServiceSet As SPIComServiceSetLib.ComServiceSet
@@ -55,7 +55,7 @@ Module Globals
   Friend AllDestPaths As Boolean
 
   'Relevant sync rule options:
-  Friend ActnMethod As SPIStdEnumLib.SureSyncEnums.RuleMethods
+  Friend ActnMethod As SureSyncEnums.RuleMethods
   Friend ActnSaveHistory As Boolean
   Friend ActnFileSizeFiltered As Boolean
 
@@ -82,7 +82,7 @@ Module Globals
 
   Friend ActnFileName As String
 
-  Friend g_LockFileTables As New SPIStdBaseLib.SPIMutexTraced("g_LockFileTables") ' Controls access to File* Table records.  
+  Friend g_LockFileTables As New SPIMutexTraced("g_LockFileTables") ' Controls access to File* Table records.  
   Friend ActnFileActionsRow As SyncSQLDBLib.FileAction
 
   Friend g_PreviewsToWrite As New List(Of SyncSQLDBLib.Preview)
@@ -108,13 +108,13 @@ Module Globals
   Friend SystemShutdown As Boolean
   Friend ReturnToQueue As Boolean
   Friend ReturnToQueueReason As String
-  Friend ReturnToQueueRetryReason As SPIStdBaseLib.SPIBase.EventCategory
+  Friend ReturnToQueueRetryReason As SPIBase.EventCategory
   Friend AnyRelationAborted As Boolean
   Friend JobPathsInvalidated As Integer 'Incremented each time root path is invalidated.
   Friend cProgress As Progress
 
   Friend InternalSyncCall As Boolean
-  Friend SyncObjType As SPIStdEnumLib.SPIEnums.SyncObjectTypes ' Type of object currently being processed.
+  Friend SyncObjType As SPIEnums.SyncObjectTypes ' Type of object currently being processed.
   Friend StandAloneRelId As Integer 'RelationId for the single relation which is target of stand-alone EXE operation.
   Friend g_NodeIdsForBackupThin As New List(Of Long)
 
@@ -190,7 +190,7 @@ Module Globals
   End Property
 
   Friend g_ServerNameList As New Generic.HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-  Friend g_LastLocalAgentConnectionLoss As Date = SPIStdBaseLib.SPIBase.DBDateZero
+  Friend g_LastLocalAgentConnectionLoss As Date = SPIBase.DBDateZero
 #End Region
 
   Friend Property ActnRuleNum() As Integer
@@ -228,7 +228,7 @@ Module Globals
             SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("CurJobItem Id={0}, RelIndex={1}, Name={2}", _CurJobItem.RelationId, _CurJobItem.RelIndex, _CurJobItem.Name), True, True)
           End If
         End If
-        If _CurJobItem IsNot Nothing AndAlso SyncObjType <> SPIStdEnumLib.SPIEnums.SyncObjectTypes.StandAlone Then
+        If _CurJobItem IsNot Nothing AndAlso SyncObjType <> SPIEnums.SyncObjectTypes.StandAlone Then
           JobSet.RelationIdList.Clear()
           JobSet.RelationIdList.Add(_CurJobItem.RelationId)
         End If
@@ -249,8 +249,8 @@ Module Globals
   Friend ReadOnly Property SyncObjTypeName() As String
     Get
       Select Case SyncObjType
-        Case SPIStdEnumLib.SPIEnums.SyncObjectTypes.Schedule : Return SPICommonSource.SPI_Msg(752)
-        Case SPIStdEnumLib.SPIEnums.SyncObjectTypes.StandAlone : Return SPICommonSource.SPI_Msg(4715)
+        Case SPIEnums.SyncObjectTypes.Schedule : Return SPICommonSource.SPI_Msg(752)
+        Case SPIEnums.SyncObjectTypes.StandAlone : Return SPICommonSource.SPI_Msg(4715)
         Case Else : Return SPICommonSource.SPI_Msg(4716)
       End Select
     End Get
@@ -267,12 +267,12 @@ Module Globals
 
 #End Region
 
-  Private m_SyncRunMode As SPIStdEnumLib.SureSyncEnums.SyncRunModes
-  Friend Property SyncRunMode() As SPIStdEnumLib.SureSyncEnums.SyncRunModes
+  Private m_SyncRunMode As SureSyncEnums.SyncRunModes
+  Friend Property SyncRunMode() As SureSyncEnums.SyncRunModes
     Get
       Return m_SyncRunMode
     End Get
-    Set(ByVal value As SPIStdEnumLib.SureSyncEnums.SyncRunModes)
+    Set(ByVal value As SureSyncEnums.SyncRunModes)
       m_SyncRunMode = value
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then
         SPICommonSource.cSPI.cSPILog.InsertMsg("SyncRunMode=" & m_SyncRunMode.ToString, True, True)
@@ -308,7 +308,7 @@ Module Globals
   ''' </summary>
   ''' <returns></returns>
   ''' <remarks>Returns difference flags.  FileAttributeMask is active.</remarks>
-  Friend Function CompareAttr(ByVal Attr1 As SPIStdEnumLib.WinAPIs.FileAttributes, ByVal Attr2 As SPIStdEnumLib.WinAPIs.FileAttributes, _
+  Friend Function CompareAttr(ByVal Attr1 As WinAPIs.FileAttributes, ByVal Attr2 As WinAPIs.FileAttributes, _
                               Optional ByVal CompareArchive As Boolean = False, Optional ByVal CompareCompression As Boolean = False) As Integer
 
     If CompareArchive Then
@@ -387,20 +387,20 @@ Module Globals
     Return Version
   End Function
 
-  Friend Function ArchiveExtractType(ByVal FileName As String) As SPIStdEnumLib.SPIEnums.ArchInternalTypes
-    Dim ArchiveType As String, ArchiveCode As SPIStdEnumLib.SPIEnums.ArchInternalTypes
+  Friend Function ArchiveExtractType(ByVal FileName As String) As SPIEnums.ArchInternalTypes
+    Dim ArchiveType As String, ArchiveCode As SPIEnums.ArchInternalTypes
 
     ArchiveType = Mid(FileName, Len(FileName) - 4, 1)
 
     Select Case ArchiveType
-      Case SPIStdEnumLib.MFTEnums.ArchFT_File : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eFile
-      Case SPIStdEnumLib.MFTEnums.ArchFT_Attr : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eAttr
-      Case SPIStdEnumLib.MFTEnums.ArchFT_Delete : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDelete
-      Case SPIStdEnumLib.MFTEnums.ArchFT_DirAdd : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDirAdd
-      Case SPIStdEnumLib.MFTEnums.ArchFT_DirDel : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDirDel
-      Case SPIStdEnumLib.MFTEnums.ArchFT_AttrCr : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eAttrCr
-      Case SPIStdEnumLib.MFTEnums.ArchFT_DirAddCr : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDirAddCr
-      Case SPIStdEnumLib.MFTEnums.ArchFT_FileCr : ArchiveCode = SPIStdEnumLib.SPIEnums.ArchInternalTypes.eFileCr
+      Case MFTEnums.ArchFT_File : ArchiveCode = SPIEnums.ArchInternalTypes.eFile
+      Case MFTEnums.ArchFT_Attr : ArchiveCode = SPIEnums.ArchInternalTypes.eAttr
+      Case MFTEnums.ArchFT_Delete : ArchiveCode = SPIEnums.ArchInternalTypes.eDelete
+      Case MFTEnums.ArchFT_DirAdd : ArchiveCode = SPIEnums.ArchInternalTypes.eDirAdd
+      Case MFTEnums.ArchFT_DirDel : ArchiveCode = SPIEnums.ArchInternalTypes.eDirDel
+      Case MFTEnums.ArchFT_AttrCr : ArchiveCode = SPIEnums.ArchInternalTypes.eAttrCr
+      Case MFTEnums.ArchFT_DirAddCr : ArchiveCode = SPIEnums.ArchInternalTypes.eDirAddCr
+      Case MFTEnums.ArchFT_FileCr : ArchiveCode = SPIEnums.ArchInternalTypes.eFileCr
       Case Else
     End Select
 
@@ -409,7 +409,7 @@ Module Globals
   End Function
 
   Friend Function ArchiveBuildName(ByVal FileName As String, ByVal Version As Integer, _
-   ByVal ArchiveCode As SPIStdEnumLib.SPIEnums.ArchInternalTypes) As String
+   ByVal ArchiveCode As SPIEnums.ArchInternalTypes) As String
     Dim ArchiveName As String, ArchiveType As String = ""
 
     If Len(FileName) = 0 Then
@@ -417,14 +417,14 @@ Module Globals
     End If
 
     Select Case ArchiveCode
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eFile : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_File
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eAttr : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_Attr
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDelete : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_Delete
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDirAdd : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_DirAdd
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDirDel : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_DirDel
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eAttrCr : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_AttrCr
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eDirAddCr : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_DirAddCr
-      Case SPIStdEnumLib.SPIEnums.ArchInternalTypes.eFileCr : ArchiveType = SPIStdEnumLib.MFTEnums.ArchFT_FileCr
+      Case SPIEnums.ArchInternalTypes.eFile : ArchiveType = MFTEnums.ArchFT_File
+      Case SPIEnums.ArchInternalTypes.eAttr : ArchiveType = MFTEnums.ArchFT_Attr
+      Case SPIEnums.ArchInternalTypes.eDelete : ArchiveType = MFTEnums.ArchFT_Delete
+      Case SPIEnums.ArchInternalTypes.eDirAdd : ArchiveType = MFTEnums.ArchFT_DirAdd
+      Case SPIEnums.ArchInternalTypes.eDirDel : ArchiveType = MFTEnums.ArchFT_DirDel
+      Case SPIEnums.ArchInternalTypes.eAttrCr : ArchiveType = MFTEnums.ArchFT_AttrCr
+      Case SPIEnums.ArchInternalTypes.eDirAddCr : ArchiveType = MFTEnums.ArchFT_DirAddCr
+      Case SPIEnums.ArchInternalTypes.eFileCr : ArchiveType = MFTEnums.ArchFT_FileCr
       Case Else
     End Select
 
@@ -444,33 +444,33 @@ Module Globals
 
 #End Region
 
-  Friend Function IsJobCanceling(Optional ByVal StatusToTest As SPIStdEnumLib.SureSyncEnums.SyncStsTypes = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate) As Boolean
+  Friend Function IsJobCanceling(Optional ByVal StatusToTest As SureSyncEnums.SyncStsTypes = SureSyncEnums.SyncStsTypes.eiPauseImmediate) As Boolean
     'Return true if job has been canceled or is in the process of being canceled.
     Dim Result As Boolean = False
     Dim MainThread As Boolean = (MainThreadId = Threading.Thread.CurrentThread.ManagedThreadId)
 
-    If SPICommonSource.cSPI.SPI_TerminateProgram AndAlso (cSyncCommon.SyncStatus <> SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate) Then
-      cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate
+    If SPICommonSource.cSPI.SPI_TerminateProgram AndAlso (cSyncCommon.SyncStatus <> SureSyncEnums.SyncStsTypes.eixTerminate) Then
+      cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
     End If
 
-    If g_LastLocalAgentConnectionLoss <> SPIStdBaseLib.SPIBase.DBDateZero Then
+    If g_LastLocalAgentConnectionLoss <> SPIBase.DBDateZero Then
       With ServiceSet.LocalServiceItem
         If .FileIOConnected AndAlso .StatusConnected Then
-          g_LastLocalAgentConnectionLoss = SPIStdBaseLib.SPIBase.DBDateZero
+          g_LastLocalAgentConnectionLoss = SPIBase.DBDateZero
         ElseIf (Date.UtcNow - g_LastLocalAgentConnectionLoss).TotalMinutes > 10 Then
           'Cancel operation if connection lost for ten minutes. SPI-284
-          cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate
+          cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
           SPICommonSource.cSPI.SPI_ErrClear()
-          cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.Error, SPIStdBaseLib.SPIBase.EventCategory.CategorySPISyncError, SPICommonSource.SPI_Msg(6665))
+          cSyncCommon.LogEvent(SPIBase.EventSeverity.Error, SPIBase.EventCategory.CategorySPISyncError, SPICommonSource.SPI_Msg(6665))
         End If
       End With
     End If
 
-    If cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate AndAlso SyncObjType = SPIStdEnumLib.SPIEnums.SyncObjectTypes.StandAlone Then
-      cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate
+    If cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eiPauseImmediate AndAlso SyncObjType = SPIEnums.SyncObjectTypes.StandAlone Then
+      cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
     End If
 
-    If cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate Then
+    If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eixTerminate Then
       If MainThread Then ExecuteCommands()
     End If
 
@@ -499,9 +499,9 @@ Module Globals
       Dim Command As SPIFileIOShared.CommandRequest = CommandWrapItem.Command
       Command.ExData = Nothing
 
-      If SPICommonSource.cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.eSureSyncProCombo Then
+      If SPICommonSource.cSPI.ProductCategory = SPIBase.ProductCategories.eSureSyncProCombo Then
         'A SureSync combo user can submit a request using SPIFileIOV2.dll version of API.
-        If Command.RequestorMachine.ToUpperInvariant = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName.ToUpperInvariant _
+        If Command.RequestorMachine.ToUpperInvariant = MachineName.LocalMachine.ComputerName.ToUpperInvariant _
         OrElse (cSyncCommon.ServerLogAgent IsNot Nothing AndAlso Command.RequestorMachine.ToUpperInvariant = cSyncCommon.ServerLogAgent.ComServerNameUpper) Then
           Command.PermissionsGranted = &H503F
           GoTo PermissionsDone
@@ -521,17 +521,17 @@ PermissionsDone:
 
         Select Case Command.CommandType
           Case SPIFileIOShared.CommandRequest.CommandTypes.eCancelPackage
-            If (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanCancelSyncsB) = 0 Then
+            If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanCancelSyncsB) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to cancel Job Package. ", True, True)
               'The following message is separate from other Messages to allow translators to reuse the translation.
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4717), SyncObjTypeName) & SPICommonSource.SPI_Msg(4718), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Information, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
             If cProgress.WaitingForPreview Then
               cProgress.WaitingForPreview = False
             End If
-            cSyncWatch.CheckpointChangeJournals(cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eSuspending)
+            cSyncWatch.CheckpointChangeJournals(cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eSuspending)
 
             CanceledBy = Command.RequestorUserId
             CanceledFrom = Command.RequestorMachine
@@ -541,14 +541,14 @@ PermissionsDone:
 
             If Command.RelationId = 0 OrElse Command.ScheduleId = 0 Then
               'SPI-304
-              cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate
+              cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
             ElseIf CurJobItem Is Nothing OrElse CurJobItem.RelationId <> Command.RelationId Then
               SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Ignoring request to cancel RelationId={0} because that Job is not busy. ", Command.RelationId), True, True)
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
                 SPICommonSource.SPI_Msg(4719) & SPICommonSource.SPI_Msg(4718), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Debug, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIJobNotActive)
+                SPIBase.EventSeverity.Debug, SPIBase.EventCategory.CategorySPIJobNotActive)
             Else
-              cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate
+              cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eiPauseImmediate
             End If
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eGetEffectiveRights
@@ -556,9 +556,9 @@ PermissionsDone:
               Dim RequestorGroupsStr As String = SecGrantor.GetUserGroups
               Dim EndWaitTime As Date = Date.UtcNow.AddSeconds(30)
               Do 'Wait until required information is available or 30 seconds.  Since this is synchronous with ComService call, ComService call will timeout if delay is increased.
-                If Date.UtcNow >= EndWaitTime OrElse cSyncCommon.SyncStatus >= SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
+                If Date.UtcNow >= EndWaitTime OrElse cSyncCommon.SyncStatus >= SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
                   'Do not make call as service may be stopping and COM call will take some time to expire.
-                  Command.PermissionsGranted = SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eRequestTimedOut
+                  Command.PermissionsGranted = SPIEnums.PermissionGrantedFlags.eRequestTimedOut
                   Exit Do
                 End If
 
@@ -573,16 +573,16 @@ PermissionsDone:
             End Using
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eReScanSubFolder
-            If (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
+            If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to rescan files. ", True, True)
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4720), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Information, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
 
             For Each Job As JobItem In JobSet.InitializedJobs
-              If cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate Then
-                If (Command.RelationId = 0 OrElse Job.RelationId = Command.RelationId AndAlso cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate) Then
+              If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eixTerminate Then
+                If (Command.RelationId = 0 OrElse Job.RelationId = Command.RelationId AndAlso cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eiPauseImmediate) Then
                   Dim ProcessTime As Date = ProcessTime_RootScan
                   Dim SubFolder As String = Command.CommandText
                   Dim FileName As String
@@ -600,14 +600,14 @@ PermissionsDone:
 
                   If SubFolder = "\" AndAlso FileName = "*" Then
                     'This is a request to do a time consuming full re-scan of the Job.
-                    ScanManager.GenerateNeededFullScan(Job, SPIStdEnumLib.SureSyncEnums.ScanReasons.UserRequest)
+                    ScanManager.GenerateNeededFullScan(Job, SureSyncEnums.ScanReasons.UserRequest)
                   Else
                     With Job
                       Dim DirectoryToScan As String = SubFolder
-                      Dim flags As SPIStdEnumLib.SureSyncEnums.QueuedScan_Flags = 0
+                      Dim flags As SureSyncEnums.QueuedScan_Flags = 0
                       If FileName.EndsWith("*") Then
                         DirectoryToScan &= "\"
-                        flags = flags Or SPIStdEnumLib.SureSyncEnums.QueuedScan_Flags.TreatAsWildcard
+                        flags = flags Or SureSyncEnums.QueuedScan_Flags.TreatAsWildcard
                       Else
                         DirectoryToScan &= FileName
                       End If
@@ -616,7 +616,7 @@ PermissionsDone:
                       .GetFileActionFromPath(DirectoryToScan, FileName.EndsWith("*"), ActionsRow)
 
                       ScanManager.QueueScanRequest(.RelationId, DirectoryToScan, ActionsRow.FolderId, Date.UtcNow, _
-                                                   SPIStdEnumLib.SureSyncEnums.ScanReasons.UserRequest, Guid.Empty, flags, 0, 0)
+                                                   SureSyncEnums.ScanReasons.UserRequest, Guid.Empty, flags, 0, 0)
                     End With
                   End If
                 End If
@@ -624,17 +624,17 @@ PermissionsDone:
             Next
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eReScanBackup
-            If (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
+            If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to rescan files. ", True, True)
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4720), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
 
             Dim ValidCount As Integer = 0
             Dim sbScheduledScans As New System.Text.StringBuilder
 
-            Using SPILockWait As New SPIStdBaseLib.SPIMutexWait(JobSet.LockJobList)
+            Using SPILockWait As New SPIMutexWait(JobSet.LockJobList)
               For I As Integer = 1 To JobSet.Count
                 Dim Job As JobItem = JobSet.Item(I, False)
                 If Job Is Nothing Then
@@ -643,21 +643,21 @@ PermissionsDone:
                 ElseIf Not Job.Initialized Then
                   Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
                     String.Format("Job {0} has not finished initializing.  Try your request later. ", Job.Name), _
-                    SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIJobNotReady)
+                    SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIJobNotReady)
                   Exit Select
                 ElseIf (Job.Roots.m_BackupRoots.Count = 0) Then
                   Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
                     String.Format("Job {0} does not appear to use backup root paths. Rescan processing was skipped for this Job. ", Job.Name) & _
                     " If the job does use backup roots, make sure the job is active and retry your request.", _
-                    SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIJobNotReady)
+                    SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIJobNotReady)
                   Continue For
                 Else
                   If Job.Roots.clsThinBackups Is Nothing Then
                     Job.Roots.clsThinBackups = New ThinBackups(Job.Roots, Job)
                   End If
-                  If cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate Then
+                  If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eixTerminate Then
                     If (Command.RelationId = 0 OrElse Job.RelationId = Command.RelationId AndAlso
-                        cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate) Then
+                        cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eiPauseImmediate) Then
                       Dim SubDirectory As String = Command.FileName
                       If Len(SubDirectory) = 0 Then SubDirectory = "\"
                       Dim BackupNode As NodeItem = Job.RootNode
@@ -674,7 +674,7 @@ PermissionsDone:
                         Next
                       End If
 
-                      BackupNode.NextBackupThin = SPIStdBaseLib.SPIBase.DBDateZero
+                      BackupNode.NextBackupThin = SPIBase.DBDateZero
                       sbScheduledScans.AppendFormat("Backup folder re-scan scheduled for Job {0}, Node={1}" & vbCrLf, _
                                                     Job.Name, BackupNode.FolderName)
                       ValidCount += 1
@@ -691,18 +691,18 @@ PermissionsDone:
             If ValidCount = 0 Then
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
                 "No jobs were available for processing. Make sure desired Jobs are running and resubmit the command.", _
-                SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIJobNotReady)
+                SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIJobNotReady)
             ElseIf sbScheduledScans.Length > 0 AndAlso Command.ExData Is Nothing Then
               Command.ExData = New SPIFileIOShared.SPIExceptionData(0, String.Format("Scheduled re-scans:" & vbCrLf & "{0}", sbScheduledScans), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Success, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIReScanScheduled)
+                SPIBase.EventSeverity.Success, SPIBase.EventCategory.CategorySPIReScanScheduled)
             End If
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eAlterTrace
-            If (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
+            If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to alter tracing. ", True, True)
               'The following message is separate from other Messages to allow translators to reuse the translation.
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4722), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Information, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
             ProcessTraceRequest(CommandWrapItem.Command)
@@ -711,21 +711,21 @@ PermissionsDone:
             cSyncCommon.cAlertMessage.GetAlertStatistics(cSyncCommon.ScheduleId, cSyncCommon.SchedLastStarted)
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eBrowseFolders
-            If Command.ProgramType <> SPIStdBaseLib.SPIBase.SPIProgramIds.SureSyncFiles OrElse _
-              (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
+            If Command.ProgramType <> SPIBase.SPIProgramIds.SureSyncFiles OrElse _
+              (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to browse folders. ", True, True)
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4723), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Information, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
             ProcessBrowseRequest(CommandWrapItem.Command)
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eBrowseArchives
-            If Command.ProgramType <> SPIStdBaseLib.SPIBase.SPIProgramIds.SureSyncFiles OrElse _
-               (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
+            If Command.ProgramType <> SPIBase.SPIProgramIds.SureSyncFiles OrElse _
+               (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to query archive versions. ", True, True)
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4724), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Information, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
             ProcessVersionsRequest(CommandWrapItem.Command)
@@ -733,10 +733,10 @@ PermissionsDone:
           Case SPIFileIOShared.CommandRequest.CommandTypes.eReleaseLock
             If g_LockingController Is Nothing Then
               Exit Select
-            ElseIf (Command.PermissionsGranted And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
+            ElseIf (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to release locks. ", True, True)
               Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, SPICommonSource.SPI_Msg(6133) & SPICommonSource.SPI_Msg(4721), _
-                SPIStdBaseLib.SPIBase.EventSeverity.Information, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIPermissionDenied)
+                SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             Else
               g_LockingController.ReleaseLockById(Command.LockId)
@@ -982,10 +982,10 @@ PermissionsDone:
     Next
   End Sub
 
-  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As SPIStdBaseLib.SPIBase.EventSeverity, ByVal EventCategory As SPIStdBaseLib.SPIBase.EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal SPIException As SPIStdBaseLib.SPIException) Handles ServerSet.ServerSet_LogEvent
+  Private Sub ServerSet_ServerSet_LogEvent(ByVal EventSeverity As SPIBase.EventSeverity, ByVal EventCategory As SPIBase.EventCategory, ByVal EventDesc As String, ByVal FileName As String, ByVal ForceEntry As Boolean, ByVal AgentName As String, ByVal SPIException As SPIException) Handles ServerSet.ServerSet_LogEvent
     '       Currently no event filtering.
     If SPIException Is Nothing Then
-      SPIException = New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, SPIException, 0, EventDesc, EventSeverity, EventCategory)
+      SPIException = New SPIException(SPICommonSource.cSPI, SPIException, 0, EventDesc, EventSeverity, EventCategory)
     Else
       If SPIException.EventSeverity < EventSeverity Then
         SPIException.EventSeverity = EventSeverity
@@ -1012,7 +1012,7 @@ PermissionsDone:
       cSyncCommon.DebugNotify(OptMsg, OptIcon, CallErrAttach, AgentName, FileName, Exception)
     End If
   End Sub
-  Private Sub cSyncCommon_EventLogged(EventSeverity As SPIStdBaseLib.SPIBase.EventSeverity, ByVal EventCategory As SPIStdBaseLib.SPIBase.EventCategory, ByVal CallingProgram As String) Handles cSyncCommon.EventLogged
+  Private Sub cSyncCommon_EventLogged(EventSeverity As SPIBase.EventSeverity, ByVal EventCategory As SPIBase.EventCategory, ByVal CallingProgram As String) Handles cSyncCommon.EventLogged
     Dim ThreadId As Integer
 
     Try
@@ -1027,17 +1027,17 @@ PermissionsDone:
     End Try
   End Sub
 
-  Private Sub cSyncCommon_JobFailed(Sender As SyncCommonLib.SyncCommon, ByVal Severity As SPIStdBaseLib.SPIBase.EventSeverity) Handles cSyncCommon.JobFailed
+  Private Sub cSyncCommon_JobFailed(Sender As SyncCommonLib.SyncCommon, ByVal Severity As SPIBase.EventSeverity) Handles cSyncCommon.JobFailed
     Dim ThreadId As Integer
 
     Try
       ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".cSyncCommon_JobFailed")
       'Cancel the job and code will eventually Exit().
-      If cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
+      If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
         If cSyncWatch Is Nothing Then
-          cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate
+          cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
         Else
-          cSyncWatch.CancelJob(SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate)
+          cSyncWatch.CancelJob(SureSyncEnums.SyncStsTypes.eixTerminate)
         End If
       End If
     Catch ex As Exception
@@ -1091,7 +1091,7 @@ PermissionsDone:
     End Try
   End Sub
 
-  Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As SPIStdBaseLib.SPIException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
+  Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As SPIException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
     Dim ThreadId As Integer
 
     If TerminateProg OrElse SPICommonSource.cSPI.SPI_TerminateProgram Then Return
@@ -1107,7 +1107,7 @@ PermissionsDone:
         End If
       End If
       g_PathLostOnCurrentJournalItem = True
-      If g_LastLocalAgentConnectionLoss = SPIStdBaseLib.SPIBase.DBDateZero AndAlso ServiceItem Is ServiceSet.LocalServiceItem Then
+      If g_LastLocalAgentConnectionLoss = SPIBase.DBDateZero AndAlso ServiceItem Is ServiceSet.LocalServiceItem Then
         'Track time elapsed since connection to local agent was lost.
         g_LastLocalAgentConnectionLoss = Date.UtcNow
       End If
@@ -1203,7 +1203,7 @@ PermissionsDone:
 
   Private Sub ServiceSet_LockListFromService(LockList As SPIFileIOShared.LockList) Handles ServiceSet.LockListFromService
     If TerminateProg OrElse SPICommonSource.cSPI.SPI_TerminateProgram OrElse g_LockingController Is Nothing _
-    OrElse cSyncCommon.SyncStatus >= SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate Then
+    OrElse cSyncCommon.SyncStatus >= SureSyncEnums.SyncStsTypes.eixTerminate Then
       'Assert: This should be handled more carefully so that things work better during termination.
       'We do not want the lock control process to terminate the service before the lock control process
       'can serve it.
@@ -1242,7 +1242,7 @@ PermissionsDone:
           End If
           SPICommonSource.cSPI.cSPILog.InsertMsg(sbEvents.ToString, True, True)
         End If
-        Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, String.Format("Message received for an obsolete JobId={0}", ResponseMon.JobId), 0)
+        Throw New SPIException(SPICommonSource.cSPI, String.Format("Message received for an obsolete JobId={0}", ResponseMon.JobId), 0)
       End If
 
       AllowMoreEvents = True
@@ -1257,10 +1257,10 @@ PermissionsDone:
             Next
             SPICommonSource.cSPI.cSPILog.InsertMsg(sbEvents.ToString, True, True)
           End If
-          If SyncObjType = SPIStdEnumLib.SPIEnums.SyncObjectTypes.StandAlone Then
-            Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString), 0)
+          If SyncObjType = SPIEnums.SyncObjectTypes.StandAlone Then
+            Throw New SPIException(SPICommonSource.cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString), 0)
           Else
-            Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString), 0)
+            Throw New SPIException(SPICommonSource.cSPI, String.Format("Failed to find ComServiceId={0}", .ComServiceId.ToString), 0)
           End If
         End If
 
@@ -1274,9 +1274,9 @@ PermissionsDone:
         End If
 
         If .Events IsNot Nothing Then
-          Using SPILockWait As New SPIStdBaseLib.SPIMutexWait(cQueueMgr.LockJrnlQueues)
+          Using SPILockWait As New SPIMutexWait(cQueueMgr.LockJrnlQueues)
             For Each MonEvent As SPIFileIOShared.MonitorEvent In .Events
-              If cSyncCommon.SyncStatus >= SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate Then Return
+              If cSyncCommon.SyncStatus >= SureSyncEnums.SyncStsTypes.eixTerminate Then Return
               ProcessMonitorEvent(MonEvent, ServiceItem, AllowMoreEvents)
             Next
           End Using
@@ -1285,7 +1285,7 @@ PermissionsDone:
 
       JrnlCount = cQueueMgr.JrnlWorkQueueCount(OldestItemTime)
 
-      If SyncObjType <> SPIStdEnumLib.SPIEnums.SyncObjectTypes.StandAlone Then
+      If SyncObjType <> SPIEnums.SyncObjectTypes.StandAlone Then
         Dim AllStopReached As Boolean = True
         If cSyncWatch.FlushingChangeJournal Then
           AllJournalsFlushed = True
@@ -1316,7 +1316,7 @@ PermissionsDone:
         SendMoreEvents = JrnlCount < 500 AndAlso cSyncWatch.ActiveInterval IsNot Nothing
       End If
 
-      If Not AllowMoreEvents OrElse cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate OrElse cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminated Then
+      If Not AllowMoreEvents OrElse cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate OrElse cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminated Then
         SendMoreEvents = False
       End If
 
@@ -1332,11 +1332,11 @@ PermissionsDone:
         Next
       End If
 
-    Catch exSPI As SPIStdBaseLib.SPIException
+    Catch exSPI As SPIException
       SPICommonSource.SPI_AssertNotify(exSPI)
     Catch ex As Exception
       SPICommonSource.SPI_AssertErrAttach(ex)
-      cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.Error, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIInternalError, "Unexpected error in MonitorEvents. ")
+      cSyncCommon.LogEvent(SPIBase.EventSeverity.Error, SPIBase.EventCategory.CategorySPIInternalError, "Unexpected error in MonitorEvents. ")
     Finally
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then
         SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("ServiceName={0}, SendMoreEvents={1}, JrnlCount={2:n0}", ServiceName, SendMoreEvents, JrnlCount), True, True)
@@ -1382,14 +1382,14 @@ PermissionsDone:
 
   Private Sub ServiceSet_StatusCommand(ByVal CommandRequest As SPIFileIOShared.CommandRequest, ByVal ComServiceId As Guid) Handles ServiceSet.StatusCommand
     Dim ThreadId As Integer
-    Static LastCancelAllTime As Date = SPIStdBaseLib.SPIBase.DBDateZero
+    Static LastCancelAllTime As Date = SPIBase.DBDateZero
 
     Try
       ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_StatusCommand")
       SyncLock g_LockCommandQueue
-        If CommandRequest.CommandType = SPIFileIOShared.CommandRequest.CommandTypes.eStartSync AndAlso SyncRunMode = SPIStdEnumLib.SureSyncEnums.SyncRunModes.PreviewThenRun Then
-          If cSyncCommon.SyncStatus < SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
-            cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eActive
+        If CommandRequest.CommandType = SPIFileIOShared.CommandRequest.CommandTypes.eStartSync AndAlso SyncRunMode = SureSyncEnums.SyncRunModes.PreviewThenRun Then
+          If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
+            cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eActive
           End If
           cProgress.WaitingForPreview = False
         End If
@@ -1401,7 +1401,7 @@ PermissionsDone:
 
         If CommandRequest.CommandType = SPIFileIOShared.CommandRequest.CommandTypes.eCancelPackage AndAlso CommandRequest.RelationId = 0 Then
           Task.Factory.StartNew(Sub() AbortJournalRequests())
-          If LastCancelAllTime > SPIStdBaseLib.SPIBase.DBDateZero AndAlso Date.UtcNow > LastCancelAllTime.AddSeconds(15) Then
+          If LastCancelAllTime > SPIBase.DBDateZero AndAlso Date.UtcNow > LastCancelAllTime.AddSeconds(15) Then
             If SPICommonSource.cSPI.SPI_TerminateProgram Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("Forcing termination. ", True, True)
               SPICommonSource.cSPI.cSPILog.FlushBufferedLinesAllThreads()
@@ -1409,7 +1409,7 @@ PermissionsDone:
             Else
               SPICommonSource.cSPI.cSPILog.InsertMsg("Prior cancel was unresponsive. Forcing termination. ", True, True)
               SPICommonSource.cSPI.cSPILog.DumpWrapTrace(False)
-              cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate
+              cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
               SPICommonSource.cSPI.SPI_TerminateProgram = True
             End If
           End If
@@ -1487,21 +1487,21 @@ PermissionsDone:
         If (.Flags And SPIFileIOShared.MonitorEvent.EventFlags.ScanRequestMask) <> 0 Then
           IgnoreReason = "Scan triggered. "
           If SPICommonSource.cSPI.cSPILog.LogIsActive Then TraceMsg = .ToString
-          Dim ScanReason As SPIStdEnumLib.SureSyncEnums.ScanReasons
+          Dim ScanReason As SureSyncEnums.ScanReasons
           Select Case .Flags And SPIFileIOShared.MonitorEvent.EventFlags.ScanRequestMask
-            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanArchiveVersionsChanged : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.ArchiveVersionsChanged
-            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanJournalUnwanted : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalUnwanted
-            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanEventFilterLost : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.EventFilterLost
-            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanJournalWrapped : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalWrapped
-            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanBackupThin : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupThin
-            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanJournalMissing : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalEventMissing
-            Case Else : ScanReason = SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalLost
+            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanArchiveVersionsChanged : ScanReason = SureSyncEnums.ScanReasons.ArchiveVersionsChanged
+            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanJournalUnwanted : ScanReason = SureSyncEnums.ScanReasons.JournalUnwanted
+            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanEventFilterLost : ScanReason = SureSyncEnums.ScanReasons.EventFilterLost
+            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanJournalWrapped : ScanReason = SureSyncEnums.ScanReasons.JournalWrapped
+            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanBackupThin : ScanReason = SureSyncEnums.ScanReasons.BackupThin
+            Case SPIFileIOShared.MonitorEvent.EventFlags.ScanJournalMissing : ScanReason = SureSyncEnums.ScanReasons.JournalEventMissing
+            Case Else : ScanReason = SureSyncEnums.ScanReasons.JournalLost
           End Select
           AllowMoreEvents = False
           RPItem.Volume.NeedJournalRead = True
-          If ScanReason <> SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalUnwanted Then
+          If ScanReason <> SureSyncEnums.ScanReasons.JournalUnwanted Then
             Dim ScanJob As JobItem = Job
-            Dim JobScanReason As SPIStdEnumLib.SureSyncEnums.ScanReasons = ScanReason
+            Dim JobScanReason As SureSyncEnums.ScanReasons = ScanReason
             Task.Factory.StartNew(Sub() ScanManager.GenerateNeededFullScan(ScanJob, JobScanReason))
           End If
           Return
@@ -1512,7 +1512,7 @@ PermissionsDone:
           RPItem.InvalidateRequested = True
           .SPIEx.CreateSPIException(SPICommonSource.cSPI)
           Try
-            cSyncCommon.LogEvent(.SPIEx.CreateSPIException(SPICommonSource.cSPI), RPItem.ComServiceName, RPItem.Path, False, 0, 0, Job.RelationId, Guid.Empty, RPItem.RootPathId, 0, RPItem(False), SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.RootPath)
+            cSyncCommon.LogEvent(.SPIEx.CreateSPIException(SPICommonSource.cSPI), RPItem.ComServiceName, RPItem.Path, False, 0, 0, Job.RelationId, Guid.Empty, RPItem.RootPathId, 0, RPItem(False), MFTEnums.AlertFilter_FilterTypes.RootPath)
           Catch ex As Exception
             SPICommonSource.SPI_AssertErrAttach(ex)
           End Try
@@ -1527,7 +1527,7 @@ PermissionsDone:
         If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg("Processing: " & .ToString, True, True)
 
         EventTime = Date.FromFileTimeUtc(SPICommonSource.cSPI.ValidFileTime(.EventTimestamp))
-        If ServiceItem.ServerTimeDiff.Ticks <> 0 AndAlso EventTime > SPIStdBaseLib.SPIBase.DBDateZero Then
+        If ServiceItem.ServerTimeDiff.Ticks <> 0 AndAlso EventTime > SPIBase.DBDateZero Then
           EventTime -= ServiceItem.ServerTimeDiff
           .EventTimestamp = EventTime.ToFileTimeUtc
         End If
@@ -1573,12 +1573,12 @@ PermissionsDone:
           TraceMsg = String.Format("Root={0}{1}, QueueTime.ToLocalTime={2:yyyy-MM-dd HH:mm:ss}, JobName={3}", ServiceItem.DisplayName(True), RPItem.Path, QueueTime.ToLocalTime, Job.Name) & vbCrLf & .ToString
         End If
 
-        If cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eIdle OrElse cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eSuspending Then
+        If cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eIdle OrElse cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eSuspending Then
           EventTime -= TimeSpan.FromSeconds(1)
         End If
         RPItem.SelfGenFilterPurgeTime = EventTime
 
-        If SyncRunMode <> SPIStdEnumLib.SureSyncEnums.SyncRunModes.InitialScan AndAlso SyncRunMode <> SPIStdEnumLib.SureSyncEnums.SyncRunModes.PreviewOnly AndAlso SyncRunMode <> SPIStdEnumLib.SureSyncEnums.SyncRunModes.PreviewThenRun Then
+        If SyncRunMode <> SureSyncEnums.SyncRunModes.InitialScan AndAlso SyncRunMode <> SureSyncEnums.SyncRunModes.PreviewOnly AndAlso SyncRunMode <> SureSyncEnums.SyncRunModes.PreviewThenRun Then
           If (.USN_ReasonCode And &H100) = 0 OrElse (.FileIOAttributes And System.IO.FileAttributes.Directory) = 0 OrElse Not Job.SavesHistory Then
             If cQueueMgr.SearchEventFilter(Job.RelIndex, .RootIndex, .Subfolder & .FileName, EventTime, .USN_ReasonCode) Then
               If cSyncWatch.FlushingChangeJournal Then
@@ -1597,7 +1597,7 @@ PermissionsDone:
           End If
         End If
 
-        If cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminate OrElse cSyncCommon.SyncStatus = SPIStdEnumLib.SureSyncEnums.SyncStsTypes.eixTerminated Then
+        If cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate OrElse cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminated Then
           IgnoreReason = String.Format("{0} has finished. ", SyncObjTypeName)
           Return
         End If
@@ -1689,7 +1689,7 @@ PermissionsDone:
             End If
             TaskRequest = Nothing
           Else
-            ScanManager.CreateScanFromFileTaskRequest(TaskRequest, SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalEventMissing, Nothing)
+            ScanManager.CreateScanFromFileTaskRequest(TaskRequest, SureSyncEnums.ScanReasons.JournalEventMissing, Nothing)
           End If
         End If
       End With
@@ -1697,14 +1697,14 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.SPI_AssertErrAttach(ex)
       AllowMoreEvents = False
-      cSPIW.SPI_LogEvent(SPICommonSource.SPI_Msg(6670) & vbCrLf & SPIStdBaseLib.SPIException.SPI_ExceptionMessage(ex), EventLogEntryType.Error, 0)
+      cSPIW.SPI_LogEvent(SPICommonSource.SPI_Msg(6670) & vbCrLf & SPIException.SPI_ExceptionMessage(ex), EventLogEntryType.Error, 0)
       IgnoreReason &= "Exception thrown. "
     Finally
       If Len(IgnoreReason) > 0 Then
         If SPICommonSource.cSPI.cSPILog.LogIsActive Then
           SPICommonSource.cSPI.cSPILog.InsertMsg("-->Ignoring Event. " & IgnoreReason & vbCrLf & TraceMsg, True, True)
         End If
-        If MarkComplete AndAlso SyncRunMode <> SPIStdEnumLib.SureSyncEnums.SyncRunModes.InitialScan AndAlso MonEvent.NextUSN <> 0 AndAlso RPItem IsNot Nothing Then
+        If MarkComplete AndAlso SyncRunMode <> SureSyncEnums.SyncRunModes.InitialScan AndAlso MonEvent.NextUSN <> 0 AndAlso RPItem IsNot Nothing Then
           RPItem.Volume.USNProcessingComplete(Job.RelIndex, MonEvent.NextUSN, EventTime)
           If (MonEvent.Flags And SPIFileIOShared.MonitorEvent.EventFlags.StopUSN) <> 0 OrElse (MonEvent.Flags And SPIFileIOShared.MonitorEvent.EventFlags.Checkpoint) <> 0 Then
             cSyncWatch.SignalWorkIsReady()
@@ -1733,9 +1733,9 @@ PermissionsDone:
 
       If Not RequestItem.CompletionEvent.WaitOne(300000) Then
         ComService.JrnlDropConnection()
-        Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, Nothing, 0, "No response received from the BravaDor Communication Service. " & _
+        Throw New SPIException(SPICommonSource.cSPI, Nothing, 0, "No response received from the BravaDor Communication Service. " & _
           String.Format("{0} RequestType={1}, Root Path={2}", ComService.DisplayName(False), MonRequest.RequestType, MonRequest.RootPath), _
-          SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPICommunicationError, "")
+          SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPICommunicationError, "")
       End If
 
       Response = RequestItem.ResponseReq
@@ -1792,8 +1792,8 @@ PermissionsDone:
 
       If Not RequestItem.CompletionEvent.WaitOne(300000) OrElse RequestItem.ResponseQuery Is Nothing Then
         ComService.JrnlDropConnection()
-        Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, Nothing, 0, "No response was received from the BravaDor Communication Service for a Change Journal request. ", _
-          SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPICommunicationError, "")
+        Throw New SPIException(SPICommonSource.cSPI, Nothing, 0, "No response was received from the BravaDor Communication Service for a Change Journal request. ", _
+          SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPICommunicationError, "")
       End If
 
       Response = RequestItem.ResponseQuery
@@ -1898,14 +1898,14 @@ PermissionsDone:
 
       InvalidFileNameChars = System.IO.Path.GetInvalidFileNameChars()
       If Replace(ValidateSubfolder, "\", "-").IndexOfAny(InvalidFileNameChars) >= 0 Then
-        Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, , , SPICommonSource.SPI_Msg(6671) & "Subfolder=" & ValidateSubfolder, SPIStdBaseLib.SPIBase.EventSeverity.Warning, SPIStdBaseLib.SPIBase.EventCategory.CategorySPIArgument)
+        Throw New SPIException(SPICommonSource.cSPI, , , SPICommonSource.SPI_Msg(6671) & "Subfolder=" & ValidateSubfolder, SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIArgument)
       End If
     End If
   End Function
 
   Friend Sub SendConfigToAgent(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal ServerItem As QuaroTo.SPIServerItem)
 
-    If SPICommonSource.cSPI.ProductCategory <> SPIStdBaseLib.SPIBase.ProductCategories.eSureSyncProCombo OrElse ServiceItem Is ServiceSet.LocalServiceItem Then
+    If SPICommonSource.cSPI.ProductCategory <> SPIBase.ProductCategories.eSureSyncProCombo OrElse ServiceItem Is ServiceSet.LocalServiceItem Then
       If g_ServerNameList.Count > 0 Then
         Dim SrvrCfg As String = ServiceSet.clsSPIComConfig.CloneDBtoXML(ServerItem.AgentReg1S, ServerItem.AgentReg2S, g_ServerNameList)
 
@@ -1930,7 +1930,7 @@ PermissionsDone:
       Optional ByVal ForceError As Boolean = True)
 
     Dim ErrNumber As Integer = If(Number <> 0, Math.Abs(Number) And 65535, -1)
-    Dim Source As String = SPIStdBaseWLib.SPIBaseW.DecodeAPIError(ErrNumber)
+    Dim Source As String = SPIBaseW.DecodeAPIError(ErrNumber)
 
     If Number = 0 OrElse ErrNumber = 0 Then
       If ForceError Then
@@ -1955,7 +1955,7 @@ PermissionsDone:
 
     If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Raising error #{0}: {1}", CStr(ErrNumber), Source), True, True)
 
-    Throw New SPIStdBaseLib.SPIException(SPICommonSource.cSPI, Source, ErrNumber)
+    Throw New SPIException(SPICommonSource.cSPI, Source, ErrNumber)
 
   End Sub
 
@@ -1966,12 +1966,12 @@ PermissionsDone:
     SPICommonSource.cSPI.SPI_ErrAttach(, OptMsg,,,,,,ex)
 
     'Verify that severity is correct.
-    If (TypeOf ex Is SPIStdBaseLib.SPIException) Then
-      Select Case DirectCast(ex, SPIStdBaseLib.SPIException).EventSeverity
-        Case Is > SPIStdBaseLib.SPIBase.EventSeverity.Warning : Severity = EventLogEntryType.Error
-        Case SPIStdBaseLib.SPIBase.EventSeverity.Warning : Severity = EventLogEntryType.Warning
-        Case SPIStdBaseLib.SPIBase.EventSeverity.Information : Severity = EventLogEntryType.Information
-        Case Is < SPIStdBaseLib.SPIBase.EventSeverity.Information : Severity = EventLogEntryType.Information
+    If (TypeOf ex Is SPIException) Then
+      Select Case DirectCast(ex, SPIException).EventSeverity
+        Case Is > SPIBase.EventSeverity.Warning : Severity = EventLogEntryType.Error
+        Case SPIBase.EventSeverity.Warning : Severity = EventLogEntryType.Warning
+        Case SPIBase.EventSeverity.Information : Severity = EventLogEntryType.Information
+        Case Is < SPIBase.EventSeverity.Information : Severity = EventLogEntryType.Information
       End Select
     End If
 
@@ -1995,7 +1995,7 @@ PermissionsDone:
       SPIMessage = OptMsg
     End If
 
-    Dim ex As SPIStdBaseLib.SPIException
+    Dim ex As SPIException
 
     Select Case Severity
       Case EventLogEntryType.Information
@@ -2036,7 +2036,7 @@ PermissionsDone:
       If SPICommonSource.cSPI.SPIErr_Number > 0 Then
         SPIMessage &= "Error Number: " & SPICommonSource.cSPI.SPIErr_Number.ToString & System.Environment.NewLine
       ElseIf SPICommonSource.cSPI.SPIErr_Number < 0 Then
-        SPIMessage &= String.Format("Error Number: {0} 0x{0:x} {1}", -SPICommonSource.cSPI.SPIErr_Number, SPIStdBaseWLib.SPIBaseW.DecodeAPIError(-SPICommonSource.cSPI.SPIErr_Number)) & System.Environment.NewLine
+        SPIMessage &= String.Format("Error Number: {0} 0x{0:x} {1}", -SPICommonSource.cSPI.SPIErr_Number, SPIBaseW.DecodeAPIError(-SPICommonSource.cSPI.SPIErr_Number)) & System.Environment.NewLine
       End If
     End If
     If Len(SPICommonSource.cSPI.SPIErr_Description) Then
@@ -2057,104 +2057,104 @@ PermissionsDone:
     End If
   End Sub
 
-  Public Function EventCategoryFromScanReason(ByVal ScanReason As SPIStdEnumLib.SureSyncEnums.ScanReasons) As SPIStdBaseLib.SPIBase.EventCategory
+  Public Function EventCategoryFromScanReason(ByVal ScanReason As SureSyncEnums.ScanReasons) As SPIBase.EventCategory
     Select Case ScanReason
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.RootPathRecovered : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIRootPathRecovered
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.SecurityChanged : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPISecurityError
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.LockConflict : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPILockError
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalLost : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIChangeJournalAborted
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.NewJob : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPINewJob
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderMissing : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIFolderMissing
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ScheduledScan : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIScanNeeded
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupFailed : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIBackupFailure
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.VersionsDeleted : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIFileCleanup
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalEventMissing : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIJournalEventMissing
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderSkippedDueToError : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIAccessOrCopyError
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.UserRequest : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIReScanStarted
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderModified : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIScanNeeded
-      Case Else : Return SPIStdBaseLib.SPIBase.EventCategory.CategorySPIScanNeeded
+      Case SureSyncEnums.ScanReasons.RootPathRecovered : Return SPIBase.EventCategory.CategorySPIRootPathRecovered
+      Case SureSyncEnums.ScanReasons.SecurityChanged : Return SPIBase.EventCategory.CategorySPISecurityError
+      Case SureSyncEnums.ScanReasons.LockConflict : Return SPIBase.EventCategory.CategorySPILockError
+      Case SureSyncEnums.ScanReasons.JournalLost : Return SPIBase.EventCategory.CategorySPIChangeJournalAborted
+      Case SureSyncEnums.ScanReasons.NewJob : Return SPIBase.EventCategory.CategorySPINewJob
+      Case SureSyncEnums.ScanReasons.FolderMissing : Return SPIBase.EventCategory.CategorySPIFolderMissing
+      Case SureSyncEnums.ScanReasons.ScheduledScan : Return SPIBase.EventCategory.CategorySPIScanNeeded
+      Case SureSyncEnums.ScanReasons.BackupFailed : Return SPIBase.EventCategory.CategorySPIBackupFailure
+      Case SureSyncEnums.ScanReasons.VersionsDeleted : Return SPIBase.EventCategory.CategorySPIFileCleanup
+      Case SureSyncEnums.ScanReasons.JournalEventMissing : Return SPIBase.EventCategory.CategorySPIJournalEventMissing
+      Case SureSyncEnums.ScanReasons.FolderSkippedDueToError : Return SPIBase.EventCategory.CategorySPIAccessOrCopyError
+      Case SureSyncEnums.ScanReasons.UserRequest : Return SPIBase.EventCategory.CategorySPIReScanStarted
+      Case SureSyncEnums.ScanReasons.FolderModified : Return SPIBase.EventCategory.CategorySPIScanNeeded
+      Case Else : Return SPIBase.EventCategory.CategorySPIScanNeeded
     End Select
   End Function
-  Public Function ScanReasonFromEventCategory(ByVal EventCategory As SPIStdBaseLib.SPIBase.EventCategory) As SPIStdEnumLib.SureSyncEnums.ScanReasons
+  Public Function ScanReasonFromEventCategory(ByVal EventCategory As SPIBase.EventCategory) As SureSyncEnums.ScanReasons
     Select Case EventCategory
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIRootPathRecovered : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.RootPathRecovered
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPISecurityError : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.SecurityChanged
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPILockError : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.LockConflict
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIChangeJournalAborted : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalLost
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPINewJob : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.NewJob
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIFolderMissing : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderMissing
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIScanNeeded : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ScheduledScan
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIBackupFailure : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupFailed
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIFileCleanup : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.VersionsDeleted
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIJournalEventMissing : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalEventMissing
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIAccessOrCopyError : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderSkippedDueToError
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIReScanStarted : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.UserRequest
-      Case SPIStdBaseLib.SPIBase.EventCategory.CategorySPIFolderError : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderModified
-      Case Else : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ScanForCopies
+      Case SPIBase.EventCategory.CategorySPIRootPathRecovered : Return SureSyncEnums.ScanReasons.RootPathRecovered
+      Case SPIBase.EventCategory.CategorySPISecurityError : Return SureSyncEnums.ScanReasons.SecurityChanged
+      Case SPIBase.EventCategory.CategorySPILockError : Return SureSyncEnums.ScanReasons.LockConflict
+      Case SPIBase.EventCategory.CategorySPIChangeJournalAborted : Return SureSyncEnums.ScanReasons.JournalLost
+      Case SPIBase.EventCategory.CategorySPINewJob : Return SureSyncEnums.ScanReasons.NewJob
+      Case SPIBase.EventCategory.CategorySPIFolderMissing : Return SureSyncEnums.ScanReasons.FolderMissing
+      Case SPIBase.EventCategory.CategorySPIScanNeeded : Return SureSyncEnums.ScanReasons.ScheduledScan
+      Case SPIBase.EventCategory.CategorySPIBackupFailure : Return SureSyncEnums.ScanReasons.BackupFailed
+      Case SPIBase.EventCategory.CategorySPIFileCleanup : Return SureSyncEnums.ScanReasons.VersionsDeleted
+      Case SPIBase.EventCategory.CategorySPIJournalEventMissing : Return SureSyncEnums.ScanReasons.JournalEventMissing
+      Case SPIBase.EventCategory.CategorySPIAccessOrCopyError : Return SureSyncEnums.ScanReasons.FolderSkippedDueToError
+      Case SPIBase.EventCategory.CategorySPIReScanStarted : Return SureSyncEnums.ScanReasons.UserRequest
+      Case SPIBase.EventCategory.CategorySPIFolderError : Return SureSyncEnums.ScanReasons.FolderModified
+      Case Else : Return SureSyncEnums.ScanReasons.ScanForCopies
     End Select
   End Function
-  Public Function RequestFlagsFromScanReason(ByVal ScanReason As SPIStdEnumLib.SureSyncEnums.ScanReasons) As SPIFileIOShared.FileTaskRequest.RequestFlags
+  Public Function RequestFlagsFromScanReason(ByVal ScanReason As SureSyncEnums.ScanReasons) As SPIFileIOShared.FileTaskRequest.RequestFlags
     Select Case ScanReason
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.VersionsDeleted : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanGroupArchiveVersion
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupThin : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanThinBackups
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderEvent : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderModified : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified Or SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ArchiveThin : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanArchiveThin
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ArchiveVersionsChanged : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ArchiveVersionsChanged
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ScheduledScan : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ScheduledScan
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.RootPathRecovered : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RootPathRecovered
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.MakeFullSyncCopy : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_MakeFullSyncCopy
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalEventMissing : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalMissing
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ActiveWatchCycle : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ActiveWatchCycle
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.EventFilterLost : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_EventFilterLost
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalWrapped : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalWrapped
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalLost : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalLost
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalUnwanted : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalUnwanted
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderMissing : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderMissing
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.NewJob : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewJob
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderSkippedDueToError : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderSkipped
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.UserRequest : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_UserRequest
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.SecurityChanged : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_SecurityChanged
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ScanForCopies : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupFailed : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_BackupFailed
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.ActionQueued : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_DependentAction
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.LockConflict : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_LockConflict
-      Case SPIStdEnumLib.SureSyncEnums.ScanReasons.NewSourceRoot : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewSourceRoot
+      Case SureSyncEnums.ScanReasons.VersionsDeleted : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanGroupArchiveVersion
+      Case SureSyncEnums.ScanReasons.BackupThin : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanThinBackups
+      Case SureSyncEnums.ScanReasons.FolderEvent : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified
+      Case SureSyncEnums.ScanReasons.FolderModified : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified Or SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder
+      Case SureSyncEnums.ScanReasons.ArchiveThin : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanArchiveThin
+      Case SureSyncEnums.ScanReasons.ArchiveVersionsChanged : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ArchiveVersionsChanged
+      Case SureSyncEnums.ScanReasons.ScheduledScan : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ScheduledScan
+      Case SureSyncEnums.ScanReasons.RootPathRecovered : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RootPathRecovered
+      Case SureSyncEnums.ScanReasons.MakeFullSyncCopy : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_MakeFullSyncCopy
+      Case SureSyncEnums.ScanReasons.JournalEventMissing : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalMissing
+      Case SureSyncEnums.ScanReasons.ActiveWatchCycle : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ActiveWatchCycle
+      Case SureSyncEnums.ScanReasons.EventFilterLost : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_EventFilterLost
+      Case SureSyncEnums.ScanReasons.JournalWrapped : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalWrapped
+      Case SureSyncEnums.ScanReasons.JournalLost : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalLost
+      Case SureSyncEnums.ScanReasons.JournalUnwanted : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalUnwanted
+      Case SureSyncEnums.ScanReasons.FolderMissing : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderMissing
+      Case SureSyncEnums.ScanReasons.NewJob : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewJob
+      Case SureSyncEnums.ScanReasons.FolderSkippedDueToError : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderSkipped
+      Case SureSyncEnums.ScanReasons.UserRequest : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_UserRequest
+      Case SureSyncEnums.ScanReasons.SecurityChanged : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_SecurityChanged
+      Case SureSyncEnums.ScanReasons.ScanForCopies : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder
+      Case SureSyncEnums.ScanReasons.BackupFailed : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_BackupFailed
+      Case SureSyncEnums.ScanReasons.ActionQueued : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_DependentAction
+      Case SureSyncEnums.ScanReasons.LockConflict : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_LockConflict
+      Case SureSyncEnums.ScanReasons.NewSourceRoot : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewSourceRoot
       Case Else : Return SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder
     End Select
 
   End Function
-  Public Function ScanReasonFromRequestFlags(ByVal RequestFlags As SPIFileIOShared.FileTaskRequest.RequestFlags) As SPIStdEnumLib.SureSyncEnums.ScanReasons
+  Public Function ScanReasonFromRequestFlags(ByVal RequestFlags As SPIFileIOShared.FileTaskRequest.RequestFlags) As SureSyncEnums.ScanReasons
 
     RequestFlags = RequestFlags And SPIFileIOShared.FileTaskRequest.RequestFlags.AnyEventQueuedMask
 
     Select Case RequestFlags
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanGroupArchiveVersion : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.VersionsDeleted
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanThinBackups : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupThin
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ArchiveVersionsChanged : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.VersionsDeleted
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderEvent
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified Or SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderModified
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanArchiveThin : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ArchiveThin
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ScheduledScan : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ScheduledScan
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RootPathRecovered : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.RootPathRecovered
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_MakeFullSyncCopy : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.MakeFullSyncCopy
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalMissing : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalEventMissing
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ActiveWatchCycle : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ActiveWatchCycle
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_EventFilterLost : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.EventFilterLost
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalWrapped : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalWrapped
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalLost : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalLost
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalUnwanted : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.JournalUnwanted
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderMissing : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderMissing
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewJob : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.NewJob
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderSkipped : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.FolderSkippedDueToError
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_UserRequest : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.UserRequest
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_SecurityChanged : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.SecurityChanged
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ScanForCopies
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_BackupFailed : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.BackupFailed
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_DependentAction : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ActionQueued
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_LockConflict : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.LockConflict
-      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewSourceRoot : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.NewSourceRoot
-      Case Else : Return SPIStdEnumLib.SureSyncEnums.ScanReasons.ScanForCopies
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanGroupArchiveVersion : Return SureSyncEnums.ScanReasons.VersionsDeleted
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanThinBackups : Return SureSyncEnums.ScanReasons.BackupThin
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ArchiveVersionsChanged : Return SureSyncEnums.ScanReasons.VersionsDeleted
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified : Return SureSyncEnums.ScanReasons.FolderEvent
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderModified Or SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder : Return SureSyncEnums.ScanReasons.FolderModified
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanArchiveThin : Return SureSyncEnums.ScanReasons.ArchiveThin
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ScheduledScan : Return SureSyncEnums.ScanReasons.ScheduledScan
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RootPathRecovered : Return SureSyncEnums.ScanReasons.RootPathRecovered
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_MakeFullSyncCopy : Return SureSyncEnums.ScanReasons.MakeFullSyncCopy
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalMissing : Return SureSyncEnums.ScanReasons.JournalEventMissing
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_ActiveWatchCycle : Return SureSyncEnums.ScanReasons.ActiveWatchCycle
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_EventFilterLost : Return SureSyncEnums.ScanReasons.EventFilterLost
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalWrapped : Return SureSyncEnums.ScanReasons.JournalWrapped
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalLost : Return SureSyncEnums.ScanReasons.JournalLost
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_JournalUnwanted : Return SureSyncEnums.ScanReasons.JournalUnwanted
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderMissing : Return SureSyncEnums.ScanReasons.FolderMissing
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewJob : Return SureSyncEnums.ScanReasons.NewJob
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_FolderSkipped : Return SureSyncEnums.ScanReasons.FolderSkippedDueToError
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_UserRequest : Return SureSyncEnums.ScanReasons.UserRequest
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_SecurityChanged : Return SureSyncEnums.ScanReasons.SecurityChanged
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_RescanSourceFolder : Return SureSyncEnums.ScanReasons.ScanForCopies
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_BackupFailed : Return SureSyncEnums.ScanReasons.BackupFailed
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_DependentAction : Return SureSyncEnums.ScanReasons.ActionQueued
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_LockConflict : Return SureSyncEnums.ScanReasons.LockConflict
+      Case SPIFileIOShared.FileTaskRequest.RequestFlags.EventQueued_NewSourceRoot : Return SureSyncEnums.ScanReasons.NewSourceRoot
+      Case Else : Return SureSyncEnums.ScanReasons.ScanForCopies
     End Select
 
   End Function
@@ -2166,7 +2166,7 @@ PermissionsDone:
   Friend Sub FlushHistoryRecords()
     If NumPendingHistoryUpdates() = 0 Then Exit Sub
 
-    Using SPILockWait As New SPIStdBaseLib.SPIMutexWait(g_LockFileTables)
+    Using SPILockWait As New SPIMutexWait(g_LockFileTables)
       Using dbContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         If g_NewFileActionsToWrite.Count > 0 Then
           dbContext.FileActions.AddRange(g_NewFileActionsToWrite.Values)
@@ -2244,7 +2244,7 @@ PermissionsDone:
     Dim ActionsRow As SyncSQLDBLib.FileAction = Nothing
     Dim FileNameKey As String = FileName.ToUpperInvariant
 
-    Using SPILockWait As New SPIStdBaseLib.SPIMutexWait(g_LockFileTables)
+    Using SPILockWait As New SPIMutexWait(g_LockFileTables)
       ActionsRow = (From a In g_NewFileActionsToWrite.Values
                     Where a.RelationId = JobItem.RelationId AndAlso (a.ParentFileId Is Nothing AndAlso ParentFolderId Is Nothing) OrElse
                           (a.ParentFileId IsNot Nothing AndAlso ParentFolderId IsNot Nothing) AndAlso a.ParentFileId = ParentFolderId AndAlso a.FileNameKey = FileNameKey
@@ -2305,7 +2305,7 @@ PermissionsDone:
       ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
       FlushHistoryRecords()
 
-      Using SPILockWait As New SPIStdBaseLib.SPIMutexWait(g_LockFileTables)
+      Using SPILockWait As New SPIMutexWait(g_LockFileTables)
         Using dbContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
           g_NeedHistoryVerify = True
           If FileActionsRow.IsFolder Then

@@ -416,7 +416,7 @@ Friend Class LockingController
                     cSPI.cSPILog.InsertMsg( _
                         String.Format("Events received for incorrect JobKey={0}", LockList.JobKey) & _
                         vbCrLf & LockList.ToString, True, True)
-                Throw New SPIStdBaseLib.SPIException(cSPI, _
+                Throw New SPIException(cSPI, _
                     String.Format("Events received for incorrect JobKey={0}", LockList.JobKey), 0)
             End If
 
@@ -428,7 +428,7 @@ Friend Class LockingController
                     cSPI.cSPILog.InsertMsg( _
                         String.Format("Failed to find ComServiceId={0}", cLockList.ComServiceId.ToString) & _
                         vbCrLf & LockList.ToString, True, True)
-                Throw New SPIStdBaseLib.SPIException(cSPI, _
+                Throw New SPIException(cSPI, _
                     String.Format("Failed to find ComServiceId={0}", cLockList.ComServiceId.ToString), 0)
             End If
 

@@ -212,7 +212,7 @@ Friend Class MigratePro
   <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
   Public Structure SPI_SIDName
     Public StructSize As Integer            ' Must be set to the size of this structure
-    Public SIDType As SPIStdEnumLib.WinAPIs.SID_NAME_USE ' Type of SID as indicated by LookupAccountName
+    Public SIDType As WinAPIs.SID_NAME_USE ' Type of SID as indicated by LookupAccountName
     Public Flags As SPI_SIDName_Flags ' Misc flags, see SIDNameFlag_xxx
     Public SIDLength As Integer             ' Size of the SID data (GetLengthSID returned value)
     Public NameLength As Integer            ' Number of TCHARs in SID name
@@ -415,7 +415,7 @@ Friend Class MigratePro
       Dim SourceSharesCol As List(Of ShareItem) = Nothing
 
       ' Get list of shares that point to 'LocalPAthname'
-      Dim UncPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.SPIPathParts = Nothing
 
       ParsePath(LocalPathName, UncPathParts)
 
@@ -629,7 +629,7 @@ Friend Class MigratePro
       Ret = cSPI.SPIEnter("MigratePro.CompareShare")
 
       ' Get list of shares that point to 'SourcePath'
-      Dim UncPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.SPIPathParts = Nothing
 
       ' ParsePath expands %NAME% tokens and fills in the local machine name when the path has no
       ' server.
@@ -822,7 +822,7 @@ Friend Class MigratePro
     Dim DestShare2 As New ShareSet.SHARE_INFO_2
     Dim LenSecDesc As Integer
     Dim SourcePathFileName As String
-    Dim DestPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts
+    Dim DestPathParts As SPIBaseW.SPIPathParts
     Dim GCHDestSecDesc As GCHandle = Nothing
     Dim ForceDACL As Boolean = False
 
@@ -833,7 +833,7 @@ Friend Class MigratePro
 
       ' Get the share(s) that start with 'SourcePath'.  Usually a single share will point to the
       ' root of the base path.
-      Dim UncPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.SPIPathParts = Nothing
 
       ParsePath(SourcePath, UncPathParts)
 
@@ -871,7 +871,7 @@ Friend Class MigratePro
       SourcePathFileName = SourcePathFileName.Replace(":\\", ":\").TrimEnd("\".ToCharArray)
 
       ' Find the share that points to 'SourcePath'
-      UncPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+      UncPathParts = New SPIBaseW.SPIPathParts
       SharesColl = ShareColl.GetSharesByPath(SourcePathFileName)
 
       If (SharesColl Is Nothing) OrElse (SharesColl.Count = 0) Then
@@ -887,10 +887,10 @@ Friend Class MigratePro
         DestServer.ShareSet = DestShareColl
       End If
 
-      DestPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+      DestPathParts = New SPIBaseW.SPIPathParts
       ' DestPath is parsed with UNC conversion and the file flag. The folder in Directory is
       ' created when DirectoryExists reports it missing, before any share is pointed at it.
-      ParsePath(DestPath, DestPathParts, SPIStdBaseWLib.SPIBaseW.PathPartFlags.PathFlag_File, True)
+      ParsePath(DestPath, DestPathParts, SPIBaseW.PathPartFlags.PathFlag_File, True)
       If DestPathParts.DirectoryExists = False Then
         IO.Directory.CreateDirectory(DestPathParts.Directory)
 
@@ -898,7 +898,7 @@ Friend Class MigratePro
                                      Globals.g_CurRelationId)
       End If
 
-      DestPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+      DestPathParts = New SPIBaseW.SPIPathParts
       For Each SourceShare In SharesColl
         ' Only a share that reaches the end of an iteration is marked processed for this ServerId.
         ' Shares skipped with Continue For, such as retained or conflicting ones, are evaluated
@@ -909,7 +909,7 @@ Friend Class MigratePro
         End If
 
         DestShare = Nothing
-        DestPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+        DestPathParts = New SPIBaseW.SPIPathParts
         ParsePath(DestPath, DestPathParts)
 
         Dim DestPathFolderName As String

@@ -101,7 +101,7 @@ Friend Class Progress
             .JobId = ServiceSet.JobId
             .JobDisplayId = ServiceSet.JobDisplayId
             .PublisherUserId = Environment.UserDomainName & "\" & Environment.UserName
-            .PublisherMachine = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+            .PublisherMachine = MachineName.LocalMachine.ComputerName
             .PublisherType = cSPI.SPIProgramId
             .JobStatus = New SPIFileIOShared.JobStatus
             With .JobStatus
@@ -109,7 +109,7 @@ Friend Class Progress
                 .JobStartTime = DBDateZero
                 .JobStatus = JobObjectStatus.Active
                 .RelationStartTime = Date.UtcNow
-                .ServerName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+                .ServerName = MachineName.LocalMachine.ComputerName
                 .FolderId = DesktopFolderId
                 .DesktopFolderName = DesktopFolderName
                 .ParentFolderIds = ParentFolderIds
@@ -374,7 +374,7 @@ Friend Class Progress
                         .JobType = SyncObjType
                         .RelationId = 0
                         .ScheduleId = cSyncCommon.ScheduleId
-                        .ServerName = SPIStdBaseWLib.MachineName.LocalMachine.ComputerName
+                        .ServerName = MachineName.LocalMachine.ComputerName
                     End With
                     m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.JobInfo
                     .DBConnectInfo = New SPIFileIOShared.DBConnectInfo
@@ -402,7 +402,7 @@ Friend Class Progress
                         End If
 
                         Using JobSecurity As New SyncObjSecurityLib.SyncObjSecurity(cSPI, cSPIW, cSyncCommon)
-                            Dim JobPermissions() As SPIStdEnumLib.SPIEnums.PermissionGrantedFlags = Nothing
+                            Dim JobPermissions() As SPIEnums.PermissionGrantedFlags = Nothing
                             ' Fills PermissionsGroups and JobPermissions together;
                             ' PermissionsGranted relies on them lining up by index.
                             JobSecurity.JobPermissions(DesktopFolderId, cSyncCommon.ScheduleId, JobRelationId, ShowDeleted, .PermissionsGroups, JobPermissions)
@@ -525,7 +525,7 @@ Friend Class Progress
                 m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.JobInfo
 
                 ' Step statistics restart only when ClearStats is set and SyncObjType is None.
-                If ClearStats AndAlso SyncObjType = SPIStdEnumLib.SPIEnums.SyncObjectTypes.None Then
+                If ClearStats AndAlso SyncObjType = SPIEnums.SyncObjectTypes.None Then
                     m_CurrentStatus.JobStatus.RelationStartTime = Date.UtcNow
                     m_CurrentStatus.RelationStatistics = New SPIFileIOShared.JobStatistics
                     m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.RelationPerformance
@@ -794,7 +794,7 @@ Friend Class Progress
         ' Static locals here are kept per instance. LockSendStatus serialises whole sends, so the
         ' status timer and direct callers never interleave chunked publishes.
         Static LastStatusSent As Date = DBDateZero
-        Static LockSendStatus As New SPIStdBaseLib.SPIMutexTraced("LockSendStatus")
+        Static LockSendStatus As New SPIMutexTraced("LockSendStatus")
         Dim StatusHandle As Integer = Nothing
         Dim ComServices As List(Of SPIComServiceSetLib.ComServiceItem)
         Try
@@ -1128,11 +1128,11 @@ Friend Class Progress
                             ' for the central server and ObjectChange and RelationInfo are
                             ' removed. Under the agent category it is marked for the agent server
                             ' instead.
-                            If .ServiceItem IsNot ServiceSet.LocalServiceItem AndAlso cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.SureSyncCentral Then
+                            If .ServiceItem IsNot ServiceSet.LocalServiceItem AndAlso cSPI.ProductCategory = SPIBase.ProductCategories.SureSyncCentral Then
                                 PubInfoToSend.Flags = PubInfoToSend.Flags Or SPIFileIOShared.StatusPackage.StatusPkg_Flags.PubToCentralServer
                                 PubInfoToSend.ObjectChange = Nothing
                                 PubInfoToSend.StatusChange = PubInfoToSend.StatusChange And Not SPIFileIOShared.PublisherInfo.StatusChangeFlags.RelationInfo
-                            ElseIf cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.SureSyncAgent Then
+                            ElseIf cSPI.ProductCategory = SPIBase.ProductCategories.SureSyncAgent Then
                                 PubInfoToSend.Flags = PubInfoToSend.Flags Or SPIFileIOShared.StatusPackage.StatusPkg_Flags.PubToAgentServer
                             End If
                             If .IsLogReceiver Then
@@ -1191,7 +1191,7 @@ Friend Class Progress
                                 End If
 
                             End While
-                        Catch ex As SPIStdBaseLib.SPIException
+                        Catch ex As SPIException
                             ' Failure timing is kept only for the local service. The first failure
                             ' records the time, and a later failure at least 60 seconds after it
                             ' cancels the job. A first failure at 10:00:00 followed by one at
@@ -1258,9 +1258,9 @@ Friend Class Progress
             ServiceSet.LocalServiceItem.StatusSendCommand(ProgressRequest)
 
             If ProgressRequest.ExData IsNot Nothing Then
-                Dim ProgressException As SPIStdBaseLib.SPIException = ProgressRequest.ExData.CreateSPIException(cSPI)
+                Dim ProgressException As SPIException = ProgressRequest.ExData.CreateSPIException(cSPI)
                 ProgressException.AddMessagePrefix(SPI_Msg(MsgName.MsgStallPreview))
-                cSyncCommon.LogEvent(ProgressException, filterType:=SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.Connections)
+                cSyncCommon.LogEvent(ProgressException, filterType:=MFTEnums.AlertFilter_FilterTypes.Connections)
                 cSyncWatch.CancelJob(SyncStsTypes.Canceled)
             Else
                 cProgress.TimerPreview.StartTimer()
@@ -1460,7 +1460,7 @@ Friend Class Progress
             End If
 
             Buffer.Append(SPI_Msg(MsgName.Msg_For))
-            Buffer.Append(cSyncWatch.DisplayScanReason(CType(.ScanReason, SPIStdEnumLib.SureSyncEnums.ScanReasons)))
+            Buffer.Append(cSyncWatch.DisplayScanReason(CType(.ScanReason, SureSyncEnums.ScanReasons)))
         End With
         Return Buffer.ToString()
     End Function
@@ -1485,7 +1485,7 @@ Friend Class Progress
                         ' product category matches), or if it is a log receiver. Duplicates are
                         ' detected by ServiceItem reference.
                         If (ServerItem.HasScheduler AndAlso
-                            (ServerItem.SchedBusyProcessId <> 0 OrElse cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.SureSyncCentral)) OrElse
+                            (ServerItem.SchedBusyProcessId <> 0 OrElse cSPI.ProductCategory = SPIBase.ProductCategories.SureSyncCentral)) OrElse
                            ServerItem.IsLogReceiver Then
                             Dim SchedulerFound As Boolean
                             SyncLock m_SchedulerServers
@@ -1510,7 +1510,7 @@ Friend Class Progress
                     SyncLock m_SchedulerServers
                         ' The local service is the fallback subscriber only when the list is empty
                         ' and the product category differs.
-                        If m_SchedulerServers.Count = 0 AndAlso cSPI.ProductCategory <> SPIStdBaseLib.SPIBase.ProductCategories.SureSyncCentral Then
+                        If m_SchedulerServers.Count = 0 AndAlso cSPI.ProductCategory <> SPIBase.ProductCategories.SureSyncCentral Then
                             Dim LocalSchedServer As New SchedulerServer
                             LocalSchedServer.ServiceItem = ServiceSet.LocalServiceItem
                             m_SchedulerServers.Add(LocalSchedServer)
@@ -1549,7 +1549,7 @@ Friend Class Progress
                 End If
 
                 If JobSet IsNot Nothing AndAlso TheRemoteScheduler IsNot Nothing Then
-                    If cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.SureSyncCentral Then
+                    If cSPI.ProductCategory = SPIBase.ProductCategories.SureSyncCentral Then
                         cSyncCommon.ServerLogAgent = TheRemoteScheduler.ServiceItem
                     ElseIf TheRemoteScheduler.IsLogReceiver Then
                         cSyncCommon.ServerLogAgent = TheRemoteScheduler.ServiceItem
@@ -1578,7 +1578,7 @@ Friend Class Progress
 
                 If Date.UtcNow >= .NextConnectAttempt AndAlso
                     Not .ServiceItem.StatusConnected Then
-                    Dim FailNotice As SPIStdBaseLib.SPIException = Nothing
+                    Dim FailNotice As SPIException = Nothing
                     If .ServiceItem.StatusConnectToService(FailNotice) Then
                         ' A fresh connection resets the subscriber to job and step completion
                         ' details, with only Messages pending.
@@ -1689,10 +1689,10 @@ Friend Class Progress
     ''' Combines the permissions of a comma-separated list of groups, then applies override rules in
     ''' a fixed order.
     ''' </summary>
-    Public Function PermissionsGranted(Groups As String) As SPIStdEnumLib.SPIEnums.PermissionGrantedFlags
+    Public Function PermissionsGranted(Groups As String) As SPIEnums.PermissionGrantedFlags
         Dim PermHandle As Integer
-        Dim Result As SPIStdEnumLib.SPIEnums.PermissionGrantedFlags = Nothing
-        Static GrantedByGroup As Dictionary(Of String, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+        Dim Result As SPIEnums.PermissionGrantedFlags = Nothing
+        Static GrantedByGroup As Dictionary(Of String, SPIEnums.PermissionGrantedFlags)
 
         Try
             PermHandle = cSPI.SPIEnter(ModuleName & ".PermissionsGranted")
@@ -1700,14 +1700,14 @@ Friend Class Progress
             SyncLock m_LockStatus
                 ' Without database info or group names, permission 16 is returned.
                 If m_CurrentStatus.DBConnectInfo Is Nothing OrElse m_CurrentStatus.DBConnectInfo.PermissionsGroups Is Nothing Then
-                    Result = CType(16, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+                    Result = CType(16, SPIEnums.PermissionGrantedFlags)
                     Return Result
                 End If
                 ' The group cache is built on the first call and never rebuilt, so later
                 ' SaveDBInfo calls do not reach it. Group names must be unique ignoring case, or
                 ' Add throws.
                 If GrantedByGroup Is Nothing Then
-                    GrantedByGroup = New Dictionary(Of String, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)(256, StringComparer.OrdinalIgnoreCase)
+                    GrantedByGroup = New Dictionary(Of String, SPIEnums.PermissionGrantedFlags)(256, StringComparer.OrdinalIgnoreCase)
                     With m_CurrentStatus.DBConnectInfo
                         ' PermissionsGroups and PermissionsGranted are parallel arrays; entry i of
                         ' one matches entry i of the other.
@@ -1722,7 +1722,7 @@ Friend Class Progress
             ' Names are not trimmed, so "A, B" looks up " B" with its leading space.
             For Each GroupName As String In Groups.Split(","c)
                 GroupName = GroupName.ToUpperInvariant()
-                Dim GroupPermission As SPIStdEnumLib.SPIEnums.PermissionGrantedFlags
+                Dim GroupPermission As SPIEnums.PermissionGrantedFlags
                 If GrantedByGroup.TryGetValue(GroupName, GroupPermission) Then
                     Result = Result Or GroupPermission
                 End If
@@ -1730,29 +1730,29 @@ Friend Class Progress
 
             ' 64 replaces the whole result. Each later test removes one flag when another is
             ' present: with 256 and 4 together, only 256 is left.
-            If (Result And CType(64, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)) <> 0 Then
-                Result = CType(64, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And CType(64, SPIEnums.PermissionGrantedFlags)) <> 0 Then
+                Result = CType(64, SPIEnums.PermissionGrantedFlags)
             End If
-            If (Result And CType(256, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)) <> 0 Then
-                Result = Result And Not CType(4, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And CType(256, SPIEnums.PermissionGrantedFlags)) <> 0 Then
+                Result = Result And Not CType(4, SPIEnums.PermissionGrantedFlags)
             End If
-            If (Result And CType(128, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)) <> 0 Then
-                Result = Result And Not CType(2, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And CType(128, SPIEnums.PermissionGrantedFlags)) <> 0 Then
+                Result = Result And Not CType(2, SPIEnums.PermissionGrantedFlags)
             End If
-            If (Result And CType(512, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)) <> 0 Then
-                Result = Result And Not CType(8, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And CType(512, SPIEnums.PermissionGrantedFlags)) <> 0 Then
+                Result = Result And Not CType(8, SPIEnums.PermissionGrantedFlags)
             End If
-            If (Result And CType(2048, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)) <> 0 Then
-                Result = Result And Not CType(32, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And CType(2048, SPIEnums.PermissionGrantedFlags)) <> 0 Then
+                Result = Result And Not CType(32, SPIEnums.PermissionGrantedFlags)
             End If
-            If (Result And CType(1024, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)) <> 0 Then
-                Result = Result And Not CType(16, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And CType(1024, SPIEnums.PermissionGrantedFlags)) <> 0 Then
+                Result = Result And Not CType(16, SPIEnums.PermissionGrantedFlags)
             End If
 
             ' Tested last, so when DisplayJobs is present its fixed value replaces every earlier
             ' rule's result.
-            If (Result And SPIStdEnumLib.SPIEnums.PermissionGrantedFlags.DisplayJobs) <> 0 Then
-                Result = CType(20543, SPIStdEnumLib.SPIEnums.PermissionGrantedFlags)
+            If (Result And SPIEnums.PermissionGrantedFlags.DisplayJobs) <> 0 Then
+                Result = CType(20543, SPIEnums.PermissionGrantedFlags)
             End If
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
@@ -1794,9 +1794,9 @@ Friend Class Progress
                     End Select
                     m_CurrentStatus.JobStatus.JobStatus = .NewStatus
                     .NextExecution = SchedulesRow.NextExecution
-                    .PropertyType = SPIStdEnumLib.SPIEnums.PropertyPageTypes.Schedule
+                    .PropertyType = SPIEnums.PropertyPageTypes.Schedule
                     If SchedulesRow.ScheduleType = SyncJobTypes.Continuous Then
-                        .PropertyType = SPIStdEnumLib.SPIEnums.PropertyPageTypes.Continuous
+                        .PropertyType = SPIEnums.PropertyPageTypes.Continuous
                     End If
                     .RelationId = 0
                     .RuleNumber = 0
@@ -1805,7 +1805,7 @@ Friend Class Progress
                     ' Pipe-delimited as flags|machine|description. Pipes in the machine name and
                     ' description become ";" so the text splits into exactly three fields; "a|b"
                     ' becomes "a;b".
-                    .ChangeText = $"{SchedulesRow.Flags}|{SPIStdBaseWLib.MachineName.LocalMachine.ComputerNameUpper.Replace("|"c, ";"c)}|{SchedulesRow.Description.Replace("|"c, ";"c)}"
+                    .ChangeText = $"{SchedulesRow.Flags}|{MachineName.LocalMachine.ComputerNameUpper.Replace("|"c, ";"c)}|{SchedulesRow.Description.Replace("|"c, ";"c)}"
                 End With
                 m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.RelationInfo
             End SyncLock
@@ -1836,9 +1836,9 @@ Friend Class Progress
                         .NewStatus = JobObjectStatus.Idle
                     End If
                     .NextExecution = DBDateZero
-                    .PropertyType = SPIStdEnumLib.SPIEnums.PropertyPageTypes.FasterReplacements
+                    .PropertyType = SPIEnums.PropertyPageTypes.FasterReplacements
                     If (RelationRow.Flags And SyncRelationFlags.Advanced) <> 0 Then
-                        .PropertyType = SPIStdEnumLib.SPIEnums.PropertyPageTypes.CaseSettings
+                        .PropertyType = SPIEnums.PropertyPageTypes.CaseSettings
                     End If
                     .RelationId = RelationRow.RelationId
                     .RuleNumber = 0
@@ -1884,7 +1884,7 @@ Friend Class Progress
                     .SQLFailServer = cSyncDBAccess.SQLFailoverPartner
                     Using JobSecurity As New SyncObjSecurityLib.SyncObjSecurity(cSPI, cSPIW, cSyncCommon)
                         Dim RelId As Integer = 0
-                        Dim JobPermissions() As SPIStdEnumLib.SPIEnums.PermissionGrantedFlags = Nothing
+                        Dim JobPermissions() As SPIEnums.PermissionGrantedFlags = Nothing
                         ' Same lookup as in StartJob, but with relation id 0 and ShowDeleted True.
                         JobSecurity.JobPermissions(DesktopFolderId, cSyncCommon.ScheduleId, RelId, True, .PermissionsGroups, JobPermissions)
                         .PermissionsGranted = JobPermissions

@@ -52,7 +52,7 @@ Partial Friend Class RootPathItem
 			If Mid(PathWithSubstitutions, 2, 1) = ":" OrElse InStr(_PathWithSubstitutions, "%") <> 0 OrElse Server Is Nothing Then
 
 				If Validated Then
-					Dim PrivilegesNeeded As SPIStdEnumLib.SPIEnums.TokenPrivileges = 0
+					Dim PrivilegesNeeded As SPIEnums.TokenPrivileges = 0
 					Dim AgentReg1S As String = ""
 					Dim AgentReg2S As String = ""
 
@@ -62,7 +62,7 @@ Partial Friend Class RootPathItem
 						AgentReg2S = AgentServer.AgentReg2S
 					End If
 
-					Dim ex As SPIStdBaseLib.SPIException = Nothing
+					Dim ex As SPIException = Nothing
 					RootPathInfo = ComService.GetFilePathInfo(PathWithSubstitutions, True, True, False, 0,
 												   sNetType, sServerName, PrivilegesNeeded, AgentReg1S, AgentReg2S, ex)
 					If ex IsNot Nothing Then
@@ -161,7 +161,7 @@ Partial Friend Class RootPathItem
 				ServerName = Server.ServerName
 			End If
 
-			Dim PrivilegesNeeded As SPIStdEnumLib.SPIEnums.TokenPrivileges = 0
+			Dim PrivilegesNeeded As SPIEnums.TokenPrivileges = 0
 			Dim AgentReg1S As String = ""
 			Dim AgentReg2S As String = ""
 
@@ -171,7 +171,7 @@ Partial Friend Class RootPathItem
 				AgentReg2S = AgentServer.AgentReg2S
 			End If
 
-			Dim ex As SPIStdBaseLib.SPIException = Nothing
+			Dim ex As SPIException = Nothing
 			Dim NewRootInfo As SPIPathInfo = ComService.GetFilePathInfo(PathWithSubstitutions, True, True, False, 0,
 														 NetType, ServerName, PrivilegesNeeded, AgentReg1S, AgentReg2S, ex)
 			If ex IsNot Nothing Then

@@ -222,7 +222,7 @@ Namespace SyncFilesRoot
                             False, 0, 0, RelItem.RelationId, False, True, Nothing, Nothing, _
                             CurJobItem.CurrentNodeItem.FolderId, _
                             ComService.DisplayName(False) & PathWithSubstitutions & CurJobItem.SubDir & FindObj.FileName _
-                            , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_None _
+                            , MFTEnums.AlertFilter_FilterTypes.AlrtFT_None _
                             )
                         FindObj.FileName = RTrim(FindObj.FileName)
                     End If
@@ -240,7 +240,7 @@ Namespace SyncFilesRoot
                                 , Nothing, PathWithSubstitutions & CurJobItem.SubDir & FindObj.FileName, False, ComServiceName _
                                 , False, 0, 0, RelItem.RelationId, False, True, Nothing, Nothing _
                                 , 0, "" _
-                                , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_None _
+                                , MFTEnums.AlertFilter_FilterTypes.AlrtFT_None _
                                 )
                         Else
                             cSyncCommon.LogEvent( _
@@ -252,7 +252,7 @@ Namespace SyncFilesRoot
                                 , Me.RootPathId _
                                 , CurJobItem.CurrentNodeItem.FolderId _
                                 , Me.DisplayName(False) & CurJobItem.SubDir & FindObj.FileName _
-                                , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_Error_FileOp _
+                                , MFTEnums.AlertFilter_FilterTypes.AlrtFT_Error_FileOp _
                                 )
                         End If
                         ' A temp file is never added to the list, whether or not the delete
@@ -301,7 +301,7 @@ Namespace SyncFilesRoot
                                 , Me.RootPathId _
                                 , CurJobItem.CurrentNodeItem.FolderId _
                                 , Me.DisplayName(False) & CurJobItem.SubDir & FindObj.FileName _
-                                , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_ScanWarning _
+                                , MFTEnums.AlertFilter_FilterTypes.AlrtFT_ScanWarning _
                                 )
                         ' 1 is one tick after the FILETIME epoch. It keeps later steps from seeing
                         ' a zero write time while the date still reads as 1601.
@@ -538,7 +538,7 @@ Namespace SyncFilesRoot
                                     , Me.RootPathId _
                                     , RelItem.CurrentNodeItem.FolderId _
                                     , Me.DisplayName(False) & RelItem.SubDir & .FileName _
-                                    , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_ScanWarning _
+                                    , MFTEnums.AlertFilter_FilterTypes.AlrtFT_ScanWarning _
                                     )
                             End If
 
@@ -564,7 +564,7 @@ Namespace SyncFilesRoot
                                     , Me.RootPathId _
                                     , CurJobItem.CurrentNodeItem.FolderId _
                                     , "[" & Me.ComService.DisplayName(False) & "]" & PathFromRootTerminated & FindObj.FileName _
-                                    , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_None _
+                                    , MFTEnums.AlertFilter_FilterTypes.AlrtFT_None _
                                     )
                             ElseIf FindObj.SecurityError <> 0 Then
                                 ' For these error numbers the item is queued for a rescan 10
@@ -600,7 +600,7 @@ Namespace SyncFilesRoot
                                         , Me.RootPathId _
                                         , CurJobItem.CurrentNodeItem.FolderId _
                                         , "[" & Me.ComService.DisplayName(False) & "]" & PathFromRootTerminated & FindObj.FileName _
-                                        , MELRADEXStdEnumLib.MFTEnums.AlertFilter_FilterTypes.AlrtFT_ScanWarning _
+                                        , MFTEnums.AlertFilter_FilterTypes.AlrtFT_ScanWarning _
                                         )
                                 End If
                             End If

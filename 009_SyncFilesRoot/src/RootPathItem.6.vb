@@ -21,7 +21,7 @@ Partial Friend Class RootPathItem
   Public Function ConnectToPath() As Boolean
 
     Dim CurEnterId     As Integer
-    Dim CurException   As SPIStdBaseLib.SPIException = Nothing
+    Dim CurException   As SPIException = Nothing
     Dim ConnectSuccess As Boolean
 
     Try
@@ -104,19 +104,19 @@ Partial Friend Class RootPathItem
         ConnectSuccess = True
       End If
 
-    Catch myException As SPIStdBaseLib.SPIException
+    Catch myException As SPIException
       CurException = myException
       CurException.AddMessagePrefix(SPI_Msg(6696))
 
     Catch myException As Exception
-      CurException = New SPIStdBaseLib.SPIException(cSPI, myException, 0, SPI_Msg(6696), SPIBase.EventSeverity.Error, SPIBase.EventCategory.UserInputCorrectableProgramError)
+      CurException = New SPIException(cSPI, myException, 0, SPI_Msg(6696), SPIBase.EventSeverity.Error, SPIBase.EventCategory.UserInputCorrectableProgramError)
 
     Finally
       ' ConnectSuccess starts False, so every exception path also reaches this logging.
       If ConnectSuccess = False Then
         'We could not connect to the path to check if it exists...
         If Len(PathUserId) > 0 Then InvalidateRequested = True
-        cSyncCommon.LogEvent(CurException, ComServiceName, PathWithSubstitutions, False, 0, 0, RelItem.RelationId, Nothing, Me.RootPathId, 0, Me.IsArchiveRoot, CType(6, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes))
+        cSyncCommon.LogEvent(CurException, ComServiceName, PathWithSubstitutions, False, 0, 0, RelItem.RelationId, Nothing, Me.RootPathId, 0, Me.IsArchiveRoot, CType(6, MFTEnums.AlertFilter_FilterTypes))
       End If
       cSPI.SPIExit(CurEnterId)
     End Try
@@ -201,7 +201,7 @@ Retry:
       ' carries across retries.
       m_SPIFindData = New SPIFindData
       m_FirstFileMask = SearchString
-      Dim CurException As SPIStdBaseLib.SPIException
+      Dim CurException As SPIException
 
       With m_SPIFindData
         ' The two parts are joined with nothing in between, so Directory needs its own trailing
@@ -299,7 +299,7 @@ Retry:
 
       Return FindNextElement(True)
 
-    Catch myException As SPIStdBaseLib.SPIException
+    Catch myException As SPIException
       ' Attaching the exception puts its number in SPIErr_Number. It is negated below so the cases
       ' are positive.
       cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.Success, SPIBase.EventCategory.NoCategory, myException)
@@ -314,7 +314,7 @@ Retry:
 
         Case 3
           'See if this directory exists
-          Dim CurException As SPIStdBaseLib.SPIException = cSPI.SPI_ThreadException.Clone
+          Dim CurException As SPIException = cSPI.SPI_ThreadException.Clone
 
           ' If the root path still exists, the error is cleared and Nothing is returned. Otherwise
           ' the saved exception is restored before raising, because DirExists rewrites the thread
@@ -417,7 +417,7 @@ Retry:
             If ppt.ResultEx.EventCategory <> SPIBase.EventCategory.SPIPermissionNeeded Then
               ' The service message is appended to the not-found text, except for
               ' permission-needed results.
-              ExtendedMsg = " " & SPIStdBaseLib.SPIException.SPI_ExceptionMessage(ppt.ResultEx)
+              ExtendedMsg = " " & SPIException.SPI_ExceptionMessage(ppt.ResultEx)
             End If
           End If
           Exit Function
@@ -429,7 +429,7 @@ Retry:
 
     Catch myException As Exception
       SPI_AssertErrAttach(myException, "")
-      cSyncCommon.LogEvent(SPIBase.EventSeverity.Error, SPIBase.EventCategory.NoAccessToPath, SPI_Msg(4465), Nothing, FolderPath, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, Me.RootPathId, 0, Me.IsArchiveRoot, CType(8, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes))
+      cSyncCommon.LogEvent(SPIBase.EventSeverity.Error, SPIBase.EventCategory.NoAccessToPath, SPI_Msg(4465), Nothing, FolderPath, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, Me.RootPathId, 0, Me.IsArchiveRoot, CType(8, MFTEnums.AlertFilter_FilterTypes))
       Me.RelItem.InvalidatePath(Me, True)
 
     Finally
@@ -474,7 +474,7 @@ Retry:
       m_SPIFindData.FindDataMembers = Nothing
 
       'Tell the com service to close the file io request
-      Dim ex As SPIStdBaseLib.SPIException = Nothing
+      Dim ex As SPIException = Nothing
       m_SPIFindData = ComService.FindDataRequest(m_SPIFindData, AgentServer.AgentReg1S, AgentServer.AgentReg2S, ex)
       If Not (ex Is Nothing) Then Throw ex
 
@@ -493,7 +493,7 @@ Retry:
   ''' Returns 2 when the service reports success but sends no member. Any non-zero result leaves
   ''' FindDataMember as Nothing.
   ''' </summary>
-  Friend Function GetFindData(ByVal Path As String, ByRef FindDataMember As SPIFileIOShared.SPIFindDataMember, Optional ByVal ReturnSecurity As Boolean = True, Optional ByVal SecurityToReturn As SPIStdEnumLib.WinAPIs.SECURITY_INFORMATION = Nothing) As Integer
+  Friend Function GetFindData(ByVal Path As String, ByRef FindDataMember As SPIFileIOShared.SPIFindDataMember, Optional ByVal ReturnSecurity As Boolean = True, Optional ByVal SecurityToReturn As WinAPIs.SECURITY_INFORMATION = Nothing) As Integer
 
     Dim CurEnterId   As Integer
 
@@ -506,7 +506,7 @@ Retry:
 
       'Set it up to perform the find data..
       Dim NewFindData As New SPIFileIOShared.SPIFindData
-      Dim CurException As SPIStdBaseLib.SPIException
+      Dim CurException As SPIException
 
 
       'Reset the path to the full path passed

@@ -32,7 +32,7 @@ Partial Friend Class RootPathItem
 			cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
 			' Cloned before CloseFindHandle so the cases below test the error that ended the
 			' search, not anything recorded while the handle is closed.
-			Dim PrimaryException As SPIStdBaseLib.SPIException = cSPI.SPI_ThreadException.Clone()
+			Dim PrimaryException As SPIException = cSPI.SPI_ThreadException.Clone()
 			CloseFindHandle()
 			' Every case except file not found leaves the Try or throws, so the loop ends on its
 			' first pass.
@@ -75,7 +75,7 @@ Partial Friend Class RootPathItem
 	Private Function DeleteFile(ByVal SubFolderPath As String, ByVal FileName As String, Optional ByVal SuperOpenParms As SPIFileIOShared.SPIFileRequest2 = Nothing) As Boolean
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			Dim DeleteReq As SPIFileIOShared.FileTaskRequest = Nothing
 			
@@ -128,7 +128,7 @@ Partial Friend Class RootPathItem
 					ElseIf .ResultEx Is Nothing Then
 						cSPI.SPI_ErrClear()
 					End If
-					cSPI.SPI_ErrAttach(0, "Unable to delete file. ", False, -1, False, SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, .ResultEx, "")
+					cSPI.SPI_ErrAttach(0, "Unable to delete file. ", False, -1, False, SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, .ResultEx, "")
 					' Leaves without setting the result, so the method returns False.
 					Exit Try
 				End If
@@ -152,7 +152,7 @@ Partial Friend Class RootPathItem
 		Dim FileFindRequest As SPIFileIOShared.FileTaskRequest
 		
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".FileExists", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".FileExists", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			FileFindRequest = New SPIFileIOShared.FileTaskRequest(1)
 			FileFindRequest.RequestId = Guid.NewGuid
@@ -203,14 +203,14 @@ Partial Friend Class RootPathItem
 			End If
 		Catch ex As Exception
 			SPI_AssertErrAttach(ex, "", "")
-			cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_file, SPI_Msg(4465), Nothing, PathWithSubstitutions & SubDirAndFileName, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, Me(False) & SubDirAndFileName, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
+			cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_file, SPI_Msg(4465), Nothing, PathWithSubstitutions & SubDirAndFileName, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, Me(False) & SubDirAndFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 			RelItem.InvalidatePath(Me, True)
 		Finally
 			cSPI.SPIExit(SenderMethod)
 		End Try
 	End Function
 	
-	Public Function SetFileAttributes(ByVal FileName As String, ByVal FileAttrs As SPIStdEnumLib.WinAPIs.FileAttributes, Optional ByVal comService As SPIComServiceSetLib.ComServiceItem = Nothing, Optional ByVal CanSetCompression As Boolean = False) As Boolean
+	Public Function SetFileAttributes(ByVal FileName As String, ByVal FileAttrs As WinAPIs.FileAttributes, Optional ByVal comService As SPIComServiceSetLib.ComServiceItem = Nothing, Optional ByVal CanSetCompression As Boolean = False) As Boolean
 	End Function
 
 	''' <summary>
@@ -220,7 +220,7 @@ Partial Friend Class RootPathItem
 	Public Sub LoadFTPProfile()
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			cSyncCommon.LockTables.WaitOne()
 			' A new object is built on each call, so nothing from an earlier profile carries over.
 			FTPInfo = New SPIFileIOShared.SPIFtpProperties
@@ -309,7 +309,7 @@ Partial Friend Class RootPathItem
 	Public Sub GetSQLDatabase()
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".GetSQLDatabase", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".GetSQLDatabase", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			If String.IsNullOrEmpty(SqlServerName) Then
 				SqlDatabase = Nothing
@@ -336,7 +336,7 @@ Partial Friend Class RootPathItem
                 .Path = SqlDbName
             End With
 
-			Dim ConnException As SPIStdBaseLib.SPIException = Nothing
+			Dim ConnException As SPIException = Nothing
 			If Not ComService.FileIOConnectToService(ConnException) Then
                 If cSPI.cSPILog.LogIsActive Then
                     cSPI.cSPILog.InsertMsg(String.Format("Error connecting to service on {0}" & vbCrLf & "{1}", ComService.AccessName, ConnException), True, True)
@@ -377,19 +377,19 @@ Partial Friend Class RootPathItem
 	''' subfolder by setting NoScanSubDir.
 	''' </summary>
 	Private Sub DisableDirectoryScanThisLevel(ByVal LogError As Boolean, ByVal FileSpec As String, ByVal TriggerRequest As SPIFileIOShared.FileTaskRequest)
-		Dim EvtSeverity As SPIStdBaseLib.SPIBase.EventSeverity
+		Dim EvtSeverity As SPIBase.EventSeverity
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".DisableDirectoryScanThisLevel", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".DisableDirectoryScanThisLevel", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			If LogError Then
-				EvtSeverity = SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error
+				EvtSeverity = SPIBase.EventSeverity.SpiEvent_Error
 				' For CyreFX objects, an error is logged as information while fewer than 10
 				' retries have been attempted.
 				If SyncObjType = SPIEnums.SyncObjectTypes.SPISyncObjType_CyreFX Then
-					If TriggerRequest.FileRetriesAttempted < 10 Then EvtSeverity = SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Information
+					If TriggerRequest.FileRetriesAttempted < 10 Then EvtSeverity = SPIBase.EventSeverity.SpiEvent_Information
 				End If
 			Else
-				EvtSeverity = SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Information
+				EvtSeverity = SPIBase.EventSeverity.SpiEvent_Information
 			End If
 			
 			cSyncCommon.LogEvent(EvtSeverity, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_Folder, SPI_Msg(557), Nothing, PathFromRoot(False, True, False, False, 0, 0), True, ComServiceName, True, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & PathFromRoot(False, True, False, False, 0, 0), 0)
@@ -470,7 +470,7 @@ Partial Friend Class RootPathItem
 		Dim SenderMethod As String = ModuleName & ".ArchiveThinSubIntervals"
 		Dim SenderId As Integer
 		Try
-			SenderId = cSPI.SPIEnter(SenderMethod, SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderId = cSPI.SPIEnter(SenderMethod, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			'* Figure out which versions to remove
 			Dim VerToRemove As Integer
@@ -560,7 +560,7 @@ Partial Friend Class RootPathItem
 	Friend Sub DeleteNoRuleArchiveFiles()
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".DeleteNoRuleArchiveFiles", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".DeleteNoRuleArchiveFiles", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			Dim ArchFileName As String
 			If RelItem.CurrentNodeItem.NumArchiveVersions(Me) = 0 Then
@@ -569,7 +569,7 @@ Partial Friend Class RootPathItem
 				If Not DeleteFile(CurJobItem.SubDir, ActnFileName, FileDeletionOptions) Then
 					'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
 					If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
-						cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
+						cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 						Exit Sub
 					End If
 				End If
@@ -599,7 +599,7 @@ Partial Friend Class RootPathItem
                     If Not DeleteFile(CurJobItem.SubDir, VerFileName, FileDeletionOptions) Then
 						'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
 						If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
-							cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
+							cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 							Exit Sub
 						End If
 					End If

@@ -118,37 +118,37 @@ Partial Friend Class RootPathItem
    ''' </summary>
    Public ReadOnly Property CreateRoot() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptCreateRoot) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptCreateRoot) <> 0
       End Get
    End Property
    Public ReadOnly Property NoDates() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptNoDates) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptNoDates) <> 0
       End Get
    End Property
    Public ReadOnly Property IgnoreCase() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptIgnoreCase) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptIgnoreCase) <> 0
       End Get
    End Property
    Public ReadOnly Property Permissions() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptPermissions) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptPermissions) <> 0
       End Get
    End Property
    Public ReadOnly Property SuprsVolCheck() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptSuprsVolCheck) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptSuprsVolCheck) <> 0
       End Get
    End Property
    Public ReadOnly Property DateCreated() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptDateCreated) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptDateCreated) <> 0
       End Get
    End Property
    Public ReadOnly Property IsSQLProtectionPath() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptSQLProtect) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptSQLProtect) <> 0
       End Get
    End Property
 
@@ -188,10 +188,10 @@ Partial Friend Class RootPathItem
             ' Windows authentication is tested first, so a row with both authentication bits set
             ' reports WindowsAuthentication. A row without ptSQLProtect always reports Nohing,
             ' whatever its other bits.
-            If (Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptWindowsAuthentication) Then
+            If (Flags And SureSyncEnums.RootPathFlags.ptWindowsAuthentication) Then
                CodeValue = SQL_DBAuthenticationCodes.WindowsAuthentication
             Else
-               If (Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptMixedAuthentication) Then
+               If (Flags And SureSyncEnums.RootPathFlags.ptMixedAuthentication) Then
                   CodeValue = SQL_DBAuthenticationCodes.MixedAuthentication
                Else
                   CodeValue = SQL_DBAuthenticationCodes.Nohing ' No authorization type set; setup error
@@ -234,9 +234,9 @@ Partial Friend Class RootPathItem
    ''' This is the same bit field the flag properties test, cast to the enum for combined tests such
    ''' as SqlAuthorizationType.
    ''' </summary>
-   Public ReadOnly Property Flags As SPIStdEnumLib.SureSyncEnums.RootPathFlags
+   Public ReadOnly Property Flags As SureSyncEnums.RootPathFlags
       Get
-         Return CType(m_RootPathRow.Flags, SPIStdEnumLib.SureSyncEnums.RootPathFlags)
+         Return CType(m_RootPathRow.Flags, SureSyncEnums.RootPathFlags)
       End Get
    End Property
 
@@ -256,7 +256,7 @@ Partial Friend Class RootPathItem
    End Property
    Public ReadOnly Property FtpPathIsAbsolute As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptAbsoluteFtpPath) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptAbsoluteFtpPath) <> 0
       End Get
    End Property
    Public ReadOnly Property PathWithSubstitutions() As String
@@ -299,14 +299,14 @@ Partial Friend Class RootPathItem
 
    Public Property PathFirstUse() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptPathFirstUse) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptPathFirstUse) <> 0
       End Get
       Set(value As Boolean)
          ' Only the ptPathFirstUse bit changes; all other bits in the row's Flags are kept.
          If value Then
-            m_RootPathRow.Flags = m_RootPathRow.Flags Or SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptPathFirstUse
+            m_RootPathRow.Flags = m_RootPathRow.Flags Or SureSyncEnums.RootPathFlags.ptPathFirstUse
          Else
-            m_RootPathRow.Flags = m_RootPathRow.Flags And (Not SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptPathFirstUse)
+            m_RootPathRow.Flags = m_RootPathRow.Flags And (Not SureSyncEnums.RootPathFlags.ptPathFirstUse)
          End If
       End Set
    End Property
@@ -502,7 +502,7 @@ Partial Friend Class RootPathItem
       End Set
    End Property
 
-   Public Property NextPathRetryTime() As Date = SPIStdBaseLib.SPIBase.DBDateSafeMax
+   Public Property NextPathRetryTime() As Date = SPIBase.DBDateSafeMax
    Private _HadValidConnection As Boolean
    ReadOnly Property HadValidConnection() As Boolean
       Get
@@ -617,12 +617,12 @@ Partial Friend Class RootPathItem
    End Property
    Friend ReadOnly Property IsArchiveRoot() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptArchive) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptArchive) <> 0
       End Get
    End Property
    Friend ReadOnly Property ArchiveClean() As Boolean
       Get
-         Return (m_RootPathRow.Flags And SPIStdEnumLib.SureSyncEnums.RootPathFlags.ptArchClean) <> 0
+         Return (m_RootPathRow.Flags And SureSyncEnums.RootPathFlags.ptArchClean) <> 0
       End Get
    End Property
    Friend ReadOnly Property ArchiveSelVersionNum() As Integer
@@ -710,11 +710,11 @@ Partial Friend Class RootPathItem
       RootCacheEntry = New CacheEntryForRoot
 
       ' This starts at the zero date until a purge time is assigned.
-      SelfGenFilterPurgeTime = SPIStdBaseLib.SPIBase.DBDateZero
+      SelfGenFilterPurgeTime = SPIBase.DBDateZero
 
       Dim ModId As Integer
       Try
-         ModId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodInfo.GetCurrentMethod.Name, SPIStdBaseLib.SPIBase.EnterExitTraceLevels.cSillyTrace)
+         ModId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.cSillyTrace)
          m_RootPathRow = RootPathRow
 
          ' Indexes start at 1 and only grow, so each instance gets a distinct key and the

@@ -144,14 +144,14 @@ Friend Class RuleSet
                         .Flags2 = CType(RuleData.Flags2, SureSyncEnums.RulesFlags2)
                         .Method = CType(RuleData.Method, SureSyncEnums.RuleMethods)
                         .DoSubs = RuleData.DoSubs
-                        .IncludeAttr = CType(RuleData.IncludeAttr, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ExcludeAttr = CType(RuleData.ExcludeAttr, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ForceAttrOn = CType(RuleData.ForceAttrOn, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ForceAttrOff = CType(RuleData.ForceAttrOff, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderIncludeAttr = CType(RuleData.FolderIncludeAttr, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderExcludeAttr = CType(RuleData.FolderExcludeAttr, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderForceAttrOn = CType(RuleData.FolderForceAttrOn, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderForceAttrOff = CType(RuleData.FolderForceAttrOff, SPIStdEnumLib.WinAPIs.FileAttributes)
+                        .IncludeAttr = CType(RuleData.IncludeAttr, WinAPIs.FileAttributes)
+                        .ExcludeAttr = CType(RuleData.ExcludeAttr, WinAPIs.FileAttributes)
+                        .ForceAttrOn = CType(RuleData.ForceAttrOn, WinAPIs.FileAttributes)
+                        .ForceAttrOff = CType(RuleData.ForceAttrOff, WinAPIs.FileAttributes)
+                        .FolderIncludeAttr = CType(RuleData.FolderIncludeAttr, WinAPIs.FileAttributes)
+                        .FolderExcludeAttr = CType(RuleData.FolderExcludeAttr, WinAPIs.FileAttributes)
+                        .FolderForceAttrOn = CType(RuleData.FolderForceAttrOn, WinAPIs.FileAttributes)
+                        .FolderForceAttrOff = CType(RuleData.FolderForceAttrOff, WinAPIs.FileAttributes)
                         Dim ExcludeOnlyFolders As Boolean = False
                         ' Destination-filter rules other than ReportOnly always get
                         ' ExcludeOnlyFolders. Otherwise it needs DIRECTORY in FolderIncludeAttr,
@@ -160,7 +160,7 @@ Friend Class RuleSet
                         If (.Flags And SureSyncEnums.RulesFlags.RulesFlagDestinationFilter) <> 0 AndAlso .Method <> SureSyncEnums.RuleMethods.ReportOnly Then
                             ExcludeOnlyFolders = True
                         Else
-                            If (.FolderIncludeAttr And SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 Then
+                            If (.FolderIncludeAttr And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 Then
                                 If FileMask = "*" OrElse FileMask = "*.*" OrElse FileMask = "*." OrElse
                                     .Method <> SureSyncEnums.RuleMethods.FileSize AndAlso .Method <> SureSyncEnums.RuleMethods.ReportOnly Then
                                     ExcludeOnlyFolders = True
@@ -274,11 +274,11 @@ Friend Class RuleSet
                         End If
                         ' A rule must include all three of these attributes to count as
                         ' unrestricted by attributes.
-                        Const cAttributesToInclude As SPIStdEnumLib.WinAPIs.FileAttributes =
-                                CType(SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
-                                SPIStdEnumLib.WinAPIs.FileAttributes)
+                        Const cAttributesToInclude As WinAPIs.FileAttributes =
+                                CType(WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
+                                WinAPIs.FileAttributes)
 
                         ' HasQualifiers is True when anything narrows selection beyond a plain
                         ' all-files rule: a nonzero DeleteFileSize or FilterFileSize, no
@@ -288,9 +288,9 @@ Friend Class RuleSet
                         ' anything. The date settings below may set it as well.
                         .HasQualifiers = (.DeleteFileSize <> 0) OrElse
                                                  Not .DoSubs OrElse
-                                                 (.ExcludeAttr And Not SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_TEMPORARY) <> 0 OrElse
+                                                 (.ExcludeAttr And Not WinAPIs.FileAttributes.FILE_ATTRIBUTE_TEMPORARY) <> 0 OrElse
                                                  (.IncludeAttr And cAttributesToInclude) <> cAttributesToInclude OrElse
-                                                 ((.FolderIncludeAttr And SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 AndAlso
+                                                 ((.FolderIncludeAttr And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 AndAlso
                                                  ((.FolderIncludeAttr And cAttributesToInclude) <> cAttributesToInclude OrElse
                                                  (.FolderExcludeAttr) <> 0)) OrElse
                                                  (.FilterFileSize <> 0)
@@ -461,21 +461,21 @@ Friend Class RuleSet
                     With RuleItem
                         .FileMasks.Initialize("\", String.Join("|", SPIEnums.TemporaryFileMasks), True, True, False)
                         .DoSubs = True
-                        .IncludeAttr = CType(SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY Or
-                                             SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
-                                             SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
-                                             SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
-                                             SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ExcludeAttr = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ForceAttrOn = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ForceAttrOff = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderIncludeAttr = CType(SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
-                                         SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
-                                         SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
-                                         SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderExcludeAttr = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderForceAttrOn = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderForceAttrOff = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
+                        .IncludeAttr = CType(WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY Or
+                                             WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
+                                             WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                             WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
+                                             WinAPIs.FileAttributes)
+                        .ExcludeAttr = CType(0, WinAPIs.FileAttributes)
+                        .ForceAttrOn = CType(0, WinAPIs.FileAttributes)
+                        .ForceAttrOff = CType(0, WinAPIs.FileAttributes)
+                        .FolderIncludeAttr = CType(WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
+                                         WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                         WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
+                                         WinAPIs.FileAttributes)
+                        .FolderExcludeAttr = CType(0, WinAPIs.FileAttributes)
+                        .FolderForceAttrOn = CType(0, WinAPIs.FileAttributes)
+                        .FolderForceAttrOff = CType(0, WinAPIs.FileAttributes)
 
                         .RetryBusyCount = 0
                         .RetryBusyWait = 0
@@ -532,20 +532,20 @@ Friend Class RuleSet
                     With RuleItem
                         .FileMasks.Initialize("\", "*", True, True, False)
                         .DoSubs = True
-                        .IncludeAttr = CType(SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
-                                             SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM,
-                                             SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ExcludeAttr = CType(SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
-                                             SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ForceAttrOn = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .ForceAttrOff = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderIncludeAttr = CType(SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
-                                         SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
-                                         SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
-                                         SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderExcludeAttr = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderForceAttrOn = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
-                        .FolderForceAttrOff = CType(0, SPIStdEnumLib.WinAPIs.FileAttributes)
+                        .IncludeAttr = CType(WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
+                                             WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM,
+                                             WinAPIs.FileAttributes)
+                        .ExcludeAttr = CType(WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
+                                             WinAPIs.FileAttributes)
+                        .ForceAttrOn = CType(0, WinAPIs.FileAttributes)
+                        .ForceAttrOff = CType(0, WinAPIs.FileAttributes)
+                        .FolderIncludeAttr = CType(WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
+                                         WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                         WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
+                                         WinAPIs.FileAttributes)
+                        .FolderExcludeAttr = CType(0, WinAPIs.FileAttributes)
+                        .FolderForceAttrOn = CType(0, WinAPIs.FileAttributes)
+                        .FolderForceAttrOff = CType(0, WinAPIs.FileAttributes)
 
                         .RetryBusyCount = 0
                         .RetryBusyWait = 0
@@ -678,15 +678,15 @@ Friend Class RuleSet
                                 ByRef UnNestDir As Boolean,
                                 ByRef RuleNumber As Integer,
                                 ByRef SelectedRule As RuleItem,
-                                ByVal ArchiveType As SPIStdEnumLib.SPIEnums.ArchInternalTypes,
+                                ByVal ArchiveType As SPIEnums.ArchInternalTypes,
                                 ByVal Subfolder As String,
                                 ByRef NextRelDate As Date,
                                 Optional ByVal ForLocking As Boolean = False) As Boolean
         'ForLocking is true when processing UNdeleted files.  They are ALSO locked.
 
         Dim RuleItem As RuleItem
-        Dim AttributesToIgnore As SPIStdEnumLib.WinAPIs.FileAttributes
-        Dim Attribs As SPIStdEnumLib.WinAPIs.FileAttributes
+        Dim AttributesToIgnore As WinAPIs.FileAttributes
+        Dim Attribs As WinAPIs.FileAttributes
         Dim IsDirectory As Boolean
         Dim dStart As Date
         Dim dEnd As Date
@@ -724,13 +724,13 @@ Friend Class RuleSet
         ' directory masks and take the directory branch below.
         Select Case ArchiveType
             Case SPIEnums.ArchInternalTypes.eArchiveFromTypeZip, SPIEnums.ArchInternalTypes.eArchiveToTypeZip
-                FileData.dwFileAttributes = CType(FileData.dwFileAttributes Or SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY, SPIStdEnumLib.WinAPIs.FileAttributes)
+                FileData.dwFileAttributes = CType(FileData.dwFileAttributes Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY, WinAPIs.FileAttributes)
         End Select
 
         'use this test because we don't perform all the same rule functions for dirs/files;
         'always process dirs, EXCEPT when implementing Include/Exclude folders
         Attribs = FileData.dwFileAttributes
-        IsDirectory = (Attribs And SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0
+        IsDirectory = (Attribs And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0
 
         ' A file whose subfolder no rule covers is rejected without testing any rule. RuleNumber
         ' stays 0 and ProcessFile stays False.
@@ -759,7 +759,7 @@ Friend Class RuleSet
 
 FilePassesRuleMask:
                 ProcessFile = True
-                Attribs = Attribs Xor SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
+                Attribs = Attribs Xor WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
                 'When dir is a Parent of a match, DoSubs should apply to subdirs
                 If IsDirectory Then
                     ' A ReportOnly rule that processes subdirectories does not leave the folder
@@ -778,20 +778,20 @@ FilePassesRuleMask:
                     ' counts as NORMAL. Only the attributes in AttributesToIgnore take part in the
                     ' include and exclude tests. Without DIRECTORY there, ReportOnly rules skip
                     ' folders, and other rules select them with no attribute or date test.
-                    If (RuleItem.FolderIncludeAttr And SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 Then
-                        If (Attribs And (SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM)) = 0 Then
-                            Attribs = Attribs Or SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL
+                    If (RuleItem.FolderIncludeAttr And WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY) <> 0 Then
+                        If (Attribs And (WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM)) = 0 Then
+                            Attribs = Attribs Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL
                         End If
                         AttributesToIgnore =
                                 CType(
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_REPARSE_POINT Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_OFFLINE Or
-                                SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED,
-                                SPIStdEnumLib.WinAPIs.FileAttributes)
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_REPARSE_POINT Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_OFFLINE Or
+                                WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED,
+                                WinAPIs.FileAttributes)
                         Attribs = Attribs And AttributesToIgnore
                         If (Attribs And (RuleItem.FolderIncludeAttr And AttributesToIgnore)) = 0 Then
                             Continue For
@@ -807,8 +807,8 @@ FilePassesRuleMask:
                 ' A file without READONLY, HIDDEN or SYSTEM counts as NORMAL, so an include set
                 ' holding NORMAL takes plain files. Example: a file with only ARCHIVE set is
                 ' tested as ARCHIVE or NORMAL.
-                If (Attribs And (SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY Or SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM)) = 0 Then
-                    Attribs = Attribs Or SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL
+                If (Attribs And (WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM)) = 0 Then
+                    Attribs = Attribs Or WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL
                 End If
                 If (Attribs And RuleItem.IncludeAttr) = 0 Then
                     Continue For
@@ -817,7 +817,7 @@ FilePassesRuleMask:
                     Continue For
                 End If
                 'don't copy Temporary files
-                If (Attribs And SPIStdEnumLib.WinAPIs.FileAttributes.FILE_ATTRIBUTE_TEMPORARY) <> 0 AndAlso
+                If (Attribs And WinAPIs.FileAttributes.FILE_ATTRIBUTE_TEMPORARY) <> 0 AndAlso
                    (m_RelItem.Flags And JobItem.RelationItemFlags.RelationItemFlagCopyToSubfolder) <> 0 Then
                     ' Temporary files are skipped only when the job copies to a subfolder and the
                     ' rule is not ReportOnly. The ReportOnly helper rule can still select them.

@@ -236,7 +236,7 @@ Class ShareSet
                 If Result.Count = 0 Then
                     cSPI.cSPILog.InsertMsg(String.Format("No share name found for Path={0}", path))
                 Else
-                    cSPI.cSPILog.InsertMsg(String.Format("Shares found for Path={0}", path) & vbNewLine & SPIStdBaseLib.SPIBase.DisplayCollection(Result))
+                    cSPI.cSPILog.InsertMsg(String.Format("Shares found for Path={0}", path) & vbNewLine & SPIBase.DisplayCollection(Result))
                 End If
             End If
             cSPI.SPIExit(EnterExitIndex)

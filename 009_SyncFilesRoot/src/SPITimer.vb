@@ -22,7 +22,7 @@ Friend Class SPITimer : Implements IDisposable
 
         Try
 
-            lSPIEnteredFuncID = cSPI.SPIEnter(String.Format("{0}.New Interval={1}, TimerType={2}", ModuleName, Interval, TimerType.ToString), SPIStdBaseLib.SPIBase.EnterExitTraceLevels.Brief)
+            lSPIEnteredFuncID = cSPI.SPIEnter(String.Format("{0}.New Interval={1}, TimerType={2}", ModuleName, Interval, TimerType.ToString), SPIBase.EnterExitTraceLevels.Brief)
 
             m_Timer.Enabled = False
             ' Both kinds fire once per start; the progress timer repeats only by restarting itself
@@ -239,7 +239,7 @@ Friend Class SPITimer : Implements IDisposable
         If Not Me.disposedValue Then
             If disposing Then
                 Try
-                    lSPIEnteredFuncID = cSPI.SPIEnter("SPITimer.Dispose", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.Brief)
+                    lSPIEnteredFuncID = cSPI.SPIEnter("SPITimer.Dispose", SPIBase.EnterExitTraceLevels.Brief)
                     If Not m_Timer Is Nothing Then
                         m_Timer.Stop()
                         If m_TimerType = TimerTypes.SyncWatchAlarm Then

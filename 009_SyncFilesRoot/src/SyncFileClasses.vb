@@ -27,8 +27,8 @@ Friend Class FileCacheEntry
     Property FileSize As Long
     Property EntryCreateTime As DateTime = SPIBase.DBDateZero
     Property RootPathId As Guid
-    Property Attr As SPIStdEnumLib.WinAPIs.FileAttributes
-    Property OrigAttr As SPIStdEnumLib.WinAPIs.FileAttributes
+    Property Attr As WinAPIs.FileAttributes
+    Property OrigAttr As WinAPIs.FileAttributes
     Property ActnFlags As FileTaskRequest.FileActionsFlags
     Property HistFlags As ActionPath.FileHistoryFlags
     Property ArchVersion As Integer
@@ -197,9 +197,9 @@ Friend Class FileHist
     Property ModificationDate As DateTime = SPIBase.DBDateZero
     Property CreateDate As DateTime = SPIBase.DBDateZero
     Property FileSize As Long
-    Property Attr As SPIStdEnumLib.WinAPIs.FileAttributes
+    Property Attr As WinAPIs.FileAttributes
     Property OrigModDate As DateTime = SPIBase.DBDateZero
-    Property OrigAttr As SPIStdEnumLib.WinAPIs.FileAttributes
+    Property OrigAttr As WinAPIs.FileAttributes
     Property OrigFileAction As SureSyncEnums.SyncActions
     Property OrigDirAction As SureSyncEnums.SyncActions
     Property Flags As ActionPath.FileHistoryFlags

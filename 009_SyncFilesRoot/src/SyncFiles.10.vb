@@ -73,7 +73,7 @@ Partial Module SyncFiles
 	End Function
 
 	Private Sub ProcessCompletedFileCopy(ByVal ftRequest As FileTaskRequest, ByVal ActionPath As SPIFileIOShared.ActionPath)
-		If cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.License Then
+		If cSPI.ProductCategory = SPIBase.ProductCategories.License Then
 			Static Limit1StartValue As Double
 			Static Limit2StartValue As Double
 			Dim DoSave As Boolean

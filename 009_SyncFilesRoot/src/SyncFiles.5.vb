@@ -22,7 +22,7 @@ Partial Module SyncFiles
     Private Function QueueActions(ByVal TriggerRequest As SPIFileIOShared.FileTaskRequest, ByVal NewFileName As String, ByRef RenameQueued As Boolean) As Date
         Dim NewRequest As SPIFileIOShared.FileTaskRequest = Nothing
         Dim EnterId As Int32
-        Dim aSyncAction As SPIStdEnumLib.SureSyncEnums.SyncActions
+        Dim aSyncAction As SureSyncEnums.SyncActions
         Dim DeletesToQueue As Boolean
         Dim WriteCompleted As Boolean
         Dim FolderFirstLine As String = ""

@@ -197,7 +197,7 @@ Module SyncScheduling
                     'Disable schedules which expire
                     .SchedulesRow.Repeat = 0
                     .SchedulesRow.SchedInterval = 0
-                    .SchedulesRow.Status = SPIStdEnumLib.SureSyncEnums.ScheduleStatus_Hold
+                    .SchedulesRow.Status = SureSyncEnums.ScheduleStatus_Hold
                     ' With Terminate cleared and Repeat and SchedInterval at zero, this check does
                     ' not fire again for the row.
                     .SchedulesRow.Terminate = DBDateZero
@@ -205,8 +205,8 @@ Module SyncScheduling
                     cSPI.cSPILog.InsertMsg(String.Format("Schedule Status set to {0} for {1}.", _
                      .SchedulesRow.Status, .SchedulesRow.ScheduleName), True)
 
-                    cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.evsInfo, _
-                     SPIStdBaseLib.SPIBase.EventCategory.evcSyncFiles, SPI_Msg(2318, .SchedulesRow.ScheduleName))
+                    cSyncCommon.LogEvent(SPIBase.EventSeverity.evsInfo, _
+                     SPIBase.EventCategory.evcSyncFiles, SPI_Msg(2318, .SchedulesRow.ScheduleName))
 
                     Exit Do
                 End If

@@ -22,7 +22,7 @@ Namespace SyncFilesRoot
       Dim tCreateNodeItem As NodeItem
 
       Try
-        lEnterTraceLevel& = cSPI.SPIEnter(MeName, SPIStdBaseLib.SPIBase.EnterExitTraceLevels.Level_1)
+        lEnterTraceLevel& = cSPI.SPIEnter(MeName, SPIBase.EnterExitTraceLevels.Level_1)
 
         ' Relation statistics are cleared so counts reflect only this pass.
         Globals.cProgress.ClearRelationStatistics()

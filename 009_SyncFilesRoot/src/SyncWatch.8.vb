@@ -46,7 +46,7 @@ Partial Friend Class SyncWatch
                   'Checking locking
                   If g_LockingController IsNot Nothing Then
                      .Flags = .Flags Or RequestMonitor.RequestFlags.ReturnLockMsgs
-                     If (JobSet.SchedFlags And SPIStdEnumLib.ScheduleFlags.LockDisabled) <> 0 Then .Flags = .Flags Or RequestMonitor.RequestFlags.UseLockController
+                     If (JobSet.SchedFlags And ScheduleFlags.LockDisabled) <> 0 Then .Flags = .Flags Or RequestMonitor.RequestFlags.UseLockController
                   Else
                      .Flags = .Flags Or RequestMonitor.RequestFlags.UseLockController
                   End If
