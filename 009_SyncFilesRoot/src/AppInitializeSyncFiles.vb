@@ -554,7 +554,7 @@ Friend Class AppInitializeSyncFiles
                      ' Destroy all objects in the hierarchy
                      '
                      If ServerSet IsNot Nothing Then
-                        For Each si As QuaroTo.SPIServerItem In ServerSet.Servers
+                        For Each si As SPIServerItem In ServerSet.Servers
                            If si.Volumes IsNot Nothing Then
                               DirectCast(si.Volumes, VolumeSet).Dispose()
                            End If

@@ -25,7 +25,7 @@ Module Globals
   Friend WithEvents cSyncCommon As SyncCommonLib.SyncCommon
   Friend WithEvents ServiceSet As SPIComServiceSetLib.ComServiceSet
   Friend WithEvents cSyncLicense As SyncLicenseLib.SyncLicense
-  Friend WithEvents ServerSet As QuaroTo.SPIServerSet
+  Friend WithEvents ServerSet As SPIServerSet
   Friend cQueueMgr As SyncQMgrLib.TaskQueueManager
   Friend cTrialRun As TrialRun
   Private _ActiveNode As NodeItem
@@ -524,7 +524,7 @@ PermissionsDone:
             If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanCancelSyncsB) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to cancel Job Package. ", True, True)
               'The following message is separate from other Messages to allow translators to reuse the translation.
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4717), SyncObjTypeName) & SPICommonSource.SPI_Msg(4718), _
+              Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4717), SyncObjTypeName) & SPICommonSource.SPI_Msg(4718), _
                 SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
@@ -544,7 +544,7 @@ PermissionsDone:
               cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
             ElseIf CurJobItem Is Nothing OrElse CurJobItem.RelationId <> Command.RelationId Then
               SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Ignoring request to cancel RelationId={0} because that Job is not busy. ", Command.RelationId), True, True)
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
+              Command.ExData = New SPIExceptionData(1010, _
                 SPICommonSource.SPI_Msg(4719) & SPICommonSource.SPI_Msg(4718), _
                 SPIBase.EventSeverity.Debug, SPIBase.EventCategory.CategorySPIJobNotActive)
             Else
@@ -575,7 +575,7 @@ PermissionsDone:
           Case SPIFileIOShared.CommandRequest.CommandTypes.eReScanSubFolder
             If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to rescan files. ", True, True)
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4720), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
+              Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4720), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
                 SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
@@ -626,7 +626,7 @@ PermissionsDone:
           Case SPIFileIOShared.CommandRequest.CommandTypes.eReScanBackup
             If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to rescan files. ", True, True)
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4720), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
+              Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4720), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
                 SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
@@ -641,12 +641,12 @@ PermissionsDone:
                   If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("No Job item found a index {0}", I), True, True)
                   Continue For
                 ElseIf Not Job.Initialized Then
-                  Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
+                  Command.ExData = New SPIExceptionData(1010, _
                     String.Format("Job {0} has not finished initializing.  Try your request later. ", Job.Name), _
                     SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIJobNotReady)
                   Exit Select
                 ElseIf (Job.Roots.m_BackupRoots.Count = 0) Then
-                  Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
+                  Command.ExData = New SPIExceptionData(1010, _
                     String.Format("Job {0} does not appear to use backup root paths. Rescan processing was skipped for this Job. ", Job.Name) & _
                     " If the job does use backup roots, make sure the job is active and retry your request.", _
                     SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIJobNotReady)
@@ -689,11 +689,11 @@ PermissionsDone:
             End Using
 
             If ValidCount = 0 Then
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, _
+              Command.ExData = New SPIExceptionData(1010, _
                 "No jobs were available for processing. Make sure desired Jobs are running and resubmit the command.", _
                 SPIBase.EventSeverity.Warning, SPIBase.EventCategory.CategorySPIJobNotReady)
             ElseIf sbScheduledScans.Length > 0 AndAlso Command.ExData Is Nothing Then
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(0, String.Format("Scheduled re-scans:" & vbCrLf & "{0}", sbScheduledScans), _
+              Command.ExData = New SPIExceptionData(0, String.Format("Scheduled re-scans:" & vbCrLf & "{0}", sbScheduledScans), _
                 SPIBase.EventSeverity.Success, SPIBase.EventCategory.CategorySPIReScanScheduled)
             End If
 
@@ -701,7 +701,7 @@ PermissionsDone:
             If (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to alter tracing. ", True, True)
               'The following message is separate from other Messages to allow translators to reuse the translation.
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4722), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
+              Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4722), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
                 SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
@@ -714,7 +714,7 @@ PermissionsDone:
             If Command.ProgramType <> SPIBase.SPIProgramIds.SureSyncFiles OrElse _
               (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to browse folders. ", True, True)
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4723), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
+              Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4723), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
                 SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
@@ -724,7 +724,7 @@ PermissionsDone:
             If Command.ProgramType <> SPIBase.SPIProgramIds.SureSyncFiles OrElse _
                (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to query archive versions. ", True, True)
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4724), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
+              Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4724), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
                 SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             End If
@@ -735,7 +735,7 @@ PermissionsDone:
               Exit Select
             ElseIf (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to release locks. ", True, True)
-              Command.ExData = New SPIFileIOShared.SPIExceptionData(1010, SPICommonSource.SPI_Msg(6133) & SPICommonSource.SPI_Msg(4721), _
+              Command.ExData = New SPIExceptionData(1010, SPICommonSource.SPI_Msg(6133) & SPICommonSource.SPI_Msg(4721), _
                 SPIBase.EventSeverity.Information, SPIBase.EventCategory.CategorySPIPermissionDenied)
               Exit Select
             Else
@@ -749,7 +749,7 @@ PermissionsDone:
         End Select
 
       Catch ex As Exception
-        Command.ExData = New SPIFileIOShared.SPIExceptionData(ex)
+        Command.ExData = New SPIExceptionData(ex)
       End Try
 
       'Send the response asynchronously back to the Communication Service.
@@ -1802,7 +1802,7 @@ PermissionsDone:
       If Response Is Nothing Then
         Response = New SPIFileIOShared.ResponseQueryJournal
       End If
-      Response.ExData = New SPIFileIOShared.SPIExceptionData(ex)
+      Response.ExData = New SPIExceptionData(ex)
     Finally
       If RequestItem IsNot Nothing Then
         SyncLock m_LockStartRequests
@@ -1903,7 +1903,7 @@ PermissionsDone:
     End If
   End Function
 
-  Friend Sub SendConfigToAgent(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal ServerItem As QuaroTo.SPIServerItem)
+  Friend Sub SendConfigToAgent(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal ServerItem As SPIServerItem)
 
     If SPICommonSource.cSPI.ProductCategory <> SPIBase.ProductCategories.eSureSyncProCombo OrElse ServiceItem Is ServiceSet.LocalServiceItem Then
       If g_ServerNameList.Count > 0 Then

@@ -686,9 +686,9 @@ Friend Class LockingController
     ''' Releases whatever the state of the file and marks the release IsForceRelease. Returns
     ''' warning data instead of throwing when no lock has that id.
     ''' </summary>
-    Friend Function ReleaseLockById(ByVal LockId As Guid) As SPIFileIOShared.SPIExceptionData
+    Friend Function ReleaseLockById(ByVal LockId As Guid) As SPIExceptionData
 
-        Dim RetVal As SPIFileIOShared.SPIExceptionData = Nothing
+        Dim RetVal As SPIExceptionData = Nothing
 
         Dim SPIEnterExit As Integer
         Try

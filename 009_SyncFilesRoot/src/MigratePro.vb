@@ -396,7 +396,7 @@ Friend Class MigratePro
   ''' Deletes the share given by 'LocalPathName' in Pro_Shares list as a share on 'ServerItem'.
   ''' </summary>
   ''' <returns>True if share successfully deleted; otherwise returns False</returns>
-  Friend Shared Function DeleteShares(ServerItem As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
+  Friend Shared Function DeleteShares(ServerItem As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
     Dim Ret As Integer
     Dim RetBool As Boolean = True
 
@@ -592,7 +592,7 @@ Friend Class MigratePro
   ''' Reports whether Path is shared on Server, and creates the server's share set if it does not
   ''' exist yet.
   ''' </summary>
-  Private Shared Function IsPathAShare(Server As QuaroTo.SPIServerItem, Path As String) As Boolean
+  Private Shared Function IsPathAShare(Server As SPIServerItem, Path As String) As Boolean
     Dim tmpShareSet = Server.ShareSet
     Dim ShareColl As ShareSet = DirectCast(tmpShareSet, ShareSet)
     If ShareColl Is Nothing Then
@@ -609,7 +609,7 @@ Friend Class MigratePro
   ''' the first missing destination share, failed GetShareInfo or mismatch. A translation failure
   ''' without SIDTranFlag_CompareFails set raises an exception.
   ''' </summary>
-  Friend Shared Function CompareShare(SourceServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
+  Friend Shared Function CompareShare(SourceServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
 
     Dim Ret As Integer
     Dim RetBool As Boolean = False
@@ -809,7 +809,7 @@ Friend Class MigratePro
   ''' NetShareSetInfo leaves the result False. A UNC DestPath whose share is missing returns False
   ''' at once.
   ''' </summary>
-  Friend Shared Function MigrateShare(SourceServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
+  Friend Shared Function MigrateShare(SourceServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
     Dim Ret As Integer
     Dim ErrCount As Integer = 0
     Dim RetBool As Boolean = False
@@ -1366,7 +1366,7 @@ Friend Class MigratePro
     Return xRet
   End Function
 
-  Private Shared Function CreateLocalGroup(SrcServer As QuaroTo.SPIServerItem, SrcAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, CurRule As RuleItem, DestGroupName As String, SourceGroupName As String, Flags As SPIEnums.SIDTransform_Flags) As Boolean
+  Private Shared Function CreateLocalGroup(SrcServer As SPIServerItem, SrcAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, CurRule As RuleItem, DestGroupName As String, SourceGroupName As String, Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Return False
   End Function
 
@@ -1690,7 +1690,7 @@ Friend Class MigratePro
     Return xRet
   End Function
 
-  Private Shared Function CheckLocalGroupMembers(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem, CurrRule As RuleItem, SourceGroupName As String, DestGroupName As String, MergeWithDest As Boolean, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
+  Private Shared Function CheckLocalGroupMembers(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem, CurrRule As RuleItem, SourceGroupName As String, DestGroupName As String, MergeWithDest As Boolean, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Return False
   End Function
 
@@ -2002,7 +2002,7 @@ Friend Class MigratePro
   ''' Creates the specified user account on the destination server.</summary>
   ''' <returns>Return True if the account was created, otherwise return False.
   ''' </returns>
-  Private Shared Function CreateUser(SrcServer As QuaroTo.SPIServerItem, DestServer As QuaroTo.SPIServerItem, CurRule As RuleItem, NewAcctName As String, SourceAcctName As String, ptrTransUserSids As IntPtr, Flags As SPIEnums.SIDTransform_Flags) As Boolean
+  Private Shared Function CreateUser(SrcServer As SPIServerItem, DestServer As SPIServerItem, CurRule As RuleItem, NewAcctName As String, SourceAcctName As String, ptrTransUserSids As IntPtr, Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Dim Ret As Integer
 
     Dim retbool As Boolean = True
@@ -2219,8 +2219,8 @@ Friend Class MigratePro
     Return ErrorString
   End Function
 
-  Friend Shared Function TranslateSecurity(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                    SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+  Friend Shared Function TranslateSecurity(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem,
+                                    SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem,
                                     CurrRule As RuleItem, ptrSourceSecurityDesc As Security.AccessControl.CommonSecurityDescriptor,
                                     ByRef ptrModSecurityDesc As Security.AccessControl.CommonSecurityDescriptor, ByRef LenNewDescriptor As Integer, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Dim Ret As Integer
@@ -2239,8 +2239,8 @@ Friend Class MigratePro
 
   End Function
 
-  Private Shared Function CheckAndCreateAccounts(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                          SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+  Private Shared Function CheckAndCreateAccounts(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem,
+                                          SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem,
                                           CurrRule As RuleItem, ptrTransSIDs As IntPtr, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
 
     Return False

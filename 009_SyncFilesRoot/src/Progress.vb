@@ -1480,7 +1480,7 @@ Friend Class Progress
                 NextServerSchedulerConnect = Date.UtcNow.AddHours(1)
 
                 SyncLock m_LockStatus
-                    For Each ServerItem As QuaroTo.SPIServerItem In ServerSet.Servers
+                    For Each ServerItem As SPIServerItem In ServerSet.Servers
                         ' A server is a candidate if it has a scheduler that is busy (or the
                         ' product category matches), or if it is a log receiver. Duplicates are
                         ' detected by ServiceItem reference.

@@ -23,7 +23,7 @@ Partial Friend Class RootPathItem
 
 
 
-	Public Sub FinishRootPathInit(ByVal RelationItem As JobItem, ByVal AltRootPath As String, ByVal BackupRootPath As String, ByVal Server As QuaroTo.SPIServerItem)
+	Public Sub FinishRootPathInit(ByVal RelationItem As JobItem, ByVal AltRootPath As String, ByVal BackupRootPath As String, ByVal Server As SPIServerItem)
 		Dim EnterLevel As Integer
 		Try
 
@@ -38,7 +38,7 @@ Partial Friend Class RootPathItem
 				RootPathInfo.NetType = Server.NetType
 				RootPathInfo.SetServerName(Server.ServerName)
 			End If
-			Dim sNetType As Integer = SPIFileIOShared.SPIEnums.SPIPathNetTypes.NetUnknown
+			Dim sNetType As Integer = SPIEnums.SPIPathNetTypes.NetUnknown
 			Dim sServerName As String = MachineName.LocalMachine.ComputerName
 			If Not Server Is Nothing Then
 				sNetType = Server.NetType
@@ -154,7 +154,7 @@ Partial Friend Class RootPathItem
 			If ComService.FileIOConnected = False Then Exit Sub
 			If Validated = False Then Exit Sub
 
-			Dim NetType As Integer = SPIFileIOShared.SPIEnums.SPIPathNetTypes.NetUnknown
+			Dim NetType As Integer = SPIEnums.SPIPathNetTypes.NetUnknown
 			Dim ServerName As String = MachineName.LocalMachine.ComputerName
 			If Not Server Is Nothing Then
 				NetType = Server.NetType

@@ -493,7 +493,7 @@ Retry:
   ''' Returns 2 when the service reports success but sends no member. Any non-zero result leaves
   ''' FindDataMember as Nothing.
   ''' </summary>
-  Friend Function GetFindData(ByVal Path As String, ByRef FindDataMember As SPIFileIOShared.SPIFindDataMember, Optional ByVal ReturnSecurity As Boolean = True, Optional ByVal SecurityToReturn As WinAPIs.SECURITY_INFORMATION = Nothing) As Integer
+  Friend Function GetFindData(ByVal Path As String, ByRef FindDataMember As SPIFindDataMember, Optional ByVal ReturnSecurity As Boolean = True, Optional ByVal SecurityToReturn As WinAPIs.SECURITY_INFORMATION = Nothing) As Integer
 
     Dim CurEnterId   As Integer
 
@@ -505,17 +505,17 @@ Retry:
       FindDataMember = Nothing
 
       'Set it up to perform the find data..
-      Dim NewFindData As New SPIFileIOShared.SPIFindData
+      Dim NewFindData As New SPIFindData
       Dim CurException As SPIException
 
 
       'Reset the path to the full path passed
       With NewFindData
-        .RequestType = SPIFileIOShared.SPIFindData.SPIFindData_Requests.GetInfo
-        .SearchPath = New SPIFileIOShared.SPIPathInfo(Path)
+        .RequestType = SPIFindData.SPIFindData_Requests.GetInfo
+        .SearchPath = New SPIPathInfo(Path)
         .Flags = 0
-        If Volume.FileSystemType = "UDF" Then .Flags = .Flags Or SPIFileIOShared.SPIFindData.SPIFindData_Flags.IsUdf
-        If (Me.Flags And RootPathFlags.ServerIsSnapshotCapable) Then .Flags = .Flags Or SPIFileIOShared.SPIFindData.SPIFindData_Flags.IsSnapshotCapable
+        If Volume.FileSystemType = "UDF" Then .Flags = .Flags Or SPIFindData.SPIFindData_Flags.IsUdf
+        If (Me.Flags And RootPathFlags.ServerIsSnapshotCapable) Then .Flags = .Flags Or SPIFindData.SPIFindData_Flags.IsSnapshotCapable
         .NetType = Server.NetType
         ' Only one member is needed for a single path.
         .FilesToReturn = 1

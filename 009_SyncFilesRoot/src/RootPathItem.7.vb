@@ -21,9 +21,9 @@ Partial Friend Class RootPathItem
 	''' network error, so callers must treat Nothing as the end of the listing. File not found is
 	''' raised to the caller; any other error is rethrown.
 	''' </summary>
-	Private Function NextFile(ByVal AllowNewFindData As Boolean) As SPIFileIOShared.SPIFindDataMember
+	Private Function NextFile(ByVal AllowNewFindData As Boolean) As SPIFindDataMember
 		Dim SenderMethod As Integer
-		Dim NextElement As SPIFileIOShared.SPIFindDataMember = Nothing
+		Dim NextElement As SPIFindDataMember = Nothing
 		
 		Try
 			SenderMethod = cSPI.SPIEnter(ModuleName & ".NextFile", 0)
@@ -72,7 +72,7 @@ Partial Friend Class RootPathItem
 	''' Returns True only when both the request and its single action path succeed. Every failure
 	''' returns False and leaves the error attached to the thread, where callers read its number.
 	''' </summary>
-	Private Function DeleteFile(ByVal SubFolderPath As String, ByVal FileName As String, Optional ByVal SuperOpenParms As SPIFileIOShared.SPIFileRequest2 = Nothing) As Boolean
+	Private Function DeleteFile(ByVal SubFolderPath As String, ByVal FileName As String, Optional ByVal SuperOpenParms As SPIFileRequest2 = Nothing) As Boolean
 		Dim SenderMethod As Integer
 		Try
 			SenderMethod = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
@@ -223,7 +223,7 @@ Partial Friend Class RootPathItem
 			SenderMethod = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			cSyncCommon.LockTables.WaitOne()
 			' A new object is built on each call, so nothing from an earlier profile carries over.
-			FTPInfo = New SPIFileIOShared.SPIFtpProperties
+			FTPInfo = New SPIFtpProperties
 			
 			Using DBContext As SyncSQLDBLib.SyncContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 				Dim FTPProfile As SyncSQLDBLib.FtpProfile = Nothing
@@ -353,7 +353,7 @@ Partial Friend Class RootPathItem
 				' Leaving here also skips the object browse below.
 				Exit Try
 			ElseIf CType(Browse.EnumeratedObjects, Object()) IsNot Nothing AndAlso CType(Browse.EnumeratedObjects, Object()).Count Then 
-				SqlDatabase = CType(CType(Browse.EnumeratedObjects, Object())(0), SPIFileIOShared.SPISqlDatabase)
+				SqlDatabase = CType(CType(Browse.EnumeratedObjects, Object())(0), SPISqlDatabase)
                 If cSPI.cSPILog.LogIsActive Then
                     cSPI.cSPILog.InsertMsg(String.Format("Root={0}", Me(False)) & Environment.NewLine & SqlDatabase.ToString, True, True)
                 End If
@@ -565,7 +565,7 @@ Partial Friend Class RootPathItem
 			Dim ArchFileName As String
 			If RelItem.CurrentNodeItem.NumArchiveVersions(Me) = 0 Then
 				ArchFileName = PathWithSubstitutions & CurJobItem.SubDir & ActnFileName
-				Dim FileDeletionOptions As New SPIFileIOShared.SPIFileRequest2
+				Dim FileDeletionOptions As New SPIFileRequest2
 				If Not DeleteFile(CurJobItem.SubDir, ActnFileName, FileDeletionOptions) Then
 					'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
 					If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
@@ -592,7 +592,7 @@ Partial Friend Class RootPathItem
 					ArchiveVersionInfo(CacheIdx).ArchVersion = 0
 					m_ArchVersion.VersionCount -= 1
 					
-                    Dim FileDeletionOptions As New SPIFileIOShared.SPIFileRequest2
+                    Dim FileDeletionOptions As New SPIFileRequest2
                     ' Version deletes pass the cached attributes, while the plain-file delete
                     ' passes empty options.
                     FileDeletionOptions.CurAttributes = ArchiveVersionInfo(CacheIdx).Attr

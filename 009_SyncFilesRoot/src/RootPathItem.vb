@@ -223,11 +223,6 @@ Partial Friend Class RootPathItem
    Private m_SQLBackupFilesCache As New List(Of FileCacheEntry)
 
    ' Controls output of messages that need to be sent in the correct sequence
-   Private Class PendingMessage
-      Property Status As FileStatusCodes
-      Property MessageMethod As cSPI.SPIStatusSendersEnum ' at creation, the sender routine
-      Property Message As String
-   End Class
    Private m_PendingMessages As New List(Of PendingMessage)
 
    ''' <summary>

@@ -32,7 +32,7 @@ Partial Module SyncFiles
 		If Not PriorData Then
 			PriorData = True
 			PriorResult = 0
-			For Each Server As QuaroTo.SPIServerItem In ServerSet.Servers
+			For Each Server As SPIServerItem In ServerSet.Servers
 				If Server.Volumes IsNot Nothing Then
 					' Servers with no volume set add nothing. For example, servers with 3 volumes,
 					' 2 volumes and none give 5.
@@ -59,7 +59,7 @@ Partial Module SyncFiles
 		If Not PriorData Then
 			PriorData = True
 			PriorResult = False
-			For Each Server As QuaroTo.SPIServerItem In ServerSet.Servers
+			For Each Server As SPIServerItem In ServerSet.Servers
 				If Server.Volumes IsNot Nothing Then
 					' True if any server reports a removable drive. The loop does not stop at the
 					' first match.

@@ -24,7 +24,7 @@ Partial Module SyncFiles
         Dim NumItemsMapped As Integer
         Dim HasUSN As Boolean
         Dim OLESecurity As CommonSecurityDescriptor = Nothing
-        Dim IDSPISD1 As SPIFileIOShared.SPISecurityDescriptor
+        Dim IDSPISD1 As SPISecurityDescriptor
 
         Success = False
         Try
@@ -132,7 +132,7 @@ Partial Module SyncFiles
                 Exit Try
             End If
 
-            IDSPISD1 = New SPIFileIOShared.SPISecurityDescriptor
+            IDSPISD1 = New SPISecurityDescriptor
             IDSPISD1.SecurityDescriptor = DestRoot.RootFileHist.SecurityDescriptor
 
             IDSPISD1.SecInfo = SecInfo1
@@ -173,7 +173,7 @@ Partial Module SyncFiles
     Private Function LoadSecurity(RootItem As RootPathItem, SecurityFlags As WinAPIs.SECURITY_INFORMATION) As Boolean
         Dim Success As Boolean
         Dim idxDebugTrace As Integer
-        Dim FileFind As SPIFileIOShared.SPIFindDataMember = Nothing
+        Dim FileFind As SPIFindDataMember = Nothing
         Dim SDPath As String = ""
 
         Try
@@ -188,7 +188,7 @@ Partial Module SyncFiles
                 SDPath = cSPI.SPI_NoBackslashAtEnd(RootItem.PathFromRoot(True, True, False), "")
             End If
 
-            ' using SPIFileIOShared.SPIFindDataMember
+            ' using SPIFindDataMember
             Dim FindResult As Integer = RootItem.GetFindData(SDPath, FileFind, True, SecurityFlags)
             ' A nonzero result is an error code and returns False. Codes 2 and 3 are logged as a
             ' warning and the rest as an error, and merge objects log nothing.
@@ -275,7 +275,7 @@ Partial Module SyncFiles
                     If ActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.FileCopy Then
                         ' Only paths that ask for delta data, plus the source path, decide whether
                         ' deltas stay on.
-                        If (ActionPath.OpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.DeltaData) <> 0 OrElse ActionPath.IsSourcePath Then
+                        If (ActionPath.OpenFlags And SPIFileRequest.SPI_File_Request_Flags.DeltaData) <> 0 OrElse ActionPath.IsSourcePath Then
 
                             MyComService = ServiceSet.FindServiceByComputerName(ActionPath.ComServerName)
 
@@ -341,7 +341,7 @@ Partial Module SyncFiles
                 If MinRDCVersion = 0 Then
                     For Each SDPath In MyRequest.ActionPaths
                         If SDPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.FileCopy Then
-                            SDPath.OpenFlags = SDPath.OpenFlags And Not SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.DeltaData
+                            SDPath.OpenFlags = SDPath.OpenFlags And Not SPIFileRequest.SPI_File_Request_Flags.DeltaData
                         End If
                     Next
                 End If

@@ -424,7 +424,7 @@ Namespace SyncFilesRoot
         Private Function ShouldReadSecurityStreams(Request As FileTaskRequest) As Boolean
             Dim answer As Boolean
             Dim Pathinfo = Request.ActionPaths(Request.SourcePathIdx)
-            If CBool(Pathinfo.OpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_Bkup_operation) Then
+            If CBool(Pathinfo.OpenFlags And SPIFileRequest.SPI_File_Request_Flags.SPI_Bkup_operation) Then
                 Dim PRoot = CurJobItem.Roots.RootPathsByRootIndex(Pathinfo.RootIndex)
                 If Not PRoot.IsArchiveRoot AndAlso ActnRuleItem.Method <> RuleMethods.FileListMethod Then
                     For Each OtherFile In Request.ActionPaths

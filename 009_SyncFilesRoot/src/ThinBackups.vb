@@ -261,11 +261,11 @@ Friend Class ThinBackups
                             ' more than 30 days before now is deleted.
                             Dim ThinDelta1 = Date.UtcNow.AddDays(-BackupRoot.BackupRetention)
                             Dim LastWriteTime As DateTime
-                            Dim FilesToDelete As New List(Of SPIFIleIOShared.SPIFIndDataMember)
+                            Dim FilesToDelete As New List(Of SPIFIndDataMember)
 
                             StartFolderEnumeration(BackupTargetPath, BackupRoot)
                             Do
-                                Dim FileEntry As SPIFIleIOShared.SPIFIndDataMember = GetNextFolderEntry(BackupTargetPath, BackupRoot)
+                                Dim FileEntry As SPIFIndDataMember = GetNextFolderEntry(BackupTargetPath, BackupRoot)
                                 If FileEntry Is Nothing Then Exit Do
                                 If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
                                     Exit Sub
@@ -702,7 +702,7 @@ Friend Class ThinBackups
         End Try
     End Sub
 
-    Private Function GetNextFolderEntry(Directory As String, Root As RootPathItem) As SPIFIleIOShared.SPIFindDataMember
+    Private Function GetNextFolderEntry(Directory As String, Root As RootPathItem) As SPIFindDataMember
         Dim FoundFile As SPIFindDataMember = Nothing
 
         Try
