@@ -167,12 +167,5 @@ Partial Public Class MELRADEXEnums
     ZipFile
   End Enum
 
-  <Flags()> Public Enum TokenPrivileges As Integer
-    SE_BACKUP_PRIVILEGE = 1
-    SE_RESTORE_PRIVILEGE = 2
-    SE_SECURITY_PRIVILEGE = 4
-    SE_TAKE_OWNERSHIP_PRIVILEGE = 8
-    SE_CHANGE_NOTIFY_PRIVILEGE = 16
-  End Enum
 End Class
 End Namespace
