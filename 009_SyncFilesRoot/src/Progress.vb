@@ -1819,7 +1819,7 @@ Friend Class Progress
         End Try
     End Sub
 
-    Friend Sub SendRecRelationChanged(RelationRow As SyncSQLDBLib.RelationJob)
+    Friend Sub SendRecRelationChanged(RelationRow As RelationJob)
 
         Dim RecuObjHandle As Integer
         Try
