@@ -70,7 +70,7 @@ Friend Class AppInitializeSyncFiles
       ' SPIExit.
       cSPI = New SPIBase("SureSync", SPIBase.ProductIds.SyncFiles, SPI_ProductVersion(), SPI_AssemblyFileVersion(), False, SPIBase.SPIProgramIds.SyncFiles)
 
-      cSPIW = New SPIBaseW(cSPI)
+      cSPIW = cSPI
 
       '
       ' All input from operator goes thru AppInit().

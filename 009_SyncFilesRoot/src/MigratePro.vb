@@ -415,7 +415,7 @@ Friend Class MigratePro
       Dim SourceSharesCol As List(Of ShareItem) = Nothing
 
       ' Get list of shares that point to 'LocalPAthname'
-      Dim UncPathParts As SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
 
       ParsePath(LocalPathName, UncPathParts)
 
@@ -629,7 +629,7 @@ Friend Class MigratePro
       Ret = cSPI.SPIEnter("MigratePro.CompareShare")
 
       ' Get list of shares that point to 'SourcePath'
-      Dim UncPathParts As SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
 
       ' ParsePath expands %NAME% tokens and fills in the local machine name when the path has no
       ' server.
@@ -822,7 +822,7 @@ Friend Class MigratePro
     Dim DestShare2 As New ShareSet.SHARE_INFO_2
     Dim LenSecDesc As Integer
     Dim SourcePathFileName As String
-    Dim DestPathParts As SPIBaseW.SPIPathParts
+    Dim DestPathParts As SPIBaseW.MELRADEXPathParts
     Dim GCHDestSecDesc As GCHandle = Nothing
     Dim ForceDACL As Boolean = False
 
@@ -833,7 +833,7 @@ Friend Class MigratePro
 
       ' Get the share(s) that start with 'SourcePath'.  Usually a single share will point to the
       ' root of the base path.
-      Dim UncPathParts As SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
 
       ParsePath(SourcePath, UncPathParts)
 
@@ -871,7 +871,7 @@ Friend Class MigratePro
       SourcePathFileName = SourcePathFileName.Replace(":\\", ":\").TrimEnd("\".ToCharArray)
 
       ' Find the share that points to 'SourcePath'
-      UncPathParts = New SPIBaseW.SPIPathParts
+      UncPathParts = New SPIBaseW.MELRADEXPathParts
       SharesColl = ShareColl.GetSharesByPath(SourcePathFileName)
 
       If (SharesColl Is Nothing) OrElse (SharesColl.Count = 0) Then
@@ -887,7 +887,7 @@ Friend Class MigratePro
         DestServer.ShareSet = DestShareColl
       End If
 
-      DestPathParts = New SPIBaseW.SPIPathParts
+      DestPathParts = New SPIBaseW.MELRADEXPathParts
       ' DestPath is parsed with UNC conversion and the file flag. The folder in Directory is
       ' created when DirectoryExists reports it missing, before any share is pointed at it.
       ParsePath(DestPath, DestPathParts, SPIBaseW.PathPartFlags.PathFlag_File, True)
@@ -898,7 +898,7 @@ Friend Class MigratePro
                                      Globals.g_CurRelationId)
       End If
 
-      DestPathParts = New SPIBaseW.SPIPathParts
+      DestPathParts = New SPIBaseW.MELRADEXPathParts
       For Each SourceShare In SharesColl
         ' Only a share that reaches the end of an iteration is marked processed for this ServerId.
         ' Shares skipped with Continue For, such as retained or conflicting ones, are evaluated
@@ -909,7 +909,7 @@ Friend Class MigratePro
         End If
 
         DestShare = Nothing
-        DestPathParts = New SPIBaseW.SPIPathParts
+        DestPathParts = New SPIBaseW.MELRADEXPathParts
         ParsePath(DestPath, DestPathParts)
 
         Dim DestPathFolderName As String
@@ -2258,7 +2258,7 @@ Friend Class MigratePro
   ''' name is filled with the local machine name. Exceptions are reported but not rethrown, and the
   ''' method then returns False.
   ''' </summary>
-  Private Shared Function ParsePath(Path As String, ByRef PathParts As SPIBaseW.SPIPathParts, Optional ParseOptions As SPIBaseW.PathPartFlags = SPIBaseW.PathPartFlags.PathFlag_Parent_Name,
+  Private Shared Function ParsePath(Path As String, ByRef PathParts As SPIBaseW.MELRADEXPathParts, Optional ParseOptions As SPIBaseW.PathPartFlags = SPIBaseW.PathPartFlags.PathFlag_Parent_Name,
                                     Optional ConvertToUNC As Boolean = False) As Boolean
     Dim Ret As Integer
     Dim Overwrite As Boolean = True

@@ -1,5 +1,9 @@
-' Added by the worker helper (009): the file attributes that the worker tests and masks, under
-' the names it uses, with the Windows SDK's FILE_ATTRIBUTE_* values.
+' Added by the worker helper (009): the names the worker (newer engine) uses from the enum
+' library it imports as SPIStdEnumLib, written from its callers. Where MFTEnums already holds the
+' same database flag under another name, the member takes that value; the rest are numbered in
+' turn. WinAPIs members carry the Windows SDK's values and layouts.
+Imports System.Runtime.InteropServices
+
 Namespace Global.PelneVex
 Partial Public Class WinAPIs
   <Flags()> Public Enum FileAttributes As Integer
@@ -21,6 +25,577 @@ Partial Public Class WinAPIs
     FILE_ATTRIBUTE_NOT_CONTENT_INDEXED = &H2000
     FILE_ATTRIBUTE_ENCRYPTED = &H4000
     Encrypted = FILE_ATTRIBUTE_ENCRYPTED
+  End Enum
+
+  <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure SHARE_INFO_502
+    <MarshalAs(UnmanagedType.LPWStr)> Public shi502_netname As String
+    Public shi502_type As Integer
+    <MarshalAs(UnmanagedType.LPWStr)> Public shi502_remark As String
+    Public shi502_permissions As Integer
+    Public shi502_max_uses As Integer
+    Public shi502_current_uses As Integer
+    <MarshalAs(UnmanagedType.LPWStr)> Public shi502_path As String
+    <MarshalAs(UnmanagedType.LPWStr)> Public shi502_passwd As String
+    Public shi502_reserved As Integer
+    Public shi502_security_descriptor As IntPtr
+  End Structure
+
+  <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure LOCALGROUP_INFO_1
+    <MarshalAs(UnmanagedType.LPWStr)> Public lgrpi1_name As String
+    <MarshalAs(UnmanagedType.LPWStr)> Public lgrpi1_comment As String
+  End Structure
+
+  <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure LOCALGROUP_MEMBERS_INFO_1
+    Public lgrmi1_sid As IntPtr
+    Public lgrmi1_sidusage As Integer
+    <MarshalAs(UnmanagedType.LPWStr)> Public lgrmi1_name As String
+  End Structure
+End Class
+
+Partial Public Class MELRADEXEnums
+  Public Enum SyncObjectTypes As Integer
+    [None] = 0
+    [Null] = 0
+    Database = 1
+    eChange = 2
+    eSyncJob = 3
+    FileMonitor = 4
+    FileTransferSvc = 5
+    FTPObjectName = 6
+    GuiInterface = 7
+    Job = 8
+    JobOfJobs = 9
+    Machine = 10
+    [Merge] = 11
+    Monitor = 12
+    Relation = 13
+    Relationship = 14
+    ReplicationSet = 15
+    RTM_JobPackage = 16
+    Schedule = 17
+    Service = 18
+    som_sureback = 19
+    SOT_Archive = 20
+    sOutlook = 21
+    SPISyncObjType_CyreFX = 22
+    SPYG_SCHEDULE = 23
+    StandAlone = 24
+    SuiteScheduler = 25
+    SyncFolder = 26
+  End Enum
+  <Flags> Public Enum SIDTransform_Flags As Integer
+    AllowCrossDomain = &H1
+    Dest_Verify_Failed = &H2
+    Return_Errors = &H4
+    SIDTranFlag_CompareFails = &H8
+    SIDTranFlag_TransFolders = &H10
+    SIDTranFlag_TransOPFiles = &H20
+    Transform_Security = &H40
+    TranslateGroups = &H80
+    TranslateUsers = &H100
+    Verify_Security = &H200
+  End Enum
+  Public Enum DriveTypes As Integer
+    Removable = 2 ' DRIVE_REMOVABLE
+  End Enum
+End Class
+
+Public Class SureSyncEnums
+  ' Schedules.Status: B busy, M a monitor between its intervals, W waiting, H on hold, D done,
+  ' R ready (the letters 022's busy marks and 024 read and write).
+  Public Const ScheduleStatus_Busy As String = "B"
+  Public Const ScheduleStatus_BetweenIntervals As String = "M"
+  Public Const ScheduleStatus_Waiting As String = "W"
+  Public Const ScheduleStatus_Hold As String = "H"
+  Public Const ScheduleStatus_Done As String = "D"
+  Public Const ScheduleStatus_Ready As String = "R"
+
+  Public Enum SyncStsTypes As Integer
+    syncnone = 0
+    [None] = 0
+    NotSet = 0
+    Idle = 1
+    eIdle = 1
+    Initializing = 2
+    Starting = 3
+    eActive = 4
+    Monitoring = 5
+    ComparingFiles = 6
+    EXEC_ROOTPATH = 7
+    scSyncStsReadFolderTaskRequested = 8
+    RuleChanged = 9
+    SyncStsReady = 10
+    WaitForInterval = 11
+    WaitForCompletion = 12
+    SendAlerts = 13
+    SS_Endscan = 14
+    Holding = 15
+    eSuspending = 16
+    SyncStsPausing = 16
+    SyncCompleted = 20
+    Sync_Completed = 20
+    Completed = 20
+    Complete = 20
+    eOK = 20
+    eSuccess = 20
+    stsFinished = 20
+    eiPauseImmediate = 30
+    StopRequested = 31
+    Canceling = 32
+    SyncFilesCanceling = 32
+    Canceled = 33
+    Cancelled = 33
+    eCanceled = 33
+    stsCanceled = 33
+    SyncCanceled = 33
+    Sync_Cancelled = 33
+    JobCanceled = 33
+    CanceledE = 34
+    CanceledByOperator = 35
+    stsCanceled_Operator = 35
+    UserCancel = 36
+    UserCancelService = 37
+    eCancelAll = 38
+    Stopping = 39
+    SyncStsQuiting = 40
+    eixTerminate = 50
+    ShuttingDown = 51
+    eixTerminated = 52
+    [Error] = 60
+    eError = 60
+    eAbort = 61
+    eFailed = 62
+    Sync_Failed = 62
+    SyncSts_JobFailed = 62
+    SyncStsErrorAbortInit = 63
+    missingDataError = 64
+  End Enum
+  Public Enum ScanReasons As Integer
+    srNone = 0
+    ActionQueued = 1
+    ActiveWatchCycle = 2
+    AdminChangeJournal = 3
+    AnyScanExpired = 4
+    ArchiveThin = 5
+    ArchiveVersionsChanged = 6
+    BackupFailed = 7
+    BackupThin = 8
+    BackupThinning = 9
+    ChangedDuringProcessing = 10
+    ChangeOnCloudAccess = 11
+    CheckpointTimerExpired = 12
+    DateFilterRetry = 13
+    DeltaScan_SearchPatternRecursive = 14
+    DeltaScanFolder_DescendantScan = 15
+    DeltaScanRecursive_FolderRename = 16
+    eFileInUse = 17
+    eFileSize = 18
+    eNewFolder = 19
+    eQueueRetry = 20
+    eRecreateFolder = 21
+    ErrorRetry = 22
+    EventFilterLost = 23
+    FileAddedForComplete = 24
+    FileChangedDuringProcessing = 25
+    FileLocked = 26
+    FileSizeRetryTimerExpired = 27
+    FOLDER_DELETED = 28
+    FolderEvent = 29
+    FolderMissing = 30
+    FolderModified = 31
+    FolderSkippedDueToError = 32
+    FullScanExpired = 33
+    IncompletePath = 34
+    Initialize = 35
+    JournalEventMissing = 36
+    JournalFirstStarted = 37
+    JournalFirstStartedForContentsCheck = 38
+    JournalLastCheckPointOlderThanCurrentOldestJournalRecord = 39
+    JournallingFirstCheckPoint = 40
+    JournalLost = 41
+    JournalReadSlowerThanFullScan = 42
+    JournalRestartedAndSJournalIDWasTheSinceUsingCheckpoint = 43
+    JournalRestartedCheckpointLocationNoLongerValid = 44
+    JournalUnwanted = 45
+    JournalWrapped = 46
+    LastEventTimerExpired = 47
+    LockConflict = 48
+    LogChanges = 49
+    MakeFullSyncCopy = 50
+    ManualFolderFiltering = 51
+    MonitorExpired = 52
+    NeedQueue = 53
+    NewJob = 54
+    NewSourceRoot = 55
+    OpenFileRetryTimerExpired = 56
+    OverDue = 57
+    Planner_Control = 58
+    RequestedScan = 59
+    RestartJournal = 60
+    ResumeTruncateDelete = 61
+    RetryPath = 62
+    RetryTimerExpired = 63
+    RootPathRecovered = 64
+    ScanForCopies = 65
+    ScheduledScan = 66
+    SecurityChanged = 67
+    SIR_UnsyncedLock = 68
+    SourceChecksumTimer = 69
+    SourceTimerExpired = 70
+    SqlBackupCopy_2 = 71
+    srCreatePairFromFolderFile = 72
+    srFirstUse = 73
+    srMustScanFolder = 74
+    srMustScanFolderOnly = 75
+    srMustScanFolderSub = 76
+    srMustScanRelation = 77
+    srMustScanRoot = 78
+    srReconnectedSubScan = 79
+    srRecursiveScanError = 80
+    srUserScanRequested = 81
+    Startup = 82
+    UserRequest = 83
+    VersionsDeleted = 84
+  End Enum
+  Public Enum SyncActions As Integer
+    eNone = 0
+    [None] = 0
+    SyncAction_None = 0
+    Action_Skipped_Error = 1
+    actnArchiveDelete = 2
+    actnArchivedUnchged = 3
+    actnCopy = 4
+    actnCopyNew = 5
+    actnCreateDestDir = 6
+    actnDelete = 7
+    actnMove = 8
+    actnReplace = 9
+    actnSkipArchive = 10
+    actnSkipped = 11
+    Conflict = 12
+    COPY_TO_DEST = 13
+    CreateDirVer = 14
+    DATE_SIZE_TO_DEST = 15
+    DATE_TO_DEST = 16
+    DELETE_FROM_DEST = 17
+    DELETE_FROM_SOURCE = 18
+    Deleted = 19
+    DeleteVer = 20
+    DoFromCopy = 21
+    DoFromDelete = 22
+    DoToCopy = 23
+    DoToCreate = 24
+    DoToDelete = 25
+    DoToMoveDirs = 26
+    DoToOverwrite = 27
+    DoToStamp = 28
+    DoToStampAttr = 29
+    eAlter = 30
+    eApplyChangeFileRequest = 31
+    eArchiveRequest = 32
+    eCannotChangeArchiveFileName = 33
+    eCopy = 34
+    eCopyDestinationCreateRequest = 35
+    eCopyToArchiveRequest = 36
+    eDelete = 37
+    eDeleteDestinationRequest = 38
+    eDeleteFolder = 39
+    eDeleteRequest = 40
+    eDiveToArchiveRequest = 41
+    eDoesNotExist = 42
+    eDoNothing = 43
+    eFolderNotFound = 44
+    eMarkedAsNew = 45
+    eMoveToTrash = 46
+    eMsgNoActionAffected = 47
+    eMultiChange = 48
+    eRenameRequest = 49
+    eReplace = 50
+    eReplicaArchiveRequest = 51
+    eRuleActionCancelled = 52
+    eRuleActionCopyRequest = 53
+    eRuleActionIncludeExcludeError = 54
+    eRuleActionNone = 55
+    eRuleError = 56
+    eUnknown = 57
+    FileActionDelExcluded = 58
+    FileActionDestDirDelete = 59
+    FileActionDirError = 60
+    FileActionDoNothing = 61
+    FileActionSkip = 62
+    InvalidatePath = 63
+    Mismatch = 64
+    MOVE_TO_DEST = 65
+    MOVE_TO_SOURCE = 66
+    NO_ACTION = 67
+    NoAction = 68
+    NoDirAction = 69
+    OverwriteNewestHist = 70
+    Prop = 71
+    [Protect] = 72
+    RemoveDirVer = 73
+    Renamed = 74
+    [Skip] = 75
+    SyncAction_Alt = 76
+    UNDEFINED = 77
+    Unknown = 78
+  End Enum
+  Public Enum RuleMethods As Integer
+    eNone = 0
+    [None] = 0
+    ARCHIVE_B2M = 1
+    ARCHIVE_REVERSE_D2B = 2
+    ARCHIVE_THICK = 3
+    ArchiveSynchBase = 4
+    ArchiveSynchColl = 5
+    ArchiveSynchDesc = 6
+    Backup = 7
+    BackupCatchup = 8
+    BackupToArchive = 9
+    [Compare] = 10
+    CompareSize = 11
+    [Copy] = 12
+    CopyExactFile = 13
+    DefaultMethod = 14
+    [Delete] = 15
+    DirArchive = 16
+    DirCopy = 17
+    DirDeleteFiles = 18
+    DirDelSrcFiles = 19
+    DirMigrateToNTFS = 20
+    DirMirror = 21
+    DirRestoreDeletedFiles = 22
+    DirRestoreModFiles = 23
+    DirRestoreMovedFiles = 24
+    eBackupChanged = 25
+    eCleanArchive = 26
+    eCloneBackup = 27
+    eCreateElegibleReports = 28
+    eDeleteOlder = 29
+    eEnumerateAllFiles = 30
+    eMigrateToSureBackup = 31
+    eMigrateToSureSync = 32
+    eMirror = 33
+    eNotify = 34
+    eSynchronize = 35
+    FileListMethod = 36
+    FileSize = 37
+    ForceSynchMst = 38
+    GuiAssignRelativeFolders = 39
+    [Ignore] = 40
+    Migrate = 41
+    MigratePro = 42
+    [Mirror] = 43
+    NoSync = 44
+    ReplaceData = 45
+    ReportOnly = 46
+    [Restore] = 47
+    RestoreFromArchive = 48
+    RM_ArchiveClean = 49
+    rmMigrateShadowToShadow = 50
+    rmMigrateToCIFS = 51
+    rmOneWayMirror = 52
+    scCompare = 53
+    scRestoreFileAsOfDate = 54
+    scRestoreFileAsOfDateHighest = 55
+    scSpecEventDate = 56
+    SQLCommand = 57
+    [Sync] = 58
+    SynchMirror = 59
+    SyncMirrorAll = 60
+    SyncMirrorSrc = 61
+    [Update] = 62
+    VerifyCopy = 63
+  End Enum
+  Public Enum SyncRunModes As Integer
+    [None] = 0
+    AutoPreview = 1
+    CommandLineEdit = 2
+    CommandLineImmediate = 3
+    CreateFrom = 4
+    DiffReportOnly = 5
+    eArchivePreview = 6
+    eFileComparison = 7
+    eReportOnly = 8
+    eRunSchedule = 9
+    eSchedSync = 10
+    eSynchronize = 11
+    eTest = 12
+    [Event] = 13
+    EXEC_BACKUP_THIN = 14
+    FinalScan = 15
+    FromMetaDataScan = 16
+    FromPreview = 17
+    InitialScan = 18
+    [Preview] = 19
+    PreviewFilter = 20
+    PreviewMode = 21
+    PreviewOnly = 22
+    PreviewRun = 23
+    PreviewThenRun = 24
+    [Restore] = 25
+    RestoreFile = 26
+    RmFileMonitor = 27
+    RmPreview = 28
+    RmSynchronize = 29
+    [Run] = 30
+    RunAsync = 31
+    RunOnce = 32
+    Scheduled = 33
+    SettingsOnlyBackup = 34
+    Simulated = 35
+    SourceOnlyBackup = 36
+    Sync_Preview = 37
+    Synchronize = 38
+    SyncRosetta = 39
+    SyncRunAuto = 40
+    sySyncRestore = 41
+    TestAndTrace = 42
+    TestFiltersOnly = 43
+    [Trace] = 44
+    TrialRun = 45
+    VerifyMode = 46
+    ViewDiff = 47
+  End Enum
+  Public Enum MirroringTypes As Integer
+    Both = 1
+    BothDeleting = 2
+    Source = 3
+  End Enum
+  <Flags> Public Enum RootPathFlags As Long
+    ptArchive = MFTEnums.RootPath_Flags.Archive
+    ptCreateRoot = MFTEnums.RootPath_Flags.CreateRoot
+    ptDateCreated = MFTEnums.RootPath_Flags.DateCreated
+    ptIgnoreCase = MFTEnums.RootPath_Flags.IgnoreCase
+    ptNoDates = MFTEnums.RootPath_Flags.NoDates
+    ptPermissions = MFTEnums.RootPath_Flags.Permissions
+    ptSuprsVolCheck = MFTEnums.RootPath_Flags.SuprsVolCheck
+    DeleteRequested = &H800000L
+    FileScanFinished = &H1000000L
+    Flags_PrimarySource = &H2000000L
+    IsDeleted = &H4000000L
+    IsLogFile = &H8000000L
+    ModifiedDateZeroed = &H10000000L
+    PathFirstUse = &H20000000L
+    ptAbsoluteFtpPath = &H40000000L
+    ptArchClean = &H80000000L
+    ptMixedAuthentication = &H100000000L
+    ptPathFirstUse = &H200000000L
+    ptSQLProtect = &H400000000L
+    ptWindowsAuthentication = &H800000000L
+    RootPathFlagIsMultiInstance = &H1000000000L
+    ServerIsSnapshotCapable = &H2000000000L
+    SqlNoRecovery = &H4000000000L
+    SqlOverWriteDb = &H8000000000L
+    SqlRemotePath = &H10000000000L
+    SqlToDateTime = &H20000000000L
+    SqlToLsn = &H40000000000L
+    SqlToMostRecent = &H80000000000L
+  End Enum
+  <Flags> Public Enum SchedulesFlags As Long
+    Flags_None = 0
+    Flags_TraceJob = MFTEnums.Schedule_Flags.TraceJob
+    Flags_WriteFileStatistics = MFTEnums.Schedule_Flags.WriteFileStatistics
+    Flags_AtlantaProEdition = &H400000L
+    Flags_CancelAtIntervalEnd = &H800000L
+    Flags_CustomSQLBackup = &H1000000L
+    Flags_EnterpriseEdition = &H2000000L
+    Flags_Locking = &H4000000L
+    Flags_LoggingDaemons = &H20000000L
+    Flags_LoggingDetail = &H40000000L
+    Flags_LoggingMemory = &H80000000L
+    Flags_LoggingQManager = &H100000000L
+    Flags_RemoteExecuteEndScript = &H200000000L
+    Flags_RemoteExecuteStartScript = &H400000000L
+    Flags_RunOnceAtInit = &H800000000L
+    Flags_RunOnceAtInitDone = &H1000000000L
+    Flags_SchedLogic = &H2000000000L
+    Flags_SQLDiffBkupType = &H4000000000L
+    Flags_SQLFullDiffRecord = &H8000000000L
+    Flags_SQLLogRecord = &H10000000000L
+    Flags_SQLTransactionLogBkupType = &H20000000000L
+    Flags_SureSyncIsBusy = &H40000000000L
+    Flags_SureSyncIsRestore = &H80000000000L
+    Flags_TraceIOJob = &H100000000000L
+    Flags_TraceLockDriver = &H200000000000L
+    Flags_TraceRTJ = &H400000000000L
+    Flags_TraceRTLwContent = &H800000000000L
+    PendingFullScan = &H1000000000000L
+  End Enum
+  <Flags> Public Enum RulesFlags As Long
+    RulesFlagCopyAuditing = MFTEnums.Rule_Flags.Auditing
+    RulesFlagCopyPermissions = MFTEnums.Rule_Flags.Permissions
+    RulesFlagCopyOwner = &H2L
+    RulesFlagCopyToSubfolder = &H20000L
+    RulesFlagDestinationFilter = &H100000L
+  End Enum
+  <Flags> Public Enum RulesFlags2 As Long
+    RulesFlagMigratePrefixGroup = &H1L
+    RulesFlagMigratePrefixShare = &H2L
+    RulesFlagMigratePrefixUser = &H4L
+    RulesFlagMigrateSuffixGroup = &H8L
+    RulesFlagMigrateSuffixShare = &H10L
+    RulesFlagMigrateSuffixUser = &H20L
+  End Enum
+  <Flags> Public Enum RuleFlags As Long
+    AllowPartialCopy = &H2L
+    APIWaitForever = &H20000L
+    ArchiveSecurity = &H100000L
+    CopyPermissions = &H100000000L
+    eCreateFolders = &H200000000L
+    eIgnoreAttrOn = &H400000000L
+    eUseLargeFile = &H800000000L
+    eUseSmallFile = &H1000000000L
+    FoldersOnlySecurity = &H2000000000L
+    ForceDelta = &H4000000000L
+    IgnoreSecurityRestore = &H8000000000L
+    MirrorRuleFlag = &H10000000000L
+    NoDelta = &H20000000000L
+    NoEditLock = &H40000000000L
+    PreserveNewerDest = &H80000000000L
+    RestoreFromDiff = &H100000000000L
+    RestoreFromPrior = &H200000000000L
+    RestoreFromRoot = &H400000000000L
+    RuleChange = &H800000000000L
+    RuleChgAllPaths = &H1000000000000L
+    RuleNoResume = &H2000000000000L
+    Security = &H4000000000000L
+    SharedDenyRead = &H8000000000000L
+    SyncNoRules = &H10000000000000L
+  End Enum
+  <Flags> Public Enum QueuedScan_Flags As Long
+    [None] = 0
+    qsf_None = 0
+    FromGenRenamedFolder = &H2L
+    qsf_ClosedTaskPending = &H20L
+    qsf_FullSub = &H40L
+    TreatAsWildcard = &H80L
+  End Enum
+  <Flags> Public Enum ProductFlags As Long
+    ArchiveServers = &H40L
+    ArchiveWorkstations = &H1000L
+    CloudBackupMachines = &H2000L
+    JobOnWorkstation = &H4000L
+    Servers = &H8000L
+    Workstations = &H10000L
+  End Enum
+  <Flags> Public Enum ServersFlags As Long
+    FTPServer = &H40000L
+  End Enum
+  <Flags> Public Enum RelationFlags As Long
+    BackupPathSpecified = &H1L
+    CheckContents = &H2L
+    FirstTimeUsed = &H4L
+    IsDeleted = &H8L
+    KeepHistory = &H10L
+    Reserved_0x00001000 = &H20L
+    RootPathRecreated = &H40L
+    ScanSubFolders = &H80L
+    SQLProtectionJob = &H100L
+    UsesChangeJournal = &H200L
+  End Enum
+  <Flags> Public Enum FolderRuleFlags As Long
+    AllDirLocal = &H1L
   End Enum
 End Class
 End Namespace
