@@ -20,6 +20,19 @@ Module Globals
   End Enum
 
   Friend DifferMask As FileDifferences
+
+  ' The selected archive version of a file (moved here from the older engine's MSPIFileSync, which
+  ' is out of the build; RootPathItem keeps one).
+    Public Structure ArchiveNativeVersion
+        Public VersionCount As Integer              'Number of versions in VersionList
+        Public FileCacheIdx As Integer              'Index to archive file list cache
+        Public FileVersionNum As Integer            'This is the version# from the file name in the file list cache
+        Public SelVerIdx As Integer                 '1 based index to the selected archive version
+        Public SelVersionNum As Integer             'This is the version# from the selected file name
+        Public SelArchiveType As ArchInternalTypes
+        Public SelAttr As Integer                   'File attributes for selected version.
+    End Structure
+
   Friend cSPIW As SPIBaseW
   Friend WithEvents cSyncDBAccess As SyncSQLDBLib.SyncSQLDB
   Friend WithEvents cSyncCommon As SyncCommonLib.SyncCommon

@@ -88,16 +88,6 @@ Friend Module MSPIFileSync
 
     Public WithEvents MonitorAgentSet As SPIAgentSetLib.SPIAgentSet
 
-    Public Structure ArchiveNativeVersion
-        Public VersionCount As Integer              'Number of versions in VersionList
-        Public FileCacheIdx As Integer              'Index to archive file list cache
-        Public FileVersionNum As Integer            'This is the version# from the file name in the file list cache
-        Public SelVerIdx As Integer                 '1 based index to the selected archive version
-        Public SelVersionNum As Integer             'This is the version# from the selected file name
-        Public SelArchiveType As ArchInternalTypes
-        Public SelAttr As Integer                   'File attributes for selected version.
-    End Structure
-
     Public Structure TRasConnection
         Public Handle As IntPtr                     'Handle of the connection.
         Public Name As String                       'Name of the connection.

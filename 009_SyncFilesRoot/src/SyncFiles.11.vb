@@ -28,6 +28,12 @@ Partial Module SyncFiles
                  Select row).ToDictionary(Of Guid)(Function(x) x.RootPathId)
       End Function
    End Class
+   ' What er's query reads (the rest of er and ep is not in the repo): the context (yf) and an
+   ' object whose yh gives the RelationId (yg).
+   Friend NotInheritable Class ep
+      Public yf As SureSyncEntities
+      Public yg As Object
+   End Class
 End Module
 
 Public Class TrialRun

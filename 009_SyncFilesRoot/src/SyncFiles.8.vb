@@ -21,7 +21,7 @@ Imports SPIStdBaseLib.SPI_ResourseNums_Fields
 Imports SPIStdBaseLib.SPI_ResourseNums_Title
 Imports SPIStdBaseLib.SPI_ResourseNums_Logs
 Imports SPIStdBaseLib.SPI_ResourseNums_Msgs
-Imports WinAPIs = SPIStdEnumLib.WinAPIs
+Imports WinAPIs = PelneVex.WinAPIs
 Imports SyncObjSecurityLib
 Imports SyncLicenseLib
 Imports WelreRix.MemDB

@@ -8,7 +8,7 @@ Imports SPICommonSource.SPIBaseGlobals
 Imports SPIStdEnumLib
 Imports SPIStdEnumLib.SureSyncEnums
 Imports SPIStdEnumLib.MFTEnums
-Imports SPIStdEnumLib.WinAPIs
+Imports PelneVex.WinAPIs
 Imports SPIStdBaseLib.SPIExternalComBase
 Imports QuaroTo
 Imports SyncSQLDBLib

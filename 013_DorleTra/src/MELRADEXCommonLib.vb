@@ -123,6 +123,8 @@ Partial Public Class MELRADEXCommon
         VerifyDrive = 1
         VerifyDir = 2
         VerifyFile = 4
+        ' 009's default for ParsePath; SplitPath tests only the Verify bits.
+        PathFlag_Parent_Name = 8
     End Enum
 
     Public Enum MELRADEXPathTypes

@@ -1,0 +1,47 @@
+' Added by the worker helper (009): the keys under which the worker gathers FileAction and
+' FileHistory rows to write (the entity keys of the model: RelationId and FileId, and RootPathId
+' for a history row), and the count of history deletes not yet written with its change event.
+Partial Public Class FileAction
+    Public Structure FileActionKey
+        Public RelationId As Int32
+        Public FileId As Int64
+    End Structure
+
+    Public ReadOnly Property FileActionKeyValue As FileActionKey
+        Get
+            Return New FileActionKey With {.RelationId = RelationId, .FileId = FileId}
+        End Get
+    End Property
+End Class
+
+Partial Public Class FileHistory
+    Public Structure FileHistoryKey
+        Public RelationId As Int32
+        Public FileId As Int64
+        Public RootPathId As Guid
+    End Structure
+
+    Public ReadOnly Property FileHistoryKeyValue As FileHistoryKey
+        Get
+            Return New FileHistoryKey With {.RelationId = RelationId, .FileId = FileId, .RootPathId = RootPathId}
+        End Get
+    End Property
+End Class
+
+Partial Public Class SyncSQLDB
+    Public Event PendingDeleteCountChanged(ByVal NewCount As Long)
+
+    Private m_PendingDeleteCount As Long
+    ''' <summary>History record deletes queued and not yet written; a change raises PendingDeleteCountChanged.</summary>
+    Public Property PendingDeleteCount As Long
+        Get
+            Return m_PendingDeleteCount
+        End Get
+        Set(value As Long)
+            If value <> m_PendingDeleteCount Then
+                m_PendingDeleteCount = value
+                RaiseEvent PendingDeleteCountChanged(value)
+            End If
+        End Set
+    End Property
+End Class
