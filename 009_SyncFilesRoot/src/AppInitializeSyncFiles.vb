@@ -68,7 +68,7 @@ Friend Class AppInitializeSyncFiles
 
       ' cSPI must exist first, because every later step uses its log, messages and SPIEnter and
       ' SPIExit.
-      cSPI = New SPIBase("SureSync", SPIBase.ProductIds.SyncFiles, SPI_ProductVersion(), SPI_AssemblyFileVersion(), False, SPIBase.SPIProgramIds.SyncFiles)
+      cSPI = New SPIBase("SureSync", SPIBase.ProductIds.SyncFiles, SPI_ProductVersion(), SPI_AssemblyFileVersion(), False, SPIBase.MELRADEXProgramIds.SyncFiles)
 
       cSPIW = cSPI
 
@@ -285,7 +285,7 @@ Friend Class AppInitializeSyncFiles
          cSyncLicense = New SyncLicense(cSPI, cSPIW, cSyncCommon, ServiceSet, ServerSet, Nothing)
          ' ServiceSet would be used in LoadLicenses only for refreshing licenses
          cSyncLicense.LoadLicenses()
-         ServiceSet.clsSPIComConfig.ProductId = cSPI.SPI_ProductId
+         ServiceSet.clsSPIComConfig.ProductId = cSPI.MELRADEX_ProductId
          '
          ' Initialize queue managers takes time depending of volume of files that already
          '  have responsible worker processes.  Simulate activity for progress bar until it is done.
@@ -541,7 +541,7 @@ Friend Class AppInitializeSyncFiles
                      ' Jobset is only thing that closes the ServiceItem objects!
                      '  - Need to release my thread.
                      '
-                     cSPI.SPI_TerminateProgram = True ' tell SMB requests to go away
+                     cSPI.MELRADEX_TerminateProgram = True ' tell SMB requests to go away
                      If cQueueMgr IsNot Nothing Then
                         cQueueMgr.Dispose() ' releases interlocks
                         cQueueMgr = Nothing
@@ -628,7 +628,7 @@ Friend Class AppInitializeSyncFiles
                   ' when the log is active.
                   Case "/?"
                      cSPI.NoUserInterface = False
-                     sError.AppendFormat(SPI_Msg(2810), cSPI.SPI_ProgramName)
+                     sError.AppendFormat(SPI_Msg(2810), cSPI.MELRADEX_ProgramName)
                      sError.Append(vbCrLf)
                      sError.Append(SPI_Msg(2831))
                      sError.Append(SPI_Msg(2811))
@@ -1101,14 +1101,14 @@ Friend Class AppInitializeSyncFiles
                   '   - We don't know if we are RemoteLP or not until we retrieve Schedule.Flags
                   '
                   If (ScheduleRow.Flags And 16777216) <> 0 Then
-                     cSPI.SPI_ProductId = SPIBase.ProductIds.FileEnterprise 'override for enterprise feature
+                     cSPI.MELRADEX_ProductId = SPIBase.ProductIds.FileEnterprise 'override for enterprise feature
                      ' clsSPIComConfig is what holds the Service Provider list.
-                     ServiceSet.clsSPIComConfig.ProductId = cSPI.SPI_ProductId
+                     ServiceSet.clsSPIComConfig.ProductId = cSPI.MELRADEX_ProductId
                      ServiceSet.RemoteLPStatusJobId = ServiceSet.JobKey
                      ServiceSet.JobKey = Guid.NewGuid()
                   ElseIf (ScheduleRow.Flags And 262144) <> 0 Then
-                     cSPI.SPI_ProductId = SPIBase.ProductIds.FileShortcut
-                     ServiceSet.clsSPIComConfig.ProductId = cSPI.SPI_ProductId
+                     cSPI.MELRADEX_ProductId = SPIBase.ProductIds.FileShortcut
+                     ServiceSet.clsSPIComConfig.ProductId = cSPI.MELRADEX_ProductId
                   End If
                   '
                   ' **************** REMOTELP END **********************************************************************

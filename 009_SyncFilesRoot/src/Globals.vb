@@ -462,7 +462,7 @@ Module Globals
     Dim Result As Boolean = False
     Dim MainThread As Boolean = (MainThreadId = Threading.Thread.CurrentThread.ManagedThreadId)
 
-    If SPICommonSource.cSPI.SPI_TerminateProgram AndAlso (cSyncCommon.SyncStatus <> SureSyncEnums.SyncStsTypes.eixTerminate) Then
+    If SPICommonSource.cSPI.MELRADEX_TerminateProgram AndAlso (cSyncCommon.SyncStatus <> SureSyncEnums.SyncStsTypes.eixTerminate) Then
       cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
     End If
 
@@ -724,7 +724,7 @@ PermissionsDone:
             cSyncCommon.cAlertMessage.GetAlertStatistics(cSyncCommon.ScheduleId, cSyncCommon.SchedLastStarted)
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eBrowseFolders
-            If Command.ProgramType <> SPIBase.SPIProgramIds.SureSyncFiles OrElse _
+            If Command.ProgramType <> SPIBase.MELRADEXProgramIds.SureSyncFiles OrElse _
               (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to browse folders. ", True, True)
               Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4723), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
@@ -734,7 +734,7 @@ PermissionsDone:
             ProcessBrowseRequest(CommandWrapItem.Command)
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eBrowseArchives
-            If Command.ProgramType <> SPIBase.SPIProgramIds.SureSyncFiles OrElse _
+            If Command.ProgramType <> SPIBase.MELRADEXProgramIds.SureSyncFiles OrElse _
                (Command.PermissionsGranted And SPIEnums.PermissionGrantedFlags.eCanBrowseFolders) = 0 Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("User lacks permissions to query archive versions. ", True, True)
               Command.ExData = New SPIExceptionData(1010, String.Format(SPICommonSource.SPI_Msg(4724), SyncObjTypeName) & SPICommonSource.SPI_Msg(4721), _
@@ -1107,7 +1107,7 @@ PermissionsDone:
   Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As SPIException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
     Dim ThreadId As Integer
 
-    If TerminateProg OrElse SPICommonSource.cSPI.SPI_TerminateProgram Then Return
+    If TerminateProg OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram Then Return
     If JobSet Is Nothing Then Return
 
     Try
@@ -1215,7 +1215,7 @@ PermissionsDone:
 #End Region
 
   Private Sub ServiceSet_LockListFromService(LockList As SPIFileIOShared.LockList) Handles ServiceSet.LockListFromService
-    If TerminateProg OrElse SPICommonSource.cSPI.SPI_TerminateProgram OrElse g_LockingController Is Nothing _
+    If TerminateProg OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram OrElse g_LockingController Is Nothing _
     OrElse cSyncCommon.SyncStatus >= SureSyncEnums.SyncStsTypes.eixTerminate Then
       'Assert: This should be handled more carefully so that things work better during termination.
       'We do not want the lock control process to terminate the service before the lock control process
@@ -1236,7 +1236,7 @@ PermissionsDone:
     Dim OldestItemTime As Date
     Dim AllJournalsFlushed As Boolean
 
-    If TerminateProg OrElse SPICommonSource.cSPI.SPI_TerminateProgram Then Return
+    If TerminateProg OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram Then Return
 
     Try
       SPICommonSource.cSPI.cSPILog.BufferedLinesMax = 30
@@ -1415,7 +1415,7 @@ PermissionsDone:
         If CommandRequest.CommandType = SPIFileIOShared.CommandRequest.CommandTypes.eCancelPackage AndAlso CommandRequest.RelationId = 0 Then
           Task.Factory.StartNew(Sub() AbortJournalRequests())
           If LastCancelAllTime > SPIBase.DBDateZero AndAlso Date.UtcNow > LastCancelAllTime.AddSeconds(15) Then
-            If SPICommonSource.cSPI.SPI_TerminateProgram Then
+            If SPICommonSource.cSPI.MELRADEX_TerminateProgram Then
               SPICommonSource.cSPI.cSPILog.InsertMsg("Forcing termination. ", True, True)
               SPICommonSource.cSPI.cSPILog.FlushBufferedLinesAllThreads()
               Environment.Exit(0)
@@ -1423,7 +1423,7 @@ PermissionsDone:
               SPICommonSource.cSPI.cSPILog.InsertMsg("Prior cancel was unresponsive. Forcing termination. ", True, True)
               SPICommonSource.cSPI.cSPILog.DumpWrapTrace(False)
               cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
-              SPICommonSource.cSPI.SPI_TerminateProgram = True
+              SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
             End If
           End If
           LastCancelAllTime = Date.UtcNow
@@ -2015,22 +2015,22 @@ PermissionsDone:
         SPICommonSource.cSPI.SPI_ErrClear()
 
       Case EventLogEntryType.Error
-        SPICommonSource.cSPI.SPI_ErrorCountCritical += 1
-        If SPICommonSource.cSPI.SPI_ErrorCountCritical >= SPICommonSource.cSPI.SPI_ErrorCountMaxCritical Then
-          SPICommonSource.cSPI.SPI_TerminateProgram = True
+        SPICommonSource.cSPI.MELRADEX_ErrorCountCritical += 1
+        If SPICommonSource.cSPI.MELRADEX_ErrorCountCritical >= SPICommonSource.cSPI.MELRADEX_ErrorCountMaxCritical Then
+          SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
         End If
 
       Case EventLogEntryType.Warning
-        SPICommonSource.cSPI.SPI_ErrorCountWarnings += 1
-        If SPICommonSource.cSPI.SPI_ErrorCountWarnings >= SPICommonSource.cSPI.SPI_ErrorCountMaxWarnings Then
-          SPICommonSource.cSPI.SPI_TerminateProgram = True
+        SPICommonSource.cSPI.MELRADEX_ErrorCountWarnings += 1
+        If SPICommonSource.cSPI.MELRADEX_ErrorCountWarnings >= SPICommonSource.cSPI.MELRADEX_ErrorCountMaxWarnings Then
+          SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
         End If
 
       Case Else 'Assume this is a bug.  Set to catastrophic error.
         Severity = EventLogEntryType.Error  'Force error.
-        SPICommonSource.cSPI.SPI_ErrorCountCritical += 1
-        If SPICommonSource.cSPI.SPI_ErrorCountCritical >= SPICommonSource.cSPI.SPI_ErrorCountMaxCritical Then
-          SPICommonSource.cSPI.SPI_TerminateProgram = True
+        SPICommonSource.cSPI.MELRADEX_ErrorCountCritical += 1
+        If SPICommonSource.cSPI.MELRADEX_ErrorCountCritical >= SPICommonSource.cSPI.MELRADEX_ErrorCountMaxCritical Then
+          SPICommonSource.cSPI.MELRADEX_TerminateProgram = True
         End If
     End Select
 
@@ -2038,32 +2038,32 @@ PermissionsDone:
       If Not SPICommonSource.SPI_MsgEnabled Then
         SPIMessage &= "An internal application error has occurred. " & Environment.NewLine & Environment.NewLine
         Dim SPIMessageTitle As String = SPICommonSource.cSPI.ProductName & " " & SPICommonSource.cSPI.ProductVersion &
-                                          " Application Error: " & SPICommonSource.cSPI.SPI_ProgramName
+                                          " Application Error: " & SPICommonSource.cSPI.MELRADEX_ProgramName
       Else
         SPIMessage &= SPICommonSource.SPI_Msg(3955) & Environment.NewLine & Environment.NewLine
         Dim SPIMessageTitle As String = SPICommonSource.cSPI.ProductName & " " & SPICommonSource.cSPI.ProductVersion &
-                                        " " & SPICommonSource.SPI_Msg(3676) & SPICommonSource.cSPI.SPI_ProgramName
+                                        " " & SPICommonSource.SPI_Msg(3676) & SPICommonSource.cSPI.MELRADEX_ProgramName
       End If
     End If
-    If SPICommonSource.cSPI.SPIErr_Number <> 0 Then
-      If SPICommonSource.cSPI.SPIErr_Number > 0 Then
-        SPIMessage &= "Error Number: " & SPICommonSource.cSPI.SPIErr_Number.ToString & System.Environment.NewLine
-      ElseIf SPICommonSource.cSPI.SPIErr_Number < 0 Then
-        SPIMessage &= String.Format("Error Number: {0} 0x{0:x} {1}", -SPICommonSource.cSPI.SPIErr_Number, SPIBaseW.DecodeAPIError(-SPICommonSource.cSPI.SPIErr_Number)) & System.Environment.NewLine
+    If SPICommonSource.cSPI.MELRADEXErr_Number <> 0 Then
+      If SPICommonSource.cSPI.MELRADEXErr_Number > 0 Then
+        SPIMessage &= "Error Number: " & SPICommonSource.cSPI.MELRADEXErr_Number.ToString & System.Environment.NewLine
+      ElseIf SPICommonSource.cSPI.MELRADEXErr_Number < 0 Then
+        SPIMessage &= String.Format("Error Number: {0} 0x{0:x} {1}", -SPICommonSource.cSPI.MELRADEXErr_Number, SPIBaseW.DecodeAPIError(-SPICommonSource.cSPI.MELRADEXErr_Number)) & System.Environment.NewLine
       End If
     End If
-    If Len(SPICommonSource.cSPI.SPIErr_Description) Then
-      SPIMessage &= SPICommonSource.cSPI.SPIErr_Description & System.Environment.NewLine & System.Environment.NewLine
+    If Len(SPICommonSource.cSPI.MELRADEXErr_Description) Then
+      SPIMessage &= SPICommonSource.cSPI.MELRADEXErr_Description & System.Environment.NewLine & System.Environment.NewLine
     End If
 
-    If Len(SPICommonSource.cSPI.SPIErr_Source) Then
-      SPIMessage &= "Error StackTrace: " & SPICommonSource.cSPI.SPIErr_Source & System.Environment.NewLine
+    If Len(SPICommonSource.cSPI.MELRADEXErr_Source) Then
+      SPIMessage &= "Error StackTrace: " & SPICommonSource.cSPI.MELRADEXErr_Source & System.Environment.NewLine
     End If
 
 
-    ex = SPICommonSource.cSPI.SPI_ThreadException.Clone() 'This prevents parts of the exception from being overwritten.
-    cSyncCommon.DebugNotify("", MsgBoxStyle.OkOnly, False, "", "", Nothing) 'Clear SPI_ThreadException and SyncCommon.m_ThreadException
-    SPICommonSource.cSPI.SPI_ThreadException = ex
+    ex = SPICommonSource.cSPI.MELRADEX_ThreadException.Clone() 'This prevents parts of the exception from being overwritten.
+    cSyncCommon.DebugNotify("", MsgBoxStyle.OkOnly, False, "", "", Nothing) 'Clear MELRADEX_ThreadException and SyncCommon.m_ThreadException
+    SPICommonSource.cSPI.MELRADEX_ThreadException = ex
 
     If Not SPICommonSource.cSPI.cSPILog.LogIsOpen Then
       SPICommonSource.cSPI.cSPILog.DumpWrapTrace(False)

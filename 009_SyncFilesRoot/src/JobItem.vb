@@ -1389,15 +1389,15 @@ exit_Invalidate_Path:
         Dim TraceIdx As Integer     ' Trace log index
         ' The pending error is cloned first. If no retry succeeds, Finally restores it, so the
         ' caller sees the original error rather than one raised while retrying.
-        Dim SPIEx As SPIException = cSPI.SPI_ThreadException.Clone
+        Dim SPIEx As SPIException = cSPI.MELRADEX_ThreadException.Clone
         Try
             TraceIdx = cSPI.SPIEnter(ModuleName & ".RetryPath")
 
             Dim TriesSoFar As Integer
-            ' SPIErr_Number is negated before matching, and only the listed values are retried.
+            ' MELRADEXErr_Number is negated before matching, and only the listed values are retried.
             ' Any other error leaves at once with False; the GoTo out of Try still runs Finally,
             ' which restores the original error.
-            Select Case 0 - cSPI.SPIErr_Number
+            Select Case 0 - cSPI.MELRADEXErr_Number
                 Case -1023, 15, 51, 53, 54, 55, 59, 64, 67, 70, 71, 72, 240,
                      12003, 12012, 12017, 12030, 12031, 12111
                     ' All of these errors are handled the same way
@@ -1408,7 +1408,7 @@ exit_Invalidate_Path:
             End Select
 
             ' Check if we can connect.
-            If cSPI.SPIErr_Number = -64 AndAlso
+            If cSPI.MELRADEXErr_Number = -64 AndAlso
                                 Not RootItem.ConnectToPath() Then
                 ' With TriesSoFar equal to RetryFileCount the loop below runs zero times, so a
                 ' failed direct reconnect returns False without waiting.
@@ -1463,7 +1463,7 @@ exit_Invalidate_Path:
                                             alertSearchFilter:=AlertFilter_FilterTypes.Critical)
         Finally
             If Not Result Then
-                cSPI.SPI_ThreadException = SPIEx       ' Return original message
+                cSPI.MELRADEX_ThreadException = SPIEx       ' Return original message
             End If
             cSPI.SPIExit(TraceIdx)
         End Try

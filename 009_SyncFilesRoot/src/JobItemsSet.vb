@@ -113,9 +113,9 @@ Friend Class JobItemsSet
         Set
             _SchedFlags = Value
             If _SchedFlags And SchedulesFlags.Flags_EnterpriseEdition Then
-                cSPI.SPI_ProductId = SPIBase.ProductIds.ProductId_SureSync_Ent
+                cSPI.MELRADEX_ProductId = SPIBase.ProductIds.ProductId_SureSync_Ent
             ElseIf _SchedFlags And SchedulesFlags.Flags_AtlantaProEdition Then
-                cSPI.SPI_ProductId = SPIBase.ProductIds.ProductId_AtlantaPro_Ent
+                cSPI.MELRADEX_ProductId = SPIBase.ProductIds.ProductId_AtlantaPro_Ent
             End If
         End Set
     End Property

@@ -1176,12 +1176,12 @@ Friend Class LockingController
             SPIEnterExit = _
                cSPI.SPIEnter(ModuleName & ".WorkerThread", SPIBase.EnterExitTraceLevels.Normal)
             Do While Not TerminateProg AndAlso _
-                        Not cSPI.SPI_TerminateProgram
+                        Not cSPI.MELRADEX_TerminateProgram
                 PendingLocksChanged.WaitOne()
                 ' The terminate flags are checked again after waking, so a wake-up during shutdown
                 ' sends nothing.
                 If TerminateProg OrElse _
-                        cSPI.SPI_TerminateProgram Then _
+                        cSPI.MELRADEX_TerminateProgram Then _
                     Exit Do
                 SendLockLists()
             Loop

@@ -2200,10 +2200,10 @@ Friend Class MigratePro
           ErrorString = "NERR_InvalidComputer"
         Case Else
           cSPI.SPI_ErrAttach(0, "", False, NetRet)
-          If Len(cSPI.SPIErr_Description) = 0 Then
+          If Len(cSPI.MELRADEXErr_Description) = 0 Then
             ErrorString = "ERROR_UNKNOWN"
           Else
-            ErrorString = cSPI.SPIErr_Description
+            ErrorString = cSPI.MELRADEXErr_Description
           End If
           Exit Select
       End Select

@@ -102,7 +102,7 @@ Friend Class Progress
             .JobDisplayId = ServiceSet.JobDisplayId
             .PublisherUserId = Environment.UserDomainName & "\" & Environment.UserName
             .PublisherMachine = MachineName.LocalMachine.ComputerName
-            .PublisherType = cSPI.SPIProgramId
+            .PublisherType = cSPI.MELRADEXProgramId
             .JobStatus = New SPIFileIOShared.JobStatus
             With .JobStatus
                 .JobCompletedTime = DBDateZero
@@ -120,7 +120,7 @@ Friend Class Progress
                 .DBGuid = Guid.Empty
                 .Flags = 0
                 .JobId = ServiceSet.JobId
-                .PublisherType = cSPI.SPIProgramId
+                .PublisherType = cSPI.MELRADEXProgramId
             End With
             .PendingActions = New SPIFileIOShared.FileActionStatus() {}
             .FileActionStatuses = New SPIFileIOShared.FileActionStatus() {}
@@ -1471,7 +1471,7 @@ Friend Class Progress
     ''' </summary>
     Friend Sub ConnectToSchedulerServers(Optional ForceAttempt As Boolean = False)
         Static NextServerSchedulerConnect As Date = DBDateZero
-        If TerminateProg OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+        If TerminateProg OrElse cSPI.MELRADEX_TerminateProgram Then Exit Sub
 
         If (NextServerSchedulerConnect < Date.UtcNow) OrElse ForceAttempt Then
             Dim StartHandle As Integer = Nothing
@@ -1545,7 +1545,7 @@ Friend Class Progress
                     End With
                 Next
                 If cSPI.cSPILog.LogIsActive Then
-                    cSPI.cSPILog.InsertMsg($"SPI_ProductId={cSPI.SPI_ProductId.ToString}, ProductCategory={cSPI.ProductCategory.ToString}, JobSet IsNot Nothing={JobSet IsNot Nothing}, RemoteScheduler IsNot Nothing={TheRemoteScheduler IsNot Nothing}")
+                    cSPI.cSPILog.InsertMsg($"MELRADEX_ProductId={cSPI.MELRADEX_ProductId.ToString}, ProductCategory={cSPI.ProductCategory.ToString}, JobSet IsNot Nothing={JobSet IsNot Nothing}, RemoteScheduler IsNot Nothing={TheRemoteScheduler IsNot Nothing}")
                 End If
 
                 If JobSet IsNot Nothing AndAlso TheRemoteScheduler IsNot Nothing Then

@@ -85,7 +85,7 @@ Partial Friend Class RootPathItem
 
                 Select Case cSPI.ProductCategory
                     Case ProductCategories.Sync
-                        Dim activationMsg = VerifyActivation(cSPI.SPI_ProductId)
+                        Dim activationMsg = VerifyActivation(cSPI.MELRADEX_ProductId)
                         If Len(activationMsg) > 0 Then
                             sMsg &= activationMsg
                         ElseIf (Server.LicensedUse And ServerLicensedUse.ProLic) = 0 Then
@@ -112,7 +112,7 @@ Partial Friend Class RootPathItem
                                                                 cSyncDBAccess.SQLDatabaseName))
                                 End If
                             Else
-                                Dim activationMsg = VerifyActivation(cSPI.SPI_ProductId)
+                                Dim activationMsg = VerifyActivation(cSPI.MELRADEX_ProductId)
                                 If Len(activationMsg) > 0 Then
                                     sMsg &= activationMsg
                                 ElseIf (Server.LicensedUse And ServerLicensedUse.SQLProtectLic) = 0 Then
@@ -124,12 +124,12 @@ Partial Friend Class RootPathItem
                     Case Else
 
                         'Dim assuming local box is first in the table.
-                        Dim dfltProductIsServer As Boolean = (cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId).Servers = 0)
+                        Dim dfltProductIsServer As Boolean = (cSyncLicense.cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId).Servers = 0)
 
                         If (dfltProductIsServer AndAlso (Server Is ServerSet.LocalServer)) OrElse _
                            (Not dfltProductIsServer AndAlso Server.IsServer) Then
                             'check activation now!
-                            Dim activationMsg = VerifyActivation(cSPI.SPI_ProductId)
+                            Dim activationMsg = VerifyActivation(cSPI.MELRADEX_ProductId)
                             If Len(activationMsg) > 0 Then
                                 sMsg &= activationMsg
                             ElseIf (Server.LicensedUse And ServerLicensedUse.ProWebLic) = 0 Then

@@ -91,7 +91,7 @@ Namespace SyncFilesRoot
                     Catch ex As Exception
                         SPI_AssertErrAttach(ex, "", "")
                         'Trap Access denied and just return - if folder is restricted, there is no need to browse
-                        Dim tException As SPIException = cSPI.SPI_ThreadException.Clone()
+                        Dim tException As SPIException = cSPI.MELRADEX_ThreadException.Clone()
                         If tException.ErrNumber = -5 OrElse tException.ErrNumber = -32 Then          'Access denied error
                             ' On an NFS server the denied folder reads as empty and no exception
                             ' is restored. Elsewhere the cloned exception is put back as the
@@ -99,14 +99,14 @@ Namespace SyncFilesRoot
                             If Me.Server.IsNFSServer Then
                                 cSPI.cSPILog.InsertMsg("Access Denied on Unix/Linux system treated as an empty folder. ")
                             Else
-                                cSPI.SPI_ThreadException = tException
+                                cSPI.MELRADEX_ThreadException = tException
                             End If
                         Else
                             ' Only when the root itself is missing is a root-path event logged,
                             ' the path invalidated and a reconnect tried. Otherwise the error is
                             ' kept and the loop ends.
                             If Not DirExists(Me.PathWithSubstitutions) Then
-                                cSPI.SPI_ThreadException = tException
+                                cSPI.MELRADEX_ThreadException = tException
                                 'Create a Root Path not found event
                                 If Me.IsValid Then
                                     Call Globals.cSyncCommon.LogEvent(EventSeverity.Error, EventCategory.RootPathNotAccessable, "", Nothing, PathFromRoot(False, True, False, False, 0, SPIEnums.ArchInternalTypes.atIdent), False, Me.ComServiceName, False, 0L, 0.0, Me.RelItem.RelationId, False, True, Nothing, Me.RootPathId, Globals.CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & Me.PathFromRoot(False, True, False, False, 0, SPIEnums.ArchInternalTypes.atIdent), MFTEnums.AlertFilter_FilterTypes.Backup)
@@ -120,7 +120,7 @@ Namespace SyncFilesRoot
                                     Continue Do
                                 End If
                             Else
-                                cSPI.SPI_ThreadException = tException
+                                cSPI.MELRADEX_ThreadException = tException
                                 Exit Do
                             End If
                         End If

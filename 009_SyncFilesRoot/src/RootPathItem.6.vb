@@ -278,7 +278,7 @@ Retry:
             ' Nothing.
             Threading.Thread.Sleep(3000)
             ' A failed reconnect ends the search instead of retrying.
-            If (cSPI.SPIErr_Number = -64) AndAlso (Not (ConnectToPath())) Then Exit Function       'If we cannot connect to the path then exit
+            If (cSPI.MELRADEXErr_Number = -64) AndAlso (Not (ConnectToPath())) Then Exit Function       'If we cannot connect to the path then exit
 
           Case Else
             Exit Function
@@ -300,21 +300,21 @@ Retry:
       Return FindNextElement(True)
 
     Catch myException As SPIException
-      ' Attaching the exception puts its number in SPIErr_Number. It is negated below so the cases
+      ' Attaching the exception puts its number in MELRADEXErr_Number. It is negated below so the cases
       ' are positive.
       cSPI.SPI_ErrAttach(0, "", False, -1, False, SPIBase.EventSeverity.Success, SPIBase.EventCategory.NoCategory, myException)
 
       ' Dropping the listing makes a later CloseFindHandle do nothing for it.
       m_SPIFindData = Nothing
 
-      Select Case -cSPI.SPIErr_Number
+      Select Case -cSPI.MELRADEXErr_Number
         Case 2, 18 'No files, this is not an error
           ' Clearing the error makes FirstFile return Nothing.
           cSPI.SPI_ErrClear()
 
         Case 3
           'See if this directory exists
-          Dim CurException As SPIException = cSPI.SPI_ThreadException.Clone
+          Dim CurException As SPIException = cSPI.MELRADEX_ThreadException.Clone
 
           ' If the root path still exists, the error is cleared and Nothing is returned. Otherwise
           ' the saved exception is restored before raising, because DirExists rewrites the thread
@@ -323,13 +323,13 @@ Retry:
             cSPI.SPI_ErrClear()
           Else
             'Set back the error
-            cSPI.SPI_ThreadException = CurException
+            cSPI.MELRADEX_ThreadException = CurException
             'Return this error...
             cSPI.SPI_ErrRaise()
           End If
 
         Case 12003
-          If (cSPI.SPIErr_Number = -12003) Then
+          If (cSPI.MELRADEXErr_Number = -12003) Then
             'Return this error...
             cSPI.SPI_ErrRaise()
           End If
@@ -439,10 +439,10 @@ Retry:
         cSPI.cSPILog.InsertMsg("Found folder " & FolderPath, True)
       Else
         cSPI.cSPILog.InsertMsg("Folder was not found: " & FolderPath, True)
-        If cSPI.SPIErr_Number = 0 Then
+        If cSPI.MELRADEXErr_Number = 0 Then
           cSPI.SPI_ErrAttach(-2, String.Format(SPI_Msg(3447), FolderPath) & ExtendedMsg)
         Else
-          cSPI.SPIErr_Description = String.Format(SPI_Msg(3447), FolderPath) & vbNewLine & cSPI.SPIErr_Description & ExtendedMsg
+          cSPI.MELRADEXErr_Description = String.Format(SPI_Msg(3447), FolderPath) & vbNewLine & cSPI.MELRADEXErr_Description & ExtendedMsg
         End If
       End If
       cSPI.SPIExit(CurEnterId)

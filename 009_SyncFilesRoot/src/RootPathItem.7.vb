@@ -32,14 +32,14 @@ Partial Friend Class RootPathItem
 			cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
 			' Cloned before CloseFindHandle so the cases below test the error that ended the
 			' search, not anything recorded while the handle is closed.
-			Dim PrimaryException As SPIException = cSPI.SPI_ThreadException.Clone()
+			Dim PrimaryException As SPIException = cSPI.MELRADEX_ThreadException.Clone()
 			CloseFindHandle()
 			' Every case except file not found leaves the Try or throws, so the loop ends on its
 			' first pass.
 			Do
 				'* Handle all recoverable errors
-				cSPI.SPI_ThreadException = PrimaryException
-				Select Case cSPI.SPIErr_Number
+				cSPI.MELRADEX_ThreadException = PrimaryException
+				Select Case cSPI.MELRADEXErr_Number
 					Case -12003
 						'* File not found 
 					Case -18
@@ -48,7 +48,7 @@ Partial Friend Class RootPathItem
 						Exit Try
 					Case -21
 						'* Path not unique
-						SPI_ApiRaise(-cSPI.SPIErr_Number, "", SPI_Msg(391, m_CurSearchDrive), True)
+						SPI_ApiRaise(-cSPI.MELRADEXErr_Number, "", SPI_Msg(391, m_CurSearchDrive), True)
 						Exit Try
 					Case -3, -2
 						'* Floppy disk not in drive; bad sector, General network error
@@ -57,7 +57,7 @@ Partial Friend Class RootPathItem
 						'* Unrecoverable error
 						Throw
 				End Select
-			Loop While cSPI.SPIErr_Number <> -12003
+			Loop While cSPI.MELRADEXErr_Number <> -12003
 			' Only reached for file not found, which is raised again to the caller.
 			cSPI.SPI_ErrRaise()
 		Finally
@@ -568,7 +568,7 @@ Partial Friend Class RootPathItem
 				Dim FileDeletionOptions As New SPIFileRequest2
 				If Not DeleteFile(CurJobItem.SubDir, ActnFileName, FileDeletionOptions) Then
 					'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
-					If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
+					If cSPI.MELRADEX_ThreadException.ErrNumber <> -2 AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> -3 Then
 						cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 						Exit Sub
 					End If
@@ -598,7 +598,7 @@ Partial Friend Class RootPathItem
                     FileDeletionOptions.CurAttributes = ArchiveVersionInfo(CacheIdx).Attr
                     If Not DeleteFile(CurJobItem.SubDir, VerFileName, FileDeletionOptions) Then
 						'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
-						If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
+						If cSPI.MELRADEX_ThreadException.ErrNumber <> -2 AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> -3 Then
 							cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 							Exit Sub
 						End If

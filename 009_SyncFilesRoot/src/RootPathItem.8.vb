@@ -73,7 +73,7 @@ Namespace SyncFilesRoot
                     ' failures here. They give no warning and no deleted count, and the flow goes
                     ' on to the information log and the dependent deletion. Any other failure logs
                     ' a warning and returns before dependents are touched.
-                    If cSPI.SPI_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_DeletePartialDirectory AndAlso cSPI.SPI_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_NotEmptyDirectory Then
+                    If cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_DeletePartialDirectory AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_NotEmptyDirectory Then
                         Globals.cSyncCommon.LogEvent(EventSeverity.Warning, MFTEnums.EventCategories.ArchiveOp, SPI_Msg(2469),
                                         DesiredFileDate:=Nothing, FileName:=SrcPath, IsHistorySearchItem:=False,
                                         ComServiceName:=ComServiceName, DoAlertNotifyCreate:=False, FileSizeInBytes:=0,
@@ -142,8 +142,8 @@ Namespace SyncFilesRoot
                         CurFileRequest.CurAttributes = Me.ArchiveVersionInfo(count).Attr
 
                         If Not (DeleteFile(Globals.CurJobItem.SubDir, DstName, CurFileRequest)) Then
-                            If cSPI.SPI_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_DeletePartialDirectory AndAlso _
-                                cSPI.SPI_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_NotEmptyDirectory Then
+                            If cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_DeletePartialDirectory AndAlso _
+                                cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_NotEmptyDirectory Then
                                 Globals.cSyncCommon.LogEvent(EventSeverity.Error, MFTEnums.EventCategories.ArchiveOp, SPI_Msg(2471),
                                     DesiredFileDate:=Nothing, FileName:=SrcPath, IsHistorySearchItem:=False,
                                     ComServiceName:=ComServiceName, DoAlertNotifyCreate:=False, FileSizeInBytes:=0,

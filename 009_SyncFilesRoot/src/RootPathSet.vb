@@ -483,7 +483,7 @@ Friend Class RootPathSet
             If cSPI.ProductCategory <> SPIBase.ProductCategories.SureSyncDMB Then
                 ' Under a license with zero servers, SureSync allows at most two machines marked
                 ' IsServer. A third one cancels the job.
-                If cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId).Servers = 0 Then
+                If cSyncLicense.cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId).Servers = 0 Then
                     If cSPI.ProductCategory = SPIBase.ProductCategories.SureSync Then
                         Dim cnt As Integer = 0
                         For Each Svr In (From s In ServerSet.Servers Where s.IsServer Select s) : cnt += 1 : Next

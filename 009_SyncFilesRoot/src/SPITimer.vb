@@ -127,7 +127,7 @@ Friend Class SPITimer : Implements IDisposable
 
         ' Nothing starts during shutdown or once progress is gone, and a timer stopped above stays
         ' stopped.
-        If cSPI.SPI_TerminateProgram Then Return
+        If cSPI.MELRADEX_TerminateProgram Then Return
         If cProgress Is Nothing Then Return
 
         If Interval > 0 Then
@@ -169,7 +169,7 @@ Friend Class SPITimer : Implements IDisposable
         m_CancelTimer = False
         If Not m_Timer Is Nothing Then
 
-            If cSPI.SPI_TerminateProgram Then Return
+            If cSPI.MELRADEX_TerminateProgram Then Return
             If cProgress Is Nothing Then
                 Return
             End If
@@ -202,7 +202,7 @@ Friend Class SPITimer : Implements IDisposable
 
         If Not m_Timer Is Nothing Then
 
-            If cSPI.SPI_TerminateProgram Then Return
+            If cSPI.MELRADEX_TerminateProgram Then Return
             If cProgress Is Nothing Then Return
 
             ' Stopped while the status callback runs so that a slow refresh cannot overlap the
@@ -218,7 +218,7 @@ Friend Class SPITimer : Implements IDisposable
                 cProgress.StatusTimer_Elapsed(Me)
                 ' The restart is what makes progress refresh repeatedly; a stop, shutdown or
                 ' missing progress ends the cycle.
-                If Not m_CancelTimer AndAlso Not cSPI.SPI_TerminateProgram AndAlso Not cProgress Is Nothing Then
+                If Not m_CancelTimer AndAlso Not cSPI.MELRADEX_TerminateProgram AndAlso Not cProgress Is Nothing Then
                     m_Timer.Start()
                 End If
             End If

@@ -78,7 +78,7 @@ Partial Module SyncFiles
 			Static Limit2StartValue As Double
 			Dim DoSave As Boolean
 			Dim LicSumm As SPILicenseLib.SPILicense.SPI_LicenseSummary
-			LicSumm = cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId)
+			LicSumm = cSyncLicense.cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId)
 			' Limit 3 only enables this block. No limit 3 counter is updated here.
 			If LicSumm.Limit1Each > 0 OrElse LicSumm.Limit1Total > 0 _
 			OrElse LicSumm.Limit2Each > 0 OrElse LicSumm.Limit2Total > 0 _

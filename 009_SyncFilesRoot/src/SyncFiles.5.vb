@@ -281,7 +281,7 @@ Partial Module SyncFiles
                                             If cSPI.ProductCategory = SPIBase.ProductCategories.eSPIFile Then
                                                 ' Licence usage is checked only for the eSPIFile
                                                 ' product category.
-                                                Dim LicenseStatus As SPI_LicenseSummary = cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId)
+                                                Dim LicenseStatus As SPI_LicenseSummary = cSyncLicense.cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId)
 
                                                 ' Checks run only when at least one limit is
                                                 ' configured, and only limits 1 and 2 are compared

@@ -34,7 +34,7 @@ Partial Module SyncFiles
         Dim SPIEntryId As Integer
         Try
             SPIEntryId = cSPI.SPIEnter("SyncFiles.SyncUsingPreview", SPIBase.EnterExitTraceLevels.FrameworkFunctions)
-            cSPI.SPI_TerminateProgram = False
+            cSPI.MELRADEX_TerminateProgram = False
             If Not cProgress.TimerPreview Is Nothing Then
                 cProgress.TimerPreview.StopTimer()
             End If
@@ -350,7 +350,7 @@ Partial Module SyncFiles
          ' still balances SPIEnter.
          If m_TerminateNotActive Then Exit Sub
          m_TerminateNotActive = True
-         cSPI.SPI_TerminateProgram = True
+         cSPI.MELRADEX_TerminateProgram = True
          If g_LockingController IsNot Nothing AndAlso cSPI.cSPILog.LogIsActive Then
             cSPI.cSPILog.InsertMsg(g_LockingController.DisplayAllLocks, True)
          End If

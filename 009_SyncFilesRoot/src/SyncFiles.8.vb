@@ -622,7 +622,7 @@ SubFolderExists:
 
                 ' These error codes are never retried. A cancel status at or above eCancelAll is
                 ' not lowered to eError.
-                If cSPI.SPIErr_Number = -5 OrElse cSPI.SPIErr_Number = -32 OrElse cSPI.SPIErr_Number = -33 Then
+                If cSPI.MELRADEXErr_Number = -5 OrElse cSPI.MELRADEXErr_Number = -32 OrElse cSPI.MELRADEXErr_Number = -33 Then
                     If cSyncCommon.SyncStatus < SyncStsTypes.eCancelAll Then
                         cSyncCommon.SyncStatus = SyncStsTypes.eError
                     End If

@@ -158,9 +158,9 @@ Friend Partial Class SyncWatch
 
 					If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg($"NumFolderScansQueued={NumFolderScansQueued:n0}, m_TimeForNextJrnlWork.ToLocalTime={m_TimeForNextJrnlWork.ToLocalTime:yyyy-MM-dd HH:mm:ss}, FlushMinTime.ToLocalTime={FlushMinTime.ToLocalTime:yyyy-MM-dd HH:mm:ss}, NumPendingScans={NumPendingScans(False):n0}", True, True)
 
-					If TerminateProg OrElse cSPI.SPI_TerminateProgram Then ProcessCompletedFileTasks("")
+					If TerminateProg OrElse cSPI.MELRADEX_TerminateProgram Then ProcessCompletedFileTasks("")
 
-					' AndAlso binds tighter than OrElse, so TerminateProg or SPI_TerminateProgram
+					' AndAlso binds tighter than OrElse, so TerminateProg or MELRADEX_TerminateProgram
 					' alone is enough to enter this branch, whatever the time, scan, SQL step and
 					' queue conditions are.
 					If Date.UtcNow > FlushMinTime AndAlso
@@ -168,7 +168,7 @@ Friend Partial Class SyncWatch
 						   CurJobItem.SQLJobStepInProgress = JobItem.SQLJobStep.NotSet AndAlso
 						   CurJobItem.SQLNextJobStepToProcess = JobItem.SQLJobStep.NotSet AndAlso
 						   cQueueMgr.AllTaskRequestsComplete() AndAlso
-						   NumFolderScansQueued = 0 OrElse TerminateProg OrElse cSPI.SPI_TerminateProgram Then
+						   NumFolderScansQueued = 0 OrElse TerminateProg OrElse cSPI.MELRADEX_TerminateProgram Then
 
 						Dim AllJournalsFlushed As Boolean = True
 

@@ -85,7 +85,7 @@ Friend Class ThinBackups
         Try
             EnterId = cSPI.SPIEnter(ModuleName & ".ThinBackupsWorker", 1)
 
-            Do While Not m_StopWorker AndAlso Not cSPI.SPI_TerminateProgram
+            Do While Not m_StopWorker AndAlso Not cSPI.MELRADEX_TerminateProgram
                 'Don't really need to use a semaphore here.
                 'Just Wait for a reset so we do this on a separate thread.
 
@@ -99,7 +99,7 @@ Friend Class ThinBackups
                     If WaitTimeout.TotalHours > 1 Then WaitTimeout = TimeSpan.FromDays(1)
                 End If
                 m_WorkerWait.WaitOne(WaitTimeout)
-                If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Do
+                If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram Then Exit Do
                 ' Until JobSet is initialized, the worker polls once a second and leaves the event
                 ' set.
                 If Not JobSet.Initialized Then
@@ -157,7 +157,7 @@ Friend Class ThinBackups
             ' only when its volume drive path exists. If any root cannot be restored, thinning
             ' stops for all roots.
             For Each BackupRoot In m_BackupRoots
-                If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+                If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram Then Exit Sub
                 If BackupRoot.IsValid = False Then
                     'Nothing more we can do here
                     m_FoldersNeedingThinning.Clear()
@@ -216,7 +216,7 @@ Friend Class ThinBackups
             ' The queue is ordered by WhenToThin ascending, so the first entry that is not yet due
             ' ends the pass and becomes the next wake time.
             Do While m_FoldersNeedingThinning.Count > 0
-                If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Do
+                If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram Then Exit Do
                 Dim ThinItem As LinkedListNode(Of BackupThinRequest) = m_FoldersNeedingThinning.First
                 Dim ThinRequest As BackupThinRequest = ThinItem.Value
                 If ThinRequest.WhenToThin > Date.UtcNow Then
@@ -248,7 +248,7 @@ Friend Class ThinBackups
                     ' remains.
                     Dim WhenToComputeNextBackupThin As DateTime = DBDateSafeMax
                     For Each BackupRoot In m_BackupRoots
-                        If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
+                        If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
                             Exit Sub
                         End If
                         ' This stays True only when the enumeration returns no entries at all. Any
@@ -267,7 +267,7 @@ Friend Class ThinBackups
                             Do
                                 Dim FileEntry As SPIFIndDataMember = GetNextFolderEntry(BackupTargetPath, BackupRoot)
                                 If FileEntry Is Nothing Then Exit Do
-                                If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
+                                If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
                                     Exit Sub
                                 End If
                                 DeleteAllFiles = False
@@ -385,7 +385,7 @@ Friend Class ThinBackups
                                     End If
                                     ' Cancellation and root loss are checked after each delete, so
                                     ' a long list stops between files rather than mid-request.
-                                    If m_StopWorker OrElse cSPI.SPI_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
+                                    If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram OrElse Not BackupRoot.IsValid OrElse Not BackupRoot.BackupPathIsValid Then
                                         Exit Sub
                                     End If
                                 Next
@@ -473,7 +473,7 @@ Friend Class ThinBackups
                     Next
                     ' If the pass is interrupted, no new schedule is written and the folder stays
                     ' queued.
-                    If m_StopWorker OrElse cSPI.SPI_TerminateProgram Then Exit Sub
+                    If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram Then Exit Sub
                     ' Assigned even when it is DBDateSafeMax, i.e. when no unexpired file was
                     ' found in any root.
                     ScannedNode.NextBackupThin = WhenToComputeNextBackupThin
@@ -670,7 +670,7 @@ Friend Class ThinBackups
             m_SPIFindData = Nothing
             ' The error number is negated before matching. The cleared cases are not logged as
             ' errors.
-            Select Case -cSPI.SPIErr_Number
+            Select Case -cSPI.MELRADEXErr_Number
                 Case 2, WinAPIs.ErrorCodes.ERROR_NO_MORE_FILES 'No Files Found
                     cSPI.SPI_ErrClear()
                 Case 3
@@ -679,7 +679,7 @@ Friend Class ThinBackups
                     SPI_ApiRaise(21, ModuleName & ".FirstFile", SPI_Msg(391, {Directory}), True)
             End Select
             ' Logged only if an error is still set after the cases above.
-            If cSPI.SPIErr_Number Then
+            If cSPI.MELRADEXErr_Number Then
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
                                    SPIBase.EventCategory.EventCategory_CompVersUpdateError,
                                    "Unable to enumerate backup folder. ",

@@ -1088,7 +1088,7 @@ Friend Class VolumeInfo
           m_DrvInfo.ServerName = m_Server.ServerName
         End If
         If Not CanRecover Then
-          SPI_ApiRaise(cSPI.SPIErr_Number, SPI_Msg(ServiceSpiMsgNums.eFileIO_InvalidVolumeInfo, clsRootPath.RootPathInfo.DriveOrShare(False)), "", True)
+          SPI_ApiRaise(cSPI.MELRADEXErr_Number, SPI_Msg(ServiceSpiMsgNums.eFileIO_InvalidVolumeInfo, clsRootPath.RootPathInfo.DriveOrShare(False)), "", True)
         End If
       End If
       cSPI.SPIExit(AttachEnterExitLevel)

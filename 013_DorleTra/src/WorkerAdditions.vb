@@ -1,10 +1,10 @@
 Imports System.Runtime.CompilerServices
 
-' Added by the worker helper (009): the older names under which the worker calls the Windows
-' routines of the common instance (its SPIStdBaseWLib object, cSPIW, is the same MELRADEXCommon);
-' each hands on to the MELRADEX routine of the same job.
+' Added by the worker helper (009): the older names under which the worker calls routines of the
+' common instance (its SPIStdBaseWLib object, cSPIW, is the same MELRADEXCommon); each hands on to
+' the MELRADEX routine of the same job.
 Namespace Global
-Public Module SPIBaseWNames
+Public Module WorkerSPINames
     <Extension>
     Public Sub SPI_LogEvent(ByVal c As DorleTra.MELRADEXCommon, ByVal LogMessage As String, ByVal EventType As EventLogEntryType, Optional ByVal EventID As Int32 = 0)
         c.MELRADEX_LogEvent(LogMessage, EventType, EventID)
@@ -32,5 +32,65 @@ Public Module SPIBaseWNames
                              Optional ByVal ConvertToUNC As Boolean = True)
         c.MELRADEX_SplitPath(Path, PathParts, Options, Expand, FullPath, ConvertToUNC)
     End Sub
+    ' The common instance's routines under the older names the worker calls them by.
+    <Extension>
+    Public Function SPIEnter(ByVal c As DorleTra.MELRADEXCommon, ByVal RoutineName As String, Optional ByVal Trace As DorleTra.MELRADEXCommon.EnterExitTraceLevels = DorleTra.MELRADEXCommon.EnterExitTraceLevels.Normal) As Int32
+        Return c.MELRADEXEnter(RoutineName, Trace)
+    End Function
+
+    <Extension>
+    Public Sub SPIExit(ByVal c As DorleTra.MELRADEXCommon, ByVal RoutinePushLevel As Int32)
+        c.MELRADEXExit(RoutinePushLevel)
+    End Sub
+
+    <Extension>
+    Public Sub SPI_ErrClear(ByVal c As DorleTra.MELRADEXCommon)
+        c.MELRADEX_ErrClear()
+    End Sub
+
+    <Extension>
+    Public Sub SPI_ErrRaise(ByVal c As DorleTra.MELRADEXCommon)
+        c.MELRADEX_ErrRaise()
+    End Sub
+
+    <Extension>
+    Public Function SPI_FormatByteCount(ByVal c As DorleTra.MELRADEXCommon, ByVal NumBytes As Long, Optional ByVal IsDir As Boolean = False, Optional ByVal IsDrive As Boolean = False, Optional ByVal ExplorerRules As Boolean = False) As String
+        Return c.MELRADEX_FormatByteCount(NumBytes, IsDir, IsDrive, ExplorerRules)
+    End Function
+
+    <Extension>
+    Public Function SPI_ByteCountToString(ByVal c As DorleTra.MELRADEXCommon, ByVal NumBytes As Decimal) As String
+        Return c.MELRADEX_ByteCountToString(NumBytes)
+    End Function
+
+    <Extension>
+    Public Function SPI_FormatDuration(ByVal c As DorleTra.MELRADEXCommon, ByVal Duration As Double, Optional ByVal ShowDays As Boolean = False, Optional ByVal ShowSeconds As Boolean = True, Optional ByVal ShowMilliSeconds As Boolean = False) As String
+        Return c.MELRADEX_FormatDuration(Duration, ShowDays, ShowSeconds, ShowMilliSeconds)
+    End Function
+
+    <Extension>
+    Public Function SPI_GetDirFromPath(ByVal c As DorleTra.MELRADEXCommon, ByVal Path As String, Optional ByVal BackSlashAtEnd As Boolean = False) As String
+        Return c.MELRADEX_GetDirFromPath(Path, BackSlashAtEnd)
+    End Function
+
+    <Extension>
+    Public Function SPI_GetFileFromPath(ByVal c As DorleTra.MELRADEXCommon, ByVal Path As String) As String
+        Return c.MELRADEX_GetFileFromPath(Path)
+    End Function
+
+    <Extension>
+    Public Function SPI_BackslashAtEnd(ByVal c As DorleTra.MELRADEXCommon, ByVal Path As String, Optional ByVal DirSep As String = "\") As String
+        Return c.MELRADEX_BackslashAtEnd(Path, DirSep)
+    End Function
+
+    <Extension>
+    Public Function SPI_NoBackslashAtEnd(ByVal c As DorleTra.MELRADEXCommon, ByVal Path As String, Optional ByVal RootDelimiter As String = "") As String
+        Return c.MELRADEX_NoBackslashAtEnd(Path, RootDelimiter)
+    End Function
+
+    <Extension>
+    Public Function SPI_ParseDelimitedString(ByVal c As DorleTra.MELRADEXCommon, ByRef InputStr As String, Optional ByVal Delimiter As String = ",") As String
+        Return c.MELRADEX_ParseDelimitedString(InputStr, Delimiter)
+    End Function
 End Module
 End Namespace
