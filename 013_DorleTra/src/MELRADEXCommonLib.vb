@@ -40,6 +40,21 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' 009's names (the worker)
+        CloudBackup = 15
+        eSPIFile = 16
+        eSureSyncProCombo = SureSync
+        Immediate = 17
+        License = 18
+        pcConsole = 19
+        prcat_AtlantaPro = 20
+        prcat_MFT = MFTServer
+        SureSyncAgent = SureSync
+        SureSyncCentral = SureSync
+        SureSyncDMB = SureSync
+        Sync = SureSync
+        SyncFiles = SureSync
+        Workhorse = 21
     End Enum
 
     ''' <summary>
@@ -111,6 +126,17 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' 009's names (the worker)
+        FileEnterprise = 100
+        FileShortcut = 101
+        piSureSyncLP = 102
+        ProductId_AtlantaPro_Ent = 103
+        ProductId_SureSync_Ent = 104
+        SureArchive = 105
+        SureArchive2GO = 106
+        SyncDLL = 107
+        SyncFiles = SureSync
+        SyncToGo = 108
     End Enum
 
     ''' <summary>
@@ -372,6 +398,60 @@ Partial Public Class MELRADEXCommon
         [Exception] = Event_Exception
         ' 028's spelling
         Information = Event_Detail
+        ' 009's names (the worker)
+        Alert = Event_Warning
+        Attention = Event_Warning
+        ConnectionBroken = Event_Exception
+        CriticalError = Event_AppFail
+        Debug = Event_Trace
+        eAudit = Event_Detail
+        eCritical = Event_AppFail
+        eError = Event_Exception
+        eErrorException = Event_Exception
+        Error_ = Event_Exception
+        Error_Major = Event_JobFail
+        ErrorMsg = Event_Exception
+        ErrorNoContinue = Event_JobFail
+        Errors = Event_Exception
+        ErrorSevere = Event_JobFail
+        esError = Event_Exception
+        esInfo3 = Event_Detail
+        esWarn = Event_Warning
+        Event_Committed = Event_Detail
+        evsInfo = Event_Detail
+        EVT_Error = Event_Exception
+        EVT_Warning = Event_Warning
+        eWarning = Event_Warning
+        Failure = Event_JobFail
+        Fatal = Event_JobFail
+        Fatal_Error = Event_JobFail
+        Info = Event_Detail
+        InfoNoAlert = Event_Warning
+        Internal = Event_Exception
+        MisConfigured = Event_Warning
+        Normal = Event_Detail
+        Notice = Event_Detail
+        Notification = Event_Detail
+        SES_FatalError = Event_JobFail
+        SES_None = Event_None
+        SES_Security_Error_Action = Event_Exception
+        SES_Warning = Event_Warning
+        sev_Critical = Event_AppFail
+        sev_Error = Event_Exception
+        sev_Exception = Event_Exception
+        sev_Info = Event_Detail
+        sev_None = Event_None
+        sev_Warning = Event_Warning
+        Severe = Event_JobFail
+        SpiEvent_Error = Event_Exception
+        SpiEvent_Information = Event_Detail
+        SPIInformation = Event_Detail
+        Success = Event_Detail
+        Verbose = Event_Trace
+        Warning = Event_Warning
+        Warning_ = Event_Warning
+        Warning_Major = Event_JobFail
+        Warnings = Event_Warning
     End Enum
 
     ''' <summary>
@@ -515,6 +595,144 @@ Partial Public Class MELRADEXCommon
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
+        ' 009's names (the worker)
+        AgentCommunication = 159
+        Archive = 160
+        AttemptFailed = 161
+        BackupStatistics = 162
+        CAT_App_Logic = 163
+        CAT_JOBRETRY = 164
+        CAT_NOTIFY = 165
+        CAT_SYNC_NOT_RUN_WARNING = 166
+        CAT_TERMINATION_SCHEDULE_BEGINS_RETRY = 167
+        CategorySPIAccessOrCopyError = 168
+        CategorySPIArgument = 169
+        CategorySPIBackupFailure = 170
+        CategorySPIChangeJournalAborted = 171
+        CategorySPICommunicationError = 172
+        CategorySPIFileCleanup = 173
+        CategorySPIFolderError = 174
+        CategorySPIFolderMissing = 175
+        CategorySPIInternalError = 176
+        CategorySPIJobNotActive = 177
+        CategorySPIJobNotReady = 178
+        CategorySPIJournalEventMissing = 179
+        CategorySPILockError = 180
+        CategorySPINewJob = 181
+        CategorySPIPermissionDenied = 182
+        CategorySPIReScanScheduled = 183
+        CategorySPIReScanStarted = 184
+        CategorySPIRootPathRecovered = 185
+        CategorySPIScanNeeded = 186
+        CategorySPISecurityError = 187
+        CategorySPISyncError = 188
+        ChangeDetection = 189
+        [Close] = 190
+        ComError = 191
+        ComServerConnection = 192
+        Configuration = 193
+        ConfigurationChanged = 194
+        CopyError = 195
+        CopySecurity = 196
+        CreateFolder = 197
+        [Database] = 198
+        DST = 199
+        eAnalyze = 200
+        eArchiveAction = 201
+        eArchiveNaming = 202
+        EC_ChangeJournal = 203
+        EC_GroupTermination = 204
+        EC_ModificationDate = 205
+        EC_None = None
+        EC_NoSecurityInfo = 206
+        EC_NotConfiguredData = 207
+        EC_Obsolete_Temp_File_Deleted = 208
+        EC_ScanWarn = 209
+        ecCreateFolder = CreateFolder
+        ecDeleteShare = 210
+        ecGeneral = 211
+        ecShare = 212
+        eError = 213
+        eFileAccess = 214
+        eLicensing = 215
+        ePathsRecovered = 216
+        eProcess = 217
+        eRootScanPending = 218
+        eRuleOperation = 219
+        eRuleValidation = 220
+        eThreadAbort = 221
+        evc_BackupCancel = 222
+        evc_BackupOK = 223
+        evc_Folder = 224
+        evc_Internal = 225
+        evc_IntervalStats = 226
+        evc_JobRetry = CAT_JOBRETRY
+        evc_JobStart = JobStart
+        evc_Queue = 227
+        evc_RTMLackingMonitoredFolders = 228
+        evc_ScriptFailure = 229
+        evc_Statistics = 230
+        evcSyncFiles = 231
+        EventCategory_CompVersUpdateError = 232
+        eVerifyCopy = 233
+        eWaitForTimeout = 234
+        File_Archive_Comm_Error = 235
+        File_Journal = 236
+        File_JournalResize = 237
+        File_MonitorService = 238
+        File_VolumeInfo = 239
+        Filematch = 240
+        FileRetry = 241
+        FolderOnlyScan = 242
+        General = ecGeneral
+        GeneralError = 243
+        InternalError = CategorySPIInternalError
+        InterProcessComm = 244
+        JobCancelRequest = 245
+        JobEvent = 246
+        JobInfo = 247
+        JobStatus = 248
+        Logic = 249
+        MaxDeletesAbort = 250
+        MinimumPathReached = 251
+        Misc = 252
+        MissingStream = 253
+        MoveFolderInFolder = 254
+        NeedToCheckSourceDest = 255
+        NoAccessToPath = 256
+        NoCategory = 257
+        NtfsEfsError = 258
+        OpenFileError = 259
+        Operation_Warning = 260
+        PathFailure = 261
+        [Preview] = 262
+        Processing = 263
+        ReadFailure = 264
+        RecycleBinWarning = 265
+        RescanAllFilesMissing = 266
+        Retry = 267
+        RetryError = 268
+        RootFolderPathNotFound = 269
+        RootPathNotAccessable = 270
+        RuleChangeParms = 271
+        ScanStatistics = 272
+        SecurityGroup = 273
+        Some_Files_Skipped = 274
+        SPIPermissionNeeded = 275
+        SQLProtect = 276
+        SqlRetryDelay = 277
+        StreamError = 278
+        SyncCancelRequest = 279
+        SyncWatchComError = 280
+        SyncWatchPathInvalid = 281
+        TaskAssignment = 282
+        Trace_ = Trace
+        TransactStream = 283
+        UnselectParentFolder = 284
+        UserAlertEvent = 285
+        UserInputCorrectableProgramError = 286
+        UserRequestErr = 287
+        ValidationEvent = 288
     End Enum
 
 
@@ -871,6 +1089,25 @@ Partial Public Class MELRADEXCommon
         NoTracing = 0
         Normal = 1
         ForceTracing = 2
+        ' 009's names (the worker)
+        Brief = Normal
+        cSillyTrace = Normal
+        EETL_Normal = Normal
+        eNormal = Normal
+        Exec = Normal
+        Flow = Normal
+        FrameworkFunctions = Normal
+        Init = Normal
+        Level_1 = Normal
+        LogOnly = Normal
+        Low = Normal
+        MethodDefault = Normal
+        Params_Only = Normal
+        ParentChildren = Normal
+        PUBLIC_INTERFACE = Normal
+        SPI_EnterAndExitAtTraceLevel_Low = Normal
+        TraceLevel1 = Normal
+        TrcLevLight = Normal
     End Enum
 
 
