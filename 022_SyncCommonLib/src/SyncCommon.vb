@@ -172,7 +172,8 @@ Public Class SyncCommon
 #Region "Job log"
   ''' <summary>
   ''' Writes one job log entry (a JobLog row of the current execution) when its severity reaches
-  ''' LogEventFilter or ForceEntry is set; counts warnings and severe errors; raises an alert
+  ''' LogEventFilter or ForceEntry is set; counts the errors that fail the job (SevereErrors) and
+  ''' those that do not (WarnErrors); raises an alert
   ''' when the severity reaches AlertThreshold (FilterType chooses the alert type, else it
   ''' follows the severity), an event log entry from NTLogLevel up, and JobFailed from
   ''' Event_JobFail up. Returns True when the entry was written.
@@ -198,7 +199,7 @@ Public Class SyncCommon
       End If
 
       SyncLock m_LockLog
-        If EventSeverity >= EventSeverity.Event_Warning Then
+        If EventSeverity >= EventSeverity.Event_JobFail Then
           SevereErrors += 1
         ElseIf EventSeverity >= EventSeverity.Event_Exception Then
           WarnErrors += 1
@@ -450,6 +451,16 @@ Public Class SyncCommon
     If Text Is Nothing OrElse Column.MaxLength < 0 OrElse Text.Length <= Column.MaxLength Then Return ""
     Return Text.Substring(Column.MaxLength)
   End Function
+
+  ''' <summary>Starts a program (its path and arguments in one command line) without waiting for it.</summary>
+  Public Sub AsyncShell(ByVal CommandLine As String)
+    Shell(CommandLine, AppWinStyle.NormalFocus, False)
+  End Sub
+
+  ''' <summary>Opens the job log viewer (SyncLog, beside this program) with the given arguments, e.g. "/X42 " for execution 42.</summary>
+  Public Sub ShowJobLog(ByVal Arguments As String)
+    AsyncShell(ControlChars.Quote & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyncLog.exe") & ControlChars.Quote & " " & Arguments)
+  End Sub
 
   Public Sub Dispose() Implements IDisposable.Dispose
     If m_LocalDBAccess AndAlso cSyncDBAccess IsNot Nothing Then cSyncDBAccess.Dispose()
