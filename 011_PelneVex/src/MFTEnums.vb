@@ -200,6 +200,10 @@ Public Class MFTEnums
     ' 019: the agent scans its files when it starts; the configuration serves FTP
     ScanFilesAtStart = 256
     SupportsFTP = 512
+    ' The status monitor's (021) names: a computer that runs a scheduler (a ServiceConfigs row's
+    ' Flags), and ServiceConfigsFlags' Scheduler bit (Server_ServiceConfigsFlags.Scheduler).
+    HasScheduler = 1024
+    HasAgentScheduler = 128
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags

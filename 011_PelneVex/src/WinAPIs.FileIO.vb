@@ -76,6 +76,21 @@ Partial Public Class WinAPIs
     Persistent_ACLs = &H8
     FS_FileCompression = &H10
     Volume_Files_Compressed = &H8000
+    ' the journal service's (018) names
+    CaseSensitiveSearch = &H1
+    CasePreservedNames = &H2
+    UnicodeOnDisk = &H4
+    PersistentACLS = &H8
+    FileCompression = &H10
+    VolumeQuotas = &H20
+    SupportsSparseFiles = &H40
+    SupportsReparsePoints = &H80
+    VolumeIsCompressed = &H8000
+    SupportsObjectIDs = &H10000
+    SupportsEncryption = &H20000
+    NamedStreams = &H40000
+    ReadOnlyVolume = &H80000
+    SupportsUsnJournal = &H2000000
   End Enum
 
   Public Enum DriveType As Integer
@@ -112,6 +127,7 @@ Partial Public Class MELRADEXEnums
     FILE_SHARE_WRITE = 2
     FILE_SHARE_READWRITE = 3
     ShareDelete = 4
+    FILE_SHARE_DELETE = 4
   End Enum
 
   Public Enum CreationFlags As UInteger

@@ -25,6 +25,9 @@ Partial Public Class WinAPIs
     FILE_ATTRIBUTE_NOT_CONTENT_INDEXED = &H2000
     FILE_ATTRIBUTE_ENCRYPTED = &H4000
     Encrypted = FILE_ATTRIBUTE_ENCRYPTED
+    ' CreateFile's flags in the same argument (018)
+    BACKUP_SEMANTICS = &H2000000
+    OVERLAPPED = &H40000000
   End Enum
 
   <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure SHARE_INFO_502
@@ -53,36 +56,6 @@ Partial Public Class WinAPIs
 End Class
 
 Partial Public Class MELRADEXEnums
-  Public Enum SyncObjectTypes As Integer
-    [None] = 0
-    [Null] = 0
-    Database = 1
-    eChange = 2
-    eSyncJob = 3
-    FileMonitor = 4
-    FileTransferSvc = 5
-    FTPObjectName = 6
-    GuiInterface = 7
-    Job = 8
-    JobOfJobs = 9
-    Machine = 10
-    [Merge] = 11
-    Monitor = 12
-    Relation = 13
-    Relationship = 14
-    ReplicationSet = 15
-    RTM_JobPackage = 16
-    Schedule = 17
-    Service = 18
-    som_sureback = 19
-    SOT_Archive = 20
-    sOutlook = 21
-    SPISyncObjType_CyreFX = 22
-    SPYG_SCHEDULE = 23
-    StandAlone = 24
-    SuiteScheduler = 25
-    SyncFolder = 26
-  End Enum
   <Flags> Public Enum SIDTransform_Flags As Integer
     AllowCrossDomain = &H1
     Dest_Verify_Failed = &H2

@@ -62,6 +62,11 @@ Partial Public Class MELRADEXCommon
         SureSyncDMB = SureSync
         SyncFiles = SureSync
         Workhorse = 25
+        ' Names that the journal service (018) and the status monitor (021) read.
+        AccessMFT = 26
+        NDS_Professional = 27
+        MirrorService = 28
+        SureSyncMFT = MFTServer
     End Enum
 
     ''' <summary>
@@ -180,6 +185,9 @@ Partial Public Class MELRADEXCommon
         SyncDLL = 107
         SyncFiles = SureSync
         SyncToGo = 108
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
     End Enum
 
     ''' <summary>
@@ -285,6 +293,12 @@ Partial Public Class MELRADEXCommon
         ' is the migration program.
         Agent = ComService
         Migrate = 145
+        ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
+        ' configuration window and the desktop GUI.
+        MELRADEX_PROGID_SSA = SyncFiles
+        MELRADEX_PROGID_SSS = SyncScheduler
+        MELRADEX_PROGID_CFG = MELRADEXComConfig
+        MELRADEX_PROGID_SSG = SyncDeskTop
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -782,6 +796,9 @@ Partial Public Class MELRADEXCommon
         UserInputCorrectableProgramError = 286
         UserRequestErr = 287
         ValidationEvent = 288
+        ' Categories that the journal service (018) uses.
+        General_Health = 289
+        Connecting = AgentConnecting
     End Enum
 
 

@@ -1,0 +1,95 @@
+' Added by the journal helper (issue 10): the members of MELRADEXEnums that 018 ZennoRio (the
+' journal service) and 021 ObleRen (the status monitor) name: the journal service's bits of
+' ServiceConfigsFlags; the kinds of job rows of the status monitor and the names of their states.
+' (The Win32 flag sets that 018 passes to CreateFile are AccessFlags, ShareFlags and CreationFlags
+' in WinAPIs.FileIO.vb and WinAPIs.FileAttributes.)
+Namespace Global.PelneVex
+Partial Public Class MELRADEXEnums
+
+  ''' <summary>
+  ''' The journal service's names for bits of ComputerConfig.ServiceConfigsFlags
+  ''' (MFTEnums.Server_ServiceConfigsFlags).
+  ''' </summary>
+  <Flags> Public Enum JrnlServiceConfig_Flags As Integer
+    None = 0
+    UseTraceWrap = MFTEnums.Server_ServiceConfigsFlags.TraceJournalWrap
+    UseIndividualJobLogFiles = MFTEnums.Server_ServiceConfigsFlags.TraceJournalForAllRuleSets
+    ReadLockedFilesWithoutFileShare = MFTEnums.Server_ServiceConfigsFlags.OpenHandlesOnLockedReplicaFiles
+    ' Every bit of ServiceConfigsFlags has a meaning already; no configuration sets this one.
+    EnhancedQA = 0
+  End Enum
+
+  ''' <summary>Trace argument of MELRADEX_RoutinePush: -2 traces the routine as its caller is traced.</summary>
+  Public Enum eFCNProtectionLevels As Integer
+    Preserve_Err = -2
+  End Enum
+
+  ''' <summary>The kind of object a status row stands for (JobStatusItem.JobType).</summary>
+  Public Enum SyncObjectTypes As Integer
+    eNone = 0
+    eSSConfig = 1
+    eMFTConfig = 2
+    eGroup = 3
+    eRollupJob = 4
+    eRestore = 5
+    ' The worker's (009) names
+    [None] = eNone
+    [Null] = eNone
+    Database = 6
+    eChange = 7
+    eSyncJob = 8
+    FileMonitor = 9
+    FileTransferSvc = 10
+    FTPObjectName = 11
+    GuiInterface = 12
+    Job = 13
+    JobOfJobs = 14
+    Machine = 15
+    [Merge] = 16
+    Monitor = 17
+    Relation = 18
+    Relationship = 19
+    ReplicationSet = 20
+    RTM_JobPackage = 21
+    Schedule = 22
+    Service = 23
+    som_sureback = 24
+    SOT_Archive = 25
+    sOutlook = 26
+    SPISyncObjType_CyreFX = 27
+    SPYG_SCHEDULE = 28
+    StandAlone = 29
+    SuiteScheduler = 30
+    SyncFolder = 31
+  End Enum
+
+  ''' <summary>True for the states of a job that is under way (started and not yet ended).</summary>
+  Public Shared Function JobObjectStatusIsBusy(Status As JobObjectStatus) As Boolean
+    Select Case Status
+      Case JobObjectStatus.Active, JobObjectStatus.Busy, JobObjectStatus.Delayed, JobObjectStatus.Paused,
+           JobObjectStatus.Queued, JobObjectStatus.Running, JobObjectStatus.Stopping, JobObjectStatus.Waiting
+        Return True
+    End Select
+    Return False
+  End Function
+
+  ''' <summary>
+  ''' The names of a status row's icons: returns the status icon's name (the state's name) and
+  ''' gives the job icon's name in JobIconType (the kind of job: SQL protection, endpoint, rule
+  ''' set or the object type).
+  ''' </summary>
+  Public Shared Function StatusIconInfo(JobType As SyncObjectTypes, Status As JobObjectStatus, IsRuleSet As Boolean, IsSQLProtect As Boolean,
+                                        IsSyncEndpoint As Boolean, ByRef JobIconType As String) As String
+    If IsSQLProtect Then
+      JobIconType = "SQLProtect"
+    ElseIf IsSyncEndpoint Then
+      JobIconType = "SyncEndpoint"
+    ElseIf IsRuleSet Then
+      JobIconType = "RuleSet"
+    Else
+      JobIconType = JobType.ToString.Substring(1)
+    End If
+    Return Status.ToString
+  End Function
+End Class
+End Namespace
