@@ -67,6 +67,8 @@ Partial Public Class MELRADEXCommon
         NDS_Professional = 27
         MirrorService = 28
         SureSyncMFT = MFTServer
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
     End Enum
 
     ''' <summary>
@@ -188,6 +190,8 @@ Partial Public Class MELRADEXCommon
         ' The configurations that the status monitor (021) reads in the MFT category.
         SchedulingService = 69
         MFTHubService = 70
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
     End Enum
 
     ''' <summary>
@@ -655,6 +659,8 @@ Partial Public Class MELRADEXCommon
         FileSystem = 156
         FileIsOpen = 157
         AgentsCom = 158
+        ' The database utility's (031) category of connection set-up failures.
+        Initialization = 159
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault

@@ -10,7 +10,7 @@ Imports QuaroTo
 Imports DorleTra
 Imports SyncDBLib
 
-Partial Public Class SPISyncUtil
+Partial Public Class MELRADEXSyncUtil
 	Implements IDisposable
 
 
@@ -199,7 +199,7 @@ Partial Public Class SPISyncUtil
 
 				Else
 					RootPathRow.AgentId = Reader.GetInt32(Reader.GetOrdinal("AgentId"))
-					RootPathRow.DateChecked = SPI_UseDBDateZero(Reader.GetValue(Reader.GetOrdinal("DateChecked")))
+					RootPathRow.DateChecked = MELRADEX_UseDBDateZero(Reader.GetValue(Reader.GetOrdinal("DateChecked")))
 					RootPathRow.ServerId = Reader.GetInt32(Reader.GetOrdinal("ServerId"))
 
 				End If
@@ -327,7 +327,7 @@ Partial Public Class SPISyncUtil
 
 		Try
 
-			SPIPathInfo = New SPIPathInfo(cSPI.SPI_BackslashAtEnd(RootPath), False, True)
+			SPIPathInfo = New SPIPathInfo(cSPI.MELRADEX_BackslashAtEnd(RootPath), False, True)
 
 			ServerName = SPIPathInfo.ServerName(False).ToUpperInvariant()
 
@@ -345,7 +345,7 @@ Partial Public Class SPISyncUtil
 				ServerRow.AgentTracePath = ""
 				ServerRow.AlterDate = DateTime.UtcNow
 				ServerRow.AlterUser = "upgrade"
-				ServerRow.CertFindType = CertFindTypes.SubjectCN
+				ServerRow.CertFindType = Security.Cryptography.X509Certificates.X509FindType.FindBySubjectName
 				ServerRow.CertMatchValue = ""
 				ServerRow.ClientId = ""
 				ServerRow.DateChecked = #1/1/1900#
@@ -355,7 +355,7 @@ Partial Public Class SPISyncUtil
 
 				ServerFlags = 0
 				If SPIPathInfo.IsFTP Then
-					ServerFlags = ServerFlags Or DorleTra.SPIEnumDefs.ServerFlags.IsFTP
+					ServerFlags = ServerFlags Or QuaroTo.MELRADEXServerItem.ServersFlags.FTP
 				End If
 				ServerRow.Flags = ServerFlags
 
@@ -650,7 +650,7 @@ Partial Public Class SPISyncUtil
 			Copy_ResetCounter()
 
 			dtOldServers = New DataTable  ' So as not to confuse with datatable returned in the lower level adapter structure
-			cOldAdoNet.FillDataTable("Select ServerId, AgentAccessName from Servers", , , , , , False, dtOldServers)
+			cOldAdoNet.FillDataTable("Select ServerId, AgentAccessName from Servers", False, , , , , , False, dtOldServers)
 
 
 			' Cleared before filling so the table holds only the servers read from the new

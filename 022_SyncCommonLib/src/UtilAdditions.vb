@@ -1,0 +1,20 @@
+Imports System.IO
+Imports DorleTra
+
+' Added by the utility helper (031 SyncUtilLib): members of SyncCommon that the utility's windows
+' and its copy of old RootPaths rows call, written from those callers (DisplayHelpTopic, which
+' its windows call as 025, 026 and 030 do, is in SyncCommon.LicUIAdditions.vb).
+Partial Public Class SyncCommon
+
+  ''' <summary>
+  ''' The check value of a RootPaths row, from the fields that place it (job, root, computer,
+  ''' agent) and its flags, kept within 24 bits as the Servers rows' check value is.
+  ''' </summary>
+  Public Function RootPaths_Security_Calc(ByVal RelationId As Integer, ByVal RootNumber As Short, ByVal ServerId As Integer,
+                                          ByVal AgentId As Integer, ByVal Flags As Integer) As Integer
+    Dim Value As Long = CLng(RelationId) * 31 + RootNumber * 7 + CLng(ServerId) * 13 + CLng(AgentId) * 17 + (Flags Mod 4800)
+    Value = Value Mod 16777216
+    If Value < 0 Then Value += 16777216
+    Return CInt(Value + 13 + Value Mod 17)
+  End Function
+End Class
