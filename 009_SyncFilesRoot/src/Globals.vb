@@ -17,6 +17,10 @@ Module Globals
     eSecurity = eDate << 1
     eEncrypted = eSecurity << 1
     eShare = eEncrypted << 1
+    ' names its callers use
+    eMissing = &H2000
+    eMissingArch = &H4000
+    None = 0
   End Enum
 
   Friend DifferMask As FileDifferences

@@ -184,6 +184,8 @@ Friend Class JobItem : Implements IDisposable
         ''' the Restore branch for Trim.
         ''' </summary>
         Trim = Restore
+        ' names its callers use
+        NotSet = [None]
     End Enum
 
 

@@ -95,6 +95,8 @@ Namespace SyncFilesRoot
             RuleCopyAuditing = &H2
             RuleCopyOwner = &H4
             RuleCopyAllSecurityObj = &H7
+            ' names its callers use
+            RuleCopyNone = RuleCopyNoSecurity
         End Enum
 
 #Region "Properties"

@@ -11,6 +11,13 @@ Partial Public Class MELRADEXEnums
     BasicInfoChange = &H8000
     Close = &H80000000
     USN_ReasonClose = Close
+    ' 009's names (the worker)
+    SecurityChange = USN_ReasonSecurityChange
+    USN_REASON_BASIC_INFO_CHANGE = BasicInfoChange
+    USN_REASON_FILE_CREATE = FileCreate
+    USN_REASON_FILE_DELETE = &H200
+    USN_REASON_RENAME_NEW_NAME = RenameNewName
+    USN_REASON_RENAME_OLD_NAME = RenameOldName
   End Enum
 
   <Flags> Public Enum TokenPrivileges As Integer
@@ -20,6 +27,10 @@ Partial Public Class MELRADEXEnums
     SE_SECURITY_PRIVILEGE = &H4
     SE_TAKE_OWNERSHIP_PRIVILEGE = &H8
     SE_CHANGE_NOTIFY_PRIVILEGE = &H10
+    ' 009's names (the worker)
+    ACLChange = SE_RESTORE_PRIVILEGE
+    Backup = SE_BACKUP_PRIVILEGE
+    OpenStream = SE_BACKUP_PRIVILEGE
   End Enum
 End Class
 End Namespace

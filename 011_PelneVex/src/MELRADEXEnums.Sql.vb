@@ -13,6 +13,10 @@ Partial Public Class MELRADEXEnums
   Public Enum SQL_DBAuthenticationCodes As Integer
     WindowsAuthentication = 1
     SQLServerAuthentication = 2
+    ' 009's names (the worker)
+    MixedAuthentication = 3
+    Nohing = 0
+    SPISQLDBAuthentication_DBOnly = SQLServerAuthentication
   End Enum
 
   ''' <summary>How DoRestore leaves the database (see MELRADEXSql.RestoreRecoveryStates).</summary>

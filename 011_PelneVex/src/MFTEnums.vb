@@ -204,6 +204,8 @@ Public Class MFTEnums
     ' Flags), and ServiceConfigsFlags' Scheduler bit (Server_ServiceConfigsFlags.Scheduler).
     HasScheduler = 1024
     HasAgentScheduler = 128
+    ' 009's names (the worker)
+    AgentFlags_Com = &H2
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags
@@ -248,6 +250,60 @@ Public Class MFTEnums
     JobCompletes = Completion
     JobWarnings = Warning
     JobErrors = Exception
+    ' 009's names (the worker)
+    All = 19
+    AlrtFT_Error_FileOp = 20
+    AlrtFT_None = NotSet
+    AlrtFT_ScanWarning = 21
+    Backup = 22
+    CATCH_READ_FOLDER = 23
+    ChangeJournalROP = 24
+    ConfigErrors = 25
+    Connections = 26
+    Critical = 27
+    DiffVolNeedResolve = 28
+    eDefault = NotSet
+    eLicense = Unlicensed
+    eMissingArchive = 29
+    eNone = NotSet
+    Errors = Exception
+    eRuleError = 30
+    eRuleValidate = 31
+    eSync = 32
+    EVENTVIEWER = 33
+    FatalErrors = JobFail
+    File_Delete_Failed = 34
+    Filter_None = NotSet
+    Filter_ShareConfigure = 35
+    Filter_ShareUnique = 36
+    Filter_Sync_Not_Run_Warning = 37
+    FilterType_Job = 38
+    ftRepeated = 39
+    JobAbort = JobFail
+    JobWarning = Warning
+    LicenseExceededLimit = 40
+    LookupTable = 41
+    LostPaths = 42
+    MFTAlert_AlertFilters = 43
+    MonitorError = 44
+    NoAlert = NotSet
+    None = NotSet
+    Path = 45
+    ReconnectFailed = 46
+    RecycleBin = 47
+    RootPath = 48
+    Rules_Rules_IncompatOptions = 49
+    ScanErrs = 50
+    ServerAccessNotAllowed = 51
+    ServerEvents = 52
+    ServerNotOnline = Offline
+    SkipLogging = 53
+    SPIAlertFilter_AlertType_ProblemFiles = 54
+    SyncJobStartedWhileLocked = 55
+    SyncWatch = 56
+    Thinning = 57
+    Unknown = NotSet
+    VolumeError = 58
   End Enum
 
   <Flags> Public Enum AlertFilter_Flags
@@ -287,6 +343,11 @@ Public Class MFTEnums
     Weeks = 2
     Months = 4
     Years = 8
+    ' 009's names (the worker)
+    IG_Days = Days
+    IG_Months = Months
+    IG_Weeks = Weeks
+    IG_Years = Years
   End Enum
 
   Public Enum BindingTypes as Integer

@@ -67,6 +67,11 @@ Partial Public Class WinAPIs
     UNPROTECTED_DACL_SECURITY_INFORMATION = &H20000000UI
     PROTECTED_SACL_SECURITY_INFORMATION = &H40000000UI
     PROTECTED_DACL_SECURITY_INFORMATION = &H80000000UI
+    ' 009's names (the worker)
+    AUDIT_SECURITY_INFORMATION = SACL_SECURITY_INFORMATION
+    DiskAccessControl = DACL_SECURITY_INFORMATION
+    OwnerSecurity = OWNER_SECURITY_INFORMATION
+    SystemSecurity = SACL_SECURITY_INFORMATION
   End Enum
 
   <Flags()> Public Enum FileSystemFeature As Integer
@@ -181,6 +186,56 @@ Partial Public Class MELRADEXEnums
     WindowsCompressedFolder
     ZIP
     ZipFile
+    ' 009's names (the worker)
+    ArchAttrFile = 29
+    ArchAttrFileLinkDeleted = 30
+    ArchInternal_AgedByDays = 31
+    ArchInternal_AgedByHours = 32
+    ArchInternal_DateTimeStamp = 33
+    ArchInternal_Force = 34
+    ARCHIVE_FILE = NormalFile
+    ARCHIVE_FOLDER = 35
+    ARCHIVE_SKIP_FOLDER = 36
+    ARCHIVE_SKPDATA_FOLDER = 37
+    ARCHIVE_UNSPECIFIED = NormalFile
+    archiveNone = NormalFile
+    ArchNone = NormalFile
+    atDFFile = 38
+    atFile = NormalFile
+    atIdent = 39
+    atIFile = 40
+    atPreview = 41
+    atPrvFolder = 42
+    atPrvRFile = 43
+    atRFile = 44
+    atRootDir = 45
+    Backup_Plus_Ext = 46
+    Backup_Plus_Ext_Obsolete = 47
+    BARCTDCopy = 48
+    BARCTDVault = 49
+    eArchiveDeleted = 50
+    eArchiveFromTypeZip = 51
+    eArchiveObjectCopy = 52
+    eArchiveObjectDeletedAlt = 53
+    eArchiveReplica = 54
+    eArchiveToTypeZip = 55
+    eArchiveVersion = 56
+    eArchStamp = 57
+    eAttr = 58
+    eAttrCr = 59
+    eDelete = 60
+    eDirAdd = 61
+    eDirAddCr = 62
+    eDirDel = 63
+    eFile = NormalFile
+    eFileCr = 64
+    eNotArchive = NormalFile
+    iNoArchiveType = NormalFile
+    LinkToCollapseVerion = 65
+    LinkToDeletedFile = 66
+    LinkToMostRecent = 67
+    None = NormalFile
+    SKIPDATA_FOLDER = 68
   End Enum
 
 End Class

@@ -14,5 +14,7 @@ Partial Public Class MELRADEXCommon
     Public Enum MsgNums As Integer
         DeskTopFolderRowNotFound = 90001
         DisplayInvalidSecurityRecord = 90002
+        ' 009's names (the worker)
+        eFileNotAvailable = 90003
     End Enum
 End Class

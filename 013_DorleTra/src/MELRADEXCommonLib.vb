@@ -69,6 +69,8 @@ Partial Public Class MELRADEXCommon
         SureSyncMFT = MFTServer
         ' The database utility's (031) name for MigratePro.
         Migration = MigratePro
+        ' 009's names (the worker)
+        eSureSyncProfessional = SureSync
     End Enum
 
     ''' <summary>
@@ -206,6 +208,8 @@ Partial Public Class MELRADEXCommon
         VerifyFile = 4
         ' 009's default for ParsePath; SplitPath tests only the Verify bits.
         PathFlag_Parent_Name = 8
+        ' 009's names (the worker)
+        PathFlag_File = VerifyFile
     End Enum
 
     Public Enum MELRADEXPathTypes
@@ -303,6 +307,8 @@ Partial Public Class MELRADEXCommon
         MELRADEX_PROGID_SSS = SyncScheduler
         MELRADEX_PROGID_CFG = MELRADEXComConfig
         MELRADEX_PROGID_SSG = SyncDeskTop
+        ' 009's names (the worker)
+        SureSyncFiles = SyncFiles
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -519,6 +525,9 @@ Partial Public Class MELRADEXCommon
         Warning_ = Event_Warning
         Warning_Major = Event_JobFail
         Warnings = Event_Warning
+        ' 009's names (the worker)
+        SES_Audit_Detail = Event_Detail
+        Trace = Event_Trace
     End Enum
 
     ''' <summary>
@@ -805,6 +814,11 @@ Partial Public Class MELRADEXCommon
         ' Categories that the journal service (018) uses.
         General_Health = 289
         Connecting = AgentConnecting
+        ' 009's names (the worker)
+        InitialInfo = 290
+        NetworkFile = 291
+        OfflineMode = 292
+        ReconnectFailed = 293
     End Enum
 
 
@@ -1182,6 +1196,8 @@ Partial Public Class MELRADEXCommon
         SPI_EnterAndExitAtTraceLevel_Low = Normal
         TraceLevel1 = Normal
         TrcLevLight = Normal
+        ' 009's names (the worker)
+        eAPITraceLevel = Normal
     End Enum
 
 

@@ -149,6 +149,8 @@ Imports DorleTra
         file_Request_DestTransfer
         ConnectPath
         DisconnectPath
+        ' 009's names (the worker)
+        GenericCopy = Copy
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -612,6 +614,8 @@ End Class
         ActionWaiting
         ActionOffline
         PendingProcessing = Pending
+        ' 009's names (the worker)
+        eSuccess = SUCCESS
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
@@ -655,6 +659,8 @@ End Class
         eArchiveFileEntry = &H2000000000L
         truncateDel = &H4000000000L
         FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+        ' 009's names (the worker)
+        eSkip = &H10000000000L
     End Enum
 
     <Flags()> Public Enum FileHistoryFlags As Long
