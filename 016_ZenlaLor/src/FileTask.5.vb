@@ -65,7 +65,7 @@ Partial Class FileTask
    '/// <param name="SourceActionPath">Action/Path associated with the source path</param>
    '/// <param name="SourceFileIO">Source FileIO Item</param>
    '/// <param name="VerifySourceCRCOnClose">True if verifying source crc on close; else false</param>
-   Private Function CopyFileOpenSource(ByRef SourceOpenFlags As SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags, ByVal SourceActionPath As SPIFileIOShared.ActionPath, ByVal SourceFileIO As FileIOItem, ByRef SourceHasEAStreams As Boolean, ByRef FileWasOpened As Boolean, ByRef VerifySourceCRCOnClose As Boolean, ByRef NoStreamSupportForDests As Boolean) As Boolean
+   Private Function CopyFileOpenSource(ByRef SourceOpenFlags As MELRADEXFileRequest.MELRADEX_File_Request_Flags, ByVal SourceActionPath As ActionPath, ByVal SourceFileIO As FileIOItem, ByRef SourceHasEAStreams As Boolean, ByRef FileWasOpened As Boolean, ByRef VerifySourceCRCOnClose As Boolean, ByRef NoStreamSupportForDests As Boolean) As Boolean
       Dim SPIRtnCode As Integer
       Dim SrcHandle As Integer, SrcAlreadyOpened As Boolean
       Dim SrcFileSize As Long
@@ -81,12 +81,12 @@ Partial Class FileTask
          ' Read sharing lets other readers keep or gain access while this handle is open.
          ShareFlags = PelneVex.SPIEnums.ShareFlags.FILE_SHARE_READ
 
-         If ((SourceOpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_BackupMode) <> 0) Then
+         If ((SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_BackupMode) <> 0) Then
             ' Add backup read and write to source file open flags if backup mode is on
             ShareFlags = ShareFlags Or PelneVex.SPIEnums.ShareFlags.FILE_SHARE_WRITE
             ' Forcing SetSourceAttr here means backup mode always takes the backup branch below,
             ' never the checksum branch.
-            SourceOpenFlags = SourceOpenFlags Or SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_SetSourceAttr
+            SourceOpenFlags = SourceOpenFlags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SetSourceAttr
          End If
 
          ' Set current path being worked on
@@ -105,30 +105,30 @@ Partial Class FileTask
          If Not OpenFile(SourceFileIO, m_CurActionPath, New SPIPathInfo(FullPath(SourceActionPath), False, False, 0, False, 0, ""), PelneVex.SPIEnums.AccessFlags.GENERIC_READ, 0, ShareFlags, 3, lOpenFlags, SourceOpenFlags, "", 0, SrcHandle, SrcAlreadyOpened, SourceHasEAStreams, SrcFileSize) Then
             ' SkipIfInUse is tested before the error number, so it wins over not-found, cancel and
             ' access-denied handling.
-            If ((SourceOpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_SkipIfInUse) <> 0) Then
-               SourceActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.SkippedInUse
-               MarkAllBusyPathsAction(SPIFileIOShared.ActionPath.ActionResults.SkippedInUse)
+            If ((SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SkipIfInUse) <> 0) Then
+               SourceActionPath.ActionResult = ActionPath.ActionResults.SkippedInUse
+               MarkAllBusyPathsAction(ActionPath.ActionResults.SkippedInUse)
                Exit Try
             ElseIf cSPI.SPIErr_Number = -5 OrElse cSPI.SPIErr_Number = -32 OrElse cSPI.SPIErr_Number = -33 Then
                ' Create path error event
                CreatePathEvent(SourceActionPath, EventSeverity.Warning, EventCategory.FileIO, SPI_Msg(4952), cSPI.SPIErr_LastException)
 
                ' Mark as a source file not found error; and all other copies as well
-               SourceActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.NotifySourceNotFound
-               MarkAllBusyPathsAction(SPIFileIOShared.ActionPath.ActionResults.NotifySourceNotFound)
+               SourceActionPath.ActionResult = ActionPath.ActionResults.NotifySourceNotFound
+               MarkAllBusyPathsAction(ActionPath.ActionResults.NotifySourceNotFound)
                Exit Try
             ElseIf cSPI.SPIErr_Number = -1223 Then
                CreatePathEvent(SourceActionPath, EventSeverity.Warning, EventCategory.Cancel, "The action was canceled by the user. ", cSPI.SPIErr_LastException)
-               SourceActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.SkippedInUse
-               MarkAllBusyPathsAction(SPIFileIOShared.ActionPath.ActionResults.SkippedInUse)
+               SourceActionPath.ActionResult = ActionPath.ActionResults.SkippedInUse
+               MarkAllBusyPathsAction(ActionPath.ActionResults.SkippedInUse)
                Exit Try
             ElseIf cSPI.SPIErr_Number = -2 OrElse cSPI.SPIErr_Number = -3 Then
                ' Create path error event
                CreatePathEvent(SourceActionPath, EventSeverity.Error, EventCategory.AccessDenied, SPI_Msg(4952), cSPI.SPIErr_LastException)
 
                ' Mark the source and all other copies as skipped
-               SourceActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.SkippedInUse
-               MarkAllBusyPathsAction(SPIFileIOShared.ActionPath.ActionResults.SkippedInUse)
+               SourceActionPath.ActionResult = ActionPath.ActionResults.SkippedInUse
+               MarkAllBusyPathsAction(ActionPath.ActionResults.SkippedInUse)
                Exit Try
             Else
                ' Since the open source file failed, mark all pending paths appropriately.
@@ -148,18 +148,18 @@ Partial Class FileTask
          ' derived from them.
          SourceActionPath.OpenFlags = SourceOpenFlags
 
-         If (SourceOpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_SetSourceAttr) <> 0 Then
+         If (SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SetSourceAttr) <> 0 Then
             ' Without backup mode, source attributes are checked by a checksum on close, so every
             ' pending destination must also calculate one.
-            If (SourceOpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_BackupMode) = 0 Then
+            If (SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_BackupMode) = 0 Then
                VerifySourceCRCOnClose = True
-               SourceOpenFlags = SourceOpenFlags Or SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_CalcChecksum
+               SourceOpenFlags = SourceOpenFlags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_CalcChecksum
 
                ' Update all buffers to ensure that they get the calc crc flag on them too.
                For Each lActionPath As ActionPath In m_TaskRequest.ActionPaths
                   If lActionPath IsNot Nothing Then
-                     If (lActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) AndAlso (Not lActionPath.IsSourcePath) Then
-                        lActionPath.OpenFlags = lActionPath.OpenFlags Or SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_CalcChecksum
+                     If (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) AndAlso (Not lActionPath.IsSourcePath) Then
+                        lActionPath.OpenFlags = lActionPath.OpenFlags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_CalcChecksum
                      End If
                   End If
                Next 'lActionPath
@@ -172,7 +172,7 @@ Partial Class FileTask
                Dim SrcPath As ActionPath = m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx)
                For Each lActionPath As ActionPath In m_TaskRequest.ActionPaths
                   If lActionPath IsNot Nothing Then
-                     If (lActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) AndAlso (Not lActionPath.IsSourcePath) Then
+                     If (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) AndAlso (Not lActionPath.IsSourcePath) Then
                         ' Display update attributes if log isset
                         If cSPI.cSPILog.LogIsActive Then
                            ' Only values that actually change are logged; write times are FILETIME
@@ -198,7 +198,7 @@ Partial Class FileTask
                   For Each ActionPath As ActionPath In m_CopyLocalDest.ActionPaths
                      If ActionPath IsNot Nothing Then
                         With ActionPath
-                           If (.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) AndAlso (Not .IsSourcePath) Then
+                           If (.ActionResult = ActionPath.ActionResults.Unknown) AndAlso (Not .IsSourcePath) Then
                               ' Display update attributes if log isset
                               If cSPI.cSPILog.LogIsActive Then
                                  If .SuperOpenParams.NewLastWriteTime <> SrcPath.SuperOpenParams.CurLastWriteTime Then
@@ -222,7 +222,7 @@ Partial Class FileTask
                   For Each ActionPath As ActionPath In FileReq.ActionPaths
                      If ActionPath IsNot Nothing Then
                         With ActionPath
-                           If (.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) AndAlso (Not .IsSourcePath) Then
+                           If (.ActionResult = ActionPath.ActionResults.Unknown) AndAlso (Not .IsSourcePath) Then
                               ' Display update attributes if log isset
                               If cSPI.cSPILog.LogIsActive Then
                                  If .SuperOpenParams.NewLastWriteTime <> SrcPath.SuperOpenParams.CurLastWriteTime Then
@@ -244,11 +244,11 @@ Partial Class FileTask
          End If
 
          ' If file was open for action then check to see if the destinations can support streams
-         If (SourceOpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_Action) <> 0 Then
+         If (SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_Action) <> 0 Then
             For Each lActionPath As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
                ' When the source is opened for action, each pending destination that will not set
                ' its own attributes needs stream support.
-               If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) AndAlso ((lActionPath.OpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_SetDestAttr) = 0) Then
+               If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) AndAlso ((lActionPath.OpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SetDestAttr) = 0) Then
                   ' DisableStreamSupport lets the copy go on without streams, with a warning and
                   ' NoStreamSupportForDests set for the caller.
                   If ((lActionPath.Flags And ActionPath.RequestFlags.DisableStreamSupport) <> 0) Then
@@ -269,23 +269,23 @@ Partial Class FileTask
             For Each lActionPath As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
                ' Without an action open, destinations must not try to set attributes from the
                ' source.
-               If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) Then
-                  lActionPath.OpenFlags = lActionPath.OpenFlags And Not SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_SetDestAttr
+               If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) Then
+                  lActionPath.OpenFlags = lActionPath.OpenFlags And Not MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SetDestAttr
                End If
             Next
          End If
 
          ' If the destination file was opened for action and should be locked after processing to ensure that the file does not change, then
          ' Open the destinations locked; Any other calls through this method will just merely lock the target file after copy completion
-         If (SourceOpenFlags And SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_Action) <> 0 Then
+         If (SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_Action) <> 0 Then
             ' Destinations are locked after the copy if the source was already open, or if
             ' MaintainDestStateAfterCopy is set and IgnoreDestStateAfterCopy is not. The Ignore
             ' flag does not override an already open source.
             If SrcAlreadyOpened OrElse ((m_CurActionPath.Flags And ActionPath.RequestFlags.MaintainDestStateAfterCopy) <> 0 AndAlso (m_CurActionPath.Flags And ActionPath.RequestFlags.IgnoreDestStateAfterCopy) = 0) Then
                For Each lActionPath As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
-                  If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Unknown) Then
+                  If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) Then
                      ' Set destination locking flags when action is occuring
-                     lActionPath.OpenFlags = lActionPath.OpenFlags Or SPIFileIOShared.SPIFileRequest.SPI_File_Request_Flags.SPI_FileRequest_LockDestinationAfterCopy
+                     lActionPath.OpenFlags = lActionPath.OpenFlags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_LockDestinationAfterCopy
                   End If
                Next
             End If

@@ -22,6 +22,8 @@ Public Class ComServiceSet
     Public Event QueryJournal(ResponseQuery As ResponseQueryJournal)
     Public Event Response(ResponseReq As ResponseToRequest)
     Public Event LockListFromService(LockList As LockList)
+    ' A remote agent's copy-block task is alive (the file-IO service's ping callback, 016).
+    Public Event PingCopyBlockTask(ServiceItem As ComServiceItem, TaskId As Guid)
 
     Friend ReadOnly m_clsMELRADEX As MELRADEXCommon
     Private ReadOnly m_LocalServiceItem As ComServiceItem
@@ -139,6 +141,9 @@ Public Class ComServiceSet
     End Sub
     Friend Sub OnResponse(ResponseReq As ResponseToRequest)
         RaiseEvent Response(ResponseReq)
+    End Sub
+    Friend Sub OnPingCopyBlockTask(ServiceItem As ComServiceItem, TaskId As Guid)
+        RaiseEvent PingCopyBlockTask(ServiceItem, TaskId)
     End Sub
     Friend Sub OnLockListFromService(LockList As LockList)
         RaiseEvent LockListFromService(LockList)

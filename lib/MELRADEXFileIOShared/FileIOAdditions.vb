@@ -29,3 +29,38 @@ Partial Public Class FileTaskRequest
     Return Result
   End Function
 End Class
+
+''' <summary>
+''' A delta-copy request between the destination and the source of a file: signatures asked
+''' for or sent, or the needs (offset/length pairs, 16 bytes each) that the source is to send.
+''' </summary>
+Partial Public Class DeltaRequest
+  Implements IComparable(Of DeltaRequest)
+
+  Public Enum RequestTypes As Integer
+    None = 0
+    Signatures
+    Needs
+    DeltaProgress
+  End Enum
+
+  <Flags()> Public Enum DeltaRequestFlags As Integer
+    None = 0
+    SignatureRequest = 1
+    NeedRequest = 2
+    NewBlob = 4
+    DataProcessingFinished = 8
+  End Enum
+
+  <DataMember()> Public RequestType As RequestTypes
+  <DataMember()> Public Flags As DeltaRequestFlags
+  <DataMember()> Public SignatureLevel As Integer
+  <DataMember()> Public Needs As Byte()
+  <DataMember()> Public NeedsCount As Integer
+  ''' <summary>Raised on every pass of the copy so a waiting side sees the request is alive.</summary>
+  <DataMember()> Public ActivityCounter As Integer
+
+  Public Function CompareTo(other As DeltaRequest) As Integer Implements IComparable(Of DeltaRequest).CompareTo
+    Return ActivityCounter.CompareTo(other.ActivityCounter)
+  End Function
+End Class

@@ -1,7 +1,7 @@
 ' Types that the callers name in declarations but whose members no caller in the build uses yet
 ' (their users, 009, 016 and 017, do not compile yet).
 
-<DataContract()> Public Class DeltaRequest
+<DataContract()> Partial Public Class DeltaRequest
 End Class
 
 <DataContract()> Public Class MonitorEvent
