@@ -359,6 +359,32 @@ Partial Public Class MELRADEXCommon
         ErrorWarning = Event_Warning
         ' 010's spelling
         [Exception] = Event_Exception
+        ' The file-IO service's names (016/017): informational, warning, error, a failure that
+        ' ends the job or request (Aborted and above end an attempt), a failure of the program.
+        Unknown = Event_None
+        NoChange = Event_None
+        Disabled = Event_None
+        Info = Event_Detail
+        Information = Event_Detail
+        ESInformational = Event_Detail
+        InitialInfo = Event_Detail
+        Notice = Event_Detail
+        Warning = Event_Warning
+        Error_ = Event_Exception
+        eError = Event_Exception
+        Errors = Event_Exception
+        ErrorsImmediate = Event_Exception
+        HandledErr = Event_Exception
+        ErrorAssert = Event_Exception
+        ErrDataLoss = Event_Exception
+        Aborted = Event_JobFail
+        ErrorWithTermination = Event_JobFail
+        ConfigError = Event_JobFail
+        ServiceRejectRequests = Event_JobFail
+        Fatal = Event_AppFail
+        Emergency = Event_AppFail
+        MELRADEXFault = Event_AppFail
+        ServiceFault = Event_AppFail
     End Enum
 
     ''' <summary>
@@ -496,6 +522,74 @@ Partial Public Class MELRADEXCommon
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
+        ' The file-IO service's categories (016/017), from 300 on.
+        Unknown = None
+        FileNotFound = NotFound
+        Cancel = CanceledByUser
+        UserAbort = CanceledByUser
+        PrevFileExists = AlreadyExists
+        ArchiveExtract = 300
+        Arguments = 301
+        BadConnection = 302
+        CantOpenParent = 303
+        ComPublicInterface = 304
+        ComServer_DestinationFailure = 305
+        ComServer_DirectConnectFailure = 306
+        CommErrorGen = 307
+        ConnectionLost = 308
+        Connectivity = 309
+        Copy = 310
+        Data = 311
+        DeadObject = 312
+        DeltaCopy = 313
+        Diagnostics = 314
+        Disabled = 315
+        ECStates = 316
+        ExecutionStatus = 317
+        ExecutionWarning = 318
+        FTP = 319
+        File = 320
+        FileCannotBeOpened = 321
+        FileChangeDuringCreate = 322
+        FileCopySubsystem = 323
+        FileDestRequestTimedOut = 324
+        FileIO = 325
+        FileIODataDetail = 326
+        FileIO_Access = 327
+        FileNewerThanFileBeingCopied = 328
+        FileProcessingSubsystemError = 329
+        FileSystem = 330
+        Filedata = 331
+        General = 332
+        IO = 333
+        InformationOnly = 334
+        InformationOnlyDetail = 335
+        InternalError = 336
+        Internal_Error = 337
+        InvalidOperation = 338
+        Login = 339
+        NetWorkBasic = 340
+        NetWorkData = 341
+        Network = 342
+        NoEAStreamSupport = 343
+        ObjectMissing = 344
+        Processing = 345
+        Receiving = 346
+        Relaunch = 347
+        RemoteCmdError = 348
+        Security = 349
+        SecurityCredentials = 350
+        SecurityIdentityCheck = 351
+        SendRequestToRemote = 352
+        ServiceConnectionFailure = 353
+        Service_Port_File = 354
+        SharingViolationOnByPassRetry = 355
+        TaskException = 356
+        TransmitDeltas = 357
+        WinAPI = 358
+        eConsistency = 359
+        eEndpoint = 360
+        eTask = 361
     End Enum
 
 
