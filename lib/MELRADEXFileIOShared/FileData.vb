@@ -2,7 +2,7 @@
 ' security descriptors, volume information. The nested enums hold the members their callers name.
 
 ''' <summary>How a file is to be opened and copied.</summary>
-<DataContract()> Public Class MELRADEXFileRequest
+<DataContract()> Partial Public Class MELRADEXFileRequest
     <Flags()> Public Enum MELRADEX_File_Request_Flags As Long
         None = 0
         AttributeChanged = &H1L
@@ -58,11 +58,24 @@
         NonBlocking = &H4000000000000L
         ReturnedCRC = &H8000000000000L
         Use_VSS_Snapshot = &H10000000000000L
+        ' The file-IO service's flags (016/017); the older files' SPI_FileRequest_ names.
+        ArchiveUsesHardLinks = &H20000000000000L
+        BlockCountSupportedWithHashes = &H40000000000000L
+        CreateArchive = &H80000000000000L
+        CreateSnapShotDest = &H100000000000000L
+        DeltasSupported = &H200000000000000L
+        ReUseOldSnapshot = &H400000000000000L
+        SPI_FileRequest_SetSourceAttr = &H800000000000000L
+        SPI_FileRequest_SetDestAttr = &H1000000000000000L
+        SPI_FileRequest_CalcChecksum = &H2000000000000000L
+        SPI_FileRequest_SkipIfInUse = &H4000000000000000L
+        SPI_FileRequest_LockDestinationAfterCopy = &H8000000000000000L
+        SPI_FileRequest_BackupMode = BackupAndRestore
     End Enum
 End Class
 
 ''' <summary>The second set of open flags of a file request.</summary>
-<DataContract()> Public Class MELRADEXFileRequest2
+<DataContract()> Partial Public Class MELRADEXFileRequest2
     <Flags()> Public Enum MELRADEX_File_Request_Flags2 As Long
         None = 0
         BackupCreationTime = &H1L
@@ -98,7 +111,7 @@ End Class
 End Class
 
 ''' <summary>A file's security descriptor as it travels between services.</summary>
-<DataContract()> Public Class MELRADEXSecurityDescriptor
+<DataContract()> Partial Public Class MELRADEXSecurityDescriptor
     <Flags()> Public Enum MELRADEX_SecurityDescriptor_Flags
         None = 0
         AllStreamsRequired = &H1
@@ -116,7 +129,7 @@ End Class
 End Class
 
 ''' <summary>A file utility request (close, delete, delta final).</summary>
-<DataContract()> Public Class MELRADEXFileUtility
+<DataContract()> Partial Public Class MELRADEXFileUtility
     <Flags()> Public Enum MELRADEX_File_Utility_Flags
         None = 0
         CloseSuccess = &H1
@@ -126,7 +139,7 @@ End Class
 End Class
 
 ''' <summary>A directory listing in progress and the entries it returned.</summary>
-<DataContract()> Public Class MELRADEXFindData
+<DataContract()> Partial Public Class MELRADEXFindData
     Public Enum MELRADEXFindData_Requests
         FindClose
         FindFirst
@@ -137,11 +150,11 @@ End Class
 End Class
 
 ''' <summary>One entry of a directory listing.</summary>
-<DataContract()> Public Class MELRADEXFindDataMember
+<DataContract()> Partial Public Class MELRADEXFindDataMember
 End Class
 
 ''' <summary>What a volume reports of itself.</summary>
-<DataContract()> Public Class MELRADEXVolumeInfoData
+<DataContract()> Partial Public Class MELRADEXVolumeInfoData
 End Class
 
 ''' <summary>The connection settings of an FTP path.</summary>

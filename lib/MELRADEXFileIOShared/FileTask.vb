@@ -147,6 +147,38 @@ Imports DorleTra
         eValidateRenameCopy
         file_Request_DestDeleteAtCopyError
         file_Request_DestTransfer
+        ' The file-IO service's actions (016/017).
+        Alter_File_Dest
+        ArchiveAlter
+        ArchiveAppend
+        ArchiveDelete
+        ArchiveDeleteMFT
+        CloseFiles
+        Close_Files
+        Compare_File_Dest
+        ConnectPath
+        CopyFile_Dest
+        CopyFile_Request
+        Copy_Request_Response
+        Create_File_Dest
+        Delete_File
+        DeltaFile_Dest
+        DeltaFile_PrepareToCopy
+        DeltaFile_Seed
+        DisconnectPath
+        FileExists
+        FileUtility
+        FindData
+        FolderExists
+        OpenFiles
+        PathInfo
+        RefreshConfig
+        Rename_File
+        SendFolder
+        ServerInfo
+        VolumeInfo
+        WriteBlockResponse
+        WriteFileBlockInfo
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -308,6 +340,15 @@ Imports DorleTra
         EventQueued_SecurityChanged = &H1700000000000000L
         EventQueued_UserRequest = &H1800000000000000L
         AnyEventQueuedMask = &H7F00000000000000L
+        ' The file-IO service's flags (016/017). The 48 flag bits are taken, so by this enum's rule
+        ' they share the top flag bit.
+        CreateHash1 = &H800000000000L
+        CreateHash2 = &H800000000000L
+        DisableExceptionLogging = &H800000000000L
+        ReadyForNextAction = &H800000000000L
+        ReceiveFileBlock_Paused = &H800000000000L
+        RequestorCallback = &H800000000000L
+        ResponsePending = &H800000000000L
     End Enum
 
     ''' <summary>The queue manager's name for a bit of Flags (above the RequestFlags bits in use).</summary>
@@ -455,7 +496,7 @@ End Class
 End Class
 
 ''' <summary>One path of a FileTaskRequest and the result of the action on it.</summary>
-<DataContract()> Public Class ActionPath
+<DataContract()> Partial Public Class ActionPath
     Public Enum ActionResults As Integer
         None = 0
         AR_Failed
@@ -557,6 +598,14 @@ End Class
         eSkipped
         eSourceNotFound
         eTransferErr
+        ' The file-IO service's results (016/017).
+        Complete
+        Complete_True
+        Failed_WillRetry
+        Fatal
+        Fatal_FTPError
+        Timeout_WillRetry
+        UserCancel
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
@@ -717,7 +766,7 @@ End Class
 End Class
 
 ''' <summary>Counters of the copy of one path.</summary>
-<DataContract()> Public Class CopyStats
+<DataContract()> Partial Public Class CopyStats
     <DataMember()> Public BytesCopied As Long
 End Class
 
@@ -726,7 +775,7 @@ End Class
 End Class
 
 ''' <summary>The state of one file action, as the status hub and the progress calls show it.</summary>
-<DataContract()> Public Class FileActionStatus
+<DataContract()> Partial Public Class FileActionStatus
     <Flags()> Public Enum FileActionFlags
         None = 0
         Folder = &H1
@@ -767,7 +816,7 @@ Public Enum BlockTypes
 End Enum
 
 ''' <summary>A block of file data on its way between file-IO services.</summary>
-<DataContract()> Public Class FileBuffer
+<DataContract()> Partial Public Class FileBuffer
     ''' <summary>Bits of BlockType above the ordinal byte.</summary>
     <Flags()> Public Enum sectDescFlags
         None = 0
@@ -788,6 +837,16 @@ End Enum
         SECTION33 = &H200000
         sectInflatedSegmentPaddedFlag = &H400000
         sectInflatedSourceEOS = &H800000
+        ' The file-IO service's bits (016/017).
+        ACK = &H8000000
+        Section1 = &H10000000
+        Section2 = &H20000000
+        ContainsData = &H40000000
+        SparsePreceeds = &H80000000
+        IsBackupStream = BackupSemantics
+        LastBlockOrMarker = LastBlock
+        WriteEndOfData = EndOfFile
+        LastDeltaBlock = FinalStreamBlock
     End Enum
 
     ''' <summary>The same field's bits under their stream names.</summary>

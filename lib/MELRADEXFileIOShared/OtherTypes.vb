@@ -10,10 +10,10 @@ End Class
 <DataContract()> Public Class LogTraceItems
 End Class
 
-<DataContract()> Public Class MELRADEXCredentials
+<DataContract()> Partial Public Class MELRADEXCredentials
 End Class
 
-<DataContract()> Public Class IOServiceStatus
+<DataContract()> Partial Public Class IOServiceStatus
 End Class
 
 <DataContract()> Public Class JrnlQueueItem
