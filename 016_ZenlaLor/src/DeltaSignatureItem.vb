@@ -28,7 +28,7 @@ Class DeltaSignatureItem
             ' The recursion level is appended so that trace entries from nested items can be told
             ' apart.
             ModuleName += $"[{RecursionLevel}]"
-            StackEntry = MELRADEX_RoutinePush($"{ModuleName}.New", -2)
+            StackEntry = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.New", -2)
             If cMELRADEXLog.LogIsActive Then _
                 cMELRADEXLog.InsertMsg($"RecursionLevel={RecursionLevel:n0}, StreamLength={StreamLength:n0}", True, True)
 
@@ -52,7 +52,7 @@ Class DeltaSignatureItem
             MELRADEX_AssertNotify(Ex, "", "")
             Throw
         Finally
-            MELRADEX_RoutinePop(StackEntry)
+            cMELRADEX.MELRADEX_RoutinePop(StackEntry)
         End Try
 
         Return
@@ -94,7 +94,7 @@ Class DeltaSignatureItem
         Dim StackEntry As Integer
 
         Try
-            StackEntry = MELRADEX_RoutinePush($"{ModuleName}.GetReadView", -2)
+            StackEntry = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.GetReadView", -2)
 
             ' Bounds are checked against FileSize, not the mapping's capacity. Offset 0 with
             ' Length 0 passes and means the whole file.
@@ -108,7 +108,7 @@ Class DeltaSignatureItem
         Catch Ex As Exception
             Throw
         Finally
-            MELRADEX_RoutinePop(StackEntry)
+            cMELRADEX.MELRADEX_RoutinePop(StackEntry)
         End Try
 
     End Function
@@ -117,7 +117,7 @@ Class DeltaSignatureItem
         Dim StackEntry As Integer
 
         Try
-            StackEntry = MELRADEX_RoutinePush($"{ModuleName}.Write(array)", -2)
+            StackEntry = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.Write(array)", -2)
             Dim Available As Long = m_MemoryView.Capacity - m_MemoryView.Position
             If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"BytesToWrite={BytesToWrite:n0}, Offset={Offset:n0}, BytesRemainingInView={Available:n0}", True, True)
 
@@ -131,7 +131,7 @@ Class DeltaSignatureItem
         Catch Ex As Exception
             Throw
         Finally
-            MELRADEX_RoutinePop(StackEntry)
+            cMELRADEX.MELRADEX_RoutinePop(StackEntry)
         End Try
     End Sub
 
@@ -140,7 +140,7 @@ Class DeltaSignatureItem
         Dim Result As Boolean = False
 
         Try
-            StackEntry = MELRADEX_RoutinePush($"{ModuleName}.Write", -2)
+            StackEntry = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.Write", -2)
             If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg($"Writing {BufferLength:n0} bytes.", True, True)
 
             ' A zero-length write returns True without touching BytesWritten.
@@ -157,7 +157,7 @@ Class DeltaSignatureItem
         Catch Ex As Exception
             Throw
         Finally
-            MELRADEX_RoutinePop(StackEntry)
+            cMELRADEX.MELRADEX_RoutinePop(StackEntry)
         End Try
 
         Return Result
@@ -168,7 +168,7 @@ Class DeltaSignatureItem
         Dim Result As Integer
 
         Try
-            StackEntry = MELRADEX_RoutinePush($"{ModuleName}.Read", -2)
+            StackEntry = cMELRADEX.MELRADEX_RoutinePush($"{ModuleName}.Read", -2)
             ' This relies on MarkEOF having set m_FileSize.
             Dim Available As Long = m_FileSize - m_MemoryView.Position
             cMELRADEXLog.InsertMsg($"BytesToRead={BytesToRead:n0}, BytesLeftInFile={Available:n0}", True, True)
@@ -186,7 +186,7 @@ Class DeltaSignatureItem
         Catch Ex As Exception
             Throw
         Finally
-            MELRADEX_RoutinePop(StackEntry)
+            cMELRADEX.MELRADEX_RoutinePop(StackEntry)
         End Try
 
         Return Result

@@ -171,7 +171,7 @@ Partial Public Class FileIOService
                 Status.AppendFormat("m_FileTaskPool.Count={0:n0}", m_FileTaskPool.Count)
                 ' Full per-task dumps need either DebugMode, or a matching job for this requester
                 ' together with the FileIOService detail bit in the log level.
-                If DebugMode _
+                If cMELRADEX.DebugMode _
                     OrElse (BrowserStatus IsNot Nothing _
                      AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                         Then
@@ -189,7 +189,7 @@ Partial Public Class FileIOService
 
                 Status.AppendLine()
                 Status.AppendFormat("m_CopyBlockTasksForRemotes.Count={0:n0}", m_CopyBlockTasksForRemotes.Count)
-                If DebugMode _
+                If cMELRADEX.DebugMode _
                     OrElse (BrowserStatus IsNot Nothing _
                      AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                         Then
@@ -200,7 +200,7 @@ Partial Public Class FileIOService
                 End If
             End SyncLock
 
-            If DebugMode _
+            If cMELRADEX.DebugMode _
                 OrElse (BrowserStatus IsNot Nothing _
                  AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                     Then
@@ -209,7 +209,7 @@ Partial Public Class FileIOService
                 Status.Append(FileIOItem.TraceClassList())
             End If
 
-            If DebugMode _
+            If cMELRADEX.DebugMode _
                 OrElse (BrowserStatus IsNot Nothing _
                  AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                     Then
@@ -406,7 +406,7 @@ Partial Public Class FileIOService
     ''' </summary>
     Private Sub m_ServiceSet_ConnectionEstablished(ServiceItem As ComServiceItem)
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
@@ -425,7 +425,7 @@ Partial Public Class FileIOService
             MELRADEX_AssertNotify(ex, "", "")
         Finally
             cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
-            LogTaskId = CurLogTaskId
+            cMELRADEX.LogTaskId = CurLogTaskId
         End Try
     End Sub
     ''' <summary>
@@ -433,7 +433,7 @@ Partial Public Class FileIOService
     ''' </summary>
     Private Sub m_ServiceSet_ConnectionLost(ServiceItem As ComServiceItem, exMELRADEX As MELRADEXException, ServiceName As String)
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
 		Try
 			cMELRADEX.LogTaskId = ServiceLogTaskId
@@ -470,7 +470,7 @@ Partial Public Class FileIOService
             MELRADEX_AssertNotify(ex, "", "")
         Finally
             cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
-            LogTaskId = CurLogTaskId
+            cMELRADEX.LogTaskId = CurLogTaskId
         End Try
     End Sub
     ''' <summary>
@@ -480,10 +480,10 @@ Partial Public Class FileIOService
     ''' </summary>
     Private Sub ServiceSet_CopyBlockEvent(Request As FileTaskRequest)
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
         Try
-            LogTaskId = Request.JobDisplayId
+            cMELRADEX.LogTaskId = Request.JobDisplayId
             nMELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_CopyBlockEvent", -2)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive() Then
@@ -563,7 +563,7 @@ Partial Public Class FileIOService
             cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
             ' Buffered log lines are written out before the log task id is switched back.
             cMELRADEX.cMELRADEXLog.FlushBufferedLines()
-            LogTaskId = CurLogTaskId
+            cMELRADEX.LogTaskId = CurLogTaskId
         End Try
     End Sub
     ''' <summary>
@@ -574,10 +574,10 @@ Partial Public Class FileIOService
                                       DestFileTask As FileTask
                                      )
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
         Try
-            LogTaskId = Request.JobDisplayId
+            cMELRADEX.LogTaskId = Request.JobDisplayId
             nMELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive() Then
@@ -606,7 +606,7 @@ Partial Public Class FileIOService
 		Finally
 			cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
 			cMELRADEX.cMELRADEXLog.FlushBufferedLines()
-			LogTaskId = CurLogTaskId
+			cMELRADEX.LogTaskId = CurLogTaskId
 		End Try
     End Sub
 #End Region ' ComServiceSet Event Handlers

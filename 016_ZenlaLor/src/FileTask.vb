@@ -153,7 +153,7 @@ Partial Friend Class FileTask : Implements IDisposable
                         ' RequiredTokenPrivileges is zero for actions with an empty case, so this
                         ' mask gives no privileges unless the line below replaces it.
                         Dim tp As MELRADEXEnums.TokenPrivileges = (ap.RequiredPrivileges And RequiredTokenPrivileges)
-                        If Not IsMFT Then
+                        If Not cMELRADEX.IsMFT Then
                             If IsNothing(ap.SuperOpenParams) OrElse ap.SuperOpenParams.SecInfo = SECURITY_INFORMATION.None Then
                                 ' When not MFT and no security information is requested, this
                                 ' replaces the masked value with the path's own privileges minus
@@ -257,7 +257,7 @@ Partial Friend Class FileTask : Implements IDisposable
                         archiveprocess = MELRADEXEnums.ArchInternalTypes.Alter_Folder
                     End If
 
-                    If IsMFT Then
+                    If cMELRADEX.IsMFT Then
                         archiveprocess = MELRADEXEnums.ArchInternalTypes.Alter_FileMFT
 
                         If m_TaskRequest.IsFolder OrElse m_TaskRequest.FileAction = ActionRequests.ArchiveCreate Then
@@ -446,7 +446,7 @@ Partial Friend Class FileTask : Implements IDisposable
                                 CreatePathEvent(ap,
                                                 MELRADEXCommon.EventSeverity.ErrDataLoss, MELRADEXCommon.EventCategory.IO,
                                                 "Unable to connect to the FTP server. ",
-                                                MELRADEXErr_LastException, Integer.MinValue)
+                                                cMELRADEX.MELRADEXErr_LastException, Integer.MinValue)
                             End Try
                         Finally
                             MELRADEXFtp.ReleaseFTPConnection(ftpIOClass)

@@ -114,7 +114,7 @@ Public Class SPIEFSStream
             End If
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("OpenEncryptedFileRaw completed with error code:{0:x}", RetCode), Trace:=True, NoLogTaskId:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("OpenEncryptedFileRaw completed with error code:{0:x}", RetCode), True, True)
         Catch ex As Exception
             ' Reset Return code
             RetCode = APIErrors.ERROR_ACCESS_DENIED
@@ -187,7 +187,7 @@ Public Class SPIEFSStream
                         ' A zero-length callback means EFS has delivered the whole file. Later
                         ' Read calls return 0.
                         If m_EFSBufferLength = 0 Then
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Setting Read EOF", Trace:=True, NoLogTaskId:=True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Setting Read EOF", True, True)
                             m_EOF = True
                             Exit Do
                         End If
@@ -235,7 +235,7 @@ Public Class SPIEFSStream
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Write entered: Offset={0:n0}, count={1:n0}", offset, count),
-                                   Trace:=True, NoLogTaskId:=True)
+                                   True, True)
 
             m_Exception = Nothing
             Dim Remaining As Integer = count
@@ -314,7 +314,7 @@ Public Class SPIEFSStream
                     m_EFSBytesRemaining = m_EFSBufferLength
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                         cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("EFS would like {0:n0} bytes be written.", m_EFSBufferLength),
-                                          Trace:=True, NoLogTaskId:=True)
+                                          True, True)
                 End If
 
                 Chunk = Remaining
@@ -341,7 +341,7 @@ Public Class SPIEFSStream
                     m_NextEFSByte = Nothing
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                         cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("{0:n0} bytes of data returned to be written.", m_EFSBufferLength),
-                                          Trace:=True, NoLogTaskId:=True)
+                                          True, True)
                 End If
             Loop While (Remaining)
         Catch ex As Exception
@@ -368,7 +368,7 @@ Public Class SPIEFSStream
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                         cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Timeout after {0:n0} seconds waiting for EFS I/O to complete. ",
                                                         Timeout.TotalSeconds),
-                                           Trace:=True, NoLogTaskId:=True)
+                                           True, True)
                 End If
                 If m_pvEFSContext <> System.IntPtr.Zero Then
                     ' Sends the zero-length end marker when the write worker has not finished.
@@ -382,7 +382,7 @@ Public Class SPIEFSStream
                     m_pvEFSContext = System.IntPtr.Zero
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                         cMELRADEX.cMELRADEXLog.InsertMsg("File has been closed.",
-                                           Trace:=True, NoLogTaskId:=True)
+                                           True, True)
                 End If
 
                 If Not (m_EFSReturned Is Nothing) Then
@@ -451,7 +451,7 @@ Public Class SPIEFSStream
             RetCode = ReadEncryptedFileRaw(AddressOf EFSReadCallback, Nothing, m_pvEFSContext)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("ReadEncryptedFileRaw completed with error code:{0}", RetCode),
-                                   Trace:=True, NoLogTaskId:=True)
+                                   True, True)
             ' A nonzero code covers both a failure of the raw read itself and a nonzero return
             ' from EFSReadCallback. On this pool thread the error is only notified, not rethrown.
             If (RetCode) Then
@@ -489,7 +489,7 @@ Public Class SPIEFSStream
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("EFSReadCallback returned {0:n0} bytes.", DataLength),
-                                   Trace:=True, NoLogTaskId:=True)
+                                   True, True)
 
             ' Cache data length and data received from EFS.
             m_EFSBuffer = pbData
@@ -539,10 +539,10 @@ Public Class SPIEFSStream
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                         cMELRADEX.cMELRADEXLog.InsertMsg(
                             String.Format("EFSWrite file is exiting before expected.  Bytes Remaining={0}",
-                                          m_EFSBytesRemaining), Trace:=True, NoLogTaskId:=True)
+                                          m_EFSBytesRemaining), True, True)
             Else
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                        cMELRADEX.cMELRADEXLog.InsertMsg("EFSWrite has completed.", Trace:=True, NoLogTaskId:=True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("EFSWrite has completed.", True, True)
             End If
             ' Dispose reads this to skip the closing zero-length Write once the transfer has
             ' finished.
@@ -578,13 +578,13 @@ Public Class SPIEFSStream
             m_EFSBufferLength = DataLength
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("EFS returned buffer at 0x{0:x}, length={1:n0}", pbData, DataLength),
-                                                Trace:=True, NoLogTaskId:=True)
+                                                True, True)
 
             ' Now, EFS has returned data, let's signal the manager to use it.
             m_EFSReturned.Set()
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
-                cMELRADEX.cMELRADEXLog.InsertMsg("Entering wait", Trace:=True, NoLogTaskId:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Entering wait", True, True)
             Dim Timeout As TimeSpan = TimeSpan.FromSeconds(60)
             If Not (m_ReturnToEFS.WaitOne(Timeout)) Then
                 m_ReturnToEFSTimeout = True
@@ -598,7 +598,7 @@ Public Class SPIEFSStream
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Returning buffer with {0:n0} bytes", m_EFSBufferLength),
-                                   Trace:=True, NoLogTaskId:=True)
+                                   True, True)
 
             ' Tell EFS the length of the data that we want them to write.
             DataLength = m_EFSBufferLength
@@ -615,7 +615,7 @@ Public Class SPIEFSStream
             m_LastWriteDataLength = DataLength
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Exiting with APICode = {0}, DataLength={1:n0}",
-                                                RetCode, m_LastWriteDataLength), Trace:=True, NoLogTaskId:=True)
+                                                RetCode, m_LastWriteDataLength), True, True)
             cMELRADEX.MELRADEX_RoutinePop(Index)
             EFSWriteCallback = RetCode
         End Try

@@ -45,13 +45,13 @@ Friend Class ThreadPoolItem
                     PoolItem = FileTask.JobState.IdleThreadPool.Last.Value
                     FileTask.JobState.IdleThreadPool.RemoveLast()
                     PoolItem.m_FileTask = FileTask
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Idle thread re-used. ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, TaskId={FileTask.TaskId.ToString}, IdleThreadPool.Count={FileTask.JobState.IdleThreadPool.Count:n0}", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Idle thread re-used. ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, TaskId={FileTask.TaskId.ToString}, IdleThreadPool.Count={FileTask.JobState.IdleThreadPool.Count:n0}", True, True)
                 Else
                     PoolItem = New ThreadPoolItem With {.m_JobId = JobId, .m_FileTask = FileTask, .m_JobState = FileTask.JobState}
                     PoolItem.m_Thread = New System.Threading.Thread(AddressOf PoolItem.ThreadWork)
                     PoolItem.m_Thread.IsBackground = True
                     PoolItem.m_Thread.Start()
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"New thread created. ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, TaskId={FileTask.TaskId.ToString}, IdleThreadPool.Count={FileTask.JobState.IdleThreadPool.Count:n0}", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"New thread created. ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, TaskId={FileTask.TaskId.ToString}, IdleThreadPool.Count={FileTask.JobState.IdleThreadPool.Count:n0}", True, True)
                 End If
             End SyncLock
             PoolItem.m_WaitForWork.Set()
@@ -71,13 +71,13 @@ Friend Class ThreadPoolItem
             threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
 
             SyncLock JobState.IdleThreadPool
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing {JobState.IdleThreadPool.Count:n0} Threads for JobId={JobState.JobId}", bCRLF:=True, bIndent:=True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing {JobState.IdleThreadPool.Count:n0} Threads for JobId={JobState.JobId}", True, True)
                 Do While JobState.IdleThreadPool.Count > 0
                     PoolItem = JobState.IdleThreadPool.First.Value
                     JobState.IdleThreadPool.RemoveFirst()
                     PoolItem.m_Terminate = True
                     PoolItem.m_WaitForWork.Set()
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Released ManagedThreadId={PoolItem.m_Thread.ManagedThreadId:n0}", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Released ManagedThreadId={PoolItem.m_Thread.ManagedThreadId:n0}", True, True)
                 Loop
                 JobState.IdleThreadPool.Clear()
             End SyncLock
@@ -111,7 +111,7 @@ Friend Class ThreadPoolItem
                                     poolNode = JobState.IdleThreadPool.First
                                     .m_Terminate = True
                                     .m_WaitForWork.Set()
-                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Released ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, IdleThreadPool.Count={JobState.IdleThreadPool.Count:n0}, JobKey={JobState.JobKey}", bCRLF:=True, bIndent:=True)
+                                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Released ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, IdleThreadPool.Count={JobState.IdleThreadPool.Count:n0}, JobKey={JobState.JobKey}", True, True)
                                 Else
                                     If .m_IdleExpiration < s_NextIdleExpire Then s_NextIdleExpire = .m_IdleExpiration
                                     poolNode = poolNode.Next
@@ -148,7 +148,7 @@ Friend Class ThreadPoolItem
                 cMELRADEX.LogTaskId = m_FileTask.CurrentFileTaskRequest.JobDisplayId
                 cMELRADEX.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
 
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Preparing to process request with TaskId={m_FileTask.TaskId.ToString}", bCRLF:=True, bIndent:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg($"Preparing to process request with TaskId={m_FileTask.TaskId.ToString}", True, True)
 
                 'Here's the trick to feed different accounts the right rights as we impersonate.
                 'JobState.DesiredPrivileges is cumulative and setup as needed for each server observed.
@@ -168,7 +168,7 @@ Friend Class ThreadPoolItem
                 'This may need to adjust impersonation based on the task we are trying to process
                 If Not (m_FileTask.CurrentFileTaskRequest.FileAction = ActionRequests.ConnectPath OrElse m_FileTask.CurrentFileTaskRequest.FileAction = ActionRequests.DisconnectPath) Then
                     If SetImpersonation(m_FileTask.CurrentFileTaskRequest.AgentReg1, m_FileTask.CurrentFileTaskRequest.AgentReg2, m_FileTask.CurrentFileTaskRequest) = False Then
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Error setting Impersonation:{m_FileTask.CurrentFileTaskRequest.ex.ToString}", bCRLF:=True, bIndent:=True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Error setting Impersonation:{m_FileTask.CurrentFileTaskRequest.ex.ToString}", True, True)
                     End If
                     If m_FileTask.CurrentFileTaskRequest.ex Is Nothing Then
                         If (m_FileTask.CurrentFileTaskRequest.FileActnFlags And ActionFlags.ForceConnection) <> 0 Then
@@ -194,23 +194,23 @@ Friend Class ThreadPoolItem
                     If m_InBackgroundIOMode Then
                         If m_FileTask.CurrentFileTaskRequest.ThreadPriority > ThreadPriority.Normal Then
                             m_InBackgroundIOMode = False
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SetThreadPriority for THREAD_MODE_BACKGROUND_END", bCRLF:=True, bIndent:=True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SetThreadPriority for THREAD_MODE_BACKGROUND_END", True, True)
                             If FileIOService.SetThreadPriority(WinAPIs.GetCurrentThread, FileIOService.SetThreadPriorities.THREAD_MODE_BACKGROUND_END) = False Then
                                 Dim errAPI As WinAPIs.APIErrors = System.Runtime.InteropServices.Marshal.GetLastWin32Error
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"SetThreadPriority Error={errAPI} 0x{errAPI:x} {DorleTra.MELRADEXCommon.DecodeAPIError(errAPI)}", bCRLF:=True, bIndent:=True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"SetThreadPriority Error={errAPI} 0x{errAPI:x} {DorleTra.MELRADEXCommon.DecodeAPIError(errAPI)}", True, True)
                             Else
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Successfully called SetThreadPriority", bCRLF:=True, bIndent:=True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Successfully called SetThreadPriority", True, True)
                             End If
                         End If
                     Else
                         If m_FileTask.CurrentFileTaskRequest.ThreadPriority <= ThreadPriority.Normal Then
                             m_InBackgroundIOMode = True
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SetThreadPriority for THREAD_MODE_BACKGROUND_BEGIN", bCRLF:=True, bIndent:=True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SetThreadPriority for THREAD_MODE_BACKGROUND_BEGIN", True, True)
                             If FileIOService.SetThreadPriority(WinAPIs.GetCurrentThread, FileIOService.SetThreadPriorities.THREAD_MODE_BACKGROUND_BEGIN) = False Then
                                 Dim errAPI As WinAPIs.APIErrors = System.Runtime.InteropServices.Marshal.GetLastWin32Error
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"SetThreadPriority Error={errAPI} 0x{errAPI:x} {DorleTra.MELRADEXCommon.DecodeAPIError(errAPI)}", bCRLF:=True, bIndent:=True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"SetThreadPriority Error={errAPI} 0x{errAPI:x} {DorleTra.MELRADEXCommon.DecodeAPIError(errAPI)}", True, True)
                             Else
-                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Successfully called SetThreadPriority", bCRLF:=True, bIndent:=True)
+                                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Successfully called SetThreadPriority", True, True)
                             End If
                         End If
                     End If
@@ -298,7 +298,7 @@ Friend Class ThreadPoolItem
                             poolNode = JobState.IdleThreadPool.First
                             .m_Terminate = True
                             .m_WaitForWork.Set()
-                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Released ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, IdleThreadPool.Count={JobState.IdleThreadPool.Count:n0}, JobKey={JobState.JobKey}", bCRLF:=True, bIndent:=True)
+                            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Released ManagedThreadId={PoolItem.m_Thread.ManagedThreadId}, IdleThreadPool.Count={JobState.IdleThreadPool.Count:n0}, JobKey={JobState.JobKey}", True, True)
                         End With
                     Loop
                 End SyncLock
@@ -320,22 +320,22 @@ Friend Class ThreadPoolItem
         Try
             If Len(ServerName) = 0 Then ServerName = DorleTra.MachineName.LocalMachine.ComputerName
             threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetPrivileges", -2)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Server={ServerName}, DesiredPrivileges={DesiredPrivileges.ToString()}", bCRLF:=True, bIndent:=True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Server={ServerName}, DesiredPrivileges={DesiredPrivileges.ToString()}", True, True)
             If Not m_EnabledPrivileges.ContainsKey(ServerName) Then m_EnabledPrivileges.Add(ServerName, 0)
 
             If (DesiredPrivileges And m_EnabledPrivileges(ServerName)) = DesiredPrivileges Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Desired privileges already set.", bCRLF:=True, bIndent:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Desired privileges already set.", True, True)
                 Return True 'If already set then don't throw a wobbly
             End If
 
             Dim DbgOld As TokenPrivileges = DesiredPrivileges 'save the initial request
             Dim ServerInfo As New MELRADEXServerInfo
             If Not ServerInfo.EnablePrivileges(DesiredPrivileges, ServerName) Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("Error enabling privileges.", bCRLF:=True, bIndent:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Error enabling privileges.", True, True)
                 Return False
             End If
             m_EnabledPrivileges(ServerName) = CType(m_EnabledPrivileges(ServerName) Or DesiredPrivileges, TokenPrivileges)
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Thread is now enabled for: " & m_EnabledPrivileges(ServerName).ToString, bCRLF:=True, bIndent:=True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Thread is now enabled for: " & m_EnabledPrivileges(ServerName).ToString, True, True)
 
             'I have some concern about this bit. Why would I set a job's privileges based on one thread?
             'Two thoughts. First, this is done when a new task request is encountered so as to make the assertion we have covered what the request may entail.
@@ -352,7 +352,7 @@ Friend Class ThreadPoolItem
             If DbgOld = DesiredPrivileges Then
                 SetPrivileges = True
             Else
-                cMELRADEX.cMELRADEXLog.InsertMsg($"Error enabling privileges. Only enabled={DesiredPrivileges.ToString}", bCRLF:=True, bIndent:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg($"Error enabling privileges. Only enabled={DesiredPrivileges.ToString}", True, True)
             End If
 
         Catch ex As Exception
@@ -402,7 +402,7 @@ Friend Class ThreadPoolItem
                     TaskRequest.ex = New MELRADEXException(cMELRADEX, Nothing, 0, "Unable to access the Windows logon credential for the current user.", EventSeverity.Error, EventCategory.Security, "")
                     Exit Try
                 End If
-                cMELRADEX.cMELRADEXLog.InsertMsg("Using Windows credential", bCRLF:=True, bIndent:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("Using Windows credential", True, True)
                 cc = newId.Name
 
             Else 'Not using a Windows credential, look up data from the job state or Request object.....
@@ -410,7 +410,7 @@ Friend Class ThreadPoolItem
                 If m_JobState IsNot Nothing AndAlso Len(m_JobState.Reg1Reg2) > 0 Then
                     If Reg1 & Reg2 = m_JobState.Reg1Reg2 Then
                         newId = m_JobState.WinId 'Subsequent requests from the same job state 
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Using credential from job for matched encryption", bCRLF:=True, bIndent:=True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Using credential from job for matched encryption", True, True)
                         cc = newId.Name
                         GoTo SkipForKnownCredentials
                     End If
@@ -426,17 +426,17 @@ Friend Class ThreadPoolItem
                         Exit Try
                     Else
                         newId = m_JobState.WinId 'Last resort, use the job object identity
-                        cMELRADEX.cMELRADEXLog.InsertMsg("Using job credential. No credential passed with request.", bCRLF:=True, bIndent:=True)
+                        cMELRADEX.cMELRADEXLog.InsertMsg("Using job credential. No credential passed with request.", True, True)
                     End If
                 End If
             End If
 
 SkipForKnownCredentials:
             If newId Is Nothing Then
-                cMELRADEX.cMELRADEXLog.InsertMsg("New credential needed for request.", bCRLF:=True, bIndent:=True)
+                cMELRADEX.cMELRADEXLog.InsertMsg("New credential needed for request.", True, True)
                 If m_CurrentUserIdentity IsNot Nothing AndAlso String.Compare(m_CurrentUserIdentity.Name, cc, True) = 0 Then
                     'The passed user is the same as the thread already has set this context
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Continuing to execute as id={m_CurrentUserIdentity.Name}", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Continuing to execute as id={m_CurrentUserIdentity.Name}", True, True)
                     SetImpersonation = True
                     If m_JobState IsNot Nothing Then
                         m_JobState.WinId = m_CurrentUserIdentity
@@ -448,7 +448,7 @@ SkipForKnownCredentials:
                 Dim UserName As String
                 Dim UserDomain As String
                 Dim bReturn As Boolean
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Will impersonate id={cc}, Current={If(m_CurrentUserIdentity Is Nothing, "(not set)", m_CurrentUserIdentity.Name)}", bCRLF:=True, bIndent:=True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Will impersonate id={cc}, Current={If(m_CurrentUserIdentity Is Nothing, "(not set)", m_CurrentUserIdentity.Name)}", True, True)
                 Dim ndx As Integer = InStr(cc, "\")
                 If ndx = 0 Then
                     ndx = InStr(cc, "@") 'If we have an @ Microsoft soooort of says we are a UPN
@@ -472,7 +472,7 @@ SkipForKnownCredentials:
                         logonHandle = IntPtr.Zero
                         LastErr = Runtime.InteropServices.Marshal.GetLastWin32Error
                         cMELRADEX.MELRADEX_ErrAttach(0, $"Login of user {UserDomain}\{UserName} failed. ", True, False, LastErr, False, 0, 0, Nothing, "")
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Attempted LogonType={iType}", bCRLF:=True, bIndent:=True)
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Attempted LogonType={iType}", True, True)
                         If LastErr = 1385 OrElse LastErr = 1787 Then 'Must try an escalation order
                             If iType = WinAPIs.LogonType.LOGON32_LOGON_NETWORK Then
                                 'Sorry, auth provided failed
@@ -495,12 +495,12 @@ SkipForKnownCredentials:
                         End If
                     End If
                     bReturn = True
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Logon success for {UserDomain}\{UserName} using type {iType}.", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Logon success for {UserDomain}\{UserName} using type {iType}.", True, True)
                 Loop Until bReturn
 
                 'Close the current credential if there is one
                 If m_CurrentImpersonationContext IsNot Nothing Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dropping previous impersonation", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dropping previous impersonation", True, True)
                     m_EnabledPrivileges.Clear()
                     m_CurrentImpersonationContext.Undo()
                     m_CurrentImpersonationContext.Dispose()
@@ -530,15 +530,15 @@ SkipForKnownCredentials:
                 'The new user identity object is set
                 If m_CurrentUserIdentity IsNot Nothing AndAlso String.Compare(m_CurrentUserIdentity.Name, newId.Name, True) = 0 Then
                     'The passed user is the same as the thread already has set this context
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Continuing to execute as id={newId.Name}", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Continuing to execute as id={newId.Name}", True, True)
                     SetImpersonation = True
                     Exit Try 'keeps current impersonation
                 End If
-                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Will impersonate id={cc}, Current={If(m_CurrentUserIdentity Is Nothing, "(not set)", m_CurrentUserIdentity.Name)}", bCRLF:=True, bIndent:=True)
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Will impersonate id={cc}, Current={If(m_CurrentUserIdentity Is Nothing, "(not set)", m_CurrentUserIdentity.Name)}", True, True)
 
                 'Close the current credential if there is one
                 If m_CurrentImpersonationContext IsNot Nothing Then
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dropping previous impersonation", bCRLF:=True, bIndent:=True)
+                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Dropping previous impersonation", True, True)
                     m_EnabledPrivileges.Clear()
                     m_CurrentImpersonationContext.Undo()
                     m_CurrentImpersonationContext.Dispose()
@@ -558,7 +558,7 @@ SkipForKnownCredentials:
                 m_JobState.WinId = m_CurrentUserIdentity
                 m_JobState.Reg1Reg2 = Reg1 & Reg2
             End If
-            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Thread now running as {System.Security.Principal.WindowsIdentity.GetCurrent.Name}", bCRLF:=True, bIndent:=True)
+            If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Thread now running as {System.Security.Principal.WindowsIdentity.GetCurrent.Name}", True, True)
             SetImpersonation = True
 
         Catch ex As Exception
