@@ -31,6 +31,12 @@ Friend Class JobStateItem
   ''' <summary>Copy actions in progress, keyed by request id.</summary>
   Public ReadOnly BusyCopyActions As New ConcurrentDictionary(Of Guid, String)
 
+  Public ReadOnly Property NumActiveFileIOClasses As Integer
+    Get
+      Return FileIOItem.CountForJob(Me)
+    End Get
+  End Property
+
   Public Sub New(JobId As Guid)
     Me.JobId = JobId
   End Sub
