@@ -431,7 +431,7 @@ Imports DorleTra
     ''' <summary>The error as it crosses the wire.</summary>
     <DataMember()> Public exData As MELRADEXExceptionData
     ''' <summary>The error on this side (not sent; exData carries it).</summary>
-    <IgnoreDataMember()> Public ex As Exception
+    <IgnoreDataMember()> Public ex As MELRADEXException
 
     Public ReadOnly Property ComServerNameUpper As String
         Get
@@ -741,7 +741,7 @@ End Class
     <DataMember()> Public DestLimitBytesPerMS As Single
     <DataMember()> Public CopyStats As CopyStats
     <DataMember()> Public ResultExData As MELRADEXExceptionData
-    <IgnoreDataMember()> Public ResultEx As Exception
+    <IgnoreDataMember()> Public ResultEx As MELRADEXException
     <DataMember()> Public FRN As FRN
     <DataMember()> Public SuperOpenParams As SuperOpenParams
     ''' <summary>The worker's history row of this path (stays on this side).</summary>

@@ -22,7 +22,7 @@ Public Class WireTests
             .FileAction = FileTaskRequest.ActionRequests.CopyFile,
             .Flags = FileTaskRequest.RequestFlags.DeleteFiles Or FileTaskRequest.RequestFlags.ScanReasonNormal Or
                      FileTaskRequest.RequestFlags.EventQueued_UserRequest,
-            .ex = New InvalidOperationException("stays here"),
+            .ex = New DorleTra.MELRADEXException("stays here", Nothing),
             .ActionPaths = {
                 New ActionPath With {.IdxPath = 0, .IsSourcePath = True, .RootPath = "C:\Data\", .FileName = "a.txt", .USN = 150},
                 New ActionPath With {.IdxPath = 1, .RootPath = "D:\Copy\", .FileName = "a.txt", .IsFTP = True,
