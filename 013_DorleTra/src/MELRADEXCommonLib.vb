@@ -385,6 +385,10 @@ Partial Public Class MELRADEXCommon
         Emergency = Event_AppFail
         MELRADEXFault = Event_AppFail
         ServiceFault = Event_AppFail
+        ErrSuspect = Event_Exception
+        Error_Action_failed = Event_Exception
+        Warning_File_not_found = Event_Warning
+        Warning_setting_value_to_default = Event_Warning
     End Enum
 
     ''' <summary>
@@ -590,6 +594,23 @@ Partial Public Class MELRADEXCommon
         eConsistency = 359
         eEndpoint = 360
         eTask = 361
+        CopyCategory = 362
+        CopyingCleaningDestFiles = 363
+        CopyingNotAllDestinationFilesClosed = 364
+        Create = 365
+        DeleteCategory = 366
+        DeltaFile = 367
+        DestinationInUseDuringCleanup = 368
+        Directory = 369
+        DirectoryDelete = 370
+        ErrMsgCategory = 371
+        FileCannotBeAccessed = 372
+        FileFolderDelete = 373
+        GeneralFailure = 374
+        RecoveryArchiveFailed = 375
+        TargetFileAccess = 376
+        TruncateCategory = 377
+        VerifyCopyErrors = 378
     End Enum
 
 
