@@ -251,7 +251,7 @@ Partial Class FileTask
                If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) AndAlso ((lActionPath.OpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SetDestAttr) = 0) Then
                   ' DisableStreamSupport lets the copy go on without streams, with a warning and
                   ' NoStreamSupportForDests set for the caller.
-                  If ((lActionPath.Flags And ActionPath.RequestFlags.DisableStreamSupport) <> 0) Then
+                  If ((lActionPath.Flags And ActionPath.ActionPathFlags.DisableStreamSupport) <> 0) Then
                      ' Notify user of the lack of stream support or if this hasn't been setup properly
                      CreatePathEvent(lActionPath, EventSeverity.Warning, EventCategory.NoEAStreamSupport, SPI_Msg(547), Nothing)
                      NoStreamSupportForDests = True
@@ -281,7 +281,7 @@ Partial Class FileTask
             ' Destinations are locked after the copy if the source was already open, or if
             ' MaintainDestStateAfterCopy is set and IgnoreDestStateAfterCopy is not. The Ignore
             ' flag does not override an already open source.
-            If SrcAlreadyOpened OrElse ((m_CurActionPath.Flags And ActionPath.RequestFlags.MaintainDestStateAfterCopy) <> 0 AndAlso (m_CurActionPath.Flags And ActionPath.RequestFlags.IgnoreDestStateAfterCopy) = 0) Then
+            If SrcAlreadyOpened OrElse ((m_CurActionPath.Flags And ActionPath.ActionPathFlags.MaintainDestStateAfterCopy) <> 0 AndAlso (m_CurActionPath.Flags And ActionPath.ActionPathFlags.IgnoreDestStateAfterCopy) = 0) Then
                For Each lActionPath As ActionPath In m_TaskRequest.ActionPaths.Where(Function(ap) ap IsNot Nothing)
                   If (Not lActionPath.IsSourcePath) AndAlso (lActionPath.ActionResult = ActionPath.ActionResults.Unknown) Then
                      ' Set destination locking flags when action is occuring

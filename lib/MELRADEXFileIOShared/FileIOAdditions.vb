@@ -78,12 +78,6 @@ Partial Public Class ActionPath
     None = 0
     LockOpen = &H1L
   End Enum
-  <Flags()> Public Enum RequestFlags As Long
-    None = 0
-    DisableStreamSupport = &H1L
-    MaintainDestStateAfterCopy = &H2L
-    IgnoreDestStateAfterCopy = &H4L
-  End Enum
   Public Enum StorageTypes As Integer
     FileSystem = 0
     Ftp = 1

@@ -649,6 +649,10 @@ End Class
         eArchiveFileEntry = &H2000000000L
         truncateDel = &H4000000000L
         FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+        ' The file-IO service's path flags (016/017).
+        DisableStreamSupport = &H10000000000L
+        MaintainDestStateAfterCopy = &H20000000000L
+        IgnoreDestStateAfterCopy = &H40000000000L
     End Enum
 
     <Flags()> Public Enum FileHistoryFlags As Long
