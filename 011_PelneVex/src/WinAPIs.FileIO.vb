@@ -78,6 +78,200 @@ Partial Public Class WinAPIs
     Volume_Files_Compressed = &H8000
   End Enum
 
+  Public Const MAX_PATH As Integer = 260
+  Public Const FILE_FLAG_OVERLAPPED As Integer = &H40000000
+  Public Const FILE_FLAG_BACKUP_SEMANTICS As Integer = &H2000000
+  Public Const TOKEN_QUERY As Integer = &H8
+  Public Const TOKEN_ADJUST_PRIVILEGES As Integer = &H20
+  Public Const SE_PRIVILEGE_ENABLED As Integer = &H2
+  Public Const ERROR_FILE_NOT_FOUND As Integer = 2
+  Public Const ERROR_PATH_NOT_FOUND As Integer = 3
+  Public Const ERROR_INVALID_NAME As Integer = 123
+  Public Const ERROR_ALREADY_EXISTS As Integer = 183
+  Public Const ERROR_CANCELLED As Integer = 1223
+  Public Const ERROR_NO_TOKEN As Integer = 1008
+  Public Const EFS_TYPEFLAG_OPEN_FOR_READ As Integer = 0
+  Public Const EFS_TYPEFLAG_CREATE_FOR_WRITE As Integer = 1
+
+  Public Enum SE_OBJECT_TYPE As Integer
+    SE_UNKNOWN_OBJECT_TYPE = 0
+    SE_FILE_OBJECT = 1
+  End Enum
+
+  <Flags()> Public Enum MoveFileOptions As Integer
+    ReplaceExisting = &H1
+    CopyAllowed = &H2
+    DelayUntilReboot = &H4
+    WriteThrough = &H8
+  End Enum
+
+  Public Enum GET_FILEEX_INFO_LEVELS As Integer
+    GetFileExInfoStandard = 0
+  End Enum
+
+  Public Enum FILE_INFO_BY_HANDLE_CLASS As Integer
+    FileIoPriorityHintInfo = 12
+  End Enum
+
+  Public Enum PRIORITY_HINT As Integer
+    IoPriorityHintVeryLow = 0
+    IoPriorityHintLow = 1
+    IoPriorityHintNormal = 2
+  End Enum
+
+  Public Enum EIOControlCode As UInteger
+    FsctlSetSparse = &H900C4UI
+  End Enum
+
+  <StructLayout(LayoutKind.Sequential)>
+  Public Structure FILE_IO_PRIORITY_HINT_INFO
+    Public PriorityHint As PRIORITY_HINT
+  End Structure
+
+  <StructLayout(LayoutKind.Sequential)>
+  Public Structure WIN32_FILE_ATTRIBUTE_DATA
+    Public dwFileAttributes As IO.FileAttributes
+    Public ftCreationTime As ComTypes.FILETIME
+    Public ftLastAccessTime As ComTypes.FILETIME
+    Public ftLastWriteTime As ComTypes.FILETIME
+    Public nFileSizeHigh As UInteger
+    Public nFileSizeLow As UInteger
+  End Structure
+
+  <StructLayout(LayoutKind.Sequential)>
+  Public Structure BY_HANDLE_FILE_INFORMATION
+    Public dwFileAttributes As IO.FileAttributes
+    Public ftCreationTime As ComTypes.FILETIME
+    Public ftLastAccessTime As ComTypes.FILETIME
+    Public ftLastWriteTime As ComTypes.FILETIME
+    Public dwVolumeSerialNumber As UInteger
+    Public nFileSizeHigh As UInteger
+    Public nFileSizeLow As UInteger
+    Public nNumberOfLinks As UInteger
+    Public nFileIndexHigh As UInteger
+    Public nFileIndexLow As UInteger
+  End Structure
+
+  <StructLayout(LayoutKind.Sequential)>
+  Public Structure LUID
+    Public LowPart As UInteger
+    Public HighPart As Integer
+  End Structure
+
+  ' TOKEN_PRIVILEGES with one privilege, as AdjustTokenPrivileges takes it.
+  <StructLayout(LayoutKind.Sequential, Pack:=4)>
+  Public Structure TOKEN_PRIVILEGES
+    Public PrivilegeCount As Integer
+    Public TheLuid As LUID
+    Public Attributes As Integer
+  End Structure
+
+  Public Delegate Function PFE_EXPORT_FUNC(pbData As IntPtr, pvCallbackContext As IntPtr, DataLength As Integer) As Integer
+  Public Delegate Function PFE_IMPORT_FUNC(pbData As IntPtr, pvCallbackContext As IntPtr, ByRef DataLength As Integer) As Integer
+
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function CreateFile(lpFileName As String, dwDesiredAccess As MELRADEXEnums.AccessFlags, dwShareMode As MELRADEXEnums.ShareFlags,
+                                    lpSecurityAttributes As IntPtr, dwCreationDisposition As MELRADEXEnums.CreationFlags,
+                                    dwFlagsAndAttributes As Integer, hTemplateFile As IntPtr) As Microsoft.Win32.SafeHandles.SafeFileHandle
+  End Function
+  <DllImport("kernel32.dll")> Public Shared Sub SetLastError(dwErrCode As Integer)
+  End Sub
+  <DllImport("kernel32.dll")> Public Shared Function GetCurrentThread() As IntPtr
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function SetFilePointerEx(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, liDistanceToMove As Long, ByRef lpNewFilePointer As Long, dwMoveMethod As IO.SeekOrigin) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function SetEndOfFile(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function FlushFileBuffers(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function ReadFile(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As IntPtr, nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer, lpOverlapped As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function WriteFile(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As IntPtr, nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, lpOverlapped As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function SetFileTime(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpCreationTime As IntPtr, ByRef lpLastAccessTime As ComTypes.FILETIME, lpLastWriteTime As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function DeviceIoControl(hDevice As Microsoft.Win32.SafeHandles.SafeFileHandle, dwIoControlCode As EIOControlCode, lpInBuffer As IntPtr, nInBufferSize As Integer,
+                                         lpOutBuffer As IntPtr, nOutBufferSize As Integer, ByRef lpBytesReturned As Integer, lpOverlapped As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function GetFileInformationByHandle(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, ByRef lpFileInformation As BY_HANDLE_FILE_INFORMATION) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function SetFileInformationByHandle(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, FileInformationClass As FILE_INFO_BY_HANDLE_CLASS, ByRef lpFileInformation As FILE_IO_PRIORITY_HINT_INFO, dwBufferSize As Integer) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetFileAttributes(lpFileName As String) As Integer
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function SetFileAttributes(lpFileName As String, dwFileAttributes As IO.FileAttributes) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetFileAttributesEx(lpFileName As String, fInfoLevelId As GET_FILEEX_INFO_LEVELS, ByRef lpFileInformation As WIN32_FILE_ATTRIBUTE_DATA) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function RemoveDirectory(lpPathName As String) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetVolumeInformation(lpRootPathName As String, lpVolumeNameBuffer As Text.StringBuilder, nVolumeNameSize As Integer,
+                                              ByRef lpVolumeSerialNumber As Integer, ByRef lpMaximumComponentLength As Integer,
+                                              ByRef lpFileSystemFlags As FileSystemFeature, lpFileSystemNameBuffer As Text.StringBuilder, nFileSystemNameSize As Integer) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetDriveType(lpRootPathName As String) As DriveType
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetDiskFreeSpaceEx(lpDirectoryName As String, ByRef lpFreeBytesAvailable As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function LocalFree(hMem As IntPtr) As IntPtr
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function OpenProcessToken(ProcessHandle As IntPtr, DesiredAccess As Integer, ByRef TokenHandle As IntPtr) As Boolean
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function OpenThreadToken(ThreadHandle As IntPtr, DesiredAccess As Integer, OpenAsSelf As Boolean, ByRef TokenHandle As IntPtr) As Boolean
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function LookupPrivilegeValue(lpSystemName As String, lpName As String, ByRef lpLuid As LUID) As Boolean
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function AdjustTokenPrivileges(TokenHandle As IntPtr, DisableAllPrivileges As Boolean, ByRef NewState As TOKEN_PRIVILEGES, BufferLength As Integer,
+                                               PreviousState As IntPtr, ReturnLength As IntPtr) As Boolean
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function GetSecurityDescriptorLength(pSecurityDescriptor As IntPtr) As Integer
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function IsValidSecurityDescriptor(pSecurityDescriptor As IntPtr) As Boolean
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetNamedSecurityInfo(pObjectName As String, ObjectType As SE_OBJECT_TYPE, SecurityInfo As SECURITY_INFORMATION,
+                                              ppsidOwner As IntPtr, ppsidGroup As IntPtr, ppDacl As IntPtr, ppSacl As IntPtr, ByRef ppSecurityDescriptor As IntPtr) As Integer
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function SetNamedSecurityInfo(pObjectName As String, ObjectType As SE_OBJECT_TYPE, SecurityInfo As SECURITY_INFORMATION,
+                                              psidOwner As IntPtr, psidGroup As IntPtr, pDacl As IntPtr, pSacl As IntPtr) As Integer
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function OpenEncryptedFileRaw(lpFileName As String, ulFlags As Integer, ByRef pvContext As IntPtr) As Integer
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function ReadEncryptedFileRaw(pfExportCallback As PFE_EXPORT_FUNC, pvCallbackContext As IntPtr, pvContext As IntPtr) As Integer
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True)>
+  Public Shared Function WriteEncryptedFileRaw(pfImportCallback As PFE_IMPORT_FUNC, pvCallbackContext As IntPtr, pvContext As IntPtr) As Integer
+  End Function
+  <DllImport("advapi32.dll")>
+  Public Shared Sub CloseEncryptedFileRaw(pvContext As IntPtr)
+  End Sub
+
   Public Enum DriveType As Integer
     DRIVE_UNKNOWN = 0
     DRIVE_NO_ROOT_DIR = 1
