@@ -12,6 +12,7 @@ Public Class RebexCertificateVerifier
     Private m_IgnoreCertErrors As Boolean = False
     Public Sub New(ByRef cspi As MELRADEXCommon, IgnoreCertErrors As Boolean)
         m_cspi = cspi
+        m_IgnoreCertErrors = IgnoreCertErrors
     End Sub
     ' Verifies a certificate.
     Function Verify(socket As Rebex.Net.TlsSocket, commonName As String, certificateChain As Rebex.Security.Certificates.CertificateChain) As TlsCertificateAcceptance Implements ICertificateVerifier.Verify
