@@ -22,6 +22,7 @@ Friend Class NeedCopyState
   Public BytesRemaining As Long
   Public ReadBuffer As FileBuffer
   Public CompressedBuffer As FileBuffer
+  Public CompressClass As MELRADEXCompress
 End Class
 
 ''' <summary>The buffer and byte count of one read or write of a FileIOItem stream.</summary>

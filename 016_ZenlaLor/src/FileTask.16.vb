@@ -227,11 +227,11 @@ Partial Friend Class FileTask
                      lSPIFileUtility.ErrorCode <> WinErrors.ERROR_HANDLE_EOF Then
 
                      If lSPIFileUtility.ErrorCode <> WinErrors.ERROR_IO_INCOMPLETE AndAlso
-                        lItem.LastSPIException Is Nothing Then
+                        lItem.LastMELRADEXException Is Nothing Then
                         cSPI.SPI_ErrAttach(Nothing, , True, , lItem.LastError)
-                        lItem.LastSPIException = cSPI.SPIErr_LastException
+                        lItem.LastMELRADEXException = cSPI.SPIErr_LastException
                      End If
-                     CreatePathEvent(ap, EventSeverity.eError, EventCategory.eEndpoint, , lItem.LastSPIException)
+                     CreatePathEvent(ap, EventSeverity.eError, EventCategory.eEndpoint, , lItem.LastMELRADEXException)
                   End If
                   ap.ActionResult = ActionPath.ActionResults.eTransferErr
                   m_TaskRequest.ActionPaths(ap.IdxPath) = ap

@@ -174,7 +174,7 @@ Implements IDisposable
                   .FileAction = SPIFileIOShared.FileTaskRequest.ActionRequests.DeltaRequestError
                   .Buffer = Nothing
                   .FileBuffers = Nothing
-                  .ex = m_CopyDeltaSource.LastSPIException
+                  .ex = m_CopyDeltaSource.LastMELRADEXException
                   .DeltaRequest = DeltaFileRequest
                   .ComServiceAccessName = DeltaRequestState.DestServiceAccessName
                   .ComServerName = DeltaRequestState.DestComServerName
@@ -264,7 +264,7 @@ Implements IDisposable
                      .FileAction = SPIFileIOShared.FileTaskRequest.ActionRequests.DeltaRequestError
                      .Buffer = Nothing
                      .FileBuffers = Nothing
-                     .ex = m_CopyDeltaSource.LastSPIException
+                     .ex = m_CopyDeltaSource.LastMELRADEXException
                      .DeltaRequest = DeltaFileRequest
                      .ComServiceAccessName = DeltaRequestState.DestServiceAccessName
                      .ComServerName = DeltaRequestState.DestComServerName

@@ -8,6 +8,15 @@ Partial Friend Class FileTask
   Private ReadOnly m_JobState As JobStateItem
   ''' <summary>Requests handed over by other tasks of this service (locked on itself).</summary>
   Private ReadOnly m_InterTaskRequestsQueue As New Queue(Of FileTaskRequest)
+  ''' <summary>The copy-block task of the origin task when both tasks run in this service.</summary>
+  Private m_OpensCopyBlockTask As CopyBlockTask
+  Private m_LocalCopyBlockTask As CopyBlockTask
+  Private WithEvents m_ProgressTimer As Timers.Timer
+  Private m_NumberOfDestinations As Integer
+  Private m_SourceIsFtp As Boolean
+  Private m_HasFtpDest As Boolean
+  Private m_FtpIsOnFileCatalyst As Boolean
+  Private m_GeneratingNeeds As Boolean
 
   Friend Sub New(JobState As JobStateItem)
     ModuleName = "FileTask"

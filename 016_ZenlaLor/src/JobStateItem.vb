@@ -23,6 +23,10 @@ Friend Class JobStateItem
   Public UseWindowsCredential As Boolean
   Public TraceRequestReceived As Boolean
   Public WinId As WindowsIdentity
+  ''' <summary>The path credentials (Reg1 and Reg2 together) the job's threads logged on with.</summary>
+  Public Reg1Reg2 As String
+  ''' <summary>Whether the job's requests may be answered before they are processed.</summary>
+  Public AllowAsync As Boolean
   Public CancelException As Exception
   ''' <summary>Idle threads of this job: the last one released is re-used first.</summary>
   Public ReadOnly IdleThreadPool As New LinkedList(Of ThreadPoolItem)
@@ -39,6 +43,14 @@ Friend Class JobStateItem
 
   Public Sub New(JobId As Guid)
     Me.JobId = JobId
+  End Sub
+
+  ''' <summary>Ends what the job holds in the service: its idle threads, its file items, its identity.</summary>
+  Public Sub Dispose(Optional LogTaskId As String = Nothing)
+    If LogTaskId IsNot Nothing Then cMELRADEX.LogTaskId = LogTaskId
+    ThreadPoolItem.ReleaseJobIdThreads(Me)
+    FileIOItem.ReleaseFileIOForJob(Me)
+    If WinId IsNot Nothing Then WinId.Dispose() : WinId = Nothing
   End Sub
 
   Public Overrides Function ToString() As String
