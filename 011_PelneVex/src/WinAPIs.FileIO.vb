@@ -229,9 +229,6 @@ Partial Public Class WinAPIs
   <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
   Public Shared Function GetDiskFreeSpaceEx(lpDirectoryName As String, ByRef lpFreeBytesAvailable As Long, ByRef lpTotalNumberOfBytes As Long, ByRef lpTotalNumberOfFreeBytes As Long) As Boolean
   End Function
-  <DllImport("kernel32.dll", SetLastError:=True)>
-  Public Shared Function LocalFree(hMem As IntPtr) As IntPtr
-  End Function
   <DllImport("advapi32.dll", SetLastError:=True)>
   Public Shared Function OpenProcessToken(ProcessHandle As IntPtr, DesiredAccess As Integer, ByRef TokenHandle As IntPtr) As Boolean
   End Function
@@ -284,20 +281,6 @@ Partial Public Class WinAPIs
 End Class
 
 Partial Public Class MELRADEXEnums
-  <Flags()> Public Enum AccessFlags As UInteger
-    Read_Data = &H1UI
-    Write_Data = &H2UI
-    WRITE = &H2UI
-    READ_CONTROL = &H20000UI
-    WRITE_DAC = &H40000UI
-    WRITE_OWNER = &H80000UI
-    ACCESS_SYSTEM_SECURITY = &H1000000UI
-    GENERIC_WRITE = &H40000000UI
-    GENERIC_READ = &H80000000UI
-    GenericRead = GENERIC_READ
-    CACHE_DATA = 0 ' no bit of its own in the Windows access mask
-  End Enum
-
   <Flags()> Public Enum ShareFlags As UInteger
     None = 0
     FILE_SHARE_NONE = 0
@@ -361,12 +344,5 @@ Partial Public Class MELRADEXEnums
     ZipFile
   End Enum
 
-  <Flags()> Public Enum TokenPrivileges As Integer
-    SE_BACKUP_PRIVILEGE = 1
-    SE_RESTORE_PRIVILEGE = 2
-    SE_SECURITY_PRIVILEGE = 4
-    SE_TAKE_OWNERSHIP_PRIVILEGE = 8
-    SE_CHANGE_NOTIFY_PRIVILEGE = 16
-  End Enum
 End Class
 End Namespace

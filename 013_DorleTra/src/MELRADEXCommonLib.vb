@@ -40,6 +40,14 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' Names that the licence library (025) uses: two older spellings, then numbers beyond the
+        ' first commit's.
+        Sync = SureSync
+        MigPro = MigratePro
+        ServeredPlus = 15
+        ServeredNetworkPlus = 16
+        ServeredLocalPlus = 17
+        CloudPlus = 18
     End Enum
 
     ''' <summary>
@@ -111,6 +119,42 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' Names that the licence library (025) uses: older spellings, then the licensed products
+        ' and add-ons on numbers beyond the first commit's.
+        NoProduct = None
+        NoSet = None
+        MIGPRO = MigratePro
+        SyncPlus = 200
+        ArchiveSourcePlus = 201
+        ComAgentPlus = 202
+        LockingPlus = 203
+        MigratePlus = 204
+        SyncSQLDriver = 205
+        SQLServerProtect = 206
+        SQLProtectSuite = 207
+        SQLProtectMigrate = 208
+        SQLProtectMonitor = 209
+        SQLProtectSourceControl = 210
+        SQLProtectSync = 211
+        SQLProtectSecureCopy = 212
+        SureSyncDesktop = 213
+        SureSyncEndpointSource = 214
+        SureSyncEndpointTarget = 215
+        EndPoint = 216
+        WorkstationUpdate = 217
+        ActivationServers = 218
+        ServerSaver = 219
+        PerformanceMonitor = 220
+        AutoAlert = 221
+        SPIShield = 222
+        ICMFully = 223
+        SUREMIG = 224
+        MIGPROSERVER = 225
+        MIGPROWORKSTATION = 226
+        ADMCEnhacedExtenderQB = 227
+        DistributionEnhacedExtenderQB = 228
+        FileSysEnhacedExtenderQB = 229
+        ProdIntelEnhacedExtenderQB = 230
     End Enum
 
     ''' <summary>
@@ -205,6 +249,15 @@ Partial Public Class MELRADEXCommon
         SyncSchedulerHub = 140
         WebApp = 141
         WebConsole = 142
+        ' 022's names: the unattended log clean-up program and the agent (the service host).
+        AutoLogDBCleanup = 143
+        GE_Agent = ComService
+        ' 027's name of the mover program
+        SyncMover4 = 144
+        ' The licence library's (025) names: the agent is the com service; no program of the repo
+        ' is the migration program.
+        Agent = ComService
+        Migrate = 145
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -332,6 +385,10 @@ Partial Public Class MELRADEXCommon
         WNNC_NET_HOB_NFS = &H320000      '   Hob NFS
         WNNC_NET_SHIVA = &H330000        '   Shiva
         WNNC_NET_IBMAL = &H340000        '   IBMAL
+        ' 019: servers mounted through NFS (Unix, Mac OS X, a Unix shell)
+        net_NFSxxx = &H1000000
+        net_MacOSX_xx = &H1010000
+        net_UnixShell_xx = &H1020000
     End Enum
 
     ''' <summary>
@@ -347,6 +404,8 @@ Partial Public Class MELRADEXCommon
         Event_Warning = 50
         Event_JobFail = 70
         Event_AppFail = 90
+        ''' <summary>The WPF theme's name for Event_Warning.</summary>
+        ErrorWarning = Event_Warning
         ' Names that the services (002, 020) use: None, the plain error, a refusal that is fatal
         ' to the caller only (FatalSubordinate), a notice not to be taken as an error
         ' (NonFatalOverride), and Critical.
@@ -355,17 +414,18 @@ Partial Public Class MELRADEXCommon
         NonFatalOverride = Event_Warning
         FatalSubordinate = Event_JobFail
         Critical = Event_AppFail
-        ''' <summary>The WPF theme's name for Event_Warning.</summary>
-        ErrorWarning = Event_Warning
         ' 010's spelling
         [Exception] = Event_Exception
+        ' 028's spelling
+        Information = Event_Detail
+        ' 025: an unlicensed agent, whose jobs do not run
+        Caution = Event_JobFail
         ' The file-IO service's names (016/017): informational, warning, error, a failure that
         ' ends the job or request (Aborted and above end an attempt), a failure of the program.
         Unknown = Event_None
         NoChange = Event_None
         Disabled = Event_None
         Info = Event_Detail
-        Information = Event_Detail
         ESInformational = Event_Detail
         InitialInfo = Event_Detail
         Notice = Event_Detail
@@ -377,6 +437,10 @@ Partial Public Class MELRADEXCommon
         HandledErr = Event_Exception
         ErrorAssert = Event_Exception
         ErrDataLoss = Event_Exception
+        ErrSuspect = Event_Exception
+        Error_Action_failed = Event_Exception
+        Warning_File_not_found = Event_Warning
+        Warning_setting_value_to_default = Event_Warning
         Aborted = Event_JobFail
         ErrorWithTermination = Event_JobFail
         ConfigError = Event_JobFail
@@ -385,10 +449,6 @@ Partial Public Class MELRADEXCommon
         Emergency = Event_AppFail
         MELRADEXFault = Event_AppFail
         ServiceFault = Event_AppFail
-        ErrSuspect = Event_Exception
-        Error_Action_failed = Event_Exception
-        Warning_File_not_found = Event_Warning
-        Warning_setting_value_to_default = Event_Warning
     End Enum
 
     ''' <summary>
@@ -517,12 +577,18 @@ Partial Public Class MELRADEXCommon
         MachineAuthentication = 147
         Completion = 148
         CommFailure = 149
+        Bug = 150
         ' Categories that the services (002, 020) use.
         Undefined = None
-        Service = 150
-        ServiceConnect = 151
-        ServiceValidation = 152
-        Bug = 150
+        Service = 151
+        ServiceConnect = 152
+        ServiceValidation = 153
+        ' 028's categories (queue manager)
+        ConnectionAttempt = 154
+        WaitingForTwinPath = 155
+        FileSystem = 156
+        FileIsOpen = 157
+        AgentsCom = 158
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
@@ -562,55 +628,54 @@ Partial Public Class MELRADEXCommon
         FileIO_Access = 327
         FileNewerThanFileBeingCopied = 328
         FileProcessingSubsystemError = 329
-        FileSystem = 330
-        Filedata = 331
-        General = 332
-        IO = 333
-        InformationOnly = 334
-        InformationOnlyDetail = 335
-        InternalError = 336
-        Internal_Error = 337
-        InvalidOperation = 338
-        Login = 339
-        NetWorkBasic = 340
-        NetWorkData = 341
-        Network = 342
-        NoEAStreamSupport = 343
-        ObjectMissing = 344
-        Processing = 345
-        Receiving = 346
-        Relaunch = 347
-        RemoteCmdError = 348
-        Security = 349
-        SecurityCredentials = 350
-        SecurityIdentityCheck = 351
-        SendRequestToRemote = 352
-        ServiceConnectionFailure = 353
-        Service_Port_File = 354
-        SharingViolationOnByPassRetry = 355
-        TaskException = 356
-        TransmitDeltas = 357
-        WinAPI = 358
-        eConsistency = 359
-        eEndpoint = 360
-        eTask = 361
-        CopyCategory = 362
-        CopyingCleaningDestFiles = 363
-        CopyingNotAllDestinationFilesClosed = 364
-        Create = 365
-        DeleteCategory = 366
-        DeltaFile = 367
-        DestinationInUseDuringCleanup = 368
-        Directory = 369
-        DirectoryDelete = 370
-        ErrMsgCategory = 371
-        FileCannotBeAccessed = 372
-        FileFolderDelete = 373
-        GeneralFailure = 374
-        RecoveryArchiveFailed = 375
-        TargetFileAccess = 376
-        TruncateCategory = 377
-        VerifyCopyErrors = 378
+        Filedata = 330
+        General = 331
+        IO = 332
+        InformationOnly = 333
+        InformationOnlyDetail = 334
+        InternalError = 335
+        Internal_Error = 336
+        InvalidOperation = 337
+        Login = 338
+        NetWorkBasic = 339
+        NetWorkData = 340
+        Network = 341
+        NoEAStreamSupport = 342
+        ObjectMissing = 343
+        Processing = 344
+        Receiving = 345
+        Relaunch = 346
+        RemoteCmdError = 347
+        Security = 348
+        SecurityCredentials = 349
+        SecurityIdentityCheck = 350
+        SendRequestToRemote = 351
+        ServiceConnectionFailure = 352
+        Service_Port_File = 353
+        SharingViolationOnByPassRetry = 354
+        TaskException = 355
+        TransmitDeltas = 356
+        WinAPI = 357
+        eConsistency = 358
+        eEndpoint = 359
+        eTask = 360
+        CopyCategory = 361
+        CopyingCleaningDestFiles = 362
+        CopyingNotAllDestinationFilesClosed = 363
+        Create = 364
+        DeleteCategory = 365
+        DeltaFile = 366
+        DestinationInUseDuringCleanup = 367
+        Directory = 368
+        DirectoryDelete = 369
+        ErrMsgCategory = 370
+        FileCannotBeAccessed = 371
+        FileFolderDelete = 372
+        GeneralFailure = 373
+        RecoveryArchiveFailed = 374
+        TargetFileAccess = 375
+        TruncateCategory = 376
+        VerifyCopyErrors = 377
     End Enum
 
 
@@ -961,6 +1026,8 @@ Partial Public Class MELRADEXCommon
     Public Enum TraceLevel
         TraceLevelProcedure = -2
         TraceLevelMethodArgs = -2
+        ' 025's name
+        Verbose = -2
     End Enum
 
     Public Enum EnterExitTraceLevels

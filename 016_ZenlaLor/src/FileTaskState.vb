@@ -90,8 +90,8 @@ Partial Friend Class FileTask
   End Property
 
   ''' <summary>A path's full name in the task's request.</summary>
-  Private Function FullPath(Path As ActionPath, Optional UseNewFileName As Boolean = False) As String
-    Return m_TaskRequest.FullPath(Path.IdxPath, UseNewFileName)
+  Private Function FullPath(Path As ActionPath) As String
+    Return m_TaskRequest.FullPath(Path.IdxPath)
   End Function
 
   ''' <summary>Takes the request and runs it on a thread of the job's pool.</summary>

@@ -1,8 +1,7 @@
 ' Types that the callers name in declarations but whose members no caller in the build uses yet
 ' (their users, 009, 016 and 017, do not compile yet).
 
-<DataContract()> Partial Public Class DeltaRequest
-End Class
+
 
 <DataContract()> Public Class MonitorEvent
 End Class
@@ -10,11 +9,10 @@ End Class
 <DataContract()> Public Class LogTraceItems
 End Class
 
-<DataContract()> Partial Public Class MELRADEXCredentials
+<DataContract()> Public Class MELRADEXCredentials
 End Class
 
-<DataContract()> Partial Public Class IOServiceStatus
-End Class
+
 
 <DataContract()> Public Class JrnlQueueItem
 End Class
