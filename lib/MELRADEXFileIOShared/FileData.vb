@@ -64,6 +64,13 @@
         CreateSnapShotDest = &H100000000000000L
         DeltasSupported = &H200000000000000L
         ReUseOldSnapshot = &H400000000000000L
+        ' The older files' SPI_FileRequest_ names (016/017).
+        SPI_FileRequest_SetSourceAttr = &H800000000000000L
+        SPI_FileRequest_SetDestAttr = &H1000000000000000L
+        SPI_FileRequest_CalcChecksum = &H2000000000000000L
+        SPI_FileRequest_SkipIfInUse = &H4000000000000000L
+        SPI_FileRequest_LockDestinationAfterCopy = &H8000000000000000L
+        SPI_FileRequest_BackupMode = BackupAndRestore
     End Enum
 
     <DataMember()> Public Flags As MELRADEX_File_Request_Flags

@@ -149,6 +149,36 @@ Imports DorleTra
         file_Request_DestTransfer
         ConnectPath
         DisconnectPath
+        ' The file-IO service's actions (016/017).
+        Alter_File_Dest
+        ArchiveAlter
+        ArchiveAppend
+        ArchiveDelete
+        ArchiveDeleteMFT
+        CloseFiles
+        Close_Files
+        Compare_File_Dest
+        CopyFile_Dest
+        CopyFile_Request
+        Copy_Request_Response
+        Create_File_Dest
+        Delete_File
+        DeltaFile_Dest
+        DeltaFile_PrepareToCopy
+        DeltaFile_Seed
+        FileExists
+        FileUtility
+        FindData
+        FolderExists
+        OpenFiles
+        PathInfo
+        RefreshConfig
+        Rename_File
+        SendFolder
+        ServerInfo
+        VolumeInfo
+        WriteBlockResponse
+        WriteFileBlockInfo
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -656,6 +686,10 @@ End Class
         eArchiveFileEntry = &H2000000000L
         truncateDel = &H4000000000L
         FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+        ' The file-IO service's path flags (016/017).
+        DisableStreamSupport = &H10000000000L
+        MaintainDestStateAfterCopy = &H20000000000L
+        IgnoreDestStateAfterCopy = &H40000000000L
     End Enum
 
     <Flags()> Public Enum FileHistoryFlags As Long
@@ -904,6 +938,8 @@ End Enum
         LastBlockOrMarker = &H20000000
         LastDeltaBlock = &H40000000
         ACK = &H80000000
+        ' The older files' name for the end-of-file mark (016/017).
+        WriteEndOfData = EndOfFile
     End Enum
 
     ''' <summary>The same field's bits under their stream names.</summary>
