@@ -13,6 +13,19 @@ Partial Public Class FileIOService
   ''' <summary>The folder (under a path's root) that holds the service's temporary files.</summary>
   Friend Const SureSyncTempFolder As String = "\MELRADEX.tmp"
 
+  Private m_NumActiveFileCopies As Integer
+
+  ''' <summary>The copy actions running now (FileTask counts them up and down).</summary>
+  Friend ReadOnly Property NumActiveFileCopies As Integer
+    Get
+      Return Volatile.Read(m_NumActiveFileCopies)
+    End Get
+  End Property
+
+  Friend Sub NumActiveFileCopiesIncrement(Delta As Integer)
+    Interlocked.Add(m_NumActiveFileCopies, Delta)
+  End Sub
+
   ''' <summary>The disk-busy limit of this computer in percent (100: no limit).</summary>
   Friend Property MaxDiskBusyForMachine As Single = 100
 
