@@ -479,13 +479,10 @@ Partial Public Class MELRADEXCommon
         Debug = Event_Trace
         eAudit = Event_Detail
         eCritical = Event_AppFail
-        eError = Event_Exception
         eErrorException = Event_Exception
-        Error_ = Event_Exception
         Error_Major = Event_JobFail
         ErrorMsg = Event_Exception
         ErrorNoContinue = Event_JobFail
-        Errors = Event_Exception
         ErrorSevere = Event_JobFail
         esError = Event_Exception
         esInfo3 = Event_Detail
@@ -496,14 +493,11 @@ Partial Public Class MELRADEXCommon
         EVT_Warning = Event_Warning
         eWarning = Event_Warning
         Failure = Event_JobFail
-        Fatal = Event_JobFail
         Fatal_Error = Event_JobFail
-        Info = Event_Detail
         InfoNoAlert = Event_Warning
         Internal = Event_Exception
         MisConfigured = Event_Warning
         Normal = Event_Detail
-        Notice = Event_Detail
         Notification = Event_Detail
         SES_FatalError = Event_JobFail
         SES_None = Event_None
@@ -521,13 +515,41 @@ Partial Public Class MELRADEXCommon
         SPIInformation = Event_Detail
         Success = Event_Detail
         Verbose = Event_Trace
-        Warning = Event_Warning
         Warning_ = Event_Warning
         Warning_Major = Event_JobFail
         Warnings = Event_Warning
         ' 009's names (the worker)
         SES_Audit_Detail = Event_Detail
         Trace = Event_Trace
+        ' The file-IO service's names (016/017): informational, warning, error, a failure that
+        ' ends the job or request (Aborted and above end an attempt), a failure of the program.
+        Unknown = Event_None
+        NoChange = Event_None
+        Disabled = Event_None
+        Info = Event_Detail
+        ESInformational = Event_Detail
+        InitialInfo = Event_Detail
+        Notice = Event_Detail
+        Warning = Event_Warning
+        Error_ = Event_Exception
+        eError = Event_Exception
+        Errors = Event_Exception
+        ErrorsImmediate = Event_Exception
+        HandledErr = Event_Exception
+        ErrorAssert = Event_Exception
+        ErrDataLoss = Event_Exception
+        ErrSuspect = Event_Exception
+        Error_Action_failed = Event_Exception
+        Warning_File_not_found = Event_Warning
+        Warning_setting_value_to_default = Event_Warning
+        Aborted = Event_JobFail
+        ErrorWithTermination = Event_JobFail
+        ConfigError = Event_JobFail
+        ServiceRejectRequests = Event_JobFail
+        Fatal = Event_AppFail
+        Emergency = Event_AppFail
+        MELRADEXFault = Event_AppFail
+        ServiceFault = Event_AppFail
     End Enum
 
     ''' <summary>
@@ -671,10 +693,8 @@ Partial Public Class MELRADEXCommon
         ' The database utility's (031) category of connection set-up failures.
         Initialization = 159
         ' 010's spellings
-        Informational = Info
-        SystemFailure = ProcessFault
         ' 009's names (the worker)
-        AgentCommunication = 159
+        AgentCommunication = 294
         Archive = 160
         AttemptFailed = 161
         BackupStatistics = 162
@@ -762,9 +782,7 @@ Partial Public Class MELRADEXCommon
         Filematch = 240
         FileRetry = 241
         FolderOnlyScan = 242
-        General = ecGeneral
         GeneralError = 243
-        InternalError = CategorySPIInternalError
         InterProcessComm = 244
         JobCancelRequest = 245
         JobEvent = 246
@@ -784,7 +802,6 @@ Partial Public Class MELRADEXCommon
         Operation_Warning = 260
         PathFailure = 261
         [Preview] = 262
-        Processing = 263
         ReadFailure = 264
         RecycleBinWarning = 265
         RescanAllFilesMissing = 266
@@ -819,6 +836,93 @@ Partial Public Class MELRADEXCommon
         NetworkFile = 291
         OfflineMode = 292
         ReconnectFailed = 293
+        ' 010's spellings
+        Informational = Info
+        SystemFailure = ProcessFault
+        ' The file-IO service's categories (016/017), from 300 on.
+        Unknown = None
+        FileNotFound = NotFound
+        Cancel = CanceledByUser
+        UserAbort = CanceledByUser
+        PrevFileExists = AlreadyExists
+        ArchiveExtract = 300
+        Arguments = 301
+        BadConnection = 302
+        CantOpenParent = 303
+        ComPublicInterface = 304
+        ComServer_DestinationFailure = 305
+        ComServer_DirectConnectFailure = 306
+        CommErrorGen = 307
+        ConnectionLost = 308
+        Connectivity = 309
+        Copy = 310
+        Data = 311
+        DeadObject = 312
+        DeltaCopy = 313
+        Diagnostics = 314
+        Disabled = 315
+        ECStates = 316
+        ExecutionStatus = 317
+        ExecutionWarning = 318
+        FTP = 319
+        File = 320
+        FileCannotBeOpened = 321
+        FileChangeDuringCreate = 322
+        FileCopySubsystem = 323
+        FileDestRequestTimedOut = 324
+        FileIO = 325
+        FileIODataDetail = 326
+        FileIO_Access = 327
+        FileNewerThanFileBeingCopied = 328
+        FileProcessingSubsystemError = 329
+        Filedata = 330
+        General = 331
+        IO = 332
+        InformationOnly = 333
+        InformationOnlyDetail = 334
+        InternalError = 335
+        Internal_Error = 336
+        InvalidOperation = 337
+        Login = 338
+        NetWorkBasic = 339
+        NetWorkData = 340
+        Network = 341
+        NoEAStreamSupport = 342
+        ObjectMissing = 343
+        Processing = 344
+        Receiving = 345
+        Relaunch = 346
+        RemoteCmdError = 347
+        Security = 348
+        SecurityCredentials = 349
+        SecurityIdentityCheck = 350
+        SendRequestToRemote = 351
+        ServiceConnectionFailure = 352
+        Service_Port_File = 353
+        SharingViolationOnByPassRetry = 354
+        TaskException = 355
+        TransmitDeltas = 356
+        WinAPI = 357
+        eConsistency = 358
+        eEndpoint = 359
+        eTask = 360
+        CopyCategory = 361
+        CopyingCleaningDestFiles = 362
+        CopyingNotAllDestinationFilesClosed = 363
+        Create = 364
+        DeleteCategory = 365
+        DeltaFile = 366
+        DestinationInUseDuringCleanup = 367
+        Directory = 368
+        DirectoryDelete = 369
+        ErrMsgCategory = 370
+        FileCannotBeAccessed = 371
+        FileFolderDelete = 372
+        GeneralFailure = 373
+        RecoveryArchiveFailed = 374
+        TargetFileAccess = 375
+        TruncateCategory = 376
+        VerifyCopyErrors = 377
     End Enum
 
 

@@ -1,3 +1,4 @@
+Imports DorleTra
 ' Added by the file-IO helper (016/017): the file-IO data that its callers name and the library
 ' lacked.
 
@@ -13,19 +14,90 @@
   <DataMember()> Public ErrorCode As Integer
 End Class
 
-''' <summary>
-''' The file-IO service keeps its received and returned requests in priority queues: a request is
-''' due by WhenToProcess, and among equals by the order in which it was stamped (RequestOrder,
-''' taken from s_RequestOrder).
-''' </summary>
+' ---- Members of the file-IO data that 016/017 use (types from their callers). ----
+
+Partial Public Class ActionPath
+  <Flags()> Public Enum FlagValues As Long
+    None = 0
+    OverwriteSecurity = &H2L
+    SkipTransmitArchiveBit = &H1L
+  End Enum
+
+End Class
+
 Partial Public Class FileTaskRequest
-  Implements IComparable(Of FileTaskRequest)
+  <Flags()> Public Enum ActionFlags As Long
+    None = 0
+    ForceFileCopyBlockServiceCallback = &H1L
+    PassThrough = &H2L
+  End Enum
 
-  Public Shared s_RequestOrder As Integer
+  <DataMember()> Public BlocksTransmitted As Long
+  <DataMember()> Public FileUtility As MELRADEXFileUtility
+  <DataMember()> Public SymKey As String
+  <DataMember()> Public SymKeyType As Integer
+  <DataMember()> Public ThreadPriority As Integer
+  ''' <summary>The open that this request's paths belong to (stays on this side).</summary>
+  <IgnoreDataMember()> Public ParentOpen As FileTaskRequest
 
-  Public Function CompareTo(other As FileTaskRequest) As Integer Implements IComparable(Of FileTaskRequest).CompareTo
-    Dim Result As Integer = WhenToProcess.CompareTo(other.WhenToProcess)
-    If Result = 0 Then Result = RequestOrder.CompareTo(other.RequestOrder)
-    Return Result
+End Class
+
+Partial Public Class MELRADEXFileRequest
+  <DataMember()> Public Version As Integer
+End Class
+
+Partial Public Class MELRADEXFileRequest2
+  <DataMember()> Public NewLastAccessTime As Long
+End Class
+
+Partial Public Class MELRADEXFileUtility
+  <Flags()> Public Enum RequestBitFlags As Integer
+    None = 0
+    ArchiveBundle = &H100
+  End Enum
+End Class
+
+Partial Public Class MELRADEXFindData
+  <DataMember()> Public RequiredPrivileges As PelneVex.MELRADEXEnums.TokenPrivileges
+End Class
+
+Partial Public Class MELRADEXVolumeInfoData
+  <DataMember()> Public TotalNumberOfBytes As Long
+End Class
+
+Partial Public Class CopyStats
+  <DataMember()> Public NumFiles As Integer
+  <DataMember()> Public BlocksCopied As Long
+  <DataMember()> Public DataBlocks As Long
+  <DataMember()> Public DataBytes As Long
+  <DataMember()> Public DeltaBlocks As Long
+  <DataMember()> Public DeltaBytes As Long
+  <DataMember()> Public BytesFromLocal As Long
+  <DataMember()> Public BytesProcessedAllStreams As Long
+  <DataMember()> Public BytesProcessedDataStream As Long
+  <DataMember()> Public HashProvider As Integer
+  <DataMember()> Public HashValue As Byte()
+
+  Public Function Clone() As CopyStats
+    Return DeepCopy(Me)
   End Function
 End Class
+
+
+Partial Public Class MELRADEXCredentials
+  <Flags()> Public Enum CredentialFlags As Integer
+    None = 0
+    UseWindowsCredentials = &H1
+  End Enum
+  <DataMember()> Public JobId As Guid
+  <DataMember()> Public JobDisplayId As String
+  <DataMember()> Public Flags As CredentialFlags
+  <DataMember()> Public Latency As Double
+  <DataMember()> Public ConnectionDB As String
+  <DataMember()> Public Credentials As List(Of String)
+End Class
+
+Partial Public Class FileActionStatus
+  <DataMember()> Public RetransmitsPerSec As Double
+End Class
+

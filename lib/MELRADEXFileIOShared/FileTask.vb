@@ -4,7 +4,7 @@ Imports DorleTra
 
 ''' <summary>A request to the file-IO service: one action (FileAction) over a set of paths.</summary>
 <DataContract(), KnownType(GetType(FileBuffer))> Partial Public Class FileTaskRequest
-    Implements IDisposable
+    Implements IDisposable, IComparable(Of FileTaskRequest)
 
     Public Enum ActionRequests As Integer
         ActionResult
@@ -149,6 +149,36 @@ Imports DorleTra
         file_Request_DestTransfer
         ConnectPath
         DisconnectPath
+        ' The file-IO service's actions (016/017).
+        Alter_File_Dest
+        ArchiveAlter
+        ArchiveAppend
+        ArchiveDelete
+        ArchiveDeleteMFT
+        CloseFiles
+        Close_Files
+        Compare_File_Dest
+        CopyFile_Dest
+        CopyFile_Request
+        Copy_Request_Response
+        Create_File_Dest
+        Delete_File
+        DeltaFile_Dest
+        DeltaFile_PrepareToCopy
+        DeltaFile_Seed
+        FileExists
+        FileUtility
+        FindData
+        FolderExists
+        OpenFiles
+        PathInfo
+        RefreshConfig
+        Rename_File
+        SendFolder
+        ServerInfo
+        VolumeInfo
+        WriteBlockResponse
+        WriteFileBlockInfo
         ' 009's names (the worker)
         GenericCopy = Copy
     End Enum
@@ -392,6 +422,8 @@ Imports DorleTra
     ''' <summary>The file-IO service's job and service objects of this request (stay on this side).</summary>
     <IgnoreDataMember()> Public JobState As Object
     <IgnoreDataMember()> Public ServiceItem As Object
+    ''' <summary>The last RequestOrder handed out (the service numbers requests in arrival order).</summary>
+    Public Shared s_RequestOrder As Integer
     ' The worker's queue (028, 009): where the request stands in the journal and scan queues.
     <DataMember()> Public IdxRel As Integer
     <DataMember()> Public QID As Guid
@@ -421,7 +453,7 @@ Imports DorleTra
     ''' <summary>The error as it crosses the wire.</summary>
     <DataMember()> Public exData As MELRADEXExceptionData
     ''' <summary>The error on this side (not sent; exData carries it).</summary>
-    <IgnoreDataMember()> Public ex As Exception
+    <IgnoreDataMember()> Public ex As MELRADEXException
 
     Public ReadOnly Property ComServerNameUpper As String
         Get
@@ -483,6 +515,11 @@ Imports DorleTra
         Copy.RequestId = Guid.NewGuid()
         Copy.RequestOrder = 1
         Return Copy
+    End Function
+
+    ''' <summary>The service's queue takes requests in the order it numbered them.</summary>
+    Public Function CompareTo(other As FileTaskRequest) As Integer Implements IComparable(Of FileTaskRequest).CompareTo
+        Return RequestOrder.CompareTo(other.RequestOrder)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -659,8 +696,12 @@ End Class
         eArchiveFileEntry = &H2000000000L
         truncateDel = &H4000000000L
         FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+        ' The file-IO service's path flags (016/017).
+        DisableStreamSupport = &H10000000000L
+        MaintainDestStateAfterCopy = &H20000000000L
+        IgnoreDestStateAfterCopy = &H40000000000L
         ' 009's names (the worker)
-        eSkip = &H10000000000L
+        eSkip = &H80000000000L
     End Enum
 
     <Flags()> Public Enum FileHistoryFlags As Long
@@ -845,7 +886,7 @@ End Class
     <DataMember()> Public DestLimitBytesPerMS As Single
     <DataMember()> Public CopyStats As CopyStats
     <DataMember()> Public ResultExData As MELRADEXExceptionData
-    <IgnoreDataMember()> Public ResultEx As Exception
+    <IgnoreDataMember()> Public ResultEx As MELRADEXException
     <DataMember()> Public FRN As FRN
     <DataMember()> Public FileIOGuid As Guid
     <DataMember()> Public AgentVersion As Integer
@@ -986,6 +1027,8 @@ End Enum
         LastBlockOrMarker = &H20000000
         LastDeltaBlock = &H40000000
         ACK = &H80000000
+        ' The older files' name for the end-of-file mark (016/017).
+        WriteEndOfData = EndOfFile
     End Enum
 
     ''' <summary>The same field's bits under their stream names.</summary>
