@@ -56,7 +56,7 @@ Partial Friend Class RootPathItem
           If (Me.Flags And RootPathFlags.ServerIsSnapshotCapable) Then NewActionPath.Flags = NewActionPath.Flags Or ActionPath.ActionPathFlags.SnapshotCapable
 
           'Figure out the first level path and the file name
-          NewActionPath.RootPath = RootPathInfo.get_DriveOrShare(False)
+          NewActionPath.RootPath = RootPathInfo.DriveOrShare
           ' The empty file name makes the request address only the drive or share root.
           NewActionPath.FileName = ""
 

@@ -92,5 +92,18 @@ Public Module WorkerSPINames
     Public Function SPI_ParseDelimitedString(ByVal c As DorleTra.MELRADEXCommon, ByRef InputStr As String, Optional ByVal Delimiter As String = ",") As String
         Return c.MELRADEX_ParseDelimitedString(InputStr, Delimiter)
     End Function
+
+    <Extension>
+    Public Function CreateSPIException(ByVal d As DorleTra.MELRADEXExceptionData, ByVal c As DorleTra.MELRADEXCommon) As DorleTra.MELRADEXException
+        Return d.CreateMELRADEXException(c)
+    End Function
 End Module
+End Namespace
+
+Namespace Global.DorleTra
+Partial Public Class MELRADEXException
+    Public Shared Function SPI_ExceptionMessage(ByVal ex As Exception) As String
+        Return MELRADEX_ExceptionMessage(ex)
+    End Function
+End Class
 End Namespace

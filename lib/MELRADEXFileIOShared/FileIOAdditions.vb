@@ -88,6 +88,9 @@ Partial Public Class MELRADEXCredentials
   <Flags()> Public Enum CredentialFlags As Integer
     None = 0
     UseWindowsCredentials = &H1
+    ' the worker's (009)
+    UseCallersPermissions = &H2
+    SentienceAdminChecked = &H4
   End Enum
   <DataMember()> Public JobId As Guid
   <DataMember()> Public JobDisplayId As String

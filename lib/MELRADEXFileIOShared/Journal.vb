@@ -158,7 +158,7 @@ End Class
 End Class
 
 ''' <summary>Monitor events for a job.</summary>
-<DataContract()> Public Class ResponseMonitorEvents
+<DataContract()> Partial Public Class ResponseMonitorEvents
     <DataMember()> Public RequestId As Guid
 
     Public Function Clone() As ResponseMonitorEvents

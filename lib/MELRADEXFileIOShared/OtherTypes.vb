@@ -3,12 +3,6 @@
 
 
 
-<DataContract()> Public Class MonitorEvent
-End Class
-
-<DataContract()> Public Class LogTraceItems
-End Class
-
 <DataContract()> Public Class MELRADEXCredentials
 End Class
 

@@ -501,7 +501,7 @@ End Class
 End Class
 
 ''' <summary>A lock that a job holds on a file or folder.</summary>
-<DataContract()> Public Class LockStatus
+<DataContract()> Partial Public Class LockStatus
     <Flags()> Public Enum LockStatus_Flags
         None = 0
         IsFolder = &H1
