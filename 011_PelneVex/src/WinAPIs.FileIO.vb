@@ -25,6 +25,20 @@ Partial Public Class WinAPIs
     ERROR_CANCELLED = 1223
     ERROR_PRIVILEGE_NOT_HELD = 1314
     ERROR_INTERNET_TIMEOUT = 12002
+    ' the worker's (009) names, with the Windows SDK's values
+    FileNotFound = ERROR_FILE_NOT_FOUND
+    PathNotFound = ERROR_PATH_NOT_FOUND
+    InvalidDrive = 15 ' ERROR_INVALID_DRIVE
+    NotReady = 21 ' ERROR_NOT_READY
+    BadNetPath = 53 ' ERROR_BAD_NETPATH
+    NetNameDeleted = ERROR_NETNAME_DELETED
+    BadNetName = 67 ' ERROR_BAD_NET_NAME
+    DeviceDoesNotExist = 433 ' ERROR_DEVICE_DOES_NOT_EXIST
+    BadDevice = 1200 ' ERROR_BAD_DEVICE
+    ConnectionUnavailable = 1201 ' ERROR_CONNECTION_UNAVAIL
+    NoNetOrBadPath = 1203 ' ERROR_NO_NET_OR_BAD_PATH
+    NoNetwork = 1222 ' ERROR_NO_NETWORK
+    NetworkUnreachable = 1231 ' ERROR_NETWORK_UNREACHABLE
   End Enum
 
   Public Enum StreamIds As Integer

@@ -55,7 +55,10 @@ Partial Public Class WinAPIs
   End Structure
 End Class
 
+' The worker names SureSyncEnums' sets under MELRADEXEnums too (SPIEnums.RootPathFlags beside
+' SureSyncEnums.RootPathFlags): MELRADEXEnums takes them from SureSyncEnums.
 Partial Public Class MELRADEXEnums
+  Inherits SureSyncEnums
   <Flags> Public Enum SIDTransform_Flags As Integer
     AllowCrossDomain = &H1
     Dest_Verify_Failed = &H2
@@ -569,6 +572,122 @@ Public Class SureSyncEnums
   End Enum
   <Flags> Public Enum FolderRuleFlags As Long
     AllDirLocal = &H1L
+  End Enum
+End Class
+End Namespace
+
+' Added by the worker helper (009), from its callers: more of the sets it names under
+' MELRADEXEnums (SPIEnums), MFTEnums and WinAPIs.
+Namespace Global.PelneVex
+Partial Public Class MELRADEXEnums
+  ''' <summary>The kind of change a queued request stands for (FileTaskRequest.ChangeEvent). The
+  ''' queue manager (028) keeps a queued request's ChangeEvent 4, the low grade event of the change
+  ''' logs: a write.</summary>
+  Public Enum MonitorChangeEvents As Integer
+    mceNone = 0
+    CreateEvent = 1
+    DeleteEvent = 2
+    RenameOldEvent = 3
+    WriteEvent = 4
+    RenameNewEvent = 5
+    eDirCreate = 6
+    eDirModified = 7
+    mceDeletedFolder = 8
+    mceJustScan = 9
+    ContainedInFolderCreated = 10
+    eChangeJrnl = 11
+    eMonitorCreated = 12
+    eRetryChange = 13
+    FolderScanChanged = 14
+    moneventtruncatedelete = 15
+    TimeDelayedScanRelationship = 16
+    ' the same events under other names
+    Deleted = DeleteEvent
+    FileDelete = DeleteEvent
+    moneventdelete = DeleteEvent
+    RSA_CHANGE_DELETED = DeleteEvent
+    Modified = WriteEvent
+    RSA_CHANGE_MODIFIED = WriteEvent
+    Renamed = RenameNewEvent
+    Moved = RenameNewEvent
+    FileNameMod = RenameNewEvent
+    moneventrename = RenameNewEvent
+    RSA_CHANGE_MOVED_TO = RenameNewEvent
+    eRenameNewJrnl = RenameNewEvent
+    RSA_CHANGE_MOVED_FROM = RenameOldEvent
+    DirWrite = eDirModified
+    ModifyFolder_ChangeEvent = eDirModified
+    DeleteFolder_ChangeEvent = mceDeletedFolder
+    moneventfolderdelete = mceDeletedFolder
+  End Enum
+
+  ''' <summary>Groups of a journal record's reasons (FileTaskRequest.MonReason holds the USN reason
+  ''' bits), with the Windows SDK's values.</summary>
+  <Flags> Public Enum MonitorReasons As Integer
+    ChangedLastWrite = &H1 Or &H2 Or &H4   ' USN_REASON_DATA_OVERWRITE, _EXTEND, _TRUNCATION
+    Added = &H100                          ' USN_REASON_FILE_CREATE
+    Deleted = &H200                        ' USN_REASON_FILE_DELETE
+    ChangedFileName = &H1000 Or &H2000     ' USN_REASON_RENAME_OLD_NAME, _NEW_NAME
+  End Enum
+
+  ''' <summary>The worker's categories of its sync events, on the common categories.</summary>
+  Public Enum SyncEventCategory As Integer
+    SPISyncEventCat_Delete_file = DorleTra.MELRADEXCommon.EventCategory.DeleteCategory
+    SPISyncEventCat_SourceData_Delete = DorleTra.MELRADEXCommon.EventCategory.DeleteCategory
+    SPISyncEventCat_SourceData_file = DorleTra.MELRADEXCommon.EventCategory.File
+    SPISyncEventCat_SourceData_Folder = DorleTra.MELRADEXCommon.EventCategory.Directory
+  End Enum
+
+  ''' <summary>The SQL backup kinds of a job's schedule flags (SureSyncEnums.SchedulesFlags).</summary>
+  <Flags> Public Enum ScheduleFlags As Long
+    SqlDiffBkup = SchedulesFlags.Flags_SQLDiffBkupType
+    SqlLogBkup = SchedulesFlags.Flags_SQLTransactionLogBkupType
+  End Enum
+
+  ''' <summary>Bits of an action path's FileHistFlags beside ActionPath.FileHistoryFlags' (on bits that set leaves free).</summary>
+  <Flags> Public Enum FileHistFlags As Long
+    stsFileHist_FolderSecProb = &H100000L
+    stsFileHist_FolderModifyTimeSet = &H400000L
+  End Enum
+
+  Public Enum FileAttributesAPI As Integer
+    scIsDirectory = &H10   ' FILE_ATTRIBUTE_DIRECTORY
+  End Enum
+
+  Public Enum SPIPathNetTypes As Integer
+    NetUnknown = 0
+  End Enum
+
+  Public Enum OSTypes As Integer
+    Windows = 1
+  End Enum
+
+  <Flags> Public Enum SPILog_DetailLevel As Long
+    TraceSecurity = LogDetailLevels.SecurityDescriptors
+  End Enum
+
+  ''' <summary>Kinds of SQL backup file (as ActionPath.SQLBackupFileTypes numbers them).</summary>
+  Public Enum SQLServerTypes As Integer
+    LogBackup = 2
+  End Enum
+End Class
+
+Partial Public Class MFTEnums
+  ''' <summary>MFT names of event categories, on the common categories.</summary>
+  Public Enum EventCategories As Integer
+    ArchiveOp = DorleTra.MELRADEXCommon.EventCategory.Archive
+    SQLBackupFiles = DorleTra.MELRADEXCommon.EventCategory.SQLProtect
+  End Enum
+End Class
+
+Partial Public Class WinAPIs
+  ''' <summary>The worker's name of APIErrors.</summary>
+  Public Enum ErrorCodes As Integer
+    ERROR_SUCCESS = APIErrors.ERROR_SUCCESS
+    ERROR_NO_MORE_FILES = APIErrors.ERROR_NO_MORE_FILES
+    ERROR_SHARING_VIOLATION = APIErrors.ERROR_SHARING_VIOLATION
+    ERROR_NETNAME_DELETED = APIErrors.ERROR_NETNAME_DELETED
+    ERROR_BAD_NET_NAME = APIErrors.BadNetName
   End Enum
 End Class
 End Namespace
