@@ -90,8 +90,8 @@ Public Class SureSyncEnums
     syncnone = 0
     [None] = 0
     NotSet = 0
-    Idle = 1
-    eIdle = 1
+    Idle = 0
+    eIdle = 0
     Initializing = 2
     Starting = 3
     eActive = 4
@@ -145,6 +145,17 @@ Public Class SureSyncEnums
     SyncSts_JobFailed = 62
     SyncStsErrorAbortInit = 63
     missingDataError = 64
+    ' SyncCommon's (022) names: the states below WaitForCompletion are the running ones.
+    Active = eActive
+    JOB_IN_PROGRESS = eActive
+    WAITING_PREVIEW_STARTUP = Initializing
+    WaitingForCompletion = WaitForCompletion
+    WaitCanceling = Canceling
+    ON_JOB_CANCEL = Canceling
+    JobHasFailed = eFailed
+    SYSTEM_ERROR = [Error]
+    SyncFatalError = 65
+    UserLicenseFileAlert = 66
   End Enum
   Public Enum ScanReasons As Integer
     srNone = 0

@@ -11,28 +11,13 @@ Imports MELRADEXComServiceSetLib
 ''' (009 above all, 022, 024-031).
 ''' </summary>
 Public Class SyncCommon
+  ' The job status (SyncStsTypes) and the other sets of SureSyncEnums, under the names the
+  ' callers give them here (SyncCommon.SyncStsTypes).
+  Inherits PelneVex.SureSyncEnums
   Implements IDisposable
   Private Const ModuleName As String = "SyncCommon"
 
 #Region "Types"
-  ''' <summary>Status of the running job. Values below WaitForCompletion are running states.</summary>
-  Public Enum SyncStsTypes As Integer
-    Idle = 0
-    Active = 1
-    JOB_IN_PROGRESS = Active
-    WAITING_PREVIEW_STARTUP = 2
-    WaitForCompletion = 10
-    WaitingForCompletion = WaitForCompletion
-    WaitCanceling = 11
-    ON_JOB_CANCEL = 12
-    Cancelled = 13
-    ShuttingDown = 14
-    JobHasFailed = 20
-    SyncFatalError = 21
-    SYSTEM_ERROR = 22
-    UserLicenseFileAlert = 23
-  End Enum
-
   ''' <summary>Schedules.ScheduleType: 0 and 1 are the types that take a busy lock.</summary>
   Public Enum ScheduleTypes As Byte
     Scheduled = 0
