@@ -524,6 +524,53 @@ Public Class SureSyncEnums
     RulesFlagMigrateSuffixShare = &H10L
     RulesFlagMigrateSuffixUser = &H20L
   End Enum
+  ' Rule, job and relation flag sets that the worker names under RuleItem, RuleDefinition and
+  ' JobItem (which take SureSyncEnums' sets), on bits above the 32-bit flag words.
+  <Flags> Public Enum RuleFlags2 As Long
+    eIgnoreClnAttrOn = &H100000000L
+    eIncRemArchive = &H200000000L
+    eOverrideReadOnly = &H400000000L
+    RuleCopyShare = &H800000000L
+    RuleCopyShareReset = &H1000000000L
+  End Enum
+  <Flags> Public Enum RuleFlagsEnum As Long
+    RuleCopyDeletedFiles = &H100000000L
+    RuleCopyErrPrompt = &H200000000L
+  End Enum
+  <Flags> Public Enum RuleFlags2Enum As Long
+    RuleCopyShareDeletable = &H100000000L
+    RuleFileOpenOnSourceDestOnly = &H200000000L
+  End Enum
+  <Flags> Public Enum Flags2Enum As Long
+    DeleteArchTempFolder = &H100000000L
+    LeaveArchTempDestFolder = &H200000000L
+    LeaveArchTempSrcFolder = &H400000000L
+    NoBackupPriv = &H800000000L
+  End Enum
+  <Flags> Public Enum SyncFlagHists As Long
+    eCreatedAfterLastChecked = &H100000000L
+    eDoSrcDirDelete = &H200000000L
+    eNoOvrWrite = &H400000000L
+    eQuickCopyDirAttr = &H800000000L
+    eQuickCopyFileAttr = &H1000000000L
+    eSkipMult = &H2000000000L
+    eThoroughCopyDirAttr = &H4000000000L
+    eThoroughCopyFileAttr = &H8000000000L
+  End Enum
+  <Flags> Public Enum RelationItemFlags As Long
+    RelationItemFlagCopyToSubfolder = &H100000000L
+    RelationItemFlagCreateDirOnDest = &H200000000L
+    RelationItemFlagScanMostRecent = &H400000000L
+  End Enum
+  <Flags> Public Enum JobFlags As Long
+    MirrorFlag = &H100000000L
+    OneDirOnly = &H200000000L
+  End Enum
+  <Flags> Public Enum JobStatusFlags As Long
+    DeltaForStrm = &H100000000L
+    NoFlagsSet = 0
+    OptionKeepStreams = &H400000000L
+  End Enum
   <Flags> Public Enum RuleFlags As Long
     AllowPartialCopy = &H2L
     APIWaitForever = &H20000L
