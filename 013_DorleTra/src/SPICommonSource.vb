@@ -34,6 +34,11 @@ Public Module SPICommonSource
         Return c.cMELRADEXLog
     End Function
 
+    ''' <summary>The common instance's log, as the worker names it without the instance.</summary>
+    Public Function cSPILog() As MELRADEXLog
+        Return cMELRADEX.cMELRADEXLog
+    End Function
+
     <Extension>
     Public Function SPI_GetLogonId(ByVal c As MELRADEXCommon) As String
         Return c.MELRADEX_GetLogonId()
