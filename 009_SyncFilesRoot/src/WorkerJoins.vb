@@ -13,3 +13,11 @@ Namespace SyncFilesRoot
         Inherits SureSyncEnums
     End Class
 End Namespace
+
+Namespace SyncFilesRoot
+    ''' <summary>Time spans in seconds that the schedules use.</summary>
+    Friend Module WorkerConstants
+        Friend Const SecondsPerMinute As Integer = 60
+        Friend Const SecondsPerDay As Integer = 86400
+    End Module
+End Namespace
