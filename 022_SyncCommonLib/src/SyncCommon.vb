@@ -172,8 +172,36 @@ Public Class SyncCommon
                            Optional ByVal MsgNum As Object = Nothing, Optional ByVal SourceRootId As Object = Nothing,
                            Optional ByVal NodeId As Long = 0, Optional ByVal DisplayPath As String = "",
                            Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
-                           Optional ByVal DestRootId As Integer = 0) As Boolean
+                           Optional ByVal DestRootId As Integer = 0,
+                           Optional ByVal RootPathId As Integer = 0, Optional ByVal desc As String = Nothing,
+                           Optional ByVal ExtDetailText As String = Nothing, Optional ByVal SyncFolderId As Integer = 0,
+                           Optional ByVal alertSearchFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal AlertFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal AlertFilters As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal AlertFilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal bytesTransferred As Decimal = 0, Optional ByVal spentTime As Double = 0,
+                           Optional ByVal LocalPath As String = Nothing, Optional ByVal Location As String = Nothing,
+                           Optional ByVal ShareName As String = Nothing, Optional ByVal ComServer As String = Nothing,
+                           Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0) As Boolean
     Dim Routine As Integer
+    ' The worker's (009) names of the same values: root, display path, folder node, alert type,
+    ' bytes, duration, file, agent and job.
+    If RootPathId <> 0 Then SourceRootId = RootPathId
+    If desc IsNot Nothing Then DisplayPath = desc
+    If ExtDetailText IsNot Nothing Then DisplayPath = ExtDetailText
+    If SyncFolderId <> 0 Then NodeId = SyncFolderId
+    For Each Filter As AlertFilter_FilterTypes In {alertSearchFilter, AlertFilter, AlertFilters, AlertFilterType}
+      If Filter <> AlertFilter_FilterTypes.NotSet Then FilterType = Filter
+    Next
+    If bytesTransferred <> 0 Then BytesCopied = bytesTransferred
+    If spentTime <> 0 Then Duration = spentTime
+    For Each Name As String In {LocalPath, Location, ShareName}
+      If Name IsNot Nothing Then FileName = Name
+    Next
+    For Each Name As String In {ComServer, ComServiceName}
+      If Name IsNot Nothing Then AgentName = Name
+    Next
+    If JobScheduleID <> 0 Then RelationId = JobScheduleID
     Try
       Routine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
       If EventTime = Nothing OrElse EventTime <= DBDateZero Then EventTime = DateTime.UtcNow
@@ -280,7 +308,10 @@ Public Class SyncCommon
   ''' <summary>A job log entry for an exception: severity and category from the exception.</summary>
   Public Function LogEvent(ByVal Exception As Exception, Optional ByVal AgentName As String = "", Optional ByVal FileName As String = "",
                            Optional ByVal ForceEntry As Boolean = False,
-                           Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet) As Boolean
+                           Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal RelationId As Integer = -1, Optional ByVal RootPathId As Integer = 0,
+                           Optional ByVal SyncFolderId As Integer = 0, Optional ByVal ExtDetailText As String = "",
+                           Optional ByVal AlertFilters As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet) As Boolean
     Dim Severity As EventSeverity = EventSeverity.Event_Exception
     Dim Category As EventCategory = EventCategory.None
     Dim mex As MELRADEXException = TryCast(Exception, MELRADEXException)
@@ -288,8 +319,9 @@ Public Class SyncCommon
       If mex.EventSeverity <> EventSeverity.Event_None Then Severity = mex.EventSeverity
       Category = mex.EventCategory
     End If
-    Return LogEvent(Severity, Category, Exception.Message, Nothing, FileName, ForceEntry, AgentName, False, 0, 0, -1, False, True,
-                    Nothing, Nothing, 0, "", FilterType)
+    If AlertFilters <> AlertFilter_FilterTypes.NotSet Then FilterType = AlertFilters
+    Return LogEvent(Severity, Category, Exception.Message, Nothing, FileName, ForceEntry, AgentName, False, 0, 0, RelationId, False, True,
+                    Nothing, If(RootPathId <> 0, CObj(RootPathId), Nothing), SyncFolderId, ExtDetailText, FilterType)
   End Function
 #End Region
 
