@@ -173,7 +173,7 @@ Public Class SyncCommon
                            Optional ByVal NodeId As Long = 0, Optional ByVal DisplayPath As String = "",
                            Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
                            Optional ByVal DestRootId As Integer = 0,
-                           Optional ByVal RootPathId As Integer = 0, Optional ByVal desc As String = Nothing,
+                           Optional ByVal RootPathId As Object = Nothing, Optional ByVal desc As String = Nothing,
                            Optional ByVal ExtDetailText As String = Nothing, Optional ByVal SyncFolderId As Integer = 0,
                            Optional ByVal alertSearchFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
                            Optional ByVal AlertFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
@@ -184,9 +184,9 @@ Public Class SyncCommon
                            Optional ByVal ShareName As String = Nothing, Optional ByVal ComServer As String = Nothing,
                            Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0) As Boolean
     Dim Routine As Integer
-    ' The worker's (009) names of the same values: root, display path, folder node, alert type,
-    ' bytes, duration, file, agent and job.
-    If RootPathId <> 0 Then SourceRootId = RootPathId
+    ' The worker's (009) names of the same values: root (the job log keeps an integer root id),
+    ' display path, folder node, alert type, bytes, duration, file, agent and job.
+    If TypeOf RootPathId Is Integer Then SourceRootId = RootPathId
     If desc IsNot Nothing Then DisplayPath = desc
     If ExtDetailText IsNot Nothing Then DisplayPath = ExtDetailText
     If SyncFolderId <> 0 Then NodeId = SyncFolderId
@@ -306,12 +306,21 @@ Public Class SyncCommon
   End Function
 
   ''' <summary>A job log entry for an exception: severity and category from the exception.</summary>
+  ''' <remarks>The worker's (009) form: after ForceEntry the bytes and time of the transfer, the job,
+  ''' its run (JobId), the folder and log entry it concerns, the display path and the alert type;
+  ''' the job log keeps the job, the display path and the alert type (an integer root id).</remarks>
   Public Function LogEvent(ByVal Exception As Exception, Optional ByVal AgentName As String = "", Optional ByVal FileName As String = "",
                            Optional ByVal ForceEntry As Boolean = False,
+                           Optional ByVal BytesTransmitted As Decimal = 0, Optional ByVal TransmissionTime As Double = 0,
+                           Optional ByVal RelationId As Integer = -1, Optional ByVal JobId As Guid = Nothing,
+                           Optional ByVal FolderId As Object = Nothing, Optional ByVal LogId As Long = 0,
+                           Optional ByVal FullPath As String = "",
+                           Optional ByVal AlertFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
                            Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
-                           Optional ByVal RelationId As Integer = -1, Optional ByVal RootPathId As Integer = 0,
+                           Optional ByVal RootPathId As Object = Nothing,
                            Optional ByVal SyncFolderId As Integer = 0, Optional ByVal ExtDetailText As String = "",
-                           Optional ByVal AlertFilters As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet) As Boolean
+                           Optional ByVal AlertFilters As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal IdxRel As Integer = 0) As Boolean
     Dim Severity As EventSeverity = EventSeverity.Event_Exception
     Dim Category As EventCategory = EventCategory.None
     Dim mex As MELRADEXException = TryCast(Exception, MELRADEXException)
@@ -320,8 +329,11 @@ Public Class SyncCommon
       Category = mex.EventCategory
     End If
     If AlertFilters <> AlertFilter_FilterTypes.NotSet Then FilterType = AlertFilters
-    Return LogEvent(Severity, Category, Exception.Message, Nothing, FileName, ForceEntry, AgentName, False, 0, 0, RelationId, False, True,
-                    Nothing, If(RootPathId <> 0, CObj(RootPathId), Nothing), SyncFolderId, ExtDetailText, FilterType)
+    If AlertFilter <> AlertFilter_FilterTypes.NotSet Then FilterType = AlertFilter
+    If IdxRel <> 0 Then RelationId = IdxRel
+    If Len(FullPath) > 0 Then ExtDetailText = FullPath
+    Return LogEvent(Severity, Category, Exception.Message, Nothing, FileName, ForceEntry, AgentName, False, BytesTransmitted, TransmissionTime, RelationId, False, True,
+                    Nothing, If(TypeOf RootPathId Is Integer, RootPathId, Nothing), SyncFolderId, ExtDetailText, FilterType)
   End Function
 #End Region
 
