@@ -93,6 +93,16 @@ Public Module WorkerSPINames
         Return c.MELRADEX_ParseDelimitedString(InputStr, Delimiter)
     End Function
 
+    ''' <summary>The worker's form of SPI_ErrAttach: without RaiseIt (the error is not raised).</summary>
+    <Extension>
+    Public Sub SPI_ErrAttach(ByVal c As DorleTra.MELRADEXCommon, ByVal Number As Int32, ByVal Desc As String, ByVal ClearIt As Boolean,
+                             ByVal DLLErrorCode As Int32, ByVal AddToSaved As Boolean,
+                             ByVal EventSeverity As DorleTra.MELRADEXCommon.EventSeverity,
+                             ByVal EventCategory As DorleTra.MELRADEXCommon.EventCategory,
+                             ByVal Exception As System.Exception, ByVal Suffix As String)
+        c.MELRADEX_ErrAttach(Number, Desc, ClearIt, False, DLLErrorCode, AddToSaved, EventSeverity, EventCategory, Exception, Suffix)
+    End Sub
+
     <Extension>
     Public Function CreateSPIException(ByVal d As DorleTra.MELRADEXExceptionData, ByVal c As DorleTra.MELRADEXCommon) As DorleTra.MELRADEXException
         Return d.CreateMELRADEXException(c)
@@ -101,6 +111,16 @@ End Module
 End Namespace
 
 Namespace Global.DorleTra
+Partial Public Class MELRADEXCommon
+    ''' <summary>The worker's form of MELRADEX_ErrAttach: without RaiseIt (the error is not raised).</summary>
+    Public Sub MELRADEX_ErrAttach(ByVal Number As Int32, ByVal Desc As String, ByVal ClearIt As Boolean,
+                                  ByVal DLLErrorCode As Int32, ByVal AddToSaved As Boolean,
+                                  ByVal EventSeverity As EventSeverity, ByVal EventCategory As EventCategory,
+                                  ByVal Exception As System.Exception, ByVal Suffix As String)
+        MELRADEX_ErrAttach(Number, Desc, ClearIt, False, DLLErrorCode, AddToSaved, EventSeverity, EventCategory, Exception, Suffix)
+    End Sub
+End Class
+
 Partial Public Class MELRADEXException
     Public Shared Function SPI_ExceptionMessage(ByVal ex As Exception) As String
         Return MELRADEX_ExceptionMessage(ex)
