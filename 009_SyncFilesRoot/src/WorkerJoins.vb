@@ -11,6 +11,30 @@ Namespace SyncFilesRoot
 
     Partial Friend Class JobItem
         Inherits SureSyncEnums
+
+        ''' <summary>The callers' name of RelationId.</summary>
+        ReadOnly Property RelItemId As Integer
+            Get
+                Return RelationId
+            End Get
+        End Property
+    End Class
+
+    ' The callers name the default properties of these classes Item.
+    Partial Friend Class RootPathItem
+        ReadOnly Property Item(ByVal SuppressLocal As Boolean) As String
+            Get
+                Return QualifiedRootPath(SuppressLocal)
+            End Get
+        End Property
+    End Class
+
+    Partial Friend Class JobItemsSet
+        ReadOnly Property Item(ByVal Index As Integer, Optional ByVal InitNewRel As Boolean = False) As JobItem
+            Get
+                Return JobItem(Index, InitNewRel)
+            End Get
+        End Property
     End Class
 End Namespace
 
@@ -20,4 +44,24 @@ Namespace SyncFilesRoot
         Friend Const SecondsPerMinute As Integer = 60
         Friend Const SecondsPerDay As Integer = 86400
     End Module
+End Namespace
+
+Namespace SyncFilesRoot
+    ''' <summary>The built-in rule definitions (RuleDefinitions' slots 1 to 15), numbered in the order
+    ''' in which InitRuleDefinition sets them up.</summary>
+    Friend Enum RuleNumbers As Short
+        eDstDel = 1
+        eSrcExists
+        eMultiNewer
+        eMultiNewer_eMultiOlder
+        eNewer
+        eNewer_eLarger
+        eNewerOrSame
+        eDstDel_eDstExists
+        eMove
+        eMove_eNoneDeleted
+        eMove_eNoneDeleted_eRestoreOrig
+        eMove_eRestoreOrig
+        eLarger
+    End Enum
 End Namespace
