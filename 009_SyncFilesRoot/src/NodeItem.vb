@@ -519,7 +519,7 @@ Friend Class NodeItem
                                                          rtnDataList.Count))
                 End If
 
-                For Each data In rtnDataList
+                For Each data As HistoryQueryItem In rtnDataList
 
                     If SyncRunMode <> SureSyncEnums.SyncRunModes.EXEC_BACKUP_THIN Then
 

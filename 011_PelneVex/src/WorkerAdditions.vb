@@ -749,3 +749,83 @@ Partial Public Class WinAPIs
   End Enum
 End Class
 End Namespace
+
+' Added by the worker helper (009): the Win32 network-management, account and process calls that
+' the worker's share and group migration (MigratePro) and its start make, as Windows declares them.
+Namespace Global.PelneVex
+Partial Public Class WinAPIs
+  <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure LOCALGROUP_USERS_INFO_0
+    <MarshalAs(UnmanagedType.LPWStr)> Public lgrui0_name As String
+  End Structure
+
+  <StructLayout(LayoutKind.Sequential)> Public Structure LOCALGROUP_MEMBERS_INFO_0
+    Public lgrmi0_sid As IntPtr
+  End Structure
+
+  ''' <summary>USN reason bits the worker tests (Windows SDK values).</summary>
+  <Flags()> Public Enum EnumMonitorReasons As Integer
+    USN_REASON_FILE_CREATE = &H100
+    USN_REASON_SECURITY_CHANGE = &H800
+  End Enum
+
+  ''' <summary>A file's attributes by name, for the worker's traces.</summary>
+  Public Shared Function SPI_FormatFileAttr(ByVal Attr As Integer) As String
+    Return CType(Attr, IO.FileAttributes).ToString
+  End Function
+
+  <DllImport("kernel32.dll")> Public Shared Function GetCurrentProcessId() As Integer
+  End Function
+  <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
+  Public Shared Function LookupAccountName(ByVal lpSystemName As String, ByVal lpAccountName As String, ByVal Sid As IntPtr, ByRef cbSid As Integer,
+                                           ByVal ReferencedDomainName As System.Text.StringBuilder, ByRef cchReferencedDomainName As Integer, ByRef peUse As SID_NAME_USE) As Boolean
+  End Function
+  <DllImport("advapi32.dll")> Public Shared Function IsValidSid(ByVal pSid As IntPtr) As Boolean
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetUserGetLocalGroups(ByVal servername As String, ByVal username As String, ByVal level As Integer, ByVal flags As Integer, ByRef bufptr As IntPtr,
+                                               ByVal prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetUserGetGroups(ByVal servername As String, ByVal username As String, ByVal level As Integer, ByRef bufptr As IntPtr,
+                                          ByVal prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetUserSetGroups(ByVal servername As String, ByVal username As String, ByVal level As Integer, ByVal buf As IntPtr, ByVal num_entries As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetUserGetInfo(ByVal servername As String, ByVal username As String, ByVal level As Integer, ByRef bufptr As IntPtr) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetLocalGroupGetInfo(ByVal servername As String, ByVal groupname As String, ByVal level As Integer, ByRef bufptr As IntPtr) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetLocalGroupAddMembers(ByVal servername As String, ByVal groupname As String, ByVal level As Integer, ByVal buf As IntPtr, ByVal totalentries As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetLocalGroupDelMembers(ByVal servername As String, ByVal groupname As String, ByVal level As Integer, ByRef buf As LOCALGROUP_MEMBERS_INFO_0, ByVal totalentries As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetLocalGroupGetMembers(ByVal servername As String, ByVal localgroupname As String, ByVal level As Integer, ByRef bufptr As IntPtr,
+                                                 ByVal prefmaxlen As Integer, ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resumehandle As IntPtr) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetLocalGroupSetMembers(ByVal servername As String, ByVal groupname As String, ByVal level As Integer, ByVal buf As IntPtr, ByVal totalentries As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetShareAdd(ByVal servername As String, ByVal level As Integer, ByRef buf As SHARE_INFO_502, ByRef parm_err As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetShareDel(ByVal servername As String, ByVal netname As String, ByVal reserved As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetShareGetInfo(ByVal servername As String, ByVal netname As String, ByVal level As Integer, ByRef bufptr As IntPtr) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetShareSetInfo(ByVal servername As String, ByVal netname As String, ByVal level As Integer, ByVal buf As IntPtr, ByRef parm_err As Integer) As Integer
+  End Function
+  <DllImport("netapi32.dll", CharSet:=CharSet.Unicode)>
+  Public Shared Function NetShareEnum(ByVal servername As String, ByVal level As Integer, ByRef bufptr As IntPtr, ByVal prefmaxlen As Integer,
+                                      ByRef entriesread As Integer, ByRef totalentries As Integer, ByRef resume_handle As Integer) As Integer
+  End Function
+End Class
+End Namespace
