@@ -91,7 +91,7 @@ Partial Module SyncFiles
         If ftRequest.IsFolder Then
             Dim ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(5)
+                .WhenToProcess = Date.UtcNow.AddSeconds(5)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = NewSubFolderAndFile & "\"
@@ -116,7 +116,7 @@ Partial Module SyncFiles
 
             ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(5)
+                .WhenToProcess = Date.UtcNow.AddSeconds(5)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = NewSubFolder
@@ -133,7 +133,7 @@ Partial Module SyncFiles
 
             ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(6)
+                .WhenToProcess = Date.UtcNow.AddSeconds(6)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = ftRequest.Subfolder & ftRequest.PrimaryFileName & "\"
@@ -151,7 +151,7 @@ Partial Module SyncFiles
 
             ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(6)
+                .WhenToProcess = Date.UtcNow.AddSeconds(6)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = ftRequest.Subfolder
@@ -167,7 +167,7 @@ Partial Module SyncFiles
         Else
             Dim ftrFile = ftRequest.Clone(False, False, False)
             With ftrFile
-                .WhenToProcess = UtcNow.AddSeconds(2)
+                .WhenToProcess = Date.UtcNow.AddSeconds(2)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = NewSubFolder
@@ -183,7 +183,7 @@ Partial Module SyncFiles
 
             ftrFile = ftRequest.Clone(False, False, False)
             With ftrFile
-                .WhenToProcess = UtcNow.AddSeconds(2)
+                .WhenToProcess = Date.UtcNow.AddSeconds(2)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = ftRequest.Subfolder

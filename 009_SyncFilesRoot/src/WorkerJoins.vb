@@ -65,3 +65,16 @@ Namespace SyncFilesRoot
         eLarger
     End Enum
 End Namespace
+
+Namespace SyncFilesRoot
+    ''' <summary>The licences a server's LicensedUse (its product flags) grants, under the worker's names.
+    ''' The web licence has no product flag in the server set.</summary>
+    <Flags> Friend Enum ServerLicensedUse As Integer
+        ProLic = QuaroTo.MELRADEXServerItem.ProductFlags.SureSync
+        ServerProLic = QuaroTo.MELRADEXServerItem.ProductFlags.SureSync
+        ProArchiveLic = QuaroTo.MELRADEXServerItem.ProductFlags.ArchiveSource
+        AgentProLic = QuaroTo.MELRADEXServerItem.ProductFlags.ComAgent
+        SQLProtectLic = QuaroTo.MELRADEXServerItem.ProductFlags.SQLProtect
+        ProWebLic = &H200
+    End Enum
+End Namespace

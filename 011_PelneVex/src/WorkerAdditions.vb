@@ -532,6 +532,18 @@ Public Class SureSyncEnums
     eOverrideReadOnly = &H400000000L
     RuleCopyShare = &H800000000L
     RuleCopyShareReset = &H1000000000L
+    CheckNewUserMustChangePwd = &H2000000000L
+    DoApplyDescription = &H4000000000L
+    DoApplyPermissions = &H8000000000L
+    DoApplyShareName = &H10000000000L
+  End Enum
+  ''' <summary>The migration's bits of a rule's Flags2 (the worker names them ArchJobEntity.ArchJobFlags2).</summary>
+  <Flags> Public Enum ArchJobFlags2 As Long
+    DeleteSource = &H20000000000L
+    MigrateAttributes = &H40000000000L
+    MigrateInprodManagementSecurity = &H80000000000L
+    MigrateShares = &H100000000000L
+    NoMigrateSecurity = &H200000000000L
   End Enum
   <Flags> Public Enum RuleFlagsEnum As Long
     RuleCopyDeletedFiles = &H100000000L
