@@ -109,3 +109,28 @@ Friend Enum StatusMsg
     ISYSRecoverJournalWork
     MOAdminComStart
 End Enum
+
+' The scan and queue messages the worker names by constant (numbered in declaration order too).
+Friend Module SyncWatchMsgIds
+    Friend Const iSPI_Any_Scan_Timer_Expired As Integer = 0
+    Friend Const iSPI_Changed_During_Processing As Integer = 1
+    Friend Const iSPI_Checkpoint_Scheduled As Integer = 2
+    Friend Const iSPI_Checksum_Timer_Expired As Integer = 3
+    Friend Const iSPI_Completed_Scan As Integer = 4
+    Friend Const iSPI_Completed_The_Folder_Scan As Integer = 5
+    Friend Const iSPI_Error_Retry As Integer = 6
+    Friend Const iSPI_First_Full_Scan_of_Monitor As Integer = 7
+    Friend Const iSPI_Full_Scan_Requested_By_SureVerify As Integer = 8
+    Friend Const iSPI_Full_Scan_Timer_Expired As Integer = 9
+    Friend Const iSPI_Initializing_Folder_Monitor As Integer = 10
+    Friend Const iSPI_LastEvent_Timer_Expired As Integer = 11
+    Friend Const iSPI_Logging_Changes_Immediately As Integer = 12
+    Friend Const iSPI_Monitor_Timer_Expired As Integer = 13
+    Friend Const iSPI_Needs_Rescan As Integer = 14
+    Friend Const iSPI_No_Events_Found_in_Log As Integer = 15
+    Friend Const iSPI_OverDue_Full_Scan As Integer = 16
+    Friend Const iSPI_Path_Lost_During_File_Task As Integer = 17
+    Friend Const iSPI_Source_Scan_Timer_Expired As Integer = 18
+    Friend Const iSPI_SQL_Monitor_Disabled_MissingTargetPaths As Integer = 19
+    Friend Const iSPI_Starting_Folder_Scan As Integer = 20
+End Module
