@@ -78,3 +78,11 @@ Namespace SyncFilesRoot
         ProWebLic = &H200
     End Enum
 End Namespace
+
+Namespace SyncFilesRoot
+    ''' <summary>The log detail levels the worker tests, on the log's detail bits.</summary>
+    <Flags> Friend Enum DetailLevels As Long
+        DetailNone = 0
+        DetailSecurityInAudit = PelneVex.MELRADEXEnums.LogDetailLevels.SecurityDescriptors
+    End Enum
+End Namespace

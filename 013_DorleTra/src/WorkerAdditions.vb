@@ -112,6 +112,11 @@ End Namespace
 
 Namespace Global.DorleTra
 Partial Public Class MELRADEXCommon
+    ''' <summary>The worker's name of ErrAttach's "no DLL error code" (DLLErrorCode -1).</summary>
+    Public Enum EventError As Integer
+        err_None = -1
+    End Enum
+
     ''' <summary>The worker's form of MELRADEX_ErrAttach: without RaiseIt (the error is not raised).</summary>
     Public Sub MELRADEX_ErrAttach(ByVal Number As Int32, ByVal Desc As String, ByVal ClearIt As Boolean,
                                   ByVal DLLErrorCode As Int32, ByVal AddToSaved As Boolean,
