@@ -93,6 +93,12 @@ Public Module WorkerSPINames
         Return c.MELRADEX_ParseDelimitedString(InputStr, Delimiter)
     End Function
 
+    ''' <summary>The signature check under its older name, with the token as the worker writes it
+    ''' (unsigned, the same 64 bits).</summary>
+    Public Function SPI_MsgToken(ByVal Token As ULong, Optional ByVal RaiseError As Boolean = True) As Boolean
+        Return MELRADEX_MsgToken(BitConverter.ToInt64(BitConverter.GetBytes(Token), 0), RaiseError)
+    End Function
+
     ''' <summary>The worker's form of SPI_ErrAttach: without RaiseIt (the error is not raised).</summary>
     <Extension>
     Public Sub SPI_ErrAttach(ByVal c As DorleTra.MELRADEXCommon, ByVal Number As Int32, ByVal Desc As String, ByVal ClearIt As Boolean,
