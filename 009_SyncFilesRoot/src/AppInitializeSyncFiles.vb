@@ -140,7 +140,7 @@ Friend Class AppInitializeSyncFiles
          '  - Same com connection is used by SnapFiles, SyncFiles, FullStatusFiles, and some objects in UI
          '  - UI uses these ServiceSet and ServerSets properties for latest status on all servers and their volumes.
          '
-         Dim SPICOMConfig As New SPIComConfigLib.SPIComConfig(cSPI, SPIBase.ProductIds.None)
+         Dim SPICOMConfig As New SPIComConfigLib.MELRADEXComConfig(cSPI, SPIBase.ProductIds.None)
          ServiceSet = New SPIComServiceSetLib.ComServiceSet(cSPI, SPICOMConfig)
          If m_paramJobId <> Guid.Empty Then
             ServiceSet.JobId = m_paramJobId

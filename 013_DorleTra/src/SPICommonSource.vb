@@ -34,6 +34,15 @@ Public Module SPICommonSource
         Return c.cMELRADEXLog
     End Function
 
+    Public Property SPI_MsgEnabled As Boolean
+        Get
+            Return MELRADEX_MsgEnabled
+        End Get
+        Set(value As Boolean)
+            MELRADEX_MsgEnabled = value
+        End Set
+    End Property
+
     ''' <summary>The common instance's log, as the worker names it without the instance.</summary>
     Public Function cSPILog() As MELRADEXLog
         Return cMELRADEX.cMELRADEXLog

@@ -93,6 +93,14 @@ Public Module WorkerSPINames
         Return c.MELRADEX_ParseDelimitedString(InputStr, Delimiter)
     End Function
 
+    Public Function SPI_ProductVersion() As String
+        Return DorleTra.MELRADEXCommon.MELRADEX_ProductVersion()
+    End Function
+
+    Public Function SPI_AssemblyFileVersion() As String
+        Return DorleTra.MELRADEXCommon.MELRADEX_AssemblyFileVersion()
+    End Function
+
     ''' <summary>The signature check under its older name, with the token as the worker writes it
     ''' (unsigned, the same 64 bits).</summary>
     Public Function SPI_MsgToken(ByVal Token As ULong, Optional ByVal RaiseError As Boolean = True) As Boolean
@@ -105,7 +113,7 @@ Public Module WorkerSPINames
                              ByVal DLLErrorCode As Int32, ByVal AddToSaved As Boolean,
                              ByVal EventSeverity As DorleTra.MELRADEXCommon.EventSeverity,
                              ByVal EventCategory As DorleTra.MELRADEXCommon.EventCategory,
-                             ByVal Exception As System.Exception, ByVal Suffix As String)
+                             ByVal Exception As System.Exception, Optional ByVal Suffix As String = "")
         c.MELRADEX_ErrAttach(Number, Desc, ClearIt, False, DLLErrorCode, AddToSaved, EventSeverity, EventCategory, Exception, Suffix)
     End Sub
 
