@@ -550,6 +550,8 @@ Partial Public Class MELRADEXCommon
         Emergency = Event_AppFail
         MELRADEXFault = Event_AppFail
         ServiceFault = Event_AppFail
+        ' 009's names (the worker)
+        SPIEventSeverityInfo = Event_Detail
     End Enum
 
     ''' <summary>

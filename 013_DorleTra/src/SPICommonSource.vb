@@ -34,6 +34,12 @@ Public Module SPICommonSource
         Return c.cMELRADEXLog
     End Function
 
+    Public ReadOnly Property IsSPICommonInitialized As Boolean
+        Get
+            Return IsMELRADEXCommonInitialized
+        End Get
+    End Property
+
     Public Property SPI_MsgEnabled As Boolean
         Get
             Return MELRADEX_MsgEnabled
