@@ -134,3 +134,14 @@ Friend Module SyncWatchMsgIds
     Friend Const iSPI_SQL_Monitor_Disabled_MissingTargetPaths As Integer = 19
     Friend Const iSPI_Starting_Folder_Scan As Integer = 20
 End Module
+
+' The root path's messages: each name carries its SPI_Msg number.
+Friend Module RootPathMsgIds
+    Friend Const SM_RootPathObject524_CreateNewRootPath As Integer = 524
+    Friend Const SM_RootPathObj1618_ReconnectFailedKeepTrying As Integer = 1618
+    Friend Const SM_RootPathObjects2438_AccessIsVoidedOnThisComputer As Integer = 2438
+    Friend Const SM_RootPathObject4461_CannotCreateRootPath As Integer = 4461
+    Friend Const SM_RootPathObjects4462_RootPathDoesNotExist As Integer = 4462
+    Friend Const SM_RootPathObj6154_NotAccessibleSkipping As Integer = 6154
+    Friend Const SM_RootPathObjects6686_CannotValidatePath As Integer = 6686
+End Module
