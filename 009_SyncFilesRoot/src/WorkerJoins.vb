@@ -86,3 +86,42 @@ Namespace SyncFilesRoot
         DetailSecurityInAudit = PelneVex.MELRADEXEnums.LogDetailLevels.SecurityDescriptors
     End Enum
 End Namespace
+
+Namespace SyncFilesRoot
+    Friend Module WorkerQueryHelpers
+        ''' <summary>The first row of a query, or Nothing when it has none.</summary>
+        Friend Function LinqFirst(Of T)(ByVal Query As IQueryable(Of T)) As T
+            Return Query.FirstOrDefault()
+        End Function
+    End Module
+
+    ''' <summary>The SQL backup kinds a job can be told to take (numbered as ActionPath.SQLBackupFileTypes).</summary>
+    Friend Enum SQLBackupTypes As Integer
+        SQLDiff = 1
+        TransactionLog = 2
+    End Enum
+
+    ''' <summary>The worker's names of bits of a job's relation flags (SureSyncEnums.RelationFlags);
+    ''' those without a bit there take the next free ones.</summary>
+    <Flags> Friend Enum JobObjFlags As Long
+        NTFS_CHANGE_JOURNAL = SureSyncEnums.RelationFlags.UsesChangeJournal
+    End Enum
+    <Flags> Friend Enum SJFlagsEnum As Long
+        JobSyncDeleteDestOnly = &H400L
+        JobCopyNoCreateFolderUntilNeeded = &H800L
+    End Enum
+    <Flags> Friend Enum SyncRelationFlags As Long
+        Advanced = &H1000L
+        DisableContinuousLogging = &H2000L
+    End Enum
+
+    ''' <summary>Bits of a desktop folder's Flags that the worker tests.</summary>
+    <Flags> Friend Enum DesktopFolderFlags As Integer
+        Flags_SendMailUponStart = &H1
+        Flags_SendMAilUponStop = &H2
+    End Enum
+    <Flags> Friend Enum FolderFlags As Integer
+        PromptStart = &H4
+        PromptStop = &H8
+    End Enum
+End Namespace

@@ -145,3 +145,9 @@ Friend Module RootPathMsgIds
     Friend Const SM_RootPathObj6154_NotAccessibleSkipping As Integer = 6154
     Friend Const SM_RootPathObjects6686_CannotValidatePath As Integer = 6686
 End Module
+
+Friend Enum SPIE
+    LockReleaseErr
+    MigrateErrShareClear
+    SureSyncErrCont
+End Enum
