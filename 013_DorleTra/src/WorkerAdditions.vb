@@ -118,6 +118,16 @@ Public Module WorkerSPINames
     End Sub
 
     <Extension>
+    Public Function SPI_ProductNameAndVersionFromId(ByVal c As DorleTra.MELRADEXCommon, ByVal ProductId As DorleTra.MELRADEXCommon.ProductIds) As String
+        Return c.MELRADEX_ProductNameAndVersionFromId(ProductId)
+    End Function
+
+    <Extension>
+    Public Function SPIErr_LastException(ByVal c As DorleTra.MELRADEXCommon) As DorleTra.MELRADEXException
+        Return c.MELRADEXErr_LastException
+    End Function
+
+    <Extension>
     Public Function CreateSPIException(ByVal d As DorleTra.MELRADEXExceptionData, ByVal c As DorleTra.MELRADEXCommon) As DorleTra.MELRADEXException
         Return d.CreateMELRADEXException(c)
     End Function

@@ -1,0 +1,6 @@
+' Added by the worker helper (009): the worker's name of FindServer.
+Partial Public Class MELRADEXServerSet
+    Public Function FindServerByName(ByVal ServerName As String) As MELRADEXServerItem
+        Return FindServer(ServerName)
+    End Function
+End Class
