@@ -45,3 +45,21 @@ Partial Public Class SyncSQLDB
         End Set
     End Property
 End Class
+
+' Added by the worker helper (009): the flag names the worker tests on the model's rows, on the
+' bits the enum library gives them (SureSyncEnums.RootPathFlags); names without a bit there take
+' the next free one.
+<Flags> Public Enum RootPaths_Flags As Long
+    SQLDatabase = PelneVex.SureSyncEnums.RootPathFlags.ptSQLProtect
+    Added = &H100000000000L
+End Enum
+
+<Flags> Public Enum RelationRulePaths_Flags As Integer
+    Selected = &H1
+End Enum
+
+''' <summary>FtpProfiles.Flags: bits 2 and 4 choose the TLS cipher set (RootPathItem); the next bit
+''' lets the connection ignore certificate errors.</summary>
+<Flags> Public Enum FTPProfileFlags As Integer
+    FTP_IgnoreCertificateErrors = &H8
+End Enum
