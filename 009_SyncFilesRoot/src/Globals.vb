@@ -26,8 +26,9 @@ Module Globals
   Friend DifferMask As FileDifferences
 
   ' The selected archive version of a file (moved here from the older engine's MSPIFileSync, which
-  ' is out of the build; RootPathItem keeps one).
-    Public Structure ArchiveNativeVersion
+  ' is out of the build, where it is a structure; RootPathItem keeps one and tests it for Nothing,
+  ' so here it is a class).
+    Public Class ArchiveNativeVersion
         Public VersionCount As Integer              'Number of versions in VersionList
         Public FileCacheIdx As Integer              'Index to archive file list cache
         Public FileVersionNum As Integer            'This is the version# from the file name in the file list cache
@@ -35,7 +36,7 @@ Module Globals
         Public SelVersionNum As Integer             'This is the version# from the selected file name
         Public SelArchiveType As ArchInternalTypes
         Public SelAttr As Integer                   'File attributes for selected version.
-    End Structure
+    End Class
 
   Friend cSPIW As SPIBaseW
   Friend WithEvents cSyncDBAccess As SyncSQLDBLib.SyncSQLDB

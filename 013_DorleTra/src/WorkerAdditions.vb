@@ -136,6 +136,16 @@ End Namespace
 
 Namespace Global.DorleTra
 Partial Public Class MELRADEXCommon
+    ''' <summary>The job status from which a job's processing is being cancelled (SyncStsTypes.Canceling).</summary>
+    Public Enum SyncRunTypes As Integer
+        SRT_Cancel_Job_Processing = PelneVex.SureSyncEnums.SyncStsTypes.Canceling
+    End Enum
+
+    ''' <summary>The log detail bit of security tracing (LogDetailLevels.SecurityDescriptors).</summary>
+    <Flags> Public Enum TraceDetailLevels As Long
+        SecurityTraceing = PelneVex.MELRADEXEnums.LogDetailLevels.SecurityDescriptors
+    End Enum
+
     ''' <summary>The worker's name of ErrAttach's "no DLL error code" (DLLErrorCode -1).</summary>
     Public Enum EventError As Integer
         err_None = -1
