@@ -48,28 +48,30 @@ Partial Public Class MELRADEXCommon
         ServeredNetworkPlus = 16
         ServeredLocalPlus = 17
         CloudPlus = 18
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
+        ' Names that the journal service (018) and the status monitor (021) read.
+        AccessMFT = 19
+        NDS_Professional = 20
+        MirrorService = 21
+        SureSyncMFT = MFTServer
+        ' The log viewer's (026) names.
+        Migrate = MigratePro
+        Endpoint = SyncEndpoint
         ' 009's names (the worker)
-        CloudBackup = 19
-        eSPIFile = 20
+        CloudBackup = 22
+        eSPIFile = 23
         eSureSyncProCombo = SureSync
-        Immediate = 21
-        License = 22
-        pcConsole = 23
-        prcat_AtlantaPro = 24
+        Immediate = 24
+        License = 25
+        pcConsole = 26
+        prcat_AtlantaPro = 27
         prcat_MFT = MFTServer
         SureSyncAgent = SureSync
         SureSyncCentral = SureSync
         SureSyncDMB = SureSync
         SyncFiles = SureSync
-        Workhorse = 25
-        ' Names that the journal service (018) and the status monitor (021) read.
-        AccessMFT = 26
-        NDS_Professional = 27
-        MirrorService = 28
-        SureSyncMFT = MFTServer
-        ' The database utility's (031) name for MigratePro.
-        Migration = MigratePro
-        ' 009's names (the worker)
+        Workhorse = 28
         eSureSyncProfessional = SureSync
     End Enum
 
@@ -178,6 +180,16 @@ Partial Public Class MELRADEXCommon
         DistributionEnhacedExtenderQB = 228
         FileSysEnhacedExtenderQB = 229
         ProdIntelEnhacedExtenderQB = 230
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
+        ' The log viewer's (026) name.
+        Sync = SureSync
+        ' The status window's (030) names.
+        ProdSureSync = SureSync
+        ProdMigratePro = MigratePro
         ' 009's names (the worker)
         FileEnterprise = 100
         FileShortcut = 101
@@ -189,11 +201,6 @@ Partial Public Class MELRADEXCommon
         SyncDLL = 107
         SyncFiles = SureSync
         SyncToGo = 108
-        ' The configurations that the status monitor (021) reads in the MFT category.
-        SchedulingService = 69
-        MFTHubService = 70
-        ' The database utility's (031) product name; 13 was unassigned.
-        BNGSync = 13
     End Enum
 
     ''' <summary>
@@ -471,12 +478,33 @@ Partial Public Class MELRADEXCommon
         Information = Event_Detail
         ' 025: an unlicensed agent, whose jobs do not run
         Caution = Event_JobFail
+        ' Names that the journal service (018) uses.
+        Error_ = Event_Exception
+        ' The log viewer's (026) names. Its filters keep rows at or above a level, and file
+        ' actions (eAction) are the detail rows; Severity7 and Severity9 are the 70 and 90 levels.
+        Debug = Event_Trace
+        eNotApply = Event_Trace
+        Info = Event_Detail
+        eAction = Event_Detail
+        General = Event_Detail
+        ActionReceived = Event_Detail
+        Success = Event_JobSum
+        ActionExecuted = Event_Exception
+        Warning = Event_Warning
+        ExtWarning = Event_Warning
+        ExtError = Event_JobFail
+        Severity7 = Event_JobFail
+        ExtFatal = Event_AppFail
+        FatalFailure = Event_AppFail
+        Severity9 = Event_AppFail
+        ' The status window's (030) names.
+        Errmsg = Event_Exception
+        Trivial = Event_Trace
         ' 009's names (the worker)
         Alert = Event_Warning
         Attention = Event_Warning
         ConnectionBroken = Event_Exception
         CriticalError = Event_AppFail
-        Debug = Event_Trace
         eAudit = Event_Detail
         eCritical = Event_AppFail
         eErrorException = Event_Exception
@@ -513,7 +541,6 @@ Partial Public Class MELRADEXCommon
         SpiEvent_Error = Event_Exception
         SpiEvent_Information = Event_Detail
         SPIInformation = Event_Detail
-        Success = Event_Detail
         Verbose = Event_Trace
         Warning_ = Event_Warning
         Warning_Major = Event_JobFail
@@ -521,17 +548,13 @@ Partial Public Class MELRADEXCommon
         ' 009's names (the worker)
         SES_Audit_Detail = Event_Detail
         Trace = Event_Trace
-        ' The file-IO service's names (016/017): informational, warning, error, a failure that
         ' ends the job or request (Aborted and above end an attempt), a failure of the program.
         Unknown = Event_None
         NoChange = Event_None
         Disabled = Event_None
-        Info = Event_Detail
         ESInformational = Event_Detail
         InitialInfo = Event_Detail
         Notice = Event_Detail
-        Warning = Event_Warning
-        Error_ = Event_Exception
         eError = Event_Exception
         Errors = Event_Exception
         ErrorsImmediate = Event_Exception
@@ -697,7 +720,7 @@ Partial Public Class MELRADEXCommon
         ' 010's spellings
         ' 009's names (the worker)
         AgentCommunication = 294
-        Archive = 160
+        Archive = 378
         AttemptFailed = 161
         BackupStatistics = 162
         CAT_App_Logic = 163
@@ -830,9 +853,6 @@ Partial Public Class MELRADEXCommon
         UserInputCorrectableProgramError = 286
         UserRequestErr = 287
         ValidationEvent = 288
-        ' Categories that the journal service (018) uses.
-        General_Health = 289
-        Connecting = AgentConnecting
         ' 009's names (the worker)
         InitialInfo = 290
         NetworkFile = 291
@@ -841,6 +861,31 @@ Partial Public Class MELRADEXCommon
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
+        ' Categories that the journal service (018) uses.
+        General_Health = 160
+        Connecting = AgentConnecting
+        ' The log viewer's (026) names of the file actions and job lines.
+        Replace = Rep
+        Delete = Del
+        Alter = Stamp
+        ArchiveAdd = ArchAdd
+        ArchiveDelete = ArchDel
+        ArchiveAlter = ArchAttr
+        CopyFile = Add
+        CopyDir = NewFolder
+        AlterFile = Stamp
+        AlterAttrExtFile = Stamp
+        DelFile = Del
+        DelDir = AuditFolderDelete
+        ReplaceFile = Rep
+        fileCopy = Add
+        fileReplace = Rep
+        fileDelete = Del
+        fileMirrorDelete = TruncateDelete
+        fileRename = RenameNew
+        fileSync = Stamp
+        StartJob = JobStart
+        JobSummary = JobCounts
         ' The file-IO service's categories (016/017), from 300 on.
         Unknown = None
         FileNotFound = NotFound

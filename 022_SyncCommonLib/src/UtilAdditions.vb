@@ -2,9 +2,18 @@ Imports System.IO
 Imports DorleTra
 
 ' Added by the utility helper (031 SyncUtilLib): members of SyncCommon that the utility's windows
-' and its copy of old RootPaths rows call, written from those callers (DisplayHelpTopic, which
-' its windows call as 025, 026 and 030 do, is in SyncCommon.LicUIAdditions.vb).
+' and its copy of old RootPaths rows call, written from those callers (the help windows of 025,
+' 026 and 030 call DisplayHelpTopic in the same form).
 Partial Public Class SyncCommon
+
+  ''' <summary>
+  ''' Opens the product's compiled help (ProductName.chm beside this program) at a topic number,
+  ''' without waiting for it.
+  ''' </summary>
+  Public Sub DisplayHelpTopic(ByVal TopicId As String)
+    Dim HelpFile As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, cMELRADEX.ProductName & ".chm")
+    System.Windows.Forms.Help.ShowHelp(Nothing, HelpFile, System.Windows.Forms.HelpNavigator.TopicId, TopicId)
+  End Sub
 
   ''' <summary>
   ''' The check value of a RootPaths row, from the fields that place it (job, root, computer,

@@ -26,11 +26,7 @@ Partial Public Class ActionPath
 End Class
 
 Partial Public Class FileTaskRequest
-  <Flags()> Public Enum ActionFlags As Long
-    None = 0
-    ForceFileCopyBlockServiceCallback = &H1L
-    PassThrough = &H2L
-  End Enum
+  ' ActionFlags: in FileTask.vb (PassThrough joined there)
 
   <DataMember()> Public BlocksTransmitted As Long
   <DataMember()> Public FileUtility As MELRADEXFileUtility

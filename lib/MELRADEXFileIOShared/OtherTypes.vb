@@ -3,6 +3,8 @@
 
 
 
+
+
 <DataContract()> Public Class MELRADEXCredentials
 End Class
 
