@@ -198,7 +198,8 @@ End Class
     <DataMember()> Public USN As Long
     <DataMember()> Public NextUSN As Long
     <DataMember()> Public USN_ReasonCode As Integer
-    <DataMember()> Public EventTimestamp As DateTime
+    ''' <summary>When the change happened, as a file time (UTC): the worker reads and writes it so, as the journal keeps its times.</summary>
+    <DataMember()> Public EventTimestamp As Long
     <DataMember()> Public SPIEx As DorleTra.MELRADEXExceptionData
 
     Public ReadOnly Property FileIOAttributes As IO.FileAttributes
