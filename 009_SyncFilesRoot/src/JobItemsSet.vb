@@ -659,7 +659,7 @@ Friend Class JobItemsSet
                 End If
             End If
             If SyncRunMode = SyncRunModes.Preview OrElse SyncRunMode = SyncRunModes.TestAndTrace OrElse SyncRunMode = SyncRunModes.Trace Then
-                For Each item In InitializedJobs
+                For Each item As JobItem In InitializedJobs
                     DeleteOldPreviewRecords(item.RelationId)
                 Next
             End If
