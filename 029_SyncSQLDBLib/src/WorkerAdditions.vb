@@ -46,14 +46,7 @@ Partial Public Class SyncSQLDB
     End Property
 End Class
 
-' Added by the worker helper (009): the flag names the worker tests on the model's rows, on the
-' bits the enum library gives them (SureSyncEnums.RootPathFlags); names without a bit there take
-' the next free one.
-<Flags> Public Enum RootPaths_Flags As Long
-    SQLDatabase = PelneVex.SureSyncEnums.RootPathFlags.ptSQLProtect
-    Added = &H100000000000L
-End Enum
-
+' Added by the worker helper (009): flag names the worker tests on the model's rows.
 <Flags> Public Enum RelationRulePaths_Flags As Integer
     Selected = &H1
 End Enum
