@@ -774,6 +774,11 @@ Partial Public Class WinAPIs
     Public lgrmi0_sid As IntPtr
   End Structure
 
+  <StructLayout(LayoutKind.Sequential)> Public Structure SHARE_INFO_1501
+    Public shi1501_reserved As Integer
+    Public shi1501_security_descriptor As IntPtr
+  End Structure
+
   ''' <summary>USN reason bits the worker tests (Windows SDK values).</summary>
   <Flags()> Public Enum EnumMonitorReasons As Integer
     USN_REASON_FILE_CREATE = &H100
