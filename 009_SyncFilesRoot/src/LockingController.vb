@@ -416,7 +416,7 @@ Friend Class LockingController
                     cSPI.cSPILog.InsertMsg( _
                         String.Format("Events received for incorrect JobKey={0}", LockList.JobKey) & _
                         vbCrLf & LockList.ToString, True, True)
-                Throw New SPIStdBaseLib.SPIException(cSPI, _
+                Throw New SPIException(cSPI, _
                     String.Format("Events received for incorrect JobKey={0}", LockList.JobKey), 0)
             End If
 
@@ -428,7 +428,7 @@ Friend Class LockingController
                     cSPI.cSPILog.InsertMsg( _
                         String.Format("Failed to find ComServiceId={0}", cLockList.ComServiceId.ToString) & _
                         vbCrLf & LockList.ToString, True, True)
-                Throw New SPIStdBaseLib.SPIException(cSPI, _
+                Throw New SPIException(cSPI, _
                     String.Format("Failed to find ComServiceId={0}", cLockList.ComServiceId.ToString), 0)
             End If
 
@@ -686,9 +686,9 @@ Friend Class LockingController
     ''' Releases whatever the state of the file and marks the release IsForceRelease. Returns
     ''' warning data instead of throwing when no lock has that id.
     ''' </summary>
-    Friend Function ReleaseLockById(ByVal LockId As Guid) As SPIFileIOShared.SPIExceptionData
+    Friend Function ReleaseLockById(ByVal LockId As Guid) As SPIExceptionData
 
-        Dim RetVal As SPIFileIOShared.SPIExceptionData = Nothing
+        Dim RetVal As SPIExceptionData = Nothing
 
         Dim SPIEnterExit As Integer
         Try
@@ -1176,12 +1176,12 @@ Friend Class LockingController
             SPIEnterExit = _
                cSPI.SPIEnter(ModuleName & ".WorkerThread", SPIBase.EnterExitTraceLevels.Normal)
             Do While Not TerminateProg AndAlso _
-                        Not cSPI.SPI_TerminateProgram
+                        Not cSPI.MELRADEX_TerminateProgram
                 PendingLocksChanged.WaitOne()
                 ' The terminate flags are checked again after waking, so a wake-up during shutdown
                 ' sends nothing.
                 If TerminateProg OrElse _
-                        cSPI.SPI_TerminateProgram Then _
+                        cSPI.MELRADEX_TerminateProgram Then _
                     Exit Do
                 SendLockLists()
             Loop

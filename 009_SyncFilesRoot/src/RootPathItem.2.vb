@@ -23,7 +23,7 @@ Partial Friend Class RootPathItem
 
 
 
-	Public Sub FinishRootPathInit(ByVal RelationItem As JobItem, ByVal AltRootPath As String, ByVal BackupRootPath As String, ByVal Server As QuaroTo.SPIServerItem)
+	Public Sub FinishRootPathInit(ByVal RelationItem As JobItem, ByVal AltRootPath As String, ByVal BackupRootPath As String, ByVal Server As SPIServerItem)
 		Dim EnterLevel As Integer
 		Try
 
@@ -38,7 +38,7 @@ Partial Friend Class RootPathItem
 				RootPathInfo.NetType = Server.NetType
 				RootPathInfo.SetServerName(Server.ServerName)
 			End If
-			Dim sNetType As Integer = SPIFileIOShared.SPIEnums.SPIPathNetTypes.NetUnknown
+			Dim sNetType As Integer = SPIEnums.SPIPathNetTypes.NetUnknown
 			Dim sServerName As String = MachineName.LocalMachine.ComputerName
 			If Not Server Is Nothing Then
 				sNetType = Server.NetType
@@ -52,7 +52,7 @@ Partial Friend Class RootPathItem
 			If Mid(PathWithSubstitutions, 2, 1) = ":" OrElse InStr(_PathWithSubstitutions, "%") <> 0 OrElse Server Is Nothing Then
 
 				If Validated Then
-					Dim PrivilegesNeeded As SPIStdEnumLib.SPIEnums.TokenPrivileges = 0
+					Dim PrivilegesNeeded As SPIEnums.TokenPrivileges = 0
 					Dim AgentReg1S As String = ""
 					Dim AgentReg2S As String = ""
 
@@ -62,7 +62,7 @@ Partial Friend Class RootPathItem
 						AgentReg2S = AgentServer.AgentReg2S
 					End If
 
-					Dim ex As SPIStdBaseLib.SPIException = Nothing
+					Dim ex As SPIException = Nothing
 					RootPathInfo = ComService.GetFilePathInfo(PathWithSubstitutions, True, True, False, 0,
 												   sNetType, sServerName, PrivilegesNeeded, AgentReg1S, AgentReg2S, ex)
 					If ex IsNot Nothing Then
@@ -154,14 +154,14 @@ Partial Friend Class RootPathItem
 			If ComService.FileIOConnected = False Then Exit Sub
 			If Validated = False Then Exit Sub
 
-			Dim NetType As Integer = SPIFileIOShared.SPIEnums.SPIPathNetTypes.NetUnknown
+			Dim NetType As Integer = SPIEnums.SPIPathNetTypes.NetUnknown
 			Dim ServerName As String = MachineName.LocalMachine.ComputerName
 			If Not Server Is Nothing Then
 				NetType = Server.NetType
 				ServerName = Server.ServerName
 			End If
 
-			Dim PrivilegesNeeded As SPIStdEnumLib.SPIEnums.TokenPrivileges = 0
+			Dim PrivilegesNeeded As SPIEnums.TokenPrivileges = 0
 			Dim AgentReg1S As String = ""
 			Dim AgentReg2S As String = ""
 
@@ -171,7 +171,7 @@ Partial Friend Class RootPathItem
 				AgentReg2S = AgentServer.AgentReg2S
 			End If
 
-			Dim ex As SPIStdBaseLib.SPIException = Nothing
+			Dim ex As SPIException = Nothing
 			Dim NewRootInfo As SPIPathInfo = ComService.GetFilePathInfo(PathWithSubstitutions, True, True, False, 0,
 														 NetType, ServerName, PrivilegesNeeded, AgentReg1S, AgentReg2S, ex)
 			If ex IsNot Nothing Then

@@ -32,7 +32,7 @@ Partial Module SyncFiles
 		If Not PriorData Then
 			PriorData = True
 			PriorResult = 0
-			For Each Server As QuaroTo.SPIServerItem In ServerSet.Servers
+			For Each Server As SPIServerItem In ServerSet.Servers
 				If Server.Volumes IsNot Nothing Then
 					' Servers with no volume set add nothing. For example, servers with 3 volumes,
 					' 2 volumes and none give 5.
@@ -59,7 +59,7 @@ Partial Module SyncFiles
 		If Not PriorData Then
 			PriorData = True
 			PriorResult = False
-			For Each Server As QuaroTo.SPIServerItem In ServerSet.Servers
+			For Each Server As SPIServerItem In ServerSet.Servers
 				If Server.Volumes IsNot Nothing Then
 					' True if any server reports a removable drive. The loop does not stop at the
 					' first match.
@@ -73,12 +73,12 @@ Partial Module SyncFiles
 	End Function
 
 	Private Sub ProcessCompletedFileCopy(ByVal ftRequest As FileTaskRequest, ByVal ActionPath As SPIFileIOShared.ActionPath)
-		If cSPI.ProductCategory = SPIStdBaseLib.SPIBase.ProductCategories.License Then
+		If cSPI.ProductCategory = SPIBase.ProductCategories.License Then
 			Static Limit1StartValue As Double
 			Static Limit2StartValue As Double
 			Dim DoSave As Boolean
 			Dim LicSumm As SPILicenseLib.SPILicense.SPI_LicenseSummary
-			LicSumm = cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId)
+			LicSumm = cSyncLicense.cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId)
 			' Limit 3 only enables this block. No limit 3 counter is updated here.
 			If LicSumm.Limit1Each > 0 OrElse LicSumm.Limit1Total > 0 _
 			OrElse LicSumm.Limit2Each > 0 OrElse LicSumm.Limit2Total > 0 _

@@ -91,7 +91,7 @@ Partial Module SyncFiles
                 If Globals.ActnFileActionsRow Is Nothing Then ' see if this is a folder being shared through root path but not at higher level
                     'make sure it exists
                     Globals.DirFound = Globals.CurJobItem.Roots.RootPathDictionary.Values.
-                                Where(Function(r) ((r.RootFileHist.Attr And SPIEnums.FileAttributes.Directory) <> 0)).
+                                Where(Function(r) ((r.RootFileHist.Attr And WinAPIs.FileAttributes.Directory) <> 0)).
                                 Select(Function(r) True).FirstOrDefault
                     If Globals.DirFound Then
                         Globals.ActnFileActionsRow = Globals.CurJobItem.CurrentNodeItem.AddSubfolderFromName(Globals.ActnFileName, True).NodeFileActionsRow

@@ -34,7 +34,7 @@ Partial Module SyncFiles
         Dim SPIEntryId As Integer
         Try
             SPIEntryId = cSPI.SPIEnter("SyncFiles.SyncUsingPreview", SPIBase.EnterExitTraceLevels.FrameworkFunctions)
-            cSPI.SPI_TerminateProgram = False
+            cSPI.MELRADEX_TerminateProgram = False
             If Not cProgress.TimerPreview Is Nothing Then
                 cProgress.TimerPreview.StopTimer()
             End If
@@ -91,7 +91,7 @@ Partial Module SyncFiles
         If ftRequest.IsFolder Then
             Dim ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(5)
+                .WhenToProcess = Date.UtcNow.AddSeconds(5)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = NewSubFolderAndFile & "\"
@@ -116,7 +116,7 @@ Partial Module SyncFiles
 
             ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(5)
+                .WhenToProcess = Date.UtcNow.AddSeconds(5)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = NewSubFolder
@@ -133,7 +133,7 @@ Partial Module SyncFiles
 
             ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(6)
+                .WhenToProcess = Date.UtcNow.AddSeconds(6)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = ftRequest.Subfolder & ftRequest.PrimaryFileName & "\"
@@ -151,7 +151,7 @@ Partial Module SyncFiles
 
             ftrFolder = ftRequest.Clone(False, False, False)
             With ftrFolder
-                .WhenToProcess = UtcNow.AddSeconds(6)
+                .WhenToProcess = Date.UtcNow.AddSeconds(6)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = ftRequest.Subfolder
@@ -167,7 +167,7 @@ Partial Module SyncFiles
         Else
             Dim ftrFile = ftRequest.Clone(False, False, False)
             With ftrFile
-                .WhenToProcess = UtcNow.AddSeconds(2)
+                .WhenToProcess = Date.UtcNow.AddSeconds(2)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = NewSubFolder
@@ -183,7 +183,7 @@ Partial Module SyncFiles
 
             ftrFile = ftRequest.Clone(False, False, False)
             With ftrFile
-                .WhenToProcess = UtcNow.AddSeconds(2)
+                .WhenToProcess = Date.UtcNow.AddSeconds(2)
                 .FileAction = FileTaskRequest.ActionRequests.MoveResult
                 .ChangeEvent = SPIEnums.MonitorChangeEvents.Modified
                 .Subfolder = ftRequest.Subfolder
@@ -350,7 +350,7 @@ Partial Module SyncFiles
          ' still balances SPIEnter.
          If m_TerminateNotActive Then Exit Sub
          m_TerminateNotActive = True
-         cSPI.SPI_TerminateProgram = True
+         cSPI.MELRADEX_TerminateProgram = True
          If g_LockingController IsNot Nothing AndAlso cSPI.cSPILog.LogIsActive Then
             cSPI.cSPILog.InsertMsg(g_LockingController.DisplayAllLocks, True)
          End If

@@ -1,22 +1,10 @@
 ' Added by the journal helper (issue 10): the members of MELRADEXEnums that 018 ZennoRio (the
-' journal service) and 021 ObleRen (the status monitor) name: the Win32 flag sets that 018 passes
-' to CreateFile (beside AccessFlags), with Windows' values; the journal service's bits of ServiceConfigsFlags; the
-' kinds of job rows of the status monitor and the
-' names of their states.
+' journal service) and 021 ObleRen (the status monitor) name: the journal service's bits of
+' ServiceConfigsFlags; the kinds of job rows of the status monitor and the names of their states.
+' (The Win32 flag sets that 018 passes to CreateFile are AccessFlags, ShareFlags and CreationFlags
+' in WinAPIs.FileIO.vb and WinAPIs.FileAttributes.)
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
-  <Flags> Public Enum ShareFlags As Integer
-    FILE_SHARE_READ = &H1
-    FILE_SHARE_WRITE = &H2
-    FILE_SHARE_DELETE = &H4
-  End Enum
-  Public Enum CreationFlags As Integer
-    OPEN_EXISTING = 3
-  End Enum
-  <Flags> Public Enum FileAttributes As Integer
-    BACKUP_SEMANTICS = &H2000000
-    OVERLAPPED = &H40000000
-  End Enum
 
   ''' <summary>
   ''' The journal service's names for bits of ComputerConfig.ServiceConfigsFlags
@@ -44,6 +32,35 @@ Partial Public Class MELRADEXEnums
     eGroup = 3
     eRollupJob = 4
     eRestore = 5
+    ' The worker's (009) names
+    [None] = eNone
+    [Null] = eNone
+    Database = 6
+    eChange = 7
+    eSyncJob = 8
+    FileMonitor = 9
+    FileTransferSvc = 10
+    FTPObjectName = 11
+    GuiInterface = 12
+    Job = 13
+    JobOfJobs = 14
+    Machine = 15
+    [Merge] = 16
+    Monitor = 17
+    Relation = 18
+    Relationship = 19
+    ReplicationSet = 20
+    RTM_JobPackage = 21
+    Schedule = 22
+    Service = 23
+    som_sureback = 24
+    SOT_Archive = 25
+    sOutlook = 26
+    SPISyncObjType_CyreFX = 27
+    SPYG_SCHEDULE = 28
+    StandAlone = 29
+    SuiteScheduler = 30
+    SyncFolder = 31
   End Enum
 
   ''' <summary>True for the states of a job that is under way (started and not yet ended).</summary>

@@ -5,33 +5,13 @@ Imports Microsoft.Win32.SafeHandles
 ' change-journal reader) uses, as Windows defines them.
 Namespace Global.PelneVex
 Partial Public Class WinAPIs
-  <Flags> Public Enum FileSystemFeature As UInteger
-    CaseSensitiveSearch = &H1
-    CasePreservedNames = &H2
-    UnicodeOnDisk = &H4
-    PersistentACLS = &H8
-    FileCompression = &H10
-    VolumeQuotas = &H20
-    SupportsSparseFiles = &H40
-    SupportsReparsePoints = &H80
-    VolumeIsCompressed = &H8000
-    SupportsObjectIDs = &H10000
-    SupportsEncryption = &H20000
-    NamedStreams = &H40000
-    ReadOnlyVolume = &H80000
-    SupportsUsnJournal = &H2000000
-  End Enum
+  ' FileSystemFeature, GetVolumeInformation, BY_HANDLE_FILE_INFORMATION and
+  ' GetFileInformationByHandle: in WinAPIs.FileIO.vb
 
   <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-  Public Shared Function GetVolumeInformation(ByVal RootPathName As String, ByVal VolumeNameBuffer As System.Text.StringBuilder, ByVal VolumeNameSize As Integer,
-                                              ByRef VolumeSerialNumber As Integer, ByRef MaximumComponentLength As Integer, ByRef FileSystemFlags As FileSystemFeature,
-                                              ByVal FileSystemNameBuffer As System.Text.StringBuilder, ByVal nFileSystemNameSize As Integer) As Boolean
-  End Function
-
-  <DllImport("kernel32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
-  Public Shared Function CreateFile(ByVal lpFileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer,
-                                    ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As Integer,
-                                    ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As IntPtr) As SafeFileHandle
+  Public Shared Function CreateFile(ByVal lpFileName As String, ByVal dwDesiredAccess As UInteger, ByVal dwShareMode As UInteger,
+                                    ByVal lpSecurityAttributes As IntPtr, ByVal dwCreationDisposition As UInteger,
+                                    ByVal dwFlagsAndAttributes As UInteger, ByVal hTemplateFile As IntPtr) As SafeFileHandle
   End Function
 
   Public Const FSCTL_QUERY_USN_JOURNAL As Integer = &H900F4
@@ -43,24 +23,6 @@ Partial Public Class WinAPIs
 
   <DllImport("kernel32.dll", SetLastError:=True)>
   Public Shared Function CancelIo(ByVal hFile As SafeFileHandle) As Boolean
-  End Function
-
-  <StructLayout(LayoutKind.Sequential)>
-  Public Structure BY_HANDLE_FILE_INFORMATION
-    Public FileAttributes As UInteger
-    Public CreationTime As System.Runtime.InteropServices.ComTypes.FILETIME
-    Public LastAccessTime As System.Runtime.InteropServices.ComTypes.FILETIME
-    Public LastWriteTime As System.Runtime.InteropServices.ComTypes.FILETIME
-    Public VolumeSerialNumber As UInteger
-    Public FileSizeHigh As UInteger
-    Public FileSizeLow As UInteger
-    Public NumberOfLinks As UInteger
-    Public FileIndexHigh As UInteger
-    Public FileIndexLow As UInteger
-  End Structure
-
-  <DllImport("kernel32.dll", SetLastError:=True)>
-  Public Shared Function GetFileInformationByHandle(ByVal hFile As SafeFileHandle, ByRef lpFileInformation As BY_HANDLE_FILE_INFORMATION) As Boolean
   End Function
 
   <DllImport("advapi32.dll", SetLastError:=True)>

@@ -11,28 +11,13 @@ Imports MELRADEXComServiceSetLib
 ''' (009 above all, 022, 024-031).
 ''' </summary>
 Public Class SyncCommon
+  ' The job status (SyncStsTypes) and the other sets of SureSyncEnums, under the names the
+  ' callers give them here (SyncCommon.SyncStsTypes).
+  Inherits PelneVex.SureSyncEnums
   Implements IDisposable
   Private Const ModuleName As String = "SyncCommon"
 
 #Region "Types"
-  ''' <summary>Status of the running job. Values below WaitForCompletion are running states.</summary>
-  Public Enum SyncStsTypes As Integer
-    Idle = 0
-    Active = 1
-    JOB_IN_PROGRESS = Active
-    WAITING_PREVIEW_STARTUP = 2
-    WaitForCompletion = 10
-    WaitingForCompletion = WaitForCompletion
-    WaitCanceling = 11
-    ON_JOB_CANCEL = 12
-    Cancelled = 13
-    ShuttingDown = 14
-    JobHasFailed = 20
-    SyncFatalError = 21
-    SYSTEM_ERROR = 22
-    UserLicenseFileAlert = 23
-  End Enum
-
   ''' <summary>Schedules.ScheduleType: 0 and 1 are the types that take a busy lock.</summary>
   Public Enum ScheduleTypes As Byte
     Scheduled = 0
@@ -187,8 +172,36 @@ Public Class SyncCommon
                            Optional ByVal MsgNum As Object = Nothing, Optional ByVal SourceRootId As Object = Nothing,
                            Optional ByVal NodeId As Long = 0, Optional ByVal DisplayPath As String = "",
                            Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
-                           Optional ByVal DestRootId As Integer = 0) As Boolean
+                           Optional ByVal DestRootId As Integer = 0,
+                           Optional ByVal RootPathId As Object = Nothing, Optional ByVal desc As String = Nothing,
+                           Optional ByVal ExtDetailText As String = Nothing, Optional ByVal SyncFolderId As Integer = 0,
+                           Optional ByVal alertSearchFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal AlertFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal AlertFilters As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal AlertFilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal bytesTransferred As Decimal = 0, Optional ByVal spentTime As Double = 0,
+                           Optional ByVal LocalPath As String = Nothing, Optional ByVal Location As String = Nothing,
+                           Optional ByVal ShareName As String = Nothing, Optional ByVal ComServer As String = Nothing,
+                           Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0) As Boolean
     Dim Routine As Integer
+    ' The worker's (009) names of the same values: root (the job log keeps an integer root id),
+    ' display path, folder node, alert type, bytes, duration, file, agent and job.
+    If TypeOf RootPathId Is Integer Then SourceRootId = RootPathId
+    If desc IsNot Nothing Then DisplayPath = desc
+    If ExtDetailText IsNot Nothing Then DisplayPath = ExtDetailText
+    If SyncFolderId <> 0 Then NodeId = SyncFolderId
+    For Each Filter As AlertFilter_FilterTypes In {alertSearchFilter, AlertFilter, AlertFilters, AlertFilterType}
+      If Filter <> AlertFilter_FilterTypes.NotSet Then FilterType = Filter
+    Next
+    If bytesTransferred <> 0 Then BytesCopied = bytesTransferred
+    If spentTime <> 0 Then Duration = spentTime
+    For Each Name As String In {LocalPath, Location, ShareName}
+      If Name IsNot Nothing Then FileName = Name
+    Next
+    For Each Name As String In {ComServer, ComServiceName}
+      If Name IsNot Nothing Then AgentName = Name
+    Next
+    If JobScheduleID <> 0 Then RelationId = JobScheduleID
     Try
       Routine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
       If EventTime = Nothing OrElse EventTime <= DBDateZero Then EventTime = DateTime.UtcNow
@@ -293,9 +306,21 @@ Public Class SyncCommon
   End Function
 
   ''' <summary>A job log entry for an exception: severity and category from the exception.</summary>
+  ''' <remarks>The worker's (009) form: after ForceEntry the bytes and time of the transfer, the job,
+  ''' its run (JobId), the folder and log entry it concerns, the display path and the alert type;
+  ''' the job log keeps the job, the display path and the alert type (an integer root id).</remarks>
   Public Function LogEvent(ByVal Exception As Exception, Optional ByVal AgentName As String = "", Optional ByVal FileName As String = "",
                            Optional ByVal ForceEntry As Boolean = False,
-                           Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet) As Boolean
+                           Optional ByVal BytesTransmitted As Decimal = 0, Optional ByVal TransmissionTime As Double = 0,
+                           Optional ByVal RelationId As Integer = -1, Optional ByVal JobId As Guid = Nothing,
+                           Optional ByVal FolderId As Object = Nothing, Optional ByVal LogId As Long = 0,
+                           Optional ByVal FullPath As String = "",
+                           Optional ByVal AlertFilter As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal FilterType As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal RootPathId As Object = Nothing,
+                           Optional ByVal SyncFolderId As Integer = 0, Optional ByVal ExtDetailText As String = "",
+                           Optional ByVal AlertFilters As AlertFilter_FilterTypes = AlertFilter_FilterTypes.NotSet,
+                           Optional ByVal IdxRel As Integer = 0) As Boolean
     Dim Severity As EventSeverity = EventSeverity.Event_Exception
     Dim Category As EventCategory = EventCategory.None
     Dim mex As MELRADEXException = TryCast(Exception, MELRADEXException)
@@ -303,8 +328,12 @@ Public Class SyncCommon
       If mex.EventSeverity <> EventSeverity.Event_None Then Severity = mex.EventSeverity
       Category = mex.EventCategory
     End If
-    Return LogEvent(Severity, Category, Exception.Message, Nothing, FileName, ForceEntry, AgentName, False, 0, 0, -1, False, True,
-                    Nothing, Nothing, 0, "", FilterType)
+    If AlertFilters <> AlertFilter_FilterTypes.NotSet Then FilterType = AlertFilters
+    If AlertFilter <> AlertFilter_FilterTypes.NotSet Then FilterType = AlertFilter
+    If IdxRel <> 0 Then RelationId = IdxRel
+    If Len(FullPath) > 0 Then ExtDetailText = FullPath
+    Return LogEvent(Severity, Category, Exception.Message, Nothing, FileName, ForceEntry, AgentName, False, BytesTransmitted, TransmissionTime, RelationId, False, True,
+                    Nothing, If(TypeOf RootPathId Is Integer, RootPathId, Nothing), SyncFolderId, ExtDetailText, FilterType)
   End Function
 #End Region
 

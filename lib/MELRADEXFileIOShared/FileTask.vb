@@ -3,7 +3,7 @@ Imports DorleTra
 ' Requests of the file-IO service (016/017 FileIOService, FileTask) and the paths they act on.
 
 ''' <summary>A request to the file-IO service: one action (FileAction) over a set of paths.</summary>
-<DataContract(), KnownType(GetType(FileBuffer))> Public Class FileTaskRequest
+<DataContract(), KnownType(GetType(FileBuffer))> Partial Public Class FileTaskRequest
     Implements IDisposable, IComparable(Of FileTaskRequest)
 
     Public Enum ActionRequests As Integer
@@ -149,6 +149,38 @@ Imports DorleTra
         file_Request_DestTransfer
         ConnectPath
         DisconnectPath
+        ' The file-IO service's actions (016/017).
+        Alter_File_Dest
+        ArchiveAlter
+        ArchiveAppend
+        ArchiveDelete
+        ArchiveDeleteMFT
+        CloseFiles
+        Close_Files
+        Compare_File_Dest
+        CopyFile_Dest
+        CopyFile_Request
+        Copy_Request_Response
+        Create_File_Dest
+        Delete_File
+        DeltaFile_Dest
+        DeltaFile_PrepareToCopy
+        DeltaFile_Seed
+        FileExists
+        FileUtility
+        FindData
+        FolderExists
+        OpenFiles
+        PathInfo
+        RefreshConfig
+        Rename_File
+        SendFolder
+        ServerInfo
+        VolumeInfo
+        WriteBlockResponse
+        WriteFileBlockInfo
+        ' 009's names (the worker)
+        GenericCopy = Copy
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -337,6 +369,8 @@ Imports DorleTra
         None = 0
         ForceFileCopyBlockServiceCallback = &H4000000000000000L
         ForceConnection = &H10000000L
+        ' the file-IO service's (016/017)
+        PassThrough = &H2L
     End Enum
 
     <Flags()> Public Enum FTRFlags
@@ -429,7 +463,7 @@ Imports DorleTra
     ''' <summary>The error as it crosses the wire.</summary>
     <DataMember()> Public exData As MELRADEXExceptionData
     ''' <summary>The error on this side (not sent; exData carries it).</summary>
-    <IgnoreDataMember()> Public ex As Exception
+    <IgnoreDataMember()> Public ex As MELRADEXException
 
     Public ReadOnly Property ComServerNameUpper As String
         Get
@@ -671,6 +705,10 @@ End Class
         eArchiveFileEntry = &H2000000000L
         truncateDel = &H4000000000L
         FILE_FLAG_BACKUP_SEMANTICS = &H8000000000L
+        ' The file-IO service's path flags (016/017).
+        DisableStreamSupport = &H10000000000L
+        MaintainDestStateAfterCopy = &H20000000000L
+        IgnoreDestStateAfterCopy = &H40000000000L
         eSkip = &H100000000000000L
     End Enum
 
@@ -856,7 +894,7 @@ End Class
     <DataMember()> Public DestLimitBytesPerMS As Single
     <DataMember()> Public CopyStats As CopyStats
     <DataMember()> Public ResultExData As MELRADEXExceptionData
-    <IgnoreDataMember()> Public ResultEx As Exception
+    <IgnoreDataMember()> Public ResultEx As MELRADEXException
     <DataMember()> Public FRN As FRN
     <DataMember()> Public FileIOGuid As Guid
     <DataMember()> Public AgentVersion As Integer
@@ -994,6 +1032,8 @@ End Enum
         LastBlockOrMarker = &H20000000
         LastDeltaBlock = &H40000000
         ACK = &H80000000
+        ' The older files' name for the end-of-file mark (016/017).
+        WriteEndOfData = EndOfFile
     End Enum
 
     ''' <summary>The same field's bits under their stream names.</summary>
