@@ -180,10 +180,13 @@ Partial Public Class TaskQueueManager
     End Function
     ''' <summary>
     ''' Unlike ChildItemInUse, this takes the mutex, ignores wrapper folders and always checks the
-    ''' completed queue. Any queued request whose NodeItemId starts with the given id counts as
-    ''' busy.
+    ''' completed queue unless CheckCompleted is False (a caller that works through the completed
+    ''' queue itself). Any queued request whose NodeItemId starts with the given id counts as busy.
     ''' </summary>
     Public Function NodeInUse(NodeItemId As String) As Boolean
+        Return NodeInUse(NodeItemId, True)
+    End Function
+    Public Function NodeInUse(NodeItemId As String, CheckCompleted As Boolean) As Boolean
         Dim hRoutine As Integer
         Try
             hRoutine = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.NodeInUse", -2)
@@ -217,6 +220,7 @@ Partial Public Class TaskQueueManager
                 End If
             Next
             ' Check for children in the final phases of event processing
+            If CheckCompleted Then
             For Each Qrequest In m_CompletedRequestQueue
                 If Qrequest.NodeItemId.StartsWith(NodeItemId) Then
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("CompletedRequestQueue item in use: " & Qrequest.NodeItemId & Qrequest.PrimaryFileName & vbNewLine &
@@ -224,6 +228,7 @@ Partial Public Class TaskQueueManager
                     Return True
                 End If
             Next
+            End If
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw

@@ -474,10 +474,16 @@ Imports DorleTra
     ''' <summary>The full path of one of the request's paths: its root, the request's subfolder, and its
     ''' file name (the request's primary file name where the path names none).</summary>
     Public Function FullPath(IdxPath As Integer) As String
+        Return FullPath(IdxPath, False)
+    End Function
+
+    ''' <summary>The path's full name; an archive item (a SQL image the request adds) goes by the path's new file name where it has one.</summary>
+    Public Function FullPath(IdxPath As Integer, IsArchiveItem As Boolean) As String
         Dim Path As ActionPath = ActionPaths(IdxPath)
         Dim Root As String = If(Path.RootPath, "").TrimEnd("\"c)
         Dim SubDir As String = If(Subfolder, "").Trim("\"c)
         Dim Name As String = If(String.IsNullOrEmpty(Path.FileName), If(PrimaryFileName, ""), Path.FileName)
+        If IsArchiveItem AndAlso Not String.IsNullOrEmpty(Path.NewFileName) Then Name = Path.NewFileName
         Dim Result As String = Root & "\"
         If SubDir.Length > 0 Then Result &= SubDir & "\"
         Return Result & Name
