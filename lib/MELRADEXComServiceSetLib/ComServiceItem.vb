@@ -305,5 +305,6 @@ Partial Public Class ComServiceItem
     Public Sub Dispose() Implements IDisposable.Dispose
         StatusDropConnection()
         JrnlDropConnection()
+        FileIODropConnection()
     End Sub
 End Class
