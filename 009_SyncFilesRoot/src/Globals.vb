@@ -315,7 +315,7 @@ Module Globals
       End If
 
     Catch ex As Exception
-      SPICommonSource.cSPI.SPI_ErrAttach(0, "", , , , , , ex, )
+      SPICommonSource.cSPI.SPI_ErrAttach(0, "", Exception:=ex)
       SPICommonSource.cSPI.cSPILog.DumpWrapTrace(False)
       AssertDebugNotify(ex)
     End Try
@@ -1059,7 +1059,7 @@ PermissionsDone:
         End If
       End If
     Catch ex As Exception
-      SPICommonSource.cSPI.SPI_ErrAttach(0, "", , , , , , ex)
+      SPICommonSource.cSPI.SPI_ErrAttach(0, "", Exception:=ex)
     Finally
       SPICommonSource.cSPI.SPIExit(ThreadId)
     End Try
@@ -1930,7 +1930,7 @@ PermissionsDone:
         Try
           ServiceItem.StatusMergeConfig(SrvrCfg, "", 0)
         Catch ex As Exception
-          SPICommonSource.cSPI.SPI_ErrAttach(0, "", , , , , , ex)
+          SPICommonSource.cSPI.SPI_ErrAttach(0, "", Exception:=ex)
         End Try
       End If
     End If
@@ -1981,7 +1981,7 @@ PermissionsDone:
           Optional ByVal OptMsg As String = "", _
           Optional ByVal Severity As System.Diagnostics.EventLogEntryType = EventLogEntryType.Error)
 
-    SPICommonSource.cSPI.SPI_ErrAttach(, OptMsg,,,,,,ex)
+    SPICommonSource.cSPI.SPI_ErrAttach(, OptMsg, Exception:=ex)
 
     'Verify that severity is correct.
     If (TypeOf ex Is SPIException) Then

@@ -278,7 +278,7 @@ Friend Class NodeItem
                                                                  ExtDetailText:=rootItem(False),
                                                                  AlertFilters:=AlertFilter_FilterTypes.CATCH_READ_FOLDER)
                                 Else
-                                    cSPI.SPI_ErrAttach(0, , EvtStackTrace:=.ReadFolderException)
+                                    cSPI.SPI_ErrAttach(0, , Exception:=.ReadFolderException)
                                     Globals.cSyncCommon.LogEvent(SPIBase.EventSeverity.EVT_Error, SPIBase.EventCategory.CAT_App_Logic,
                                                                      SPI_Msg(4762), LocalPath:=.Path,
                                                                      ComServer:=.ComService.DisplayName, RelationId:=m_JobItem.RelationId,
@@ -1859,7 +1859,7 @@ Friend Class NodeItem
                                         End If
 
                                         If CmdRequest.ActionPaths(0).ActionResult <> ActionPath.ActionResults.SUCCESS Then
-                                            cSPI.SPI_ErrAttach(EvtStackTrace:=CmdRequest.ActionPaths(0).ResultExData.CreateSPIException(cSPI))
+                                            cSPI.SPI_ErrAttach(Exception:=CmdRequest.ActionPaths(0).ResultExData.CreateSPIException(cSPI))
                                             Globals.cSyncCommon.LogEvent(EventSeverity.EVT_Warning,
                                                                      EventCategory.CAT_App_Logic, SPI_Msg(4451),
                                                                      LocalPath:=fileName,

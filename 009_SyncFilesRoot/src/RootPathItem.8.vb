@@ -88,11 +88,8 @@ Namespace SyncFilesRoot
                 ' The logged version is the one captured before zeroing, since the cache entry now
                 ' reads 0.
                 If LogMsg Then Globals.cSyncCommon.LogEvent(EventSeverity.Information, MFTEnums.EventCategories.ArchiveOp, String.Format(SPI_Msg(4466), ArchVersionToDelete), _
-                             DesiredFileDate:=Nothing, FileName:=SrcPath, IsHistorySearchItem:=False, _
-                             ComServiceName:=ComServiceName, DoAlertNotifyCreate:=False, FileSizeInBytes:=0, _
-                             ThroughputMBSec:=0, RelationId:=Globals.CurJobItem.RelItemId, _
-                             LogScheduleDetail:=True, bLogInOpCounts:=True, LogConcurrencyOpId:=Nothing, _
-                             LogRootPathId:=RootPathId)
+                             FileName:=SrcPath, ComServiceName:=ComServiceName, NoAlert:=True, _
+                             RelationId:=Globals.CurJobItem.RelationId, RootPathId:=RootPathId)
 
                 'Delete all archive files for newer (previously deleted) versions
                 ArchiveFileDeleteDependents(CacheIdx)
@@ -157,10 +154,8 @@ Namespace SyncFilesRoot
                         Else
                             Globals.cProgress.IncrementDeleted()
                             Globals.cSyncCommon.LogEvent(EventSeverity.Information, MFTEnums.EventCategories.ArchiveOp, SPI_Msg(2472), _
-                                DesiredFileDate:=Nothing, FileName:=SrcPath, IsHistorySearchItem:=False, _
-                                ComServiceName:=ComServiceName, DoAlertNotifyCreate:=False, FileSizeInBytes:=0, _
-                                ThroughputMBSec:=0, RelationId:=Globals.CurJobItem.RelItemId, LogScheduleDetail:=True, _
-                                bLogInOpCounts:=True, LogConcurrencyOpId:=Nothing, LogRootPathId:=RootPathId)
+                             FileName:=SrcPath, ComServiceName:=ComServiceName, NoAlert:=True, _
+                             RelationId:=Globals.CurJobItem.RelationId, RootPathId:=RootPathId)
                         End If
                     End If
                 Next

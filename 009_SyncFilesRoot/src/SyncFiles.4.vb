@@ -251,7 +251,7 @@ Partial Module SyncFiles
                     If Not bKeepLock AndAlso Globals.g_LockingController.IsFileLocked(Globals.CurJobItem.RelationId,
                                             Globals.CurJobItem.SubDir & Globals.ActnFileName) Then
                         'rename, not a prop difference, so the old lock is stale. Just release it.
-                        cSPI.cSPILog.InsertMsg("Releasing lock on the old file name so rename can proceed. ", doRaiseEvent:=True)
+                        cSPI.cSPILog.InsertMsg("Releasing lock on the old file name so rename can proceed. ")
                         Globals.g_LockingController.LockRelease(Globals.JobSet(TriggerRequest.IdxRel, False).RelationId,
                                                      Globals.CurJobItem.SubDir & TriggerRequest.PrimaryFileName,
                                                      True)
@@ -343,10 +343,9 @@ Partial Module SyncFiles
             If Globals.SourceRootPathForFile IsNot Nothing Then
                 Globals.cSyncCommon.LogEvent(EventSeverity.Severe, EventCategory.File_Archive_Comm_Error, SPI_Msg(431),
                                 Location:=Globals.SourceRootPathForFile.PathFromRoot(True, True, False),
-                                IsFromUserAction:=False,
                                 ComServiceName:=Globals.SourceRootPathForFile.ComServiceName,
-                                JobScheduleID:=Globals.CurJobItem.RelationId, RootPathID:=Globals.SourceRootPathForFile.RootPathId, JobFolderID:=Globals.CurJobItem.CurrentNodeItem.FolderId,
-                                AccountInfo:="[" & Globals.SourceRootPathForFile.ComService.DisplayName(False) & "]" &
+                                JobScheduleID:=Globals.CurJobItem.RelationId, RootPathID:=Globals.SourceRootPathForFile.RootPathId, NodeId:=Globals.CurJobItem.CurrentNodeItem.FolderId,
+                                DisplayPath:="[" & Globals.SourceRootPathForFile.ComService.DisplayName(False) & "]" &
                                     Globals.SourceRootPathForFile.PathFromRoot(True, True, False))
             Else
                 Globals.cSyncCommon.LogEvent(EventSeverity.Severe, EventCategory.File_Archive_Comm_Error, SPI_Msg(431),

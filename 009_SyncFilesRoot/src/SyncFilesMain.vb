@@ -70,7 +70,7 @@ Partial Module SyncFiles
                             False, 0, 0,
                             CurJobItem.RelationId, False, True, Nothing, SharePath.RootPathId,
                             CurJobItem.CurrentNodeItem.FolderId,
-                             FileName:="[" & SharePath.ComService.DisplayName & "]" & SharePath.PathFromRoot(True, True, False))
+                             DisplayPath:="[" & SharePath.ComService.DisplayName & "]" & SharePath.PathFromRoot(True, True, False))
                 End If
             Next
 

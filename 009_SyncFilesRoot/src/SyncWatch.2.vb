@@ -208,7 +208,7 @@ Partial Class SyncWatch
             'At this point, we are running to preview, so we just need to update our listing
             '  and generate the preview listing
             SyncRunMode = SyncRunModes.Run
-            cSyncCommon.LogEvent(SPIBase.EventSeverity.Info, , "", ,,,,,,,, True)
+            cSyncCommon.LogEvent(SPIBase.EventSeverity.Info, SPIBase.EventCategory.None, "", ,,,,,,,, True)
 
 
             ' The run mode is already Run at this point, so the next pass of the outer Do syncs

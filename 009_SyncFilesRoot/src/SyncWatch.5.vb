@@ -117,7 +117,7 @@ Namespace SyncFilesRoot
                     ' and carry no journal USN.
                     If CurJobItem.Roots.NumValidPaths <= 1 AndAlso CurJobItem.NotEnoughPaths() Then
                         cSPILog.InsertMsg("Ignoring queue event because there are not enough paths for a productive scan. ", _
-                                        blLogTimeStamp:=True, blLogImmediate:=True)
+                                        True, True)
                         If Globals.CurJobItem.IsSQLProtectionJob Then
                             ftRequest.ex = New SPIException(SPI_Msg(iSPI_SQL_Monitor_Disabled_MissingTargetPaths), New Exception())
                             Globals.CurJobItem.SQLTaskCompleted(ftRequest)
@@ -217,7 +217,7 @@ Namespace SyncFilesRoot
                             cSyncCommon.LogEvent(EventSeverity.Info, EventCategory.FolderScan, _
                                   SPI_Msg(iSPI_Needs_Rescan) & ReturnToQueueReason, , AlertPath, True, MonEvents)
                         Else
-                            cSPILog.InsertMsg("ReturnToQueue=True. " & ReturnToQueueReason, blLogTimeStamp:=True, blLogImmediate:=True)
+                            cSPILog.InsertMsg("ReturnToQueue=True. " & ReturnToQueueReason, True, True)
                         End If
                         ' We need to reschedule this item.
                         Dim whenToProcess As Date = ftRequest.WhenToProcess
@@ -294,7 +294,7 @@ Namespace SyncFilesRoot
                         ' is called even when the status was already WaitForCompletion.
                         If SyncObjType <> SPIEnums.SyncObjectTypes.som_sureback AndAlso (ScanManager.NumPendingScans(False) = 0 AndAlso cQueueMgr.RequestQueueCount = 0 AndAlso cQueueMgr.DelayedRequestQueueCount = 0) Then
                             If cSyncCommon.SyncStatus <> SureSyncEnums.SyncStsTypes.WaitForCompletion AndAlso cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.StopRequested Then
-                                If cSPILog.LogIsActive Then cSPILog.InsertMsg("WaitForCompletion set in ProcessQueue", blLogTimeStamp:=True, blLogImmediate:=True)
+                                If cSPILog.LogIsActive Then cSPILog.InsertMsg("WaitForCompletion set in ProcessQueue", True, True)
                                 cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.WaitForCompletion
                                 cQueueMgr.QueueAllDelayedRequests()
                             End If

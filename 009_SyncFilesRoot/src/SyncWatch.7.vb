@@ -624,7 +624,7 @@ ProcessNextInterval:
             SPIException.EventSeverity = EventSeverity.Fatal
 
             cSyncCommon.LogEvent(SPIException, AgentDisplayName(ftRequest.ComServerName, ftRequest.ComServiceAccessName),
-                                 ftRequest.Subfolder & ftRequest.PrimaryFileName, FileFolderErr:=False, BytesTransmitted:=0,
+                                 ftRequest.Subfolder & ftRequest.PrimaryFileName, BytesTransmitted:=0,
                                  TransmissionTime:=0, IdxRel:=JobSet(ftRequest.IdxRel).RelationId, JobId:=New Guid,
                                  FolderId:=Nothing, LogId:=0, FullPath:=ftRequest.Subfolder & ftRequest.PrimaryFileName,
                                  AlertFilter:=AlertFilter_FilterTypes.ScanErrs

@@ -249,7 +249,7 @@ Partial Friend Class SyncWatch
                                 End If
 
                             Catch ex As Exception
-                                cSPI.SPI_ErrAttach(0, SPI_Msg(4475), False, , False, , , ex)
+                                cSPI.SPI_ErrAttach(0, SPI_Msg(4475), False, DLLErrorCode:=-1, AddToSaved:=False, Exception:=ex)
 
                             End Try
 

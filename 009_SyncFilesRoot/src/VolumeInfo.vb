@@ -770,7 +770,7 @@ Friend Class VolumeInfo
       Catch ex As Exception
         ' Request failures are logged and not rethrown. Only failures outside this inner block
         ' reach the outer Catch.
-        cSPI.SPI_ErrAttach(0, "", False, -1, False, , , ex, "")
+        cSPI.SPI_ErrAttach(0, "", False, DLLErrorCode:=-1, AddToSaved:=False, Exception:=ex, Suffix:="")
         cSyncCommon.LogEvent(EventSeverity.Fatal, EventCategory.File_JournalResize,
                    SPI_Msg(ServiceSpiMsgNums.eFileIOError_MonRequestFailed), , m_JrnlRoot.Path, False, m_JrnlRoot.ComServiceName,
                    False, 0, 0, m_JrnlRoot.RelItem.RelationId, False, True, Nothing, m_JrnlRoot.RootPathId, 0,
