@@ -187,15 +187,15 @@ Friend Class JobItemsSet
                             SchedFlags = sched.Flags
                             If SchedFlags And SchedulesFlags.Flags_Locking Then
                                 g_LockingController = New LockingController
-                                cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.SPIFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Locking
+                                cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.MELRADEXFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Locking
                             End If
 
-                            If SchedFlags And SchedulesFlags.Flags_SureSyncIsRestore Then cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.SPIFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Restore
+                            If SchedFlags And SchedulesFlags.Flags_SureSyncIsRestore Then cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.MELRADEXFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Restore
                             Dim desktopfldr As DesktopFolder = EntityHelper.ExecuteLinqQuery(Of DesktopFolder)(Function() (From r In sdba.DesktopFolders.AsNoTracking Where r.DesktopFolderId = sched.DesktopFolderId Select r _
                                                                                                     ).FirstOrDefault, "DesktopFolderInfo")
                             DesktopFolderName = desktopfldr.FolderName
-                            If (desktopfldr.Flags And DesktopFolderFlags.Flags_SendMailUponStart) Then cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.SPIFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_MailStart
-                            If (desktopfldr.Flags And DesktopFolderFlags.Flags_SendMAilUponStop) Then cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.SPIFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_MailStop
+                            If (desktopfldr.Flags And DesktopFolderFlags.Flags_SendMailUponStart) Then cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.MELRADEXFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_MailStart
+                            If (desktopfldr.Flags And DesktopFolderFlags.Flags_SendMAilUponStop) Then cProgress.CurrentStatusFlags = cProgress.CurrentStatusFlags Or Global.MELRADEXFileIOShared.StatusPackage.StatusPkg_Flags.StatusPkg_Flags_MailStop
 
                             ' now get messaging stuff
                             If Len(sched.Description) > 0 Then
@@ -484,14 +484,14 @@ Friend Class JobItemsSet
                         If ServerName <> MachineName.LocalMachine.ComputerNameUpper AndAlso Not g_ServerNameList.Contains(ServerName) Then
                             g_ServerNameList.Add(ServerName)
                             ' SUR-960 - Failed connections appear in Job restart because we no longer try to Find config for MFT Coms
-                            ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(ServerName, "", AgentConfig_Flags.AgentFlags_Com, BindingTypes.NetTCP, EncryptionTypes.Transport, 0)
+                            ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(ServerName, "", AgentConfig_Flags.AgentFlags_Com, MFTEnums.BindingTypes.NetTCP, MFTEnums.EncryptionTypes.Transport, 0)
                         End If
                     Next
                     ' Once any remote server needs a config, the local machine is added too, and
                     ' only once.
                     If g_ServerNameList.Count > 0 AndAlso Not g_ServerNameList.Contains(MachineName.LocalMachine.ComputerNameUpper) Then
                         g_ServerNameList.Add(MachineName.LocalMachine.ComputerNameUpper)
-                        ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(MachineName.LocalMachine.ComputerNameUpper, "", AgentConfig_Flags.AgentFlags_Com, BindingTypes.NetTCP, EncryptionTypes.Transport, 0)
+                        ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(MachineName.LocalMachine.ComputerNameUpper, "", AgentConfig_Flags.AgentFlags_Com, MFTEnums.BindingTypes.NetTCP, MFTEnums.EncryptionTypes.Transport, 0)
                     End If
 
                     If SyncObjType = SyncObjectTypes.RTM_JobPackage Then
@@ -1823,7 +1823,7 @@ Friend Class JobItemsSet
 
             For Each ComServiceItem As ComServiceItem In ComServiceSet
                 If ComServiceItem.JrnlConnected Then
-                    Dim request As New Global.SPIFileIOShared.RequestMonitor
+                    Dim request As New Global.MELRADEXFileIOShared.RequestMonitor
                     request.RequestId = Guid.NewGuid
                     request.Flags = RequestMonitor.RequestFlags.Flags_None
                     request.JobDisplayId = ServiceSet.JobDisplayId

@@ -28,7 +28,7 @@ Imports SyncDatabase
 Imports SPIStdBaseLib
 Imports SPIDBConnect = SPIFileIOShared.SPIDBConnect
 Imports SPIFindData = SPIFileIOShared.SPIFindData
-Imports SPIFindDataMember = SPIFileIOShared.SPIFindDataMember
+Imports SPIFindDataMember = MELRADEXFileIOShared.MELRADEXFindDataMember
 Imports SPINamedPath = SPIFileIOShared.SPINamedPath
 Imports SPINamedPathItemView = SPIFileIOShared.SPINamedPathItemView
 Imports Nullable = System.Nullable

@@ -12,6 +12,8 @@
     <DataMember()> Private m_ServerName As String
     ''' <summary>The kind of network the path lies on, as the file-IO service found it.</summary>
     <DataMember()> Public Property NetType As Integer
+    ''' <summary>Set where the path lies in a distributed file system (DFS) namespace, as the file-IO service found it.</summary>
+    <DataMember()> Public Property IsDFS As Boolean
 
     Public Sub New()
     End Sub
