@@ -286,7 +286,7 @@ Friend Class NodeItem
                                                                      ExtDetailText:=rootItem(False),
                                                                      AlertFilters:=AlertFilter_FilterTypes.CATCH_READ_FOLDER)
                                 End If
-                                rootItem.RelItem.InvalidatePath(rootItem, ReconnectCOM:=True)    'Close the com connection
+                                rootItem.RelItem.InvalidatePath(rootItem)    'Close the com connection
 
                             End If
                         End With
@@ -307,7 +307,7 @@ Friend Class NodeItem
             ' one scanned item.
             If Not SearchKey.EndsWith("*") AndAlso Not SearchKey.EndsWith(".") AndAlso
                     m_FileList.Count = 0 Then
-                Globals.cProgress.IncrementScanned()
+                Globals.cProgress.IncrementScanned(False)
             End If
         Catch ex As Exception
             AssertDebugNotify(ex)
@@ -410,7 +410,7 @@ Friend Class NodeItem
                                     .Message &= vbCrLf & SPIException.SPI_ExceptionMessage(SpiEx)
                                 End With
                             End If
-                            rootItem.RelItem.InvalidatePath(rootItem, ReconnectCOM:=True)
+                            rootItem.RelItem.InvalidatePath(rootItem)
                         End If
                     End With
                 Next
@@ -1335,7 +1335,7 @@ Friend Class NodeItem
 
         Try
             EventIdx = cSPI.SPIEnter(ModuleName & c_ModName)
-            Globals.cSyncWatch.SendMonitorAlert()   'This call will reset the monitor counter in SyncWatch. 
+            Globals.cSyncWatch.SendMonitorAlert(False)   'This call will reset the monitor counter in SyncWatch. 
             ListToProcess = m_FileList
 
             ' Each pass prepares one candidate name. Continue Do drops the candidate and takes the
@@ -1629,7 +1629,7 @@ Friend Class NodeItem
 
                         ' A name with neither usable history nor a folder entry has its history
                         ' deleted and is skipped. The Do loop then moves on to the next name.
-                        DeleteDBHistory(ForceDelete:=True)
+                        DeleteDBHistory(True, Force:=True)
                         If cSPI.cSPILog.LogIsActive Then
                             cSPI.cSPILog.InsertMsg("Restarting Processing after history delete.", True)
                         End If

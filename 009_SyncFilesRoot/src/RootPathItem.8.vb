@@ -83,7 +83,7 @@ Namespace SyncFilesRoot
                         Exit Sub
                     End If
                 Else
-                    Globals.cProgress.IncrementDeleted()
+                    Globals.cProgress.IncrementDeleted(False, 1)
                 End If
                 ' The logged version is the one captured before zeroing, since the cache entry now
                 ' reads 0.
@@ -152,7 +152,7 @@ Namespace SyncFilesRoot
                                 Exit Sub
                             End If
                         Else
-                            Globals.cProgress.IncrementDeleted()
+                            Globals.cProgress.IncrementDeleted(False, 1)
                             Globals.cSyncCommon.LogEvent(EventSeverity.Information, MFTEnums.EventCategories.ArchiveOp, SPI_Msg(2472), _
                              FileName:=SrcPath, ComServiceName:=ComServiceName, NoAlert:=True, _
                              RelationId:=Globals.CurJobItem.RelationId, RootPathId:=RootPathId)

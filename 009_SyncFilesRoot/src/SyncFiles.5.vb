@@ -536,7 +536,7 @@ Partial Module SyncFiles
             If Not WriteCompleted AndAlso SyncRunMode <> SyncRunModes.eArchivePreview AndAlso Not (TriggerRequest.IsFolder OrElse TriggerRequest.IsFolderScan) Then
                 ' Runs on every exit path when nothing was queued, including early exits, licence
                 ' failures and rethrown exceptions.
-                Call cSyncWatch.CheckpointRequest(TriggerRequest)
+                Call cSyncWatch.CheckpointRequest(TriggerRequest, False)
             End If
 
             ' History is removed only when nothing was queued, outside preview and comparison, and
@@ -546,7 +546,7 @@ Partial Module SyncFiles
                 If Not ActnSaveHistory OrElse ActnRuleNum = 0 Then
                     If ActnFileActionsRow IsNot Nothing Then
                         If Not DirFound OrElse TriggerRequest.PrimaryFileName <> "*" Then
-                            Call DeleteDBHistory()
+                            Call DeleteDBHistory(True)
                         End If
                     End If
                 End If

@@ -360,7 +360,7 @@ Partial Module SyncFiles
          TerminateProg = True
          cSyncWatch.WriteQueueCollectionLock.ReleaseMutex()
          If cQueueMgr IsNot Nothing Then
-            cQueueMgr.CancelJob()
+            cQueueMgr.CancelJob(False)
          End If
          If g_LockingController IsNot Nothing Then
             ' Waiters on pending lock changes are woken before the controller is disposed.

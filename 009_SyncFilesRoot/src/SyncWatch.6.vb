@@ -167,7 +167,7 @@ Namespace SyncFilesRoot
                                 '  have been updated, so IdenticalDateTime is available for
                                 '  an ubdated scan. 
 
-                                ScanManager.GenerateNeededFullScan(curJob)
+                                ScanManager.GenerateNeededFullScan(curJob, ScanReasons.JournalFirstStarted)
 
                             End If
                         End If
@@ -549,7 +549,7 @@ Namespace SyncFilesRoot
                                         ' relations without the change journal.
                                         If Not RelItem.UseChangeJournal Then ' This falls under the the closed window section when CJ is in use.
                                             'The restart scan is only useful when trees are being monitored. 
-                                            ScanManager.QueueScanRequest(RelItem.RelationId, "\", 0, DateTime.UtcNow, SureSyncEnums.ScanReasons.RestartJournal)
+                                            ScanManager.QueueScanRequest(RelItem.RelationId, "\", 0, DateTime.UtcNow, SureSyncEnums.ScanReasons.RestartJournal, Guid.Empty, QueuedScan_Flags.None)
                                         End If
 
                                     Else

@@ -356,9 +356,9 @@ ProcessNextInterval:
                                                  CurJobItem.RelIndex, CurJobItem.RelationId, CurJobItem.Name))
             End If
 
-            cProgress.StartInitTask("Terminating job...", Reporting:=False)
+            cProgress.StartInitTask("Terminating job...")
             'Perform final file processing before cancel check
-            SyncFiles.ProcessCompletedFileTasks()
+            SyncFiles.ProcessCompletedFileTasks("")
 
             'Now clean up the check point queue
             Try
@@ -391,7 +391,7 @@ ProcessNextInterval:
             ' This polls every 500 ms with no time limit and keeps processing completed tasks, so
             ' the queue can drain before the job is canceled and the journals are checkpointed.
             Do Until cQueueMgr.AllTaskRequestsComplete
-                SyncFiles.ProcessCompletedFileTasks()
+                SyncFiles.ProcessCompletedFileTasks("")
                 Thread.Sleep(500)
             Loop
             cQueueMgr.CancelJob(True)
@@ -609,7 +609,7 @@ ProcessNextInterval:
                         FileLockName = cSPI.SPI_NoBackslashAtEnd(.Subfolder)
                     End If
                     g_LockingController.LockRelease(JobSet(.IdxRel).RelationId,
-                                                    FileLockName)
+                                                    FileLockName, False)
                 End If
                 ' The delayed scan is released even without a locking controller, using the
                 ' upper-cased path and a literal "*".

@@ -587,7 +587,7 @@ Friend Class VolumeInfo
         ReadChgJrnlEnterExitLevel = cSPI.SPIEnter(ModuleName & ".ReadChangeJournal")
 
         If ResetStopAtCurLocation Then
-          m_LastJrnlQuery = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, ForceRefresh:=False)
+          m_LastJrnlQuery = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, ReturnAgeOldest:=False)
 
           If m_LastJrnlQuery.ExData IsNot Nothing Then _
             Throw m_LastJrnlQuery.ExData.CreateSPIException(cSPI)
@@ -677,7 +677,7 @@ Friend Class VolumeInfo
     Try
       OldUsnEnterExitLevel = cSPI.SPIEnter(ModuleName & ".AttemptedToReadOldUSN")
 
-      Dim qj As ResponseQueryJournal = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, ForceRefresh:=True)
+      Dim qj As ResponseQueryJournal = JrnlQueryJournal(m_JrnlRoot.ComService, m_DrivePath, ReturnAgeOldest:=True)
 
       If qj.ExData IsNot Nothing Then _
         Throw qj.ExData.CreateSPIException(cSPI)
@@ -1039,7 +1039,7 @@ Friend Class VolumeInfo
       m_DrvInfo = New SPIVolumeInfoData
       ' Upper-cased with a trailing backslash, so VolumeKey matches regardless of the case of the
       ' path.
-      m_DrivePath = cSPI.SPI_BackslashAtEnd(clsRootPath.RootPathInfo.DriveOrShare(False).ToUpperInvariant(), "\")
+      m_DrivePath = cSPI.SPI_BackslashAtEnd(clsRootPath.RootPathInfo.DriveOrShare.ToUpperInvariant(), "\")
       m_DrvInfo.Path = m_DrivePath
       m_IsFTP = clsRootPath.RootPathInfo.IsFTP
       m_Server = clsRootPath.Server

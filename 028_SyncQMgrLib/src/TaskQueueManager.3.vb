@@ -430,7 +430,7 @@ Partial Public Class TaskQueueManager
         Return rtnValue
     End Function
 
-    Public Function JrnlWorkQueueCount(ByRef LowJrnlDate As Date) As Integer
+    Public Function JrnlWorkQueueCount(Optional ByRef LowJrnlDate As Date = Nothing) As Integer
         LockJrnlQueues.WaitOne()
         Dim intCount As Integer = m_JrnlWorkQueue.Count
         ' #1/1/2100# is returned when the queue is empty. Otherwise the head's WhenToProcess is
