@@ -1009,7 +1009,7 @@ Friend Class AppInitializeSyncFiles
                   ' A zero result of "And 4" means the user lacks that right on the relation, and
                   ' the job is refused.
                   If (cSyncObjSecurity.EffectiveRights(RelationJobsRow.DesktopFolderId, 0, RelationJobsRow.RelationId, _
-                        SecurityInherited, UserGroups) And 4) = 0 Then
+                        cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And 4) = 0 Then
                      ErrorMessage = String.Format(SPI_Msg(4706), Environment.UserDomainName & "\" & Environment.UserName, m_paramRelation) & String.Format(SPI_Msg(4705), SyncObjTypeName)
                      Exit Try ' access denied -- can't do anything to this job.
                   End If
@@ -1135,7 +1135,7 @@ Friend Class AppInitializeSyncFiles
                   cSyncCommon.JobKey = ScheduleRow.JobKey ' used when SyncService returns to give jobs status
                   '
                   If (cSyncObjSecurity.EffectiveRights(ScheduleRow.DesktopFolderId, ScheduleRow.ScheduleId, 0,
-                                                       SecurityInherited, UserGroups) And 4) = 0 Then
+                                                       cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And 4) = 0 Then
                      ' The pending error is cleared so that only the access-denied message below
                      ' is reported.
                      cSPI.SPI_ErrClear()

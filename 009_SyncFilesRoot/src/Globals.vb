@@ -587,7 +587,7 @@ PermissionsDone:
                 End If
               Loop
 
-              Command.PermissionsGranted = SecGrantor.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId, 0, SecurityInherited, RequestorGroupsStr)
+              Command.PermissionsGranted = SecGrantor.EffectiveRights(DesktopFolderId, cSyncCommon.ScheduleId, 0, cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, RequestorGroupsStr)
             End Using
 
           Case SPIFileIOShared.CommandRequest.CommandTypes.eReScanSubFolder

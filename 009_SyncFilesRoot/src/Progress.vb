@@ -405,7 +405,7 @@ Friend Class Progress
                             Dim JobPermissions() As SPIEnums.PermissionGrantedFlags = Nothing
                             ' Fills PermissionsGroups and JobPermissions together;
                             ' PermissionsGranted relies on them lining up by index.
-                            JobSecurity.JobPermissions(DesktopFolderId, cSyncCommon.ScheduleId, JobRelationId, ShowDeleted, .PermissionsGroups, JobPermissions)
+                            JobSecurity.JobPermissions(DesktopFolderId, cSyncCommon.ScheduleId, JobRelationId, ShowDeleted, .PermissionsGroups, JobPermissions, cSyncCommon.cSyncDBAccess.Tables.Security)
                             .PermissionsGranted = JobPermissions
                         End Using
                     End With
@@ -1886,7 +1886,7 @@ Friend Class Progress
                         Dim RelId As Integer = 0
                         Dim JobPermissions() As SPIEnums.PermissionGrantedFlags = Nothing
                         ' Same lookup as in StartJob, but with relation id 0 and ShowDeleted True.
-                        JobSecurity.JobPermissions(DesktopFolderId, cSyncCommon.ScheduleId, RelId, True, .PermissionsGroups, JobPermissions)
+                        JobSecurity.JobPermissions(DesktopFolderId, cSyncCommon.ScheduleId, RelId, True, .PermissionsGroups, JobPermissions, cSyncCommon.cSyncDBAccess.Tables.Security)
                         .PermissionsGranted = JobPermissions
                     End Using
 

@@ -13,6 +13,23 @@ Public Class SPISyncBusy
   Private cSyncCommon As SyncCommon
   Private cSyncDBAccess As SyncDBLib.SyncDBAccess
 
+  ''' <summary>Lock files of the busy marks that a caller took by id; they stay open while the process runs.</summary>
+  Private Shared ReadOnly s_HeldLocks As New List(Of IO.FileStream)
+
+  ''' <summary>The worker's form: the job by its id in the loaded RelationRoots table; the lock file is held until the process ends.</summary>
+  Public Function JobMakeBusy(ByVal ScheduleId As Integer, ByVal RelationId As Integer, ByVal ServerId As Integer, ByVal JobId As Guid) As Boolean
+    Dim FileStream As IO.FileStream = Nothing
+    JobMakeBusy = JobMakeBusy(cSyncDBAccess.Tables.RelationRoots.FindByRelationId(RelationId), ScheduleId, ServerId, JobId, FileStream)
+    If FileStream IsNot Nothing Then SyncLock s_HeldLocks : s_HeldLocks.Add(FileStream) : End SyncLock
+  End Function
+
+  ''' <summary>The worker's form: the schedule by its id in the loaded Schedules table; the lock file is held until the process ends.</summary>
+  Public Function ScheduleMakeBusy(ByVal ScheduleId As Integer, ByVal ServerId As Integer, ByVal JobId As Guid) As Boolean
+    Dim FileStream As IO.FileStream = Nothing
+    ScheduleMakeBusy = ScheduleMakeBusy(cSyncDBAccess.Tables.Schedules.FindByScheduleId(ScheduleId), ServerId, JobId, FileStream)
+    If FileStream IsNot Nothing Then SyncLock s_HeldLocks : s_HeldLocks.Add(FileStream) : End SyncLock
+  End Function
+
   Public Function JobMakeBusy(ByVal RelationRootsRow As SyncDBLib.DBTables.RelationRootsRow, ByVal ScheduleId As Integer, ByVal ServerId As Integer, ByVal JobId As Guid, ByRef FileStream As IO.FileStream) As Boolean
     Const RoutineName As String = "JobMakeBusy"
     Dim LockFilePath As String
