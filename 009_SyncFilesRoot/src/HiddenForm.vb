@@ -55,7 +55,7 @@ Friend Class HiddenForm
 
             ' Only a Windows shutdown cancels the job, and only when no program termination is
             ' already under way. A user close leaves the job running.
-            If eventArgs.CloseReason = CloseReason.WindowsShutDown AndAlso Not TerminateProg AndAlso Not cSPI.MELRADEX_TerminateProgram Then
+            If eventArgs.CloseReason = System.Windows.Forms.CloseReason.WindowsShutDown AndAlso Not TerminateProg AndAlso Not cSPI.MELRADEX_TerminateProgram Then
                 cSPI.cSPILog.InsertMsg("System shutdown signaled. SyncStatus=" & cSyncCommon.SyncStatus.ToString, True, True)
                 SystemShutdown = True
                 CanceledBy = "System"

@@ -553,7 +553,7 @@ Namespace SyncFilesRoot
                                     , FindObj.Security _
                                     , 0 _
                                     )
-                            ElseIf FindObj.dwFileAttributes.HasFlag(FileAttributes.Encrypted) = True Then
+                            ElseIf CType(FindObj.dwFileAttributes, FileAttributes).HasFlag(FileAttributes.Encrypted) = True Then
                                 ' Unsupported for encrypted files
                                 cMELRADEX.MELRADEX_ErrAttach(-FindObj.SecurityError, "Security values cannot be compared on encrypted files. " _
                                     , False, -1, False, EventSeverity.SES_None, EventCategory.EC_None, Nothing, "")

@@ -75,11 +75,9 @@ Namespace SyncFilesRoot
                     ' a warning and returns before dependents are touched.
                     If cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_DeletePartialDirectory AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_NotEmptyDirectory Then
                         Globals.cSyncCommon.LogEvent(EventSeverity.Warning, MFTEnums.EventCategories.ArchiveOp, SPI_Msg(2469),
-                                        DesiredFileDate:=Nothing, FileName:=SrcPath, IsHistorySearchItem:=False,
-                                        ComServiceName:=ComServiceName, DoAlertNotifyCreate:=False, FileSizeInBytes:=0,
-                                        ThroughputMBSec:=0, RelationId:=Globals.CurJobItem.RelItemId, _
-                                        LogScheduleDetail:=True, bLogInOpCounts:=True, LogConcurrencyOpId:=Nothing, _
-                                        LogRootPathId:=RootPathId, LogFolderId:=Globals.CurJobItem.CurrentNodeItem.FolderId, AlertFileKey:="[" & Globals.CurJobItem.RelItem.ComService1.DisplayName & "]" & SrcPath)
+                                        FileName:=SrcPath, ComServiceName:=ComServiceName, NoAlert:=True,
+                                        RelationId:=Globals.CurJobItem.RelationId, RootPathId:=RootPathId, NodeId:=Globals.CurJobItem.CurrentNodeItem.FolderId,
+                                        DisplayPath:="[" & ComServiceName & "]" & SrcPath)
                         Exit Sub
                     End If
                 Else
@@ -142,11 +140,9 @@ Namespace SyncFilesRoot
                             If cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_DeletePartialDirectory AndAlso _
                                 cSPI.MELRADEX_ThreadException.ErrNumber <> SPIFileIOShared.FileIOErrorCodes.SPI_File_NotEmptyDirectory Then
                                 Globals.cSyncCommon.LogEvent(EventSeverity.Error, MFTEnums.EventCategories.ArchiveOp, SPI_Msg(2471),
-                                    DesiredFileDate:=Nothing, FileName:=SrcPath, IsHistorySearchItem:=False,
-                                    ComServiceName:=ComServiceName, DoAlertNotifyCreate:=False, FileSizeInBytes:=0,
-                                    ThroughputMBSec:=0, RelationId:=Globals.CurJobItem.RelItemId, _
-                                    LogScheduleDetail:=True, bLogInOpCounts:=True, LogConcurrencyOpId:=Nothing, _
-                                    LogRootPathId:=RootPathId, LogFolderId:=Globals.CurJobItem.CurrentNodeItem.FolderId, AlertFileKey:="[" & Globals.CurJobItem.RelItem.ComService1.DisplayName & "]" & SrcPath)
+                                    FileName:=SrcPath, ComServiceName:=ComServiceName, NoAlert:=True,
+                                    RelationId:=Globals.CurJobItem.RelationId, RootPathId:=RootPathId, NodeId:=Globals.CurJobItem.CurrentNodeItem.FolderId,
+                                    DisplayPath:="[" & ComServiceName & "]" & SrcPath)
                                 ' An unexpected delete failure stops the walk, and later entries
                                 ' keep their version numbers and files.
                                 Exit Sub

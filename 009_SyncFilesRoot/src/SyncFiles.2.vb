@@ -123,7 +123,7 @@ Partial Module SyncFiles
 
             ' Folders skipped by the current node are forced to Ignore and marked NoRule and
             ' Migrated on every root.
-            If Globals.CurJobItem.CurrentNodeItem.SkipProcessingFolder() Then
+            If Globals.CurJobItem.CurrentNodeItem.SkipProcessingFolder Then
                 Globals.ActnMethod = RuleMethods.Ignore
                 SetFileActionAll(SyncActions.None, ActionPath.FileHistoryFlags.NoRule Or ActionPath.FileHistoryFlags.Migrated, True)
                 Exit Sub

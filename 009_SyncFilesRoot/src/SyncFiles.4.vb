@@ -299,7 +299,7 @@ Partial Module SyncFiles
             ' value stays DBDateZero.
             If Globals.SyncRunMode = SureSyncEnums.SyncRunModes.TrialRun Then
                 'this is trial run
-                SaveTrialRunActions(TriggerRequest)
+                cTrialRun.LogTrialRunAction(TriggerRequest)
             Else
                 ' When bRenameInProgress is True, the Finally block does not generate a separate
                 ' rename journal entry.
