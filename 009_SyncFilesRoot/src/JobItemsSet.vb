@@ -1753,7 +1753,7 @@ Friend Class JobItemsSet
                                 Try
                                     cSyncCommon.LockTables.WaitOne()
 
-                                    Dim schedule As Schedule = EntityHelper.ExecuteLinqQuery(Function() (From r In sdba.Schedules Where r.ScheduleId = cSyncCommon.ScheduleId Select r).FirstOrDefault, "SchedulesRow")
+                                    Dim schedule As Schedule = EntityHelper.ExecuteLinqQuery(Function() (From s In sdba.Schedules Where s.ScheduleId = cSyncCommon.ScheduleId Select s).FirstOrDefault, "SchedulesRow")
                                     If schedule Is Nothing Then Throw New ApplicationException($"ScheduleId {cSyncCommon.ScheduleId:n0} was not found.")
 
                                     With schedule

@@ -256,9 +256,10 @@ Partial Public Class TaskQueueManager
         Return JrnlScansFound
     End Function
 
-    Public Function JrnlItemAlreadyQueued(ByVal IdxRel As Integer, ByVal Path As String, ByVal NewProcessTime As Date) As Boolean
+    Public Function JrnlItemAlreadyQueued(ByVal IdxRel As Integer, ByVal Path As String, ByVal NewProcessTime As Date) As Guid
         Dim iStk As Integer
-        Dim FoundInChangeIndex As Boolean = False
+        ' The QID of the queued or completed journal item for the path; Guid.Empty when there is none.
+        Dim FoundQID As Guid = Guid.Empty
         Try
             iStk = cSPI.SPI_RoutinePush("TaskQueueManager.JrnlItemAlreadyQueued", -2)
             LockJrnlQueues.WaitOne()
@@ -296,7 +297,7 @@ Partial Public Class TaskQueueManager
                                            String.Format("QID={0}, JrnlItemNumber={1}, WhenToProcess.ToLocalTime={2:yyyy-MM-dd HH:mm:ss}, Path={3}{4}",
                                                          .QID.ToString, .JrnlItemNumber, .WhenToProcess.ToLocalTime(), .Subfolder, .PrimaryFileName), True, True)
                 End With
-                FoundInChangeIndex = True
+                FoundQID = JrnlItem.QID
             Else
                 'Using brute force on a small list
                 For Each Request As FileTaskRequest In m_CompletedJrnlWork
@@ -305,7 +306,7 @@ Partial Public Class TaskQueueManager
                         Exit For
                     End If
                 Next
-                If JrnlItem Is Nothing Then Return False
+                If JrnlItem Is Nothing Then Return Guid.Empty
 
                 With JrnlItem
                     cSPI.cSPILog.InsertMsg("Found completed Jrnl: " &
@@ -313,7 +314,7 @@ Partial Public Class TaskQueueManager
                                                      .QID.ToString, .JrnlItemNumber, .Subfolder, .PrimaryFileName), True, True)
                 End With
                 ' Returning from inside Try still runs Finally, which releases the mutex.
-                Return True
+                Return JrnlItem.QID
             End If
         Catch ex As Exception
             SPI_AssertErrAttach(ex, "", "")
@@ -323,7 +324,7 @@ Partial Public Class TaskQueueManager
             LockJrnlQueues.ReleaseMutex()
         End Try
 
-        Return FoundInChangeIndex
+        Return FoundQID
     End Function
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
 #Disable Warning BC42106 ' Function doesn't return a value on all code paths
