@@ -430,6 +430,23 @@ Partial Public Class TaskQueueManager
         Return rtnValue
     End Function
 
+    ''' <summary>The QIDs of the journal items waiting in the journal work queue or completing (the worker's scan queue skips their scans).</summary>
+    Public Function JournalActiveQIDs() As List(Of Guid)
+        LockJrnlQueues.WaitOne()
+        Try
+            Dim QIDs As New List(Of Guid)(m_JrnlWorkQueue.Count + m_CompletedJrnlWork.Count)
+            For Each Item In m_JrnlWorkQueue.Values
+                QIDs.Add(Item.QID)
+            Next
+            For Each Item In m_CompletedJrnlWork
+                QIDs.Add(Item.QID)
+            Next
+            Return QIDs
+        Finally
+            LockJrnlQueues.ReleaseMutex()
+        End Try
+    End Function
+
     Public Function JrnlWorkQueueCount(Optional ByRef LowJrnlDate As Date = Nothing) As Integer
         LockJrnlQueues.WaitOne()
         Dim intCount As Integer = m_JrnlWorkQueue.Count
