@@ -1087,14 +1087,14 @@ Friend Class AppInitializeSyncFiles
                      ' The row was read with AsNoTracking, so this assignment and the one at 999
                      ' change only the in-memory row; the context will not write them back to the
                      ' database.
-                     ScheduleRow.JobKey = Guid.Empty
+                     ScheduleRow.JobKey = Guid.Empty.ToString
                   End If
-                  ServiceSet.JobKey = ScheduleRow.JobKey
+                  ServiceSet.JobKey = New Guid(ScheduleRow.JobKey)
                   ' A schedule without a stored key gets a fresh Guid each run, so
                   ' ServiceSet.JobKey is never Guid.Empty after this block.
                   If ServiceSet.JobKey = Guid.Empty Then
                      ServiceSet.JobKey = Guid.NewGuid()
-                     ScheduleRow.JobKey = ServiceSet.JobKey
+                     ScheduleRow.JobKey = ServiceSet.JobKey.ToString
                   End If
                   '
                   ' The jobkey is used communicate RemoteLP status when it connects with SyncService.
@@ -1132,7 +1132,7 @@ Friend Class AppInitializeSyncFiles
                   ' ScheduleId and JobKey are stored before the rights check, so they are already
                   ' set when the check fails and Exit Try is taken. They are stored again at 1050.
                   cSyncCommon.ScheduleId = ScheduleRow.ScheduleId
-                  cSyncCommon.JobKey = ScheduleRow.JobKey ' used when SyncService returns to give jobs status
+                  cSyncCommon.JobKey = New Guid(ScheduleRow.JobKey) ' used when SyncService returns to give jobs status
                   '
                   If (cSyncObjSecurity.EffectiveRights(ScheduleRow.DesktopFolderId, ScheduleRow.ScheduleId, 0,
                                                        cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And 4) = 0 Then
@@ -1152,7 +1152,7 @@ Friend Class AppInitializeSyncFiles
                   ' Save by both keys that identify this job
                   '
                   cSyncCommon.ScheduleId = ScheduleRow.ScheduleId
-                  cSyncCommon.JobKey = ScheduleRow.JobKey
+                  cSyncCommon.JobKey = New Guid(ScheduleRow.JobKey)
                   '
                   ' For event alerts
                   '
