@@ -1184,7 +1184,7 @@ Friend Class NodeItem
                                 NewItem.CreateDate <> DBDateZero AndAlso
                                 .CreateDate <> DBDateZero Then
 
-                            Throw New SPIException(cSPI, "Duplicate names encountered in the same folder. " & vbCrLf &
+                            Throw New SPIException(cSPI, Desc:="Duplicate names encountered in the same folder. " & vbCrLf &
                                                                     String.Format("Job='{0}', Path={1}", m_JobItem.Name, FullSubFolder & .FileName))
                         End If
 
