@@ -28,6 +28,12 @@ Friend Class FileCacheEntry
     Property EntryCreateTime As DateTime = SPIBase.DBDateZero
     Property RootPathId As Guid
     Property Attr As WinAPIs.FileAttributes
+    ''' <summary>True for a folder entry (its attributes carry the directory bit).</summary>
+    ReadOnly Property Directory As Boolean
+        Get
+            Return (Attr And WinAPIs.FileAttributes.Directory) <> 0
+        End Get
+    End Property
     Property OrigAttr As WinAPIs.FileAttributes
     Property ActnFlags As FileTaskRequest.FileActionsFlags
     Property HistFlags As ActionPath.FileHistoryFlags
