@@ -40,6 +40,11 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
+        ' Names that the journal service (018) and the status monitor (021) read.
+        AccessMFT = 15
+        NDS_Professional = 16
+        MirrorService = 17
+        SureSyncMFT = MFTServer
     End Enum
 
     ''' <summary>
@@ -111,6 +116,9 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
     End Enum
 
     ''' <summary>
@@ -210,6 +218,12 @@ Partial Public Class MELRADEXCommon
         GE_Agent = ComService
         ' 027's name of the mover program
         SyncMover4 = 144
+        ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
+        ' configuration window and the desktop GUI.
+        MELRADEX_PROGID_SSA = SyncFiles
+        MELRADEX_PROGID_SSS = SyncScheduler
+        MELRADEX_PROGID_CFG = MELRADEXComConfig
+        MELRADEX_PROGID_SSG = SyncDeskTop
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -370,6 +384,8 @@ Partial Public Class MELRADEXCommon
         [Exception] = Event_Exception
         ' 028's spelling
         Information = Event_Detail
+        ' Names that the journal service (018) uses.
+        Error_ = Event_Exception
     End Enum
 
     ''' <summary>
@@ -513,6 +529,9 @@ Partial Public Class MELRADEXCommon
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
+        ' Categories that the journal service (018) uses.
+        General_Health = 154
+        Connecting = AgentConnecting
     End Enum
 
 
