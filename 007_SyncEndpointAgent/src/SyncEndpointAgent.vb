@@ -21,9 +21,9 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 	Private Const ModuleName As String = "SyncEndpointAgent"
 	Private m_Config As ServiceConfig
 
-	Private m_FileJrnl As ZennoRio.SPIFileJrnl
+	Private m_FileJrnl As ZennoRio.MELRADEXFileJrnl
 	Private m_FileIOService As FileIOService
-	Private m_StatusService As LormeVio.SPIStatus
+	Private m_StatusService As LormeVio.MELRADEXStatus
 	Private m_ServiceSet As ComServiceSet
 	Private WithEvents m_ServiceBus As RalveTec.ServiceBus
 
@@ -31,7 +31,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 	Private m_TraceJrnlServices As RequestTrace.RequestTypes = RequestTrace.RequestTypes.None
 	Private m_TraceStatusServices As RequestTrace.RequestTypes = RequestTrace.RequestTypes.None
 	Private m_TraceMemory As Boolean
-	Private m_TraceRequestFlags As PelneVex.SPIEnums.LogDetailLevels
+	Private m_TraceRequestFlags As PelneVex.MELRADEXEnums.LogDetailLevels
 
 	Private WithEvents m_timer As New System.Timers.Timer
 
@@ -133,10 +133,10 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 	Protected Overrides Sub OnStop()
 		Dim lpi As Integer
 		Try
-			If IsSPICommonInitialized Then
+			If IsMELRADEXCommonInitialized Then
 				cSPI.LogTaskId = ModuleName
 				lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnStop", SPI_LogPriority.LowLevelTest)
-				cSPI.SPI_TerminateProgram = True
+				cSPI.MELRADEX_TerminateProgram = True
 			End If
 
 			' This gives the service 20 more seconds to dispose its services.
@@ -164,13 +164,13 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			End If
 
 		Catch e As Exception
-			If IsSPICommonInitialized Then
+			If IsMELRADEXCommonInitialized Then
 				SPI_AssertErrAttach(e, "", "")
 			End If
 		Finally
-			' cSPI is disposed and cleared here, so the IsSPICommonInitialized checks guard
+			' cSPI is disposed and cleared here, so the IsMELRADEXCommonInitialized checks guard
 			' against OnStop and OnShutdown both running.
-			If IsSPICommonInitialized Then
+			If IsMELRADEXCommonInitialized Then
 				cSPI.SPI_RoutinePop(lpi)
 				cSPI.Dispose()
 				cSPI = Nothing
@@ -193,7 +193,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			' Each pass takes the next space-delimited token off CmdOperands, and the loop ends
 			' when nothing is left.
 			Do While Len(CmdOperands)
-				strGotcha = Trim(cSPI.SPI_ParseDelimitedString(CmdOperands, " "))
+				strGotcha = Trim(cSPI.MELRADEX_ParseDelimitedString(CmdOperands, " "))
 				If Len(strGotcha) Then
 					' The option is the first two characters and the parameter is the rest, so
 					' "/TJSW" gives "/T" and "JSW". Because arguments are joined with spaces, "/T
@@ -201,7 +201,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 					' option.
 					strOption = UCase(Left(strGotcha, 2))
 					If Len(strGotcha) > 2 Then
-						strParameter = Trim(cSPI.SPI_ParseDelimitedString(Mid(strGotcha, 3), " "))
+						strParameter = Trim(cSPI.MELRADEX_ParseDelimitedString(Mid(strGotcha, 3), " "))
 					Else
 						strParameter = ""
 					End If
@@ -216,7 +216,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 								Case "JSW"
 									Me.m_TraceJrnlServices = RequestTrace.RequestTypes.ServiceWrap
 								Case "JJ"
-									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.SPIEnums.LogDetailLevels.TraceJournal
+									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.MELRADEXEnums.LogDetailLevels.TraceJournal
 
 								Case "IS"
 									Me.m_TraceIOServices = RequestTrace.RequestTypes.Service
@@ -224,7 +224,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 									Me.m_TraceIOServices = RequestTrace.RequestTypes.ServiceWrap
 
 								Case "IJ"
-									m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.SPIEnums.LogDetailLevels.TraceIOSvc
+									m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.MELRADEXEnums.LogDetailLevels.TraceIOSvc
 
 								Case "SS"
 									Me.m_TraceStatusServices = RequestTrace.RequestTypes.Service
@@ -236,36 +236,36 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 									m_TraceIOServices = RequestTrace.RequestTypes.Service
 									m_TraceStatusServices = RequestTrace.RequestTypes.Service
 									m_TraceRequestFlags = m_TraceRequestFlags Or
-										PelneVex.SPIEnums.LogDetailLevels.TraceJournal Or
-										PelneVex.SPIEnums.LogDetailLevels.TraceIOSvc
+										PelneVex.MELRADEXEnums.LogDetailLevels.TraceJournal Or
+										PelneVex.MELRADEXEnums.LogDetailLevels.TraceIOSvc
 
 								Case "AW"
 									Me.m_TraceJrnlServices = RequestTrace.RequestTypes.ServiceWrap
 									m_TraceIOServices = RequestTrace.RequestTypes.ServiceWrap
 									m_TraceStatusServices = RequestTrace.RequestTypes.ServiceWrap
 									m_TraceRequestFlags = m_TraceRequestFlags Or
-										PelneVex.SPIEnums.LogDetailLevels.TraceJournal Or
-										PelneVex.SPIEnums.LogDetailLevels.TraceIOSvc
+										PelneVex.MELRADEXEnums.LogDetailLevels.TraceJournal Or
+										PelneVex.MELRADEXEnums.LogDetailLevels.TraceIOSvc
 								Case "M"
 									' This starts memory statistics at once, and MemoryStatsActive
 									' is later passed to each service constructor.
 									cSPI.cSPILog.MemoryStatsStart()
-									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.SPIEnums.LogDetailLevels.Memory
+									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.MELRADEXEnums.LogDetailLevels.Memory
 								Case "D"
-									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.SPIEnums.LogDetailLevels.DebugTrace
+									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.MELRADEXEnums.LogDetailLevels.DebugTrace
 								Case "S"
-									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.SPIEnums.LogDetailLevels.InternalStatus
+									Me.m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.MELRADEXEnums.LogDetailLevels.InternalStatus
 								Case "TB" 'Transaction begin
 									m_TraceRequestFlags = m_TraceRequestFlags Or
-								PelneVex.SPIEnums.LogDetailLevels.ClientIrp Or
-								PelneVex.SPIEnums.LogDetailLevels.TraceTransStarts Or
-								PelneVex.SPIEnums.LogDetailLevels.TraceTransStopped
+								PelneVex.MELRADEXEnums.LogDetailLevels.ClientIrp Or
+								PelneVex.MELRADEXEnums.LogDetailLevels.TraceTransStarts Or
+								PelneVex.MELRADEXEnums.LogDetailLevels.TraceTransStopped
 								Case "TH" 'Halt
 									m_TraceRequestFlags = m_TraceRequestFlags Or
-								PelneVex.SPIEnums.LogDetailLevels.TraceTransStarts Or
-								PelneVex.SPIEnums.LogDetailLevels.TraceTransStopped
+								PelneVex.MELRADEXEnums.LogDetailLevels.TraceTransStarts Or
+								PelneVex.MELRADEXEnums.LogDetailLevels.TraceTransStopped
 								Case "TS" 'detail in Trace Stopped
-									m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.SPIEnums.LogDetailLevels.TraceTransStopped
+									m_TraceRequestFlags = m_TraceRequestFlags Or PelneVex.MELRADEXEnums.LogDetailLevels.TraceTransStopped
 
 								Case Else
 									sb.Append(String.Format(SPI_Msg(2825), strOption, strParameter) & vbCrLf)
@@ -282,7 +282,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 							cSPI.DebugMode = True
 						Case "/M"
 							If strParameter.ToUpper() = "T" Then
-								cSPI.SPIAppOptions = cSPI.SPIAppOptions Or SPIAppOption.RunAsBackGroundService
+								cSPI.MELRADEXAppOptions = cSPI.MELRADEXAppOptions Or SPIAppOption.RunAsBackGroundService
 							End If
 						Case Else
 							sb.Append(String.Format(SPI_Msg(2841), strGotcha))
@@ -330,11 +330,11 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 		MyBase.OnShutdown()
 		Dim lpi As Integer
 
-		If IsSPICommonInitialized Then
+		If IsMELRADEXCommonInitialized Then
 			Try
 				cSPI.LogTaskId = ModuleName
 				lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnShutdown", SPI_LogPriority.LowLevelTest)
-				cSPI.SPI_TerminateProgram = True
+				cSPI.MELRADEX_TerminateProgram = True
 
 				If m_FileIOService Is Nothing = False Then
 					m_FileIOService.Dispose()
@@ -364,8 +364,8 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 		InitializeComponent()
 
 		Try
-			cSPI = New DorleTra.SPICommon("SyncEndpoint", ProductIds.SyncEndpoint, _
-				SPI_ProductVersion(), SPI_AssemblyFileVersion(), False, SPIProgramIds.SyncEndpoint)
+			cSPI = New DorleTra.MELRADEXCommon("SyncEndpoint", ProductIds.SyncEndpoint, _
+				MELRADEX_ProductVersion(), MELRADEX_AssemblyFileVersion(), False, SPIProgramIds.SyncEndpoint)
 
 			cSPI.LogTaskId = ModuleName
 			cSPI.cSPILog.StartFileNameWithDate = False
@@ -405,11 +405,11 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 
 	Private Sub HandleUnobserveredTaskExceptions(ByVal sender As Object, ByVal args As UnobservedTaskExceptionEventArgs)
 		Try
-			If IsSPICommonInitialized Then
+			If IsMELRADEXCommonInitialized Then
 				' SetObserved is what keeps the process alive, so it comes before logging that
 				' might throw.
 				args.SetObserved()
-				cSPI.SPI_LogEvent($"UnobservedTaskException caught - {args.Exception}", EventLogEntryType.Warning, 0)
+				cSPI.MELRADEX_LogEvent($"UnobservedTaskException caught - {args.Exception}", EventLogEntryType.Warning, 0)
 
 				cSPI.DumpWrapTracesForAllTasks()
 			End If
@@ -451,6 +451,12 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 
 		' Run blocks until every service in the array has stopped.
 		System.ServiceProcess.ServiceBase.Run(ServicesToRun)
+	End Sub
+
+	' Mono's ServiceBase has no service control manager to ask for more time (it throws
+	' NotImplementedException), so the request is made on Windows only.
+	Private Shadows Sub RequestAdditionalTime(ByVal milliseconds As Integer)
+		If Environment.OSVersion.Platform = PlatformID.Win32NT Then MyBase.RequestAdditionalTime(milliseconds)
 	End Sub
 
 	'Required by the Service Component Designer

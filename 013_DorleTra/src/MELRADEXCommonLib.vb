@@ -119,6 +119,10 @@ Partial Public Class MELRADEXCommon
         ' The configurations that the status monitor (021) reads in the MFT category.
         SchedulingService = 69
         MFTHubService = 70
+        ' The endpoint agent's (007) and endpoint window's (024) names: the newest endpoint
+        ' product, and no product.
+        SyncEndpoint = SyncEndpoint9
+        Unknown = None
     End Enum
 
     ''' <summary>
@@ -229,6 +233,8 @@ Partial Public Class MELRADEXCommon
     Public Enum MELRADEXAppOption
         None = 0
         Turbo = 1
+        ' The endpoint agent's (007) /MT switch.
+        RunAsBackGroundService = 2
     End Enum
 
     ''' <summary>
