@@ -202,7 +202,7 @@ Public Class MFTEnums
     SupportsFTP = 512
     ' The status monitor's (021) names: a computer that runs a scheduler (a ServiceConfigs row's
     ' Flags), and ServiceConfigsFlags' Scheduler bit (Server_ServiceConfigsFlags.Scheduler).
-    HasScheduler = 512
+    HasScheduler = 1024
     HasAgentScheduler = 128
   End Enum
 

@@ -390,7 +390,7 @@ Partial Public Class MELRADEXCommon
         [Exception] = Event_Exception
         ' 028's spelling
         Information = Event_Detail
-        ' Names that the journal service (018) uses.
+        ' The journal service's (018) name.
         Error_ = Event_Exception
     End Enum
 
