@@ -45,6 +45,8 @@ Partial Public Class MELRADEXCommon
         NDS_Professional = 16
         MirrorService = 17
         SureSyncMFT = MFTServer
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
     End Enum
 
     ''' <summary>
@@ -123,6 +125,8 @@ Partial Public Class MELRADEXCommon
         ' product, and no product.
         SyncEndpoint = SyncEndpoint9
         Unknown = None
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
     End Enum
 
     ''' <summary>
@@ -532,6 +536,8 @@ Partial Public Class MELRADEXCommon
         FileSystem = 156
         FileIsOpen = 157
         AgentsCom = 158
+        ' The database utility's (031) category of connection set-up failures.
+        Initialization = 159
         ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
