@@ -6,20 +6,6 @@ Imports SPIClientConfigLib
 
 Partial Module SyncEndpointGlobals
 
-    'Our COM service item representing the currently running scheduler agent that has provided the list of jobs we are currently executing. null when jobs complete.
-    Friend Property ServiceSet() As SPIComServiceSetLib.ComServiceSet
-
-    ''' <summary>
-    ''' Kept in sorted order. New entries are added by rebuilding the whole collection.
-    ''' </summary>
-    Friend Property g_Servers As ObservableCollection(Of SchedulerServiceItem)
-    Friend Property g_MonitorJobs As ObservableCollection(Of MonitorJob)
-    ''' <summary>
-    ''' Guards g_MonitorJobs and m_ActiveSchedulerAgent. MonitorJob.Cancel takes it too, so it must
-    ''' not be held while a job is cancelled.
-    ''' </summary>
-    Friend Property g_UtilityLock As Object
-
     ''' <summary>
     ''' Invoked asynchronously when the status of a connection changes to connected and the chance the local scheduler agent may be running. 
     ''' Invoked when the WCF connection channel to the scheduler service faults after we are finished with it.
