@@ -233,6 +233,8 @@ Public MustInherit Class MELRADEXServiceBase
                                 ' Only one contract is exposed. The contract is implemented by this class. 
                                 If ports.BindingType <> BindingTypes.WcfUdp Then
                                     Dim serviceEndpoint As Description.ServiceEndpoint = m_ServiceHost.AddServiceEndpoint(ServiceContractType, binding, baseAddress.ToString & wcfBindingName)
+                                    ' Under Mono the hosts of this process share the configured port through MonoTcpPortShare.
+                                    If ports.BindingType = BindingTypes.WcfNetTcp AndAlso MonoTcpPortShare.IsMono Then serviceEndpoint.ListenUri = MonoTcpPortShare.Register(m_ServiceHost, serviceEndpoint.Address.Uri)
 
                                     If ports.BindingType = BindingTypes.WcfIPCDuplex Then
                                         For Each apps As OutboundConnection In ComputerConfig.ListenPorts
