@@ -145,10 +145,10 @@ Partial Module SyncEndpointGlobals
                                 g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5355), System.Windows.Forms.ToolTipIcon.Info, BalloonTip.TipTypes.ConnectStateChanged, "")
                 End If
             Catch ex As Exception
-                cSPI.SPI_ErrAttach(0, "", True, False, -1, False, CType(0, DorleTra.SPICommon.EventSeverity), CType(0, DorleTra.SPICommon.EventCategory), ex, "")
+                cSPI.SPI_ErrAttach(0, "", True, False, -1, False, CType(0, DorleTra.MELRADEXCommon.EventSeverity), CType(0, DorleTra.MELRADEXCommon.EventCategory), ex, "")
                 SchedItem.ReportedAsConnected = False
                 SchedItem.ToolTipMessage = String.Format(SPI_Msg(5717),
-                                        SchedItem.ComService.DisplayName(False)) & DorleTra.SPIException.SPI_ExceptionMessage(ex)
+                                        SchedItem.ComService.DisplayName(False)) & DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)
                 If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage,
                       g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5357), System.Windows.Forms.ToolTipIcon.Warning, BalloonTip.TipTypes.ConnectStateChanged, "")
             End Try
@@ -278,7 +278,7 @@ Partial Module SyncEndpointGlobals
                 cAdoNet.ExecuteCmd("Select count(*) from Schedules where (Status <> 'H' and Status <> 'R') ",
                           CommandType.Text, 600, Nothing, Nothing, result, True)
                 If result Is Nothing OrElse CInt(result) = 0 Then Exit While
-                cSPI.SPI_Sleep(2000, False)
+                cSPI.MELRADEX_Sleep(2000, False)
             End While
 
             SyncLock g_UtilityLock
@@ -298,8 +298,8 @@ Partial Module SyncEndpointGlobals
             ' SPI_TerminateProgram is checked once a second, so a long delay does not hold up
             ' program exit.
             For x = 1 To Status.JobRequestDelay
-                If cSPI.SPI_TerminateProgram Then Exit Sub
-                cSPI.SPI_Sleep(1000, False)
+                If cSPI.MELRADEX_TerminateProgram Then Exit Sub
+                cSPI.MELRADEX_Sleep(1000, False)
             Next
 
             'Get a copy of the command schedule(s).
@@ -326,7 +326,7 @@ Partial Module SyncEndpointGlobals
                     SchedItem.SchedulerRunning = True
                     SchedItem.Licensed = True
                 End If
-                SchedItem.ToolTipMessage = DorleTra.SPIException.SPI_ExceptionMessage(ev)
+                SchedItem.ToolTipMessage = DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ev)
                 g_ClientConfig.DisplayBalloonTip(SchedItem.ToolTipMessage,
                 g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(6284), System.Windows.Forms.ToolTipIcon.Error, BalloonTip.TipTypes.ConnectStateChanged, "")
             Else

@@ -266,7 +266,7 @@ Partial Friend Module SyncEndpointGlobals
 
         Catch ex As SPIException
             SchedItem.ReportedAsConnected = False
-            SchedItem.ToolTipMessage = SPIException.SPI_ExceptionMessage(ex)
+            SchedItem.ToolTipMessage = SPIException.MELRADEX_ExceptionMessage(ex)
             If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(
                     String.Format(SPI_Msg(6193), ComService.DisplayName()),
                     g_SyncEndpointWindow.PopUpDisplayTime,
@@ -278,7 +278,7 @@ Partial Friend Module SyncEndpointGlobals
             cSPI.SPI_ErrAttach(0, , , , , , , , ex)
             SchedItem.ReportedAsConnected = False
             SchedItem.ToolTipMessage = String.Format(SPI_Msg(6193), ComService.DisplayName()) & vbNewLine &
-                    SPIException.SPI_ExceptionMessage(ex)
+                    SPIException.MELRADEX_ExceptionMessage(ex)
             If g_WarnConnectionChanges Then g_ClientConfig.DisplayBalloonTip(
                     String.Format(SPI_Msg(6193), ComService.DisplayName()),
                     g_SyncEndpointWindow.PopUpDisplayTime,
@@ -331,7 +331,7 @@ Partial Friend Module SyncEndpointGlobals
         Try
             lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionLost")
             If SyncEndpointWindow.ShutDown Then Return
-            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Connection lost to {0}, StatusClientState={1}", ServiceItem.DisplayTraceName, ServiceItem.StatusClientState) & vbNewLine & SPIException.SPI_ExceptionMessage(exSPI))
+            If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Connection lost to {0}, StatusClientState={1}", ServiceItem.DisplayTraceName, ServiceItem.StatusClientState) & vbNewLine & SPIException.MELRADEX_ExceptionMessage(exSPI))
 
             ' g_UtilityLock guards m_ActiveSchedulerAgent. Clearing it here stops requests from
             ' being routed to the lost service.

@@ -51,8 +51,8 @@ Public Class SyncEndpointWindow
 
       ' cSPI must exist before anything else, because every routine below logs through
       ' SPI_RoutinePush and SPI_RoutinePop.
-      cSPI = New SPICommon("SyncEndpoint", DorleTra.SPICommon.ProductIds.SyncEndpoint, SPI_ProductVersion(), _
-                           SPI_AssemblyFileVersion(), True, DorleTra.SPICommon.SPIProgramIds.SyncEndpoint)
+      cSPI = New SPICommon("SyncEndpoint", DorleTra.MELRADEXCommon.ProductIds.SyncEndpoint, MELRADEX_ProductVersion(), _
+                           MELRADEX_AssemblyFileVersion(), True, DorleTra.MELRADEXCommon.MELRADEXProgramIds.SyncEndpoint)
       cSPI.cSPILog.StartFileNameWithDate = False
       cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & "SyncEndpoint"
 
@@ -723,7 +723,7 @@ Public Class SyncEndpointWindow
 
             g_SyncEndpointWindow.Dispatcher.BeginInvoke(Sub() g_SyncEndpointWindow.SetAppStatusIcon)
 
-            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6295), JobPackage.JobName) & ControlChars.NewLine & SPIException.SPI_ExceptionMessage(SPIException), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+            g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6295), JobPackage.JobName) & ControlChars.NewLine & SPIException.MELRADEX_ExceptionMessage(SPIException), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
          Else
             ' Success alerts are suppressed during shutdown, when every job is cancelled in one
             ' pass.
@@ -794,7 +794,7 @@ Public Class SyncEndpointWindow
                   ' stops the loop. The Finally still re-enables the window.
                   If Not serv.StatusConnectToService(SPIException) Then
                      g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(6298), serv.DisplayName) & ControlChars.NewLine & _
-                                              SPIException.SPI_ExceptionMessage(SPIException), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
+                                              SPIException.MELRADEX_ExceptionMessage(SPIException), Me, Nothing, WindowStartupLocation.CenterOwner, Nothing, 400)
                      g_SyncEndpointEnabled = False
                      SetAppStatusIcon()
                      Exit Sub
@@ -1388,7 +1388,7 @@ Public Class SyncEndpointWindow
 
       ' A non-empty folder is normalised with SPI_BackslashAtEnd before it is compared and saved.
       ' The configuration is written only when the value differs.
-      If Len(_TracePath) > 0 Then _TracePath = cSPI.SPI_BackslashAtEnd(_TracePath)
+      If Len(_TracePath) > 0 Then _TracePath = cSPI.MELRADEX_BackslashAtEnd(_TracePath)
 
       If _TracePath <> AppInitUtil.LocalServiceConfig.TracePath Then
          AppInitUtil.LocalServiceConfig.TracePath = _TracePath
@@ -1645,7 +1645,7 @@ Public Class SyncEndpointWindow
 
          ' Call the CheckLicense procedure for non-interactive version checking support
          Using cSPILicense = New SPILicense(cSPI)
-            Response = cSPILicense.ReportOnLatestVersion(UpdateAvaialble, SPI_ProductVersion(), False)
+            Response = cSPILicense.ReportOnLatestVersion(UpdateAvaialble, MELRADEX_ProductVersion(), False)
          End Using
 
       Catch ex As Exception
@@ -1653,7 +1653,7 @@ Public Class SyncEndpointWindow
          ' On failure, the exception text becomes the message shown by the Finally. The window is
          ' re-enabled there in every case.
          Response = "Unable to connect to the BravaDor servers to determine the latest product versions. " & Environment.NewLine & _
-                     SPIException.SPI_ExceptionMessage(ex)
+                     SPIException.MELRADEX_ExceptionMessage(ex)
       Finally
          g_WPFThemes.DisplayAlert(Response, , , WindowStartupLocation.CenterOwner, , 400)
          Me.IsEnabled = True
