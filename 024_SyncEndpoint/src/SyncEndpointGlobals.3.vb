@@ -54,7 +54,7 @@ Partial Module SyncEndpointGlobals
             .DataAdapterFill(.Tables.Security, False, 0)
             .DataAdapterFill(.Tables.Servers, False, 0)
             .DataAdapterFill(.Tables.SmtpProfiles, False, 0)
-            .DataAdapterFill(.Tables.SPI_Control, False, 0)
+            .DataAdapterFill(.Tables.MELRADEX_Control, False, 0)
             .Tables.EnforceConstraints = True
          End With
 
@@ -100,10 +100,10 @@ Partial Module SyncEndpointGlobals
 
          'Copy any Master DB settings
          With cSyncDBAccess
-            For Each DBRow1 As DBTables.SPI_ControlRow In ImportDB.SPI_Control
-               Dim DBRow2 As DBTables.SPI_ControlRow = .Tables.SPI_Control.FindByItemName(DBRow1.ItemName)
+            For Each DBRow1 As DBTables.MELRADEX_ControlRow In ImportDB.MELRADEX_Control
+               Dim DBRow2 As DBTables.MELRADEX_ControlRow = .Tables.MELRADEX_Control.FindByItemName(DBRow1.ItemName)
                If DBRow2 Is Nothing Then
-                  DBRow2 = .Tables.SPI_Control.NewSPI_ControlRow
+                  DBRow2 = .Tables.MELRADEX_Control.NewMELRADEX_ControlRow
                   DBRow2.ItemName = DBRow1.ItemName
                Else
                   ' The skip rules apply only to items already present locally. An item the master
@@ -130,10 +130,10 @@ Partial Module SyncEndpointGlobals
                DBRow2.StringValue = DBRow1.StringValue
                ' A new control item is added only after all of its values are set, so it is
                ' inserted complete.
-               If DBRow2.RowState = DataRowState.Detached Then .Tables.SPI_Control.AddSPI_ControlRow(DBRow2)
+               If DBRow2.RowState = DataRowState.Detached Then .Tables.MELRADEX_Control.AddMELRADEX_ControlRow(DBRow2)
             Next
          End With
-         cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.SPI_Control)
+         cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.MELRADEX_Control)
 
          'Now set the local and remote Database GUID's to the same
          g_LocalDBGuid = New Guid(cSyncCommon.GetDatabaseGUID(True))

@@ -108,7 +108,7 @@ Partial Friend Module SyncEndpointGlobals
             Dim timeAdjust As TimeSpan = TimeSpan.Zero
             ' The "1HrDifferential" control row carries the time offset as a date counted from
             ' 1900-01-01.
-            Dim dateValue = (From c As DBTables.SPI_ControlRow In changesDB.SPI_Control Where c.ItemName = "1HrDifferential" Select New With {c.DateValue, c.IntegerValue}).FirstOrDefault
+            Dim dateValue = (From c As DBTables.MELRADEX_ControlRow In changesDB.MELRADEX_Control Where c.ItemName = "1HrDifferential" Select New With {c.DateValue, c.IntegerValue}).FirstOrDefault
             If dateValue IsNot Nothing Then
                 ' For example, a DateValue of 1900-01-01 05:00 gives +5 hours.
                 timeAdjust = dateValue.DateValue - New DateTime(1900, 1, 1)
@@ -175,7 +175,7 @@ Partial Friend Module SyncEndpointGlobals
                 .DataAdapterUpdate(.Tables.AlertFilters)
                 .DataAdapterUpdate(.Tables.Alerts)
                 .DataAdapterUpdate(.Tables.SmtpProfiles)
-                .DataAdapterUpdate(.Tables.SPI_Control)
+                .DataAdapterUpdate(.Tables.MELRADEX_Control)
                 .DataAdapterUpdate(.Tables.ArchiveRuleIntervals)
                 .DataAdapterUpdate(.Tables.ArchiveRules)
                 .DataAdapterUpdate(.Tables.Security)

@@ -92,7 +92,7 @@ Partial Friend Module SyncEndpointGlobals
                 Try
                     LockDBUpdates()
                     cSyncCommon.cSyncDBAccess.ControlValueSet("LPEnabled", value)
-                    cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.SPI_Control)
+                    cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.MELRADEX_Control)
                 Catch ex As Exception
                     SPI_AssertErrAttach(ex)
                 Finally
