@@ -7,6 +7,14 @@ namespace Telerik.Windows.Controls
 {
     public class RadTabItem : TabItem { }
 
+    /// <summary>A row of an items control; Item is the data item it shows.</summary>
+    public class RadRowItem : Control
+    {
+        public object Item => DataContext;
+    }
+
+    public class RadToggleButton : System.Windows.Controls.Primitives.ToggleButton { }
+
     public class RadSelectionChangedEventArgs : SelectionChangedEventArgs
     {
         public RadSelectionChangedEventArgs(SelectionChangedEventArgs e) : base(e.RoutedEvent, e.RemovedItems, e.AddedItems) { }

@@ -44,7 +44,7 @@ namespace Telerik.Windows.Data
 
 namespace Telerik.Windows.Controls.GridView
 {
-    public class GridViewRow : Control { }
+    public class GridViewRow : Telerik.Windows.Controls.RadRowItem { }
 }
 
 namespace Telerik.Windows.Controls
