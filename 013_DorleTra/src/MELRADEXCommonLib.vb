@@ -40,8 +40,6 @@ Partial Public Class MELRADEXCommon
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
-        ' The database utility's (031) name for MigratePro.
-        Migration = MigratePro
         ' Names that the licence library (025) uses: two older spellings, then numbers beyond the
         ' first commit's.
         Sync = SureSync
@@ -50,11 +48,16 @@ Partial Public Class MELRADEXCommon
         ServeredNetworkPlus = 16
         ServeredLocalPlus = 17
         CloudPlus = 18
+        ' The database utility's (031) name for MigratePro.
+        Migration = MigratePro
         ' Names that the journal service (018) and the status monitor (021) read.
-        AccessMFT = 15
-        NDS_Professional = 16
-        MirrorService = 17
+        AccessMFT = 19
+        NDS_Professional = 20
+        MirrorService = 21
         SureSyncMFT = MFTServer
+        ' The log viewer's (026) names.
+        Migrate = MigratePro
+        Endpoint = SyncEndpoint
     End Enum
 
     ''' <summary>
@@ -126,15 +129,10 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
-        ' The configurations that the status monitor (021) reads in the MFT category.
-        SchedulingService = 69
-        MFTHubService = 70
         ' The endpoint agent's (007) and endpoint window's (024) names: the newest endpoint
         ' product, and no product.
         SyncEndpoint = SyncEndpoint9
         Unknown = None
-        ' The database utility's (031) product name; 13 was unassigned.
-        BNGSync = 13
         ' Names that the licence library (025) uses: older spellings, then the licensed products
         ' and add-ons on numbers beyond the first commit's.
         NoProduct = None
@@ -171,6 +169,16 @@ Partial Public Class MELRADEXCommon
         DistributionEnhacedExtenderQB = 228
         FileSysEnhacedExtenderQB = 229
         ProdIntelEnhacedExtenderQB = 230
+        ' The database utility's (031) product name; 13 was unassigned.
+        BNGSync = 13
+        ' The configurations that the status monitor (021) reads in the MFT category.
+        SchedulingService = 69
+        MFTHubService = 70
+        ' The log viewer's (026) name.
+        Sync = SureSync
+        ' The status window's (030) names.
+        ProdSureSync = SureSync
+        ProdMigratePro = MigratePro
     End Enum
 
     ''' <summary>
@@ -258,10 +266,6 @@ Partial Public Class MELRADEXCommon
         SureSyncEndpointClient = 133
         SureSyncLive = 134
         SureSyncStatus = 135
-        ' The licence library's (025) names: the agent is the com service; no program of the repo
-        ' is the migration program.
-        Agent = ComService
-        Migrate = 136
         SureSyncWizard = 136
         SyncDriverStatus = 137
         SyncDriverWizard = 138
@@ -274,6 +278,10 @@ Partial Public Class MELRADEXCommon
         GE_Agent = ComService
         ' 027's name of the mover program
         SyncMover4 = 144
+        ' The licence library's (025) names: the agent is the com service; no program of the repo
+        ' is the migration program.
+        Agent = ComService
+        Migrate = 145
         ' The status monitor's (021) names: the worker that runs a job, the scheduler, the
         ' configuration window and the desktop GUI.
         MELRADEX_PROGID_SSA = SyncFiles
@@ -446,6 +454,26 @@ Partial Public Class MELRADEXCommon
         Caution = Event_JobFail
         ' Names that the journal service (018) uses.
         Error_ = Event_Exception
+        ' The log viewer's (026) names. Its filters keep rows at or above a level, and file
+        ' actions (eAction) are the detail rows; Severity7 and Severity9 are the 70 and 90 levels.
+        Debug = Event_Trace
+        eNotApply = Event_Trace
+        Info = Event_Detail
+        eAction = Event_Detail
+        General = Event_Detail
+        ActionReceived = Event_Detail
+        Success = Event_JobSum
+        ActionExecuted = Event_Exception
+        Warning = Event_Warning
+        ExtWarning = Event_Warning
+        ExtError = Event_JobFail
+        Severity7 = Event_JobFail
+        ExtFatal = Event_AppFail
+        FatalFailure = Event_AppFail
+        Severity9 = Event_AppFail
+        ' The status window's (030) names.
+        Errmsg = Event_Exception
+        Trivial = Event_Trace
     End Enum
 
     ''' <summary>
@@ -592,8 +620,30 @@ Partial Public Class MELRADEXCommon
         Informational = Info
         SystemFailure = ProcessFault
         ' Categories that the journal service (018) uses.
-        General_Health = 154
+        General_Health = 160
         Connecting = AgentConnecting
+        ' The log viewer's (026) names of the file actions and job lines.
+        Replace = Rep
+        Delete = Del
+        Alter = Stamp
+        ArchiveAdd = ArchAdd
+        ArchiveDelete = ArchDel
+        ArchiveAlter = ArchAttr
+        CopyFile = Add
+        CopyDir = NewFolder
+        AlterFile = Stamp
+        AlterAttrExtFile = Stamp
+        DelFile = Del
+        DelDir = AuditFolderDelete
+        ReplaceFile = Rep
+        fileCopy = Add
+        fileReplace = Rep
+        fileDelete = Del
+        fileMirrorDelete = TruncateDelete
+        fileRename = RenameNew
+        fileSync = Stamp
+        StartJob = JobStart
+        JobSummary = JobCounts
     End Enum
 
 

@@ -145,7 +145,7 @@ Public Class PagedDataCache
         Public Shared Function MapToLowerBoundary(rowIndex As Integer) As Integer
             ' Integer division rounds down to the page start. With 50 rows per page, row 123 maps
             ' to 100, and the upper boundary is 149.
-            Return rowIndex \ m_RowsPerPage * m_RowsPerPage
+            Return (rowIndex \ m_RowsPerPage) * m_RowsPerPage
         End Function
 
         Private Shared Function MapToUpperBoundary(rowIndex As Integer) As Integer
@@ -343,7 +343,7 @@ Friend Class MELRADEXJobLogDataRetriever
         Dim intXactId As Integer
         Dim dtJobLog As DataTable = Nothing
         Try
-            intXactId = MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
+            intXactId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
 
             Dim dt As DBTables.JobLogDataTable = New DBTables.JobLogDataTable()
             sql = ""
@@ -430,7 +430,7 @@ Friend Class MELRADEXJobLogDataRetriever
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            MELRADEX_RoutinePop(intXactId)
+            cMELRADEX.MELRADEX_RoutinePop(intXactId)
         End Try
 
         ' This returns Nothing when any step throws. The exception is reported, not rethrown.

@@ -1,5 +1,5 @@
-// Stand-in for Telerik's WPF controls (continued): the tab item, the template column, the numeric
-// up-down and the masked text input, as the endpoint window (024) uses them; built on plain WPF.
+// Stand-in for Telerik's WPF controls (continued): the tab item, the row item, the toggle button,
+// the tab control's selection event and the masked text input, as the endpoint window (024) uses them; built on plain WPF.
 using System.Windows;
 using System.Windows.Controls;
 
@@ -31,19 +31,6 @@ namespace Telerik.Windows.Controls
         {
             base.SelectionChanged += (s, e) => SelectionChanged?.Invoke(s, new RadSelectionChangedEventArgs(e));
         }
-    }
-
-    /// <summary>A column that shows its CellTemplate (the grid's data column holds the same members).</summary>
-    public class GridViewColumn : GridViewDataColumn { }
-
-    public class RadNumericUpDown : Control
-    {
-        public static readonly DependencyProperty ValueProperty =
-            DependencyProperty.Register("Value", typeof(double?), typeof(RadNumericUpDown), new FrameworkPropertyMetadata(null, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault));
-        public double? Value { get => (double?)GetValue(ValueProperty); set => SetValue(ValueProperty, value); }
-        public double Minimum { get; set; }
-        public double Maximum { get; set; } = double.MaxValue;
-        public bool IsInteger { get; set; }
     }
 
     public class RadMaskedTextInput : Control

@@ -1,11 +1,6 @@
-// Stand-in for Telerik's WPF controls (continued): the button and watermark text box that the
-// database utility's windows (031) name in XAML, as plain WPF controls, and the XAML namespace
-// under which the XAML finds them.
-using System.Windows;
+// Stand-in for Telerik's WPF controls (continued): the watermark text box that the database
+// utility's windows (031) name in XAML, as a plain WPF control.
 using System.Windows.Controls;
-using System.Windows.Markup;
-
-[assembly: XmlnsDefinition("http://schemas.telerik.com/2008/xaml/presentation", "Telerik.Windows.Controls")]
 
 namespace Telerik.Windows.Controls
 {

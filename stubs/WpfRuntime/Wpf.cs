@@ -98,7 +98,6 @@ namespace System.Windows.Controls
     public class TextBox { }
     public class PasswordBox { }
 }
-
 namespace System.Windows.Controls.Primitives
 {
     public class MultiSelector { }
@@ -116,6 +115,15 @@ namespace System.Windows.Data
     {
         object Convert(object[] values, Type targetType, object parameter, System.Globalization.CultureInfo culture);
         object[] ConvertBack(object value, Type[] targetTypes, object parameter, System.Globalization.CultureInfo culture);
+    }
+}
+
+// The log viewer's (026) window type, named by its globals.
+namespace System.Windows.Markup
+{
+    public interface IStyleConnector
+    {
+        void Connect(int connectionId, object target);
     }
 }
 #endif

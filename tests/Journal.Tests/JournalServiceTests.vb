@@ -99,7 +99,7 @@ Public Class JournalServiceTests
     Private Function Request(RequestType As RequestMonitor.RequestTypes, JobKey As Guid, RootPath As String) As RequestMonitor
         Return New RequestMonitor With {.RequestId = Guid.NewGuid, .RequestType = RequestType, .JobId = Guid.NewGuid, .JobKey = JobKey,
                                         .JobDisplayId = "J7", .RequesterMachine = Machine, .RootKey = "R1", .RootPath = RootPath,
-                                        .Rules = New List(Of MonitorRule)}
+                                        .Rules = New MonitorRule() {}}
     End Function
 
     <Fact>
