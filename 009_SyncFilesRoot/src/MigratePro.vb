@@ -212,7 +212,7 @@ Friend Class MigratePro
   <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
   Public Structure SPI_SIDName
     Public StructSize As Integer            ' Must be set to the size of this structure
-    Public SIDType As SPIStdEnumLib.WinAPIs.SID_NAME_USE ' Type of SID as indicated by LookupAccountName
+    Public SIDType As WinAPIs.SID_NAME_USE ' Type of SID as indicated by LookupAccountName
     Public Flags As SPI_SIDName_Flags ' Misc flags, see SIDNameFlag_xxx
     Public SIDLength As Integer             ' Size of the SID data (GetLengthSID returned value)
     Public NameLength As Integer            ' Number of TCHARs in SID name
@@ -396,7 +396,7 @@ Friend Class MigratePro
   ''' Deletes the share given by 'LocalPathName' in Pro_Shares list as a share on 'ServerItem'.
   ''' </summary>
   ''' <returns>True if share successfully deleted; otherwise returns False</returns>
-  Friend Shared Function DeleteShares(ServerItem As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
+  Friend Shared Function DeleteShares(ServerItem As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
     Dim Ret As Integer
     Dim RetBool As Boolean = True
 
@@ -415,7 +415,7 @@ Friend Class MigratePro
       Dim SourceSharesCol As List(Of ShareItem) = Nothing
 
       ' Get list of shares that point to 'LocalPAthname'
-      Dim UncPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
 
       ParsePath(LocalPathName, UncPathParts)
 
@@ -592,7 +592,7 @@ Friend Class MigratePro
   ''' Reports whether Path is shared on Server, and creates the server's share set if it does not
   ''' exist yet.
   ''' </summary>
-  Private Shared Function IsPathAShare(Server As QuaroTo.SPIServerItem, Path As String) As Boolean
+  Private Shared Function IsPathAShare(Server As SPIServerItem, Path As String) As Boolean
     Dim tmpShareSet = Server.ShareSet
     Dim ShareColl As ShareSet = DirectCast(tmpShareSet, ShareSet)
     If ShareColl Is Nothing Then
@@ -609,7 +609,7 @@ Friend Class MigratePro
   ''' the first missing destination share, failed GetShareInfo or mismatch. A translation failure
   ''' without SIDTranFlag_CompareFails set raises an exception.
   ''' </summary>
-  Friend Shared Function CompareShare(SourceServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
+  Friend Shared Function CompareShare(SourceServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
 
     Dim Ret As Integer
     Dim RetBool As Boolean = False
@@ -629,7 +629,7 @@ Friend Class MigratePro
       Ret = cSPI.SPIEnter("MigratePro.CompareShare")
 
       ' Get list of shares that point to 'SourcePath'
-      Dim UncPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
 
       ' ParsePath expands %NAME% tokens and fills in the local machine name when the path has no
       ' server.
@@ -809,7 +809,7 @@ Friend Class MigratePro
   ''' NetShareSetInfo leaves the result False. A UNC DestPath whose share is missing returns False
   ''' at once.
   ''' </summary>
-  Friend Shared Function MigrateShare(SourceServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
+  Friend Shared Function MigrateShare(SourceServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
     Dim Ret As Integer
     Dim ErrCount As Integer = 0
     Dim RetBool As Boolean = False
@@ -822,7 +822,7 @@ Friend Class MigratePro
     Dim DestShare2 As New ShareSet.SHARE_INFO_2
     Dim LenSecDesc As Integer
     Dim SourcePathFileName As String
-    Dim DestPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts
+    Dim DestPathParts As SPIBaseW.MELRADEXPathParts
     Dim GCHDestSecDesc As GCHandle = Nothing
     Dim ForceDACL As Boolean = False
 
@@ -833,7 +833,7 @@ Friend Class MigratePro
 
       ' Get the share(s) that start with 'SourcePath'.  Usually a single share will point to the
       ' root of the base path.
-      Dim UncPathParts As SPIStdBaseWLib.SPIBaseW.SPIPathParts = Nothing
+      Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
 
       ParsePath(SourcePath, UncPathParts)
 
@@ -871,7 +871,7 @@ Friend Class MigratePro
       SourcePathFileName = SourcePathFileName.Replace(":\\", ":\").TrimEnd("\".ToCharArray)
 
       ' Find the share that points to 'SourcePath'
-      UncPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+      UncPathParts = New SPIBaseW.MELRADEXPathParts
       SharesColl = ShareColl.GetSharesByPath(SourcePathFileName)
 
       If (SharesColl Is Nothing) OrElse (SharesColl.Count = 0) Then
@@ -887,10 +887,10 @@ Friend Class MigratePro
         DestServer.ShareSet = DestShareColl
       End If
 
-      DestPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+      DestPathParts = New SPIBaseW.MELRADEXPathParts
       ' DestPath is parsed with UNC conversion and the file flag. The folder in Directory is
       ' created when DirectoryExists reports it missing, before any share is pointed at it.
-      ParsePath(DestPath, DestPathParts, SPIStdBaseWLib.SPIBaseW.PathPartFlags.PathFlag_File, True)
+      ParsePath(DestPath, DestPathParts, SPIBaseW.PathPartFlags.PathFlag_File, True)
       If DestPathParts.DirectoryExists = False Then
         IO.Directory.CreateDirectory(DestPathParts.Directory)
 
@@ -898,7 +898,7 @@ Friend Class MigratePro
                                      Globals.g_CurRelationId)
       End If
 
-      DestPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+      DestPathParts = New SPIBaseW.MELRADEXPathParts
       For Each SourceShare In SharesColl
         ' Only a share that reaches the end of an iteration is marked processed for this ServerId.
         ' Shares skipped with Continue For, such as retained or conflicting ones, are evaluated
@@ -909,7 +909,7 @@ Friend Class MigratePro
         End If
 
         DestShare = Nothing
-        DestPathParts = New SPIStdBaseWLib.SPIBaseW.SPIPathParts
+        DestPathParts = New SPIBaseW.MELRADEXPathParts
         ParsePath(DestPath, DestPathParts)
 
         Dim DestPathFolderName As String
@@ -1366,7 +1366,7 @@ Friend Class MigratePro
     Return xRet
   End Function
 
-  Private Shared Function CreateLocalGroup(SrcServer As QuaroTo.SPIServerItem, SrcAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, CurRule As RuleItem, DestGroupName As String, SourceGroupName As String, Flags As SPIEnums.SIDTransform_Flags) As Boolean
+  Private Shared Function CreateLocalGroup(SrcServer As SPIServerItem, SrcAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, CurRule As RuleItem, DestGroupName As String, SourceGroupName As String, Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Return False
   End Function
 
@@ -1690,7 +1690,7 @@ Friend Class MigratePro
     Return xRet
   End Function
 
-  Private Shared Function CheckLocalGroupMembers(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem, CurrRule As RuleItem, SourceGroupName As String, DestGroupName As String, MergeWithDest As Boolean, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
+  Private Shared Function CheckLocalGroupMembers(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem, CurrRule As RuleItem, SourceGroupName As String, DestGroupName As String, MergeWithDest As Boolean, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Return False
   End Function
 
@@ -2002,7 +2002,7 @@ Friend Class MigratePro
   ''' Creates the specified user account on the destination server.</summary>
   ''' <returns>Return True if the account was created, otherwise return False.
   ''' </returns>
-  Private Shared Function CreateUser(SrcServer As QuaroTo.SPIServerItem, DestServer As QuaroTo.SPIServerItem, CurRule As RuleItem, NewAcctName As String, SourceAcctName As String, ptrTransUserSids As IntPtr, Flags As SPIEnums.SIDTransform_Flags) As Boolean
+  Private Shared Function CreateUser(SrcServer As SPIServerItem, DestServer As SPIServerItem, CurRule As RuleItem, NewAcctName As String, SourceAcctName As String, ptrTransUserSids As IntPtr, Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Dim Ret As Integer
 
     Dim retbool As Boolean = True
@@ -2200,10 +2200,10 @@ Friend Class MigratePro
           ErrorString = "NERR_InvalidComputer"
         Case Else
           cSPI.SPI_ErrAttach(0, "", False, NetRet)
-          If Len(cSPI.SPIErr_Description) = 0 Then
+          If Len(cSPI.MELRADEXErr_Description) = 0 Then
             ErrorString = "ERROR_UNKNOWN"
           Else
-            ErrorString = cSPI.SPIErr_Description
+            ErrorString = cSPI.MELRADEXErr_Description
           End If
           Exit Select
       End Select
@@ -2219,8 +2219,8 @@ Friend Class MigratePro
     Return ErrorString
   End Function
 
-  Friend Shared Function TranslateSecurity(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                    SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+  Friend Shared Function TranslateSecurity(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem,
+                                    SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem,
                                     CurrRule As RuleItem, ptrSourceSecurityDesc As Security.AccessControl.CommonSecurityDescriptor,
                                     ByRef ptrModSecurityDesc As Security.AccessControl.CommonSecurityDescriptor, ByRef LenNewDescriptor As Integer, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
     Dim Ret As Integer
@@ -2239,8 +2239,8 @@ Friend Class MigratePro
 
   End Function
 
-  Private Shared Function CheckAndCreateAccounts(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As QuaroTo.SPIServerItem,
-                                          SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As QuaroTo.SPIServerItem,
+  Private Shared Function CheckAndCreateAccounts(DestAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem,
+                                          SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem,
                                           CurrRule As RuleItem, ptrTransSIDs As IntPtr, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
 
     Return False
@@ -2258,7 +2258,7 @@ Friend Class MigratePro
   ''' name is filled with the local machine name. Exceptions are reported but not rethrown, and the
   ''' method then returns False.
   ''' </summary>
-  Private Shared Function ParsePath(Path As String, ByRef PathParts As SPIBaseW.SPIPathParts, Optional ParseOptions As SPIBaseW.PathPartFlags = SPIBaseW.PathPartFlags.PathFlag_Parent_Name,
+  Private Shared Function ParsePath(Path As String, ByRef PathParts As SPIBaseW.MELRADEXPathParts, Optional ParseOptions As SPIBaseW.PathPartFlags = SPIBaseW.PathPartFlags.PathFlag_Parent_Name,
                                     Optional ConvertToUNC As Boolean = False) As Boolean
     Dim Ret As Integer
     Dim Overwrite As Boolean = True

@@ -21,9 +21,9 @@ Partial Friend Class RootPathItem
 	''' network error, so callers must treat Nothing as the end of the listing. File not found is
 	''' raised to the caller; any other error is rethrown.
 	''' </summary>
-	Private Function NextFile(ByVal AllowNewFindData As Boolean) As SPIFileIOShared.SPIFindDataMember
+	Private Function NextFile(ByVal AllowNewFindData As Boolean) As SPIFindDataMember
 		Dim SenderMethod As Integer
-		Dim NextElement As SPIFileIOShared.SPIFindDataMember = Nothing
+		Dim NextElement As SPIFindDataMember = Nothing
 		
 		Try
 			SenderMethod = cSPI.SPIEnter(ModuleName & ".NextFile", 0)
@@ -32,14 +32,14 @@ Partial Friend Class RootPathItem
 			cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
 			' Cloned before CloseFindHandle so the cases below test the error that ended the
 			' search, not anything recorded while the handle is closed.
-			Dim PrimaryException As SPIStdBaseLib.SPIException = cSPI.SPI_ThreadException.Clone()
+			Dim PrimaryException As SPIException = cSPI.MELRADEX_ThreadException.Clone()
 			CloseFindHandle()
 			' Every case except file not found leaves the Try or throws, so the loop ends on its
 			' first pass.
 			Do
 				'* Handle all recoverable errors
-				cSPI.SPI_ThreadException = PrimaryException
-				Select Case cSPI.SPIErr_Number
+				cSPI.MELRADEX_ThreadException = PrimaryException
+				Select Case cSPI.MELRADEXErr_Number
 					Case -12003
 						'* File not found 
 					Case -18
@@ -48,7 +48,7 @@ Partial Friend Class RootPathItem
 						Exit Try
 					Case -21
 						'* Path not unique
-						SPI_ApiRaise(-cSPI.SPIErr_Number, "", SPI_Msg(391, m_CurSearchDrive), True)
+						SPI_ApiRaise(-cSPI.MELRADEXErr_Number, "", SPI_Msg(391, m_CurSearchDrive), True)
 						Exit Try
 					Case -3, -2
 						'* Floppy disk not in drive; bad sector, General network error
@@ -57,7 +57,7 @@ Partial Friend Class RootPathItem
 						'* Unrecoverable error
 						Throw
 				End Select
-			Loop While cSPI.SPIErr_Number <> -12003
+			Loop While cSPI.MELRADEXErr_Number <> -12003
 			' Only reached for file not found, which is raised again to the caller.
 			cSPI.SPI_ErrRaise()
 		Finally
@@ -72,10 +72,10 @@ Partial Friend Class RootPathItem
 	''' Returns True only when both the request and its single action path succeed. Every failure
 	''' returns False and leaves the error attached to the thread, where callers read its number.
 	''' </summary>
-	Private Function DeleteFile(ByVal SubFolderPath As String, ByVal FileName As String, Optional ByVal SuperOpenParms As SPIFileIOShared.SPIFileRequest2 = Nothing) As Boolean
+	Private Function DeleteFile(ByVal SubFolderPath As String, ByVal FileName As String, Optional ByVal SuperOpenParms As SPIFileRequest2 = Nothing) As Boolean
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			Dim DeleteReq As SPIFileIOShared.FileTaskRequest = Nothing
 			
@@ -128,7 +128,7 @@ Partial Friend Class RootPathItem
 					ElseIf .ResultEx Is Nothing Then
 						cSPI.SPI_ErrClear()
 					End If
-					cSPI.SPI_ErrAttach(0, "Unable to delete file. ", False, -1, False, SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, .ResultEx, "")
+					cSPI.SPI_ErrAttach(0, "Unable to delete file. ", False, -1, False, SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, .ResultEx, "")
 					' Leaves without setting the result, so the method returns False.
 					Exit Try
 				End If
@@ -152,7 +152,7 @@ Partial Friend Class RootPathItem
 		Dim FileFindRequest As SPIFileIOShared.FileTaskRequest
 		
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".FileExists", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".FileExists", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			FileFindRequest = New SPIFileIOShared.FileTaskRequest(1)
 			FileFindRequest.RequestId = Guid.NewGuid
@@ -203,14 +203,14 @@ Partial Friend Class RootPathItem
 			End If
 		Catch ex As Exception
 			SPI_AssertErrAttach(ex, "", "")
-			cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_file, SPI_Msg(4465), Nothing, PathWithSubstitutions & SubDirAndFileName, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, Me(False) & SubDirAndFileName, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
+			cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_file, SPI_Msg(4465), Nothing, PathWithSubstitutions & SubDirAndFileName, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, Me(False) & SubDirAndFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 			RelItem.InvalidatePath(Me, True)
 		Finally
 			cSPI.SPIExit(SenderMethod)
 		End Try
 	End Function
 	
-	Public Function SetFileAttributes(ByVal FileName As String, ByVal FileAttrs As SPIStdEnumLib.WinAPIs.FileAttributes, Optional ByVal comService As SPIComServiceSetLib.ComServiceItem = Nothing, Optional ByVal CanSetCompression As Boolean = False) As Boolean
+	Public Function SetFileAttributes(ByVal FileName As String, ByVal FileAttrs As WinAPIs.FileAttributes, Optional ByVal comService As SPIComServiceSetLib.ComServiceItem = Nothing, Optional ByVal CanSetCompression As Boolean = False) As Boolean
 	End Function
 
 	''' <summary>
@@ -220,10 +220,10 @@ Partial Friend Class RootPathItem
 	Public Sub LoadFTPProfile()
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			cSyncCommon.LockTables.WaitOne()
 			' A new object is built on each call, so nothing from an earlier profile carries over.
-			FTPInfo = New SPIFileIOShared.SPIFtpProperties
+			FTPInfo = New SPIFtpProperties
 			
 			Using DBContext As SyncSQLDBLib.SyncContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 				Dim FTPProfile As SyncSQLDBLib.FtpProfile = Nothing
@@ -309,7 +309,7 @@ Partial Friend Class RootPathItem
 	Public Sub GetSQLDatabase()
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".GetSQLDatabase", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".GetSQLDatabase", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			If String.IsNullOrEmpty(SqlServerName) Then
 				SqlDatabase = Nothing
@@ -336,7 +336,7 @@ Partial Friend Class RootPathItem
                 .Path = SqlDbName
             End With
 
-			Dim ConnException As SPIStdBaseLib.SPIException = Nothing
+			Dim ConnException As SPIException = Nothing
 			If Not ComService.FileIOConnectToService(ConnException) Then
                 If cSPI.cSPILog.LogIsActive Then
                     cSPI.cSPILog.InsertMsg(String.Format("Error connecting to service on {0}" & vbCrLf & "{1}", ComService.AccessName, ConnException), True, True)
@@ -353,7 +353,7 @@ Partial Friend Class RootPathItem
 				' Leaving here also skips the object browse below.
 				Exit Try
 			ElseIf CType(Browse.EnumeratedObjects, Object()) IsNot Nothing AndAlso CType(Browse.EnumeratedObjects, Object()).Count Then 
-				SqlDatabase = CType(CType(Browse.EnumeratedObjects, Object())(0), SPIFileIOShared.SPISqlDatabase)
+				SqlDatabase = CType(CType(Browse.EnumeratedObjects, Object())(0), SPISqlDatabase)
                 If cSPI.cSPILog.LogIsActive Then
                     cSPI.cSPILog.InsertMsg(String.Format("Root={0}", Me(False)) & Environment.NewLine & SqlDatabase.ToString, True, True)
                 End If
@@ -377,19 +377,19 @@ Partial Friend Class RootPathItem
 	''' subfolder by setting NoScanSubDir.
 	''' </summary>
 	Private Sub DisableDirectoryScanThisLevel(ByVal LogError As Boolean, ByVal FileSpec As String, ByVal TriggerRequest As SPIFileIOShared.FileTaskRequest)
-		Dim EvtSeverity As SPIStdBaseLib.SPIBase.EventSeverity
+		Dim EvtSeverity As SPIBase.EventSeverity
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".DisableDirectoryScanThisLevel", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".DisableDirectoryScanThisLevel", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			If LogError Then
-				EvtSeverity = SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error
+				EvtSeverity = SPIBase.EventSeverity.SpiEvent_Error
 				' For CyreFX objects, an error is logged as information while fewer than 10
 				' retries have been attempted.
 				If SyncObjType = SPIEnums.SyncObjectTypes.SPISyncObjType_CyreFX Then
-					If TriggerRequest.FileRetriesAttempted < 10 Then EvtSeverity = SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Information
+					If TriggerRequest.FileRetriesAttempted < 10 Then EvtSeverity = SPIBase.EventSeverity.SpiEvent_Information
 				End If
 			Else
-				EvtSeverity = SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Information
+				EvtSeverity = SPIBase.EventSeverity.SpiEvent_Information
 			End If
 			
 			cSyncCommon.LogEvent(EvtSeverity, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_Folder, SPI_Msg(557), Nothing, PathFromRoot(False, True, False, False, 0, 0), True, ComServiceName, True, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & PathFromRoot(False, True, False, False, 0, 0), 0)
@@ -470,7 +470,7 @@ Partial Friend Class RootPathItem
 		Dim SenderMethod As String = ModuleName & ".ArchiveThinSubIntervals"
 		Dim SenderId As Integer
 		Try
-			SenderId = cSPI.SPIEnter(SenderMethod, SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderId = cSPI.SPIEnter(SenderMethod, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			'* Figure out which versions to remove
 			Dim VerToRemove As Integer
@@ -560,16 +560,16 @@ Partial Friend Class RootPathItem
 	Friend Sub DeleteNoRuleArchiveFiles()
 		Dim SenderMethod As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".DeleteNoRuleArchiveFiles", SPIStdBaseLib.SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			SenderMethod = cSPI.SPIEnter(ModuleName & ".DeleteNoRuleArchiveFiles", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			Dim ArchFileName As String
 			If RelItem.CurrentNodeItem.NumArchiveVersions(Me) = 0 Then
 				ArchFileName = PathWithSubstitutions & CurJobItem.SubDir & ActnFileName
-				Dim FileDeletionOptions As New SPIFileIOShared.SPIFileRequest2
+				Dim FileDeletionOptions As New SPIFileRequest2
 				If Not DeleteFile(CurJobItem.SubDir, ActnFileName, FileDeletionOptions) Then
 					'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
-					If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
-						cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
+					If cSPI.MELRADEX_ThreadException.ErrNumber <> -2 AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> -3 Then
+						cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 						Exit Sub
 					End If
 				End If
@@ -592,14 +592,14 @@ Partial Friend Class RootPathItem
 					ArchiveVersionInfo(CacheIdx).ArchVersion = 0
 					m_ArchVersion.VersionCount -= 1
 					
-                    Dim FileDeletionOptions As New SPIFileIOShared.SPIFileRequest2
+                    Dim FileDeletionOptions As New SPIFileRequest2
                     ' Version deletes pass the cached attributes, while the plain-file delete
                     ' passes empty options.
                     FileDeletionOptions.CurAttributes = ArchiveVersionInfo(CacheIdx).Attr
                     If Not DeleteFile(CurJobItem.SubDir, VerFileName, FileDeletionOptions) Then
 						'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
-						If cSPI.SPI_ThreadException.ErrNumber <> -2 AndAlso cSPI.SPI_ThreadException.ErrNumber <> -3 Then
-							cSyncCommon.LogEvent(SPIStdBaseLib.SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, SPIStdEnumLib.MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
+						If cSPI.MELRADEX_ThreadException.ErrNumber <> -2 AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> -3 Then
+							cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 							Exit Sub
 						End If
 					End If

@@ -22,7 +22,7 @@ Partial Module SyncFiles
     Private Function QueueActions(ByVal TriggerRequest As SPIFileIOShared.FileTaskRequest, ByVal NewFileName As String, ByRef RenameQueued As Boolean) As Date
         Dim NewRequest As SPIFileIOShared.FileTaskRequest = Nothing
         Dim EnterId As Int32
-        Dim aSyncAction As SPIStdEnumLib.SureSyncEnums.SyncActions
+        Dim aSyncAction As SureSyncEnums.SyncActions
         Dim DeletesToQueue As Boolean
         Dim WriteCompleted As Boolean
         Dim FolderFirstLine As String = ""
@@ -281,7 +281,7 @@ Partial Module SyncFiles
                                             If cSPI.ProductCategory = SPIBase.ProductCategories.eSPIFile Then
                                                 ' Licence usage is checked only for the eSPIFile
                                                 ' product category.
-                                                Dim LicenseStatus As SPI_LicenseSummary = cSyncLicense.cSPILicense.LicenseSummary(cSPI.SPI_ProductId)
+                                                Dim LicenseStatus As SPI_LicenseSummary = cSyncLicense.cSPILicense.LicenseSummary(cSPI.MELRADEX_ProductId)
 
                                                 ' Checks run only when at least one limit is
                                                 ' configured, and only limits 1 and 2 are compared

@@ -8,7 +8,7 @@ Imports SPICommonSource.SPIBaseGlobals
 Imports SPIStdEnumLib
 Imports SPIStdEnumLib.SureSyncEnums
 Imports SPIStdEnumLib.MFTEnums
-Imports SPIStdEnumLib.WinAPIs
+Imports PelneVex.WinAPIs
 Imports SPIStdBaseLib.SPIExternalComBase
 Imports QuaroTo
 Imports SyncSQLDBLib
@@ -1088,7 +1088,7 @@ Friend Class VolumeInfo
           m_DrvInfo.ServerName = m_Server.ServerName
         End If
         If Not CanRecover Then
-          SPI_ApiRaise(cSPI.SPIErr_Number, SPI_Msg(ServiceSpiMsgNums.eFileIO_InvalidVolumeInfo, clsRootPath.RootPathInfo.DriveOrShare(False)), "", True)
+          SPI_ApiRaise(cSPI.MELRADEXErr_Number, SPI_Msg(ServiceSpiMsgNums.eFileIO_InvalidVolumeInfo, clsRootPath.RootPathInfo.DriveOrShare(False)), "", True)
         End If
       End If
       cSPI.SPIExit(AttachEnterExitLevel)

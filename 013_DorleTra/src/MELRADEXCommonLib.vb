@@ -58,6 +58,21 @@ Partial Public Class MELRADEXCommon
         ' The log viewer's (026) names.
         Migrate = MigratePro
         Endpoint = SyncEndpoint
+        ' 009's names (the worker)
+        CloudBackup = 22
+        eSPIFile = 23
+        eSureSyncProCombo = SureSync
+        Immediate = 24
+        License = 25
+        pcConsole = 26
+        prcat_AtlantaPro = 27
+        prcat_MFT = MFTServer
+        SureSyncAgent = SureSync
+        SureSyncCentral = SureSync
+        SureSyncDMB = SureSync
+        SyncFiles = SureSync
+        Workhorse = 28
+        eSureSyncProfessional = SureSync
     End Enum
 
     ''' <summary>
@@ -179,6 +194,17 @@ Partial Public Class MELRADEXCommon
         ' The status window's (030) names.
         ProdSureSync = SureSync
         ProdMigratePro = MigratePro
+        ' 009's names (the worker)
+        FileEnterprise = 100
+        FileShortcut = 101
+        piSureSyncLP = 102
+        ProductId_AtlantaPro_Ent = 103
+        ProductId_SureSync_Ent = 104
+        SureArchive = 105
+        SureArchive2GO = 106
+        SyncDLL = 107
+        SyncFiles = SureSync
+        SyncToGo = 108
     End Enum
 
     ''' <summary>
@@ -191,6 +217,10 @@ Partial Public Class MELRADEXCommon
         VerifyDrive = 1
         VerifyDir = 2
         VerifyFile = 4
+        ' 009's default for ParsePath; SplitPath tests only the Verify bits.
+        PathFlag_Parent_Name = 8
+        ' 009's names (the worker)
+        PathFlag_File = VerifyFile
     End Enum
 
     Public Enum MELRADEXPathTypes
@@ -288,6 +318,8 @@ Partial Public Class MELRADEXCommon
         MELRADEX_PROGID_SSS = SyncScheduler
         MELRADEX_PROGID_CFG = MELRADEXComConfig
         MELRADEX_PROGID_SSG = SyncDeskTop
+        ' 009's names (the worker)
+        SureSyncFiles = SyncFiles
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -474,6 +506,81 @@ Partial Public Class MELRADEXCommon
         ' The status window's (030) names.
         Errmsg = Event_Exception
         Trivial = Event_Trace
+        ' 009's names (the worker)
+        Alert = Event_Warning
+        Attention = Event_Warning
+        ConnectionBroken = Event_Exception
+        CriticalError = Event_AppFail
+        eAudit = Event_Detail
+        eCritical = Event_AppFail
+        eErrorException = Event_Exception
+        Error_Major = Event_JobFail
+        ErrorMsg = Event_Exception
+        ErrorNoContinue = Event_JobFail
+        ErrorSevere = Event_JobFail
+        esError = Event_Exception
+        esInfo3 = Event_Detail
+        esWarn = Event_Warning
+        Event_Committed = Event_Detail
+        evsInfo = Event_Detail
+        EVT_Error = Event_Exception
+        EVT_Warning = Event_Warning
+        eWarning = Event_Warning
+        Failure = Event_JobFail
+        Fatal_Error = Event_JobFail
+        InfoNoAlert = Event_Warning
+        Internal = Event_Exception
+        MisConfigured = Event_Warning
+        Normal = Event_Detail
+        Notification = Event_Detail
+        SES_FatalError = Event_JobFail
+        SES_None = Event_None
+        SES_Security_Error_Action = Event_Exception
+        SES_Warning = Event_Warning
+        sev_Critical = Event_AppFail
+        sev_Error = Event_Exception
+        sev_Exception = Event_Exception
+        sev_Info = Event_Detail
+        sev_None = Event_None
+        sev_Warning = Event_Warning
+        Severe = Event_JobFail
+        SpiEvent_Error = Event_Exception
+        SpiEvent_Information = Event_Detail
+        SPIInformation = Event_Detail
+        Verbose = Event_Trace
+        Warning_ = Event_Warning
+        Warning_Major = Event_JobFail
+        Warnings = Event_Warning
+        ' 009's names (the worker)
+        SES_Audit_Detail = Event_Detail
+        Trace = Event_Trace
+        ' ends the job or request (Aborted and above end an attempt), a failure of the program.
+        Unknown = Event_None
+        NoChange = Event_None
+        Disabled = Event_None
+        ESInformational = Event_Detail
+        InitialInfo = Event_Detail
+        Notice = Event_Detail
+        eError = Event_Exception
+        Errors = Event_Exception
+        ErrorsImmediate = Event_Exception
+        HandledErr = Event_Exception
+        ErrorAssert = Event_Exception
+        ErrDataLoss = Event_Exception
+        ErrSuspect = Event_Exception
+        Error_Action_failed = Event_Exception
+        Warning_File_not_found = Event_Warning
+        Warning_setting_value_to_default = Event_Warning
+        Aborted = Event_JobFail
+        ErrorWithTermination = Event_JobFail
+        ConfigError = Event_JobFail
+        ServiceRejectRequests = Event_JobFail
+        Fatal = Event_AppFail
+        Emergency = Event_AppFail
+        MELRADEXFault = Event_AppFail
+        ServiceFault = Event_AppFail
+        ' 009's names (the worker)
+        SPIEventSeverityInfo = Event_Detail
     End Enum
 
     ''' <summary>
@@ -617,6 +724,147 @@ Partial Public Class MELRADEXCommon
         ' The database utility's (031) category of connection set-up failures.
         Initialization = 159
         ' 010's spellings
+        ' 009's names (the worker)
+        AgentCommunication = 294
+        Archive = 378
+        AttemptFailed = 161
+        BackupStatistics = 162
+        CAT_App_Logic = 163
+        CAT_JOBRETRY = 164
+        CAT_NOTIFY = 165
+        CAT_SYNC_NOT_RUN_WARNING = 166
+        CAT_TERMINATION_SCHEDULE_BEGINS_RETRY = 167
+        CategorySPIAccessOrCopyError = 168
+        CategorySPIArgument = 169
+        CategorySPIBackupFailure = 170
+        CategorySPIChangeJournalAborted = 171
+        CategorySPICommunicationError = 172
+        CategorySPIFileCleanup = 173
+        CategorySPIFolderError = 174
+        CategorySPIFolderMissing = 175
+        CategorySPIInternalError = 176
+        CategorySPIJobNotActive = 177
+        CategorySPIJobNotReady = 178
+        CategorySPIJournalEventMissing = 179
+        CategorySPILockError = 180
+        CategorySPINewJob = 181
+        CategorySPIPermissionDenied = 182
+        CategorySPIReScanScheduled = 183
+        CategorySPIReScanStarted = 184
+        CategorySPIRootPathRecovered = 185
+        CategorySPIScanNeeded = 186
+        CategorySPISecurityError = 187
+        CategorySPISyncError = 188
+        ChangeDetection = 189
+        [Close] = 190
+        ComError = 191
+        ComServerConnection = 192
+        Configuration = 193
+        ConfigurationChanged = 194
+        CopyError = 195
+        CopySecurity = 196
+        CreateFolder = 197
+        [Database] = 198
+        DST = 199
+        eAnalyze = 200
+        eArchiveAction = 201
+        eArchiveNaming = 202
+        EC_ChangeJournal = 203
+        EC_GroupTermination = 204
+        EC_ModificationDate = 205
+        EC_None = None
+        EC_NoSecurityInfo = 206
+        EC_NotConfiguredData = 207
+        EC_Obsolete_Temp_File_Deleted = 208
+        EC_ScanWarn = 209
+        ecCreateFolder = CreateFolder
+        ecDeleteShare = 210
+        ecGeneral = 211
+        ecShare = 212
+        eError = 213
+        eFileAccess = 214
+        eLicensing = 215
+        ePathsRecovered = 216
+        eProcess = 217
+        eRootScanPending = 218
+        eRuleOperation = 219
+        eRuleValidation = 220
+        eThreadAbort = 221
+        evc_BackupCancel = 222
+        evc_BackupOK = 223
+        evc_Folder = 224
+        evc_Internal = 225
+        evc_IntervalStats = 226
+        evc_JobRetry = CAT_JOBRETRY
+        evc_JobStart = JobStart
+        evc_Queue = 227
+        evc_RTMLackingMonitoredFolders = 228
+        evc_ScriptFailure = 229
+        evc_Statistics = 230
+        evcSyncFiles = 231
+        EventCategory_CompVersUpdateError = 232
+        eVerifyCopy = 233
+        eWaitForTimeout = 234
+        File_Archive_Comm_Error = 235
+        File_Journal = 236
+        File_JournalResize = 237
+        File_MonitorService = 238
+        File_VolumeInfo = 239
+        Filematch = 240
+        FileRetry = 241
+        FolderOnlyScan = 242
+        GeneralError = 243
+        InterProcessComm = 244
+        JobCancelRequest = 245
+        JobEvent = 246
+        JobInfo = 247
+        JobStatus = 248
+        Logic = 249
+        MaxDeletesAbort = 250
+        MinimumPathReached = 251
+        Misc = 252
+        MissingStream = 253
+        MoveFolderInFolder = 254
+        NeedToCheckSourceDest = 255
+        NoAccessToPath = 256
+        NoCategory = 257
+        NtfsEfsError = 258
+        OpenFileError = 259
+        Operation_Warning = 260
+        PathFailure = 261
+        [Preview] = 262
+        ReadFailure = 264
+        RecycleBinWarning = 265
+        RescanAllFilesMissing = 266
+        Retry = 267
+        RetryError = 268
+        RootFolderPathNotFound = 269
+        RootPathNotAccessable = 270
+        RuleChangeParms = 271
+        ScanStatistics = 272
+        SecurityGroup = 273
+        Some_Files_Skipped = 274
+        SPIPermissionNeeded = 275
+        SQLProtect = 276
+        SqlRetryDelay = 277
+        StreamError = 278
+        SyncCancelRequest = 279
+        SyncWatchComError = 280
+        SyncWatchPathInvalid = 281
+        TaskAssignment = 282
+        Trace_ = Trace
+        TransactStream = 283
+        UnselectParentFolder = 284
+        UserAlertEvent = 285
+        UserInputCorrectableProgramError = 286
+        UserRequestErr = 287
+        ValidationEvent = 288
+        ' 009's names (the worker)
+        InitialInfo = 290
+        NetworkFile = 291
+        OfflineMode = 292
+        ReconnectFailed = 293
+        ' 010's spellings
         Informational = Info
         SystemFailure = ProcessFault
         ' Categories that the journal service (018) uses.
@@ -644,6 +892,90 @@ Partial Public Class MELRADEXCommon
         fileSync = Stamp
         StartJob = JobStart
         JobSummary = JobCounts
+        ' The file-IO service's categories (016/017), from 300 on.
+        Unknown = None
+        FileNotFound = NotFound
+        Cancel = CanceledByUser
+        UserAbort = CanceledByUser
+        PrevFileExists = AlreadyExists
+        ArchiveExtract = 300
+        Arguments = 301
+        BadConnection = 302
+        CantOpenParent = 303
+        ComPublicInterface = 304
+        ComServer_DestinationFailure = 305
+        ComServer_DirectConnectFailure = 306
+        CommErrorGen = 307
+        ConnectionLost = 308
+        Connectivity = 309
+        Copy = 310
+        Data = 311
+        DeadObject = 312
+        DeltaCopy = 313
+        Diagnostics = 314
+        Disabled = 315
+        ECStates = 316
+        ExecutionStatus = 317
+        ExecutionWarning = 318
+        FTP = 319
+        File = 320
+        FileCannotBeOpened = 321
+        FileChangeDuringCreate = 322
+        FileCopySubsystem = 323
+        FileDestRequestTimedOut = 324
+        FileIO = 325
+        FileIODataDetail = 326
+        FileIO_Access = 327
+        FileNewerThanFileBeingCopied = 328
+        FileProcessingSubsystemError = 329
+        Filedata = 330
+        General = 331
+        IO = 332
+        InformationOnly = 333
+        InformationOnlyDetail = 334
+        InternalError = 335
+        Internal_Error = 336
+        InvalidOperation = 337
+        Login = 338
+        NetWorkBasic = 339
+        NetWorkData = 340
+        Network = 341
+        NoEAStreamSupport = 342
+        ObjectMissing = 343
+        Processing = 344
+        Receiving = 345
+        Relaunch = 346
+        RemoteCmdError = 347
+        Security = 348
+        SecurityCredentials = 349
+        SecurityIdentityCheck = 350
+        SendRequestToRemote = 351
+        ServiceConnectionFailure = 352
+        Service_Port_File = 353
+        SharingViolationOnByPassRetry = 354
+        TaskException = 355
+        TransmitDeltas = 356
+        WinAPI = 357
+        eConsistency = 358
+        eEndpoint = 359
+        eTask = 360
+        CopyCategory = 361
+        CopyingCleaningDestFiles = 362
+        CopyingNotAllDestinationFilesClosed = 363
+        Create = 364
+        DeleteCategory = 365
+        DeltaFile = 366
+        DestinationInUseDuringCleanup = 367
+        Directory = 368
+        DirectoryDelete = 369
+        ErrMsgCategory = 370
+        FileCannotBeAccessed = 371
+        FileFolderDelete = 372
+        GeneralFailure = 373
+        RecoveryArchiveFailed = 374
+        TargetFileAccess = 375
+        TruncateCategory = 376
+        VerifyCopyErrors = 377
     End Enum
 
 
@@ -1002,6 +1334,27 @@ Partial Public Class MELRADEXCommon
         NoTracing = 0
         Normal = 1
         ForceTracing = 2
+        ' 009's names (the worker)
+        Brief = Normal
+        cSillyTrace = Normal
+        EETL_Normal = Normal
+        eNormal = Normal
+        Exec = Normal
+        Flow = Normal
+        FrameworkFunctions = Normal
+        Init = Normal
+        Level_1 = Normal
+        LogOnly = Normal
+        Low = Normal
+        MethodDefault = Normal
+        Params_Only = Normal
+        ParentChildren = Normal
+        PUBLIC_INTERFACE = Normal
+        SPI_EnterAndExitAtTraceLevel_Low = Normal
+        TraceLevel1 = Normal
+        TrcLevLight = Normal
+        ' 009's names (the worker)
+        eAPITraceLevel = Normal
     End Enum
 
 

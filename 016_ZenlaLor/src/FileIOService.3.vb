@@ -32,7 +32,6 @@ Partial Public Class FileIOService
     ''' <summary>
     ''' Guarded by the Shared LockFileTaskPool object, not by locking the dictionary itself.
     ''' </summary>
-    Private m_FileTaskPool As Dictionary(Of Guid, FileTask)
 
     Private m_ServiceStartTime As DateTime
 
@@ -41,7 +40,6 @@ Partial Public Class FileIOService
     ''' </summary>
     Private m_CopyBlockTasksForRemotes As Dictionary(Of Guid, CopyBlockTask)
 
-    Friend Shared LockFileTaskPool As Object
 #End Region ' Delcarations
 
 #Region "Public Methods"
@@ -173,7 +171,7 @@ Partial Public Class FileIOService
                 Status.AppendFormat("m_FileTaskPool.Count={0:n0}", m_FileTaskPool.Count)
                 ' Full per-task dumps need either DebugMode, or a matching job for this requester
                 ' together with the FileIOService detail bit in the log level.
-                If DebugMode _
+                If cMELRADEX.DebugMode _
                     OrElse (BrowserStatus IsNot Nothing _
                      AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                         Then
@@ -191,7 +189,7 @@ Partial Public Class FileIOService
 
                 Status.AppendLine()
                 Status.AppendFormat("m_CopyBlockTasksForRemotes.Count={0:n0}", m_CopyBlockTasksForRemotes.Count)
-                If DebugMode _
+                If cMELRADEX.DebugMode _
                     OrElse (BrowserStatus IsNot Nothing _
                      AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                         Then
@@ -202,7 +200,7 @@ Partial Public Class FileIOService
                 End If
             End SyncLock
 
-            If DebugMode _
+            If cMELRADEX.DebugMode _
                 OrElse (BrowserStatus IsNot Nothing _
                  AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                     Then
@@ -211,7 +209,7 @@ Partial Public Class FileIOService
                 Status.Append(FileIOItem.TraceClassList())
             End If
 
-            If DebugMode _
+            If cMELRADEX.DebugMode _
                 OrElse (BrowserStatus IsNot Nothing _
                  AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                     Then
@@ -408,7 +406,7 @@ Partial Public Class FileIOService
     ''' </summary>
     Private Sub m_ServiceSet_ConnectionEstablished(ServiceItem As ComServiceItem)
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
@@ -427,7 +425,7 @@ Partial Public Class FileIOService
             MELRADEX_AssertNotify(ex, "", "")
         Finally
             cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
-            LogTaskId = CurLogTaskId
+            cMELRADEX.LogTaskId = CurLogTaskId
         End Try
     End Sub
     ''' <summary>
@@ -435,7 +433,7 @@ Partial Public Class FileIOService
     ''' </summary>
     Private Sub m_ServiceSet_ConnectionLost(ServiceItem As ComServiceItem, exMELRADEX As MELRADEXException, ServiceName As String)
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
 		Try
 			cMELRADEX.LogTaskId = ServiceLogTaskId
@@ -472,7 +470,7 @@ Partial Public Class FileIOService
             MELRADEX_AssertNotify(ex, "", "")
         Finally
             cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
-            LogTaskId = CurLogTaskId
+            cMELRADEX.LogTaskId = CurLogTaskId
         End Try
     End Sub
     ''' <summary>
@@ -482,10 +480,10 @@ Partial Public Class FileIOService
     ''' </summary>
     Private Sub ServiceSet_CopyBlockEvent(Request As FileTaskRequest)
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
         Try
-            LogTaskId = Request.JobDisplayId
+            cMELRADEX.LogTaskId = Request.JobDisplayId
             nMELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ServiceSet_CopyBlockEvent", -2)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive() Then
@@ -565,7 +563,7 @@ Partial Public Class FileIOService
             cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
             ' Buffered log lines are written out before the log task id is switched back.
             cMELRADEX.cMELRADEXLog.FlushBufferedLines()
-            LogTaskId = CurLogTaskId
+            cMELRADEX.LogTaskId = CurLogTaskId
         End Try
     End Sub
     ''' <summary>
@@ -576,10 +574,10 @@ Partial Public Class FileIOService
                                       DestFileTask As FileTask
                                      )
         Dim nMELRADEXHandle As Integer
-        Dim CurLogTaskId As String = LogTaskId
+        Dim CurLogTaskId As String = cMELRADEX.LogTaskId
 
         Try
-            LogTaskId = Request.JobDisplayId
+            cMELRADEX.LogTaskId = Request.JobDisplayId
             nMELRADEXHandle = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive() Then
@@ -608,7 +606,7 @@ Partial Public Class FileIOService
 		Finally
 			cMELRADEX.MELRADEX_RoutinePop(nMELRADEXHandle)
 			cMELRADEX.cMELRADEXLog.FlushBufferedLines()
-			LogTaskId = CurLogTaskId
+			cMELRADEX.LogTaskId = CurLogTaskId
 		End Try
     End Sub
 #End Region ' ComServiceSet Event Handlers

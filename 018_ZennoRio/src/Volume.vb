@@ -70,7 +70,7 @@ Friend Class Volume
         Dim Info As New PelneVex.WinAPIs.BY_HANDLE_FILE_INFORMATION
         Dim Result As New FRN
         If PelneVex.WinAPIs.GetFileInformationByHandle(Handle, Info) Then
-            Result.FRN1 = (CLng(Info.FileIndexHigh) << 32) Or Info.FileIndexLow
+            Result.FRN1 = (CLng(Info.nFileIndexHigh) << 32) Or Info.nFileIndexLow
         ElseIf cMELRADEX.cMELRADEXLog.LogIsActive Then
             cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("GetFileInformationByHandle failed for {0}, error {1}", Path, Marshal.GetLastWin32Error), True, True)
         End If
