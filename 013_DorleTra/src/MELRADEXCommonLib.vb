@@ -144,6 +144,10 @@ Partial Public Class MELRADEXCommon
         ClientStandAlone_SureSync = 66
         ClientService_SureSync_v8 = 67
         ClientStandAlone_SureSync_v8 = 68
+        ' The endpoint agent's (007) and endpoint window's (024) names: the newest endpoint
+        ' product, and no product.
+        SyncEndpoint = SyncEndpoint9
+        Unknown = None
         ' Names that the licence library (025) uses: older spellings, then the licensed products
         ' and add-ons on numbers beyond the first commit's.
         NoProduct = None
@@ -321,6 +325,8 @@ Partial Public Class MELRADEXCommon
     Public Enum MELRADEXAppOption
         None = 0
         Turbo = 1
+        ' The endpoint agent's (007) /MT switch.
+        RunAsBackGroundService = 2
     End Enum
 
     ''' <summary>

@@ -93,9 +93,12 @@ namespace Telerik.Windows.Controls
 
     public class RadNumericUpDown : Control
     {
-        public double? Value { get; set; }
+        public static readonly DependencyProperty ValueProperty =
+            DependencyProperty.Register("Value", typeof(double?), typeof(RadNumericUpDown), new FrameworkPropertyMetadata(null, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault));
+        public double? Value { get => (double?)GetValue(ValueProperty); set => SetValue(ValueProperty, value); }
         public double Minimum { get; set; }
         public double Maximum { get; set; } = double.MaxValue;
+        public bool IsInteger { get; set; }
     }
 }
 
