@@ -789,7 +789,7 @@ Friend Class JobItemsSet
             EOJAlertRecord = New Alert
             With EOJAlertRecord
                 .AlertType = 10
-                .DestRootId = Guid.Empty
+                .DestRootId = 0
                 .DisplayPath = ""
                 .EventCategory = AlertEvents.Evt_Queue.CancelManualByOperator
                 .EventSeverity = SPIBase.EventSeverity.sev_Info
@@ -804,7 +804,7 @@ Friend Class JobItemsSet
                 .ReportTime = SPIBase.DBDateZero
                 .ResolvedByUser = ""
                 .ScheduleId = 0
-                .SourceRootId = Guid.Empty
+                .SourceRootId = 0
             End With
         Catch ex As Exception
             SPI_AssertErrAttach(ex)

@@ -586,7 +586,7 @@ Friend Class NodeItem
                                             ' AddListItem merges their entries into one per root.
                                             .ArchVersion = data.FileActionRow.ArchiveVersion
                                         End If
-                                        .CreateDate = history.CreateDate
+                                        .CreateDate = Date.FromFileTimeUtc(CLng(history.CreateDate))
                                         .DirAction = history.DirAction
                                         .FileAction = history.FileAction
                                         .HistFlags = history.Flags
@@ -610,7 +610,7 @@ Friend Class NodeItem
                                     .FileSize = history.FileSize
                                     .RootPathId = history.RootPathId
                                     .OrigAttr = CType(history.OrigAttr, FileAttributes)
-                                    .OrigModDate = history.OrigModDate
+                                    .OrigModDate = Date.FromFileTimeUtc(CLng(history.OrigDate))
 
                                     ' Folder rows always get the Directory bit in both Attr and
                                     ' OrigAttr, whatever attributes the history stored.

@@ -690,7 +690,7 @@ SearchDone:
 
                 ' The node value is written only when it changes.
                 If NextThin <> Globals.CurJobItem.CurrentNodeItem.NextArchiveThin Then
-                    Dim ParentFolderId As Guid = Globals.CurJobItem.CurrentNodeItem.FolderId
+                    Dim ParentFolderId As Long = Globals.CurJobItem.CurrentNodeItem.FolderId
                     Globals.CurJobItem.CurrentNodeItem.NextArchiveThin = NextThin
                 End If
 

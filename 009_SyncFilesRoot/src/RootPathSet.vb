@@ -189,7 +189,7 @@ Friend Class RootPathSet
                             Dim AgentReg1 As String = .AgentServer.AgentReg1S
                             Dim AgentReg2 As String = .AgentServer.AgentReg2S
                         End If
-                        Dim lAgentId As Guid = r.AgentId
+                        Dim lAgentId As Integer = r.AgentId
 
                         ' This is provisional; the connect result below replaces it.
                         .Validated = True

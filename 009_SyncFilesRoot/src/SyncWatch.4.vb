@@ -251,7 +251,7 @@ Namespace SyncFilesRoot
                       ' History rows whose RootPathId is not a current root are ignored.
                       If Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue(.RootPathId, tRootPath) Then
                         tRootPath.RootFileHist.FileHistoryRow = tFileHistRow
-                        tRootPath.RootFileHist.OrigModDate = .OrigModDate
+                        tRootPath.RootFileHist.OrigModDate = Date.FromFileTimeUtc(CLng(.OrigDate))
                         tRootPath.RootFileHist.OrigAttr = .OrigAttr
                       End If
                     End With

@@ -264,7 +264,7 @@ Partial Friend Class SyncWatch
                   ' The agent is sent a date 8 days ahead, and the same date is saved as
                   ' DateChecked below. A root trimmed on day 0 gets DateChecked of day 8, so it
                   ' only meets the 8-day cutoff again after day 16.
-                  .FileRecoveryLastWriteTime = Date.UtcNow.AddDays(8)
+                  .FileRecoveryLastWriteTime = Date.UtcNow.AddDays(8).ToFileTimeUtc
                   .ActionResult = ActionPath.ActionResults.Failed
                   .ComServiceAccessName = cComItem.AccessName
                   .ComServerName = cComItem.ComServerName
@@ -284,7 +284,7 @@ Partial Friend Class SyncWatch
                ' The trim runs asynchronously. DateChecked is saved as soon as the request is
                ' sent, not when the trim finishes.
                cComItem.FileIOFileTaskRequest(rFileTaskRequest) 'Async
-               trimRoot.DateChecked = rFileTaskRequest.ActionPaths(0).FileRecoveryLastWriteTime
+               trimRoot.DateChecked = Date.FromFileTimeUtc(rFileTaskRequest.ActionPaths(0).FileRecoveryLastWriteTime)
                cSyncDBAccess.SaveChanges(DBContext)
             End Using
          Catch ex As Exception
