@@ -1436,7 +1436,7 @@ Friend Class JobItemsSet
                     .SourceBytesForDelta = DeltaModeBytes
                     .StartTime = StartTime
                     .UserId = UserIdStartingJob
-                    .RootPathId = Guid.Empty
+                    .RootNum = 0
                     .Subfolder = ""
                     .FileName = ""
                     .IsSource = False

@@ -110,6 +110,11 @@ Partial Friend Class RootPathItem
 #Region "Properties for the SQL DB Row"
 
    Private m_RootPathRow As SyncSQLDBLib.RootPath
+   Friend ReadOnly Property RootNumber As Short
+      Get
+         Return m_RootPathRow.RootNumber
+      End Get
+   End Property
    Private m_ArchVersion As ArchiveNativeVersion
 
    ''' <summary>

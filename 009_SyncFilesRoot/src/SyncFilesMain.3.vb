@@ -978,7 +978,7 @@ Partial Module SyncFiles
                                         .NumErrors = iErr
                                         .NumExceptions = iWarn
                                         .RelationId = ThisJob.RelationId
-                                        .RootPathId = RP.RootPathId
+                                        .RootNum = RP.RootNumber
                                         .ScheduleId = cSyncCommon.ScheduleId
                                         .Server = MachineName.LocalMachine.ComputerName
                                         .SourceBytes = curPrevSrcFileSize

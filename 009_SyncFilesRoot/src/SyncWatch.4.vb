@@ -31,7 +31,7 @@ Namespace SyncFilesRoot
         Using cDBCntxt = Globals.cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, OpenContextFlagTypes.None, False)
           tPreview = EntityHelper.ExecuteLinqQuery(Of List(Of Preview))(Function()
                                                                           ' At most 32000 preview rows are read in one pass.
-                                                                          Return (From p In cDBCntxt.Sync_Previews
+                                                                          Return (From p In cDBCntxt.Previews
                                                                                   Select p).Take(32000).ToList()
                                                                         End Function,
                                                                         "PreviewList")
@@ -54,12 +54,12 @@ Namespace SyncFilesRoot
               lRootPath.RootFileHist = New FileHist
             Next
 
-            Globals.CurJobItem.CurrentNodeItem = Globals.CurJobItem.FindOrCreateNodeFromFolderId(tPreviewEnm.Current.FolderId, Nothing)
+            Globals.CurJobItem.CurrentNodeItem = Globals.CurJobItem.FindOrCreateNodeFromFolderId(tPreviewEnm.Current.NodeId, Nothing)
 
             tSourceRootPath = Nothing
-            ' TryGetValue leaves tSourceRootPath as Nothing when SourceRootId is unknown. The row
+            ' tSourceRootPath stays Nothing when SourceRootIdx is unknown. The row
             ' is then handled as destination-only, and DirFound comes from DestAttr.
-            Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue(tPreviewEnm.Current.SourceRootId, tSourceRootPath)
+            tSourceRootPath = Globals.CurJobItem.Roots.RootPathDictionary.Values.FirstOrDefault(Function(r) r.RootNumber = tPreviewEnm.Current.SourceRootIdx)
             Globals.ActnRuleNum = tPreviewEnm.Current.RuleNum
             SourceFileId = tPreviewEnm.Current.FileId
             Globals.ActnFlags = CType(tPreviewEnm.Current.Flags, FileTaskRequest.FileActionsFlags)
@@ -121,7 +121,7 @@ Namespace SyncFilesRoot
               Globals.DirFound = ((tPreviewEnm.Current.DestAttr And FileAttributes.Directory) <> 0)
             End If
             tDestRootPath = Nothing
-            Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue(tPreviewEnm.Current.DestRootId, tDestRootPath)
+            tDestRootPath = Globals.CurJobItem.Roots.RootPathDictionary.Values.FirstOrDefault(Function(r) r.RootNumber = tPreviewEnm.Current.DestRootIdx)
 
             If Not tDestRootPath Is Nothing Then
               If tDestRootPath.InvalidateRequested Then
@@ -200,7 +200,7 @@ Namespace SyncFilesRoot
               If tPreviewEnm.Current.FileAction = FileTaskRequest.ActionRequests.actionRename Then
                 For lPath = 0 To .ActionPaths.Count - 1
                   If .ActionPaths(lPath).RootIndex = tDestRootPath.RootIndex Then
-                    tCreateNodeItem = Globals.CurJobItem.FindOrCreateNodeFromFolderId(tPreviewEnm.Current.NewFolderId, Nothing)
+                    tCreateNodeItem = Globals.CurJobItem.FindOrCreateNodeFromFolderId(tPreviewEnm.Current.NewNodeId, Nothing)
                     .ActionPaths(lPath).NewFileName = tCreateNodeItem.FullSubFolder & tPreviewEnm.Current.NewFileName
                     Exit For
                   End If
