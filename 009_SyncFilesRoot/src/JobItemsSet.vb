@@ -799,7 +799,7 @@ Friend Class JobItemsSet
                 .IsResolved = True
                 .LastError = 0
                 .Message = ""
-                .FolderId = 0
+                .NodeId = 0
                 .RelationId = 0
                 .ReportTime = SPIBase.DBDateZero
                 .ResolvedByUser = ""

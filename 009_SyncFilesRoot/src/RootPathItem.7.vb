@@ -225,13 +225,13 @@ Partial Friend Class RootPathItem
 			' A new object is built on each call, so nothing from an earlier profile carries over.
 			FTPInfo = New SPIFtpProperties
 			
-			Using DBContext As SyncSQLDBLib.SyncContext = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
+			Using DBContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
 				Dim FTPProfile As SyncSQLDBLib.FtpProfile = Nothing
 				' A nonzero id names a profile that must exist. Zero falls back to the profile
 				' named ftpProfileNameDefault. If that profile is missing too, only the host and
 				' credentials are set, from the root path.
 				If FtpProfileId Then
-					FTPProfile = WelreRix.EntityHelper.ExecuteLinqQuery(Function() LinqFirst((From p In DBContext.FtpProfiles Where p.ProfileId = FtpProfileId)), "FTPProfilesRow")
+					FTPProfile = WelreRix.EntityHelper.ExecuteLinqQuery(Function() LinqFirst((From p In DBContext.FtpProfiles Where p.FtpProfileID = FtpProfileId)), "FTPProfilesRow")
 					If FTPProfile Is Nothing Then Throw New Exception(SPI_Msg(3464))
 				Else
 					FTPProfile = WelreRix.EntityHelper.ExecuteLinqQuery(Function() LinqFirst((From p In DBContext.FtpProfiles Where p.ProfileName = ftpProfileNameDefault)), "FTPProfilesRow")
