@@ -789,7 +789,7 @@ Friend Class JobItemsSet
             EOJAlertRecord = New Alert
             With EOJAlertRecord
                 .AlertType = 10
-                .DestRootId = Guid.Empty
+                .DestRootId = 0
                 .DisplayPath = ""
                 .EventCategory = AlertEvents.Evt_Queue.CancelManualByOperator
                 .EventSeverity = SPIBase.EventSeverity.sev_Info
@@ -799,12 +799,12 @@ Friend Class JobItemsSet
                 .IsResolved = True
                 .LastError = 0
                 .Message = ""
-                .FolderId = 0
+                .NodeId = 0
                 .RelationId = 0
                 .ReportTime = SPIBase.DBDateZero
                 .ResolvedByUser = ""
                 .ScheduleId = 0
-                .SourceRootId = Guid.Empty
+                .SourceRootId = 0
             End With
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
@@ -1436,7 +1436,7 @@ Friend Class JobItemsSet
                     .SourceBytesForDelta = DeltaModeBytes
                     .StartTime = StartTime
                     .UserId = UserIdStartingJob
-                    .RootPathId = Guid.Empty
+                    .RootNum = 0
                     .Subfolder = ""
                     .FileName = ""
                     .IsSource = False
