@@ -48,8 +48,8 @@ Public Class CountingTests
         Summary.Workstations = 1
         Dim CountUsage = GetType(SyncLicense).GetMethod("CountUsage", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
         Dim Licensed As New List(Of Boolean)
-        For Each Server In {"S1", "S2", "S3"}
-            Dim Item = ServerSet.FindOrAddServer(Server, 0, "", IsFTP:=True)
+        For Each ServerName In {"S1", "S2", "S3"}
+            Dim Item = ServerSet.FindOrAddServer(ServerName, 0, "", IsFTP:=True)
             CountUsage.Invoke(Lic, {Item, ProductIds.SyncPlus, QuaroTo.MELRADEXServerItem.ProductFlags.SureSync})
             Licensed.Add((Item.LicensedUse And QuaroTo.MELRADEXServerItem.ProductFlags.SureSync) <> 0)
         Next

@@ -18,7 +18,7 @@ Public Module TestBase
     Public Sub Init()
         If MELRADEXCommonSource.IsMELRADEXCommonInitialized Then Return
         Try
-            Dim common As New MELRADEXCommon("Model.Tests", MELRADEXCommon.ProductIds.None, "1.0", "1.0", False)
+            Dim common As New MELRADEXCommon("Tests", MELRADEXCommon.ProductIds.None, "1.0", "1.0", False)
         Catch ex As Exception
         End Try
         Assert.True(MELRADEXCommonSource.IsMELRADEXCommonInitialized)
@@ -26,7 +26,7 @@ Public Module TestBase
 
     ''' <summary>A database name no test used before.</summary>
     Public Function NewDatabaseName() As String
-        Return "Model" & Guid.NewGuid.ToString("N").Substring(0, 12)
+        Return "Test" & Guid.NewGuid.ToString("N").Substring(0, 12)
     End Function
 
     Public Function ProviderConnectionString(Database As String) As String
@@ -42,8 +42,8 @@ Public Module TestBase
     End Function
 
     ''' <summary>
-    ''' A new database as SyncSQLDB.CreateNewDatabase makes one (which needs Windows): the model's
-    ''' table script, then the DBInitialize script batch by batch.
+    ''' A new database with the model's tables and initial rows: the model's table script, then the
+    ''' DBInitialize script batch by batch.
     ''' </summary>
     Public Function NewModelDatabase() As String
         Dim Name As String = NewDatabaseName()

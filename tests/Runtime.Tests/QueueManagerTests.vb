@@ -15,7 +15,7 @@ Public Class QueueManagerTests
     End Function
 
     ''' <summary>The worker finds no agent of the request's name: its path comes back marked for a retry.</summary>
-    <ComputerNameFact>
+    <Fact>
     Public Sub QueuedRequest_GoesToAWorker_AndComesBackCompleted()
         Init()
         Dim Manager As New TaskQueueManager(cMELRADEX, New ComServiceSet(cMELRADEX, New MELRADEXComConfigLib.MELRADEXComConfig(cMELRADEX)), False)

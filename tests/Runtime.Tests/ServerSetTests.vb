@@ -21,7 +21,7 @@ Public Class ServerSetTests
         Return CType(GetType(MELRADEXServerSet).GetField("g_ServerSet", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), MELRADEXServerSet)
     End Function
 
-    <ComputerNameFact>
+    <Fact>
     Public Sub ServerSet_LoadsServers_AddsOneAndWritesItBack_FindsItByName()
         Init()
         Dim Name As String = NewModelDatabase()

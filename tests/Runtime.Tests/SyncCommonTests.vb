@@ -73,7 +73,7 @@ Public Class SyncCommonTests
         End Using
     End Sub
 
-    <ComputerNameFact>
+    <Fact>
     Public Sub JobMakeBusy_MarksAndFrees_AndRefusesASecondMark()
         Dim Common As SyncCommon = Nothing
         Dim Name As String = NewJobDatabase(Common)
