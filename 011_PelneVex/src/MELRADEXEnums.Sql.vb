@@ -24,6 +24,12 @@ Partial Public Class MELRADEXEnums
     NoRecoveryState = 0
     RestoringState = 1
     StandByState = 2
+    ' 016's names (FileTask's restore), joined to the states above by their descriptions: ready
+    ' to use (recovered), restoring (no recovery), and read-only with the uncommitted
+    ' transactions undone (rolled back).
+    leave_recovered = NoRecoveryState
+    leave_norecovery = RestoringState
+    leave_rolledback = StandByState
   End Enum
 End Class
 End Namespace

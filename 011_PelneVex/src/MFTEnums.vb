@@ -206,6 +206,16 @@ Public Class MFTEnums
     HasAgentScheduler = 128
     ' 009's names (the worker)
     AgentFlags_Com = &H2
+    ' 016's names (the file-IO service): flags of the computer entries that it finds or creates
+    ' (ComServiceSet.FindOrCreateServiceItem) and the system hub it tests; numbers ours, clear
+    ' of the bits of ComConfigLib's ServerFlags and AgentConfigFlags.
+    UseDefault = None
+    FileIO = &H4000
+    CloudServiceDisabled = &H8000
+    SystemHub = &H10000
+    IsCopyDest = &H20000
+    Service = &H40000
+    UsePublicIp = &H80000
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags

@@ -73,6 +73,10 @@ Partial Public Class MELRADEXCommon
         SyncFiles = SureSync
         Workhorse = 28
         eSureSyncProfessional = SureSync
+        ' 016's names (the file-IO service): the hub is the MFT hub; numbers beyond the others.
+        Hub = MFTHub
+        MELRADEXCopySwarm = 29
+        FileRelay = 30
     End Enum
 
     ''' <summary>
@@ -205,6 +209,11 @@ Partial Public Class MELRADEXCommon
         SyncDLL = 107
         SyncFiles = SureSync
         SyncToGo = 108
+        ' 016's names (the file-IO service): the products of its clients; numbers ours.
+        MELRADEXFileIOAPI = 109
+        FTPService = 110
+        SecureFTP = 111
+        MELRADEXRemoteCloud = 112
     End Enum
 
     ''' <summary>
@@ -320,6 +329,11 @@ Partial Public Class MELRADEXCommon
         MELRADEX_PROGID_SSG = SyncDeskTop
         ' 009's names (the worker)
         SureSyncFiles = SyncFiles
+        ' 016's names (the file-IO service): programs that connect to it; numbers ours.
+        MELRADEXProgramIdCopySwarm = 146
+        MELRADEXProgramIdCloudCopy = 147
+        MELRADEXBackup = 148
+        MELRADEXBackupService = 149
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -581,6 +595,9 @@ Partial Public Class MELRADEXCommon
         ServiceFault = Event_AppFail
         ' 009's names (the worker)
         SPIEventSeverityInfo = Event_Detail
+        ' 016's names (the file-IO service's FileCatalyst hook)
+        SevError = Event_Exception
+        SevDetails = Event_Detail
     End Enum
 
     ''' <summary>
@@ -976,6 +993,12 @@ Partial Public Class MELRADEXCommon
         TargetFileAccess = 375
         TruncateCategory = 376
         VerifyCopyErrors = 377
+        ' The file-IO service's FileCatalyst hook (016): its transfer categories.
+        NE_CAT_Transfer = 379
+        NE_CAT_Canceled = CanceledByUser
+        NE_CAT_Archive = ArchAdd
+        NE_CAT_CopyNew = Add
+        NE_CAT_CopyUpdate = Rep
     End Enum
 
 

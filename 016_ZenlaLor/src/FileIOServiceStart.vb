@@ -10,6 +10,9 @@ Partial Public Class FileIOService
   ''' <summary>The running service of this process.</summary>
   Friend Shared cFileIOService As FileIOService
 
+  ''' <summary>The service's name in its trace lines (a Const, as the service's Const routine names need it).</summary>
+  Private Shadows Const ModuleName As String = "FileIOService"
+
   ''' <summary>The folder (under a path's root) that holds the service's temporary files.</summary>
   Friend Const SureSyncTempFolder As String = "\MELRADEX.tmp"
 
@@ -55,7 +58,7 @@ Partial Public Class FileIOService
                  CallersMELRADEXCommon As MELRADEXCommon, clsServiceSet As ComServiceSet)
     Dim hWork As Integer
     Try
-      ModuleName = "FileIOService"
+      MyBase.ModuleName = ModuleName
       cMELRADEX = CallersMELRADEXCommon
       m_clsMELRADEX = cMELRADEX
       m_ServiceSet = clsServiceSet

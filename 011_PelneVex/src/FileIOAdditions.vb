@@ -1,0 +1,16 @@
+' Added by the file-IO service helper (issue 14): members of MELRADEXEnums that 016/017 name.
+' Trace arguments of MELRADEX_RoutinePush take its codes (-2 traced as the caller is, any other
+' non-zero value traced); the numbers are ours.
+Namespace Global.PelneVex
+Partial Public Class MELRADEXEnums
+  ''' <summary>Trace argument of MELRADEX_RoutinePush (016 FileIOItem.2).</summary>
+  Public Enum StackFieldTypes As Integer
+    stkIgnoreFields = -2
+  End Enum
+
+  ''' <summary>The module a routine belongs to, passed as MELRADEX_RoutinePush's trace argument (017 FileIOItem.4): traced.</summary>
+  Public Enum ModuleIDs As Integer
+    FileIO = 1
+  End Enum
+End Class
+End Namespace
