@@ -405,49 +405,15 @@ Module Globals
     Return Version
   End Function
 
+  ' ArchiveExtractType and ArchiveBuildName live in PelneVex.ArchiveNames, which the file-IO
+  ' service (016) uses too; the worker's calls go there.
   Friend Function ArchiveExtractType(ByVal FileName As String) As SPIEnums.ArchInternalTypes
-    Dim ArchiveType As String, ArchiveCode As SPIEnums.ArchInternalTypes
-
-    ArchiveType = Mid(FileName, Len(FileName) - 4, 1)
-
-    Select Case ArchiveType
-      Case MFTEnums.ArchFT_File : ArchiveCode = SPIEnums.ArchInternalTypes.eFile
-      Case MFTEnums.ArchFT_Attr : ArchiveCode = SPIEnums.ArchInternalTypes.eAttr
-      Case MFTEnums.ArchFT_Delete : ArchiveCode = SPIEnums.ArchInternalTypes.eDelete
-      Case MFTEnums.ArchFT_DirAdd : ArchiveCode = SPIEnums.ArchInternalTypes.eDirAdd
-      Case MFTEnums.ArchFT_DirDel : ArchiveCode = SPIEnums.ArchInternalTypes.eDirDel
-      Case MFTEnums.ArchFT_AttrCr : ArchiveCode = SPIEnums.ArchInternalTypes.eAttrCr
-      Case MFTEnums.ArchFT_DirAddCr : ArchiveCode = SPIEnums.ArchInternalTypes.eDirAddCr
-      Case MFTEnums.ArchFT_FileCr : ArchiveCode = SPIEnums.ArchInternalTypes.eFileCr
-      Case Else
-    End Select
-
-    Return ArchiveCode
-
+    Return PelneVex.ArchiveNames.ArchiveExtractType(FileName)
   End Function
 
   Friend Function ArchiveBuildName(ByVal FileName As String, ByVal Version As Integer, _
    ByVal ArchiveCode As SPIEnums.ArchInternalTypes) As String
-    Dim ArchiveName As String, ArchiveType As String = ""
-
-    If Len(FileName) = 0 Then
-      Throw New ApplicationException(SPICommonSource.SPI_Msg(6664))
-    End If
-
-    Select Case ArchiveCode
-      Case SPIEnums.ArchInternalTypes.eFile : ArchiveType = MFTEnums.ArchFT_File
-      Case SPIEnums.ArchInternalTypes.eAttr : ArchiveType = MFTEnums.ArchFT_Attr
-      Case SPIEnums.ArchInternalTypes.eDelete : ArchiveType = MFTEnums.ArchFT_Delete
-      Case SPIEnums.ArchInternalTypes.eDirAdd : ArchiveType = MFTEnums.ArchFT_DirAdd
-      Case SPIEnums.ArchInternalTypes.eDirDel : ArchiveType = MFTEnums.ArchFT_DirDel
-      Case SPIEnums.ArchInternalTypes.eAttrCr : ArchiveType = MFTEnums.ArchFT_AttrCr
-      Case SPIEnums.ArchInternalTypes.eDirAddCr : ArchiveType = MFTEnums.ArchFT_DirAddCr
-      Case SPIEnums.ArchInternalTypes.eFileCr : ArchiveType = MFTEnums.ArchFT_FileCr
-      Case Else
-    End Select
-
-    ArchiveName = FileName & "~" & Version.ToString("0000") & ArchiveType & ".~~A"
-    Return ArchiveName
+    Return PelneVex.ArchiveNames.ArchiveBuildName(FileName, Version, ArchiveCode)
   End Function
 
   Friend Function ArchiveNextVersNbr(ByRef CurrVersNbr As Integer) As Integer

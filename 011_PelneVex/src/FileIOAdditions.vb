@@ -12,5 +12,11 @@ Partial Public Class MELRADEXEnums
   Public Enum ModuleIDs As Integer
     FileIO = 1
   End Enum
+
+  ''' <summary>
+  ''' Names of temporary files, lower case, as Like masks (017's folder deletes and 009's rule
+  ''' set): the masks that 009's RuleItem.TempFileMasks excludes.
+  ''' </summary>
+  Public Shared ReadOnly TemporaryFileMasks As String() = {"*.tmp", "~*.doc", "~$*.doc?", "~$*.xls?", "~$*.ppt?", "*.bak", "*.dwl"}
 End Class
 End Namespace

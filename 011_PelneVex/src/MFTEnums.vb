@@ -376,6 +376,8 @@ Public Class MFTEnums
     WS2007FederationHttp = 13
     NetTcpMTOM = 14
     UDP = 15
+    ' 016's name of the named-pipe binding.
+    NamedPipes = NetNamedPipe
   End Enum
 
   <Flags> Public Enum CompletedActions_Flags
@@ -937,6 +939,9 @@ Public Class MFTEnums
   <Flags> Public Enum TestConnection_Options As Integer
     None = 0
     CreateDefaultIfNeeded = 1  'if set then create a default rootpath or bucket if needed
+    ' 016's TestOutboundConnection: flag 1 of its Options, as its comment gives it (check only
+    ' that the configuration is present).
+    TestConfigurationOnly = 1
   End Enum
 
   Public Enum Tombstone_DeleteTypes as integer

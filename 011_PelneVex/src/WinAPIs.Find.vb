@@ -47,6 +47,8 @@ Partial Public Class WinAPIs
 
   Public Enum LogonProvider As Integer
     [Default] = 0
+    ' Windows' name of the same provider (016 ThreadPoolItem).
+    LOGON32_PROVIDER_DEFAULT = [Default]
   End Enum
 
   <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>

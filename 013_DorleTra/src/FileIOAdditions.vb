@@ -5,6 +5,9 @@
 ' codes (-2 traced as the caller is, 0 not traced, any other value traced); each detail bit is
 ' the LogDetailLevels bit of the same detail, one that MELRADEXLog.DetailLevel (Int32) can hold.
 Partial Public Class MELRADEXCommon
+    ''' <summary>Ten seconds in milliseconds (MELRADEX_Sleep's unit).</summary>
+    Public Const Milliseconds10Seconds As Integer = 10000
+
     ''' <summary>Trace argument of MELRADEX_RoutinePush (FileTask.12).</summary>
     Public Enum MELRADEXErr_StackDetailLevel As Integer
         eOnlyIfHistoryOnStack = -2

@@ -23,7 +23,7 @@ Public Class MELRADEXException
     End Sub
 
     Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal NeedFileInfo As Boolean, ByVal InnerException As Exception, ByVal ErrNumber As Int32, ByVal Desc As String,
-                   ByVal EventSeverity As MELRADEXCommon.EventSeverity, ByVal EventCategory As MELRADEXCommon.EventCategory, ByVal Suffix As String)
+                   ByVal EventSeverity As MELRADEXCommon.EventSeverity, ByVal EventCategory As MELRADEXCommon.EventCategory, Optional ByVal Suffix As String = "")
         MyBase.New(Desc, InnerException)
         Me.ErrNumber = ErrNumber
         Me.EventSeverity = EventSeverity
@@ -43,6 +43,29 @@ Public Class MELRADEXException
 
     Public Sub New(ByVal Desc As String, ByVal InnerException As Exception)
         Me.New(Nothing, False, InnerException, 0, Desc, MELRADEXCommon.EventSeverity.Event_None, MELRADEXCommon.EventCategory.None, "")
+    End Sub
+
+    ''' <summary>The file-IO service's (016) order of the same values: severity and category first.</summary>
+    Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal EventSeverity As MELRADEXCommon.EventSeverity, ByVal EventCategory As MELRADEXCommon.EventCategory,
+                   ByVal Desc As String, ByVal ErrNumber As Int32, ByVal Suffix As String, ByVal NeedFileInfo As Boolean, ByVal InnerException As Exception)
+        Me.New(clsMELRADEX, NeedFileInfo, InnerException, ErrNumber, Desc, EventSeverity, EventCategory, Suffix)
+    End Sub
+
+    ''' <summary>Windows error numbers as the file-IO service (016) tests them against a negated ErrNumber (the Err_ names carry their numbers).</summary>
+    Public Enum MELRADEXErrNumbers As Integer
+        FileNotFound = 2                    ' ERROR_FILE_NOT_FOUND
+        PathNotFound = 3                    ' ERROR_PATH_NOT_FOUND
+        AccessDenied = 5                    ' ERROR_ACCESS_DENIED
+        Err_21_DeviceNotReady = 21
+        Err_53_NetworkPathNotFound = 53
+        Err_64_NetPathNameNotFound = 64
+        Err_1314_LogonTimeRestricted = 1314
+        Err_1816_NotEnoughQuota = 1816
+    End Enum
+
+    ''' <summary>The stack trace to show where this exception was not thrown (another exception's).</summary>
+    Public Sub SetStackTrace(ByVal Trace As String)
+        m_CreatedTrace = If(Trace, "")
     End Sub
 
     Public Overrides ReadOnly Property Message As String

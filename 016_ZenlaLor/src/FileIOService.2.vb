@@ -110,7 +110,7 @@ Partial Public Class FileIOService
                     ' OperationContext.Current is Nothing only when the call did not arrive
                     ' through a WCF operation. On the hub, only such calls are allowed to change
                     ' the service trace.
-                    If cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.Hub AndAlso OperationContext.Current IsNot Nothing Then
+                    If cMELRADEX.ProductCategory = MELRADEXCommon.ProductCategories.Hub AndAlso ServiceModel.OperationContext.Current IsNot Nothing Then
                         ' Only obey logging requests from the hub service to IFileIOService on our local machine.
                         If cMELRADEX.cMELRADEXLog.LogIsActive Then
                             cMELRADEX.cMELRADEXLog.InsertMsg("Ignoring service trace request that is not from the hub service. ")

@@ -128,8 +128,8 @@ Partial Public Class FileIOService
                ' The reply keeps the original RequestId so the requester can match it to what it
                ' sent.
                RequestReturn.RequestId = NextRequest.RequestId
-               Dim ex As New MELRADEXException(cMELRADEX, True, Nothing, 0, MELRADEX_Msg(MELRADEXMsg.MsgIds.FileTaskNoLongerRunning), PelneVex.MELRADEXCommon.EventSeverity.Warning,
-                                          PelneVex.MELRADEXCommon.EventCategory.Sending)
+               Dim ex As New MELRADEXException(cMELRADEX, True, Nothing, 0, MELRADEX_Msg(MELRADEXMsg.MsgIds.FileTaskNoLongerRunning), MELRADEXCommon.EventSeverity.Warning,
+                                          MELRADEXCommon.EventCategory.Sending)
                For Each actPath As ActionPath In RequestReturn.ActionPaths.Where(Function(ap) (ap IsNot Nothing))
                   ' Only paths still Pending are marked, and they are marked as retryable, so the
                   ' origin can send them again to a live task.

@@ -56,8 +56,8 @@ Partial Public Class FileIOService
             If DateTime.UtcNow > ComputeNextGCTime Then
                 'Collect all generations of memory. We use lower GC so we can turn on optimized which is faster.
                 Dim testbuffer As Byte()
-                testbuffer = BufferManager.GetBuffer(16, False)
-                BufferManager.ReleaseBuffer(testbuffer)
+                testbuffer = DorleTra.BufferManager.GetBuffer(16, False)
+                DorleTra.BufferManager.ReleaseBuffer(testbuffer)
 
                 Dim TotalMemory As Long
                 TotalMemory = GC.GetTotalMemory(False)

@@ -183,7 +183,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
 
             Dim sessionId As String = ""
             Dim sourceMachine As String = ""
-            Dim asynchronous As Boolean = ExtractHeaderValues(targetAgent, sessionId, sourceMachine)
+            Dim asynchronous = ExtractHeaderValues(targetAgent, sessionId, sourceMachine)
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SourceMachine={0}, SourceId={1}, SessionId={2}", sourceMachine, targetAgent, sessionId) & Environment.NewLine &
                                              String.Format("RequestId={0}, DestComputerName={1}, DestConfigId={2}, Options={3}", RequestId, DestComputerName, DestConfigId, TestOptions), True, True)
@@ -481,7 +481,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
 
     Public Sub UdpFileIORequest(Request As FileTaskRequest) Implements IUdpFileIOService.UdpFileIORequest
         'Forward this call to the old RESTful call.
-        FileIORequest(Request)
+        FileIORequest(Request, True)
     End Sub
 #End Region
 

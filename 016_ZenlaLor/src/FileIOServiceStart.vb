@@ -32,6 +32,26 @@ Partial Public Class FileIOService
   ''' <summary>The disk-busy limit of this computer in percent (100: no limit).</summary>
   Friend Property MaxDiskBusyForMachine As Single = 100
 
+  ''' <summary>The copy actions that may run at once (this computer's MaxFileCopies; where unset ours: 8).</summary>
+  Friend Property MaxActiveFileCopies As Integer = DefaultMaxActiveFileCopies
+  Private Const DefaultMaxActiveFileCopies As Integer = 8
+
+  ''' <summary>
+  ''' Applies this computer's configuration again (the agent changed it): the copies at once, the
+  ''' disk-busy limit (10 to 100 percent, else none) and the set's share of the network.
+  ''' </summary>
+  Friend Sub RefreshAgentConfig()
+    Dim Computer As ComputerConfig = m_ServiceSet.clsMELRADEXComConfig.FindOrCreateComputerConfig(MachineName.LocalMachine.ComputerName)
+    MaxActiveFileCopies = If(Computer.MaxFileCopies > 0, Computer.MaxFileCopies, DefaultMaxActiveFileCopies)
+    MaxDiskBusyForMachine = If(Computer.MaxDiskBusy < 10 OrElse Computer.MaxDiskBusy > 100, 100, Computer.MaxDiskBusy)
+    If Computer.SystemLimitPercentOfNet > 0 Then m_ServiceSet.SystemLimitPercentOfNet = Computer.SystemLimitPercentOfNet
+    If cMELRADEX.cMELRADEXLog.LogIsActive Then
+      cMELRADEX.cMELRADEXLog.InsertMsg($"RefreshAgentConfig MaxActiveFileCopies={MaxActiveFileCopies:n0}, MaxDiskBusyForMachine={MaxDiskBusyForMachine}, SystemLimitPercentOfNet={m_ServiceSet.SystemLimitPercentOfNet}", True, True)
+    End If
+    ' Free copy slots go to the copies that wait for one.
+    If m_ReceivedRequestQueue IsNot Nothing Then QueueDelayedFileCopies()
+  End Sub
+
   Friend ReadOnly Property ServiceSet As ComServiceSet
     Get
       Return m_ServiceSet
@@ -96,6 +116,13 @@ Partial Public Class FileIOService
       m_UNCPathConnections = New Dictionary(Of String, UNCPathConnection)(StringComparer.OrdinalIgnoreCase)
       m_DelayedCopyProgress = New Dictionary(Of String, List(Of FileActionStatus))(StringComparer.OrdinalIgnoreCase)
       m_LogicalDriveThrottles = New Dictionary(Of String, DiskThrottleInfo)(StringComparer.OrdinalIgnoreCase)
+
+      RefreshAgentConfig()
+      ' The set's connections and the requests that come back through it reach the service here.
+      AddHandler m_ServiceSet.ConnectionEstablished, AddressOf m_ServiceSet_ConnectionEstablished
+      AddHandler m_ServiceSet.ConnectionLost, AddressOf m_ServiceSet_ConnectionLost
+      AddHandler m_ServiceSet.CopyBlockEvent, AddressOf ServiceSet_CopyBlockEvent
+      RalveTec.SPIIOBus.ptrFileIOResponse = AddressOf m_ServiceSet.EnqueueFileIOResponse
 
       ' The worker threads start before the host, so requests are taken as soon as they arrive.
       m_ReceivedRequestThread = New Thread(AddressOf ReceiveRequestThread) With {.IsBackground = True}

@@ -15,7 +15,7 @@ Friend Class ThreadPoolItem
     Protected Property m_JobId As Guid
     Protected Property m_Thread As System.Threading.Thread
     Protected Property m_InBackgroundIOMode As Boolean 'Sorry, calling SetThreadPriority can be expensive
-    Protected Property m_LastTaskPriority As ThreadPriority = ThreadPriority.Normal
+    Protected Property m_LastTaskPriority As Threading.ThreadPriority = Threading.ThreadPriority.Normal
     Protected m_WaitForWork As New Threading.ManualResetEvent(False) 'Track when the thread has a task to work
     Protected m_IdleExpiration As DateTime 'If not in use, track when we can stop wasting this thread and let it terminate
     Protected m_Terminate As Boolean 'Set to true when we want this thread to just close down
@@ -192,7 +192,7 @@ Friend Class ThreadPoolItem
                 'BG_IO - Set the background processing mode 
                 If cMELRADEX.MELRADEX_IsVista AndAlso System.Environment.ProcessorCount > 1 Then
                     If m_InBackgroundIOMode Then
-                        If m_FileTask.CurrentFileTaskRequest.ThreadPriority > ThreadPriority.Normal Then
+                        If m_FileTask.CurrentFileTaskRequest.ThreadPriority > Threading.ThreadPriority.Normal Then
                             m_InBackgroundIOMode = False
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SetThreadPriority for THREAD_MODE_BACKGROUND_END", True, True)
                             If FileIOService.SetThreadPriority(WinAPIs.GetCurrentThread, FileIOService.SetThreadPriorities.THREAD_MODE_BACKGROUND_END) = False Then
@@ -203,7 +203,7 @@ Friend Class ThreadPoolItem
                             End If
                         End If
                     Else
-                        If m_FileTask.CurrentFileTaskRequest.ThreadPriority <= ThreadPriority.Normal Then
+                        If m_FileTask.CurrentFileTaskRequest.ThreadPriority <= Threading.ThreadPriority.Normal Then
                             m_InBackgroundIOMode = True
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("SetThreadPriority for THREAD_MODE_BACKGROUND_BEGIN", True, True)
                             If FileIOService.SetThreadPriority(WinAPIs.GetCurrentThread, FileIOService.SetThreadPriorities.THREAD_MODE_BACKGROUND_BEGIN) = False Then

@@ -466,6 +466,8 @@ Partial Public Class DBAgentConfig
             AddColumn(Me, "LimitPercentOfNet", GetType(Double), 0.0#)
             AddColumn(Me, "PortNumber", GetType(Integer), 0)
             AddColumn(Me, "TimeoutSeconds", GetType(Integer), 0)
+            ' The file-IO service's (016) mark of a connection pair that its client deleted.
+            AddColumn(Me, "DeletedByClient", GetType(Boolean), False)
             PrimaryKey = {Columns("AgentConfigId")}
         End Sub
         Public Function NewAgentConfigsRow() As AgentConfigsRow
@@ -619,6 +621,14 @@ Partial Public Class DBAgentConfig
         Public Function IsLimitPercentOfNetNull() As Boolean
             Return IsNull("LimitPercentOfNet")
         End Function
+        Public Property DeletedByClient As Boolean
+            Get
+                Return CType(Me("DeletedByClient"), Boolean)
+            End Get
+            Set(value As Boolean)
+                Me("DeletedByClient") = value
+            End Set
+        End Property
         Public Property PortNumber As Integer
             Get
                 Return CType(Me("PortNumber"), Integer)

@@ -64,6 +64,12 @@ Public Class ConnectionConfig
             m_Row.TimeoutSeconds = value
         End Set
     End Property
+    ''' <summary>The share of the network (a fraction, 1 = all) that copies over this connection may use.</summary>
+    Public ReadOnly Property LimitPercentOfNet As Double
+        Get
+            Return m_Row.LimitPercentOfNet
+        End Get
+    End Property
     Public Property AgentConfigFlags As General.Flags32
         Get
             Return CType(m_Row.Flags, General.Flags32)
@@ -183,6 +189,22 @@ Public Class ServiceConfig
         Set(value As String)
             m_Row.TracePath = value
         End Set
+    End Property
+    ''' <summary>The computer's limits that its file-IO service applies (016 RefreshAgentConfig): copies at once, disk busy percent, share of the network.</summary>
+    Public ReadOnly Property MaxFileCopies As Integer
+        Get
+            Return m_Row.MaxFileCopies
+        End Get
+    End Property
+    Public ReadOnly Property MaxDiskBusy As Short
+        Get
+            Return m_Row.MaxDiskBusy
+        End Get
+    End Property
+    Public ReadOnly Property SystemLimitPercentOfNet As Double
+        Get
+            Return m_Row.SystemLimitPercentOfNet
+        End Get
     End Property
 
     Private Property FlagSet(Flag As MFTEnums.Server_ServiceConfigsFlags) As Boolean

@@ -18,19 +18,30 @@ Partial Public Class ComServiceItem
     ''' SPIIOBus) and connects this job. True when connected; on failure exMELRADEX tells why.
     ''' </summary>
     Public Function FileIOConnectToService(Optional ByRef exMELRADEX As MELRADEXException = Nothing) As Boolean
+        Return FileIOConnectToService(Guid.Empty, exMELRADEX, ParentClass.JobId, ParentClass.JobDisplayId, False)
+    End Function
+
+    ''' <summary>
+    ''' The file-IO service's form: connects job JobId through the agent's connection AgentConfigId
+    ''' (empty: its first listening connection). RaiseEvents raises ConnectionEstablished for a new
+    ''' connection.
+    ''' </summary>
+    Public Function FileIOConnectToService(AgentConfigId As Guid, ByRef exMELRADEX As MELRADEXException, JobId As Guid, JobDisplayId As String,
+                                           Optional RaiseEvents As Boolean = True) As Boolean
         SyncLock m_FileIOLock
             If FileIOConnected Then Return True
             Try
-                m_FileIOFactory = OpenFactory(Of IFileIOService)(MELRADEXComConfigLib.MELRADEXComConfig.ServiceName_FileIOService, RalveTec.SPIIOBus.CallbackFileIO)
+                m_FileIOFactory = OpenFactory(Of IFileIOService)(MELRADEXComConfigLib.MELRADEXComConfig.ServiceName_FileIOService, RalveTec.SPIIOBus.CallbackFileIO,
+                                                                 AgentConfigId, MELRADEXComConfigLib.MELRADEXComConfig.DefaultIOMaxBuffSize)
                 m_FileIOChannel = m_FileIOFactory.CreateChannel
                 CType(m_FileIOChannel, ICommunicationObject).Open()
-                Dim ClientData As New FileIOConnectData With {.ComputerName = MachineName.LocalMachine.ComputerName, .JobKey = ParentClass.JobId,
+                Dim ClientData As New FileIOConnectData With {.ComputerName = MachineName.LocalMachine.ComputerName, .JobKey = JobId,
                     .ProductId = ParentClass.m_clsMELRADEX.MELRADEX_ProductId, .ProgramId = ParentClass.m_clsMELRADEX.MELRADEXProgramId,
                     .VersionString = ParentClass.m_clsMELRADEX.AssemblyVersion}
                 Dim Reply As FileIOConnectData
                 Using New OperationContextScope(CType(m_FileIOChannel, IContextChannel))
                     SetSourceHeaders()
-                    Reply = m_FileIOChannel.ConnectToService(0, AccessName, ParentClass.JobId, ParentClass.JobDisplayId, ClientData)
+                    Reply = m_FileIOChannel.ConnectToService(0, AccessName, JobId, JobDisplayId, ClientData)
                 End Using
                 If Reply IsNot Nothing AndAlso Reply.ExData IsNot Nothing Then Throw Reply.ExData.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
                 If Reply IsNot Nothing Then FileSvcDLLVersion = If(Reply.VersionString, "")
@@ -42,6 +53,7 @@ Partial Public Class ComServiceItem
                 Return False
             End Try
         End SyncLock
+        If RaiseEvents Then ParentClass.OnConnectionEstablished(Me)
         Return True
     End Function
 

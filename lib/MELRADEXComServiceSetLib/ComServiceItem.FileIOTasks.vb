@@ -34,6 +34,7 @@ Partial Public Class ComServiceItem
         Dim Channel As IFileIOService = FileIOChannel()
         Using New OperationContextScope(CType(Channel, IContextChannel))
             SetSourceHeaders()
+            SharedHelper.SetFileTaskHeaders(Request)
             If WaitForReply Then
                 Dim Reply As FileTaskRequestReply = Channel.FileIOResponseViaServiceWithReply(Request)
                 If Reply IsNot Nothing AndAlso Reply.exData IsNot Nothing Then Request.exData = Reply.exData

@@ -76,8 +76,8 @@ Partial Public Class ComServiceItem
     ''' with the service name and the connection's encryption number appended, as the service
     ''' host names its endpoints.
     ''' </summary>
-    Private Function ServiceEndpoint(ServiceName As String, ByRef Port As OutboundConnection) As EndpointAddress
-        Port = ComputerConfig.ListenPorts.Where(Function(p) p.BindingType <> BindingTypes.WcfUdp).OrderBy(Function(p) If(p.BindingType = BindingTypes.WcfNetTcp, 0, 1)).First
+    Private Function ServiceEndpoint(ServiceName As String, ByRef Port As OutboundConnection, Optional AgentConfigId As Guid = Nothing) As EndpointAddress
+        Port = ComputerConfig.ListenPorts.Where(Function(p) p.BindingType <> BindingTypes.WcfUdp AndAlso (AgentConfigId = Guid.Empty OrElse p.AgentConfigId = AgentConfigId)).OrderBy(Function(p) If(p.BindingType = BindingTypes.WcfNetTcp, 0, 1)).First
         Dim Name As String = ServiceName
         Select Case ParentClass.m_clsMELRADEX.MELRADEX_ProductId
             Case MELRADEXCommon.ProductIds.FileMoverPlus, MELRADEXCommon.ProductIds.FileMover, MELRADEXCommon.ProductIds.FileMoverStandard,
@@ -95,14 +95,16 @@ Partial Public Class ComServiceItem
 
     ''' <summary>
     ''' The channel factory for one of the agent's services, with the binding that the service's
-    ''' host built for the same connection; Callback takes the service's calls back.
+    ''' host built for the same connection (AgentConfigId: that connection; empty: the first
+    ''' listening one); Callback takes the service's calls back.
     ''' </summary>
-    Private Function OpenFactory(Of TChannel)(ServiceName As String, Callback As Object) As DuplexChannelFactory(Of TChannel)
+    Private Function OpenFactory(Of TChannel)(ServiceName As String, Callback As Object, Optional AgentConfigId As Guid = Nothing,
+                                              Optional MaxMessageSize As Integer = MELRADEXComConfig.DefaultMaxBuffSize) As DuplexChannelFactory(Of TChannel)
         Dim Port As OutboundConnection = Nothing
-        Dim Address As EndpointAddress = ServiceEndpoint(ServiceName, Port)
+        Dim Address As EndpointAddress = ServiceEndpoint(ServiceName, Port, AgentConfigId)
         Dim Encryption As EncryptionTypes = If(Port.BindingType = BindingTypes.WcfIPCDuplex, EncryptionTypes.Both, Port.EncryptionTypeResolved)
         Dim Timeout As Integer = Math.Max(Port.TimeoutSeconds, ParentClass.MinTimeOutForRequest)
-        Dim Binding As Binding = ParentClass.clsMELRADEXComConfig.CreateBinding(Port.BindingType, Encryption, ParentClass.clsMELRADEXComConfig.DefaultMaxBuffSize, False, Timeout)
+        Dim Binding As Binding = ParentClass.clsMELRADEXComConfig.CreateBinding(Port.BindingType, Encryption, MaxMessageSize, False, Timeout)
         Dim Factory As New DuplexChannelFactory(Of TChannel)(New InstanceContext(Callback), Binding, Address)
         Factory.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = Security.X509CertificateValidationMode.None
         Return Factory

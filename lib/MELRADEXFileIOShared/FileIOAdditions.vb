@@ -93,7 +93,7 @@ Partial Public Class MELRADEXCredentials
   <DataMember()> Public Flags As CredentialFlags
   <DataMember()> Public Latency As Double
   <DataMember()> Public ConnectionDB As String
-  <DataMember()> Public Credentials As List(Of String)
+  <DataMember()> Public Credentials As List(Of MELRADEXCredential)
 End Class
 
 Partial Public Class FileActionStatus

@@ -1112,6 +1112,9 @@ End Class
     <DataMember()> Public SignatureLevel As Integer
     <DataMember()> Public NeedsCount As Integer
     <DataMember()> Public Needs As Long()
+    ' The delta progress that the file-IO service (016) sends: bytes copied so far, and the request that started the delta copy.
+    <DataMember()> Public BytesCopied As Long
+    <DataMember()> Public StartDeltaReqId As Guid
 
     ''' <summary>Outstanding requests are taken in the order of the copy's steps (ActivityCounter).</summary>
     Public Function CompareTo(other As DeltaRequest) As Integer Implements IComparable(Of DeltaRequest).CompareTo

@@ -69,8 +69,18 @@ Public Class CountingEncoderBindingElement
         Return context.CanBuildInnerChannelListener(Of TChannel)()
     End Function
 
-    Private Sub Counted(Bytes As Integer, IsRead As Boolean)
+    Private Sub Counted(Bytes As Integer, IsRead As Boolean, Message As Message)
         MELRADEXThrottle.cMELRADEXThrottle.AddEndpointBytes(m_Authority, Bytes, IsRead)
+        ' A file task's message (its headers name the job and task) is counted for the task too.
+        Dim JobId As Guid = Guid.Empty, TaskId As Guid = Guid.Empty
+        If Message IsNot Nothing AndAlso Message.State <> MessageState.Closed Then
+            JobId = MELRADEXFileIOShared.MELRADEXMsgHeader(Of Guid).ValueFromHeaders(Message.Headers, MELRADEXFileIOShared.SharedHelper.JobIdHeader)
+            TaskId = MELRADEXFileIOShared.MELRADEXMsgHeader(Of Guid).ValueFromHeaders(Message.Headers, MELRADEXFileIOShared.SharedHelper.FileTaskIdHeader)
+            If TaskId <> Guid.Empty Then MELRADEXThrottle.cMELRADEXThrottle.AddTaskBytes(TaskId, JobId, Bytes, IsRead)
+        End If
+        If MELRADEXFileIOShared.SharedHelper.TraceSerializedSizes AndAlso m_clsMELRADEX IsNot Nothing AndAlso m_clsMELRADEX.cMELRADEXLog.LogIsActive Then
+            m_clsMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Endpoint={0}, {1} {2:n0} bytes, TaskId={3}", m_EndpointName, If(IsRead, "read", "wrote"), Bytes, TaskId), True, True)
+        End If
         If Bytes > m_MaxMessageSize AndAlso m_MaxMessageSize > 0 AndAlso m_clsMELRADEX IsNot Nothing AndAlso m_clsMELRADEX.cMELRADEXLog.LogIsActive Then
             m_clsMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Endpoint={0}, message of {1:n0} bytes exceeds MaxMessageSize={2:n0}", m_EndpointName, Bytes, m_MaxMessageSize), True, True)
         End If
@@ -129,15 +139,17 @@ Public Class CountingEncoderBindingElement
             Return m_Inner.GetProperty(Of T)()
         End Function
         Public Overloads Overrides Function ReadMessage(buffer As ArraySegment(Of Byte), bufferManager As System.ServiceModel.Channels.BufferManager, contentType As String) As Message
-            Owner.Counted(buffer.Count, True)
-            Return m_Inner.ReadMessage(buffer, bufferManager, contentType)
+            Dim Count As Integer = buffer.Count
+            Dim Result As Message = m_Inner.ReadMessage(buffer, bufferManager, contentType)
+            Owner.Counted(Count, True, Result)
+            Return Result
         End Function
         Public Overloads Overrides Function ReadMessage(stream As IO.Stream, maxSizeOfHeaders As Integer, contentType As String) As Message
             Return m_Inner.ReadMessage(stream, maxSizeOfHeaders, contentType)
         End Function
         Public Overloads Overrides Function WriteMessage(message As Message, maxMessageSize As Integer, bufferManager As System.ServiceModel.Channels.BufferManager, messageOffset As Integer) As ArraySegment(Of Byte)
             Dim Result = m_Inner.WriteMessage(message, maxMessageSize, bufferManager, messageOffset)
-            Owner.Counted(Result.Count, False)
+            Owner.Counted(Result.Count, False, message)
             Return Result
         End Function
         Public Overloads Overrides Sub WriteMessage(message As Message, stream As IO.Stream)

@@ -20,6 +20,14 @@ Public Class MELRADEXThrottle
         Public LimitPercentOfNet As Double
     End Class
 
+    ''' <summary>The encoded bytes of one file task's messages (StatisticsForTask).</summary>
+    Public Class TaskStatistics
+        Public JobId As Guid
+        Public ReadEncodedBytes As Long
+        Public WriteEncodedBytes As Long
+    End Class
+
+    Private ReadOnly m_Tasks As New Dictionary(Of Guid, TaskStatistics)
     Private ReadOnly m_Endpoints As New Dictionary(Of String, EndpointInfo)
     Private ReadOnly m_Jobs As New Dictionary(Of Guid, JobInfo)
     Private m_Counters As PerformanceCounter()
@@ -43,6 +51,32 @@ Public Class MELRADEXThrottle
             End With
         End SyncLock
     End Sub
+
+    Friend Sub AddTaskBytes(TaskId As Guid, JobId As Guid, Bytes As Integer, IsRead As Boolean)
+        SyncLock m_Tasks
+            Dim Stats As TaskStatistics = Nothing
+            If Not m_Tasks.TryGetValue(TaskId, Stats) Then
+                Stats = New TaskStatistics With {.JobId = JobId}
+                m_Tasks.Add(TaskId, Stats)
+            End If
+            If IsRead Then Stats.ReadEncodedBytes += Bytes Else Stats.WriteEncodedBytes += Bytes
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The encoded bytes that task TaskId of job JobId read and wrote since its last statistics
+    ''' (a copy's); the count starts again.
+    ''' </summary>
+    Public Function StatisticsForTask(TaskId As Guid, JobId As Guid) As TaskStatistics
+        SyncLock m_Tasks
+            Dim Stats As TaskStatistics = Nothing
+            If m_Tasks.TryGetValue(TaskId, Stats) AndAlso Stats.JobId = JobId Then
+                m_Tasks.Remove(TaskId)
+                Return Stats
+            End If
+            Return New TaskStatistics With {.JobId = JobId}
+        End SyncLock
+    End Function
 
     ''' <summary>
     ''' Saves a job's share of the network (a fraction; 0 for the whole system limit) and the
