@@ -68,5 +68,12 @@ Public Class MELRADEXSafeFindHandle
   Protected Overrides Function ReleaseHandle() As Boolean
     Return WinAPIs.FindClose(handle)
   End Function
+
+  ''' <summary>The handle's value (for trace lines).</summary>
+  Public ReadOnly Property HandlePtr As IntPtr
+    Get
+      Return handle
+    End Get
+  End Property
 End Class
 End Namespace

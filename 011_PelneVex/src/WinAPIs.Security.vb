@@ -79,5 +79,11 @@ Partial Public Class WinAPIs
   <DllImport("kernel32.dll", SetLastError:=True)>
   Public Shared Function LocalFree(ByVal hMem As IntPtr) As IntPtr
   End Function
+
+  ' 017's read of a file's owner.
+  <DllImport("advapi32.dll", EntryPoint:="GetFileSecurityW", CharSet:=CharSet.Unicode, SetLastError:=True)>
+  Public Shared Function GetFileSecurity(ByVal lpFileName As String, ByVal RequestedInformation As SECURITY_INFORMATION, ByVal pSecurityDescriptor As IntPtr,
+                                         ByVal nLength As Integer, ByRef lpnLengthNeeded As Integer) As Boolean
+  End Function
 End Class
 End Namespace

@@ -598,6 +598,9 @@ Partial Public Class MELRADEXCommon
         ' 016's names (the file-IO service's FileCatalyst hook)
         SevError = Event_Exception
         SevDetails = Event_Detail
+        Abort = Event_JobFail
+        SystemError = Event_AppFail
+        Err_Fatal = Event_AppFail
     End Enum
 
     ''' <summary>
@@ -999,6 +1002,16 @@ Partial Public Class MELRADEXCommon
         NE_CAT_Archive = ArchAdd
         NE_CAT_CopyNew = Add
         NE_CAT_CopyUpdate = Rep
+        ' More of the file-IO service's categories (016/017); numbers beyond the others.
+        Sending = 380
+        CustomMessage = 381
+        Source_File_IO_Failure = 382
+        Destination_File_IO_Failure = 383
+        Security_Copy_Failure = 384
+        Security_Set_Failure = 385
+        Destination_Date_Set_Failure = 386
+        FieldEscalation = 387
+        MFT_RuntimeError = 388
     End Enum
 
 

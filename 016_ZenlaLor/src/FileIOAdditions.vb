@@ -61,3 +61,8 @@ Partial Friend Class FileTask
     Next
   End Sub
 End Class
+
+''' <summary>The bits of ActionPath.Flags that the FileCatalyst hook tests: a new archive version (the bit FileTask sets as NewFile when it builds one).</summary>
+<Flags> Friend Enum FileOpenFlags As Long
+  NewVersion = ActionPath.ActionPathFlags.NewFile
+End Enum

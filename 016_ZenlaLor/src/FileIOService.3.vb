@@ -277,7 +277,7 @@ Partial Public Class FileIOService
     ''' the process token. Returns False on any API failure, and rethrows managed exceptions after
     ''' reporting them.
     ''' </summary>
-    Private Function EnablePrivilege(PrivilegeName As String, ServerName As String) As Boolean
+    Friend Function EnablePrivilege(PrivilegeName As String, ServerName As String) As Boolean
         Dim nMELRADEXHandle As Integer
         Dim ThreadToken As IntPtr = IntPtr.Zero
         Dim tp As TOKEN_PRIVILEGES
@@ -595,7 +595,7 @@ Partial Public Class FileIOService
             ElseIf Request.FileAction = FileTaskRequest.ActionRequests.RequestForFileBlockResend Then
                 ' The server name is upper-cased with the invariant culture. The retransmit
                 ' argument is true only when the block carries the RetransmitRequest bit.
-                DestFileTask.ResendFileBlock(Request.Buffer.SequenceNumber, Request.ComServerNameUpper.ToUpperInvariant,
+                DestFileTask.ResendFileBlock(CInt(Request.Buffer.SequenceNumber), Request.ComServerNameUpper.ToUpperInvariant,
                                              (Request.Buffer.BlockType And FileBlockTypes.RetransmitRequest) <> 0)
             Else
 				'   Queue the request to be serviced by the FileTask
