@@ -105,6 +105,24 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
+    Public Sub Tracing_TheFileIOServicesArguments_NoTraceLeavesTheRoutineUntraced_DetailBitsAboveInt32TraceIt()
+        Dim c As MELRADEXCommon = RefusedCommon()
+        Dim Untraced As Integer = c.MELRADEX_RoutinePush(Module_:="Tests.Untraced", Type:=MELRADEXCommon.LogAttr.NoTrace Or MELRADEXCommon.LogAttr.NoLogTaskId)
+        Assert.False(c.MELRADEX_TraceStack)
+        Dim Traced As Integer = c.MELRADEX_RoutinePush("Tests.Traced", PelneVex.MELRADEXEnums.LogDetailLevels.Service Or PelneVex.MELRADEXEnums.LogDetailLevels.System)
+        Assert.True(c.MELRADEX_TraceStack)
+        c.MELRADEX_RoutinePop(Untraced)
+    End Sub
+
+    <Fact>
+    Public Sub ArchiveNames_ABuiltVersionNameGivesBackItsType()
+        Dim Name As String = PelneVex.ArchiveNames.ArchiveBuildName("Report.doc", 12, PelneVex.MELRADEXEnums.ArchInternalTypes.eAttr)
+        Assert.Equal("Report.doc~0012" & PelneVex.MFTEnums.ArchFT_Attr & ".~~A", Name)
+        Assert.Equal(PelneVex.MELRADEXEnums.ArchInternalTypes.eAttr, PelneVex.ArchiveNames.ArchiveExtractType(Name))
+        Assert.Throws(Of ApplicationException)(Function() PelneVex.ArchiveNames.ArchiveBuildName("", 1, PelneVex.MELRADEXEnums.ArchInternalTypes.eFile))
+    End Sub
+
+    <Fact>
     Public Sub LogTaskId_ThreadsOfOneTaskShareItsLog_UntilTheTaskIsClosed()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim Own As MELRADEXLog = c.cMELRADEXLog
