@@ -189,7 +189,7 @@ Partial Public Class FileIOService
                   Select Case NextRequest.FileAction
                      Case FileTaskRequest.ActionRequests.PauseDestCopyBlockSend,
                           FileTaskRequest.ActionRequests.ResumeDestCopyBlockSend
-                        Dim OkToStart As Boolean = checkTask.PauseOrResumeDestWriter(NextRequest, False)
+                        checkTask.PauseOrResumeDestWriter(NextRequest, False)
                      Case FileTaskRequest.ActionRequests.CopyBlockError
                         checkTask.CopyBlockErrorReturned(NextRequest)
                      Case FileTaskRequest.ActionRequests.ReSendFileBlock

@@ -921,7 +921,7 @@ End Class
     <DataMember()> Public MaxDiskBusyForVolume As Double
     <DataMember()> Public SQLAuthType As Integer
     <DataMember()> Public SQLSeedFileName As String
-    <DataMember()> Public SQLRelocationFiles As String
+    <DataMember()> Public SQLRelocationFiles As SqlFileItem()
     <DataMember()> Public SuperOpenParams As MELRADEXFileRequest2
     ''' <summary>The worker's history row of this path (stays on this side).</summary>
     <IgnoreDataMember()> Public FileHistoryRow As Object
@@ -1111,7 +1111,10 @@ End Class
     <DataMember()> Public ActivityCounter As Integer
     <DataMember()> Public SignatureLevel As Integer
     <DataMember()> Public NeedsCount As Integer
-    <DataMember()> Public Needs As Long()
+    <DataMember()> Public Needs As Byte()
+    ''' <summary>A DeltaProgress request's bytes copied so far, and the request that started the delta copy.</summary>
+    <DataMember()> Public BytesCopied As Long
+    <DataMember()> Public StartDeltaReqId As Guid
 
     ''' <summary>Outstanding requests are taken in the order of the copy's steps (ActivityCounter).</summary>
     Public Function CompareTo(other As DeltaRequest) As Integer Implements IComparable(Of DeltaRequest).CompareTo
