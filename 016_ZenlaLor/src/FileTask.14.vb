@@ -392,7 +392,10 @@ Partial Friend Class FileTask
                 RetryOpen = False
                 'send open request to dest
                 Dim TimeStamp = HighResTimer()
-                If Not (OpenFile(FileIO, ActnPath, ThisFile, FileAccess, SourceHandle, FileShare, eCreationFlags, OpenFileIOFlags, OpenFlags, SQLSeedFile, ActnPath.FileRecoverySize, 0, False, False, 0, ActnPath.FileRecoveryLastWriteTime, FileId, InstanceId, SourceFileId)) Then
+                Dim RecoveryLastWriteTime As Date = Date.FromFileTimeUtc(ActnPath.FileRecoveryLastWriteTime)
+                Dim Opened As Boolean = OpenFile(FileIO, ActnPath, ThisFile, FileAccess, SourceHandle, FileShare, eCreationFlags, OpenFileIOFlags, OpenFlags, SQLSeedFile, ActnPath.FileRecoverySize, 0, False, False, 0, RecoveryLastWriteTime, FileId, InstanceId, SourceFileId)
+                ActnPath.FileRecoveryLastWriteTime = RecoveryLastWriteTime.ToFileTimeUtc
+                If Not (Opened) Then
                     ' The first failure with a source handle retries once without it. A second
                     ' failure falls through to the error handling below, so there are at most two
                     ' open attempts.

@@ -98,9 +98,9 @@ Partial Friend Class FileTask
                     ' negated constants and negated back when the exception is built.
                     If (request.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.Is_MT_Enabled) <> 0 Then
                         spiex = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(5819), EventSeverity.Warning, EventCategory.FileChangeDuringCreate)
-                    ElseIf request.ErrorCode = (0 - IO.ERROR_ALREADY_EXISTS) Then
+                    ElseIf request.ErrorCode = (0 - WinAPIs.ERROR_ALREADY_EXISTS) Then
                         spiex = New MELRADEXException(cMELRADEX, Nothing, (0 - request.ErrorCode), "", EventSeverity.Warning, EventCategory.PrevFileExists)
-                    ElseIf request.ErrorCode = (0 - IO.ERROR_FILE_NOT_FOUND) Then
+                    ElseIf request.ErrorCode = (0 - WinAPIs.ERROR_FILE_NOT_FOUND) Then
                         spiex = New MELRADEXException(cMELRADEX, Nothing, (0 - request.ErrorCode), "", EventSeverity.Warning, EventCategory.FileNotFound)
                     Else
                         spiex = New MELRADEXException(cMELRADEX, Nothing, (0 - request.ErrorCode), "", EventSeverity.Error, EventCategory.WinAPI)
@@ -238,10 +238,10 @@ Partial Friend Class FileTask
                             ' but every branch here ends at Exit Function and returns False.
                             If cMELRADEX.MELRADEXErr_Number = -5 Then
                                 CreatePathEvent(ActnPath, EventSeverity.Error, fileUtil.EventCategory, MELRADEX_Msg(4983), cMELRADEX.MELRADEXErr_LastException)
-                            ElseIf cMELRADEX.MELRADEXErr_Number = ERROR_CANCELLED Then
+                            ElseIf cMELRADEX.MELRADEXErr_Number = WinAPIs.ERROR_CANCELLED Then
                                 CreatePathEvent(ActnPath, EventSeverity.Aborted, EventCategory.UserAbort, "The action was canceled by the user. ", cMELRADEX.MELRADEXErr_LastException)
                                 ActnPath.ActionResult = ActionPath.ActionResults.Failure
-                            ElseIf (cMELRADEX.MELRADEXErr_Number = ERROR_ALREADY_EXISTS) _
+                            ElseIf (cMELRADEX.MELRADEXErr_Number = WinAPIs.ERROR_ALREADY_EXISTS) _
                             AndAlso (Len(m_TaskRequest.PrimaryFileName) <= 12 AndAlso Len(m_TaskRequest.PrimaryFileName) >= 8) _
                             AndAlso (m_TaskRequest.PrimaryFileName.Substring(6, 1) = "~") Then
                                 CreatePathEvent(ActnPath, EventSeverity.Error, fileUtil.EventCategory, "You might have a conflict between short and long file names where this short name conflicts with an existing long file name. ", cMELRADEX.MELRADEXErr_LastException)

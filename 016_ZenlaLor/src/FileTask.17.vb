@@ -517,7 +517,7 @@ Implements IDisposable
             cSPI.cSPILog.InsertMsg($"Sending reply request for delta buffer.  SequenceNumber={DeltaBuffer.SequenceNumber}, RecursionLevel={DeltaReqState.DeltaRequestNowProcessing.SignatureLevel}, BufferSentCount={DeltaReqState.BufferSentCount}")
          End If
 
-         DeltaBuffer.BlockType = DeltaBuffer.BlockType Or sectDescFlags.ACK
+         DeltaBuffer.BlockType = DeltaBuffer.BlockType Or sectDescFlags.ACK Or sectDescFlags.SourceWriterSuspended
 
          ' The lock covers the shared pause-requester dictionary.
          Using New SPIMutexWait(m_LockCopyDests)

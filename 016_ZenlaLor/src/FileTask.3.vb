@@ -140,7 +140,7 @@ Partial Friend Class FileTask
                             ' If the attribute call fails, NewCreationTime keeps its previous
                             ' value and no error is raised.
                             If GetFileAttributesEx(PathInfo.InternalPath, GET_FILEEX_INFO_LEVELS.GetFileExInfoStandard, FileInfo) Then
-                                ActPath.SuperOpenParams.NewCreationTime = FileInfo.ftCreationTime
+                                ActPath.SuperOpenParams.NewCreationTime = (CLng(FileInfo.ftCreationTime.dwHighDateTime) << 32) Or (CLng(FileInfo.ftCreationTime.dwLowDateTime) And &HFFFFFFFFL)
                             End If
                         End If
 
@@ -149,16 +149,16 @@ Partial Friend Class FileTask
                             If ActPath.SuperOpenParams IsNot Nothing AndAlso ActPath.SuperOpenParams.SecurityDescriptor IsNot Nothing Then
                                 ' Read-only has to be cleared before the security is set, or
                                 ' setting it can fail.
-                                If (ActPath.SuperOpenParams.CurIOAttributes And FileAttributes.ReadOnly) Then
+                                If (ActPath.SuperOpenParams.CurIOAttributes And IO.FileAttributes.ReadOnly) Then
                                     'must turn off readonly attribute before we modify the security
-                                    If AlterFileAttributes(PathInfo, ActPath.SuperOpenParams.CurIOAttributes And Not FileAttributes.ReadOnly, ActPath, False) = False Then
+                                    If AlterFileAttributes(PathInfo, ActPath.SuperOpenParams.CurIOAttributes And Not IO.FileAttributes.ReadOnly, ActPath, False) = False Then
                                         ActPath.ResultEx.AddMessagePrefix(String.Format(MELRADEX_Msg(4320), PathInfo))
                                         Continue For
                                     End If
                                     ' CurIOAttributes is kept in step with the folder so the
                                     ' compare below puts read-only back when NewIOAttributes still
                                     ' has it.
-                                    ActPath.SuperOpenParams.CurIOAttributes = ActPath.SuperOpenParams.CurIOAttributes And Not FileAttributes.ReadOnly
+                                    ActPath.SuperOpenParams.CurIOAttributes = ActPath.SuperOpenParams.CurIOAttributes And Not IO.FileAttributes.ReadOnly
                                 End If
 
                                 If SetFileSecurity(PathInfo, ActPath.SuperOpenParams.SecInfo, ActPath.SuperOpenParams.SecurityDescriptor, ActPath.SuperOpenParams.SecFlags, ActPath) = False Then
@@ -173,10 +173,10 @@ Partial Friend Class FileTask
                             ' root directory is skipped.
                             If (ActPath.SuperOpenParams.Flags And MELRADEX_FILE_ATTRIBUTES_DATA_Flags.AD_Dest_Dir_NOT_CI) AndAlso PathInfo.Directory <> "\" Then
                                 'xfer the not content indexed flag from the owner folder
-                                Dim Attribs1 = CType(GetFileAttributes(cMELRADEX.MELRADEX_GetDirFromPath(PathInfo.InternalPath)), FileAttributes)
+                                Dim Attribs1 = CType(GetFileAttributes(cMELRADEX.MELRADEX_GetDirFromPath(PathInfo.InternalPath)), IO.FileAttributes)
                                 ' Example: NewIOAttributes &H2010 with a parent that lacks &H2000
                                 ' gives &H10; every other bit is unchanged.
-                                ActPath.SuperOpenParams.NewIOAttributes = (ActPath.SuperOpenParams.NewIOAttributes And Not FileAttributes.NotContentIndexed) Or (Attribs1 And FileAttributes.NotContentIndexed)
+                                ActPath.SuperOpenParams.NewIOAttributes = (ActPath.SuperOpenParams.NewIOAttributes And Not IO.FileAttributes.NotContentIndexed) Or (Attribs1 And IO.FileAttributes.NotContentIndexed)
 
                             End If
 
@@ -223,7 +223,7 @@ Partial Friend Class FileTask
                             Dim FileInfo As New WIN32_FILE_ATTRIBUTE_DATA()
 
                             If GetFileAttributesEx(PathInfo.InternalPath, GET_FILEEX_INFO_LEVELS.GetFileExInfoStandard, FileInfo) Then
-                                ActPath.SuperOpenParams.NewCreationTime = FileInfo.ftCreationTime
+                                ActPath.SuperOpenParams.NewCreationTime = (CLng(FileInfo.ftCreationTime.dwHighDateTime) << 32) Or (CLng(FileInfo.ftCreationTime.dwLowDateTime) And &HFFFFFFFFL)
                             End If
 
                         End If

@@ -42,7 +42,7 @@ Partial Class FileTask
          cSPI.LogTaskId = JobDisplayId
          SPIRtnCode = cSPI.SPI_RoutinePush(ModuleName & ".AttemptDirectConnection")
          ' Connect to service.
-         Dim ErrorException As DorleTra.SPIException = Nothing
+         Dim ErrorException As SPIException = Nothing
          Service.FileIOConnectToService(Guid.Empty, ErrorException, m_TaskRequest.JobId, JobDisplayId)
 
       Catch ex As Exception
@@ -258,7 +258,7 @@ Partial Class FileTask
                   Else
                      ' Otherwise that destination is failed and split off; once no copy
                      ' destinations remain, nothing is left to copy.
-                     InvalidateFileCopy(lActionPath, "", New DorleTra.SPIException(cSPI, Nothing, 0, SPI_Msg(547), EventSeverity.SystemError, EventCategory.CustomMessage))
+                     InvalidateFileCopy(lActionPath, "", New SPIException(cSPI, Nothing, 0, SPI_Msg(547), EventSeverity.SystemError, EventCategory.CustomMessage))
                      SplitCopyRequest(True)
                      If (NumberOfCopyDestinations = 0) Then Exit Try
                   End If

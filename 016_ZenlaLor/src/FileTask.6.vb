@@ -74,8 +74,8 @@ Partial Friend Class FileTask
             End If
 
             'If the temp file is older then the source, discard the temp file
-            If ap.FileRecoveryLastWriteTime < dtCorralSrcLWT.AddSeconds(4) Then
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File resume canceled due to temp file older {0} than source {1}.", ap.FileRecoveryLastWriteTime, dtCorralSrcLWT), True, True)
+            If Date.FromFileTimeUtc(ap.FileRecoveryLastWriteTime) < dtCorralSrcLWT.AddSeconds(4) Then
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File resume canceled due to temp file older {0} than source {1}.", Date.FromFileTimeUtc(ap.FileRecoveryLastWriteTime), dtCorralSrcLWT), True, True)
               m_LowestResumePoint = 0
               Exit For
             End If
@@ -150,10 +150,10 @@ Partial Friend Class FileTask
       Else
         If m_LowestResumePoint > 0 Then
           If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Attempting to resume copy at offset {0:n0}", m_LowestResumePoint), True, True)
-          If Not SourceFileIO.SetFilePosition(m_LowestResumePoint) Then
+          If Not SourceFileIO.SetFilePosition(m_LowestResumePoint, IO.SeekOrigin.Begin) Then
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Error setting source file position.  Will copy from beginning.", True, True)
             'Try to reset the file position before resuming
-            If Not SourceFileIO.SetFilePosition(0) Then
+            If Not SourceFileIO.SetFilePosition(0, IO.SeekOrigin.Begin) Then
               If SourceFileIO.LastMELRADEXException IsNot Nothing Then
                 CreatePathEvent(SourceActionPath, EventSeverity.ErrorsImmediate, EventCategory.File, MELRADEX_Msg(4952), SourceFileIO.LastMELRADEXException)
               Else
@@ -173,7 +173,7 @@ Partial Friend Class FileTask
       If (m_LowestResumePoint = 0) AndAlso (SourceFileIO.CurrentFilePosition <> 0) Then
         'This probably means that we are recycling this same file ID for a different file.  SourceFileIO needs to be open already.
         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Forcing re-position to stream start from offset={0:n0}", SourceFileIO.CurrentFilePosition), True, True)
-        If Not SourceFileIO.SetFilePosition(0) Then
+        If Not SourceFileIO.SetFilePosition(0, IO.SeekOrigin.Begin) Then
           If SourceFileIO.LastMELRADEXException IsNot Nothing Then
             CreatePathEvent(SourceActionPath, EventSeverity.ErrorsImmediate, EventCategory.File, MELRADEX_Msg(4952), SourceFileIO.LastMELRADEXException)
           Else

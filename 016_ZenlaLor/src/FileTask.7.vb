@@ -243,7 +243,7 @@ Partial Class FileTask
 
             For Each Dst As FileTaskRequest In m_CopyRemoteDests.Values
                 Req = Dst
-                Req.FileAction = FileTaskRequest.ActionRequests.FileBlockWrite
+                Req.FileAction = FileTaskRequest.ActionRequests.CopyFile_Request
                 ' The same signature buffer instance is given to every destination.
                 SigBuf.StreamId = SourceFileIO.CurrentStreamId
                 SigBuf.StreamName = SourceFileIO.CurrentStreamName
@@ -251,7 +251,7 @@ Partial Class FileTask
                 Req.Buffer = SigBuf
 
                 Req.AgentCompressLevel = 0
-                PrepDestinationRequest(Dst)
+                PrepareRemoteDestRequest(Dst)
 
                 Req.RequestId = Guid.NewGuid
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then

@@ -497,6 +497,7 @@ Partial Friend Class FileTask
                     m_SeedBufferAvailable = New ManualResetEvent(False)
                     m_SeedBufferCanAdd = New ManualResetEvent(True)
                     SeedBufferTask = System.Threading.Tasks.Task.Factory.StartNew(Sub()
+                                                                                      ReadDeltaSeedData(SeedNeeds)
                                                                                   End Sub, System.Threading.Tasks.TaskCreationOptions.LongRunning Or System.Threading.Tasks.TaskCreationOptions.AttachedToParent)
                 End If
 

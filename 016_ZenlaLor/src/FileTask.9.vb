@@ -39,7 +39,7 @@ Partial Friend Class FileTask
 				ap.CopyStats.DeltaBytes += BytesReceived
 				' One block is counted per call, whatever the byte count, even 0.
 				ap.CopyStats.DeltaBlocks += 1
-				If cMELRADEXLog.IsActive Then cMELRADEXLog.InsertMsg(String.Format("IdxPath={0}, DeltaBytes={1:n0}, Total DeltaBytes={2:n0}, DeltaBlocks={3:n0}", ap.IdxPath, BytesReceived, ap.CopyStats.DeltaBytes, ap.CopyStats.DeltaBlocks))
+				If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("IdxPath={0}, DeltaBytes={1:n0}, Total DeltaBytes={2:n0}, DeltaBlocks={3:n0}", ap.IdxPath, BytesReceived, ap.CopyStats.DeltaBytes, ap.CopyStats.DeltaBlocks))
 			End If
 		Next
 	End Sub
@@ -54,7 +54,7 @@ Partial Friend Class FileTask
 				End If
 				ap.CopyStats.DataBytes += BytesReceived
 				ap.CopyStats.DataBlocks += 1
-				If cMELRADEXLog.IsActive Then cMELRADEXLog.InsertMsg(String.Format("IdxPath={0}, Source DataBytes={1:n0}, Total DataBytes={2:n0}, DataBlocks={3:n0}", ap.IdxPath, BytesReceived, ap.CopyStats.DataBytes, ap.CopyStats.DataBlocks))
+				If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("IdxPath={0}, Source DataBytes={1:n0}, Total DataBytes={2:n0}, DataBlocks={3:n0}", ap.IdxPath, BytesReceived, ap.CopyStats.DataBytes, ap.CopyStats.DataBlocks))
 			End If
 		Next
 	End Sub
@@ -68,7 +68,7 @@ Partial Friend Class FileTask
 					ap.CopyStats = New CopyStats()
 				End If
 				ap.CopyStats.BytesFromLocal += BytesCopied
-				If cMELRADEXLog.IsActive Then cMELRADEXLog.InsertMsg(String.Format("IdxPath={0}, BytesFromLocal={1:n0}, Total BytesFromLocal={2:n0}", ap.IdxPath, BytesCopied, ap.CopyStats.BytesFromLocal))
+				If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("IdxPath={0}, BytesFromLocal={1:n0}, Total BytesFromLocal={2:n0}", ap.IdxPath, BytesCopied, ap.CopyStats.BytesFromLocal))
 			End If
 		Next
 	End Sub
@@ -234,7 +234,7 @@ Partial Friend Class FileTask
 
 				' A failed resume is only logged; the block stays queued.
 				If Not e Is Nothing Then
-					If cMELRADEXLog.IsActive Then cMELRADEXLog.InsertMsg(String.Format("Exception returned trying to resume sends - {0}", e))
+					If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("Exception returned trying to resume sends - {0}", e))
 				End If
             End If
 		Catch ex As Exception

@@ -37,7 +37,7 @@ Partial Friend Class FileTask : Implements IDisposable
     '== FileTask.ProcessRequest
     '==
     Friend Sub ProcessRequest()
-        Const cRoutine As String = ModuleName & ".ProcessRequest"
+        Dim cRoutine As String = ModuleName & ".ProcessRequest"
         Dim LogCPC As Integer
         Dim IsResponseRequired As Boolean = True
         Dim IsCopyAction As Boolean = False
@@ -394,7 +394,7 @@ Partial Friend Class FileTask : Implements IDisposable
 
                         m_CopyLocalDest = m_TaskRequest
 
-                        m_InterTaskQueueThread = New Thread(AddressOf InterTaskQueueThread)
+                        m_InterTaskQueueThread = New Threading.Thread(AddressOf InterTaskQueueThread)
                         ' As a background thread it cannot keep the process alive. The Finally
                         ' block wakes it and joins it.
                         m_InterTaskQueueThread.IsBackground = True
