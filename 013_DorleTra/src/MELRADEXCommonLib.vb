@@ -598,6 +598,8 @@ Partial Public Class MELRADEXCommon
         ' 016's names (the file-IO service's FileCatalyst hook)
         SevError = Event_Exception
         SevDetails = Event_Detail
+        ' 016's name (FileTask's open of a copy's source): a destination that cannot take streams
+        SystemError = Event_Exception
     End Enum
 
     ''' <summary>
@@ -999,6 +1001,8 @@ Partial Public Class MELRADEXCommon
         NE_CAT_Archive = ArchAdd
         NE_CAT_CopyNew = Add
         NE_CAT_CopyUpdate = Rep
+        ' 016's name (FileTask's open of a copy's source): an error told in its own message; value is ours
+        CustomMessage = 380
     End Enum
 
 

@@ -711,7 +711,7 @@ Partial Friend Class FileTask
                         If exMELRADEX Is Nothing Then
                            FileRequest.ex = New DorleTra.MELRADEXException(cMELRADEX, Nothing, 0, String.Format("Connection was lost from {0} to {1}. ", DorleTra.MachineName.LocalMachine.ComputerName, LostServiceName), DorleTra.MELRADEXCommon.EventSeverity.ConfigError, DorleTra.MELRADEXCommon.EventCategory.CommErrorGen, "")
                         Else
-                           FileRequest.ex = New DorleTra.MELRADEXException(cMELRADEX, DorleTra.MELRADEXCommon.EventSeverity.ConfigError, DorleTra.MELRADEXCommon.EventCategory.CommErrorGen, String.Format("Connection was lost from {0} to {1}. ", DorleTra.MachineName.LocalMachine.ComputerName, LostServiceName), exMELRADEX.ErrNumber, exMELRADEX.StackTrace, exMELRADEX)
+                           FileRequest.ex = New DorleTra.MELRADEXException(cMELRADEX, exMELRADEX, exMELRADEX.ErrNumber, String.Format("Connection was lost from {0} to {1}. ", DorleTra.MachineName.LocalMachine.ComputerName, LostServiceName), DorleTra.MELRADEXCommon.EventSeverity.ConfigError, DorleTra.MELRADEXCommon.EventCategory.CommErrorGen, "")
                         End If
                      Else
                         If cMELRADEX.cMELRADEXLog.LogIsActive Then

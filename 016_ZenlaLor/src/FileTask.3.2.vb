@@ -29,7 +29,7 @@ Partial Friend Class FileTask : Implements IDisposable
             Dim AccountInfo As New AzureStorageAccountProfile
             AccountInfo.AccessName = ActnPath.ServerName
             AccountInfo.AccountName = ""                        ' there is only one Azure storage account for each machine
-            AccountInfo.AccountType = AzureAcctTypeEnum.BlobStorage
+            AccountInfo.AccountType = AzureStorageAccountProfile.eAccountType.Blob
             AccountInfo.Reg1 = FileIOService.cFileIOService.ProcessValue(ActnPath.PathUserId)
             AccountInfo.Reg2 = FileIOService.cFileIOService.ProcessValue(ActnPath.PathPassword)
             Dim CloudAcct As New AzureBlobStorage(cMELRADEX, AccountInfo)

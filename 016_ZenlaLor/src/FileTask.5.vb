@@ -69,7 +69,7 @@ Partial Class FileTask
       Dim SPIRtnCode As Integer
       Dim SrcHandle As Integer, SrcAlreadyOpened As Boolean
       Dim SrcFileSize As Long
-      Dim lOpenFlags As PelneVex.SPIEnums.FileFlags
+      Dim lOpenFlags As MELRADEXEnums.FileFlags
 
 
       Dim RtnValue As Boolean = False
@@ -77,13 +77,13 @@ Partial Class FileTask
          SPIRtnCode = cSPI.SPI_RoutinePush(ModuleName & ".CopyFileOpenSource")
 
          ' Use this value to allow open of busy file by other processes
-         Dim ShareFlags As PelneVex.SPIEnums.ShareFlags
+         Dim ShareFlags As MELRADEXEnums.ShareFlags
          ' Read sharing lets other readers keep or gain access while this handle is open.
-         ShareFlags = PelneVex.SPIEnums.ShareFlags.FILE_SHARE_READ
+         ShareFlags = MELRADEXEnums.ShareFlags.FILE_SHARE_READ
 
          If ((SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_BackupMode) <> 0) Then
             ' Add backup read and write to source file open flags if backup mode is on
-            ShareFlags = ShareFlags Or PelneVex.SPIEnums.ShareFlags.FILE_SHARE_WRITE
+            ShareFlags = ShareFlags Or MELRADEXEnums.ShareFlags.FILE_SHARE_WRITE
             ' Forcing SetSourceAttr here means backup mode always takes the backup branch below,
             ' never the checksum branch.
             SourceOpenFlags = SourceOpenFlags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SetSourceAttr
@@ -94,37 +94,37 @@ Partial Class FileTask
 
          ' Open the source file; Open the source for action
          SrcFileSize = SourceActionPath.SuperOpenParams.CurFileSize
-         lOpenFlags = PelneVex.SPIEnums.FileFlags.FILE_FLAG_SEQUENTIAL_SCAN Or PelneVex.SPIEnums.FileFlags.FILE_FLAG_BACKUP_SEMANTICS
+         lOpenFlags = MELRADEXEnums.FileFlags.FILE_FLAG_SEQUENTIAL_SCAN Or MELRADEXEnums.FileFlags.FILE_FLAG_BACKUP_SEMANTICS
          ' With OpenReparsePoint the link itself is opened instead of its target.
-         If ((m_TaskRequest.Flags And FileTaskRequest.RequestFlags.OpenReparsePoint) <> 0) Then lOpenFlags = lOpenFlags Or PelneVex.SPIEnums.FileFlags.FILE_FLAG_OPEN_REPARSE_POINT
+         If ((m_TaskRequest.Flags And FileTaskRequest.RequestFlags.OpenReparsePoint) <> 0) Then lOpenFlags = lOpenFlags Or MELRADEXEnums.FileFlags.FILE_FLAG_OPEN_REPARSE_POINT
 
          ' Exit Function returns False without setting FileWasOpened, and the Finally block still
          ' pops the routine.
          If CancelAction Then Exit Function
 
-         If Not OpenFile(SourceFileIO, m_CurActionPath, New SPIPathInfo(FullPath(SourceActionPath), False, False, 0, False, 0, ""), PelneVex.SPIEnums.AccessFlags.GENERIC_READ, 0, ShareFlags, 3, lOpenFlags, SourceOpenFlags, "", 0, SrcHandle, SrcAlreadyOpened, SourceHasEAStreams, SrcFileSize) Then
+         If Not OpenFile(SourceFileIO, m_CurActionPath, New SPIPathInfo(FullPath(SourceActionPath), False, False, 0, False, 0, ""), MELRADEXEnums.AccessFlags.GENERIC_READ, 0, ShareFlags, 3, lOpenFlags, SourceOpenFlags, "", 0, SrcHandle, SrcAlreadyOpened, SourceHasEAStreams, SrcFileSize) Then
             ' SkipIfInUse is tested before the error number, so it wins over not-found, cancel and
             ' access-denied handling.
             If ((SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.SPI_FileRequest_SkipIfInUse) <> 0) Then
                SourceActionPath.ActionResult = ActionPath.ActionResults.SkippedInUse
                MarkAllBusyPathsAction(ActionPath.ActionResults.SkippedInUse)
                Exit Try
-            ElseIf cSPI.SPIErr_Number = -5 OrElse cSPI.SPIErr_Number = -32 OrElse cSPI.SPIErr_Number = -33 Then
+            ElseIf cSPI.MELRADEXErr_Number = -5 OrElse cSPI.MELRADEXErr_Number = -32 OrElse cSPI.MELRADEXErr_Number = -33 Then
                ' Create path error event
-               CreatePathEvent(SourceActionPath, EventSeverity.Warning, EventCategory.FileIO, SPI_Msg(4952), cSPI.SPIErr_LastException)
+               CreatePathEvent(SourceActionPath, EventSeverity.Warning, EventCategory.FileIO, SPI_Msg(4952), cSPI.MELRADEXErr_LastException)
 
                ' Mark as a source file not found error; and all other copies as well
                SourceActionPath.ActionResult = ActionPath.ActionResults.NotifySourceNotFound
                MarkAllBusyPathsAction(ActionPath.ActionResults.NotifySourceNotFound)
                Exit Try
-            ElseIf cSPI.SPIErr_Number = -1223 Then
-               CreatePathEvent(SourceActionPath, EventSeverity.Warning, EventCategory.Cancel, "The action was canceled by the user. ", cSPI.SPIErr_LastException)
+            ElseIf cSPI.MELRADEXErr_Number = -1223 Then
+               CreatePathEvent(SourceActionPath, EventSeverity.Warning, EventCategory.Cancel, "The action was canceled by the user. ", cSPI.MELRADEXErr_LastException)
                SourceActionPath.ActionResult = ActionPath.ActionResults.SkippedInUse
                MarkAllBusyPathsAction(ActionPath.ActionResults.SkippedInUse)
                Exit Try
-            ElseIf cSPI.SPIErr_Number = -2 OrElse cSPI.SPIErr_Number = -3 Then
+            ElseIf cSPI.MELRADEXErr_Number = -2 OrElse cSPI.MELRADEXErr_Number = -3 Then
                ' Create path error event
-               CreatePathEvent(SourceActionPath, EventSeverity.Error, EventCategory.AccessDenied, SPI_Msg(4952), cSPI.SPIErr_LastException)
+               CreatePathEvent(SourceActionPath, EventSeverity.Error, EventCategory.AccessDenied, SPI_Msg(4952), cSPI.MELRADEXErr_LastException)
 
                ' Mark the source and all other copies as skipped
                SourceActionPath.ActionResult = ActionPath.ActionResults.SkippedInUse
