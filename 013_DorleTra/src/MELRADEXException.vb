@@ -59,6 +59,11 @@ Public Class MELRADEXException
         End Get
     End Property
 
+    ''' <summary>Records where the error happened when the exception was made elsewhere (016 FileTask).</summary>
+    Public Sub SetStackTrace(ByVal Trace As String)
+        m_CreatedTrace = Trace
+    End Sub
+
     Public Sub SetMessage(ByVal Message As String)
         m_Message = If(Message, "")
     End Sub
