@@ -58,7 +58,7 @@ Partial Friend Class FileTask
                 ' Close and cancel requests carry no file data.
                 request.Buffer = Nothing
                 request.FileBuffers = Nothing
-                PrepDestinationRequest(reqCopy)
+                PrepareRemoteDestRequest(reqCopy)
                 request.RequestId = Guid.NewGuid
                 If (cMELRADEX.cMELRADEXLog.LogIsActive) Then
                     cMELRADEX.cMELRADEXLog.InsertMsg($"Starting AsyncSendRequestToRemotes for RequestId={request.RequestId}, FileAction={request.FileAction}", True, True)

@@ -105,7 +105,8 @@ Partial Friend Class FileTask : Implements IDisposable
                 Select Case m_TaskRequest.FileAction
                     Case ActionRequests.CopyFile_Dest, ActionRequests.DeltaFile_Dest, ActionRequests.Alter_File_Dest, ActionRequests.Rename_File,
                         ActionRequests.ArchiveAppend, ActionRequests.ArchiveAlter, ActionRequests.Compare_File_Dest, ActionRequests.Create_File_Dest,
-                        ActionRequests.OpenFiles, ActionRequests.CloseFiles, ActionRequests.DeltaFile_PrepareToCopy, ActionRequests.ArchiveCreate
+                        ActionRequests.OpenFiles, ActionRequests.CloseFiles, ActionRequests.DeltaFile_PrepareToCopy, ActionRequests.ArchiveCreate,
+                        ActionRequests.CopyClose, ActionRequests.CopyCancel
                         ' dest privileges: required for write and bypass check (SE_RESTORE_PRIVILEGE), change owner and security info (SE_TAKE_OWNERSHIP_PRIVILEGE)
                         RequiredTokenPrivileges = MELRADEXEnums.TokenPrivileges.SE_SECURITY_PRIVILEGE Or MELRADEXEnums.TokenPrivileges.SE_CHANGE_NOTIFY_PRIVILEGE Or
                             MELRADEXEnums.TokenPrivileges.SE_BACKUP_PRIVILEGE Or MELRADEXEnums.TokenPrivileges.SE_RESTORE_PRIVILEGE Or
@@ -310,7 +311,9 @@ Partial Friend Class FileTask : Implements IDisposable
                 Case ActionRequests.WriteFileBlockInfo
                     CreateTaskException(New ApplicationException("WriteFileBlock not supported in FileTask"))
 
-                Case ActionRequests.Close_Files, ActionRequests.CloseFiles
+                Case ActionRequests.Close_Files, ActionRequests.CloseFiles, ActionRequests.CopyClose, ActionRequests.CopyCancel
+                    ' A copy's destinations are closed as copied (CopyClose) or cancelled (CopyCancel).
+                    If m_TaskRequest.FileAction = ActionRequests.CopyCancel Then CancelAction = True
                     ProcessCloseFiles()
 
                 Case ActionRequests.FindData
