@@ -1112,7 +1112,7 @@ End Class
     <DataMember()> Public SignatureLevel As Integer
     <DataMember()> Public NeedsCount As Integer
     <DataMember()> Public Needs As Byte()
-    ''' <summary>A DeltaProgress request's bytes copied so far, and the request that started the delta copy.</summary>
+    ' The delta progress that the file-IO service (016) sends: bytes copied so far, and the request that started the delta copy.
     <DataMember()> Public BytesCopied As Long
     <DataMember()> Public StartDeltaReqId As Guid
 
