@@ -494,7 +494,8 @@ Implements IDisposable
 
    ''' <summary>
    ''' Counts each buffer sent and sets ACK on every m_BlocksBeforeAck-th one. With 16, buffers 16,
-   ''' 32 and so on ask for a reply. m_BlocksBeforeAck must be nonzero, since Mod by zero throws
+   ''' 32 and so on ask for a reply, and their destination holds the sends to it until it resumes
+   ''' them (SourceWriterSuspended). m_BlocksBeforeAck must be nonzero, since Mod by zero throws
    ''' before the Try.
    ''' </summary>
    Private Sub RequestDeltaBufferReply(DeltaReqState As DeltaRequestState, DeltaBuffer As SPIFileIOShared.FileBuffer)
