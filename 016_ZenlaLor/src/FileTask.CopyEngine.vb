@@ -376,7 +376,7 @@ Partial Friend Class FileTask
             Dim RemoteSends As New List(Of IAsyncResult)
             Dim RemoteRequests As List(Of FileTaskRequest)
             Using New MELRADEXMutexWait(m_LockCopyDests)
-                RemoteRequests = m_CopyRemoteDests.Values.ToList
+                RemoteRequests = If(m_CopyRemoteDests Is Nothing, New List(Of FileTaskRequest), m_CopyRemoteDests.Values.ToList)
             End Using
             For Each DestRequest As FileTaskRequest In RemoteRequests
                 DestRequest.FileAction = FileTaskRequest.ActionRequests.OpenFiles
@@ -491,7 +491,7 @@ Partial Friend Class FileTask
             Dim RemoteSends As New List(Of IAsyncResult)
             Dim RemoteRequests As List(Of FileTaskRequest)
             Using New MELRADEXMutexWait(m_LockCopyDests)
-                RemoteRequests = m_CopyRemoteDests.Values.ToList
+                RemoteRequests = If(m_CopyRemoteDests Is Nothing, New List(Of FileTaskRequest), m_CopyRemoteDests.Values.ToList)
             End Using
             For Each DestRequest As FileTaskRequest In RemoteRequests
                 Dim PrepareRequest As FileTaskRequest = DestRequest.Clone(False, False, False)
