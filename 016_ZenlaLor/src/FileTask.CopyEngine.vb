@@ -1200,7 +1200,7 @@ Partial Friend Class FileTask
     End Function
 
     ''' <summary>
-    ''' Makes the folders a path needs: for a folder request the path's folder itself, otherwise
+    ''' Makes the folders a path needs: for a folder request (or SendFolder) the path's folder itself, otherwise
     ''' the folder that holds the path's file, with every missing folder above it. The last folder
     ''' takes its attributes from OrigSrcPath when one is given (the source folder on the same
     ''' computer). MadeDirs tells whether a folder was created, TargetDirExisted whether the last
@@ -1217,7 +1217,7 @@ Partial Friend Class FileTask
 
             Dim PathInfo As New MELRADEXPathInfo(FullPath(ActnPath), False, False)
             Dim TargetDir As String = PathInfo.FullPath.TrimEnd("\"c)
-            If Not m_TaskRequest.IsFolder Then TargetDir = (PathInfo.DriveOrShare & PathInfo.Directory).TrimEnd("\"c)
+            If Not (m_TaskRequest.IsFolder OrElse m_TaskRequest.FileAction = FileTaskRequest.ActionRequests.SendFolder) Then TargetDir = (PathInfo.DriveOrShare & PathInfo.Directory).TrimEnd("\"c)
             If TargetDir.Length <= PathInfo.DriveOrShare.Length Then
                 TargetDirExisted = True
                 Return True
