@@ -494,7 +494,8 @@ Implements IDisposable
 
    ''' <summary>
    ''' Counts each buffer sent and sets ACK on every m_BlocksBeforeAck-th one. With 16, buffers 16,
-   ''' 32 and so on ask for a reply. m_BlocksBeforeAck must be nonzero, since Mod by zero throws
+   ''' 32 and so on ask for a reply, and their destination holds the sends to it until it resumes
+   ''' them (SourceWriterSuspended). m_BlocksBeforeAck must be nonzero, since Mod by zero throws
    ''' before the Try.
    ''' </summary>
    Private Sub RequestDeltaBufferReply(DeltaReqState As DeltaRequestState, DeltaBuffer As SPIFileIOShared.FileBuffer)
@@ -517,7 +518,7 @@ Implements IDisposable
             cSPI.cSPILog.InsertMsg($"Sending reply request for delta buffer.  SequenceNumber={DeltaBuffer.SequenceNumber}, RecursionLevel={DeltaReqState.DeltaRequestNowProcessing.SignatureLevel}, BufferSentCount={DeltaReqState.BufferSentCount}")
          End If
 
-         DeltaBuffer.BlockType = DeltaBuffer.BlockType Or sectDescFlags.ACK
+         DeltaBuffer.BlockType = DeltaBuffer.BlockType Or sectDescFlags.ACK Or sectDescFlags.SourceWriterSuspended
 
          ' The lock covers the shared pause-requester dictionary.
          Using New SPIMutexWait(m_LockCopyDests)
