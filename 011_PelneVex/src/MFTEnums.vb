@@ -206,6 +206,10 @@ Public Class MFTEnums
     HasAgentScheduler = 128
     ' 009's names (the worker)
     AgentFlags_Com = &H2
+    ' The file-IO service's (016): a service item found for a copy's destination, or one reached
+    ' over its public address.
+    UsePublicIp = 2048 ' value is ours
+    IsCopyDest = 4096 ' value is ours
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags

@@ -39,6 +39,9 @@ Partial Public Class WinAPIs
     NoNetOrBadPath = 1203 ' ERROR_NO_NET_OR_BAD_PATH
     NoNetwork = 1222 ' ERROR_NO_NETWORK
     NetworkUnreachable = 1231 ' ERROR_NETWORK_UNREACHABLE
+    ' the file-IO service's (016), with the Windows SDK's values
+    ERROR_HANDLE_EOF = 38
+    ERROR_IO_INCOMPLETE = 996
   End Enum
 
   Public Enum StreamIds As Integer

@@ -120,9 +120,9 @@ Partial Friend Class FileTask
 
                         ' The masked value is nonzero only when ReadOnly is set; the rename is
                         ' skipped if clearing it fails.
-                        If (m_CurActionPath.SuperOpenParams.CurIOAttributes And FileAttributes.ReadOnly) Then
+                        If (m_CurActionPath.SuperOpenParams.CurIOAttributes And IO.FileAttributes.ReadOnly) Then
                             'If the file is Read-Only, turn off the read-only attribute
-                            If Not AlterFileAttributes(SrcPath, m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly), m_CurActionPath) Then
+                            If Not AlterFileAttributes(SrcPath, m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not IO.FileAttributes.ReadOnly), m_CurActionPath) Then
                                 m_CurActionPath.ResultEx.AddMessagePrefix(SPI_Msg(msgEnum.FilePermissionFormatStr, DestPath.FullPath))
                                 Continue For
                             End If
@@ -146,7 +146,7 @@ Partial Friend Class FileTask
 
                     ' CurIOAttributes is never modified in this method, so the full original set,
                     ' read-only included, is written back to the new name.
-                    If (m_CurActionPath.SuperOpenParams.CurIOAttributes And FileAttributes.ReadOnly) Then
+                    If (m_CurActionPath.SuperOpenParams.CurIOAttributes And IO.FileAttributes.ReadOnly) Then
                         'Restore the original attributes, including read-only, on the renamed object
                         If Not AlterFileAttributes(DestPath, m_CurActionPath.SuperOpenParams.CurIOAttributes, m_CurActionPath) Then
                             m_CurActionPath.ResultEx.AddMessagePrefix(String.Format(SPI_Msg(msgEnum.InvalidFilePermissions0), DestPath))
@@ -212,7 +212,7 @@ Partial Friend Class FileTask
                         ' The caller's log id is copied onto the worker so log entries written
                         ' during the rename carry the same id.
                         cSPI.LogTaskId = TaskLogId
-                        Renamed = Await TaskRenameObjectEx(ExistingName, NewName, ActnPath, m_TaskRequest.IsFolder)
+                        Renamed = Await ProcessAzureBlobRename(ExistingName, NewName, ActnPath)
                     End Function)
                     tsk.Wait()
                 End Using
@@ -234,8 +234,8 @@ Partial Friend Class FileTask
                                            ActnPath.CopyStats,
                                            Nothing, ActnPath.FRN, tstSourceFileExists, ActnPath.SuperOpenParams.BkupFileCreateDate, tstDestFileExists) Then
                             cSPI.SPI_ErrAttach(0, "", True, False, .LastError, False, EventSeverity.Unknown, EventCategory.Unknown, Nothing, "")
-                            If cSPI.SPIErr_Number = SPIErrors.BasicCommonException Then
-                                Dim SpiEx As DorleTra.SPIException = cSPI.SPIErr_LastException
+                            If cSPI.MELRADEXErr_Number = SPIErrors.BasicCommonException Then
+                                Dim SpiEx As SPIException = cSPI.SPIErr_LastException
                                 If m_TaskRequest.IsFolder Then
                                     'Possible the folder got renamed by an external app or our returned error code when there was as successful rename. (It happens.)
                                     If Not .FolderExists(ExistingName) AndAlso .FolderExists(NewName) Then
@@ -261,13 +261,13 @@ Partial Friend Class FileTask
 
                             ' These errors do not fail the task: the path is marked Ignored so
                             ' later paths still run.
-                            If cSPI.SPIErr_Number = SPIErrors.RenameFailableErrors OrElse cSPI.SPIErr_Number = SPIErrors.InvalidRename Then
+                            If cSPI.MELRADEXErr_Number = SPIErrors.RenameFailableErrors OrElse cSPI.MELRADEXErr_Number = SPIErrors.InvalidRename Then
                                 'The error can be ignored. Log a warning.
                                 CreatePathEvent(ActnPath, EventSeverity.Warning, EventCategory.AccessDenied, SPI_Msg(msgEnum.DeniedAccessIgnoreContinue), cSPI.SPIErr_LastException)
                                 'Preserve the result here because synchronization jobs may replace the file with the correct file. 
                                 'Don't change result to fatal so other tasks can continue.
                                 ActnPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Ignored
-                            ElseIf cSPI.SPIErr_Number = SPIErrors.SharingViolation Then
+                            ElseIf cSPI.MELRADEXErr_Number = SPIErrors.SharingViolation Then
                                 CreatePathEvent(ActnPath, EventSeverity.Error, EventCategory.InternalError, SPI_Msg(msgEnum.RenameFileFailSharingViolation), cSPI.SPIErr_LastException)
                             Else
                                 CreatePathEvent(ActnPath, EventSeverity.Error, EventCategory.InternalError, "", cSPI.SPIErr_LastException)
@@ -368,15 +368,15 @@ Partial Friend Class FileTask
 
                     If Not String.IsNullOrEmpty(m_CurActionPath.NewFileName) Then
                         'The object is a file, and the name is being changed. 
-                        If (m_CurActionPath.SuperOpenParams.CurIOAttributes And FileAttributes.ReadOnly) Then
+                        If (m_CurActionPath.SuperOpenParams.CurIOAttributes And IO.FileAttributes.ReadOnly) Then
                             'If the object is Read-Only, turn off the read-only attribute so the rename will work.
                             If Not AlterFileAttributes(New MELRADEXFileIOShared.MELRADEXPathInfo(m_CurActionPath.NewFileName, False, False, 0, False),
-                                                       m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly), m_CurActionPath) Then
+                                                       m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not IO.FileAttributes.ReadOnly), m_CurActionPath) Then
                                 m_CurActionPath.ResultEx.AddMessagePrefix(SPI_Msg(msgEnum.FilePermissionFormatStr, m_CurActionPath.NewFileName))
                                 Continue For
                             End If
                             'Turn off read only attr on CurIOAttributes so that rename does not fail
-                            m_CurActionPath.SuperOpenParams.CurIOAttributes = m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly)
+                            m_CurActionPath.SuperOpenParams.CurIOAttributes = m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not IO.FileAttributes.ReadOnly)
                         End If
 
                         If Not RenameFile(New MELRADEXFileIOShared.MELRADEXPathInfo(FullPath(m_CurActionPath), False, False, 0, False),
@@ -401,15 +401,15 @@ Partial Friend Class FileTask
                     If (m_CurActionPath.Flags And SPIFileIOShared.ActionPath.FlagValues.OverwriteSecurity) AndAlso
                        m_CurActionPath.SuperOpenParams.SecurityDescriptor IsNot Nothing Then
 
-                        If (m_CurActionPath.SuperOpenParams.CurIOAttributes And FileAttributes.ReadOnly) Then
+                        If (m_CurActionPath.SuperOpenParams.CurIOAttributes And IO.FileAttributes.ReadOnly) Then
                             'If the object is Read-Only, turn off the read-only attribute so the security can be set.
                             If Not AlterFileAttributes(ObjectPathInfo,
-                                (m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly)), m_CurActionPath) Then
+                                (m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not IO.FileAttributes.ReadOnly)), m_CurActionPath) Then
                                 m_CurActionPath.ResultEx.AddMessagePrefix(String.Format(SPI_Msg(msgEnum.InvalidFilePermission1), ObjectPathInfo))
                                 Continue For
                             End If
                             'Turn off read only attr on CurIOAttributes
-                            m_CurActionPath.SuperOpenParams.CurIOAttributes = m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not FileAttributes.ReadOnly)
+                            m_CurActionPath.SuperOpenParams.CurIOAttributes = m_CurActionPath.SuperOpenParams.CurIOAttributes And (Not IO.FileAttributes.ReadOnly)
                         End If
 
                         If Not SetFileSecurity(ObjectPathInfo, m_CurActionPath.SuperOpenParams.SecInfo,
@@ -442,10 +442,10 @@ Partial Friend Class FileTask
                         'Turning off the attribute on Win2000 Workstation (Sys mgr locked the index off) would take this test in a 
                         'CreateDir if leg. But checking the directory tends to slow down the process, so we get the resident attributes of the 
                         'object and then determine if the object is in a folder that is content indexed. 
-                        Dim DirAttr As FileAttributes = CType(PelneVex.WinAPIs.GetFileAttributes(cSPI.SPI_GetDirFromPath(ObjectPathInfo.InternalPath(False), False)),
+                        Dim DirAttr As IO.FileAttributes = CType(PelneVex.WinAPIs.GetFileAttributes(cSPI.SPI_GetDirFromPath(ObjectPathInfo.InternalPath(False), False)),
                                                               System.IO.FileAttributes)
-                        m_CurActionPath.SuperOpenParams.NewIOAttributes = (m_CurActionPath.SuperOpenParams.NewIOAttributes And (Not FileAttributes.NotContentIndexed)) Or
-                                                                          (DirAttr And FileAttributes.NotContentIndexed)
+                        m_CurActionPath.SuperOpenParams.NewIOAttributes = (m_CurActionPath.SuperOpenParams.NewIOAttributes And (Not IO.FileAttributes.NotContentIndexed)) Or
+                                                                          (DirAttr And IO.FileAttributes.NotContentIndexed)
 
                     End If
 

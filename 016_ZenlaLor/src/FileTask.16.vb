@@ -530,7 +530,7 @@ Partial Friend Class FileTask
                      If Date.Compare(Date.UtcNow, lCancelWaitTime) >= 0 Then
                         Exit Do
                      End If
-                     cSPI.SPI_Sleep(250)
+                     cSPI.MELRADEX_Sleep(250)
                   Loop
                End If
             End If
@@ -564,17 +564,17 @@ Partial Friend Class FileTask
 
          Dim lAzureAgent As AzureBlobStorage = Nothing
          Dim lS3Agent As AmazonS3 = Nothing
-         If ActnPath.StorageType = cConstants.StorageTypes.eAzureBlob Then '  Construct Azure Blob Access object to check if destination File or Blob exists with same name.
+         If ActnPath.StorageType = eStorageType.Azure_Blob Then '  Construct Azure Blob Access object to check if destination File or Blob exists with same name.
             Dim lProfile As New AzureStorageAccountProfile
             With lProfile
                .AccessName = ActnPath.ServerName
                .AccountName = ""
-               .AccountType = AzureStorageAccountProfile.StorageAccountTypes.eBlobStorage                ' #1 - REQUIRED.  Access from GUI differs from Service.4
+               .AccountType = AzureStorageAccountProfile.eAccountType.Blob                ' #1 - REQUIRED.  Access from GUI differs from Service.4
                .Reg1 = FileIOService.cFileIOService.ProcessValue(ActnPath.PathUserId)        ' #4 - Azure account name
                .Reg2 = FileIOService.cFileIOService.ProcessValue(ActnPath.PathPassword)      ' #5 - Azure primary account key
             End With
             lAzureAgent = New AzureBlobStorage(cSPI, lProfile)
-         ElseIf ActnPath.StorageType = cConstants.StorageTypes.eAmazonS3 Then
+         ElseIf ActnPath.StorageType = eStorageType.Amazon_S3 Then
             Dim lProfile As New AmazonS3Profile
             With lProfile
                .AccessKey = FileIOService.cFileIOService.ProcessValue(ActnPath.PathPassword)        ' #5 - Amazon Access Key.
@@ -638,7 +638,7 @@ Partial Friend Class FileTask
             Catch ex As Exception
                SPI_AssertErrAttach(ex)
             Finally
-               FileIOItem.DisposeFileIOClass(Of FileIOItem)(lfileio)
+               FileIOItem.DisposeFileIOClass(lfileio)
             End Try
          Loop
 

@@ -184,7 +184,7 @@ Partial Friend Class FileTask : Implements IDisposable
           Dim NewMELRADEXPathInfo As New MELRADEXPathInfo(.RootPath & FileIOService.SureSyncTempFolder, False, False, 0, False, 0, "")
           ' This starts 8 days in the future so that the first newer file found always replaces
           ' it. If no newer file exists, the value stays at now plus 8 days.
-          .FileRecoveryLastWriteTime = DateTime.UtcNow.AddDays(8)
+          .FileRecoveryLastWriteTime = DateTime.UtcNow.AddDays(8).ToFileTimeUtc
           FindData.ServerName = .ServerName
           CurDir.PathServerName = FindData.ServerName
           FindData.FtpProperties = .FtpProperties
@@ -214,8 +214,8 @@ Partial Friend Class FileTask : Implements IDisposable
                 Dim CurFindData As MELRADEXFindDataMember = ListOfFindData.Dequeue
                 If CurFindData.Created > OlderThanDate Then
                   ' check and see if this file is the oldest file we have processed so far and if so save the date
-                  If CurFindData.Created < m_CurActionPath.FileRecoveryLastWriteTime Then
-                    .FileRecoveryLastWriteTime = CurFindData.Created
+                  If CurFindData.Created < Date.FromFileTimeUtc(m_CurActionPath.FileRecoveryLastWriteTime) Then
+                    .FileRecoveryLastWriteTime = CurFindData.Created.ToFileTimeUtc
                   End If
                 Else
                   Dim MELRADEX As New MELRADEXPathInfo(NewMELRADEXPathInfo.FullPath & "\" & CurFindData.FileName, False, False, 0, False, 0, "")

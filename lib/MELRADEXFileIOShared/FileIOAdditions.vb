@@ -51,6 +51,15 @@ Partial Public Class MELRADEXFileUtility
     None = 0
     ArchiveBundle = &H100
   End Enum
+  ''' <summary>The older files' names of Request and Flags (016's hash of a copy's destinations):
+  ''' the hash-only request is the service's FU_CalculateFileHash.</summary>
+  Public Enum SPI_File_Utility_Req
+    FileUtility_File_Hash_Only = FileUtilityRequests.FU_CalculateFileHash
+  End Enum
+  <Flags()> Public Enum SPI_File_Utility_Flags
+    None = 0
+    FileUtility_Flag_IgnoreCheckFileTimeDifference = &H8 ' value is ours
+  End Enum
 End Class
 
 Partial Public Class MELRADEXFindData
