@@ -429,6 +429,10 @@ Imports DorleTra
     <DataMember()> Public DeltaRequest As DeltaRequest
     <DataMember()> Public FindData As MELRADEXFindData
     <DataMember()> Public VolumeInfo As MELRADEXVolumeInfoData
+    ''' <summary>A PathInfo request's path: what the file-IO service finds of it comes back in it.</summary>
+    <DataMember()> Public PathInfo As MELRADEXPathInfo
+    ''' <summary>A ServerInfo request's server (ServerName): the file-IO service fills in the rest.</summary>
+    <DataMember()> Public ServerInfo As ServerInfo
     ''' <summary>The file-IO service's job and service objects of this request (stay on this side).</summary>
     <IgnoreDataMember()> Public JobState As Object
     <IgnoreDataMember()> Public ServiceItem As Object
