@@ -396,6 +396,11 @@ Partial Friend Class FileTask
                 Loop While DestCnt <= 1
 
                 MarkAllBusyPathsAction(ActionPath.ActionResults.Success_Compare)
+            ElseIf (m_TaskRequest.Flags And FileTaskRequest.RequestFlags.SourceFileIsLocked) <> 0 Then
+                ' The source is read with BackupRead, whose blocks a hash of a plain destination
+                ' cannot match: the local destinations are compared with it block by block.
+                CompareDestinationBlocks(FileIOItem)
+                MarkAllBusyPathsAction(ActionPath.ActionResults.Success_Compare)
             End If
         Catch ex As Exception
             ' Exceptions are recorded on the task and not rethrown.
@@ -500,10 +505,15 @@ Partial Friend Class FileTask
                 ElseIf NumberOfBytesToCompare <> BytesRead Then
                     CreatePathEvent(m_CurActionPath, EventSeverity.Warning, EventCategory.ComServer_DestinationFailure, MELRADEX_Msg(3458) & MELRADEX_Msg(2337) &
                         CStr(SourceBlkOffset) & ". " & MELRADEX_Msg(3459) & CStr(NumberOfBytesToCompare) & MELRADEX_Msg(3460) & CStr(BytesRead))
-                ElseIf NumberOfBytesCompared <> -1 Then
-                    CreatePathEvent(m_CurActionPath, EventSeverity.Warning, EventCategory.ComServer_DestinationFailure, MELRADEX_Msg(3461) & MELRADEX_Msg(2337) &
-                        CStr(SourceBlkOffset + NumberOfBytesCompared))
-                    If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Environment.NewLine & String.Format("Source Buffer at offset={0:n0}, Destination Buffer at offset={1:n0}", SourceBlkOffset, DestBlkOffset), False)
+                Else
+                    ' The bytes that match from the start of the block; a difference is reported
+                    ' at its offset in the file.
+                    NumberOfBytesCompared = MatchingBytes(Buffer, ReadbackBuf, NumberOfBytesToCompare)
+                    If NumberOfBytesCompared <> NumberOfBytesToCompare Then
+                        CreatePathEvent(m_CurActionPath, EventSeverity.Warning, EventCategory.ComServer_DestinationFailure, MELRADEX_Msg(3461) & MELRADEX_Msg(2337) &
+                            CStr(SourceBlkOffset + NumberOfBytesCompared))
+                        If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Environment.NewLine & String.Format("Source Buffer at offset={0:n0}, Destination Buffer at offset={1:n0}", SourceBlkOffset, DestBlkOffset), False)
+                    End If
                 End If
                 ' Exit Try still runs the Finally block, which turns NumberOfBytesCompared
                 ' into the result.
@@ -526,5 +536,77 @@ Partial Friend Class FileTask
             cMELRADEX.MELRADEX_RoutinePop(ModuleDepth)
         End Try
     End Function
+
+    ''' <summary>The number of bytes, from the start, that two blocks of Length bytes have in common.</summary>
+    Private Shared Function MatchingBytes(Block1 As IntPtr, Block2 As IntPtr, Length As Integer) As Integer
+        Dim Bytes1(Length - 1) As Byte
+        Dim Bytes2(Length - 1) As Byte
+        Runtime.InteropServices.Marshal.Copy(Block1, Bytes1, 0, Length)
+        Runtime.InteropServices.Marshal.Copy(Block2, Bytes2, 0, Length)
+        For Idx As Integer = 0 To Length - 1
+            If Bytes1(Idx) <> Bytes2(Idx) Then Return Idx
+        Next
+        Return Length
+    End Function
+
+    ''' <summary>
+    ''' Compares each local destination of the compare with the source, read block by block from
+    ''' SourceItem, through CompareFile. A destination that matches to the end of both files gets an
+    ''' informational event; one that differs (CompareFile reports where) ends as Err_Network.
+    ''' CompareFile reads each destination through ReadFileData, with the destination path's index
+    ''' as its FileSetIdx.
+    ''' </summary>
+    Private Sub CompareDestinationBlocks(SourceItem As FileIOItem)
+        Dim ModuleDepth As Integer
+        Dim SourceBuf As IntPtr = IntPtr.Zero
+        Dim ReadbackBuf As IntPtr = IntPtr.Zero
+        Dim ReadbackBufSize As Integer = 0
+        Try
+            ModuleDepth = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CompareDestinationBlocks", -2)
+            If m_CopyLocalDest Is Nothing Then Exit Try
+
+            ' The destinations still compared, each with its own position and end of file.
+            Dim Dests As List(Of ActionPath) = m_CopyLocalDest.ActionPaths.Where(Function(ap) ap IsNot Nothing AndAlso Not ap.IsSourcePath AndAlso
+                                                                                   ap.ActionResult = ActionPath.ActionResults.Waiting).ToList
+            Dim DestOffsets(m_CopyLocalDest.ActionPaths.Length - 1) As Long
+            Dim DestEOFs(m_CopyLocalDest.ActionPaths.Length - 1) As Boolean
+
+            Dim Block(DataBlockSize - 1) As Byte
+            SourceBuf = cMELRADEX.MELRADEX_MemoryAllocate(DataBlockSize)
+            ' CompareFile reads a source block's BackupRead mark in bit 2048.
+            Dim SourceBlkBits As Integer = If(SourceItem.UsingBackupRead, 2048, 0)
+            Dim SourceEOF As Boolean = False
+            Do While Dests.Count > 0 AndAlso Not CancelAction
+                Dim BytesRead As Integer = 0
+                Dim SourceBlkOffset As Long = 0
+                Dim SourceBlkType As FileBuffer.sectDescFlags = FileBuffer.sectDescFlags.None
+                If Not SourceItem.ReadBlock(Block, 0, DataBlockSize, BytesRead, SourceBlkOffset, SourceBlkType) OrElse BytesRead = 0 Then SourceEOF = True
+                If BytesRead > 0 Then Runtime.InteropServices.Marshal.Copy(Block, 0, SourceBuf, BytesRead)
+
+                For Each DestPath In Dests.ToArray
+                    m_CurActionPath = DestPath
+                    Dim DestBlkType As Integer = 0
+                    If CompareFile(SourceBuf, BytesRead, SourceBlkBits, DestBlkType, SourceEOF, DestEOFs(DestPath.IdxPath), SourceBlkOffset,
+                                   DestOffsets(DestPath.IdxPath), True, ReadbackBuf, ReadbackBufSize, DestPath.IdxPath) Then
+                        CreatePathEvent(m_TaskRequest.ActionPaths(DestPath.IdxPath), EventSeverity.Information, EventCategory.ExecutionStatus, "Destination matches source. ")
+                        Dests.Remove(DestPath)
+                    ElseIf DestPath.ResultEx IsNot Nothing OrElse SourceEOF Then
+                        ' CompareFile's report of the difference goes with it.
+                        CreatePathEvent(m_TaskRequest.ActionPaths(DestPath.IdxPath), EventSeverity.Warning, EventCategory.ComServer_DestinationFailure, "Destination data does not match source data. ", DestPath.ResultEx)
+                        m_TaskRequest.ActionPaths(DestPath.IdxPath).ActionResult = ActionPath.ActionResults.Err_Network
+                        Dests.Remove(DestPath)
+                    End If
+                Next
+                If SourceEOF Then Exit Do
+            Loop
+
+        Catch ex As Exception
+            CreateTaskException(ex)
+        Finally
+            If SourceBuf <> IntPtr.Zero Then cMELRADEX.MELRADEX_MemoryFree(SourceBuf)
+            If ReadbackBuf <> IntPtr.Zero Then cMELRADEX.MELRADEX_MemoryFree(ReadbackBuf)
+            cMELRADEX.MELRADEX_RoutinePop(ModuleDepth)
+        End Try
+    End Sub
 
 End Class
