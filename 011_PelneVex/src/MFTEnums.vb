@@ -206,10 +206,16 @@ Public Class MFTEnums
     HasAgentScheduler = 128
     ' 009's names (the worker)
     AgentFlags_Com = &H2
-    ' The file-IO service's (016): a service item found for a copy's destination, or one reached
-    ' over its public address.
-    UsePublicIp = 2048 ' value is ours
-    IsCopyDest = 4096 ' value is ours
+    ' 016's names (the file-IO service): flags of the computer entries that it finds or creates
+    ' (ComServiceSet.FindOrCreateServiceItem) and the system hub it tests; numbers ours, clear
+    ' of the bits of ComConfigLib's ServerFlags and AgentConfigFlags.
+    UseDefault = None
+    FileIO = &H4000
+    CloudServiceDisabled = &H8000
+    SystemHub = &H10000
+    IsCopyDest = &H20000
+    Service = &H40000
+    UsePublicIp = &H80000
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags
