@@ -144,8 +144,8 @@ Partial Friend Class FileTask
 #Region "File Methods"
 
     ''' <summary>
-    ''' Create_File_Dest of a file: each destination path is created as an empty file, which its
-    ''' close gives the path's attributes, dates and security.
+    ''' Create_File_Dest of a file: each destination path is created as an empty file (its folder
+    ''' made where missing), which its close gives the path's attributes, dates and security.
     ''' </summary>
     Private Sub ProcessCreateFile()
         Dim Index As Integer
@@ -356,13 +356,17 @@ Partial Friend Class FileTask
 #Region "Helpers"
 
     ''' <summary>
-    ''' A path these handlers act on: a destination still Pending, as the worker sends it and the
-    ''' other handlers take it, or Accepted, as CloseFile's restore of an encrypted file marks the
-    ''' one path it redoes (the rest are Required).
+    ''' A path these handlers act on: a destination that is Busy (as ProcessRequest counts the paths
+    ''' that take part and as a copy marks the paths of its requests to another service), Pending
+    ''' (as the worker sends it and the other handlers take it) or Accepted (as CloseFile's restore of
+    ''' an encrypted file marks the one path it redoes; the rest are Required).
     ''' </summary>
     Private Function IsPathToProcess(ByVal ap As ActionPath) As Boolean
-        Return Not ap.IsSourcePath AndAlso
-            (ap.ActionResult = ActionPath.ActionResults.Pending OrElse ap.ActionResult = ActionPath.ActionResults.Accepted)
+        Select Case ap.ActionResult
+            Case ActionPath.ActionResults.Busy, ActionPath.ActionResults.Pending, ActionPath.ActionResults.Accepted
+                Return Not ap.IsSourcePath
+        End Select
+        Return False
     End Function
 
     ''' <summary>The request's source path, or Nothing where it has none.</summary>
@@ -390,6 +394,11 @@ Partial Friend Class FileTask
                 OpenFlags = OpenFlags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.Do_Not_Overwrite_Folder_or_File
             End If
             Dim Attribs As MELRADEXEnums.FileFlags = CType(CInt(ap.SuperOpenParams.NewIOAttributes), MELRADEXEnums.FileFlags)
+
+            ' The file's folder is made where it is missing (MakeNestedDirs reports a failure).
+            Dim MadeDirs As Boolean = False
+            Dim DirExisted As Boolean = False
+            If Not MakeNestedDirs(ap, MadeDirs, DirExisted, Nothing) Then Return False
 
             If Not OpenFile(ioItem, ap, New MELRADEXPathInfo(FullPath(ap)), MELRADEXEnums.AccessFlags.GENERIC_WRITE, IntPtr.Zero,
                             MELRADEXEnums.ShareFlags.None, MELRADEXEnums.CreationFlags.CREATE_ALWAYS, Attribs, OpenFlags) Then

@@ -109,3 +109,34 @@ Partial Public Class FileActionStatus
   <DataMember()> Public RetransmitsPerSec As Double
 End Class
 
+
+' ---- Names of 016's older files (FileTask.13, FileTask.19) for values the request carries. ----
+
+''' <summary>ActionPath.StorageType's kinds as FileTask.13 names them (MFTEnums.StorageTypes' numbers).</summary>
+Public Enum SPIStorageType
+  AzureDirectory = PelneVex.MFTEnums.StorageTypes.AzureBlob
+  AzureBlobFile = PelneVex.MFTEnums.StorageTypes.AzureFile
+End Enum
+
+''' <summary>ActionPath.StorageType's kinds as FileTask.19 names them (MFTEnums.StorageTypes' numbers).</summary>
+Public Enum StorageTypeEnum
+  FTP = PelneVex.MFTEnums.StorageTypes.FTP
+  CloudBlob = PelneVex.MFTEnums.StorageTypes.AzureBlob
+  AmazonS3 = PelneVex.MFTEnums.StorageTypes.Amazon
+  SFTP = 9 ' value is ours (MFTEnums.StorageTypes has none)
+End Enum
+
+''' <summary>
+''' A bit of SuperOpenParams.Flags as FileTask.13 names it: the item takes the not-content-indexed
+''' attribute of its folder (FileTask.3 tests the same request bit as AD_Dest_Dir_NOT_CI).
+''' </summary>
+<Flags()> Public Enum OpenFileFlags As Long
+  None = 0
+  FILE_ATTRIBUTE_NOT_CONTENT_INDEXED = &H20000000L ' value is ours, a bit that MELRADEX_File_Request_Flags2 leaves free
+End Enum
+
+''' <summary>FileBuffer.BlockType's last-block bit as FileTask.19 names it.</summary>
+<Flags()> Public Enum BufBlockTypeEnum
+  None = 0
+  LastBlock_DisconnectPath = FileBuffer.sectDescFlags.LastBlock
+End Enum

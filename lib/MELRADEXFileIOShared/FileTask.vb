@@ -990,9 +990,11 @@ End Class
 
 ''' <summary>Kinds of storage a path lies on (ActionPath.StorageType).</summary>
 Public Enum eStorageType
+    ' The numbers of MFTEnums.StorageTypes (the servers' StorageType), which FileTask.11 also
+    ' writes as 2 (Azure blob) and 6 (Amazon S3).
     Azure_Blob = 2
-    Azure_File = 3
-    Amazon_S3 = 4
+    Azure_File = 5
+    Amazon_S3 = 6
     UNC_AZ = 5
     UNC_S3 = 6
     UNC_GS = 7
