@@ -429,6 +429,10 @@ Imports DorleTra
     <DataMember()> Public DeltaRequest As DeltaRequest
     <DataMember()> Public FindData As MELRADEXFindData
     <DataMember()> Public VolumeInfo As MELRADEXVolumeInfoData
+    ''' <summary>A PathInfo request's path: what the file-IO service finds of it comes back in it.</summary>
+    <DataMember()> Public PathInfo As MELRADEXPathInfo
+    ''' <summary>A ServerInfo request's server (ServerName): the file-IO service fills in the rest.</summary>
+    <DataMember()> Public ServerInfo As ServerInfo
     ''' <summary>The file-IO service's job and service objects of this request (stay on this side).</summary>
     <IgnoreDataMember()> Public JobState As Object
     <IgnoreDataMember()> Public ServiceItem As Object
@@ -986,9 +990,11 @@ End Class
 
 ''' <summary>Kinds of storage a path lies on (ActionPath.StorageType).</summary>
 Public Enum eStorageType
+    ' The numbers of MFTEnums.StorageTypes (the servers' StorageType), which FileTask.11 also
+    ' writes as 2 (Azure blob) and 6 (Amazon S3).
     Azure_Blob = 2
-    Azure_File = 3
-    Amazon_S3 = 4
+    Azure_File = 5
+    Amazon_S3 = 6
     UNC_AZ = 5
     UNC_S3 = 6
     UNC_GS = 7
