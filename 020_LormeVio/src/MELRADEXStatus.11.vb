@@ -39,9 +39,9 @@ Partial Public Class MELRADEXStatus
 
     ''' <summary>
     ''' Merges a configuration that another computer sent (the XML of a DBAgentConfig) into this
-    ''' computer's configuration and writes it.
+    ''' computer's configuration and writes it (a program's MergeConfig call, or the bus's MergeConfigCallback).
     ''' </summary>
-    Private Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData
+    Private Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ISPIStatus.MergeConfig
         Dim m As Integer
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId

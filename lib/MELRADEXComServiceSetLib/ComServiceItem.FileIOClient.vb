@@ -4,10 +4,9 @@ Imports DorleTra
 Imports MELRADEXFileIOShared
 
 ' Added by the worker helper (009): the file-IO connection that the worker opens to each agent, and
-' the calls it makes through it, written from the worker's callers. The file-IO service contract
-' (IFileIOService) carries the connection and the file tasks; the calls that it has no operation for
-' (find data, volume information, browse) are refused with the connection's own error when there is
-' no connection and with a not-supported error when there is one.
+' the calls it makes through it, written from the worker's callers. Folder listings, volume, path
+' and server information travel as the service's FindData, VolumeInfo, PathInfo and ServerInfo file
+' tasks; a SQL browse as its Browse call, whose result comes back through the callback.
 Partial Public Class ComServiceItem
 
     Private ReadOnly m_FileIOLock As New Object
@@ -31,6 +30,11 @@ Partial Public Class ComServiceItem
         SyncLock m_FileIOLock
             If FileIOConnected Then Return True
             Try
+                ' The service's calls back arrive at SPIIOBus: completed requests go to this set
+                ' and browse results to their waiting callers, where no handler (this process's own
+                ' file-IO service) has taken them yet.
+                If RalveTec.SPIIOBus.ptrFileIOResponse Is Nothing Then RalveTec.SPIIOBus.ptrFileIOResponse = AddressOf ParentClass.EnqueueFileIOResponse
+                If RalveTec.SPIIOBus.ptrBrowseResponse Is Nothing Then RalveTec.SPIIOBus.ptrBrowseResponse = AddressOf ComServiceSet.BrowseResponseReceived
                 m_FileIOFactory = OpenFactory(Of IFileIOService)(MELRADEXComConfigLib.MELRADEXComConfig.ServiceName_FileIOService, RalveTec.SPIIOBus.CallbackFileIO,
                                                                  AgentConfigId, MELRADEXComConfigLib.MELRADEXComConfig.DefaultIOMaxBuffSize)
                 m_FileIOChannel = m_FileIOFactory.CreateChannel
@@ -87,31 +91,53 @@ Partial Public Class ComServiceItem
         End If
     End Sub
 
-    ''' <summary>The error of a call that the file-IO service contract has no operation for.</summary>
-    Private Function FileIONotSupported(What As String) As MELRADEXException
-        Try
-            FileIOChannel()
-            Throw New NotSupportedException(String.Format("The file-IO service on {0} has no {1} call. ", DisplayName, What))
-        Catch ex As Exception
-            Return New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, ex.Message, MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Service, "")
-        End Try
-    End Function
-
-    ''' <summary>The next files of a folder listing on the agent; refused (see above) into exMELRADEX.</summary>
+    ''' <summary>
+    ''' The next files of a folder listing on the agent (its FindData request): the listing as the
+    ''' agent returned it, its error in exMELRADEX; FindData itself where nothing came back.
+    ''' </summary>
     Public Function FindDataRequest(FindData As MELRADEXFindData, Reg1 As String, Reg2 As String, ByRef exMELRADEX As MELRADEXException) As MELRADEXFindData
-        exMELRADEX = FileIONotSupported("find-data")
-        Return FindData
+        Dim Request As FileTaskRequest = NewInfoRequest(FileTaskRequest.ActionRequests.FindData, Reg1, Reg2)
+        Request.FindData = FindData
+        Return If(InfoRequest(Request, exMELRADEX), Request).FindData
     End Function
 
-    ''' <summary>The agent's information on a path's volume; refused (see above) into exMELRADEX.</summary>
+    ''' <summary>The agent's information on a path's volume (its VolumeInfo request), its error in exMELRADEX; VolumeInfo itself where nothing came back.</summary>
     Public Function GetVolumeInfo(VolumeInfo As MELRADEXVolumeInfoData, Reg1 As String, Reg2 As String, ByRef exMELRADEX As MELRADEXException) As MELRADEXVolumeInfoData
-        exMELRADEX = FileIONotSupported("volume-information")
-        Return VolumeInfo
+        Dim Request As FileTaskRequest = NewInfoRequest(FileTaskRequest.ActionRequests.VolumeInfo, Reg1, Reg2)
+        Request.VolumeInfo = VolumeInfo
+        Return If(InfoRequest(Request, exMELRADEX), Request).VolumeInfo
     End Function
 
-    ''' <summary>A browse request (SQL servers, databases, objects); refused (see above) into the request's ExceptionData.</summary>
+    ''' <summary>
+    ''' A browse request (SQL servers, databases, objects) to the agent's file-IO service (its Browse).
+    ''' The service returns the result through this program's callback (BrowseResponse); it is
+    ''' written into Browse (EnumeratedObjects, Flags, ExceptionData). No result within the
+    ''' connection's timeout, or a failed connection, ends with that error in ExceptionData.
+    ''' </summary>
     Public Sub FileIOBrowse(Browse As BrowseRequest)
-        Browse.ExceptionData = New MELRADEXExceptionData(FileIONotSupported("browse"))
+        Dim Reason As MELRADEXException = Nothing
+        Try
+            Dim Channel As IFileIOService = FileIOChannel()
+            Dim Wait As ComServiceSet.FileIOWait = ComServiceSet.FileIOWaitBegin(Browse.RequestId)
+            Try
+                Using New OperationContextScope(CType(Channel, IContextChannel))
+                    SetSourceHeaders()
+                    Channel.Browse(Browse)
+                End Using
+                Dim Result As BrowseRequest = TryCast(FileIOWaitEnd(Wait, CLng(CType(Channel, IContextChannel).OperationTimeout.TotalMilliseconds), Reason), BrowseRequest)
+                If Result IsNot Nothing Then
+                    Browse.EnumeratedObjects = Result.EnumeratedObjects
+                    Browse.Flags = Result.Flags
+                    Browse.ExceptionData = Result.ExceptionData
+                    Return
+                End If
+            Finally
+                ComServiceSet.FileIOWaitDrop(Browse.RequestId)
+            End Try
+        Catch ex As Exception
+            Reason = New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, ex.Message, MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Service, "")
+        End Try
+        Browse.ExceptionData = New MELRADEXExceptionData(Reason)
     End Sub
 
     ''' <summary>Sends the completion of a command back through the status hub.</summary>
@@ -119,14 +145,25 @@ Partial Public Class ComServiceItem
         Return Refused(StatusCall(Function(Channel) Channel.SendCommandCompletion(Command)))
     End Function
 
-    ''' <summary>
-    ''' A configuration to merge into the agent's. The status hub's contract carries no merge call
-    ''' (the hub asks its clients through MergeConfigCallback), so it is refused.
-    ''' </summary>
+    ''' <summary>A configuration (the XML of a DBAgentConfig) merged into the configuration of the status hub's computer (its MergeConfig).</summary>
     Public Function StatusMergeConfig(ConfigXml As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData
-        StatusCall(Function(Channel) True)
-        Throw New NotSupportedException(String.Format("The status service on {0} has no configuration-merge call. ", DisplayName))
+        Return Refused(StatusCall(Function(Channel) Channel.MergeConfig(ConfigXml, JobDisplayId, Options)))
     End Function
+
+    ''' <summary>
+    ''' Sends a browse result back to the program SourceId of this computer through its callback
+    ''' session (the file-IO service's Browse); this program's own (no SourceId, the local
+    ''' computer) goes straight to its waiting caller.
+    ''' </summary>
+    Public Sub BrowseResponse(Browse As BrowseRequest, SourceId As Guid)
+        If SourceId = Guid.Empty AndAlso Me Is ParentClass.LocalServiceItem Then
+            ComServiceSet.BrowseResponseReceived(Browse)
+            Return
+        End If
+        Dim Session = CallbackSessionFor(SourceId)
+        If Session Is Nothing Then Throw New CommunicationObjectFaultedException(String.Format("No callback connection from {0} (SourceId {1}) for its browse result. ", DisplayName, SourceId))
+        CallbackCall(Session, Sub(Callback) Callback.BrowseResponse(Browse))
+    End Sub
 End Class
 
 Partial Public Class ComServiceSet

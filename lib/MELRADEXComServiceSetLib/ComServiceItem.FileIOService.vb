@@ -327,6 +327,8 @@ Partial Public Class ComServiceSet
     ''' </summary>
     Public Sub EnqueueFileIOResponse(Request As FileTaskRequest)
         If Request Is Nothing Then Return
+        ' A caller that waits for this request (FileIOFileTaskRequest with WaitForReply) takes it.
+        If FileIOWaitComplete(Request.RequestId, Request) Then Return
         SyncLock m_FileIOResponses
             m_FileIOResponses.Enqueue(Request)
             If m_FileIOResponseThread Is Nothing Then

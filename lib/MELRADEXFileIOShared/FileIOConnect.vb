@@ -43,6 +43,8 @@ End Class
 ''' <summary>A request for the progress of running copies.</summary>
 <DataContract()> Public Class CopyProgressRequest
     <DataMember()> Public ViaServiceBus As Boolean
+    ''' <summary>The job whose copies are asked for (Guid.Empty: all of the service's).</summary>
+    <DataMember()> Public JobId As Guid
 End Class
 
 

@@ -168,16 +168,19 @@ Imports DorleTra
         DeltaFile_Seed
         FileExists
         FileUtility
-        FindData
-        FolderExists
+        ' One request under two names: FileTask dispatches FindData, the service's queue logs in for
+        ' it as ListDirectory (and for VolumeInfo as GetVolumeInfo); the members after each keep
+        ' their numbers.
+        FindData = ListDirectory
+        FolderExists = FileUtility + 2
         OpenFiles
         PathInfo
         RefreshConfig
         Rename_File
         SendFolder
         ServerInfo
-        VolumeInfo
-        WriteBlockResponse
+        VolumeInfo = GetVolumeInfo
+        WriteBlockResponse = ServerInfo + 2
         WriteFileBlockInfo
         ' 009's names (the worker)
         GenericCopy = Copy

@@ -14,6 +14,8 @@ Public Interface ISPIStatus
     <OperationContract()> Function TraceRequest(Request As RequestTrace) As MELRADEXExceptionData
     <OperationContract()> Function GetConfiguration(Options As Int32) As String
     <OperationContract()> Function GetServiceStatus(JobId As Guid, ProgramType As Integer, RequestorMachine As String, ClientVersionString As String, ClientFlags As Integer) As StatusServiceStatus
+    ' A program's configuration merged into the hub's computer (the hub's MergeConfig, which its bus reaches as MergeConfigCallback).
+    <OperationContract()> Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData
 End Interface
 
 ''' <summary>What the status hub calls back on its subscribers (006 MELRADEXStatusBus implements it in-process).</summary>
@@ -91,6 +93,13 @@ Public Interface IFileIOService
     <OperationContract()> Function SendConnectionStatusWithReply(ConnectionStatus As ConnectionStatus) As ConnectionStatus
     <OperationContract()> Function SetCredentials(Credentials As MELRADEXCredentials) As MELRADEXExceptionData
     <OperationContract()> Function TestOutboundConnection(RequestId As Guid, JobDisplayId As String, DestComputerName As String, DestConfigId As Guid, Options As Integer) As MELRADEXExceptionData
+    ' A program's file task (the service's FileIORequest, which its UDP endpoint also reaches); the completed request comes back through FileIOResponse.
+    <OperationContract(IsOneWay:=True)> Sub FileIORequest(Request As FileTaskRequest)
+    <OperationContract()> Function FileIORequestWithReply(Request As FileTaskRequest) As FileTaskRequestReply
+    ' The copies the service runs (what its callers ask of a client as CallbackGetCopyProgress).
+    <OperationContract()> Function GetCopyProgress(CopyProgressRequest As CopyProgressRequest) As FileActionStatus()
+    ' A SQL browse; the result comes back through BrowseResponse.
+    <OperationContract(IsOneWay:=True)> Sub Browse(BrowseRequest As BrowseRequest)
 End Interface
 
 ''' <summary>The file-IO service's datagram endpoint.</summary>

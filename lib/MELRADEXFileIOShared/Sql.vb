@@ -16,8 +16,10 @@ Public Class BrowseRequest
         SQLStagingBrowseFirst
         SQLStagingBrowseNext
         SQLStagingBrowseClose
-        SPI_drpDown_SQLDatabase
-        SPI_drpDown_SqlDbObjects
+        ' 009's names: one database's details are 010's database browse with Path set (its first
+        ' request); the objects browse keeps its own number, which 010 has no branch for.
+        SPI_drpDown_SQLDatabase = SQLDBBrowseFirst
+        SPI_drpDown_SqlDbObjects = 11
     End Enum
 
     <Flags()> Public Enum BrowseFlags
@@ -25,7 +27,8 @@ Public Class BrowseRequest
         LastItemInDirectory = &H1
         OnlyLocalServers = &H2
         UseSQLServerAuth = &H4
-        SPI_browseFlag_SqlDBOnly = &H8
+        ' 009's name: database-only authentication is SQL Server authentication (SQL_DBAuthenticationCodes).
+        SPI_browseFlag_SqlDBOnly = UseSQLServerAuth
     End Enum
 
     <DataMember()> Public RequestId As Guid
