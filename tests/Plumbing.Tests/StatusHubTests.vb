@@ -107,4 +107,28 @@ Public Class StatusHubTests
             Hub.Dispose()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ProgramsConfigurationIsMergedIntoTheHubsComputer()
+        Dim Config = WrittenConfig()
+        Dim Bus As RalveTec.ServiceBus = If(RalveTec.ServiceBus.cServiceBus, New RalveTec.ServiceBus(Common))
+        Dim Hub As New MELRADEXStatus(RequestTrace.RequestTypes.None, 0, False, Config, Common, New ComServiceSet(Common, Config))
+        Try
+            ' The worker sends the agent its configuration of another computer (SendConfigToAgent).
+            Dim Worker = Client(New MELRADEXComConfig(Common))
+            Assert.True(Worker.LocalServiceItem.StatusConnectToService())
+            Dim Sent As DBAgentConfig = Worker.clsMELRADEXComConfig.CloneConfigDataset
+            Dim Row = Sent.ServiceConfigs.NewServiceConfigsRow
+            Row.ServiceConfigId = Guid.NewGuid
+            Row.ComputerName = "OTHERPC"
+            Row.SendIPAddress = "10.9.8.7"
+            Sent.ServiceConfigs.AddServiceConfigsRow(Row)
+            Assert.Null(Worker.LocalServiceItem.StatusMergeConfig(Sent.GetXml, "", 0))
+            ' The hub's computer wrote it: its configuration, read again, knows the other computer.
+            Dim Written As New MELRADEXComConfig(Common)
+            Written.ValidateSendersIPAddress("OTHERPC", "10.9.8.7")
+        Finally
+            Hub.Dispose()
+        End Try
+    End Sub
 End Class
