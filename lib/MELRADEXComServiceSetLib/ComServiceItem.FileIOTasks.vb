@@ -43,6 +43,9 @@ Partial Public Class ComServiceItem
     ''' </summary>
     Public Function FileIOFileTaskRequest(Request As FileTaskRequest, Optional WaitForReply As Boolean = False, Optional TimeoutMS As Integer = 600000) As FileTaskRequest
         Dim Channel As IFileIOService = FileIOChannel()
+        ' The service answers the computer a request came from (its ReturnRequestThread compares
+        ' this name with the sender's): a program's own request starts here.
+        If Len(Request.OriginComServerName) = 0 Then Request.OriginComServerName = MachineName.LocalMachine.ComputerName
         If Not WaitForReply Then
             Using New OperationContextScope(CType(Channel, IContextChannel))
                 SetSourceHeaders()

@@ -2,8 +2,12 @@ Imports DorleTra
 
 ' Data of the SQL Server browse, backup and restore calls (010 FenraLia).
 
-''' <summary>A browse request (SQL servers, their databases, a staging path) and its answer in EnumeratedObjects.</summary>
-<DataContract(), KnownType(GetType(SPISQLServer())), KnownType(GetType(MELRADEXSqlDatabase())), KnownType(GetType(MELRADEXSqlBackupFile())), KnownType(GetType(SqlFileItem())), KnownType(GetType(Object()))>
+''' <summary>
+''' A browse request (SQL servers, their databases, a staging path) and its answer in
+''' EnumeratedObjects (one named database comes as an Object() holding its MELRADEXSqlDatabase).
+''' </summary>
+<DataContract(), KnownType(GetType(SPISQLServer())), KnownType(GetType(MELRADEXSqlDatabase())), KnownType(GetType(MELRADEXSqlBackupFile())), KnownType(GetType(SqlFileItem())), KnownType(GetType(Object())),
+ KnownType(GetType(MELRADEXSqlDatabase))>
 Public Class BrowseRequest
     Public Enum RequestTypes
         None = 0

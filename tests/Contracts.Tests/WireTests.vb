@@ -51,6 +51,14 @@ Public Class WireTests
     End Sub
 
     <Fact>
+    Public Sub BrowseResultOfOneDatabaseCrosses()
+        ' 010's answer for one named database: an Object() holding its MELRADEXSqlDatabase.
+        Dim Browse As New BrowseRequest With {.RequestId = Guid.NewGuid, .EnumeratedObjects = New Object() {New MELRADEXSqlDatabase With {.DBName = "Sales"}}}
+        Dim Received = OverTheWire(Browse)
+        Assert.Equal("Sales", CType(CType(Received.EnumeratedObjects, Object())(0), MELRADEXSqlDatabase).DBName)
+    End Sub
+
+    <Fact>
     Public Sub CommandRequestSegmentCrosses()
         Dim Command As New CommandRequest With {
             .RequestId = Guid.NewGuid, .CommandType = CommandRequest.CommandTypes.RequestPublisherStart,
