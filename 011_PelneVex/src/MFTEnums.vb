@@ -202,7 +202,9 @@ Public Class MFTEnums
     SupportsFTP = 512
     ' The status monitor's (021) names: a computer that runs a scheduler (a ServiceConfigs row's
     ' Flags), and ServiceConfigsFlags' Scheduler bit (Server_ServiceConfigsFlags.Scheduler).
-    HasScheduler = 1024
+    ' One bit with the scheduler bit that 024's LoadServersList reads from a configuration's Flags
+    ' (128, Server_ServiceConfigsFlags.Scheduler).
+    HasScheduler = 128
     HasAgentScheduler = 128
     ' 009's names (the worker)
     AgentFlags_Com = &H2
@@ -366,6 +368,8 @@ Public Class MFTEnums
     WS2007FederationHttp = 13
     NetTcpMTOM = 14
     UDP = 15
+    ' 024's name: the UDP broadcast connection (discovery)
+    Broadcast = UDP
   End Enum
 
   <Flags> Public Enum CompletedActions_Flags
@@ -902,6 +906,8 @@ Public Class MFTEnums
     TraceIOServiceForAllRuleSets = TraceIOForAllRuleSets
     TraceJournalServiceForAllRuleSets = TraceJournalForAllRuleSets
     ServiceFlag_AlwaysPromptUserForElevation = DisplayUACPrompt
+    ' 024's name: the scheduler bit it sets in a configuration's Flags (LoadServersList reads 128)
+    Flg_ScheduleSync = Scheduler
   End Enum 'Server_ServiceConfigsFlags
 
   <Flags> Public Enum SmtpProfile_Flags

@@ -43,8 +43,8 @@ Partial Module SyncEndpointGlobals
             If SchedItem Is Nothing Then
                 Dim NewConfig = ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(ServiceItem.ComServerName, "",
                 CType(32, PelneVex.MFTEnums.AgentConfig_Flags),
-                PelneVex.MFTEnums.BindingTypes.NamedPipeBinding,
-                PelneVex.MFTEnums.EncryptionTypes.Clear, 0,
+                SPIComConfigLib.BindingTypes.WcfIPCDuplex,
+                SPIComConfigLib.EncryptionTypes.Both, 0,
                 PelneVex.MFTEnums.Server_ServiceConfigsFlags.None)
                 If MarkAsScheduler Then
                     NewConfig.Flags =

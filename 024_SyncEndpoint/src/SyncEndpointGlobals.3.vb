@@ -925,7 +925,7 @@ Partial Module SyncEndpointGlobals
          cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.AgentConnections)
 
          'ArchiveRules
-         Dim ArchiveRuleIds As List(Of Integer) = (From a As DBTables.ArchiveRulesRow In ImportDB.ArchiveRules Select a.ArchiveRuleId).ToList
+         Dim ArchiveRuleIds As List(Of Guid) = (From a As DBTables.ArchiveRulesRow In ImportDB.ArchiveRules Select a.ArchiveRuleId).ToList
          Dim DeleteArchiveRules As System.Collections.Generic.IEnumerable(Of DBTables.ArchiveRulesRow) = From s As DBTables.ArchiveRulesRow In cSyncDBAccess.Tables.ArchiveRules Where ArchiveRuleIds.Contains(s.ArchiveRuleId) = False
          Dim DeleteArchiveRulesList As List(Of DBTables.ArchiveRulesRow) = (From s As DBTables.ArchiveRulesRow In DeleteArchiveRules Select s).ToList
          If DeleteArchiveRulesList.Count > 0 Then

@@ -607,7 +607,7 @@ Public Class SyncEndpointWindow
 
                ' The executable path is quoted so that an AppPath containing spaces still works.
                ' The Shell call runs on a task and does not wait for the process.
-               Task.Factory.StartNew(Sub() Shell(Chr(34) + cmd + Chr(34) + " " + startargs, AppWinStyle.NormalFocus, False, -1))
+               Task.Factory.StartNew(Sub() Interaction.Shell(Chr(34) + cmd + Chr(34) + " " + startargs, AppWinStyle.NormalFocus, False, -1))
             End If
          End If
       Catch ex As Exception

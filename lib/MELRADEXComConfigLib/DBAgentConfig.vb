@@ -170,6 +170,8 @@ Partial Public Class DBAgentConfig
             AddColumn(Me, "TracePath", GetType(String), "")
             AddColumn(Me, "VersionMajor", GetType(Integer), 0)
             AddColumn(Me, "VersionMinor", GetType(Integer), 0)
+            ' 024's name: the computer's server type (the Servers table's SV_Type)
+            AddColumn(Me, "ServerType", GetType(Integer), 0)
             PrimaryKey = {Columns("ServiceConfigId")}
         End Sub
         Public Function NewServiceConfigsRow() As ServiceConfigsRow
@@ -444,6 +446,14 @@ Partial Public Class DBAgentConfig
         Public Function IsVersionMinorNull() As Boolean
             Return IsNull("VersionMinor")
         End Function
+        Public Property ServerType As Integer
+            Get
+                Return CType(Me("ServerType"), Integer)
+            End Get
+            Set(value As Integer)
+                Me("ServerType") = value
+            End Set
+        End Property
         Public Function GetAgentConfigsRows() As AgentConfigsRow()
             Return CType(GetChildRows("ServiceConfigs_AgentConfigs"), AgentConfigsRow())
         End Function

@@ -64,6 +64,17 @@ Public Class ConnectionConfig
             m_Row.TimeoutSeconds = value
         End Set
     End Property
+    ''' <summary>024's names: PortNumber, and the Flags as a number.</summary>
+    Public ReadOnly Property Port As Integer
+        Get
+            Return PortNumber
+        End Get
+    End Property
+    Public ReadOnly Property Flags As Integer
+        Get
+            Return m_Row.Flags
+        End Get
+    End Property
     Public Property AgentConfigFlags As General.Flags32
         Get
             Return CType(m_Row.Flags, General.Flags32)
@@ -161,6 +172,22 @@ Public Class ServiceConfig
     Public ReadOnly Property ComputerNameUpper As String
         Get
             Return ComputerName.ToUpperInvariant
+        End Get
+    End Property
+    ''' <summary>024's names: the computer's name, its server type and the database its configuration came from.</summary>
+    Public ReadOnly Property ServerName As String
+        Get
+            Return ComputerName
+        End Get
+    End Property
+    Public ReadOnly Property ServerType As Integer
+        Get
+            Return m_Row.ServerType
+        End Get
+    End Property
+    Public ReadOnly Property DBGuid As String
+        Get
+            Return m_Row.DBGUID.ToString
         End Get
     End Property
     Public ReadOnly Property HasScheduler As Boolean
@@ -269,9 +296,25 @@ Public Class ServiceConfig
             FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceTrayApp) = value
         End Set
     End Property
+    ''' <summary>The services' traces wrap (024's one setting for the IO, journal and status traces).</summary>
+    Public Property TraceWrap As Boolean
+        Get
+            Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceIOWrap Or MFTEnums.Server_ServiceConfigsFlags.TraceJournalWrap Or MFTEnums.Server_ServiceConfigsFlags.TraceStatusWrap)
+        End Get
+        Set(value As Boolean)
+            FlagSet(MFTEnums.Server_ServiceConfigsFlags.TraceIOWrap Or MFTEnums.Server_ServiceConfigsFlags.TraceJournalWrap Or MFTEnums.Server_ServiceConfigsFlags.TraceStatusWrap) = value
+        End Set
+    End Property
     Public ReadOnly Property ClientCreatesConnection As Boolean
         Get
             Return FlagSet(MFTEnums.Server_ServiceConfigsFlags.ClientCreatesConnection)
+        End Get
+    End Property
+
+    ''' <summary>All the connections of this computer's services (024's name).</summary>
+    Public ReadOnly Property DestinationConfigs As List(Of ConnectionConfig)
+        Get
+            Return (From a In m_Row.GetAgentConfigsRows Select New ConnectionConfig(a, m_Row.ComputerName)).ToList
         End Get
     End Property
 
