@@ -21,6 +21,18 @@ Partial Public Class DBTables
         RootPathChanged = &H800000
     End Enum
 
+    Partial Public Class RootPathsDataTable
+        ''' <summary>
+        ''' The database keys root paths by RootPathId, a column this table holds only once a fill
+        ''' has brought it from the database (the data set keys them by relation and root number):
+        ''' a new row then gets a new id, as the database would give it.
+        ''' </summary>
+        Public Overrides Sub EndInit()
+            MyBase.EndInit()
+            AddHandler TableNewRow, Sub(sender, e) If Columns.Contains("RootPathId") Then e.Row("RootPathId") = Guid.NewGuid
+        End Sub
+    End Class
+
     Partial Public Class ServersRow
         ''' <summary>The server's type (SV_Type), as 019's server item names it.</summary>
         Public ReadOnly Property ServerType As Integer

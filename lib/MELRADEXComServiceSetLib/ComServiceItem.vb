@@ -105,6 +105,12 @@ Partial Public Class ComServiceItem
         Dim Binding As Binding = ParentClass.clsMELRADEXComConfig.CreateBinding(Port.BindingType, Encryption, ParentClass.clsMELRADEXComConfig.DefaultMaxBuffSize, False, Timeout)
         Dim Factory As New DuplexChannelFactory(Of TChannel)(New InstanceContext(Callback), Binding, Address)
         Factory.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = Security.X509CertificateValidationMode.None
+        ' Mono's transaction-flow channel factory makes a TransactionScope of its own the opening
+        ' thread's ambient transaction and never ends it (SQL on that thread would then enlist in
+        ' it): the factory is opened here and the thread's ambient transaction put back.
+        Dim Ambient As Transactions.Transaction = Transactions.Transaction.Current
+        Factory.Open()
+        Transactions.Transaction.Current = Ambient
         Return Factory
     End Function
 

@@ -422,6 +422,8 @@ static class Values
     {
         DateTime d => d,
         string s => DateTime.Parse(s, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces),
+        // A 'yyyymmdd' literal written to a datetime column: SQLite's numeric affinity keeps it as a number.
+        long l when l >= 17530101 && l <= 99991231 => DateTime.ParseExact(l.ToString(CultureInfo.InvariantCulture), "yyyyMMdd", CultureInfo.InvariantCulture),
         _ => throw new SqlError(241, 16, "Conversion failed when converting date and/or time from character string."),
     };
 

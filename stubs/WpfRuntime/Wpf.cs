@@ -38,6 +38,9 @@ namespace System.Windows.Media
         public SolidColorBrush(Color color) { Color = color; }
         public Color Color { get; set; }
     }
+
+    /// <summary>An icon or picture (the endpoint's start and client configuration take the window's icon).</summary>
+    public abstract class ImageSource { }
 }
 
 namespace System.Windows.Input
