@@ -687,7 +687,7 @@ Public Class SyncEndpointWindow
          'Create any monitorjobs and start them
          CreateMonitorJobs()
 
-         For Each JobPackage In MonitorJobs
+         For Each JobPackage In MonitorJobs.ToList
             CancelMonitorJob(JobPackage)
          Next
       Catch ex As Exception
