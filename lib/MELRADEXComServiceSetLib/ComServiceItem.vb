@@ -110,7 +110,7 @@ Partial Public Class ComServiceItem
         ' it): the factory is opened here and the thread's ambient transaction put back.
         Dim Ambient As Transactions.Transaction = Transactions.Transaction.Current
         Factory.Open()
-        Transactions.Transaction.Current = Ambient
+        If Transactions.Transaction.Current IsNot Ambient Then Transactions.Transaction.Current = Ambient
         Return Factory
     End Function
 
