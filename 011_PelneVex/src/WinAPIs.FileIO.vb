@@ -39,6 +39,10 @@ Partial Public Class WinAPIs
     NoNetOrBadPath = 1203 ' ERROR_NO_NET_OR_BAD_PATH
     NoNetwork = 1222 ' ERROR_NO_NETWORK
     NetworkUnreachable = 1231 ' ERROR_NETWORK_UNREACHABLE
+    ' the file-IO service's FileIOItem (016/017)
+    ERROR_HANDLE_EOF = 38
+    ERROR_DIR_NOT_EMPTY = 145
+    ERROR_MORE_DATA = 234
   End Enum
 
   Public Enum StreamIds As Integer
@@ -137,6 +141,8 @@ Partial Public Class WinAPIs
     CopyAllowed = &H2
     DelayUntilReboot = &H4
     WriteThrough = &H8
+    ' the file-IO service's name (017)
+    REPLACE_EXISTING = ReplaceExisting
   End Enum
 
   Public Enum GET_FILEEX_INFO_LEVELS As Integer
@@ -155,6 +161,7 @@ Partial Public Class WinAPIs
 
   Public Enum EIOControlCode As UInteger
     FsctlSetSparse = &H900C4UI
+    FsctlSetCompression = &H9C040UI
   End Enum
 
   <StructLayout(LayoutKind.Sequential)>
@@ -429,5 +436,116 @@ Partial Public Class MELRADEXEnums
     SKIPDATA_FOLDER = 68
   End Enum
 
+End Class
+
+' The file-IO item's (016/017 FileIOItem) Win32 calls, as Windows declares them, and the records
+' it keeps beside a file's data (written from their callers: the record layouts are ours).
+Partial Public Class WinAPIs
+  ''' <summary>
+  ''' The header of one record in an archive simulation or a saved security stream: the kind of
+  ''' record, its flags, and the byte counts of the name and the data that follow it.
+  ''' </summary>
+  <StructLayout(LayoutKind.Sequential, Pack:=4)>
+  Public Structure MELRADEX_SimStream
+    Public Type As MELRADEXEnums.MELRADEX_SimStreamTypes
+    Public Flags As Integer
+    Public NameLength As Integer
+    Public DataLength As Integer
+  End Structure
+
+  ''' <summary>The dates of an archive file as FILETIMEs (UTC): when the original was created and when it was archived.</summary>
+  <StructLayout(LayoutKind.Sequential, Pack:=4)>
+  Public Structure MELRADEX_ArchiveDates
+    Public CreateDate As Long
+    Public ArchiveDate As Long
+  End Structure
+
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function BackupRead(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As IntPtr, nNumberOfBytesToRead As Integer, ByRef lpNumberOfBytesRead As Integer,
+                                    bAbort As Boolean, bProcessSecurity As Boolean, ByRef lpContext As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function BackupWrite(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As IntPtr, nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer,
+                                     bAbort As Boolean, bProcessSecurity As Boolean, ByRef lpContext As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function BackupSeek(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, dwLowBytesToSeek As UInteger, dwHighBytesToSeek As UInteger,
+                                    ByRef lpdwLowByteSeeked As UInteger, ByRef lpdwHighByteSeeked As UInteger, ByRef lpContext As IntPtr) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function DeleteFile(lpFileName As String) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function MoveFileEx(lpExistingFileName As String, lpNewFileName As String, dwFlags As MoveFileOptions) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function CreateDirectory(lpPathName As String, lpSecurityAttributes As IntPtr) As Boolean
+  End Function
+  ''' <summary>SetFileTime with each time as a one-element FILETIME array; Nothing leaves that time unchanged.</summary>
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function SetFileTime(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpCreationTime As Long(), lpLastAccessTime As Long(), lpLastWriteTime As Long()) As Boolean
+  End Function
+  <DllImport("kernel32.dll", SetLastError:=True)>
+  Public Shared Function WriteFile(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As Byte(), nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, lpOverlapped As IntPtr) As Boolean
+  End Function
+  <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
+  Public Shared Function GetFileSecurity(lpFileName As String, RequestedInformation As SECURITY_INFORMATION, pSecurityDescriptor As IntPtr, nLength As Integer, ByRef lpnLengthNeeded As Integer) As Boolean
+  End Function
+End Class
+
+Partial Public Class MELRADEXEnums
+  ''' <summary>
+  ''' Kinds of record in an archive simulation or a saved security stream. The values are ours;
+  ''' the three names of the security record (written by WriteBlock and SetSecurityDescriptor,
+  ''' looked for by GetSecurityDescriptor) are one value.
+  ''' </summary>
+  Public Enum MELRADEX_SimStreamTypes As Integer
+    SecurityDescriptor = 1
+    MELRADEX_SecurityData = SecurityDescriptor
+    MELRADEX_SECURITY_STREAM = SecurityDescriptor
+    MELRADEX_ArchiveDates = 2
+  End Enum
+
+  ' Trace levels that the file-IO item passes where MELRADEX_RoutinePush takes its trace argument
+  ' (-2: the caller's setting, 1: traced). The values are ours.
+  Public Enum StackFieldTypes As Integer
+    stkIgnoreFields = -2
+  End Enum
+
+  Public Enum ModuleIDs As Integer
+    FileIO = -2
+  End Enum
+
+  Public Enum MELRADEX_RoutineType As Integer
+    StandardLogThreshold = -2
+  End Enum
+
+  Public Enum DebugLevel As Integer
+    DebugAll = 1
+  End Enum
+
+  ''' <summary>A routine's trace level, and the log detail bit that traces full security descriptors (logDetail's).</summary>
+  Public Enum MELRADEXLogLevels As Long
+    DefaultForRoutine = -2
+    Detail = LogDetailLevels.logDetail
+  End Enum
+
+  ''' <summary>The log detail bit that traces the streams of a file (IODetail's; the value is ours).</summary>
+  Public Enum MELRADEXLogTypes As Long
+    MELRADEX_LOG_DEBUG_STREAMS = LogDetailLevels.IODetail
+  End Enum
+
+  ''' <summary>How a routine's entry is logged (the values are ours).</summary>
+  <Flags> Public Enum LogAttr As Integer
+    None = 0
+    NoTrace = &H1
+    NoLogTaskId = &H2
+  End Enum
+
+  ''' <summary>
+  ''' Name masks of the temporary files that editors leave beside a document (lower case, for
+  ''' Like): the rule set's exclude masks of temporary files (009 RuleItem) without their "-".
+  ''' </summary>
+  Public Shared ReadOnly TemporaryFileMasks As String() = {"*.tmp", "~*.doc", "~$*.doc?", "~$*.xls?", "~$*.ppt?", "*.bak", "*.dwl"}
 End Class
 End Namespace

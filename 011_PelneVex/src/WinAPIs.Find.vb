@@ -66,5 +66,12 @@ Public Class MELRADEXSafeFindHandle
   Protected Overrides Function ReleaseHandle() As Boolean
     Return WinAPIs.FindClose(handle)
   End Function
+
+  ''' <summary>The search handle's value (for the log).</summary>
+  Public ReadOnly Property HandlePtr As IntPtr
+    Get
+      Return handle
+    End Get
+  End Property
 End Class
 End Namespace

@@ -28,6 +28,10 @@ Partial Public Class WinAPIs
     ' CreateFile's flags in the same argument (018)
     BACKUP_SEMANTICS = &H2000000
     OVERLAPPED = &H40000000
+    ' the file-IO service's names (017)
+    [ReadOnly] = FILE_ATTRIBUTE_READONLY
+    Hidden = FILE_ATTRIBUTE_HIDDEN
+    NotContentIndexed = FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
   End Enum
 
   <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)> Public Structure SHARE_INFO_502

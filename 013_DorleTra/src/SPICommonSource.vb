@@ -70,6 +70,26 @@ Public Module SPICommonSource
     End Function
 
     <Extension>
+    Public Function SPI_IsWin2003(ByVal c As MELRADEXCommon) As Boolean
+        Return c.MELRADEX_IsWin2003()
+    End Function
+
+    <Extension>
+    Public Function SPI_IsWinXP(ByVal c As MELRADEXCommon) As Boolean
+        Return c.MELRADEX_IsWinXP()
+    End Function
+
+    <Extension>
+    Public Sub SPI_Sleep(ByVal c As MELRADEXCommon, ByVal Duration As Int32, Optional ByVal ReturnOnAnyEvent As Boolean = False)
+        c.MELRADEX_Sleep(Duration, ReturnOnAnyEvent)
+    End Sub
+
+    <Extension>
+    Public Function SPI_TerminateProgram(ByVal c As MELRADEXCommon) As Boolean
+        Return c.MELRADEX_TerminateProgram
+    End Function
+
+    <Extension>
     Public Sub SPI_ErrAttach(ByVal c As MELRADEXCommon, Optional ByVal Number As Int32 = 0, Optional ByVal Desc As String = "", Optional ByVal ClearIt As Boolean = True,
                              Optional ByVal RaiseIt As Boolean = False, Optional ByVal DLLErrorCode As Int32 = -1, Optional ByVal AddToSaved As Boolean = False,
                              Optional ByVal EventSeverity As MELRADEXCommon.EventSeverity = MELRADEXCommon.EventSeverity.Event_None,

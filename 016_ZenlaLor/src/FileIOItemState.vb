@@ -119,7 +119,6 @@ Partial Friend Class FileIOItem
 
   Friend Property CalculateCRC As Boolean
   Friend Property EOF As Boolean
-  Friend Property EndOfStream As Boolean
   Friend Property TraceLogId As String
   Friend Property PathServerName As String
   Friend Property CurThreadPoolItem As ThreadPoolItem

@@ -201,11 +201,11 @@ Public Class SPIVss : Implements IDisposable
                     .SnapshotPath = .VSSFunctions.DoSnapShot(.NativeVolumePath, cEx)
                     ' Info-level results are ignored. Error and above are logged, and Abort and
                     ' above end the attempt at once.
-                    If cEx IsNot Nothing AndAlso cEx.EventSeverity > DorleTra.SPICommon.EventSeverity.Info Then
-                        If cEx.EventSeverity >= DorleTra.SPICommon.EventSeverity.Error Then
+                    If cEx IsNot Nothing AndAlso cEx.EventSeverity > DorleTra.MELRADEXCommon.EventSeverity.Info Then
+                        If cEx.EventSeverity >= DorleTra.MELRADEXCommon.EventSeverity.Error Then
                             cSPI.cSPILog.InsertMsg("Error creating snapshot. " & Environment.NewLine & SPIException.SPI_ExceptionMessage(cEx), True)
                         End If
-                        If cEx.EventSeverity >= DorleTra.SPICommon.EventSeverity.Abort Then
+                        If cEx.EventSeverity >= DorleTra.MELRADEXCommon.EventSeverity.Abort Then
                             .SnapshotPath = ""
                             Exit Do
                         End If

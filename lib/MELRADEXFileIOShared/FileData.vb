@@ -408,11 +408,13 @@ End Class
     <DataMember()> Public IsFileCatalystServer As Boolean
 End Class
 
-''' <summary>Flags of a file utility request.</summary>
+''' <summary>Flags of a file utility request. The field also carries MELRADEX_File_Utility_Flags
+''' (set by the service's close): a close asked to delete the file is the one that deletes its
+''' target, so those two meet; the archive-extract bit is ours, clear of the others.</summary>
 <Flags()> Public Enum MELRADEX_File_Flags
     None = 0
-    MELRADEX_DELETETARGETONFAILURE = &H1
-    MELRADEX_ARCHIVE_EXTRACT = &H2
+    MELRADEX_DELETETARGETONFAILURE = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.DeleteFile
+    MELRADEX_ARCHIVE_EXTRACT = &H8
 End Enum
 
 ''' <summary>The file utility's requests under the service's names (bits above MELRADEX_File_Utility_Req's).</summary>

@@ -100,3 +100,12 @@ Partial Public Class FileActionStatus
   <DataMember()> Public RetransmitsPerSec As Double
 End Class
 
+
+''' <summary>A request to close the handles that others hold open on a file (a server's open files), and its outcome.</summary>
+<DataContract()> Public Class MELRADEXForceClose
+  <DataMember()> Public Version As Integer
+  <DataMember()> Public Flags As Integer
+  <DataMember()> Public FilePath As String
+  <DataMember()> Public FilesClosed As Integer
+  <DataMember()> Public ErrorCode As Integer
+End Class

@@ -1040,6 +1040,9 @@ End Enum
         ACK = &H80000000
         ' The older files' name for the end-of-file mark (016/017).
         WriteEndOfData = EndOfFile
+        ' The writer's name (016 FileIOItem.WriteBlock) for a block that carries backup stream
+        ' headers, which the reader marks IsBackupStream: one bit.
+        BackupSecurityData = IsBackupStream
     End Enum
 
     ''' <summary>The same field's bits under their stream names.</summary>
