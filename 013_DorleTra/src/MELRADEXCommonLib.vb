@@ -581,6 +581,10 @@ Partial Public Class MELRADEXCommon
         ServiceFault = Event_AppFail
         ' 009's names (the worker)
         SPIEventSeverityInfo = Event_Detail
+        ' The snapshot code's (016 SPIVss) name: an error that ends the attempt
+        Abort = Event_JobFail
+        ' 017 FileIOItem's name: a read or write that failed outright
+        Err_Fatal = Event_JobFail
     End Enum
 
     ''' <summary>
@@ -976,6 +980,14 @@ Partial Public Class MELRADEXCommon
         TargetFileAccess = 375
         TruncateCategory = 376
         VerifyCopyErrors = 377
+        ' The file item's (017 FileIOItem) categories of a close that failed in part; the values are ours.
+        Source_File_IO_Failure = 401
+        Destination_File_IO_Failure = 402
+        Destination_Date_Set_Failure = 403
+        Security_Copy_Failure = 404
+        Security_Set_Failure = 405
+        FieldEscalation = 406
+        MFT_RuntimeError = 407
     End Enum
 
 

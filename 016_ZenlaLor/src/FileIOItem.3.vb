@@ -84,7 +84,7 @@ Partial Friend Class FileIOItem
 					If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Passed path {FullPath} is not a folder. Returned attributes={Attribs.ToString}", True)
 				End If
 			End If
-		Catch ex As Azure.Storage.StorageException
+		Catch ex As Storage.StorageException
 			If disposedValue Then
 				Exit Function ' If the class is no longer valid then there is no need to process this error.
 			Else

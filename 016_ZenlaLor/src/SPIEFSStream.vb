@@ -108,9 +108,9 @@ Public Class SPIEFSStream
 
             m_AccessType = DesiredAccess
             If DesiredAccess And AccessFlags.GENERIC_READ Then
-                RetCode = OpenEncryptedFileRaw(FilePath.InternalPath(FailIfNorm:=True), EFS_TYPEFLAG_OPEN_FOR_READ, m_pvEFSContext)
+                RetCode = OpenEncryptedFileRaw(FilePath.InternalPath(), EFS_TYPEFLAG_OPEN_FOR_READ, m_pvEFSContext)
             Else
-                RetCode = OpenEncryptedFileRaw(FilePath.InternalPath(FailIfNorm:=True), EFS_TYPEFLAG_CREATE_FOR_WRITE, m_pvEFSContext)
+                RetCode = OpenEncryptedFileRaw(FilePath.InternalPath(), EFS_TYPEFLAG_CREATE_FOR_WRITE, m_pvEFSContext)
             End If
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then _
@@ -167,7 +167,7 @@ Public Class SPIEFSStream
                         Dim Timeout As TimeSpan = TimeSpan.FromSeconds(60)
                         If Not m_EFSReturned.WaitOne(Timeout) Then
                             m_EFSReturnedTimeout = True
-                            Throw New MELRADEXException(cMELRADEX, String.Format(MELRADEX_Msg(5822), Timeout.TotalSeconds))
+                            Throw New MELRADEXException(cMELRADEX, Desc:=String.Format(MELRADEX_Msg(5822), Timeout.TotalSeconds))
                         End If
                         ' All three events are manual-reset, so each is reset right after a
                         ' successful wait. Otherwise the next wait would pass at once without a
@@ -272,7 +272,7 @@ Public Class SPIEFSStream
                     ' ends the transfer.
                     If Not (m_EFSReturned.WaitOne(Timeout)) Then
                         m_EFSReturnedTimeout = True
-                        Throw New MELRADEXException(cMELRADEX, String.Format(MELRADEX_Msg(5823), Timeout.TotalSeconds))
+                        Throw New MELRADEXException(cMELRADEX, Desc:=String.Format(MELRADEX_Msg(5823), Timeout.TotalSeconds))
                     End If
 
                     m_EFSReturned.Reset()
@@ -299,7 +299,7 @@ Public Class SPIEFSStream
                     Dim Timeout As TimeSpan = TimeSpan.FromSeconds(60)
                     If Not m_EFSReturned.WaitOne(Timeout) Then
                         m_EFSReturnedTimeout = True
-                        Throw New MELRADEXException(cMELRADEX, String.Format(MELRADEX_Msg(5824), Timeout.TotalSeconds))
+                        Throw New MELRADEXException(cMELRADEX, Desc:=String.Format(MELRADEX_Msg(5824), Timeout.TotalSeconds))
                     End If
                     ' Reset right away so the next wait blocks until EFS calls back with a new
                     ' buffer.
@@ -505,7 +505,7 @@ Public Class SPIEFSStream
                 Dim Timeout As TimeSpan = TimeSpan.FromSeconds(60)
                 If Not (m_ReturnToEFS.WaitOne(Timeout)) Then
                     m_ReturnToEFSTimeout = True
-                    m_Exception = New MELRADEXException(cMELRADEX, String.Format(MELRADEX_Msg(5825), Timeout.TotalSeconds))
+                    m_Exception = New MELRADEXException(cMELRADEX, Desc:=String.Format(MELRADEX_Msg(5825), Timeout.TotalSeconds))
                     ' Any nonzero return makes EFS abandon the transfer. m_Exception keeps the
                     ' cause, and Read and Write check it after each successful wait.
                     RetCode = APIErrors.ERROR_INTERNET_TIMEOUT ' Timeout
@@ -588,7 +588,7 @@ Public Class SPIEFSStream
             Dim Timeout As TimeSpan = TimeSpan.FromSeconds(60)
             If Not (m_ReturnToEFS.WaitOne(Timeout)) Then
                 m_ReturnToEFSTimeout = True
-                m_Exception = New MELRADEXException(cMELRADEX, String.Format(MELRADEX_Msg(5826), Timeout.TotalSeconds))
+                m_Exception = New MELRADEXException(cMELRADEX, Desc:=String.Format(MELRADEX_Msg(5826), Timeout.TotalSeconds))
                 RetCode = APIErrors.ERROR_INVALID_FUNCTION ' Timeout
                 m_ReturnToEFS.Reset()
                 Exit Function

@@ -144,9 +144,9 @@ Partial Class FileIOItem
                     ' being preserved. A failure here does fail the call, even though it then
                     ' jumps to NoErrorExit.
                     If (m_FileRequest2.Flags And MELRADEX_File_Request_Flags2.MELRADEX_PRESERVE_ATTRIBUTES) <> 0 AndAlso (m_FileRequest2.CurIOAttributes And FileAttributes.Archive) <> 0 Then
-                        If Not SetFileAttributes(m_FilePathInfo.InternalPath, m_FileRequest2.CurIOAttributes And Not FileAttributes.Archive) Then
+                        If Not WinAPIs.SetFileAttributes(m_FilePathInfo.InternalPath, m_FileRequest2.CurIOAttributes And Not FileAttributes.Archive) Then
                             m_LastError = Marshal.GetLastWin32Error
-                            RequestInfo.EventCategory = EventCategory.Source_File_IO_Failure
+                            RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Source_File_IO_Failure
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("SetFileAttributes failed. Error={0} {1}", m_LastError, DecodeAPIError(m_LastError)))
                             End If
@@ -172,7 +172,7 @@ Partial Class FileIOItem
                 ' &H20.
                 If (m_FileRequest2.Flags And MELRADEX_File_Request_Flags2.MELRADEX_COPY_FILE_ATTRIB_SOURCE_FOLDER) <> 0 AndAlso m_FilePathInfo.Directory <> "\" Then
                     Dim dirAttribs As FileAttributes
-                    dirAttribs = GetFileAttributes(cMELRADEX.MELRADEX_GetDirFromPath(m_FilePathInfo.InternalPath))
+                    dirAttribs = WinAPIs.GetFileAttributes(cMELRADEX.MELRADEX_GetDirFromPath(m_FilePathInfo.InternalPath))
                     m_FileRequest2.NewIOAttributes = (m_FileRequest2.NewIOAttributes And Not FileAttributes.NotContentIndexed) Or (dirAttribs And FileAttributes.NotContentIndexed)
                 End If
 
@@ -216,14 +216,14 @@ Partial Class FileIOItem
                                         ' Under MFT a missing file is accepted and its error is
                                         ' cleared. Any other error aborts, and ERROR_INVALID_DATA
                                         ' is escalated.
-                                        If m_LastError = DefaultAPIErrors.ERROR_INVALID_DATA Then RequestInfo.EventCategory = EventCategory.FieldEscalation
+                                        If m_LastError = DefaultAPIErrors.ERROR_INVALID_DATA Then RequestInfo.EventCategory = MELRADEXCommon.EventCategory.FieldEscalation
                                         GoTo ErrorExit
                                     Else : m_LastError = DefaultAPIErrors.ERROR_SUCCESS 'Defrag for exchange and SQL use the MELRADEX_QUIET_MODE so that no error is logged if file does not exist.
                                     End If
                                 Else
                                     ' Outside MFT any failed check aborts. Both a missing file and
                                     ' ERROR_INVALID_DATA are escalated.
-                                    If m_LastError = DefaultAPIErrors.ERROR_FILE_NOT_FOUND OrElse m_LastError = DefaultAPIErrors.ERROR_INVALID_DATA Then RequestInfo.EventCategory = EventCategory.FieldEscalation
+                                    If m_LastError = DefaultAPIErrors.ERROR_FILE_NOT_FOUND OrElse m_LastError = DefaultAPIErrors.ERROR_INVALID_DATA Then RequestInfo.EventCategory = MELRADEXCommon.EventCategory.FieldEscalation
                                     GoTo ErrorExit
                                 End If
                             End If
@@ -248,14 +248,14 @@ Partial Class FileIOItem
                                 bUseBackupPrivilege = True
                             End If
                         End If
-                        If GetSecurityDescriptor(DestSecDesc, bUseBackupPrivilege) = True Then
+                        If GetSecurityDescriptor(DestSecDesc, bUseBackupPrivilege, False) = True Then
                             If SetSecurityDescriptor(DestSecDesc, bUseBackupPrivilege, False, m_FilePathInfo) = False Then
                                 ' Security copy failures set only the event category, not
                                 ' m_LastError, so they do not fail the close.
-                                RequestInfo.EventCategory = EventCategory.Security_Copy_Failure
+                                RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Security_Copy_Failure
                             End If
                         Else
-                            RequestInfo.EventCategory = EventCategory.Security_Copy_Failure
+                            RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Security_Copy_Failure
                         End If
                     End If
 
@@ -265,7 +265,7 @@ Partial Class FileIOItem
                     If (m_FileRequest2.CurIOAttributes And FileAttributes.ReadOnly) <> 0 Then
                         'Set ReadOnly attribute off so that rename will succeed
                         FileCurAttributes = m_FileRequest2.CurIOAttributes And Not FileAttributes.ReadOnly
-                        If SetFileAttributes(m_DestinationPathInfo.InternalPath, FileCurAttributes) Then
+                        If WinAPIs.SetFileAttributes(m_DestinationPathInfo.InternalPath, FileCurAttributes) Then
                             m_FileRequest2.CurIOAttributes = FileCurAttributes
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                                 cMELRADEX.cMELRADEXLog.InsertMsg("SetFileAttributes successfully reset Read-Only on destination.")
@@ -316,7 +316,7 @@ Partial Class FileIOItem
                                     'Set ReadOnly attribute off so that rename will succeed
                                     Dim FileCurAttributes As FileAttributes
                                     FileCurAttributes = m_FileRequest2.CurIOAttributes And Not FileAttributes.ReadOnly
-                                    If SetFileAttributes(m_DestinationPathInfo.InternalPath, FileCurAttributes) Then
+                                    If WinAPIs.SetFileAttributes(m_DestinationPathInfo.InternalPath, FileCurAttributes) Then
                                         m_FileRequest2.CurIOAttributes = FileCurAttributes
                                     End If
                                 End If
@@ -336,7 +336,7 @@ Partial Class FileIOItem
                     If m_LastError = DefaultAPIErrors.ERROR_SUCCESS Then
                         GoTo No_Rename_Error
                     End If
-                    RequestInfo.EventCategory = EventCategory.Destination_File_IO_Failure
+                    RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Destination_File_IO_Failure
                     'Always delete temp file if it still exist.
                     Dim SaveError As APIErrors = m_LastError
                     DeleteFile(m_FilePathInfo, CopyStats, TempDeleted)
@@ -388,7 +388,7 @@ No_Rename_Error:
                     ' security failures, this one fails the call.
                     If IsEFS AndAlso (m_FileRequest2.SecFlags And (MELRADEX_File_Request_Flags2.MELRADEX_SECURITY_DESC_IS_DACL Or MELRADEX_File_Request_Flags2.MELRADEX_SECURITY_DESC_IS_SACL)) <> 0 Then
                         m_LastError = DefaultAPIErrors.INVALID_PARAMETER
-                        RequestInfo.EventCategory = EventCategory.Security_Set_Failure
+                        RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Security_Set_Failure
                     Else
                         Dim DestSecDesc As MELRADEXSecurityDescriptor
                         Dim bUseBackupPrivilege As Boolean
@@ -417,7 +417,7 @@ No_Rename_Error:
                             End If
                         Else
                             If SetSecurityDescriptor(DestSecDesc, bUseBackupPrivilege, ActnPath.StorageType = StorageTypes.UNC_S3 OrElse ActnPath.StorageType = StorageTypes.UNC_AZ OrElse ActnPath.StorageType = StorageTypes.UNC_GS, m_DestinationPathInfo) = False Then
-                                RequestInfo.EventCategory = EventCategory.Security_Set_Failure
+                                RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Security_Set_Failure
                             End If
                         End If
                         ' Cleared either way, so a later close does not apply the descriptor
@@ -426,7 +426,7 @@ No_Rename_Error:
                     End If
                 End If
                 If m_FileRequest2 IsNot Nothing AndAlso cMELRADEX.IsMFT AndAlso
-                   ActnPath IsNot Nothing AndAlso ActnPath.IsSourcePath() = False AndAlso
+                   ActnPath IsNot Nothing AndAlso ActnPath.IsSourcePath = False AndAlso
                    ActnPath.FileName.EndsWith(".~~A") Then
                     'Need to save off destination security descriptor so it can be recorded on source with file close.
                     Dim DestSecDesc As New MELRADEXSecurityDescriptor
@@ -470,12 +470,12 @@ No_Rename_Error:
                 Dim setFileTimesResult As Integer = SetFileTimes(m_DestinationPathInfo, m_FileRequest2)
                 If setFileTimesResult <> 0 Then
                     m_LastError = setFileTimesResult
-                    RequestInfo.EventCategory = EventCategory.Destination_Date_Set_Failure
+                    RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Destination_Date_Set_Failure
                 End If
                 'This has to be done AFTER security set because if file was set to Read Only at creation the security won't let owner to write to it.
-                If Not SetFileAttributes(m_DestinationPathInfo.InternalPath, m_FileRequest2.NewIOAttributes) Then
+                If Not WinAPIs.SetFileAttributes(m_DestinationPathInfo.InternalPath, m_FileRequest2.NewIOAttributes) Then
                     m_LastError = Marshal.GetLastWin32Error
-                    RequestInfo.EventCategory = EventCategory.Source_File_IO_Failure
+                    RequestInfo.EventCategory = MELRADEXCommon.EventCategory.Source_File_IO_Failure
                 Else
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
                         cMELRADEX.cMELRADEXLog.InsertMsg("SetFileAttributes successful on destination file.")
@@ -653,7 +653,7 @@ ErrorExit:
             Else
                 Msg = MELRADEX_Msg(5789)                                                 'Log Write Exception
             End If
-            m_LastException = New MELRADEXException(cMELRADEX, True, ex, 0, Msg, EventSeverity.Err_Fatal, EventCategory.MFT_RuntimeError)
+            m_LastException = New MELRADEXException(cMELRADEX, True, ex, 0, Msg, MELRADEXCommon.EventSeverity.Err_Fatal, MELRADEXCommon.EventCategory.MFT_RuntimeError, "")
         Finally
             ' Only a successful zero-byte read sets EOF. Every later call then returns at the EOF
             ' test without counting or hashing.

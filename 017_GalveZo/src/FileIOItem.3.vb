@@ -502,7 +502,7 @@ Partial Friend Class FileIOItem
                 DirectFileNotFound = False
 
                 '; Each loop iteration will re-execute FindFirstFile.
-                FindFileHandle = FindFirstFile(SearchFor, FindFileData)
+                FindFileHandle = WinAPIs.FindFirstFile(SearchFor, FindFileData)
                 If FindFileHandle.IsInvalid Then
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -589,7 +589,7 @@ Partial Friend Class FileIOItem
                     End If
                 End If
 NextFile:
-                If FindNextFile(FindFileHandle, FindFileData) = False Then
+                If WinAPIs.FindNextFile(FindFileHandle, FindFileData) = False Then
                     m_LastError = CType(Marshal.GetLastWin32Error(), APIErrors)
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then
                         cMELRADEX.cMELRADEXLog.InsertMsg($"Error={CInt(m_LastError)} {m_LastError.ToString} from FindNextFile, {MELRADEXCommon.DecodeAPIError(CInt(m_LastError))}")

@@ -171,8 +171,8 @@ Partial Friend Class FileIOItem
                         hStream = WinAPIs.CreateFile(StreamPath, MELRADEXEnums.AccessFlags.GENERIC_WRITE, _
                                                     MELRADEXEnums.ShareFlags.FILE_SHARE_NONE, _
                                                     IntPtr.Zero, MELRADEXEnums.CreationFlags.CREATE_ALWAYS, _
-                                                    MELRADEXEnums.FileAttributes.FILE_FLAG_SEQUENTIAL_SCAN Or _
-                                                    MELRADEXEnums.FileAttributes.FILE_FLAG_BACKUP_SEMANTICS, _
+                                                    CInt(MELRADEXEnums.FileFlags.FILE_FLAG_SEQUENTIAL_SCAN Or _
+                                                    MELRADEXEnums.FileFlags.FILE_FLAG_BACKUP_SEMANTICS), _
                                                     IntPtr.Zero)
                     Else
                         If cMELRADEX.cMELRADEXLog.LogIsActive() Then
@@ -183,8 +183,8 @@ Partial Friend Class FileIOItem
                         hStream = WinAPIs.CreateFile(tPath, MELRADEXEnums.AccessFlags.GENERIC_WRITE, _
                                                     MELRADEXEnums.ShareFlags.FILE_SHARE_NONE, _
                                                     IntPtr.Zero, MELRADEXEnums.CreationFlags.OPEN_EXISTING, _
-                                                    MELRADEXEnums.FileAttributes.FILE_FLAG_SEQUENTIAL_SCAN Or _
-                                                    MELRADEXEnums.FileAttributes.FILE_FLAG_BACKUP_SEMANTICS, _
+                                                    CInt(MELRADEXEnums.FileFlags.FILE_FLAG_SEQUENTIAL_SCAN Or _
+                                                    MELRADEXEnums.FileFlags.FILE_FLAG_BACKUP_SEMANTICS), _
                                                     IntPtr.Zero)
                     End If
                     If Not hStream.IsInvalid Then

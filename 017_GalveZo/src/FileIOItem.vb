@@ -514,7 +514,7 @@ OverwriteComplete:
 
                     ' GetFileAttributes returns -1 (INVALID_FILE_ATTRIBUTES) when the path does
                     ' not exist.
-                    If GetFileAttributes(m_DestinationPathInfo.InternalPath) <> -1 Then 'File already exists
+                    If WinAPIs.GetFileAttributes(m_DestinationPathInfo.InternalPath) <> -1 Then 'File already exists
                         'Also returned if target restore location is a file already 
                         FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.SharingViolation
                         m_LastError = APIErrors.ERROR_ALREADY_EXISTS
@@ -748,7 +748,7 @@ OverwriteComplete:
                         If GetFileInformationByHandle(m_FileHandle, FileInfo) Then
                             'Restore ErrorNo to OK - we now know we have a file that we can copy to.
                             FileRequest.RecoveredFileSize = MELRADEX_IntegersToLong(FileInfo.nFileSizeHigh, FileInfo.nFileSizeLow)
-                            FileRequest.LastWriteTime = FileInfo.ftLastWriteTime
+                            FileRequest.LastWriteTime = MELRADEX_IntegersToLong(FileInfo.ftLastWriteTime.dwHighDateTime, FileInfo.ftLastWriteTime.dwLowDateTime)
                             FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.ReturnedFileInfo
                         End If
                     End If

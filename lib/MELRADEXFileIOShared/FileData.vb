@@ -52,7 +52,8 @@
         WriteNewStreams = &H100000000000L
         WriteToTempFile = &H200000000000L
         HistoryErrorCount = &H400000000000L
-        MELRADEX_BACKUP_SEMANTICS = &H800000000000L
+        ' Passed to CreateFile as its flag (017 FileIOItem.CloseSuccess): Windows' FILE_FLAG_BACKUP_SEMANTICS.
+        MELRADEX_BACKUP_SEMANTICS = &H2000000L
         Melradex_File_Request_Snapshot_requested = &H1000000000000L
         NeedSavePassword_ToCache = &H2000000000000L
         NonBlocking = &H4000000000000L

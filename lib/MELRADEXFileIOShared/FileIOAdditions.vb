@@ -51,6 +51,16 @@ Partial Public Class MELRADEXFileUtility
     None = 0
     ArchiveBundle = &H100
   End Enum
+
+  ''' <summary>The older files' request of a hash only (016 FileTask): the file item runs it as FU_CalculateFileHash.</summary>
+  Public Enum SPI_File_Utility_Req As Integer
+    FileUtility_File_Hash_Only = FileUtilityRequests.FU_CalculateFileHash
+  End Enum
+
+  ''' <summary>The older files' flag of a hash that takes the file's time as it is (the bit is ours, clear of the others in Flags).</summary>
+  <Flags()> Public Enum SPI_File_Utility_Flags As Integer
+    FileUtility_Flag_IgnoreCheckFileTimeDifference = &H200
+  End Enum
 End Class
 
 Partial Public Class MELRADEXFindData
@@ -108,4 +118,9 @@ End Class
   <DataMember()> Public FilePath As String
   <DataMember()> Public FilesClosed As Integer
   <DataMember()> Public ErrorCode As Integer
+End Class
+
+Partial Public Class MELRADEXFtpProperties
+  ''' <summary>Whether the server takes uploads to the service's temp folder (the service's FTP client checks).</summary>
+  <DataMember()> Public UseTempFolder As Boolean
 End Class
