@@ -34,13 +34,17 @@ Friend Class StreamState
 End Class
 
 Partial Friend Class FileIOItem
-  ''' <summary>Closes what the item holds open: its stream and file handle, and its compressor.</summary>
+  ''' <summary>Closes what the item holds open: its stream and file handle, and its compressor; its delta copy, lock, listing and FTP connection.</summary>
   Protected Overridable Sub Dispose(disposing As Boolean)
     If Not disposedValue Then
       If disposing Then
+        If m_MELRADEXDelta IsNot Nothing Then m_MELRADEXDelta.Dispose() : m_MELRADEXDelta = Nothing
         If m_FileStream IsNot Nothing Then m_FileStream.Dispose() : m_FileStream = Nothing
         If m_FileHandle IsNot Nothing Then m_FileHandle.Dispose() : m_FileHandle = Nothing
+        If m_DestLock IsNot Nothing Then m_DestLock.Dispose() : m_DestLock = Nothing
         If m_CompressClass IsNot Nothing Then m_CompressClass.Dispose() : m_CompressClass = Nothing
+        CloseFind()
+        If m_FtpClass IsNot Nothing Then MELRADEXFtp.ReleaseFTPConnection(m_FtpClass) : m_FtpClass = Nothing
       End If
       disposedValue = True
     End If

@@ -265,6 +265,12 @@ Partial Friend Class FileIOItem
         cMELRADEX.cMELRADEXLog.InsertMsg($"ExistingName={ExistingName.FullPath}{Environment.NewLine}NewName={NewName.FullPath}{Environment.NewLine}Options={Options}, IsDirectory={IsDirectory}, BackupFolder={BackupFolderPath?.FullPath}, FRN={FileReference}", True, True)
       End If
 
+      If m_IsFtp AndAlso m_FtpClass IsNot Nothing Then
+        Success = m_FtpClass.RenameFile(ExistingName.FullPath, NewName.FullPath, JobState)
+        If Not Success Then m_LastError = APIErrors.ERROR_ACCESS_DENIED
+        Exit Try
+      End If
+
       Dim FromPath As String = ExistingName.InternalPath(False)
       Dim ToPath As String = NewName.InternalPath(False)
       ' A folder cannot replace another; MoveFileEx refuses the flag for folders.
@@ -522,6 +528,12 @@ Partial Friend Class FileIOItem
         LastAccess = {Request2.NewLastAccessDate.ToFileTimeUtc()}
       End If
       If Creation Is Nothing AndAlso LastWrite Is Nothing AndAlso LastAccess Is Nothing Then Exit Try
+
+      ' An FTP server keeps only the last write time.
+      If m_IsFtp AndAlso m_FtpClass IsNot Nothing Then
+        If LastWrite IsNot Nothing Then m_FtpClass.SetLastWriteTime(PathInfo.FullPath, Date.FromFileTimeUtc(LastWrite(0)))
+        Exit Try
+      End If
 
       Handle = OpenForAttributes(PathInfo)
       If Handle Is Nothing Then Exit Try

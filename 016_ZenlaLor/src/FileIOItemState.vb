@@ -30,8 +30,9 @@ Partial Friend Class FileIOItem
   ''' <summary>A new item for a task of the job, known by its id until it is disposed.</summary>
   Friend Shared Function CreateFileIOItem(JobState As JobStateItem, TaskId As Guid, DataBlockSize As Integer,
                                           Optional ThreadPoolClass As ThreadPoolItem = Nothing) As FileIOItem
+    ' RDC is taken to be there until a delta copy fails to reach it (OpenFile clears the flag then).
     Dim Item As New FileIOItem With {.m_FileIOGuid = Guid.NewGuid(), .m_JobState = JobState, .m_TaskId = TaskId,
-                                     .m_DataBlockSize = DataBlockSize, .CurThreadPoolItem = ThreadPoolClass}
+                                     .m_DataBlockSize = DataBlockSize, .CurThreadPoolItem = ThreadPoolClass, .m_RDCSupported = True}
     Item.ModuleName = "FileIOItem"
     If JobState IsNot Nothing Then Item.TraceLogId = JobState.JobDisplayId
     SyncLock s_Items
