@@ -462,13 +462,14 @@ Partial Friend Class FileIOItem
         LastWriteTime = FileTimeToLong(Data.ftLastWriteTime)
       End If
 
+      ' What the request does not know (zero) is not compared.
       If m_FileRequest2 IsNot Nothing Then
-        If (Attributes And AttributeMask) <> (m_FileRequest2.CurIOAttributes And AttributeMask) Then
+        If m_FileRequest2.CurIOAttributes <> 0 AndAlso (Attributes And AttributeMask) <> (m_FileRequest2.CurIOAttributes And AttributeMask) Then
           m_LastError = APIErrors.ERROR_INVALID_DATA
           If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Attributes changed from {m_FileRequest2.CurIOAttributes} to {Attributes}", True, True)
           Exit Try
         End If
-        If (Options And VFI_CRC.SizeAndTime) <> 0 AndAlso
+        If (Options And VFI_CRC.SizeAndTime) <> 0 AndAlso m_FileRequest2.CurLastWriteTime <> 0 AndAlso
            (FileSize <> m_FileRequest2.CurFileSize OrElse LastWriteTime <> m_FileRequest2.CurLastWriteTime) Then
           m_LastError = APIErrors.ERROR_INVALID_DATA
           If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"File changed: size {m_FileRequest2.CurFileSize:n0} to {FileSize:n0}, last write time {m_FileRequest2.CurLastWriteTime} to {LastWriteTime}", True, True)
