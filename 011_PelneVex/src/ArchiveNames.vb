@@ -1,8 +1,7 @@
-' The names of archive versions ("name~0001F.~~A"): 009's ArchiveExtractType and ArchiveBuildName,
-' moved here (011) because the file-IO service (016) uses them as well as the worker (009).
+' Moved here from 009's Globals.vb (the file-IO service helper, issue 14): the archive version
+' names that both the worker (009) and the file-IO service (016) read and build.
 Namespace Global.PelneVex
 Public Module ArchiveNames
-
   Public Function ArchiveExtractType(ByVal FileName As String) As MELRADEXEnums.ArchInternalTypes
     Dim ArchiveType As String, ArchiveCode As MELRADEXEnums.ArchInternalTypes
 

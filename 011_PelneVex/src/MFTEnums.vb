@@ -206,6 +206,16 @@ Public Class MFTEnums
     HasAgentScheduler = 128
     ' 009's names (the worker)
     AgentFlags_Com = &H2
+    ' 016's names (the file-IO service): flags of the computer entries that it finds or creates
+    ' (ComServiceSet.FindOrCreateServiceItem) and the system hub it tests; numbers ours, clear
+    ' of the bits of ComConfigLib's ServerFlags and AgentConfigFlags.
+    UseDefault = None
+    FileIO = &H4000
+    CloudServiceDisabled = &H8000
+    SystemHub = &H10000
+    IsCopyDest = &H20000
+    Service = &H40000
+    UsePublicIp = &H80000
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags
@@ -366,6 +376,8 @@ Public Class MFTEnums
     WS2007FederationHttp = 13
     NetTcpMTOM = 14
     UDP = 15
+    ' 016's name of the named-pipe binding.
+    NamedPipes = NetNamedPipe
   End Enum
 
   <Flags> Public Enum CompletedActions_Flags
@@ -927,6 +939,9 @@ Public Class MFTEnums
   <Flags> Public Enum TestConnection_Options As Integer
     None = 0
     CreateDefaultIfNeeded = 1  'if set then create a default rootpath or bucket if needed
+    ' 016's TestOutboundConnection: flag 1 of its Options, as its comment gives it (check only
+    ' that the configuration is present).
+    TestConfigurationOnly = 1
   End Enum
 
   Public Enum Tombstone_DeleteTypes as integer

@@ -488,9 +488,6 @@ Partial Public Class WinAPIs
   <DllImport("kernel32.dll", SetLastError:=True)>
   Public Shared Function WriteFile(hFile As Microsoft.Win32.SafeHandles.SafeFileHandle, lpBuffer As Byte(), nNumberOfBytesToWrite As Integer, ByRef lpNumberOfBytesWritten As Integer, lpOverlapped As IntPtr) As Boolean
   End Function
-  <DllImport("advapi32.dll", SetLastError:=True, CharSet:=CharSet.Unicode)>
-  Public Shared Function GetFileSecurity(lpFileName As String, RequestedInformation As SECURITY_INFORMATION, pSecurityDescriptor As IntPtr, nLength As Integer, ByRef lpnLengthNeeded As Integer) As Boolean
-  End Function
 End Class
 
 Partial Public Class MELRADEXEnums
@@ -505,47 +502,5 @@ Partial Public Class MELRADEXEnums
     MELRADEX_SECURITY_STREAM = SecurityDescriptor
     MELRADEX_ArchiveDates = 2
   End Enum
-
-  ' Trace levels that the file-IO item passes where MELRADEX_RoutinePush takes its trace argument
-  ' (-2: the caller's setting, 1: traced). The values are ours.
-  Public Enum StackFieldTypes As Integer
-    stkIgnoreFields = -2
-  End Enum
-
-  Public Enum ModuleIDs As Integer
-    FileIO = -2
-  End Enum
-
-  Public Enum MELRADEX_RoutineType As Integer
-    StandardLogThreshold = -2
-  End Enum
-
-  Public Enum DebugLevel As Integer
-    DebugAll = 1
-  End Enum
-
-  ''' <summary>A routine's trace level, and the log detail bit that traces full security descriptors (logDetail's).</summary>
-  Public Enum MELRADEXLogLevels As Long
-    DefaultForRoutine = -2
-    Detail = LogDetailLevels.logDetail
-  End Enum
-
-  ''' <summary>The log detail bit that traces the streams of a file (IODetail's; the value is ours).</summary>
-  Public Enum MELRADEXLogTypes As Long
-    MELRADEX_LOG_DEBUG_STREAMS = LogDetailLevels.IODetail
-  End Enum
-
-  ''' <summary>How a routine's entry is logged (the values are ours).</summary>
-  <Flags> Public Enum LogAttr As Integer
-    None = 0
-    NoTrace = &H1
-    NoLogTaskId = &H2
-  End Enum
-
-  ''' <summary>
-  ''' Name masks of the temporary files that editors leave beside a document (lower case, for
-  ''' Like): the rule set's exclude masks of temporary files (009 RuleItem) without their "-".
-  ''' </summary>
-  Public Shared ReadOnly TemporaryFileMasks As String() = {"*.tmp", "~*.doc", "~$*.doc?", "~$*.xls?", "~$*.ppt?", "*.bak", "*.dwl"}
 End Class
 End Namespace

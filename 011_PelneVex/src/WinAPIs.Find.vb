@@ -47,6 +47,8 @@ Partial Public Class WinAPIs
 
   Public Enum LogonProvider As Integer
     [Default] = 0
+    ' Windows' name of the same provider (016 ThreadPoolItem).
+    LOGON32_PROVIDER_DEFAULT = [Default]
   End Enum
 
   <DllImport("advapi32.dll", CharSet:=CharSet.Unicode, SetLastError:=True)>
@@ -67,7 +69,7 @@ Public Class MELRADEXSafeFindHandle
     Return WinAPIs.FindClose(handle)
   End Function
 
-  ''' <summary>The search handle's value (for the log).</summary>
+  ''' <summary>The handle's value (for trace lines).</summary>
   Public ReadOnly Property HandlePtr As IntPtr
     Get
       Return handle

@@ -73,6 +73,10 @@ Partial Public Class MELRADEXCommon
         SyncFiles = SureSync
         Workhorse = 28
         eSureSyncProfessional = SureSync
+        ' 016's names (the file-IO service): the hub is the MFT hub; numbers beyond the others.
+        Hub = MFTHub
+        MELRADEXCopySwarm = 29
+        FileRelay = 30
     End Enum
 
     ''' <summary>
@@ -205,6 +209,11 @@ Partial Public Class MELRADEXCommon
         SyncDLL = 107
         SyncFiles = SureSync
         SyncToGo = 108
+        ' 016's names (the file-IO service): the products of its clients; numbers ours.
+        MELRADEXFileIOAPI = 109
+        FTPService = 110
+        SecureFTP = 111
+        MELRADEXRemoteCloud = 112
     End Enum
 
     ''' <summary>
@@ -320,6 +329,11 @@ Partial Public Class MELRADEXCommon
         MELRADEX_PROGID_SSG = SyncDeskTop
         ' 009's names (the worker)
         SureSyncFiles = SyncFiles
+        ' 016's names (the file-IO service): programs that connect to it; numbers ours.
+        MELRADEXProgramIdCopySwarm = 146
+        MELRADEXProgramIdCloudCopy = 147
+        MELRADEXBackup = 148
+        MELRADEXBackupService = 149
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -581,10 +595,12 @@ Partial Public Class MELRADEXCommon
         ServiceFault = Event_AppFail
         ' 009's names (the worker)
         SPIEventSeverityInfo = Event_Detail
-        ' The snapshot code's (016 SPIVss) name: an error that ends the attempt
+        ' 016's names (the file-IO service's FileCatalyst hook)
+        SevError = Event_Exception
+        SevDetails = Event_Detail
         Abort = Event_JobFail
-        ' 017 FileIOItem's name: a read or write that failed outright
-        Err_Fatal = Event_JobFail
+        SystemError = Event_AppFail
+        Err_Fatal = Event_AppFail
     End Enum
 
     ''' <summary>
@@ -980,14 +996,22 @@ Partial Public Class MELRADEXCommon
         TargetFileAccess = 375
         TruncateCategory = 376
         VerifyCopyErrors = 377
-        ' The file item's (017 FileIOItem) categories of a close that failed in part; the values are ours.
-        Source_File_IO_Failure = 401
-        Destination_File_IO_Failure = 402
-        Destination_Date_Set_Failure = 403
-        Security_Copy_Failure = 404
-        Security_Set_Failure = 405
-        FieldEscalation = 406
-        MFT_RuntimeError = 407
+        ' The file-IO service's FileCatalyst hook (016): its transfer categories.
+        NE_CAT_Transfer = 379
+        NE_CAT_Canceled = CanceledByUser
+        NE_CAT_Archive = ArchAdd
+        NE_CAT_CopyNew = Add
+        NE_CAT_CopyUpdate = Rep
+        ' More of the file-IO service's categories (016/017); numbers beyond the others.
+        Sending = 380
+        CustomMessage = 381
+        Source_File_IO_Failure = 382
+        Destination_File_IO_Failure = 383
+        Security_Copy_Failure = 384
+        Security_Set_Failure = 385
+        Destination_Date_Set_Failure = 386
+        FieldEscalation = 387
+        MFT_RuntimeError = 388
     End Enum
 
 

@@ -103,22 +103,13 @@ Partial Public Class MELRADEXCredentials
   <DataMember()> Public Flags As CredentialFlags
   <DataMember()> Public Latency As Double
   <DataMember()> Public ConnectionDB As String
-  <DataMember()> Public Credentials As List(Of String)
+  <DataMember()> Public Credentials As List(Of MELRADEXCredential)
 End Class
 
 Partial Public Class FileActionStatus
   <DataMember()> Public RetransmitsPerSec As Double
 End Class
 
-
-''' <summary>A request to close the handles that others hold open on a file (a server's open files), and its outcome.</summary>
-<DataContract()> Public Class MELRADEXForceClose
-  <DataMember()> Public Version As Integer
-  <DataMember()> Public Flags As Integer
-  <DataMember()> Public FilePath As String
-  <DataMember()> Public FilesClosed As Integer
-  <DataMember()> Public ErrorCode As Integer
-End Class
 
 Partial Public Class MELRADEXFtpProperties
   ''' <summary>Whether the server takes uploads to the service's temp folder (the service's FTP client checks).</summary>
