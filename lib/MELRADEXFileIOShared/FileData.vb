@@ -415,7 +415,7 @@ End Class
 <Flags()> Public Enum MELRADEX_File_Flags
     None = 0
     MELRADEX_DELETETARGETONFAILURE = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.DeleteFile
-    MELRADEX_ARCHIVE_EXTRACT = &H8
+    MELRADEX_ARCHIVE_EXTRACT = &H10
 End Enum
 
 ''' <summary>The file utility's requests under the service's names (bits above MELRADEX_File_Utility_Req's).</summary>

@@ -59,7 +59,7 @@ Partial Public Class MELRADEXFileUtility
 
   ''' <summary>The older files' flag of a hash that takes the file's time as it is (the bit is ours, clear of the others in Flags).</summary>
   <Flags()> Public Enum SPI_File_Utility_Flags As Integer
-    FileUtility_Flag_IgnoreCheckFileTimeDifference = &H200
+    FileUtility_Flag_IgnoreCheckFileTimeDifference = &H8
   End Enum
 End Class
 
