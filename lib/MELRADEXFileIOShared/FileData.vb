@@ -52,7 +52,8 @@
         WriteNewStreams = &H100000000000L
         WriteToTempFile = &H200000000000L
         HistoryErrorCount = &H400000000000L
-        MELRADEX_BACKUP_SEMANTICS = &H800000000000L
+        ' Passed to CreateFile as its flag (017 FileIOItem.CloseSuccess): Windows' FILE_FLAG_BACKUP_SEMANTICS.
+        MELRADEX_BACKUP_SEMANTICS = &H2000000L
         Melradex_File_Request_Snapshot_requested = &H1000000000000L
         NeedSavePassword_ToCache = &H2000000000000L
         NonBlocking = &H4000000000000L
@@ -411,11 +412,13 @@ End Class
     <DataMember()> Public IsFileCatalystServer As Boolean
 End Class
 
-''' <summary>Flags of a file utility request.</summary>
+''' <summary>Flags of a file utility request. The field also carries MELRADEX_File_Utility_Flags
+''' (set by the service's close): a close asked to delete the file is the one that deletes its
+''' target, so those two meet; the archive-extract bit is ours, clear of the others.</summary>
 <Flags()> Public Enum MELRADEX_File_Flags
     None = 0
-    MELRADEX_DELETETARGETONFAILURE = &H1
-    MELRADEX_ARCHIVE_EXTRACT = &H2
+    MELRADEX_DELETETARGETONFAILURE = MELRADEXFileUtility.MELRADEX_File_Utility_Flags.DeleteFile
+    MELRADEX_ARCHIVE_EXTRACT = &H10
 End Enum
 
 ''' <summary>The file utility's requests under the service's names (bits above MELRADEX_File_Utility_Req's).</summary>

@@ -140,3 +140,7 @@ End Enum
   None = 0
   LastBlock_DisconnectPath = FileBuffer.sectDescFlags.LastBlock
 End Enum
+Partial Public Class MELRADEXFtpProperties
+  ''' <summary>Whether the server takes uploads to the service's temp folder (the service's FTP client checks).</summary>
+  <DataMember()> Public UseTempFolder As Boolean
+End Class
