@@ -53,7 +53,7 @@ Public Class ArchiveRuleInterval : Implements IDisposable
   '----------------------------------------------------------------------
   Public ReadOnly Property ArchiveRuleIntervalId As Guid
     Get
-      Return m_RuleIntervalRow.ArchiveRuleIntervalId
+      Return New Guid(m_RuleIntervalRow.ArchiveRuleIntervalId)
     End Get
   End Property
 

@@ -687,7 +687,7 @@ Friend Class JobItem : Implements IDisposable
             ' when all roots use one agent, then off for any FTP path. FTP always wins.
             If CompressLevel = 0 Then
                 For Each RP As RootPathItem In Roots.RootPathDictionary.Values
-                    If RP.Server.Flags And SPIServerItem.ServerFlags.ForceCompression Then
+                    If RP.Server.Flags And SPIServerItem.ServersFlags.CompressTransmissions Then
                         If cSPILog.LogIsActive() Then
                             cSPILog.InsertMsg(String.Format("Compression is being forced because {0} specified compression. ", RP.Server.ServerName))
                         End If

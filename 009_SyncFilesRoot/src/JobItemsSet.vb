@@ -1010,8 +1010,9 @@ Friend Class JobItemsSet
                 Using sdba As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                     ' the user is saying run this against every agent that runs operations in this job package
                     Dim ServerNameList As List(Of String) = EntityHelper.ExecuteLinqQuery(Of List(Of String))(Function() (From rp In sdba.RootPaths.AsNoTracking
+                                                                                                                         Join srv In sdba.Servers.AsNoTracking On rp.ServerId Equals srv.ServerId
                                                                                                                          Where m_RelationIds.Contains(rp.RelationId) AndAlso (rp.Flags And RootPathFlags.Flags_PrimarySource)
-                                                                                                                         Select rp.ServerName).Distinct.ToList, "AgentNameList")
+                                                                                                                         Select srv.ServerName).Distinct.ToList, "AgentNameList")
                     For Each ServerName As String In ServerNameList
 
                         ' we build the request here not in SendScriptRequest routine because we can send this to more than 1 agent
@@ -1316,7 +1317,7 @@ Friend Class JobItemsSet
 
             If Len(EOJAlertRecord.Message) > 0 Then
                 EOJAlertRecord.EventTime = DateTime.UtcNow
-                cSyncCommon.cAlertMessage.WriteAlert(EOJAlertRecord)
+                cSyncCommon.cAlertMessage.WriteAlert(AlertsRowOf(EOJAlertRecord))
             End If
 
 
@@ -1816,7 +1817,7 @@ Friend Class JobItemsSet
             ComServiceSet = ServiceSet.CloneAgentList()
             ' A cancel that keeps locks must not send EndJob, so the agents' journal jobs stay in
             ' place.
-            If (CancelFlags And SyncStopCanclFlags.CancelType_KeepLocks) <> 0 Then
+            If (CancelFlags And SPIFileIOShared.CommandRequest.CommandFlags.KeepLocks) <> 0 Then
                 cSPI.cSPILog.InsertMsg("Preserving Locks - No EndJob will be sent. ", True)
                 Return
             End If

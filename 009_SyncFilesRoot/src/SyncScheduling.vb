@@ -420,6 +420,71 @@ NextPass:
 
     End Sub
 
+    ''' <summary>
+    ''' After a run: the schedule's next execution from its own timing (LoadTSchedList and
+    ''' GetNextExecutionDateAndTime), and the schedule waits for it unless it is held. The entry
+    ''' that tells of it is handed back for the job's log.
+    ''' </summary>
+    Public Sub Reschedule(ByRef Severity As SPIBase.EventSeverity, ByRef Category As SPIBase.EventCategory, ByRef EntryText As String,
+                          ByVal ScheduleItem As SyncSQLDBLib.Schedule)
+        Dim SPITD As Int32 = cSPI.SPIEnter(ModuleName & ".Reschedule")
+        Try
+            Dim Schedule As TSchedList
+            LoadTSchedList(ScheduleItem, Schedule)
+            GetNextExecutionDateAndTime(Schedule)
+            If ScheduleItem.Status <> SureSyncEnums.ScheduleStatus_Hold Then
+                ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting
+                Severity = SPIBase.EventSeverity.sev_Info
+                Category = SPIBase.EventCategory.evcSyncFiles
+                EntryText = String.Format("Schedule {0} next runs at {1:g}.", ScheduleItem.ScheduleName, ScheduleItem.NextExecution)
+            End If
+        Finally
+            cSPI.SPIExit(SPITD)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' After a run of a SQL backup schedule: the schedule of the backup kind that ran (the
+    ''' primary's type bits: the log or differential child, else the primary's own full backup
+    ''' time, kept in NextSchedExec) moves on, and the primary takes the earliest of the three
+    ''' times with that kind's type bit. ForceFullBackup makes the next run a full backup now.
+    ''' </summary>
+    Public Sub RescheduleSQL(ByRef Severity As SPIBase.EventSeverity, ByRef Category As SPIBase.EventCategory, ByRef EntryText As String,
+                             ByVal ScheduleItem As SyncSQLDBLib.Schedule, ByVal SchedLog As SyncSQLDBLib.Schedule, ByVal SchedDiff As SyncSQLDBLib.Schedule,
+                             ByVal ForceFullBackup As Boolean)
+        Dim SPITD As Int32 = cSPI.SPIEnter(ModuleName & ".RescheduleSQL")
+        Try
+            Const LogType As Long = SureSyncEnums.SchedulesFlags.Flags_SQLTransactionLogBkupType
+            Const DiffType As Long = SureSyncEnums.SchedulesFlags.Flags_SQLDiffBkupType
+            Dim FullNext As Date = ScheduleItem.NextSchedExec
+            If (ScheduleItem.Flags And LogType) <> 0 Then
+                Reschedule(Severity, Category, EntryText, SchedLog)
+            ElseIf (ScheduleItem.Flags And DiffType) <> 0 Then
+                Reschedule(Severity, Category, EntryText, SchedDiff)
+            Else
+                Reschedule(Severity, Category, EntryText, ScheduleItem)
+                FullNext = ScheduleItem.NextSchedExec
+            End If
+            ScheduleItem.NextSchedExec = FullNext
+            Dim NewType As Long = 0
+            ScheduleItem.NextExecution = If(ForceFullBackup, Now, FullNext)
+            If Not ForceFullBackup Then
+                If (SchedDiff.Repeat <> 0 OrElse SchedDiff.SchedInterval <> 0) AndAlso SchedDiff.NextExecution < ScheduleItem.NextExecution Then
+                    ScheduleItem.NextExecution = SchedDiff.NextExecution
+                    NewType = DiffType
+                End If
+                If (SchedLog.Repeat <> 0 OrElse SchedLog.SchedInterval <> 0) AndAlso SchedLog.NextExecution < ScheduleItem.NextExecution Then
+                    ScheduleItem.NextExecution = SchedLog.NextExecution
+                    NewType = LogType
+                End If
+            End If
+            ScheduleItem.Flags = CInt((ScheduleItem.Flags And Not (LogType Or DiffType)) Or NewType)
+            If ScheduleItem.Status <> SureSyncEnums.ScheduleStatus_Hold Then ScheduleItem.Status = SureSyncEnums.ScheduleStatus_Waiting
+        Finally
+            cSPI.SPIExit(SPITD)
+        End Try
+    End Sub
+
     Public Structure TSchedList
 
         ''' <summary>

@@ -119,7 +119,7 @@ Partial Class SyncWatch
                 If lAllFound OrElse SyncObjType = SyncObjectTypes.ReplicationSet Then
                     'Now check the license of localserver, and keep count of jobs/workstations
                     lServerItem = ServerSet.LocalServer
-                    If (lServerItem.Flags And SPIBase.ServerFlags.IsServerTypeW) Then
+                    If (lServerItem.Flags And SPIServerItem.ServersFlags.Workstation) Then
                         'Is a Job on a Workstation
                         If (lServerItem.LicensedUse And ProductFlags.JobOnWorkstation) = 0 Then
                             Dim lLsum As SPILicense.SPI_LicenseSummary

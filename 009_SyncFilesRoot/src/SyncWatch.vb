@@ -217,7 +217,7 @@ Partial Friend Class SyncWatch
 
                         ' With PreserveLocks set, no EndRelation request is sent at all, yet
                         ' MonitorDir is still cleared above.
-                        If (CancelFlags And EnumCancelFlags.PreserveLocks) Then
+                        If (CancelFlags And SPIFileIOShared.CommandRequest.CommandFlags.KeepLocks) Then
                             cSPI.cSPILog.InsertMsg("Preserving Locks - No EndRelation will be sent. ", True, True)
                         Else
                             Dim FileTaskRequest As RequestMonitor = New RequestMonitor

@@ -125,3 +125,33 @@ Namespace SyncFilesRoot
         PromptStop = &H8
     End Enum
 End Namespace
+
+Namespace SyncFilesRoot
+    Friend Module WorkerAlertRows
+        ''' <summary>The end-of-job alert (the model's Alert) as a row of the alert table, which
+        ''' AlertMessage.WriteAlert files: the same columns, the id given there.</summary>
+        Friend Function AlertsRowOf(ByVal AlertRecord As SyncSQLDBLib.Alert) As SyncDBLib.DBTables.AlertsRow
+            Dim Row As SyncDBLib.DBTables.AlertsRow = cSyncCommon.cSyncDBAccess.Tables.Alerts.NewAlertsRow
+            With AlertRecord
+                Row.AlertType = .AlertType
+                Row.DestRootId = .DestRootId
+                Row.DisplayPath = .DisplayPath
+                Row.EventCategory = .EventCategory
+                Row.EventSeverity = .EventSeverity
+                Row.EventTime = .EventTime
+                Row.FileName = .FileName
+                Row.Flags = .Flags
+                Row.IsResolved = .IsResolved
+                Row.LastError = .LastError
+                Row.Message = .Message
+                Row.NodeId = .NodeId
+                Row.RelationId = .RelationId
+                Row.ReportTime = .ReportTime
+                Row.ResolvedByUser = .ResolvedByUser
+                Row.ScheduleId = .ScheduleId
+                Row.SourceRootId = .SourceRootId
+            End With
+            Return Row
+        End Function
+    End Module
+End Namespace

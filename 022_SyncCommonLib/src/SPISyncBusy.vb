@@ -30,6 +30,18 @@ Public Class SPISyncBusy
     If FileStream IsNot Nothing Then SyncLock s_HeldLocks : s_HeldLocks.Add(FileStream) : End SyncLock
   End Function
 
+  ''' <summary>The worker's form: the schedule by its id in the loaded Schedules table; the lock file held for it since ScheduleMakeBusy is closed first.</summary>
+  Public Function ScheduleResetBusy(ByVal ScheduleId As Integer, ByVal SkipFileCheck As Boolean) As Boolean
+    Dim LockFilePath As String = cSyncCommon.LockPathBasePath(False) & "_S" & ScheduleId.ToString & ".tmp"
+    SyncLock s_HeldLocks
+      For Each Held As IO.FileStream In s_HeldLocks.Where(Function(f) String.Equals(f.Name, LockFilePath, StringComparison.OrdinalIgnoreCase)).ToList
+        Held.Close()
+        s_HeldLocks.Remove(Held)
+      Next
+    End SyncLock
+    Return ScheduleResetBusy(cSyncDBAccess.Tables.Schedules.FindByScheduleId(ScheduleId), SkipFileCheck)
+  End Function
+
   Public Function JobMakeBusy(ByVal RelationRootsRow As SyncDBLib.DBTables.RelationRootsRow, ByVal ScheduleId As Integer, ByVal ServerId As Integer, ByVal JobId As Guid, ByRef FileStream As IO.FileStream) As Boolean
     Const RoutineName As String = "JobMakeBusy"
     Dim LockFilePath As String

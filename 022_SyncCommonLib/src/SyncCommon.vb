@@ -36,9 +36,12 @@ Public Class SyncCommon
     ssschedOnHold = &H1
     ssschedDeleted = SyncDBLib.DBTables.SchedulesRow.FlagsEnum.MaskDeleted
     ssschedHoldCancelsLastInterval = &H4
-    ssschedUseDailyTerminateTime = &H8
+    ' &H8 is the first commit's InheritSecurity bit (MFTEnums.Schedule_Flags), which the worker's
+    ' MakeJobBusy reads; the daily termination takes the first commit's DailyTerm bit, and trace
+    ' control (value ours) its trace-details bit.
+    ssschedUseDailyTerminateTime = PelneVex.MFTEnums.Schedule_Flags.DailyTerm
     ssschedTraceJob = &H10
-    ssschedTraceControl = &H20
+    ssschedTraceControl = PelneVex.MFTEnums.Schedule_Flags.TraceDetails
     ssschedTraceDrivers = &H40
     ssschedTraceMonitorDrivers = &H80
     ssschedTraceSessions = &H100

@@ -56,3 +56,18 @@ End Enum
 <Flags> Public Enum FTPProfileFlags As Integer
     FTP_IgnoreCertificateErrors = &H8
 End Enum
+
+' Added by the worker helper (009): the bit of RelationRoots.Flags that marks a read-only job; the
+' worker's MakeJobBusy tests the same bit as 524288.
+<Flags> Public Enum RelationJobFlags As Integer
+    RelJob_Flags_ReadOnly = 524288
+End Enum
+
+Namespace Entity
+    ''' <summary>Bits of Schedules.Flags that the worker's scheduling tests (values ours).</summary>
+    <Flags> Public Enum ScheduleFlags As Integer
+        ''' <summary>The primary schedule of a SQL backup, which its subordinate log and differential
+        ''' schedules trigger (the worker's Flags_CustomSQLBackup bit): its end date does not hold it.</summary>
+        sfIncludeSubordinateTriggers = PelneVex.SureSyncEnums.SchedulesFlags.Flags_CustomSQLBackup
+    End Enum
+End Namespace

@@ -921,7 +921,7 @@ End Class
     <DataMember()> Public MaxDiskBusyForVolume As Double
     <DataMember()> Public SQLAuthType As Integer
     <DataMember()> Public SQLSeedFileName As String
-    <DataMember()> Public SQLRelocationFiles As String
+    <DataMember()> Public SQLRelocationFiles As SqlFileItem()
     <DataMember()> Public SuperOpenParams As MELRADEXFileRequest2
     ''' <summary>The worker's history row of this path (stays on this side).</summary>
     <IgnoreDataMember()> Public FileHistoryRow As Object

@@ -19,7 +19,7 @@ End Class
 ''' <summary>One version of a file in an archive folder (the worker lists them for a browse).</summary>
 <DataContract()> Public Class FileVersion
     <DataMember()> Public FileName As String
-    <DataMember()> Public RootPathId As Integer
+    <DataMember()> Public RootPathId As Guid
     <DataMember()> Public VersionNumber As Integer
     <DataMember()> Public ArchiveType As Integer
     <DataMember()> Public FileSize As Long

@@ -462,6 +462,8 @@ End Class
         Forever = &H8
         IncludeAgentJobs = &H10
         eDispose = &H20
+        ''' <summary>A cancel (eCancelPackage) that keeps the job's locks in place (value ours).</summary>
+        KeepLocks = &H40
     End Enum
 
     <Flags()> Public Enum GetConfigurationOptions
