@@ -447,7 +447,7 @@ Friend Class JobItemsSet
                                                                                  "SchedulesRow")
 
 
-                        cSyncCommon.JobKey = schedule.JobKey
+                        cSyncCommon.JobKey = JobKeyGuid(schedule.JobKey)
                         SchedServerName = schedule.SchedServer
 
                         ' define all jobs in one job package

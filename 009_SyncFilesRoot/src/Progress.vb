@@ -1795,13 +1795,13 @@ Friend Class Progress
                     m_CurrentStatus.JobStatus.JobStatus = .NewStatus
                     .NextExecution = SchedulesRow.NextExecution
                     .PropertyType = SPIEnums.PropertyPageTypes.Schedule
-                    If SchedulesRow.ScheduleType = SyncJobTypes.Continuous Then
+                    If SchedulesRow.ScheduleType = SyncCommonLib.SyncCommon.ScheduleTypes.Monitoring Then
                         .PropertyType = SPIEnums.PropertyPageTypes.Continuous
                     End If
                     .RelationId = 0
                     .RuleNumber = 0
                     .ScheduleId = SchedulesRow.ScheduleId
-                    .JobKey = SchedulesRow.JobKey
+                    .JobKey = JobKeyGuid(SchedulesRow.JobKey)
                     ' Pipe-delimited as flags|machine|description. Pipes in the machine name and
                     ' description become ";" so the text splits into exactly three fields; "a|b"
                     ' becomes "a;b".

@@ -145,11 +145,11 @@ Partial Friend Class RootPathItem
       Using CurDbContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         With CurDbContext.RootPaths
           'See if this database is loaded yet
-          NewFiles = .Where(Function(p) (p.Flags And SyncSQLDBLib.RootPathFlags.FileScanFinished) <> 0 AndAlso _
-                    (p.Flags And SyncSQLDBLib.RootPathFlags.DeleteRequested) = 0).Select(Function(p) New SqlFileItem With {.FileName = p.Path, _
+          NewFiles = .Where(Function(p) (p.Flags And SureSyncEnums.RootPathFlags.FileScanFinished) <> 0 AndAlso _
+                    (p.Flags And SureSyncEnums.RootPathFlags.DeleteRequested) = 0).Select(Function(p) New SqlFileItem With {.FileName = p.Path, _
                   .Flags = 0, _
                   .GroupName = p.FtpRegister2, _
-                  .IsLogFile = ((p.Flags And SyncSQLDBLib.RootPathFlags.IsLogFile) <> 0), _
+                  .IsLogFile = ((p.Flags And SureSyncEnums.RootPathFlags.IsLogFile) <> 0), _
                   .LogicalName = p.FtpRegister1, _
                   .RootPathId = p.RootPathId}).ToList
 

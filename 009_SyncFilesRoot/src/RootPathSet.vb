@@ -129,11 +129,13 @@ Friend Class RootPathSet
                         End If
                         .IsSQLProtectSource = False
                         Dim BackupRootPath As String = ""
-                        If r.BackupRootPathId <> System.Guid.Empty Then
-                            Dim br As RootPath = Nothing
+                        If r.BackupRootPathId <> 0 Then
+                            ' The model's BackupRootPathId is an Integer: the backup root's number
+                            ' in the relation.
+                            Dim br As RootPath = m_BackupRoots.Values.FirstOrDefault(Function(b) b.RootNumber = r.BackupRootPathId)
                             ' A missing backup root is only logged. The root continues with an
                             ' empty backup path.
-                            If m_BackupRoots.TryGetValue(r.BackupRootPathId, br) Then
+                            If br IsNot Nothing Then
                                 BackupRootPath = br.Path
                                 .BackupRetention = br.BackupRetention
                                 .BackupPathReg1 = br.FtpRegister1

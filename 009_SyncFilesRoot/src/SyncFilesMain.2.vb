@@ -483,7 +483,7 @@ Namespace SyncFilesRoot
 
             Catch ex As Exception
                 Globals.AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.Exclamation)
-                cSyncWatch.CancelJob(Globals.Sts_CancelFatal)
+                cSyncWatch.CancelJob(SyncStsTypes.SyncFatalError)
             End Try
         End Sub
 
@@ -503,7 +503,7 @@ Namespace SyncFilesRoot
                 ActnRuleNum = 0
                 ActnSaveHistory = False
                 ActnArchiveVersion = 0
-                ActnMethod = NoMethod
+                ActnMethod = RuleMethods.None
                 ActnFlags = 0
 
                 For Each PRoot In CurJobItem.Roots.RootPathDictionary.Values

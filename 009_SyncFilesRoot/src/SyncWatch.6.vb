@@ -697,7 +697,7 @@ Namespace SyncFilesRoot
 
                 ' The retry timer serves as the sign that timers were created. If it is Nothing,
                 ' nothing is stopped and the queue manager is not cancelled.
-                If Not (m_Timers(EnumTimers.TimerMonitorRetry) Is Nothing) Then
+                If Not (m_Timers(EnumTimerAlarms.AlarmMonitorRetry) Is Nothing) Then
 
                     StopMonitoring()
 

@@ -217,7 +217,7 @@ Partial Friend Class SyncWatch
    Friend Function CheckForPathsToRecover() As Boolean
       Dim FoundWork As Boolean = False
       ' Recovery is only tried once its alarm time has passed. Before then this returns False.
-      If m_AlarmTimes(TimerIndex.NeedsRecovery) <= Date.UtcNow Then
+      If m_AlarmTimes(EnumTimerAlarms.AlarmMonitorRetry) <= Date.UtcNow Then
          FoundWork = RetryFailedMonitors()
       End If
       Return FoundWork

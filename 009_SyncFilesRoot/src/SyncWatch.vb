@@ -45,8 +45,8 @@ Partial Friend Class SyncWatch
     Const ONE_HOUR As Long = 60& * ONE_MINUTE
     Const ONE_DAY As Long = 24& * ONE_HOUR
     ' --------------------------------------------------------------------
-    Private m_Timers(EnumTimerAlarms.AlarmIntervalEnds) As SPITimer
-    Private m_AlarmTimes(EnumTimerAlarms.AlarmIntervalEnds) As Date
+    Private m_Timers(EnumTimerAlarms.AlarmEnumCount) As SPITimer
+    Private m_AlarmTimes(EnumTimerAlarms.AlarmEnumCount) As Date
     Private m_Intervals As List(Of TInterval) = New List(Of TInterval)
     Private m_MinTimeForProcessQueue As Date = DBDateZero
     '  Variables related to SyncWatch Event handling Design

@@ -155,3 +155,103 @@ Namespace SyncFilesRoot
         End Function
     End Module
 End Namespace
+
+Namespace SyncFilesRoot
+    ''' <summary>Alert categories the worker names by queue event (on the common categories).</summary>
+    Friend Class AlertEvents
+        Friend Enum Evt_Queue As Short
+            CancelManualByOperator = SPIBase.EventCategory.JobCancel
+        End Enum
+    End Class
+
+    ''' <summary>Bits of Schedules.Flags that the worker tests under these names (value ours).</summary>
+    <Flags> Friend Enum SyncScheduleFlags As Long
+        DisableContinuousLogging = &H40000000L
+    End Enum
+
+    ''' <summary>The number of action paths a request to make a root's folder carries.</summary>
+    Friend Enum ActionItemCodes As Integer
+        CodeRetrieveFileInfos = 1
+    End Enum
+
+    ''' <summary>Bits of RootPaths.Flags that the worker tests under these names (values ours; see
+    ''' SureSyncEnums.RootPathFlags: bits past 31 never match a row's 32-bit flags).</summary>
+    <Flags> Friend Enum FTPFlags As Long
+        UseEPSV = &H40000000L
+    End Enum
+    Friend Class FolderItem
+        <Flags> Friend Enum FolderFlags As Long
+            GetAllHashesOnScan = &H80000000L
+        End Enum
+    End Class
+    <Flags> Friend Enum ScanRootOptions As Long
+        NoByteCounters = &H4000000000000L
+    End Enum
+    Partial Friend Class RootPathItem
+        <Flags> Friend Enum STSRootFlags As Long
+            STSTreatAsHSMRoot = &H8000000000000L
+        End Enum
+    End Class
+
+    ''' <summary>JobItem.LicServerFlags: the root path's server is this one, whose licence serves
+    ''' (RootPathSet tests the value 1).</summary>
+    Friend Enum RelationServerLicFlags As Integer
+        LocalServerLicOK = 1
+    End Enum
+
+    ''' <summary>Options of a file action the worker tests: NR_HistoryDelete on the action's flags
+    ''' (FileTaskRequest.FileActionsFlags), VC_UseBrokenLinkSSFlag on a VerifyCopy rule's flags
+    ''' (values ours, past the bits those sets use).</summary>
+    Friend Class FileActionObject
+        <Flags> Friend Enum FileActionOption As Long
+            NR_HistoryDelete = &H1000000L
+            VC_UseBrokenLinkSSFlag = &H20000000000000L
+        End Enum
+    End Class
+
+    ''' <summary>Rule errors a root's history records (bits of ActionPath.FileHistoryFlags that
+    ''' set leaves free; values ours).</summary>
+    Partial Friend Class FileHist
+        <Flags> Friend Enum FileFlags As Long
+            eIncludeRepError = &H800000L
+            eExcludeRepError = &H1000000L
+            eDiveRepError = &H2000000L
+        End Enum
+    End Class
+
+    ''' <summary>Job option bits of a relation's flags (value ours, the next after
+    ''' SureSyncEnums.RelationFlags').</summary>
+    Friend Class SureSyncJobs
+        <Flags> Friend Enum JobOptFlags As Long
+            optRuleNoSubdirs = &H400L
+        End Enum
+    End Class
+
+    ''' <summary>The options of a new database context (its deadlock priority argument).</summary>
+    Friend Enum OpenContextFlagTypes As Integer
+        None = 0
+    End Enum
+
+    ''' <summary>A rule's PermissionMask when it asks for no permissions.</summary>
+    Friend Class CurrentUserSecurity
+        Friend Enum SecurityAttrib As Integer
+            [Nothing] = 0
+        End Enum
+    End Class
+
+    ''' <summary>Groups of a journal event's USN reasons: a rename (old or new name) and a change
+    ''' of times or attributes.</summary>
+    <Flags> Friend Enum EnumMonReasons As Integer
+        JrnlEventRenole = SPIEnums.USN_ReasonCodes.USN_REASON_RENAME_OLD_NAME Or SPIEnums.USN_ReasonCodes.USN_REASON_RENAME_NEW_NAME
+        JrnlEventRetime = SPIEnums.USN_ReasonCodes.USN_REASON_BASIC_INFO_CHANGE
+    End Enum
+End Namespace
+
+Namespace SyncFilesRoot
+    Friend Module WorkerKeys
+        ''' <summary>The Guid that a schedule's JobKey (a string in the model) holds; Guid.Empty when it holds none.</summary>
+        Friend Function JobKeyGuid(ByVal JobKey As String) As Guid
+            Return If(String.IsNullOrEmpty(JobKey), Guid.Empty, New Guid(JobKey))
+        End Function
+    End Module
+End Namespace

@@ -457,17 +457,19 @@ Public Class SureSyncEnums
     ptNoDates = MFTEnums.RootPath_Flags.NoDates
     ptPermissions = MFTEnums.RootPath_Flags.Permissions
     ptSuprsVolCheck = MFTEnums.RootPath_Flags.SuprsVolCheck
-    DeleteRequested = &H800000L
+    ' RootPaths.Flags is a 32-bit column: the names that the first commit's RootPath_Flags holds
+    ' take its bits; the rest are ours (those past bit 31 never match a row's flags).
+    DeleteRequested = MFTEnums.RootPath_Flags.RootIsBeingDeleted
     FileScanFinished = &H1000000L
     Flags_PrimarySource = &H2000000L
     IsDeleted = &H4000000L
     IsLogFile = &H8000000L
     ModifiedDateZeroed = &H10000000L
-    PathFirstUse = &H20000000L
-    ptAbsoluteFtpPath = &H40000000L
-    ptArchClean = &H80000000L
+    PathFirstUse = MFTEnums.RootPath_Flags.FirstUse
+    ptAbsoluteFtpPath = MFTEnums.RootPath_Flags.FtpPathAbsolute
+    ptArchClean = MFTEnums.RootPath_Flags.ArchiveClean
     ptMixedAuthentication = &H100000000L
-    ptPathFirstUse = &H200000000L
+    ptPathFirstUse = MFTEnums.RootPath_Flags.FirstUse
     ptSQLProtect = &H400000000L
     ptWindowsAuthentication = &H800000000L
     RootPathFlagIsMultiInstance = &H1000000000L
@@ -712,6 +714,8 @@ Partial Public Class MELRADEXEnums
   <Flags> Public Enum ScheduleFlags As Long
     SqlDiffBkup = SchedulesFlags.Flags_SQLDiffBkupType
     SqlLogBkup = SchedulesFlags.Flags_SQLTransactionLogBkupType
+    ''' <summary>The schedule's journal monitor runs without the lock controller (value ours).</summary>
+    LockDisabled = &H2000000000000L
   End Enum
 
   ''' <summary>Bits of an action path's FileHistFlags beside ActionPath.FileHistoryFlags' (on bits that set leaves free).</summary>

@@ -90,6 +90,26 @@ Public Class MELRADEXComConfig
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' The part of this configuration that the named computers need, as the XML of a
+    ''' DBAgentConfig (what an agent's MergeConfig takes): their services, the connections to
+    ''' them and the routes between them. AgentReg1 and AgentReg2 are the receiving agent's login
+    ''' (ServerItem.AgentReg1S / AgentReg2S); the configuration holds no login, so none is written.
+    ''' </summary>
+    Public Function CloneDBtoXML(AgentReg1 As String, AgentReg2 As String, ComputerNames As IEnumerable(Of String)) As String
+        Dim Names As New HashSet(Of String)(ComputerNames, StringComparer.OrdinalIgnoreCase)
+        Dim Copy As DBAgentConfig = CloneConfigDataset()
+        For Each Service In Copy.ServiceConfigs.Where(Function(s) Not Names.Contains(s.ComputerName)).ToList
+            Service.Delete()
+        Next
+        ValidateConfigDB(Copy)
+        Copy.AcceptChanges()
+        Using Writer As New StringWriter
+            Copy.WriteXml(Writer, XmlWriteMode.IgnoreSchema)
+            Return Writer.ToString
+        End Using
+    End Function
+
     ''' <summary>Puts a whole new configuration in place of this one.</summary>
     Public Sub ReplaceDataset(NewConfig As DBAgentConfig)
         SyncLock m_Lock

@@ -181,6 +181,12 @@ Imports DorleTra
         WriteFileBlockInfo
         ' 009's names (the worker)
         GenericCopy = Copy
+        ' The worker's validated deletes and archive requests (SyncFiles.QueueActions), numbered on.
+        eDeleteRequest = WriteFileBlockInfo + 1
+        eDeleteDestinationRequest
+        eValidateArchive
+        eValidateArchiveVer
+        eValidateReplica
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -250,6 +256,8 @@ Imports DorleTra
         IncludeSharedFiles = &H2000000L
         IsAbortRequest = &H4000000L
         IsMultiVolume = &H8000000L
+        ''' <summary>The trigger came from the journal's request monitor (the worker's; value ours, a free bit).</summary>
+        FromRequestMonitor = &H10000000L
         LockHeld = FileLockHeld
         NoRequestAutoSplit = &H20000000L
         OpenReparsePoint = &H40000000L
