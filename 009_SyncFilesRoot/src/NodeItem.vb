@@ -1910,7 +1910,7 @@ Friend Class NodeItem
                                             If fileInfo.Security IsNot Nothing Then
                                                 ' Both isContainer and isDS follow the Directory bit
                                                 ' of the folder read back.
-                                                .SecurityDescriptor = New Security.AccessControl.CommonSecurityDescriptor(
+                                                .SecurityDescriptor = New System.Security.AccessControl.CommonSecurityDescriptor(
                                                 ((fileInfo.dwFileAttributes And FileAttributes.Directory) <> 0),
                                                 ((fileInfo.dwFileAttributes And FileAttributes.Directory) <> 0),
                                                 fileInfo.Security, 0)

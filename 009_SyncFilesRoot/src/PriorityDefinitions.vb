@@ -66,7 +66,7 @@ Friend Class PriorityDefinitions
          'lock tables while initializing
          cSyncCommon.LockTables.WaitOne()
          'Read in the Priority Definitions
-         lDefaultPriorityId = cSyncDBAccess.ControlValueGet("DefaultPriorityId")
+         lDefaultPriorityId = cSyncDBAccess.ControlValueGet("DefaultPriorityId", 0)
          Using lt = cSyncDBAccess.CreateDBContext(System.Data.IsolationLevel.ReadCommitted)
             ' Rows are ordered by PriorityId, so positions 1 onward follow ascending id once the
             ' default entry is inserted.

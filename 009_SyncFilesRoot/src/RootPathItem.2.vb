@@ -341,7 +341,8 @@ Partial Friend Class RootPathItem
 			'------------------------------------------------------------------------------------------------------
 			'Root path is now validated, so if any error alerts exists for this root path then remove it now
 			'------------------------------------------------------------------------------------------------------
-			cSyncCommon.cAlertMessage.VerifiedRootOnline(RelItem.RelationId, RootPathId)
+			' Alerts name a root by its number in the relation (the model's Integer root ids).
+			cSyncCommon.cAlertMessage.VerifiedRootOnline(RelItem.RelationId, RootNumber)
 
 		Catch Ex As Exception
 			SPI_AssertErrAttach(Ex)

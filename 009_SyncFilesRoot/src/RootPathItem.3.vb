@@ -283,7 +283,7 @@ Partial Friend Class RootPathItem
                 ' The action name is used instead of the stored name when the stored name is
                 ' empty, the tape flag marks it as a file name, or case need not be preserved.
                 If Len(RootFileHist.FileName) = 0 _
-                OrElse (RootFileHist.Flags And FileHistFlags.TapeIsFileName) <> 0 _
+                OrElse (RootFileHist.Flags And SPIEnums.FileHistFlags.TapeIsFileName) <> 0 _
                 OrElse Not PreserveCase Then
                     FNm = ActnFileName
                 Else

@@ -28,11 +28,14 @@ Partial Module SyncFiles
                  Select row).ToDictionary(Of Guid)(Function(x) x.RootPathId)
       End Function
    End Class
-   ' What er's query reads (the rest of er and ep is not in the repo): the context (yf) and an
-   ' object whose yh gives the RelationId (yg).
+   ' What er's query reads (the rest of er and ep is not in the repo): the context (yf) and the
+   ' closure (yg) whose job (yh) gives the RelationId.
    Friend NotInheritable Class ep
       Public yf As SureSyncEntities
-      Public yg As Object
+      Public yg As eq
+   End Class
+   Friend NotInheritable Class eq
+      Public yh As JobItem
    End Class
 End Module
 

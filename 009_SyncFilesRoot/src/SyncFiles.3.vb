@@ -188,8 +188,10 @@ Partial Module SyncFiles
 
             ' Once passed this point the Request object will
             '   no longer be current since we will be using the Trigger variables in the Roots.Actions array. 
-            If (TriggerRequest.FileAction = FileTaskRequest.ActionRequests.eProcessSQLLog OrElse
-                TriggerRequest.FileAction = FileTaskRequest.ActionRequests.eSqlCreateBackup) Then
+            ' The SQL steps' requests as JobItem.GetNextSQLEvent builds them: the database's restore
+            ' (its logs applied) and its backup.
+            If (TriggerRequest.FileAction = FileTaskRequest.ActionRequests.SQLRestoreDb OrElse
+                TriggerRequest.FileAction = FileTaskRequest.ActionRequests.SQLBackupDb) Then
                 ProcessSQLJob(TriggerRequest)
                 Exit Try
             End If

@@ -224,15 +224,15 @@ Namespace SyncFilesRoot
             If Globals.CurJobItem.SavesHistory Then
               Globals.CurJobItem.CurrentNodeItem.ReadFileHistory(tPreviewEnm.Current.FileName, tFileRequest)
               ' A FileId of 0 means the preview row has no file id. The id is then looked up by
-              ' name among the node's FileActions rows that have no FileNameSearch, and that
+              ' name among the node's FileActions rows that have no FileNameKey, and that
               ' file's history rows are loaded.
               If SourceFileId = 0 Then
                 ' Both sides are upper-cased with the invariant culture, so the name match ignores
                 ' case.
                 Dim sFileNameUpper$ = tPreviewEnm.Current.FileName.ToUpperInvariant()
                 Globals.ActnFileActionsRow = EntityHelper.ExecuteLinqQuery(Of FileAction)(Function() (From cFA In Globals.CurJobItem.CurrentNodeItem.FileActions
-                                                                                                      Where cFA.FileNameSearch Is Nothing AndAlso
-                                                                                                            cFA.FileNameReal.ToUpperInvariant = sFileNameUpper
+                                                                                                      Where cFA.FileNameKey Is Nothing AndAlso
+                                                                                                            cFA.FileName.ToUpperInvariant = sFileNameUpper
                                                                                                       Select cFA).FirstOrDefault(),
                                                                                           "ActnFileActionsRow")
 

@@ -43,6 +43,8 @@ Namespace SyncFilesRoot
     Friend Module WorkerConstants
         Friend Const SecondsPerMinute As Integer = 60
         Friend Const SecondsPerDay As Integer = 86400
+        ''' <summary>The FTP profile a root without one uses (FtpSettings.LoadProfile's profile 0).</summary>
+        Friend Const ftpProfileNameDefault As String = "Default"
     End Module
 End Namespace
 
@@ -254,4 +256,71 @@ Namespace SyncFilesRoot
             Return If(String.IsNullOrEmpty(JobKey), Guid.Empty, New Guid(JobKey))
         End Function
     End Module
+End Namespace
+
+Namespace SyncFilesRoot
+    Friend Module WorkerProgram
+        ''' <summary>This program's id (MELRADEXProgramIds), as the database's queries take it.</summary>
+        Friend ReadOnly Property g_ProgId As Integer
+            Get
+                Return CInt(cSPI.MELRADEXProgramId)
+            End Get
+        End Property
+    End Module
+End Namespace
+
+Namespace SyncFilesRoot
+    Partial Friend Class RootPathItem
+        ''' <summary>The root's path with its agent, as QualifiedRootPath gives it.</summary>
+        ReadOnly Property FilePathItemSimple(ByVal SuppressLocal As Boolean) As String
+            Get
+                Return QualifiedRootPath(SuppressLocal)
+            End Get
+        End Property
+
+        ''' <summary>The item is one of its job's roots, not a backup root.</summary>
+        ReadOnly Property IsRoot As Boolean
+            Get
+                Return Not m_RootPathRow.IsBackupRoot
+            End Get
+        End Property
+    End Class
+End Namespace
+
+Namespace SyncFilesRoot
+    Partial Friend Class NodeItem
+        ''' <summary>True when the current entry, a folder, was found on the root: its cache entry on that root is a directory.</summary>
+        Friend Function DirFoundOnRoot(ByVal RootItem As RootPathItem) As Boolean
+            Dim Entry As FileCacheEntry = If(RootItem.RootCacheEntry Is Nothing, Nothing, RootItem.RootCacheEntry.FileCacheEntry)
+            Return Entry IsNot Nothing AndAlso Entry.Directory
+        End Function
+
+        ''' <summary>The FileActions rows of the files in this node's file list.</summary>
+        Friend ReadOnly Property FileActions As List(Of SyncSQLDBLib.FileAction)
+            Get
+                SyncLock m_FileList
+                    Return (From f In m_FileList.Values Where f.FileActionsRow IsNot Nothing Select f.FileActionsRow).ToList
+                End SyncLock
+            End Get
+        End Property
+
+        ''' <summary>The FileHistory rows that this node's file list holds, on every root.</summary>
+        Friend ReadOnly Property FileHistories As List(Of SyncSQLDBLib.FileHistory)
+            Get
+                SyncLock m_FileList
+                    Return (From f In m_FileList.Values, r In f.CacheByRoot, e In r.FileCacheEntries
+                            Where e.FileHistoryRow IsNot Nothing Select e.FileHistoryRow).ToList
+                End SyncLock
+            End Get
+        End Property
+    End Class
+
+    Partial Friend Class RootPathSet
+        ''' <summary>The job's roots, for queries that join them by RootPathId.</summary>
+        Friend ReadOnly Property RootPathQuery As IEnumerable(Of RootPathItem)
+            Get
+                Return RootPathDictionary.Values
+            End Get
+        End Property
+    End Class
 End Namespace

@@ -722,7 +722,13 @@ Partial Public Class MELRADEXEnums
   <Flags> Public Enum FileHistFlags As Long
     stsFileHist_FolderSecProb = &H100000L
     stsFileHist_FolderModifyTimeSet = &H400000L
+    ''' <summary>The history's name is a tape's file name, not the file's (value ours).</summary>
+    TapeIsFileName = &H4000000L
   End Enum
+
+  ''' <summary>Name masks of temporary files (lower case, for Like; the list is ours): editors'
+  ''' temporary files and owner files.</summary>
+  Public Shared ReadOnly TemporaryFileMasks As String() = {"*.tmp", "~$*"}
 
   Public Enum FileAttributesAPI As Integer
     scIsDirectory = &H10   ' FILE_ATTRIBUTE_DIRECTORY
@@ -781,6 +787,11 @@ Partial Public Class WinAPIs
   <StructLayout(LayoutKind.Sequential)> Public Structure SHARE_INFO_1501
     Public shi1501_reserved As Integer
     Public shi1501_security_descriptor As IntPtr
+    ''' <summary>An empty share information: no security descriptor yet.</summary>
+    Public Sub Init()
+      shi1501_reserved = 0
+      shi1501_security_descriptor = IntPtr.Zero
+    End Sub
   End Structure
 
   ''' <summary>USN reason bits the worker tests (Windows SDK values).</summary>

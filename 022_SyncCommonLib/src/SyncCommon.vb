@@ -185,7 +185,9 @@ Public Class SyncCommon
                            Optional ByVal bytesTransferred As Decimal = 0, Optional ByVal spentTime As Double = 0,
                            Optional ByVal LocalPath As String = Nothing, Optional ByVal Location As String = Nothing,
                            Optional ByVal ShareName As String = Nothing, Optional ByVal ComServer As String = Nothing,
-                           Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0) As Boolean
+                           Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0,
+                           Optional ByVal Path As String = Nothing, Optional ByVal IsLocal As Boolean = False,
+                           Optional ByVal RelID As Integer = 0, Optional ByVal IsRoot As Boolean = False) As Boolean
     Dim Routine As Integer
     ' The worker's (009) names of the same values: root (the job log keeps an integer root id),
     ' display path, folder node, alert type, bytes, duration, file, agent and job.
@@ -205,6 +207,11 @@ Public Class SyncCommon
       If Name IsNot Nothing Then AgentName = Name
     Next
     If JobScheduleID <> 0 Then RelationId = JobScheduleID
+    ' The worker's path entries: Path (a root path itself when IsRoot) is the entry's file; a path
+    ' as its agent sees it (IsLocal) is shown as [agent]path.
+    If Path IsNot Nothing Then FileName = Path
+    If IsLocal AndAlso Path IsNot Nothing AndAlso Len(DisplayPath) = 0 Then DisplayPath = "[" & AgentName & "]" & Path
+    If RelID <> 0 Then RelationId = RelID
     Try
       Routine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
       If EventTime = Nothing OrElse EventTime <= DBDateZero Then EventTime = DateTime.UtcNow

@@ -71,3 +71,69 @@ Namespace Entity
         sfIncludeSubordinateTriggers = PelneVex.SureSyncEnums.SchedulesFlags.Flags_CustomSQLBackup
     End Enum
 End Namespace
+
+' Added by the worker helper (009): the largest block a priority's copies send (0: the service's own).
+Partial Public Class PriorityDefinition
+    Public Property MaxBlockSize As Integer
+End Class
+
+' Added by the worker helper (009), from the worker's root path validation: the history that must
+' be purged before a root path is used, and the deletes that purge it in the background.
+Partial Public Class SureSyncEntities
+    ''' <summary>
+    ''' The root paths whose history purge is pending: marked for delete (the first commit's
+    ''' RootPath_Flags.RootIsBeingDeleted) while FileHistories still holds rows of them. ProgId is
+    ''' the program that asks (MELRADEXProgramIds); every program sees the same pending purges.
+    ''' </summary>
+    Public Function HistPurgeNeeded(ByVal ProgId As Integer) As IQueryable(Of RootPath)
+        Dim Marked As Integer = PelneVex.MFTEnums.RootPath_Flags.RootIsBeingDeleted
+        Return From r In RootPaths
+               Where (r.Flags And Marked) <> 0 AndAlso FileHistories.Any(Function(h) h.RootPathId = r.RootPathId)
+               Select r
+    End Function
+End Class
+
+Partial Public Class SyncSQLDB
+    Private m_BackgroundDeletes As Threading.Thread
+    Private ReadOnly m_BackgroundDeletesLock As New Object
+
+    ''' <summary>
+    ''' Starts the background deletes of the history whose purge is pending (HistPurgeNeeded),
+    ''' unless they run already: one root path at a time, PendingDeleteCount telling the history
+    ''' rows still to go, until none is left.
+    ''' </summary>
+    Public Sub StartBackgroundDeletes()
+        SyncLock m_BackgroundDeletesLock
+            If m_BackgroundDeletes IsNot Nothing AndAlso m_BackgroundDeletes.IsAlive Then Return
+            m_BackgroundDeletes = New Threading.Thread(AddressOf RunBackgroundDeletes) With {.IsBackground = True, .Name = "HistoryPurge"}
+            m_BackgroundDeletes.Start()
+        End SyncLock
+    End Sub
+
+    Private Sub RunBackgroundDeletes()
+        Try
+            Do
+                Using Context As SureSyncEntities = CreateDBContext()
+                    Dim Pending = (From r In Context.HistPurgeNeeded(cSPI.MELRADEXProgramId)
+                                   Select r.RootPathId, Rows = Context.FileHistories.Count(Function(h) h.RootPathId = r.RootPathId)).ToList
+                    PendingDeleteCount = Pending.Sum(Function(p) CLng(p.Rows))
+                    If Pending.Count = 0 Then Exit Do
+                    Dim Deleted As Integer = ExecuteSqlCommand(Context, "DELETE FROM FileHistory WHERE RootPathId = @p0", Pending(0).RootPathId)
+                    If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("History of RootPathId={0} purged: {1:n0} records deleted.", Pending(0).RootPathId, Deleted), True)
+                End Using
+            Loop
+        Catch ex As Exception
+            SPI_AssertErrAttach(ex, "", "")
+        End Try
+    End Sub
+End Class
+
+' Added by the worker helper (009): bits of RootPaths.Flags that the worker tests by these names
+' (values ours, on bits of the 32-bit column that the first commit's RootPath_Flags and the
+' worker's other root flags leave free).
+<Flags> Public Enum RootPaths_Flags As Integer
+    ''' <summary>A row added for the relation that is not one of its roots yet.</summary>
+    Added = &H800000
+    ''' <summary>The root is a SQL database (RootPath.SQLDatabase names it).</summary>
+    SQLDatabase = &H20000000
+End Enum

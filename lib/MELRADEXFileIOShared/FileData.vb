@@ -267,6 +267,22 @@ End Class
         End Set
     End Property
 
+    ''' <summary>
+    ''' True when Other holds the same parts of a descriptor as this one, for the parts that SecInfo
+    ''' names (owner, group, permissions, auditing); the worker's comparison of a source's security
+    ''' with a destination's.
+    ''' </summary>
+    Public Function CompareSecurity(Other As System.Security.AccessControl.CommonSecurityDescriptor) As Boolean
+        Dim Sections As System.Security.AccessControl.AccessControlSections = System.Security.AccessControl.AccessControlSections.None
+        If (SecInfo And PelneVex.WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION) <> 0 Then Sections = Sections Or System.Security.AccessControl.AccessControlSections.Owner
+        If (SecInfo And PelneVex.WinAPIs.SECURITY_INFORMATION.GROUP_SECURITY_INFORMATION) <> 0 Then Sections = Sections Or System.Security.AccessControl.AccessControlSections.Group
+        If (SecInfo And PelneVex.WinAPIs.SECURITY_INFORMATION.DACL_SECURITY_INFORMATION) <> 0 Then Sections = Sections Or System.Security.AccessControl.AccessControlSections.Access
+        If (SecInfo And PelneVex.WinAPIs.SECURITY_INFORMATION.SACL_SECURITY_INFORMATION) <> 0 Then Sections = Sections Or System.Security.AccessControl.AccessControlSections.Audit
+        Dim Mine As System.Security.AccessControl.CommonSecurityDescriptor = SecurityDescriptor
+        If Mine Is Nothing OrElse Other Is Nothing Then Return Mine Is Other
+        Return Mine.GetSddlForm(Sections) = Other.GetSddlForm(Sections)
+    End Function
+
     ''' <summary>The descriptor in SDDL, for the log.</summary>
     Public Shared Function TraceSecurityDescriptor(Descriptor As System.Security.AccessControl.GenericSecurityDescriptor) As String
         If Descriptor Is Nothing Then Return "(no security descriptor)"

@@ -72,6 +72,9 @@ End Class
     <DataMember()> Public FileName As String
     <DataMember()> Public GroupName As String
     <DataMember()> Public IsLogFile As Boolean
+    ''' <summary>The worker's: the file's flags and the root path row that records it.</summary>
+    <DataMember()> Public Flags As Integer
+    <DataMember()> Public RootPathId As Guid
 End Class
 
 ''' <summary>A backup (or restore) in a database's history.</summary>
