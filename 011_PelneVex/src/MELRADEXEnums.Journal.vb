@@ -32,33 +32,36 @@ Partial Public Class MELRADEXEnums
     eGroup = 3
     eRollupJob = 4
     eRestore = 5
-    ' The worker's (009) names
+    ' The worker's (009) names. The worker sets Relation (/R), Schedule (/S) and Monitor (/M) and
+    ' tests the same three kinds under other names as well: a stand-alone relation (Job,
+    ' Relationship, RTM_JobPackage, StandAlone), a schedule's package of jobs (eSyncJob) and a
+    ' monitor with its intervals (SPYG_SCHEDULE).
     [None] = eNone
     [Null] = eNone
     Database = 6
     eChange = 7
-    eSyncJob = 8
+    eSyncJob = Schedule
     FileMonitor = 9
     FileTransferSvc = 10
     FTPObjectName = 11
     GuiInterface = 12
-    Job = 13
+    Job = Relation
     JobOfJobs = 14
     Machine = 15
     [Merge] = 16
     Monitor = 17
     Relation = 18
-    Relationship = 19
+    Relationship = Relation
     ReplicationSet = 20
-    RTM_JobPackage = 21
+    RTM_JobPackage = Relation
     Schedule = 22
     Service = 23
     som_sureback = 24
     SOT_Archive = 25
     sOutlook = 26
     SPISyncObjType_CyreFX = 27
-    SPYG_SCHEDULE = 28
-    StandAlone = 29
+    SPYG_SCHEDULE = Monitor
+    StandAlone = Relation
     SuiteScheduler = 30
     SyncFolder = 31
   End Enum

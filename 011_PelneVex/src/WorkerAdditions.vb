@@ -396,7 +396,7 @@ Public Class SureSyncEnums
   End Enum
   Public Enum SyncRunModes As Integer
     [None] = 0
-    AutoPreview = 1
+    AutoPreview = PreviewThenRun ' /XP: the preview that waits for eStartSync before it runs (cProgress.WaitingForPreview)
     CommandLineEdit = 2
     CommandLineImmediate = 3
     CreateFrom = 4

@@ -31,22 +31,24 @@ Partial Public Class SyncSQLDB
             Return CurrentConnection.FailoverPartner
         End Get
     End Property
+    ''' <summary>The SQL login and password in their stored form (Symmetric.TranslateTo with key 1 and 2), as /$ and /# take them.</summary>
     Public ReadOnly Property Register1 As String
         Get
-            Return CurrentConnection.UserID
+            Return MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(CurrentConnection.UserID, 1)
         End Get
     End Property
     Public ReadOnly Property Register2 As String
         Get
-            Return CurrentConnection.Password
+            Return MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(CurrentConnection.Password, 2)
         End Get
     End Property
 
     ''' <summary>
     ''' Points this program at the database that DBItem names (or, when DBItem is Nothing, keeps the
     ''' connection string already set) and checks that it opens and holds the version this code
-    ''' writes. Register1 and Register2 are the SQL login and password; an empty Register2 selects
-    ''' Windows authentication. The error is returned, not thrown; Nothing means the database is
+    ''' writes. Register1 and Register2 are the SQL login and password in their stored form
+    ''' (Symmetric.TranslateTo with key 1 and 2, as the worker's /$ and /# store them); an empty
+    ''' Register2 selects Windows authentication. The error is returned, not thrown; Nothing means the database is
     ''' ready for CreateDBContext.
     ''' </summary>
     Public Function ValidateDB(ByVal Options As ValidateDB_Options, ByVal DBItem As DbMRUItem, ByVal ParentWindow As Window) As SPIException
@@ -63,8 +65,8 @@ Partial Public Class SyncSQLDB
                     .MultipleActiveResultSets = True
                     If Len(DBItem.Register2) > 0 Then
                         .IntegratedSecurity = False
-                        .UserID = DBItem.Register1
-                        .Password = DBItem.Register2
+                        .UserID = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(DBItem.Register1, 1)
+                        .Password = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateFrom(DBItem.Register2, 2)
                     Else
                         .IntegratedSecurity = True
                     End If

@@ -15,7 +15,7 @@ Public Class SyncSQLDBTests
         Dim Name As String = NewDatabaseName()
         Dim db As New SyncSQLDB(cMELRADEX)
         db.CreateNewDatabase(Server, Name, "C:\Data\" & Name & ".mdf", User, Password, Nothing)
-        Assert.Null(db.ValidateDB(SyncSQLDB.ValidateDB_Options.None, New DbMRUItem With {.SQLInstanceName = Server, .DatabaseName = Name, .Register1 = User, .Register2 = Password}, Nothing))
+        Assert.Null(db.ValidateDB(SyncSQLDB.ValidateDB_Options.None, New DbMRUItem With {.SQLInstanceName = Server, .DatabaseName = Name, .Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(User, 1), .Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Password, 2)}, Nothing))
         Assert.Equal(84, db.ControlValueGet("DBVersion", 0))
         Assert.NotEqual(Guid.Empty, db.ControlValueGet("DatabaseGuid", Guid.Empty))
         Assert.Equal(cMELRADEX.ProductName, db.ControlValueGet("ProductName", ""))
