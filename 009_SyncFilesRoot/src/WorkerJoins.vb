@@ -166,9 +166,9 @@ Namespace SyncFilesRoot
         End Enum
     End Class
 
-    ''' <summary>Bits of Schedules.Flags that the worker tests under these names (value ours).</summary>
+    ''' <summary>Bits of Schedules.Flags that the worker tests under these names (value ours, past the 32-bit column's bits, which the first commit's and the SQL flags take).</summary>
     <Flags> Friend Enum SyncScheduleFlags As Long
-        DisableContinuousLogging = &H40000000L
+        DisableContinuousLogging = &H2000000000L
     End Enum
 
     ''' <summary>The number of action paths a request to make a root's folder carries.</summary>

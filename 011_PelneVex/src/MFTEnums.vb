@@ -805,7 +805,7 @@ Public Class MFTEnums
     TraceMemory = 2097152
     RemoteStartScript = 134217728   'If set then there a start script that will run when the schedule starts, these remote scripts are triggered by the agent
     RemoteEndScript = 268435456    'If set then there an end script that will run when the schedule is complete, these remote scripts are triggered by the agent
-    AutoSyncCluster = 536870912    'value ours (the worker's): the schedule keeps a cluster of roots in step, so its roots are monitored
+    AutoSyncCluster = &H80000000    'value ours (the worker's, a bit the others leave free): the schedule keeps a cluster of roots in step, so its roots are monitored
   End Enum 'Schedule flags
 
   ''' <summary>

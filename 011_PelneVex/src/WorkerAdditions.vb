@@ -485,30 +485,34 @@ Public Class SureSyncEnums
     Flags_None = 0
     Flags_TraceJob = MFTEnums.Schedule_Flags.TraceJob
     Flags_WriteFileStatistics = MFTEnums.Schedule_Flags.WriteFileStatistics
-    Flags_AtlantaProEdition = &H400000L
-    Flags_CancelAtIntervalEnd = &H800000L
-    Flags_CustomSQLBackup = &H1000000L
-    Flags_EnterpriseEdition = &H2000000L
-    Flags_Locking = &H4000000L
+    ' Schedules.Flags is a 32-bit column: the names that the first commit's Schedule_Flags holds
+    ' take its bits (and Flags_EnterpriseEdition the bit MakeJobBusy tests as 16777216); the SQL
+    ' backup bits and the custom SQL backup take bits that the first commit leaves free; the rest
+    ' are ours past bit 31 (only ever cleared or never set by the worker).
+    Flags_AtlantaProEdition = &H100000000L
+    Flags_CancelAtIntervalEnd = MFTEnums.Schedule_Flags.CancelCopiesAtIntervalEnd
+    Flags_CustomSQLBackup = &H40000000L
+    Flags_EnterpriseEdition = 16777216L
+    Flags_Locking = MFTEnums.Schedule_Flags.LockFiles
     Flags_LoggingDaemons = &H20000000L
-    Flags_LoggingDetail = &H40000000L
-    Flags_LoggingMemory = &H80000000L
-    Flags_LoggingQManager = &H100000000L
-    Flags_RemoteExecuteEndScript = &H200000000L
-    Flags_RemoteExecuteStartScript = &H400000000L
-    Flags_RunOnceAtInit = &H800000000L
-    Flags_RunOnceAtInitDone = &H1000000000L
-    Flags_SchedLogic = &H2000000000L
-    Flags_SQLDiffBkupType = &H4000000000L
-    Flags_SQLFullDiffRecord = &H8000000000L
-    Flags_SQLLogRecord = &H10000000000L
-    Flags_SQLTransactionLogBkupType = &H20000000000L
-    Flags_SureSyncIsBusy = &H40000000000L
-    Flags_SureSyncIsRestore = &H80000000000L
-    Flags_TraceIOJob = &H100000000000L
-    Flags_TraceLockDriver = &H200000000000L
-    Flags_TraceRTJ = &H400000000000L
-    Flags_TraceRTLwContent = &H800000000000L
+    Flags_LoggingDetail = MFTEnums.Schedule_Flags.TraceDetails
+    Flags_LoggingMemory = MFTEnums.Schedule_Flags.TraceMemory
+    Flags_LoggingQManager = &H200000000L
+    Flags_RemoteExecuteEndScript = MFTEnums.Schedule_Flags.RemoteEndScript
+    Flags_RemoteExecuteStartScript = MFTEnums.Schedule_Flags.RemoteStartScript
+    Flags_RunOnceAtInit = MFTEnums.Schedule_Flags.WasHeld
+    Flags_RunOnceAtInitDone = &H400000000L
+    Flags_SchedLogic = MFTEnums.Schedule_Flags.DailyTerm
+    Flags_SQLDiffBkupType = &H400000L
+    Flags_SQLFullDiffRecord = &H2000000L
+    Flags_SQLLogRecord = &H4000000L
+    Flags_SQLTransactionLogBkupType = &H800000L
+    Flags_SureSyncIsBusy = &H800000000L
+    Flags_SureSyncIsRestore = &H1000000000L
+    Flags_TraceIOJob = MFTEnums.Schedule_Flags.TraceIO
+    Flags_TraceLockDriver = MFTEnums.Schedule_Flags.TraceDriver
+    Flags_TraceRTJ = MFTEnums.Schedule_Flags.TraceJrnl
+    Flags_TraceRTLwContent = MFTEnums.Schedule_Flags.TraceTransHeaders
     PendingFullScan = &H1000000000000L
   End Enum
   <Flags> Public Enum RulesFlags As Long

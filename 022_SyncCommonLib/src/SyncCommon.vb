@@ -191,7 +191,7 @@ Public Class SyncCommon
     Dim Routine As Integer
     ' The worker's (009) names of the same values: root (the job log keeps an integer root id),
     ' display path, folder node, alert type, bytes, duration, file, agent and job.
-    If TypeOf RootPathId Is Integer Then SourceRootId = RootPathId
+    If TypeOf RootPathId Is Integer OrElse TypeOf RootPathId Is Guid Then SourceRootId = RootPathId
     If desc IsNot Nothing Then DisplayPath = desc
     If ExtDetailText IsNot Nothing Then DisplayPath = ExtDetailText
     If SyncFolderId <> 0 Then NodeId = SyncFolderId
@@ -284,7 +284,7 @@ Public Class SyncCommon
           .AlertType = CShort(FilterType)
           .ScheduleId = ScheduleId
           .RelationId = RelationId
-          .SourceRootId = If(SourceRootId Is Nothing, 0, CInt(SourceRootId))
+          .SourceRootId = AlertRootId(SourceRootId)
           .DestRootId = DestRootId
           .NodeId = CInt(NodeId)
           .FileName = Fit(FileName, cSyncDBAccess.Tables.Alerts.FileNameColumn)
@@ -313,6 +313,19 @@ Public Class SyncCommon
     Finally
       cMELRADEX.MELRADEX_RoutinePop(Routine)
     End Try
+  End Function
+
+  ''' <summary>
+  ''' An alert's root id: alerts name a root by its number in the relation (RootPaths.RootNumber);
+  ''' the worker gives its roots by their RootPathId, whose number is read here.
+  ''' </summary>
+  Private Function AlertRootId(ByVal RootId As Object) As Integer
+    If RootId Is Nothing Then Return 0
+    If Not TypeOf RootId Is Guid Then Return CInt(RootId)
+    Dim Result As Object = Nothing
+    cADONet.ExecuteCmd("SELECT RootNumber FROM RootPaths WHERE RootPathId = @RootPathId", CommandType.Text, 600,
+                       New Object() {RootId}, New String() {"@RootPathId"}, Result, False)
+    Return If(Result Is Nothing OrElse IsDBNull(Result), 0, CInt(Result))
   End Function
 
   ''' <summary>A job log entry for an exception: severity and category from the exception.</summary>
