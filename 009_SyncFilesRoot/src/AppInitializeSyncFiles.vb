@@ -958,7 +958,7 @@ Friend Class AppInitializeSyncFiles
    '
    Private Function MakeJobBusy(ByRef RelationJobsRow As RelationJob, ByRef ScheduleRow As Schedule, ByRef ErrorMessage As String) As Boolean
       ' Finds the Relation, Schedule or Monitor named on the command line and checks that the user
-      ' has rights bit 4. It then marks the job busy for this server and ServiceSet.JobId. It
+      ' has the write right. It then marks the job busy for this server and ServiceSet.JobId. It
       ' returns False with ErrorMessage set when the job is missing, of the wrong type or denied,
       ' or already busy. Exceptions are caught and returned the same way.
       Const mName As String = ModuleName & "." & "MakeJobBusy"
@@ -1006,10 +1006,10 @@ Friend Class AppInitializeSyncFiles
                   ' g_EffectiveRightsReady is raised before each rights check. Interlocked keeps
                   ' the increment atomic if other threads touch the counter.
                   Interlocked.Add(g_EffectiveRightsReady, 1)
-                  ' A zero result of "And 4" means the user lacks that right on the relation, and
-                  ' the job is refused.
+                  ' Without the write right (the literal 4 of the older rights, Write of the
+                  ' granted set) on the relation the job is refused.
                   If (cSyncObjSecurity.EffectiveRights(RelationJobsRow.DesktopFolderId, 0, RelationJobsRow.RelationId, _
-                        cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And 4) = 0 Then
+                        cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And SPIEnums.PermissionGrantedFlags.Write) = 0 Then
                      ErrorMessage = String.Format(SPI_Msg(4706), Environment.UserDomainName & "\" & Environment.UserName, m_paramRelation) & String.Format(SPI_Msg(4705), SyncObjTypeName)
                      Exit Try ' access denied -- can't do anything to this job.
                   End If
@@ -1135,7 +1135,7 @@ Friend Class AppInitializeSyncFiles
                   cSyncCommon.JobKey = New Guid(ScheduleRow.JobKey) ' used when SyncService returns to give jobs status
                   '
                   If (cSyncObjSecurity.EffectiveRights(ScheduleRow.DesktopFolderId, ScheduleRow.ScheduleId, 0,
-                                                       cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And 4) = 0 Then
+                                                       cSyncCommon.cSyncDBAccess.Tables.Security, SecurityInherited, UserGroups) And SPIEnums.PermissionGrantedFlags.Write) = 0 Then
                      ' The pending error is cleared so that only the access-denied message below
                      ' is reported.
                      cSPI.SPI_ErrClear()

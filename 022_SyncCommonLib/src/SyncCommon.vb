@@ -149,6 +149,13 @@ Public Class SyncCommon
       Else
         cSyncDBAccess = New SyncDBLib.SyncDBAccess(clsSPI)
         m_LocalDBAccess = True
+        ' The worker reads these tables of its own access: the security rows of its rights checks
+        ' (MakeJobBusy, SyncObjSecurity) and the schedules and jobs that its busy marks update.
+        cSyncDBAccess.Tables.EnforceConstraints = False
+        For Each Tbl As DataTable In {cSyncDBAccess.Tables.Security, cSyncDBAccess.Tables.Schedules, cSyncDBAccess.Tables.RelationRoots}
+          cSyncDBAccess.DataAdapterInit(Tbl, True)
+          cSyncDBAccess.DataAdapterFill(Tbl)
+        Next
       End If
       cAlertMessage = New AlertMessage(Me)
     Finally

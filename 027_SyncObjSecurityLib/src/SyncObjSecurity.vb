@@ -888,7 +888,15 @@ L1:
 
                 Next
             Else
-                For Each group As IdentityReference In WindowsIdentity.Groups
+                ' Under Mono the identity's groups are not implemented: the user's own name then
+                ' stands alone, as a group that cannot be translated is skipped below.
+                Dim IdentityGroups As IEnumerable(Of IdentityReference) = New IdentityReference() {}
+                Try
+                    IdentityGroups = WindowsIdentity.Groups
+                Catch ex As NotImplementedException
+                    cSPI.SPI_ErrAttach(0, "The groups of the user are not available here.", Exception:=ex)
+                End Try
+                For Each group As IdentityReference In IdentityGroups
 
                     Try
                         'This code has been modified for Windows 10 where the SID's no longer support translation to account names

@@ -24,57 +24,7 @@ Friend Module WorkerStart
         Dim Success As Boolean = False
         Dim JobIsCanceling As Boolean = False
         Try
-            cSyncDBAccess = New SyncSQLDB(cSPI, Nothing, "")
-            Dim ro As New DbMRUItem With {.DatabaseName = CStr(GetField(App, "m_paramSQLDB")), .Register1 = CStr(GetField(App, "m_paramReg1")), .Register2 = CStr(GetField(App, "m_paramReg2")),
-                                          .SQLFailoverPartner = "", .SQLInstanceName = CStr(GetField(App, "m_paramSQLServer"))}
-            Dim se As SPIException = cSyncDBAccess.ValidateDB(SyncSQLDB.ValidateDB_Options.None, ro, Nothing)
-            If se IsNot Nothing Then Throw se
-            cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, cSPIW, False, cSyncDBAccess)
-            cSyncCommon.SyncStatus = -1
-            RuleDefs = New RuleDefinitions()
-
-            Dim SPICOMConfig As New MELRADEXComConfigLib.MELRADEXComConfig(cSPI, SPIBase.ProductIds.None)
-            ServiceSet = New MELRADEXComServiceSetLib.ComServiceSet(cSPI, SPICOMConfig)
-            ServiceSet.LogDetailLevel = SPIEnums.LogDetailLevels.None
-            cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
-            cProgress = New Progress
-            cProgress.InitializeJob(CStr(GetField(App, "m_paramSchedule")), SPIEnums.SyncObjectTypes.Schedule)
-            ServiceSet.MinTimeOutForRequest = cSyncDBAccess.ControlValueGet("SPIAgent_MinTimeOut", 0)
-            cProgress.SaveDBInfo()
-            AdjTime = cSyncDBAccess.ControlValueGet("1HrDifferential", AdjTime)
-            cSyncCommon.LogEventFilter = cSyncDBAccess.ControlValueGet("JobLogLevel", CInt(SPIBase.EventSeverity.Info))
-            cSyncCommon.NTLogLevel = CType(cSyncDBAccess.ControlValueGet("NTLogLevel", CInt(SPIBase.EventSeverity.Error)), SPIBase.EventSeverity)
-            MaxPerformanceWarns = cSyncDBAccess.ControlValueGet("MaxPerformanceWarns", MaxPerformanceWarns)
-            PerfLimitBytesSec = cSyncDBAccess.ControlValueGet("PerfLimitBytesSec", PerfLimitBytesSec)
-            g_MinTimeToReportPathLoss = cSyncDBAccess.ControlValueGet("MinTimeToReportPathLoss", g_MinTimeToReportPathLoss)
-            cSyncCommon.SyncOptionsGet()
-            cSPI.cSPILog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", cSPI.SharedDataFolderForProductVersion & "Traces\")
-
-            ' The server set's constructor registers the set (g_ServerSet) and ends in its signature check.
-            Try
-                ServerSet = New SPIServerSet(cSPI, ServiceSet, cSyncDBAccess)
-            Catch ex As Exception
-                ServerSet = CType(GetType(QuaroTo.MELRADEXServerSet).GetField("g_ServerSet", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), QuaroTo.MELRADEXServerSet)
-            End Try
-            ServerSet.InitializeFromDatabase()
-            cProgress.SetLocalStatusService()
-            cSyncCommon.LocalAgent = ServiceSet.LocalServiceItem
-            If ServerSet.LocalServer Is Nothing Then
-                Throw New ApplicationException(String.Format(SPI_Msg(6663), MachineName.LocalMachine.DisplayName))
-            End If
-            cSyncLicense = LicenseBehindItsCheck()
-            cSyncLicense.LoadLicenses()
-            ServiceSet.clsSPIComConfig.ProductId = cSPI.MELRADEX_ProductId
-
-            cProgress.StartInitTask(SPI_Msg(658), True, True)
-            cQueueMgr = New SyncQMgrLib.TaskQueueManager(cSPI, ServiceSet, True)
-            DeltaOption = UCase(cSyncDBAccess.ControlValueGet("DeltaOption", "Y"))
-            MinFileSizeForDelta = cSyncDBAccess.ControlValueGet("MinFileSizeForDelta", 1024 * 1024)
-            cSyncCommon.ExecId = CInt(cSyncDBAccess.ControlNumIncrement("ExecId", 1, False, 0, 0))
-            ServiceSet.JobDisplayId = String.Format(cSPI.ProductTracePrefix & " {0:00000}", cSyncCommon.ExecId)
-            cSPI.cSPILog.LogFileNamePrefix = ServiceSet.JobDisplayId & " " & "SyncFiles"
-            ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or cSPI.cSPILog.DetailLevel
-            cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
+            StepsBeforeTheAgent(App)
 
             Dim e As SPIException = Nothing
             If Not ServiceSet.LocalServiceItem.FileIOConnectToService(e) Then
@@ -162,6 +112,64 @@ Friend Module WorkerStart
         End If
         Return Success
     End Function
+
+    ''' <summary>AppInit's steps after its check up to the connection to the job's agent: the database,
+    ''' the common job objects, the status, the server set, the licence, the queue manager and the
+    ''' execution number.</summary>
+    Friend Sub StepsBeforeTheAgent(App As AppInitializeSyncFiles)
+        cSyncDBAccess = New SyncSQLDB(cSPI, Nothing, "")
+        Dim ro As New DbMRUItem With {.DatabaseName = CStr(GetField(App, "m_paramSQLDB")), .Register1 = CStr(GetField(App, "m_paramReg1")), .Register2 = CStr(GetField(App, "m_paramReg2")),
+                                      .SQLFailoverPartner = "", .SQLInstanceName = CStr(GetField(App, "m_paramSQLServer"))}
+        Dim se As SPIException = cSyncDBAccess.ValidateDB(SyncSQLDB.ValidateDB_Options.None, ro, Nothing)
+        If se IsNot Nothing Then Throw se
+        cSyncCommon = New SyncCommonLib.SyncCommon(cSPI, cSPIW, False, cSyncDBAccess)
+        cSyncCommon.SyncStatus = -1
+        RuleDefs = New RuleDefinitions()
+
+        Dim SPICOMConfig As New MELRADEXComConfigLib.MELRADEXComConfig(cSPI, SPIBase.ProductIds.None)
+        ServiceSet = New MELRADEXComServiceSetLib.ComServiceSet(cSPI, SPICOMConfig)
+        ServiceSet.LogDetailLevel = SPIEnums.LogDetailLevels.None
+        cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
+        cProgress = New Progress
+        cProgress.InitializeJob(CStr(GetField(App, "m_paramSchedule")), SPIEnums.SyncObjectTypes.Schedule)
+        ServiceSet.MinTimeOutForRequest = cSyncDBAccess.ControlValueGet("SPIAgent_MinTimeOut", 0)
+        cProgress.SaveDBInfo()
+        AdjTime = cSyncDBAccess.ControlValueGet("1HrDifferential", AdjTime)
+        cSyncCommon.LogEventFilter = cSyncDBAccess.ControlValueGet("JobLogLevel", CInt(SPIBase.EventSeverity.Info))
+        cSyncCommon.NTLogLevel = CType(cSyncDBAccess.ControlValueGet("NTLogLevel", CInt(SPIBase.EventSeverity.Error)), SPIBase.EventSeverity)
+        MaxPerformanceWarns = cSyncDBAccess.ControlValueGet("MaxPerformanceWarns", MaxPerformanceWarns)
+        PerfLimitBytesSec = cSyncDBAccess.ControlValueGet("PerfLimitBytesSec", PerfLimitBytesSec)
+        g_MinTimeToReportPathLoss = cSyncDBAccess.ControlValueGet("MinTimeToReportPathLoss", g_MinTimeToReportPathLoss)
+        cSyncCommon.SyncOptionsGet()
+        cSPI.cSPILog.LogFolder = cSyncDBAccess.ControlValueGet("TraceFolder", cSPI.SharedDataFolderForProductVersion & "Traces\")
+
+        ' The server set's constructor registers the set (g_ServerSet) and ends in its signature check.
+        Try
+            ServerSet = New SPIServerSet(cSPI, ServiceSet, cSyncDBAccess)
+        Catch ex As Exception
+            ServerSet = CType(GetType(QuaroTo.MELRADEXServerSet).GetField("g_ServerSet", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), QuaroTo.MELRADEXServerSet)
+        End Try
+        ServerSet.InitializeFromDatabase()
+        cProgress.SetLocalStatusService()
+        cSyncCommon.LocalAgent = ServiceSet.LocalServiceItem
+        If ServerSet.LocalServer Is Nothing Then
+            Throw New ApplicationException(String.Format(SPI_Msg(6663), MachineName.LocalMachine.DisplayName))
+        End If
+        cSyncLicense = LicenseBehindItsCheck()
+        cSyncLicense.LoadLicenses()
+        ServiceSet.clsSPIComConfig.ProductId = cSPI.MELRADEX_ProductId
+
+        cProgress.StartInitTask(SPI_Msg(658), True, True)
+        cQueueMgr = New SyncQMgrLib.TaskQueueManager(cSPI, ServiceSet, True)
+        DeltaOption = UCase(cSyncDBAccess.ControlValueGet("DeltaOption", "Y"))
+        MinFileSizeForDelta = cSyncDBAccess.ControlValueGet("MinFileSizeForDelta", 1024 * 1024)
+        cSyncCommon.ExecId = CInt(cSyncDBAccess.ControlNumIncrement("ExecId", 1, False, 0, 0))
+        ServiceSet.JobDisplayId = String.Format(cSPI.ProductTracePrefix & " {0:00000}", cSyncCommon.ExecId)
+        cSPI.cSPILog.LogFileNamePrefix = ServiceSet.JobDisplayId & " " & "SyncFiles"
+        ServiceSet.LogDetailLevel = ServiceSet.LogDetailLevel Or cSPI.cSPILog.DetailLevel
+        cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
+
+    End Sub
 
     ''' <summary>The licence as its constructor leaves it once past its signature check: its shared
     ''' collaborators set, the default theme of a program without a user interface, and a database

@@ -43,4 +43,21 @@ Public Class WorkerTests
             Assert.Contains(ctx.JobLogs.ToList, Function(l) l.EventDesc.Contains(WorkerTestBase.ScheduleName))
         End Using
     End Sub
+    <Fact>
+    Public Sub MakeJobBusy_MarksTheScheduleBusy_AndRefusesASecondStartOfIt()
+        Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
+        Dim Db = NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
+        Dim App = CommandLine(Db)
+        StepsBeforeTheAgent(App)
+        Dim Args As Object() = {Nothing, Nothing, ""}
+        Assert.True(CBool(Invoke(App, "MakeJobBusy", Args)), CStr(Args(2)))
+        Assert.Equal(Db.ScheduleId, cSyncCommon.ScheduleId)
+        Using ctx = NewContext(Db.Name)
+            Assert.Equal(SureSyncEnums.ScheduleStatus_Busy, ctx.Schedules.Single.Status)
+        End Using
+        ' The same schedule started again while it runs: refused, with the reason.
+        Dim Again As Object() = {Nothing, Nothing, ""}
+        Assert.False(CBool(Invoke(CommandLine(Db), "MakeJobBusy", Again)))
+        Assert.NotEqual("", CStr(Again(2)))
+    End Sub
 End Class
