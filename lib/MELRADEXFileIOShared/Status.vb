@@ -116,6 +116,10 @@ End Class
         None = 0
         Deleted = &H1
         Scheduler = &H2
+        ' The worker's bits (ObjChangeFlags), members here too so that the field serializes.
+        PubToCentralServer = ObjChangeFlags.PubToCentralServer
+        PubToLogService = ObjChangeFlags.PubToLogService
+        PubToSchedEngine = ObjChangeFlags.PubToSchedEngine
     End Enum
 
     ''' <summary>The worker's names for more bits of the same Flags field.</summary>

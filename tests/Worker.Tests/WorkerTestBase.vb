@@ -67,12 +67,14 @@ Public Module WorkerTestBase
                               .AlterDate = Now, .AlterUser = "t", .NextExecution = Now, .NextSchedExec = Now, .LastStarted = Now, .LastCompleted = Now, .Terminate = New Date(1900, 1, 1)})
             ctx.RelationRoots.Add(New RelationRoot With {.RelationId = Db.RelationId, .RelationName = RelationName, .RelationDesc = "", .DesktopFolderId = 1, .PriorityId = 2,
                                   .BusyAgentId = "", .BusyMachine = "", .SchedulerUsed = "", .UserId = "", .AlterDate = Now, .AlterUser = "t", .LastExecuted = Now, .ScanSecurDate = Now,
+                                  .LastCompleted = New Date(1900, 1, 1), .LastFullScanDate = New Date(1900, 1, 1),
                                   .NextFileId = 1, .NextNodeId = 1, .NextSecurityId = 1})
             ctx.JobDefinitions.Add(New JobDefinition With {.ScheduleId = Db.ScheduleId, .RelationId = Db.RelationId, .JobStep = 1, .AlterDate = Now, .AlterUser = "t"})
             For Each Root In {(1S, Db.SourceRootId, Source, True), (2S, Db.DestRootId, Dest, False)}
                 ctx.RootPaths.Add(New RootPath With {.RelationId = Db.RelationId, .RootNumber = Root.Item1, .RootPathId = Root.Item2, .Path = Root.Item3, .IsSource = Root.Item4,
                                   .ServerId = 1, .AgentId = 1, .AlertDefnId = "", .AltRootPath = "", .ConnectionName = "", .ConnectionName2 = "", .FtpRegister1 = "", .FtpRegister2 = "",
-                                  .LastVolumeName = "", .SQLDatabase = "", .SQLInstance = "", .AlterDate = Now, .AlterUser = "t"})
+                                  .LastVolumeName = "", .LastVolumeSerial = 0, .DateChecked = Now, .LastBackupPurgeDate = Now, .StorageType = 0,
+                                  .SQLDatabase = "", .SQLInstance = "", .AlterDate = Now, .AlterUser = "t"})
                 ctx.RelationRulePaths.Add(New RelationRulePath With {.RelationId = Db.RelationId, .RuleNumber = 1, .RootNumber = Root.Item1, .RootPathId = Root.Item2,
                                           .Action = CByte(If(Root.Item4, SureSyncEnums.MirroringTypes.Source, SureSyncEnums.MirroringTypes.Both)), .AlterDate = Now, .AlterUser = "t"})
             Next
