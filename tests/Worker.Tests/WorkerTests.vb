@@ -60,4 +60,29 @@ Public Class WorkerTests
         Assert.False(CBool(Invoke(CommandLine(Db), "MakeJobBusy", Again)))
         Assert.NotEqual("", CStr(Again(2)))
     End Sub
+    <Fact>
+    Public Sub SendStatus_Pieces_CarryTheLockChangesAgainstWhatWasSent()
+        ' A status whose lock list holds three locks, one of which the subscriber has, while a
+        ' fourth it was sent is gone; pieces too small for more than one part each.
+        Dim Lock = Function(Name As String) New MELRADEXFileIOShared.LockStatus With {.LockId = Guid.NewGuid, .FileName = Name, .Folder = "\", .BlockedUsers = {"user"}}
+        Dim Held = {Lock("a.txt"), Lock("b.txt"), Lock("c.txt")}
+        Dim Gone = Lock("old.txt")
+        Dim Sent As New Dictionary(Of Guid, MELRADEXFileIOShared.LockStatus) From {{Held(0).LockId, Held(0)}, {Gone.LockId, Gone}}
+        Dim Status As New MELRADEXFileIOShared.PublisherInfo With {.Messages = "Scanning",
+            .StatusChange = MELRADEXFileIOShared.StatusPackage.StatusChangeFlags.Messages,
+            .LockStatusList = Held.ToDictionary(Function(l) l.LockId)}
+        Dim Pieces As New List(Of MELRADEXFileIOShared.PublisherInfo)
+        Do
+            Dim Piece = Status.MoveStatus(1, Sent, False)
+            If Piece.StatusChange = 0 Then Exit Do
+            Pieces.Add(Piece)
+        Loop
+        Assert.Equal("Scanning", Pieces(0).Messages)
+        Dim Locks = Pieces.Where(Function(p) p.LockStatuses IsNot Nothing).SelectMany(Function(p) p.LockStatuses).ToList
+        ' The two new locks whole, the lost one by its id alone; the one already sent not again.
+        Assert.Equal({"b.txt", "c.txt", Nothing}, Locks.Select(Function(l) l.FileName).ToArray)
+        Assert.Equal(Gone.LockId, Locks(2).LockId)
+        Assert.Equal(4, Pieces.Count)
+        Assert.Equal(Held.Select(Function(l) l.LockId).OrderBy(Function(g) g), Sent.Keys.OrderBy(Function(g) g))
+    End Sub
 End Class
