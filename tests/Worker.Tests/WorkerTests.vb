@@ -85,4 +85,34 @@ Public Class WorkerTests
         Assert.Equal(4, Pieces.Count)
         Assert.Equal(Held.Select(Function(l) l.LockId).OrderBy(Function(g) g), Sent.Keys.OrderBy(Function(g) g))
     End Sub
+    <Fact>
+    Public Sub HistoryPurge_OfARootMarkedForDelete_RunsInTheBackgroundUntilNoneIsPending()
+        Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
+        Dim Db = NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
+        Using ctx = NewContext(Db.Name)
+            ctx.RootPaths.Single(Function(r) r.RootPathId = Db.DestRootId).Flags = PelneVex.MFTEnums.RootPath_Flags.RootIsBeingDeleted
+            For Each RootId In {Db.SourceRootId, Db.DestRootId}
+                For FileId As Long = 1 To 3
+                    ctx.FileHistories.Add(New SyncSQLDBLib.FileHistory With {.RelationId = Db.RelationId, .FileId = FileId, .RootPathId = RootId, .FileName = "f" & FileId, .ModificationDate = Date.UtcNow})
+                Next
+            Next
+            ctx.SaveChanges()
+        End Using
+        StepsBeforeTheAgent(CommandLine(Db))
+        Using ctx = cSyncDBAccess.CreateDBContext()
+            Assert.Equal({Db.DestRootId}, ctx.HistPurgeNeeded(g_ProgId).Select(Function(r) r.RootPathId).ToArray)
+        End Using
+        cSyncDBAccess.StartBackgroundDeletes()
+        Dim Until As Date = Date.UtcNow.AddSeconds(30)
+        Do
+            Threading.Thread.Sleep(100)
+            Using ctx = cSyncDBAccess.CreateDBContext()
+                If Not ctx.HistPurgeNeeded(g_ProgId).Any() OrElse Date.UtcNow > Until Then Exit Do
+            End Using
+        Loop
+        ' The marked root's history is gone, the other root's stays.
+        Using ctx = NewContext(Db.Name)
+            Assert.Equal({Db.SourceRootId}, ctx.FileHistories.Select(Function(h) h.RootPathId).Distinct.ToArray)
+        End Using
+    End Sub
 End Class
