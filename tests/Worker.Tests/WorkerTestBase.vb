@@ -36,6 +36,8 @@ Public Module WorkerTestBase
     ''' <summary>The rows of one job in a worker database.</summary>
     Public Class WorkerDatabase
         Public Name As String
+        Public SourcePath As String
+        Public DestPath As String
         Public ScheduleId As Integer = 1
         Public RelationId As Integer = 1
         Public SourceRootId As Guid = Guid.NewGuid
@@ -51,7 +53,7 @@ Public Module WorkerTestBase
     ''' </summary>
     Public Function NewWorkerDatabase(Source As String, Dest As String) As WorkerDatabase
         InitWorker()
-        Dim Db As New WorkerDatabase With {.Name = NewModelDatabase()}
+        Dim Db As New WorkerDatabase With {.Name = NewModelDatabase(), .SourcePath = Source, .DestPath = Dest}
         Dim Now As Date = Date.UtcNow
         Using ctx = NewContext(Db.Name)
             ctx.MELRADEX_Controls.Add(New MELRADEX_Control With {.ItemName = "DBVersion", .ItemDescription = "", .IntegerValue = 84, .DateValue = New Date(1900, 1, 1), .StringValue = "", .AlterDate = Now, .AlterUser = "t"})
@@ -90,6 +92,14 @@ Public Module WorkerTestBase
         ado.SaveConnectionInfo("", "", "", Server, Db.Name)
         ado.WriteConnectionInfo("", "")
         Return Db
+    End Function
+
+    ''' <summary>A worker database whose roots are folders under a new temporary folder: Source (made,
+    ''' empty) and Dest (not made).</summary>
+    Public Function NewWorkerDatabase() As WorkerDatabase
+        Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(Root, "Source"))
+        Return NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
     End Function
 
     ''' <summary>What AppInit does before its signature check: its wrap trace, and the command line's

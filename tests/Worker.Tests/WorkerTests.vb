@@ -4,8 +4,6 @@ Imports DorleTra
 Imports PelneVex
 Imports SPIEnums = PelneVex.MELRADEXEnums
 Imports SPIBase = DorleTra.MELRADEXCommon
-Imports SPIException = DorleTra.MELRADEXException
-Imports SPIServerSet = QuaroTo.MELRADEXServerSet
 Imports SyncFilesRoot
 Imports SyncFilesRoot.Globals
 
@@ -33,8 +31,7 @@ Public Class WorkerTests
 
     <Fact>
     Public Sub Start_WithoutItsAgent_EndsOnHold_WithTheJobNotMadeBusy()
-        Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
-        Dim Db = NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
+        Dim Db = NewWorkerDatabase()
         Assert.False(StartJob(CommandLine(Db)))
         Assert.Equal(SureSyncEnums.SyncStsTypes.Holding, cSyncCommon.SyncStatus)
         Assert.Contains("Unable to connect to the file-IO service", cMELRADEX.MELRADEXErr_LastException.Message)
@@ -43,10 +40,10 @@ Public Class WorkerTests
             Assert.Contains(ctx.JobLogs.ToList, Function(l) l.EventDesc.Contains(WorkerTestBase.ScheduleName))
         End Using
     End Sub
+
     <Fact>
     Public Sub MakeJobBusy_MarksTheScheduleBusy_AndRefusesASecondStartOfIt()
-        Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
-        Dim Db = NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
+        Dim Db = NewWorkerDatabase()
         Dim App = CommandLine(Db)
         StepsBeforeTheAgent(App)
         Dim Args As Object() = {Nothing, Nothing, ""}
@@ -60,6 +57,7 @@ Public Class WorkerTests
         Assert.False(CBool(Invoke(CommandLine(Db), "MakeJobBusy", Again)))
         Assert.NotEqual("", CStr(Again(2)))
     End Sub
+
     <Fact>
     Public Sub SendStatus_Pieces_CarryTheLockChangesAgainstWhatWasSent()
         ' A status whose lock list holds three locks, one of which the subscriber has, while a
@@ -85,10 +83,10 @@ Public Class WorkerTests
         Assert.Equal(4, Pieces.Count)
         Assert.Equal(Held.Select(Function(l) l.LockId).OrderBy(Function(g) g), Sent.Keys.OrderBy(Function(g) g))
     End Sub
+
     <Fact>
     Public Sub HistoryPurge_OfARootMarkedForDelete_RunsInTheBackgroundUntilNoneIsPending()
-        Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
-        Dim Db = NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
+        Dim Db = NewWorkerDatabase()
         Using ctx = NewContext(Db.Name)
             ctx.RootPaths.Single(Function(r) r.RootPathId = Db.DestRootId).Flags = PelneVex.MFTEnums.RootPath_Flags.RootIsBeingDeleted
             For Each RootId In {Db.SourceRootId, Db.DestRootId}
