@@ -45,8 +45,8 @@ Partial Friend Class SyncWatch
     Const ONE_HOUR As Long = 60& * ONE_MINUTE
     Const ONE_DAY As Long = 24& * ONE_HOUR
     ' --------------------------------------------------------------------
-    Private m_Timers(EnumTimerAlarms.AlarmIntervalEnds) As SPITimer
-    Private m_AlarmTimes(EnumTimerAlarms.AlarmIntervalEnds) As Date
+    Private m_Timers(EnumTimerAlarms.AlarmEnumCount) As SPITimer
+    Private m_AlarmTimes(EnumTimerAlarms.AlarmEnumCount) As Date
     Private m_Intervals As List(Of TInterval) = New List(Of TInterval)
     Private m_MinTimeForProcessQueue As Date = DBDateZero
     '  Variables related to SyncWatch Event handling Design
@@ -217,7 +217,7 @@ Partial Friend Class SyncWatch
 
                         ' With PreserveLocks set, no EndRelation request is sent at all, yet
                         ' MonitorDir is still cleared above.
-                        If (CancelFlags And EnumCancelFlags.PreserveLocks) Then
+                        If (CancelFlags And SPIFileIOShared.CommandRequest.CommandFlags.KeepLocks) Then
                             cSPI.cSPILog.InsertMsg("Preserving Locks - No EndRelation will be sent. ", True, True)
                         Else
                             Dim FileTaskRequest As RequestMonitor = New RequestMonitor

@@ -400,7 +400,7 @@ Public Class SureSyncEnums
   End Enum
   Public Enum SyncRunModes As Integer
     [None] = 0
-    AutoPreview = 1
+    AutoPreview = PreviewThenRun ' /XP: the preview that waits for eStartSync before it runs (cProgress.WaitingForPreview)
     CommandLineEdit = 2
     CommandLineImmediate = 3
     CreateFrom = 4
@@ -461,17 +461,19 @@ Public Class SureSyncEnums
     ptNoDates = MFTEnums.RootPath_Flags.NoDates
     ptPermissions = MFTEnums.RootPath_Flags.Permissions
     ptSuprsVolCheck = MFTEnums.RootPath_Flags.SuprsVolCheck
-    DeleteRequested = &H800000L
+    ' RootPaths.Flags is a 32-bit column: the names that the first commit's RootPath_Flags holds
+    ' take its bits; the rest are ours (those past bit 31 never match a row's flags).
+    DeleteRequested = MFTEnums.RootPath_Flags.RootIsBeingDeleted
     FileScanFinished = &H1000000L
     Flags_PrimarySource = &H2000000L
     IsDeleted = &H4000000L
     IsLogFile = &H8000000L
     ModifiedDateZeroed = &H10000000L
-    PathFirstUse = &H20000000L
-    ptAbsoluteFtpPath = &H40000000L
-    ptArchClean = &H80000000L
+    PathFirstUse = MFTEnums.RootPath_Flags.FirstUse
+    ptAbsoluteFtpPath = MFTEnums.RootPath_Flags.FtpPathAbsolute
+    ptArchClean = MFTEnums.RootPath_Flags.ArchiveClean
     ptMixedAuthentication = &H100000000L
-    ptPathFirstUse = &H200000000L
+    ptPathFirstUse = MFTEnums.RootPath_Flags.FirstUse
     ptSQLProtect = &H400000000L
     ptWindowsAuthentication = &H800000000L
     RootPathFlagIsMultiInstance = &H1000000000L
@@ -487,30 +489,34 @@ Public Class SureSyncEnums
     Flags_None = 0
     Flags_TraceJob = MFTEnums.Schedule_Flags.TraceJob
     Flags_WriteFileStatistics = MFTEnums.Schedule_Flags.WriteFileStatistics
-    Flags_AtlantaProEdition = &H400000L
-    Flags_CancelAtIntervalEnd = &H800000L
-    Flags_CustomSQLBackup = &H1000000L
-    Flags_EnterpriseEdition = &H2000000L
-    Flags_Locking = &H4000000L
+    ' Schedules.Flags is a 32-bit column: the names that the first commit's Schedule_Flags holds
+    ' take its bits (and Flags_EnterpriseEdition the bit MakeJobBusy tests as 16777216); the SQL
+    ' backup bits and the custom SQL backup take bits that the first commit leaves free; the rest
+    ' are ours past bit 31 (only ever cleared or never set by the worker).
+    Flags_AtlantaProEdition = &H100000000L
+    Flags_CancelAtIntervalEnd = MFTEnums.Schedule_Flags.CancelCopiesAtIntervalEnd
+    Flags_CustomSQLBackup = &H40000000L
+    Flags_EnterpriseEdition = 16777216L
+    Flags_Locking = MFTEnums.Schedule_Flags.LockFiles
     Flags_LoggingDaemons = &H20000000L
-    Flags_LoggingDetail = &H40000000L
-    Flags_LoggingMemory = &H80000000L
-    Flags_LoggingQManager = &H100000000L
-    Flags_RemoteExecuteEndScript = &H200000000L
-    Flags_RemoteExecuteStartScript = &H400000000L
-    Flags_RunOnceAtInit = &H800000000L
-    Flags_RunOnceAtInitDone = &H1000000000L
-    Flags_SchedLogic = &H2000000000L
-    Flags_SQLDiffBkupType = &H4000000000L
-    Flags_SQLFullDiffRecord = &H8000000000L
-    Flags_SQLLogRecord = &H10000000000L
-    Flags_SQLTransactionLogBkupType = &H20000000000L
-    Flags_SureSyncIsBusy = &H40000000000L
-    Flags_SureSyncIsRestore = &H80000000000L
-    Flags_TraceIOJob = &H100000000000L
-    Flags_TraceLockDriver = &H200000000000L
-    Flags_TraceRTJ = &H400000000000L
-    Flags_TraceRTLwContent = &H800000000000L
+    Flags_LoggingDetail = MFTEnums.Schedule_Flags.TraceDetails
+    Flags_LoggingMemory = MFTEnums.Schedule_Flags.TraceMemory
+    Flags_LoggingQManager = &H200000000L
+    Flags_RemoteExecuteEndScript = MFTEnums.Schedule_Flags.RemoteEndScript
+    Flags_RemoteExecuteStartScript = MFTEnums.Schedule_Flags.RemoteStartScript
+    Flags_RunOnceAtInit = MFTEnums.Schedule_Flags.WasHeld
+    Flags_RunOnceAtInitDone = &H400000000L
+    Flags_SchedLogic = MFTEnums.Schedule_Flags.DailyTerm
+    Flags_SQLDiffBkupType = &H400000L
+    Flags_SQLFullDiffRecord = &H2000000L
+    Flags_SQLLogRecord = &H4000000L
+    Flags_SQLTransactionLogBkupType = &H800000L
+    Flags_SureSyncIsBusy = &H800000000L
+    Flags_SureSyncIsRestore = &H1000000000L
+    Flags_TraceIOJob = MFTEnums.Schedule_Flags.TraceIO
+    Flags_TraceLockDriver = MFTEnums.Schedule_Flags.TraceDriver
+    Flags_TraceRTJ = MFTEnums.Schedule_Flags.TraceJrnl
+    Flags_TraceRTLwContent = MFTEnums.Schedule_Flags.TraceTransHeaders
     PendingFullScan = &H1000000000000L
   End Enum
   <Flags> Public Enum RulesFlags As Long
@@ -716,13 +722,21 @@ Partial Public Class MELRADEXEnums
   <Flags> Public Enum ScheduleFlags As Long
     SqlDiffBkup = SchedulesFlags.Flags_SQLDiffBkupType
     SqlLogBkup = SchedulesFlags.Flags_SQLTransactionLogBkupType
+    ''' <summary>The schedule's journal monitor runs without the lock controller (value ours).</summary>
+    LockDisabled = &H2000000000000L
   End Enum
 
   ''' <summary>Bits of an action path's FileHistFlags beside ActionPath.FileHistoryFlags' (on bits that set leaves free).</summary>
   <Flags> Public Enum FileHistFlags As Long
     stsFileHist_FolderSecProb = &H100000L
     stsFileHist_FolderModifyTimeSet = &H400000L
+    ''' <summary>The history's name is a tape's file name, not the file's (value ours).</summary>
+    TapeIsFileName = &H4000000L
   End Enum
+
+  ''' <summary>Name masks of temporary files (lower case, for Like; the list is ours): editors'
+  ''' temporary files and owner files.</summary>
+  Public Shared ReadOnly TemporaryFileMasks As String() = {"*.tmp", "~$*"}
 
   Public Enum FileAttributesAPI As Integer
     scIsDirectory = &H10   ' FILE_ATTRIBUTE_DIRECTORY
@@ -781,6 +795,11 @@ Partial Public Class WinAPIs
   <StructLayout(LayoutKind.Sequential)> Public Structure SHARE_INFO_1501
     Public shi1501_reserved As Integer
     Public shi1501_security_descriptor As IntPtr
+    ''' <summary>An empty share information: no security descriptor yet.</summary>
+    Public Sub Init()
+      shi1501_reserved = 0
+      shi1501_security_descriptor = IntPtr.Zero
+    End Sub
   End Structure
 
   ''' <summary>USN reason bits the worker tests (Windows SDK values).</summary>

@@ -36,9 +36,12 @@ Public Class SyncCommon
     ssschedOnHold = &H1
     ssschedDeleted = SyncDBLib.DBTables.SchedulesRow.FlagsEnum.MaskDeleted
     ssschedHoldCancelsLastInterval = &H4
-    ssschedUseDailyTerminateTime = &H8
+    ' &H8 is the first commit's InheritSecurity bit (MFTEnums.Schedule_Flags), which the worker's
+    ' MakeJobBusy reads; the daily termination takes the first commit's DailyTerm bit, and trace
+    ' control (value ours) its trace-details bit.
+    ssschedUseDailyTerminateTime = PelneVex.MFTEnums.Schedule_Flags.DailyTerm
     ssschedTraceJob = &H10
-    ssschedTraceControl = &H20
+    ssschedTraceControl = PelneVex.MFTEnums.Schedule_Flags.TraceDetails
     ssschedTraceDrivers = &H40
     ssschedTraceMonitorDrivers = &H80
     ssschedTraceSessions = &H100
@@ -146,6 +149,13 @@ Public Class SyncCommon
       Else
         cSyncDBAccess = New SyncDBLib.SyncDBAccess(clsSPI)
         m_LocalDBAccess = True
+        ' The worker reads these tables of its own access: the security rows of its rights checks
+        ' (MakeJobBusy, SyncObjSecurity) and the schedules and jobs that its busy marks update.
+        cSyncDBAccess.Tables.EnforceConstraints = False
+        For Each Tbl As DataTable In {cSyncDBAccess.Tables.Security, cSyncDBAccess.Tables.Schedules, cSyncDBAccess.Tables.RelationRoots}
+          cSyncDBAccess.DataAdapterInit(Tbl, True)
+          cSyncDBAccess.DataAdapterFill(Tbl)
+        Next
       End If
       cAlertMessage = New AlertMessage(Me)
     Finally
@@ -182,11 +192,13 @@ Public Class SyncCommon
                            Optional ByVal bytesTransferred As Decimal = 0, Optional ByVal spentTime As Double = 0,
                            Optional ByVal LocalPath As String = Nothing, Optional ByVal Location As String = Nothing,
                            Optional ByVal ShareName As String = Nothing, Optional ByVal ComServer As String = Nothing,
-                           Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0) As Boolean
+                           Optional ByVal ComServiceName As String = Nothing, Optional ByVal JobScheduleID As Integer = 0,
+                           Optional ByVal Path As String = Nothing, Optional ByVal IsLocal As Boolean = False,
+                           Optional ByVal RelID As Integer = 0, Optional ByVal IsRoot As Boolean = False) As Boolean
     Dim Routine As Integer
     ' The worker's (009) names of the same values: root (the job log keeps an integer root id),
     ' display path, folder node, alert type, bytes, duration, file, agent and job.
-    If TypeOf RootPathId Is Integer Then SourceRootId = RootPathId
+    If TypeOf RootPathId Is Integer OrElse TypeOf RootPathId Is Guid Then SourceRootId = RootPathId
     If desc IsNot Nothing Then DisplayPath = desc
     If ExtDetailText IsNot Nothing Then DisplayPath = ExtDetailText
     If SyncFolderId <> 0 Then NodeId = SyncFolderId
@@ -202,6 +214,11 @@ Public Class SyncCommon
       If Name IsNot Nothing Then AgentName = Name
     Next
     If JobScheduleID <> 0 Then RelationId = JobScheduleID
+    ' The worker's path entries: Path (a root path itself when IsRoot) is the entry's file; a path
+    ' as its agent sees it (IsLocal) is shown as [agent]path.
+    If Path IsNot Nothing Then FileName = Path
+    If IsLocal AndAlso Path IsNot Nothing AndAlso Len(DisplayPath) = 0 Then DisplayPath = "[" & AgentName & "]" & Path
+    If RelID <> 0 Then RelationId = RelID
     Try
       Routine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".LogEvent", -2)
       If EventTime = Nothing OrElse EventTime <= DBDateZero Then EventTime = DateTime.UtcNow
@@ -274,7 +291,7 @@ Public Class SyncCommon
           .AlertType = CShort(FilterType)
           .ScheduleId = ScheduleId
           .RelationId = RelationId
-          .SourceRootId = If(SourceRootId Is Nothing, 0, CInt(SourceRootId))
+          .SourceRootId = AlertRootId(SourceRootId)
           .DestRootId = DestRootId
           .NodeId = CInt(NodeId)
           .FileName = Fit(FileName, cSyncDBAccess.Tables.Alerts.FileNameColumn)
@@ -303,6 +320,19 @@ Public Class SyncCommon
     Finally
       cMELRADEX.MELRADEX_RoutinePop(Routine)
     End Try
+  End Function
+
+  ''' <summary>
+  ''' An alert's root id: alerts name a root by its number in the relation (RootPaths.RootNumber);
+  ''' the worker gives its roots by their RootPathId, whose number is read here.
+  ''' </summary>
+  Private Function AlertRootId(ByVal RootId As Object) As Integer
+    If RootId Is Nothing Then Return 0
+    If Not TypeOf RootId Is Guid Then Return CInt(RootId)
+    Dim Result As Object = Nothing
+    cADONet.ExecuteCmd("SELECT RootNumber FROM RootPaths WHERE RootPathId = @RootPathId", CommandType.Text, 600,
+                       New Object() {RootId}, New String() {"@RootPathId"}, Result, False)
+    Return If(Result Is Nothing OrElse IsDBNull(Result), 0, CInt(Result))
   End Function
 
   ''' <summary>A job log entry for an exception: severity and category from the exception.</summary>

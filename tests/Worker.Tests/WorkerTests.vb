@@ -1,0 +1,116 @@
+Imports System.IO
+Imports Xunit
+Imports DorleTra
+Imports PelneVex
+Imports SPIEnums = PelneVex.MELRADEXEnums
+Imports SPIBase = DorleTra.MELRADEXCommon
+Imports SyncFilesRoot
+Imports SyncFilesRoot.Globals
+
+' The worker keeps its state in module fields and the common instance is process-wide.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>The worker program (009, SyncFiles.exe): its start and the job it runs.</summary>
+Public Class WorkerTests
+
+    <Fact>
+    Public Sub Main_RefusesOurUnsignedBuild()
+        cSyncDBAccess = Nothing   ' a fresh process's module fields
+        cSyncWatch = Nothing
+        SyncFilesRoot.Globals.Main()
+        ' The common constructor's signature check (MELRADEX_MsgToken: an unsigned assembly has no
+        ' public key token to compare) ended the start before any job was opened.
+        Dim Refusal As Exception = cMELRADEX.MELRADEXErr_LastException
+        Do While Refusal.InnerException IsNot Nothing
+            Refusal = Refusal.InnerException
+        Loop
+        Assert.Contains("MsgToken", Refusal.StackTrace)
+        Assert.Null(cSyncDBAccess)
+        Assert.Null(cSyncWatch)
+    End Sub
+
+    <Fact>
+    Public Sub Start_WithoutItsAgent_EndsOnHold_WithTheJobNotMadeBusy()
+        Dim Db = NewWorkerDatabase()
+        Assert.False(StartJob(CommandLine(Db)))
+        Assert.Equal(SureSyncEnums.SyncStsTypes.Holding, cSyncCommon.SyncStatus)
+        Assert.Contains("Unable to connect to the file-IO service", cMELRADEX.MELRADEXErr_LastException.Message)
+        Using ctx = NewContext(Db.Name)
+            Assert.Equal(SureSyncEnums.ScheduleStatus_Waiting, ctx.Schedules.Single.Status)
+            Assert.Contains(ctx.JobLogs.ToList, Function(l) l.EventDesc.Contains(WorkerTestBase.ScheduleName))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MakeJobBusy_MarksTheScheduleBusy_AndRefusesASecondStartOfIt()
+        Dim Db = NewWorkerDatabase()
+        Dim App = CommandLine(Db)
+        StepsBeforeTheAgent(App)
+        Dim Args As Object() = {Nothing, Nothing, ""}
+        Assert.True(CBool(Invoke(App, "MakeJobBusy", Args)), CStr(Args(2)))
+        Assert.Equal(Db.ScheduleId, cSyncCommon.ScheduleId)
+        Using ctx = NewContext(Db.Name)
+            Assert.Equal(SureSyncEnums.ScheduleStatus_Busy, ctx.Schedules.Single.Status)
+        End Using
+        ' The same schedule started again while it runs: refused, with the reason.
+        Dim Again As Object() = {Nothing, Nothing, ""}
+        Assert.False(CBool(Invoke(CommandLine(Db), "MakeJobBusy", Again)))
+        Assert.NotEqual("", CStr(Again(2)))
+    End Sub
+
+    <Fact>
+    Public Sub SendStatus_Pieces_CarryTheLockChangesAgainstWhatWasSent()
+        ' A status whose lock list holds three locks, one of which the subscriber has, while a
+        ' fourth it was sent is gone; pieces too small for more than one part each.
+        Dim Lock = Function(Name As String) New MELRADEXFileIOShared.LockStatus With {.LockId = Guid.NewGuid, .FileName = Name, .Folder = "\", .BlockedUsers = {"user"}}
+        Dim Held = {Lock("a.txt"), Lock("b.txt"), Lock("c.txt")}
+        Dim Gone = Lock("old.txt")
+        Dim Sent As New Dictionary(Of Guid, MELRADEXFileIOShared.LockStatus) From {{Held(0).LockId, Held(0)}, {Gone.LockId, Gone}}
+        Dim Status As New MELRADEXFileIOShared.PublisherInfo With {.Messages = "Scanning",
+            .StatusChange = MELRADEXFileIOShared.StatusPackage.StatusChangeFlags.Messages,
+            .LockStatusList = Held.ToDictionary(Function(l) l.LockId)}
+        Dim Pieces As New List(Of MELRADEXFileIOShared.PublisherInfo)
+        Do
+            Dim Piece = Status.MoveStatus(1, Sent, False)
+            If Piece.StatusChange = 0 Then Exit Do
+            Pieces.Add(Piece)
+        Loop
+        Assert.Equal("Scanning", Pieces(0).Messages)
+        Dim Locks = Pieces.Where(Function(p) p.LockStatuses IsNot Nothing).SelectMany(Function(p) p.LockStatuses).ToList
+        ' The two new locks whole, the lost one by its id alone; the one already sent not again.
+        Assert.Equal({"b.txt", "c.txt", Nothing}, Locks.Select(Function(l) l.FileName).ToArray)
+        Assert.Equal(Gone.LockId, Locks(2).LockId)
+        Assert.Equal(4, Pieces.Count)
+        Assert.Equal(Held.Select(Function(l) l.LockId).OrderBy(Function(g) g), Sent.Keys.OrderBy(Function(g) g))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryPurge_OfARootMarkedForDelete_RunsInTheBackgroundUntilNoneIsPending()
+        Dim Db = NewWorkerDatabase()
+        Using ctx = NewContext(Db.Name)
+            ctx.RootPaths.Single(Function(r) r.RootPathId = Db.DestRootId).Flags = PelneVex.MFTEnums.RootPath_Flags.RootIsBeingDeleted
+            For Each RootId In {Db.SourceRootId, Db.DestRootId}
+                For FileId As Long = 1 To 3
+                    ctx.FileHistories.Add(New SyncSQLDBLib.FileHistory With {.RelationId = Db.RelationId, .FileId = FileId, .RootPathId = RootId, .FileName = "f" & FileId, .ModificationDate = Date.UtcNow})
+                Next
+            Next
+            ctx.SaveChanges()
+        End Using
+        StepsBeforeTheAgent(CommandLine(Db))
+        Using ctx = cSyncDBAccess.CreateDBContext()
+            Assert.Equal({Db.DestRootId}, ctx.HistPurgeNeeded(g_ProgId).Select(Function(r) r.RootPathId).ToArray)
+        End Using
+        cSyncDBAccess.StartBackgroundDeletes()
+        Dim Until As Date = Date.UtcNow.AddSeconds(30)
+        Do
+            Threading.Thread.Sleep(100)
+            Using ctx = cSyncDBAccess.CreateDBContext()
+                If Not ctx.HistPurgeNeeded(g_ProgId).Any() OrElse Date.UtcNow > Until Then Exit Do
+            End Using
+        Loop
+        ' The marked root's history is gone, the other root's stays.
+        Using ctx = NewContext(Db.Name)
+            Assert.Equal({Db.SourceRootId}, ctx.FileHistories.Select(Function(h) h.RootPathId).Distinct.ToArray)
+        End Using
+    End Sub
+End Class
