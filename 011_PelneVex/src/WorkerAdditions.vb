@@ -734,10 +734,6 @@ Partial Public Class MELRADEXEnums
     TapeIsFileName = &H4000000L
   End Enum
 
-  ''' <summary>Name masks of temporary files (lower case, for Like; the list is ours): editors'
-  ''' temporary files and owner files.</summary>
-  Public Shared ReadOnly TemporaryFileMasks As String() = {"*.tmp", "~$*"}
-
   Public Enum FileAttributesAPI As Integer
     scIsDirectory = &H10   ' FILE_ATTRIBUTE_DIRECTORY
   End Enum
