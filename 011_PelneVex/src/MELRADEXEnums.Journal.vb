@@ -61,6 +61,12 @@ Partial Public Class MELRADEXEnums
     StandAlone = 29
     SuiteScheduler = 30
     SyncFolder = 31
+    ' The status window's (030) names, on the values the worker publishes (JobStatus.JobType): it
+    ' names a schedule and a stand-alone job with the same messages (752, 4715) as the window
+    ' names these, and a schedule is the job of several steps.
+    Unknown = Schedule
+    SyncRealTime = StandAlone
+    FileSystem = Schedule
   End Enum
 
   ''' <summary>True for the states of a job that is under way (started and not yet ended).</summary>

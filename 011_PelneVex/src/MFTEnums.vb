@@ -206,6 +206,8 @@ Public Class MFTEnums
     HasAgentScheduler = 128
     ' 009's names (the worker)
     AgentFlags_Com = &H2
+    ' The status window's (030) configuration of a computer it reaches as a client; value is ours.
+    Client = 2048
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags

@@ -73,6 +73,9 @@ Partial Public Class MELRADEXCommon
         SyncFiles = SureSync
         Workhorse = 28
         eSureSyncProfessional = SureSync
+        ' The status window's (030) names; values are ours.
+        SPIReport = 29
+        scFolderCompare = 30
     End Enum
 
     ''' <summary>
@@ -320,6 +323,10 @@ Partial Public Class MELRADEXCommon
         MELRADEX_PROGID_SSG = SyncDeskTop
         ' 009's names (the worker)
         SureSyncFiles = SyncFiles
+        ' The status window's (030) names: the worker publishes its job's status as SyncFiles; the
+        ' comparison program is not in the repo (value is ours).
+        SyncMirror = SyncFiles
+        SyncComparison = 146
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -581,6 +588,9 @@ Partial Public Class MELRADEXCommon
         ServiceFault = Event_AppFail
         ' 009's names (the worker)
         SPIEventSeverityInfo = Event_Detail
+        ' The status window's (030) bit of the log's DetailLevel for high detail, beside Trivial's
+        ' bits for debug detail (MELRADEXLog.DetailLevels); value is ours.
+        ServiceComm = 8
     End Enum
 
     ''' <summary>

@@ -117,6 +117,15 @@ Public Class MELRADEXLog
 
 
     Public Property DetailLevel As Integer
+
+    ''' <summary>
+    ''' The status window's (030) detail levels, its /TTH and /TTB switches; values are ours: the
+    ''' bits it tests when it hands its trace on (high: ServiceComm; debug: Trivial as well).
+    ''' </summary>
+    Public Enum DetailLevels
+        G_High = MELRADEXCommon.EventSeverity.ServiceComm
+        H_Debug = G_High Or MELRADEXCommon.EventSeverity.Trivial
+    End Enum
     Public Property StartFileNameWithDate As Boolean
 
     ''' <summary>Folder to place log files in.</summary>

@@ -988,7 +988,7 @@ Class DetailDisplay
                 .CommandType = CommandTypes.Cancel
 
                 ' Grouped jobs are cancelled as a whole job, and other jobs with a plain Cancel.
-                If g_CurrentStatus.Flags And StatusFlags.Grouped Then
+                If g_CurrentStatus.Flags And SPIFileIOShared.StatusFlags.Grouped Then
                         .CommandType = CommandTypes.CancelJob
                     Else
                         .CommandType = CommandTypes.Cancel
@@ -1057,7 +1057,7 @@ Class DetailDisplay
 			' started, unfinished job that allows termination.
 			e.CanExecute = (m_Initialized AndAlso g_CurrentStatus.JobStatus.JobCompletedTime = SPICommon.DateNullValue) AndAlso
 				(g_CurrentStatus.JobStatus.JobStartTime > SPICommon.DateNullValue) AndAlso
-				(g_CurrentStatus.Flags And StatusFlags.NoTerminateAllowed) = 0
+				(g_CurrentStatus.Flags And SPIFileIOShared.StatusFlags.NoTerminateAllowed) = 0
 		End SyncLock
 	End Sub
 
@@ -1550,7 +1550,7 @@ Class DetailDisplay
         SyncLock g_LockCurrentStatus
             ' Alerts needs only initialization and no NoTerminateAllowed flag, so it stays
             ' available after the job has finished.
-            e.CanExecute = m_Initialized AndAlso (g_CurrentStatus.Flags And StatusFlags.NoTerminateAllowed) = 0
+            e.CanExecute = m_Initialized AndAlso (g_CurrentStatus.Flags And SPIFileIOShared.StatusFlags.NoTerminateAllowed) = 0
         End SyncLock
     End Sub
 

@@ -28,4 +28,7 @@ End Enum
 
 Friend Module StartSwitches
     Friend Const SPIStartSwitch As String = "/"
+
+    ''' <summary>The error the window attaches when it cannot create its registry key.</summary>
+    Friend Const ERRUNABLETOWRITEREGISTRYBECAUSE As Integer = DorleTra.MELRADEXCommon.MELRADEXErrCodes.UnableToCreate
 End Module

@@ -312,6 +312,9 @@ End Class
         AllStatus = JobStatus Or JobStatistics Or JobStatisticsL Or FileActionStatuses Or PendingActions Or QueuedForRetry Or
             RelationStatistics Or Messages Or DBInfo Or Summary Or ServerStatus Or ClientMachines
         All = &H7FFFFFFFFFFFFFFFL
+        ' The status window's (030) names of the same changes (its StatusSendFlags).
+        FileActions = FileActionStatuses
+        LockFiles = LockStatus
     End Enum
 
     <DataMember()> Public RequestId As Guid
@@ -709,6 +712,9 @@ End Class
     UsesLocking = StatusPackage.StatusPkg_Flags.StatusPkg_Flags_Locking
     Grouped = StatusPackage.StatusPackageFlags.IsGroup
     NoTerminateAllowed = &H800000
+    ' The status window's (030) SyncPackageFlags: an endpoint monitor's status, the bit the hub
+    ' serves by client machine (PublisherInfo.StatusFlags.IsEndpointStatusFlag).
+    IsEndpointMonitor = PublisherInfo.StatusFlags.IsEndpointStatusFlag
 End Enum
 
 ''' <summary>The group a job belongs to.</summary>
