@@ -217,7 +217,11 @@ Partial Public Class ComServiceItem
 
     ''' <summary>Sends a command through the status service to the job or program it names.</summary>
     Public Function StatusSendCommand(CommandRequest As CommandRequest) As MELRADEXExceptionData
-        Return StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
+        ' The service's answer also goes into the request's ExData, where the status window (030)
+        ' reads it.
+        Dim Answer As MELRADEXExceptionData = StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
+        If Answer IsNot Nothing Then CommandRequest.ExData = Answer
+        Return Answer
     End Function
 
     Public Function StatusGetServiceStatus(JobId As Guid, ProgramType As Integer, ClientFlags As Integer) As StatusServiceStatus
