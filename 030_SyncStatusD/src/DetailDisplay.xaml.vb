@@ -981,45 +981,7 @@ Class DetailDisplay
             userResp = waitBox.GetUserResponse(msg, isForever)
             If userResp = SyncCancelChoices.IgnoreRequest Then Return
 
-            Dim commandReq As New CommandRequest()
-
-            With commandReq
-                .CommandText = msg
-                .CommandType = CommandTypes.Cancel
-
-                ' Grouped jobs are cancelled as a whole job, and other jobs with a plain Cancel.
-                If g_CurrentStatus.Flags And SPIFileIOShared.StatusFlags.Grouped Then
-                        .CommandType = CommandTypes.CancelJob
-                    Else
-                        .CommandType = CommandTypes.Cancel
-                    End If
-
-                    .DBGuid = g_DBGuid
-                .FolderId = 0
-                .JobId = g_JobIdForJob
-                .PermissionsGranted = 0
-                .RelationId = 0
-                .ScheduleId = g_CurrentStatus.ScheduleId
-                .JobKey = g_CurrentStatus.JobKey
-                ' A negative ScheduleId carries a relation id. For example, -7 is sent as
-                ' RelationId 7 with ScheduleId 0.
-                If .ScheduleId < 0 Then
-                    .RelationId = 0 - .ScheduleId
-                    .ScheduleId = 0
-                End If
-
-                .RequestorGroups = SecurityUserGroups
-                If isForever Then
-                    .Flags = .Flags Or CommandFlags.Forever
-                End If
-
-            End With
-
-            If userResp = SyncCancelChoices.CancelSkipStep Then
-                ' Skipping a step targets the step now running. This replaces any RelationId taken
-                ' from ScheduleId above.
-                commandReq.RelationId = g_CurrentStatus.JobStatus.RelationId
-            End If
+            Dim commandReq As CommandRequest = StopJobCommand(userResp, msg, isForever)
 
             StatusServer.StatusSendCommand(commandReq)
 

@@ -145,6 +145,54 @@ Friend Module Globals
     End Sub
 
 
+    ''' <summary>
+    ''' The command that a Stop Job answer (DetailDisplay's Stop Job, from StopJobPrompt) sends to the job
+    ''' through the status service: the reason, whether it stops for good, and the step to skip.
+    ''' </summary>
+    Friend Function StopJobCommand(userResp As SyncCancelChoices, msg As String, isForever As Boolean) As CommandRequest
+        Dim commandReq As New CommandRequest()
+
+        With commandReq
+            .CommandText = msg
+            .CommandType = CommandTypes.Cancel
+
+            ' Grouped jobs are cancelled as a whole job, and other jobs with a plain Cancel.
+            If g_CurrentStatus.Flags And SPIFileIOShared.StatusFlags.Grouped Then
+                    .CommandType = CommandTypes.CancelJob
+                Else
+                    .CommandType = CommandTypes.Cancel
+                End If
+
+                .DBGuid = g_DBGuid
+            .FolderId = 0
+            .JobId = g_JobIdForJob
+            .PermissionsGranted = 0
+            .RelationId = 0
+            .ScheduleId = g_CurrentStatus.ScheduleId
+            .JobKey = g_CurrentStatus.JobKey
+            ' A negative ScheduleId carries a relation id. For example, -7 is sent as
+            ' RelationId 7 with ScheduleId 0.
+            If .ScheduleId < 0 Then
+                .RelationId = 0 - .ScheduleId
+                .ScheduleId = 0
+            End If
+
+            .RequestorGroups = SecurityUserGroups
+            If isForever Then
+                .Flags = .Flags Or CommandFlags.Forever
+            End If
+
+        End With
+
+        If userResp = SyncCancelChoices.CancelSkipStep Then
+            ' Skipping a step targets the step now running. This replaces any RelationId taken
+            ' from ScheduleId above.
+            commandReq.RelationId = g_CurrentStatus.JobStatus.RelationId
+        End If
+
+        Return commandReq
+    End Function
+
     Friend ReadOnly Property SecurityUserGroups As String
         Get
             ' Computed on first use and cached. An empty result is not cached, so it is fetched

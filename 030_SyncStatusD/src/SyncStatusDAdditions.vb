@@ -1,3 +1,6 @@
+' The tests reach the program's Friend classes (its start and globals).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("WpfApps.Tests")>
+
 ' The status window's message numbers, as its callers name them (msgNNNN_Text is message NNNN),
 ' and the switch character of the programs' command lines (the log viewer is started with /J, /D,
 ' ... in Globals.ShowJobLog).

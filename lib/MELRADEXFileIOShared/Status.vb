@@ -19,23 +19,26 @@ End Enum
 <DataContract()> Public Class SubscribeRequest
     <Flags()> Public Enum StatusDetailFlags As Long
         None = 0
-        Summary = &H1
-        JobList = &H2
-        JobDetail = &H4
+        ' The status window (030) subscribes with the number 3334 (&HD06) and reads the parts that
+        ' these five bits ask for: Summary, DatabaseInfo, AllActionStatus, AllJobStatistics and
+        ' AllJobMonitoring.
+        Summary = &H2
+        JobList = &H1
+        JobDetail = &H8000
         ExecDetail = &H8
         ' The status monitor's (021) name for the job summaries that the hub sends (Summary).
         HistoryDetail = Summary
         ScheduleDetail = &H20
         AnyJobChange = &H40
         JobChangeOnlyOnStart = &H80
-        JobListAllActionsStarted = &H100
+        JobListAllActionsStarted = &H1000
         AllJobList = &H200
         AllJobStatistics = &H400
         AllJobMonitoring = &H800
-        AllActionStatus = &H1000
+        AllActionStatus = &H100
         ChangeNotifyOnly = &H2000
         ComStatusOnly = &H4000
-        DatabaseInfo = &H8000
+        DatabaseInfo = &H4
         MirrorPublishers = &H10000
         MinutesToDetail = &H20000
         ' The status monitor's name for the database information (permissions, connection).

@@ -45,6 +45,13 @@ namespace System.Windows.Input
     public class Cursor { }
 }
 
+// The routed-event types that the Telerik stand-in's events name (030's window fields load them).
+namespace System.Windows
+{
+    public class RoutedEventArgs : EventArgs { }
+    public delegate void RoutedEventHandler(object sender, RoutedEventArgs e);
+}
+
 namespace System.Windows
 {
     public enum Visibility { Visible, Hidden, Collapsed }
@@ -97,10 +104,32 @@ namespace System.Windows.Controls
     public class RadioButton : ContentControl { }
     public class TextBox { }
     public class PasswordBox { }
+    // The element types of the job status window (030), whose fields its globals' status handler
+    // names (through the Telerik stand-in's ribbon, menu and grid classes).
+    public class Control : ContentControl { }
+    public class ItemsControl : Control { }
+    public class HeaderedItemsControl : ItemsControl { }
+    public class HeaderedContentControl : ContentControl { }
+    public class ComboBox : Primitives.Selector { }
+    public class ListBox : Primitives.Selector { }
+    public class ContextMenu : Primitives.MenuBase { }
+    public class MenuItem : HeaderedItemsControl { }
+    public class GridSplitter : Primitives.Thumb { }
 }
 namespace System.Windows.Controls.Primitives
 {
     public class MultiSelector { }
+    public class Selector : ItemsControl { }
+    public class MenuBase : ItemsControl { }
+    public class Thumb : Control { }
+}
+namespace System.Windows
+{
+    public class DataTemplate { }
+}
+namespace System.Windows.Data
+{
+    public class Binding { }
 }
 
 namespace System.Windows.Data
