@@ -222,11 +222,7 @@ Partial Public Class ComServiceItem
             If .RequestorJobId = Guid.Empty Then .RequestorJobId = ParentClass.SourceId
             If Len(.RequestorMachine) = 0 Then .RequestorMachine = MachineName.LocalMachine.ComputerName
         End With
-        ' The service's answer also goes into the request's ExData, where the status window (030)
-        ' reads it.
-        Dim Answer As MELRADEXExceptionData = StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
-        If Answer IsNot Nothing Then CommandRequest.ExData = Answer
-        Return Answer
+        Return StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
     End Function
 
     Public Function StatusGetServiceStatus(JobId As Guid, ProgramType As Integer, ClientFlags As Integer) As StatusServiceStatus
