@@ -79,7 +79,7 @@ Partial Public Class ComServiceItem
     ''' Drops the file-IO, journal and status connections to the agent. With RefreshConfig the
     ''' computer's configuration is read again; AgentChanged tells whether it is another one.
     ''' </summary>
-    Public Sub DropConnections(ByRef AgentChanged As Boolean, Optional RefreshConfig As Boolean = False)
+    Public Sub DropConnections(ByRef AgentChanged As Boolean, RefreshConfig As Boolean)
         FileIODropConnection()
         JrnlDropConnection()
         StatusDropConnection()
