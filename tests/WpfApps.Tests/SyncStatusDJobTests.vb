@@ -125,7 +125,9 @@ Public Class HubAndDatabase
         Dim Common = MELRADEXCommonSource.cMELRADEX
         Directory.CreateDirectory(Common.SharedDataFolderForProductVersion)
         Dim ado = NewDatabase("CREATE TABLE MELRADEX_Control (ItemName nvarchar(255) NOT NULL PRIMARY KEY, StringValue nvarchar(255) NULL, IntegerValue int NULL)",
-                              "CREATE TABLE Security (SecurityId int NOT NULL PRIMARY KEY, AlterDate datetime NULL, AlterUser nvarchar(255) NULL, DesktopFolderId int NULL, Flags int NULL, GroupName nvarchar(255) NULL, Permissions int NULL, RelationId int NULL, ScheduleId int NULL, SID nvarchar(255) NULL)")
+                              "CREATE TABLE Security (SecurityId int NOT NULL PRIMARY KEY, AlterDate datetime NULL, AlterUser nvarchar(255) NULL, DesktopFolderId int NULL, Flags int NULL, GroupName nvarchar(255) NULL, Permissions int NULL, RelationId int NULL, ScheduleId int NULL, SID nvarchar(255) NULL)",
+                              "CREATE TABLE Schedules (ScheduleId int NOT NULL PRIMARY KEY, Flags int NULL)",
+                              "CREATE TABLE RelationRoots (RelationId int NOT NULL, ScheduleId int NOT NULL, Flags int NULL, PRIMARY KEY (RelationId, ScheduleId))")
         ado.WriteConnectionInfo(Common.SharedDataFolderForProductVersion, "")
         g_WPFThemes = New GalbeTec.WPFTheme(Common, Nothing, "")
 
