@@ -147,6 +147,14 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
+    Public Sub Sleep_ReturnsAfterItsWholeDuration()
+        Dim c As MELRADEXCommon = RefusedCommon()
+        Dim Watch As Stopwatch = Stopwatch.StartNew()
+        c.MELRADEX_Sleep(1500)
+        Assert.InRange(Watch.ElapsedMilliseconds, 1500L, 10000L)
+    End Sub
+
+    <Fact>
     Public Sub Exception_CarriesCodeAndText_ErrAttachRaisesIt_AddToSavedAppends()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim ex = Assert.Throws(Of MELRADEXException)(Sub() c.MELRADEX_ErrAttach(1234, "first", RaiseIt:=True))
