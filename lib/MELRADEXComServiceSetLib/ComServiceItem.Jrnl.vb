@@ -34,7 +34,12 @@ Partial Public Class ComServiceItem
                 m_JrnlFactory = OpenFactory(Of ISPIFileJrnl)(ParentClass.clsMELRADEXComConfig.ServiceName_JrnlService, New JrnlCallback(Me))
                 m_JrnlChannel = m_JrnlFactory.CreateChannel
                 CType(m_JrnlChannel, ICommunicationObject).Open()
-                JrnlCall(Function(Channel) Channel.GetServiceStatus(ParentClass.JobId, 0, MachineName.LocalMachine.ComputerName, ParentClass.m_clsMELRADEX.AssemblyVersion, 0))
+                Dim Status As JrnlServiceStatus = JrnlCall(Function(Channel) Channel.GetServiceStatus(ParentClass.JobId, 0, MachineName.LocalMachine.ComputerName, ParentClass.m_clsMELRADEX.AssemblyVersion, 0))
+                ' A client the service refused has no callback there: its answers would reach no job.
+                If Status IsNot Nothing AndAlso (Status.Flags And JrnlServiceStatus.JrnlStatus_Flags.InvalidClientVersion) <> 0 Then
+                    Throw New MELRADEXException(ParentClass.m_clsMELRADEX, Nothing, 0, String.Format("The change journal service (version {0}) refused this program's version {1}. ", Status.ServiceVersionString, ParentClass.m_clsMELRADEX.AssemblyVersion),
+                                                MELRADEXCommon.EventSeverity.Fatal, MELRADEXCommon.EventCategory.Service, "")
+                End If
             Catch ex As Exception
                 exMELRADEX = New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, String.Format("Unable to connect to the change journal service on {0}. ", DisplayName),
                                                    MELRADEXCommon.EventSeverity.Error, MELRADEXCommon.EventCategory.Service, "")

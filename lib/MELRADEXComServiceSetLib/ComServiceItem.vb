@@ -129,6 +129,10 @@ Partial Public Class ComServiceItem
                 CType(m_StatusChannel, ICommunicationObject).Open()
                 Dim Status As StatusServiceStatus = StatusCall(Function(Channel) Channel.GetServiceStatus(ParentClass.JobId, 0, MachineName.LocalMachine.ComputerName,
                                                                        ParentClass.m_clsMELRADEX.AssemblyVersion, 0), False)
+                If Status IsNot Nothing AndAlso (Status.Flags And StatusServiceStatus.Status_Flags.ClientTooOld) <> 0 Then
+                    Throw New MELRADEXException(ParentClass.m_clsMELRADEX, Nothing, 0, String.Format("The status service (version {0}) refused this program's version {1}. ", Status.ServiceVersionString, ParentClass.m_clsMELRADEX.AssemblyVersion),
+                                                MELRADEXCommon.EventSeverity.Fatal, MELRADEXCommon.EventCategory.Service, "")
+                End If
                 If Status IsNot Nothing Then ServerTimeDiff = Status.CurrentUTCTime - Date.UtcNow
             Catch ex As Exception
                 exMELRADEX = New MELRADEXException(ParentClass.m_clsMELRADEX, ex, 0, String.Format("Unable to connect to the status service on {0}. ", DisplayName),

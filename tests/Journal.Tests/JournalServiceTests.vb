@@ -10,25 +10,22 @@ Imports ZennoRio
 
 ''' <summary>
 ''' The change-journal service as the agent hosts it: started by its constructor on 127.0.0.1 from
-''' a configuration of this computer, reached over NetTcp by a client with a callback, as the
-''' jobs reach it.
+''' a configuration of this computer, reached by a job as the worker reaches it (its agent's
+''' ComServiceItem, with the version the program sends), and over a raw NetTcp channel for the
+''' service's own status.
 ''' </summary>
 Public Class JournalServiceTests
     Implements IDisposable
 
     Private Const TestPort As Integer = 18741
-    Private Const ClientVersion As String = "8.0.1.1"
 
-    ''' <summary>The client's side of the callback: the journal's answers to requests.</summary>
+    ''' <summary>The raw client's side of the callback.</summary>
     <CallbackBehavior(ConcurrencyMode:=ConcurrencyMode.Multiple, UseSynchronizationContext:=False)>
     Private Class Client
         Implements ISPIFileJrnlCallback
-        Public ReadOnly Responses As New BlockingCollection(Of ResponseToRequest)
         Public Sub CallbackResponse(ResponseReq As ResponseToRequest) Implements ISPIFileJrnlCallback.CallbackResponse
-            Responses.Add(ResponseReq)
         End Sub
         Public Function CallbackResponseWithReply(ResponseReq As ResponseToRequest) As String Implements ISPIFileJrnlCallback.CallbackResponseWithReply
-            Responses.Add(ResponseReq)
             Return Nothing
         End Function
         Public Sub CallbackLockList(LockList As LockList) Implements ISPIFileJrnlCallback.CallbackLockList
@@ -65,6 +62,7 @@ Public Class JournalServiceTests
         End Function
     End Class
 
+    Private ReadOnly Config As MELRADEXComConfig
     Private ReadOnly Service As MELRADEXFileJrnl
     Private ReadOnly Callback As New Client
     Private ReadOnly Factory As DuplexChannelFactory(Of ISPIFileJrnl)
@@ -74,7 +72,7 @@ Public Class JournalServiceTests
     Public Sub New()
         ' This computer takes the connections of its clients (ClientCreatesConnection): the
         ' service answers requests through the callback channel the client opened.
-        Dim Config = WrittenConfig(TestPort, 0, MFTEnums.Server_ServiceConfigsFlags.ClientCreatesConnection)
+        Config = WrittenConfig(TestPort, 0, MFTEnums.Server_ServiceConfigsFlags.ClientCreatesConnection)
         Service = New MELRADEXFileJrnl(RequestTrace.RequestTypes.None, 0, Config, False, Common, New ComServiceSet(Common, Config))
         Dim Port As OutboundConnection = Config.FindOrCreateComputerConfig(Machine).ListenPorts.Single
         Dim Binding = Config.CreateBinding(BindingTypes.WcfNetTcp, EncryptionTypes.Both, MELRADEXComConfig.DefaultMaxBuffSize, False, 10)
@@ -96,54 +94,80 @@ Public Class JournalServiceTests
         End Using
     End Function
 
-    Private Function Request(RequestType As RequestMonitor.RequestTypes, JobKey As Guid, RootPath As String) As RequestMonitor
-        Return New RequestMonitor With {.RequestId = Guid.NewGuid, .RequestType = RequestType, .JobId = Guid.NewGuid, .JobKey = JobKey,
-                                        .JobDisplayId = "J7", .RequesterMachine = Machine, .RootKey = "R1", .RootPath = RootPath,
-                                        .Rules = New MonitorRule() {}}
+    ''' <summary>
+    ''' A job's set of agents, as the worker has it: its ids, this computer's agent, and the
+    ''' journal's answers to its requests (the set's Response event), connected by JrnlConnectToService.
+    ''' </summary>
+    Private Function ConnectedJob(Answers As BlockingCollection(Of ResponseToRequest)) As ComServiceSet
+        Dim Job As New ComServiceSet(Common, Config) With {.JobId = Guid.NewGuid, .JobKey = Guid.NewGuid, .JobDisplayId = "J7"}
+        AddHandler Job.Response, Sub(r) Answers.Add(r)
+        Dim ex As MELRADEXException = Nothing
+        Assert.True(Job.LocalServiceItem.JrnlConnectToService(ex), If(ex Is Nothing, "", ex.Message))
+        Return Job
+    End Function
+
+    ''' <summary>A request of the job, as the worker fills it in (JrnlMonRequest).</summary>
+    Private Function Request(Job As ComServiceSet, RequestType As RequestMonitor.RequestTypes, RootPath As String) As RequestMonitor
+        Return New RequestMonitor With {.RequestId = Guid.NewGuid, .RequestType = RequestType, .JobId = Job.JobId, .JobKey = Job.JobKey,
+                                        .JobDisplayId = Job.JobDisplayId, .RequesterMachine = Machine, .RootKey = "R1", .RootPath = RootPath,
+                                        .Rules = New MonitorRule() {}, .ComServiceId = Job.LocalServiceItem.ComServerGuid}
+    End Function
+
+    Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
+        Dim Until As Date = Date.UtcNow.AddSeconds(20)
+        Do Until Condition()
+            If Date.UtcNow > Until Then Return False
+            Threading.Thread.Sleep(100)
+        Loop
+        Return True
     End Function
 
     <Fact>
-    Public Sub ServiceAnswersItsStatusAndTakesLockListBlocksInOrder()
-        Dim Status = Send(Function(c) c.GetServiceStatus(Guid.Empty, 0, Machine, ClientVersion, 0))
-        Assert.Equal(JrnlServiceStatus.JrnlStatus_Flags.None, Status.Flags)
-        Assert.True(Status.ServiceStartTime <= Status.CurrentUTCTime)
+    Public Sub AJobConnectsAndItsLockListBlocksAreTakenInOrder()
         ' A client older than the service is told so.
         Assert.Equal(JrnlServiceStatus.JrnlStatus_Flags.InvalidClientVersion, Send(Function(c) c.GetServiceStatus(Guid.Empty, 0, Machine, "7.9.0.0", 0)).Flags)
 
         ' A job makes itself known with a request that needs no volume, then sends its locks:
         ' block 1 before block 0 waits for block 0; block 1's release of a lock from block 0 then counts.
-        Dim JobKey As Guid = Guid.NewGuid
-        Assert.Null(Send(Function(c) c.QueueRequest(Request(RequestMonitor.RequestTypes.GetSpecificFiles, JobKey, ""))))
-        Dim Answer As ResponseToRequest = Nothing
-        Assert.True(Callback.Responses.TryTake(Answer, 20000))
-        Assert.Null(Answer.ExData)
-        Dim Lock1 As New LockStatus With {.LockId = Guid.NewGuid, .Folder = "\DATA\", .FileName = "A.TXT"}
-        Dim Lock2 As New LockStatus With {.LockId = Guid.NewGuid, .Folder = "\DATA\", .FileName = "B.TXT"}
-        Dim Release1 As LockStatus = Lock1.Clone
-        Release1.Flags = LockStatus.LockStatus_Flags.Closed
-        Send(Function(c) c.ExchangeLockListsWithReply(New LockList With {.JobKey = JobKey, .BlockNumber = 1, .Locks = New List(Of LockStatus) From {Release1}}))
-        Send(Function(c) c.ExchangeLockListsWithReply(New LockList With {.JobKey = JobKey, .BlockNumber = 0, .Locks = New List(Of LockStatus) From {Lock1, Lock2}}))
+        Dim Answers As New BlockingCollection(Of ResponseToRequest)
+        Using Job As ComServiceSet = ConnectedJob(Answers)
+            Dim Item As ComServiceItem = Job.LocalServiceItem
+            Dim Known = Request(Job, RequestMonitor.RequestTypes.GetSpecificFiles, "")
+            Item.JrnlQueueMonRequest(Known)
+            Dim Answer As ResponseToRequest = Nothing
+            Assert.True(Answers.TryTake(Answer, 20000))
+            Assert.Equal(Known.RequestId, Answer.RequestId)
+            Assert.Null(Answer.ExData)
+            Dim Lock1 As New LockStatus With {.LockId = Guid.NewGuid, .Folder = "\DATA\", .FileName = "A.TXT"}
+            Dim Lock2 As New LockStatus With {.LockId = Guid.NewGuid, .Folder = "\DATA\", .FileName = "B.TXT"}
+            Dim Release1 As LockStatus = Lock1.Clone
+            Release1.Flags = LockStatus.LockStatus_Flags.Closed
+            Item.JrnlSendLockList(New LockList With {.JobKey = Job.JobKey, .BlockNumber = 1, .Locks = New List(Of LockStatus) From {Release1}})
+            Item.JrnlSendLockList(New LockList With {.JobKey = Job.JobKey, .BlockNumber = 0, .Locks = New List(Of LockStatus) From {Lock1, Lock2}})
 
-        Dim Stats = Send(Function(c) c.GetServiceStatus(Guid.Empty, 0, Machine, ClientVersion, JrnlServiceStatus.JrnlStatusRq_ClientFlags.ReturnStatistics))
-        Dim Job = Stats.Jobs.Single(Function(j) j.JobKey = JobKey)
-        Assert.Equal(2L, Job.ExpectedLockListBlockNumber)
-        Assert.Equal(1, Job.LocksHeld)
+            Dim Stats As Func(Of JrnlJobStatistics) = Function() Send(Function(c) c.GetServiceStatus(Guid.Empty, 0, Machine, MELRADEXCommon.MELRADEX_AssemblyFileVersion(), JrnlServiceStatus.JrnlStatusRq_ClientFlags.ReturnStatistics)).Jobs.Single(Function(j) j.JobKey = Job.JobKey)
+            Assert.True(WaitFor(Function() Stats().ExpectedLockListBlockNumber = 2L), "the lock list blocks were not taken")
+            Assert.Equal(1, Stats().LocksHeld)
+        End Using
     End Sub
 
     <Fact>
-    Public Sub JournalRequestOnAPathWithoutNTFSJournalIsAnsweredWithTheServicesError()
-        Send(Function(c) c.GetServiceStatus(Guid.Empty, 0, Machine, ClientVersion, 0))
-        ' A path with no drive letter has no journal: refused at once.
-        Dim Refusal = Send(Function(c) c.QueueRequest(Request(RequestMonitor.RequestTypes.StartMonitoring, Guid.NewGuid, "/srv/data")))
-        Assert.Contains("Root path does not specify a drive letter", Refusal.Message)
-        ' A drive path: the job asks the volume for its file system and journal, and answers the
-        ' request with the error it met (here no NTFS volume answers).
-        Dim Monitor = Request(RequestMonitor.RequestTypes.StartMonitoring, Guid.NewGuid, "Q:\Data")
-        Assert.Null(Send(Function(c) c.QueueRequest(Monitor)))
-        Dim Answer As ResponseToRequest = Nothing
-        Assert.True(Callback.Responses.TryTake(Answer, 20000))
-        Assert.Equal(Monitor.RequestId, Answer.RequestId)
-        Assert.NotNull(Answer.ExData)
-        Assert.NotEmpty(Answer.ExData.Message)
+    Public Sub JournalRequestOnAPathWithoutNTFSJournalIsAnsweredToTheJobWithTheServicesError()
+        Dim Answers As New BlockingCollection(Of ResponseToRequest)
+        Using Job As ComServiceSet = ConnectedJob(Answers)
+            Dim Item As ComServiceItem = Job.LocalServiceItem
+            ' A path with no drive letter has no journal: refused at once.
+            Dim Refusal = Assert.Throws(Of MELRADEXException)(Sub() Item.JrnlQueueMonRequest(Request(Job, RequestMonitor.RequestTypes.StartMonitoring, "/srv/data")))
+            Assert.Contains("Root path does not specify a drive letter", Refusal.Message)
+            ' A drive path: the service asks the volume for its file system and journal, and answers
+            ' the job's request with the error it met (here no NTFS volume answers).
+            Dim Monitor = Request(Job, RequestMonitor.RequestTypes.StartMonitoring, "Q:\Data")
+            Item.JrnlQueueMonRequest(Monitor)
+            Dim Answer As ResponseToRequest = Nothing
+            Assert.True(Answers.TryTake(Answer, 20000))
+            Assert.Equal(Monitor.RequestId, Answer.RequestId)
+            Assert.NotNull(Answer.ExData)
+            Assert.NotEmpty(Answer.ExData.Message)
+        End Using
     End Sub
 End Class

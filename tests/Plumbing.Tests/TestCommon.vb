@@ -8,7 +8,8 @@ Public Module TestCommon
     Public Function Common() As MELRADEXCommon
         If Not IsMELRADEXCommonInitialized Then
             Try
-                Dim c As New MELRADEXCommon("Plumbing.Tests", MELRADEXCommon.ProductIds.None, "1.0", "1.0", False)
+                ' The programs pass their own file version, which their clients send to the services.
+                Dim c As New MELRADEXCommon("Plumbing.Tests", MELRADEXCommon.ProductIds.None, "1.0", MELRADEXCommon.MELRADEX_AssemblyFileVersion(), False)
             Catch ex As Exception
             End Try
         End If
