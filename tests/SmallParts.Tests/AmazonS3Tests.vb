@@ -11,7 +11,7 @@ Public Class AmazonS3Tests
     Private Shared Function RefusedCommon() As MELRADEXCommon
         If Not IsMELRADEXCommonInitialized Then
             Try
-                Dim c As New MELRADEXCommon("SmallPartsTests", MELRADEXCommon.ProductIds.None, "1.0", "1.0", False)
+                Dim c As New MELRADEXCommon("SmallPartsTests", MELRADEXCommon.ProductIds.None, "1.0", MELRADEXCommon.MELRADEX_AssemblyFileVersion(), False)
             Catch ex As Exception
             End Try
         End If

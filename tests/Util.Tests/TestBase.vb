@@ -16,7 +16,7 @@ Public Module TestBase
     Public Sub Init()
         If Not MELRADEXCommonSource.IsMELRADEXCommonInitialized Then
             Try
-                Dim common As New MELRADEXCommon("Util.Tests", MELRADEXCommon.ProductIds.None, "1.0", "1.0", False)
+                Dim common As New MELRADEXCommon("Util.Tests", MELRADEXCommon.ProductIds.None, "1.0", MELRADEXCommon.MELRADEX_AssemblyFileVersion(), False)
             Catch ex As Exception
             End Try
         End If
