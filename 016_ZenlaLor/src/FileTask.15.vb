@@ -73,9 +73,9 @@ Partial Friend Class FileTask
             End If
 
             'User's superset of MELRADEXFileIO - open the file and save "this" filetask
-            If ActionPath.StorageType = MELRADEXEnums.StorageTypes.Azure Then
+            If ActionPath.StorageType = MELRADEXFileIOShared.ActionPath.StorageTypes.Azure Then
                 Return FileIO.OpenAzureBlob(m_TaskRequest, ActionPath.IdxPath, ActionPath.CopyStats, DestFilePath, DataBlockSize, m_HashProvider, m_TaskRequest.ThreadPriority)
-            ElseIf ActionPath.StorageType = MELRADEXEnums.StorageTypes.S3 Then
+            ElseIf ActionPath.StorageType = MELRADEXFileIOShared.ActionPath.StorageTypes.S3 Then
                 Return FileIO.OpenAmazonS3(m_TaskRequest, ActionPath.IdxPath, ActionPath.CopyStats, DestFilePath, m_HashProvider, m_TaskRequest.ThreadPriority)
             Else
                 Dim TempName As String = ""

@@ -135,6 +135,42 @@ End Enum
   FILE_ATTRIBUTE_NOT_CONTENT_INDEXED = &H20000000L ' value is ours, a bit that MELRADEX_File_Request_Flags2 leaves free
 End Enum
 
+''' <summary>
+''' More bits of SuperOpenParams.Flags as FileTask.3 names them (a created folder's attributes).
+''' AD_Dest_Dir_NOT_CI is FileTask.13's FILE_ATTRIBUTE_NOT_CONTENT_INDEXED request bit; the other two
+''' values are ours (bits that MELRADEX_File_Request_Flags2 leaves free).
+''' </summary>
+<Flags()> Public Enum MELRADEX_FILE_ATTRIBUTES_DATA_Flags As Long
+  None = 0
+  AD_Dest_Dir_NOT_CI = OpenFileFlags.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
+  AD_NoRetrieveFirst = &H40000000L
+  AD_Dest_Dir_Exists = &H80000000L
+End Enum
+
+''' <summary>
+''' Bits of ActionPath.Flags as FileTask.3 names them. TF_PRESERVE_PRINCIPALS is the worker's
+''' WrtSecurityAttr (the destination root writes security); the other two values are ours (bits
+''' that neither ActionPathFlags nor PathFlags holds).
+''' </summary>
+<Flags()> Public Enum FileTaskFlags As Long
+  None = 0
+  TF_PRESERVE_PRINCIPALS = ActionPath.ActionPathFlags.WrtSecurityAttr
+  TF_XTB_MODE = &H8000000000000L
+  TF_IGNORE_READONLY_ATTRIB = &H10000000000000L
+End Enum
+
+''' <summary>A bit of ActionPath.Flags as FileTask.4 names it: the path is an archived version (the worker's ArchivedVersParam).</summary>
+<Flags()> Public Enum FileQueryFlags As Long
+  None = 0
+  IsHistory = ActionPath.ActionPathFlags.ArchivedVersParam
+End Enum
+
+''' <summary>A bit of FileTaskRequest.Flags as FileTask.10 names it; the value is ours (the one bit that no RequestFlags name holds).</summary>
+<Flags()> Public Enum TaskRequestFlags As Long
+  None = 0
+  AgentToAgent = &H8000000000000000L
+End Enum
+
 ''' <summary>FileBuffer.BlockType's last-block bit as FileTask.19 names it.</summary>
 <Flags()> Public Enum BufBlockTypeEnum
   None = 0

@@ -864,6 +864,9 @@ End Class
         UNC_AZ = eStorageType.UNC_AZ
         UNC_S3 = eStorageType.UNC_S3
         UNC_GS = eStorageType.UNC_GS
+        ' FileTask.15's names
+        Azure = eStorageType.Azure_Blob
+        S3 = eStorageType.Amazon_S3
     End Enum
 
     <Flags()> Public Enum eAction_Flags
