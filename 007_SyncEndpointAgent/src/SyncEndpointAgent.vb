@@ -126,7 +126,8 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			SPI_AssertNotify(e, "", "")
 			Me.Stop()
 		Finally
-			cSPI.SPI_RoutinePop(lpi)
+			' Stop (OnStop) may have disposed and cleared cSPI already.
+			If IsMELRADEXCommonInitialized Then cSPI.SPI_RoutinePop(lpi)
 		End Try
 	End Sub
 

@@ -6,6 +6,8 @@ Imports MELRADEXComServiceSetLib
 ' The part of FileIOService that the first commit lacks (written from its callers: the agent's
 ' start in 007, the service's own files, FileTask, FileIOItem and ThreadPoolItem): the service
 ' object they reach through cFileIOService, its construction and the start of its host.
+' Hosted as its own instance (StartService's ServiceHost(Me, ...)), as the journal and status services are.
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.Single, UseSynchronizationContext:=False, ConcurrencyMode:=System.ServiceModel.ConcurrencyMode.Multiple)>
 Partial Public Class FileIOService
   ''' <summary>The running service of this process.</summary>
   Friend Shared cFileIOService As FileIOService

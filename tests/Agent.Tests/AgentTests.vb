@@ -76,7 +76,8 @@ Public Class AgentTests
         Holder.Start()
         Try
             Assert.True(IsMELRADEXCommonInitialized)
-            Invoke(Agent, "OnStart", New Object() {New String() {}})
+            ' The failed start ends without an error of its own, though its stop cleared the common object.
+            Assert.Null(Invoke(Agent, "OnStart", New Object() {New String() {}}))
             ' The start stopped the agent: its stop disposed the services and the common object.
             Assert.False(IsMELRADEXCommonInitialized)
             Assert.Null(Field(Agent, "m_FileJrnl"))
