@@ -36,16 +36,41 @@ Friend Class CopyBlockTask
     If Request IsNot Nothing Then SourceId = Request.SourceId
   End Sub
 
-  ''' <summary>Takes a CopyBlock request: to the joined local task, else it waits for one.</summary>
+  ''' <summary>
+  ''' Takes a CopyBlock request: to the joined local task. Without one, a block is written here to
+  ''' the destination files that the remote open (OpenFiles) registered under the paths' FileIOGuids
+  ''' and answered through RequestComplete, as the joined task answers it; any other request waits
+  ''' for a local task.
+  ''' </summary>
   Public Sub EnqueueBuffer(Request As FileTaskRequest, IsLocal As Boolean)
     LastActivityTime = DateTime.UtcNow
     If JobState IsNot Nothing Then JobState.LastJobReference = LastActivityTime
     Dim LocalTask As FileTask
     SyncLock m_Pending
       LocalTask = m_LocalTask
-      If LocalTask Is Nothing Then m_Pending.Enqueue(Request) : Return
+      If LocalTask Is Nothing AndAlso Request.FileAction <> FileTaskRequest.ActionRequests.CopyBlock Then m_Pending.Enqueue(Request) : Return
     End SyncLock
-    LocalTask.EnqueInterTaskRequest(Request)
+    If LocalTask Is Nothing Then WriteBlock(Request) Else LocalTask.EnqueInterTaskRequest(Request)
+  End Sub
+
+  Private Sub WriteBlock(Request As FileTaskRequest)
+    Dim Buffer As FileBuffer = Request.Buffer
+    For Each ap As ActionPath In If(Request.ActionPaths, {}).Where(Function(p) p IsNot Nothing AndAlso Not p.IsSourcePath AndAlso p.FileIOGuid <> Guid.Empty)
+      Dim FileIO As FileIOItem = FileIOItem.GetFileIOClass(ap.FileIOGuid, Nothing)
+      Dim BytesWritten, DataBytesWritten As Integer
+      If Buffer Is Nothing OrElse FileIO Is Nothing OrElse Not FileIO.Write(Buffer.Buffer, Buffer.DataInBuffer, BytesWritten, DataBytesWritten, CType(Buffer.BlockType, FileBuffer.sectDescFlags),
+                                                                            CInt(Buffer.SequenceNumber), Buffer.HeaderBytesInBuffer, (Buffer.BlockType And FileBuffer.SectionFlags.EndOfFile) <> 0,
+                                                                            ap.DestLimitBytesPerMS, ap.ComServerNameUpper) Then
+        ap.ActionResult = ActionPath.ActionResults.CopyError
+        If FileIO IsNot Nothing Then ap.ResultEx = FileIO.LastMELRADEXException
+      End If
+    Next
+    FileIOService.cFileIOService.ServiceSet.ReleaseBuffers(Request)
+    Request.Buffer = Nothing
+    Request.FileBuffers = Nothing
+    Request.FileAction = FileTaskRequest.ActionRequests.CopyBlockComplete
+    Request.DestinationFileTaskId = Request.OriginFileTaskId
+    m_RequestComplete(Request)
   End Sub
 
   ''' <summary>Joins the destination task of this service; waiting requests go to it now.</summary>

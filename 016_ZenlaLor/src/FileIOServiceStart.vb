@@ -125,6 +125,10 @@ Partial Public Class FileIOService
       AddHandler m_ServiceSet.ConnectionLost, AddressOf m_ServiceSet_ConnectionLost
       AddHandler m_ServiceSet.CopyBlockEvent, AddressOf ServiceSet_CopyBlockEvent
       RalveTec.SPIIOBus.ptrFileIOResponse = AddressOf m_ServiceSet.EnqueueFileIOResponse
+      ' Requests and copy-block pings that another computer's service sends back through this
+      ' program's connection to it (its callbacks) reach the service as if sent to it.
+      RalveTec.SPIIOBus.ptrFileIORequestViaCallback = AddressOf FileIORequest
+      RalveTec.SPIIOBus.ptrCallbackPingCopyBlockTask = AddressOf PingCopyBlockTask
 
       ' The worker threads start before the host, so requests are taken as soon as they arrive.
       m_ReceivedRequestThread = New Thread(AddressOf ReceiveRequestThread) With {.IsBackground = True}

@@ -170,8 +170,10 @@ Partial Public Class ComServiceItem
     ''' <summary>
     ''' Sends a file task to this computer: through the callback of its program SourceId when it
     ''' has one, else through this program's connection to its service. With ResponseExpected the
-    ''' call waits for the service's acceptance; with AllowAsync a one-way request may be sent on
-    ''' another thread (a failure then drops the connection, which raises ConnectionLost).
+    ''' call returns the completed request (through the callback as the 3-argument form does through
+    ''' the connection: that computer's service returns it to this one's FileIOResponseViaService);
+    ''' with AllowAsync a one-way request may be sent on another thread (a failure then drops the
+    ''' connection, which raises ConnectionLost).
     ''' </summary>
     Public Function FileIOFileTaskRequest(Request As FileTaskRequest, ResponseExpected As Boolean, AllowAsync As Boolean, TimeoutMS As Integer) As FileTaskRequest
         Dim Session = CallbackSessionFor(Request.SourceId)
@@ -191,15 +193,22 @@ Partial Public Class ComServiceItem
             End If
             Return FileIOFileTaskRequest(Request, ResponseExpected, TimeoutMS)
         End If
-        CallbackCall(Session, Sub(Callback)
-                                  If ResponseExpected Then
-                                      Dim Reply As FileTaskRequestReply = Callback.FileIORequestViaCallbackWithReply(Request)
-                                      If Reply IsNot Nothing AndAlso Reply.exData IsNot Nothing Then Request.exData = Reply.exData
-                                  Else
-                                      Callback.FileIORequestViaCallback(Request)
-                                  End If
-                              End Sub, Request)
-        Return Request
+        If Not ResponseExpected Then
+            CallbackCall(Session, Sub(Callback) Callback.FileIORequestViaCallback(Request), Request)
+            Return Request
+        End If
+        Dim Wait As ComServiceSet.FileIOWait = ComServiceSet.FileIOWaitBegin(Request.RequestId)
+        Try
+            Dim Reply As FileTaskRequestReply = Nothing
+            CallbackCall(Session, Sub(Callback) Reply = Callback.FileIORequestViaCallbackWithReply(Request), Request)
+            If Reply IsNot Nothing AndAlso Reply.exData IsNot Nothing Then
+                Request.exData = Reply.exData
+                Return Request
+            End If
+            Return FileIOCompleted(TryCast(FileIOWaitEnd(Wait, TimeoutMS, Request.ex, Session), FileTaskRequest), Request)
+        Finally
+            ComServiceSet.FileIOWaitDrop(Request.RequestId)
+        End Try
     End Function
 
     ''' <summary>

@@ -66,31 +66,35 @@ Partial Public Class ComServiceItem
                 Request.exData = Reply.exData
                 Return Request
             End If
-            Dim Done As FileTaskRequest = TryCast(FileIOWaitEnd(Wait, TimeoutMS, Request.ex), FileTaskRequest)
-            If Done Is Nothing Then Return Request
-            ' The service sent its errors as data; the callers read them as exceptions.
-            If Done.exData IsNot Nothing Then
-                Done.ex = Done.exData.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
-                Done.exData = Nothing
-            End If
-            If Done.ActionPaths IsNot Nothing Then
-                For Each Path As ActionPath In Done.ActionPaths.Where(Function(p) p IsNot Nothing AndAlso p.ResultExData IsNot Nothing)
-                    Path.ResultEx = Path.ResultExData.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
-                    Path.ResultExData = Nothing
-                Next
-            End If
-            Return Done
+            Return FileIOCompleted(TryCast(FileIOWaitEnd(Wait, TimeoutMS, Request.ex), FileTaskRequest), Request)
         Finally
             ComServiceSet.FileIOWaitDrop(Request.RequestId)
         End Try
     End Function
 
+    ''' <summary>The completed request (Done) as the callers read it, or the request sent where none came.</summary>
+    Private Function FileIOCompleted(Done As FileTaskRequest, Request As FileTaskRequest) As FileTaskRequest
+        If Done Is Nothing Then Return Request
+        ' The service sent its errors as data; the callers read them as exceptions.
+        If Done.exData IsNot Nothing Then
+            Done.ex = Done.exData.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
+            Done.exData = Nothing
+        End If
+        If Done.ActionPaths IsNot Nothing Then
+            For Each Path As ActionPath In Done.ActionPaths.Where(Function(p) p IsNot Nothing AndAlso p.ResultExData IsNot Nothing)
+                Path.ResultEx = Path.ResultExData.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
+                Path.ResultExData = Nothing
+            Next
+        End If
+        Return Done
+    End Function
+
     ''' <summary>
-    ''' Waits, up to TimeoutMS and while the connection to the file-IO service stays open, for the
-    ''' answer that Wait was registered for and returns it; without one it returns Nothing and the
-    ''' reason in Reason.
+    ''' Waits, up to TimeoutMS and while the connection to the file-IO service (or the callback
+    ''' Session the request went through) stays open, for the answer that Wait was registered for
+    ''' and returns it; without one it returns Nothing and the reason in Reason.
     ''' </summary>
-    Private Function FileIOWaitEnd(Wait As ComServiceSet.FileIOWait, TimeoutMS As Long, ByRef Reason As MELRADEXException) As Object
+    Private Function FileIOWaitEnd(Wait As ComServiceSet.FileIOWait, TimeoutMS As Long, ByRef Reason As MELRADEXException, Optional Session As FileIOCallbackSession = Nothing) As Object
         Dim Waited As Stopwatch = Stopwatch.StartNew
         Dim Why As String = Nothing
         Dim Category As MELRADEXCommon.EventCategory
@@ -99,7 +103,7 @@ Partial Public Class ComServiceItem
                 If Wait.Aborted Then
                     Why = "The request was given up before the file-IO service on {0} completed it. "
                     Category = MELRADEXCommon.EventCategory.Cancel
-                ElseIf Not FileIOConnected Then
+                ElseIf If(Session Is Nothing, Not FileIOConnected, Not Session.IsOpen) Then
                     Why = "The connection to the file-IO service on {0} closed before the service completed the request. "
                     Category = MELRADEXCommon.EventCategory.ServiceConnectionFailure
                 ElseIf Waited.ElapsedMilliseconds >= TimeoutMS Then

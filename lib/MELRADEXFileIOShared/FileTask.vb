@@ -118,7 +118,6 @@ Imports DorleTra
         SyncFolderContent
         Synchronize
         TouchItem
-        Transceive
         TrimTempFiles
         UnDelete
         UndoDeleteFolder
@@ -184,6 +183,9 @@ Imports DorleTra
         WriteFileBlockInfo
         ' 009's names (the worker)
         GenericCopy = Copy
+        ' The open of a copy's destinations on another computer, as FileTask.OpenFile names it (it
+        ' makes that copy's CopyBlockTask); the copy sends it as OpenFiles.
+        Transceive = OpenFiles
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -582,8 +584,6 @@ End Class
         ErrorActionAborted
         ErrorDetected
         Errored
-        Executed
-        ExistsProcessNow
         FAILED
         FATALERROR
         FailedAllRetries
@@ -597,9 +597,7 @@ End Class
         FileNotFound
         Found
         Ignored
-        InProcess
         InProgress
-        Initial
         InvalidatePath
         MkDirOk
         MkDirPending
@@ -610,7 +608,6 @@ End Class
         NotCopyRequired
         NotNeeded
         NotPerformed
-        NotProcessed
         NotRemoved
         NotSet
         NotYetProcessed
@@ -623,9 +620,7 @@ End Class
         PathIsError
         PathNotFound
         PathVerified
-        Pending
         PendingThread
-        Queued
         Removed
         Requeued
         Required
@@ -640,7 +635,6 @@ End Class
         SkippedDueToError
         SkippedInUse
         SourceRuleChanged
-        Started
         Succeeded
         Success_Compare
         TargetOfflineRetryListed
@@ -648,14 +642,11 @@ End Class
         TaskPending
         TimedOut
         Undefined
-        Unknown
         UsnNotFound
         Valid
-        Waiting
         Warning
         actionBeforeRenameCreateDir
         eCompleted
-        eNone
         eOpenerr
         eSkipped
         eSourceNotFound
@@ -667,14 +658,32 @@ End Class
         Fatal_FTPError
         Timeout_WillRetry
         UserCancel
-        ' 028's results (queue manager); PendingProcessing is 028's name of Pending
+        ' 028's results (queue manager); PendingProcessing (028's name of Pending) is below
         NodeTypeNotFound
         NodeDisabled
         NodeAlreadyProcessed
         ActionWaiting
         ActionOffline
-        PendingProcessing = Pending
         eSuccess
+        ' One state under the names each routine gives it: the path is one that this request acts on
+        ' and that has not reached its result yet (the worker sends its paths Pending, 028 names that
+        ' PendingProcessing; ProcessRequest counts Busy before it dispatches; ProcessDelete takes
+        ' Pending paths, ProcessRename/ProcessAlter and ConnectToPaths NotProcessed, ProcessCreateFolder
+        ' and the service's requeue Initial; the copy keeps its source and destinations Queued,
+        ' Unknown, ExistsProcessNow, InProcess, Executed, Started or Waiting as it goes, and closes the
+        ' Started ones; MarkAllBusyPathsAction and the hash take eNone for "busy"). Values are ours.
+        Pending = Busy
+        PendingProcessing = Busy
+        Queued = Busy
+        Started = Busy
+        Unknown = Busy
+        ExistsProcessNow = Busy
+        InProcess = Busy
+        Executed = Busy
+        Waiting = Busy
+        eNone = Busy
+        NotProcessed = Busy
+        Initial = Busy
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
