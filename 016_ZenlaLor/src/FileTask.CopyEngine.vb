@@ -1222,7 +1222,9 @@ Partial Friend Class FileTask
                 TargetDirExisted = True
                 Return True
             End If
-            If IO.Directory.Exists(TargetDir) Then
+            ' The folders are read and made through kernel32, as the service's other file work is.
+            Dim IsFolder = Function(Folder As String) (WinAPIs.GetFileAttributes(Folder) And (IO.FileAttributes.Directory Or &H80000000)) = IO.FileAttributes.Directory
+            If IsFolder(TargetDir) Then
                 TargetDirExisted = True
                 Return True
             End If
@@ -1232,13 +1234,13 @@ Partial Friend Class FileTask
             Dim CurDir As String = PathInfo.DriveOrShare
             For Each Part In Parts
                 CurDir &= "\" & Part
-                If Not IO.Directory.Exists(CurDir) Then
-                    IO.Directory.CreateDirectory(CurDir)
+                If Not IsFolder(CurDir) Then
+                    If Not WinAPIs.CreateDirectory(CurDir, IntPtr.Zero) Then Throw New ComponentModel.Win32Exception()
                     MadeDirs = True
                 End If
             Next
-            If MadeDirs AndAlso OrigSrcPath IsNot Nothing AndAlso IO.Directory.Exists(OrigSrcPath.FullPath) Then
-                IO.File.SetAttributes(TargetDir, IO.File.GetAttributes(OrigSrcPath.FullPath))
+            If MadeDirs AndAlso OrigSrcPath IsNot Nothing AndAlso IsFolder(OrigSrcPath.FullPath) Then
+                WinAPIs.SetFileAttributes(TargetDir, CType(WinAPIs.GetFileAttributes(OrigSrcPath.FullPath), IO.FileAttributes))
             End If
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Folder {0} made. ", TargetDir), True, True)
             Return True

@@ -67,15 +67,36 @@ Friend Class MELRADEXDelta
 
     ''' <summary>MSRDC's library object; a COMException where it is not registered.</summary>
     Private Shared Function CreateRdcLibrary() As IRdcLibrary
-        Dim RdcType As Type
+        Dim Library As Object = Nothing
+        Dim hr As Integer
         Try
-            RdcType = Type.GetTypeFromCLSID(CLSID_RdcLibrary, True)
-            Return DirectCast(Activator.CreateInstance(RdcType), IRdcLibrary)
-        Catch ex As COMException
-            Throw
-        Catch ex As Exception
-            ' Runtimes without COM activation (Mono) fail otherwise; it is the same missing class.
-            Throw New COMException("Remote Differential Compression is not available: " & ex.Message, REGDB_E_CLASSNOTREG)
+            ' Through ole32 itself: where it is missing (Mono) this fails as a missing DLL, while
+            ' the runtime's own COM activation ends the process there.
+            hr = CoCreateInstance(CLSID_RdcLibrary, IntPtr.Zero, CLSCTX_INPROC_SERVER, GetType(IRdcLibrary).GUID, Library)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            hr = REGDB_E_CLASSNOTREG
+        End Try
+        If hr <> 0 Then Throw New COMException("Remote Differential Compression is not available. ", hr)
+        Return DirectCast(Library, IRdcLibrary)
+    End Function
+
+    Private Const CLSCTX_INPROC_SERVER As Integer = 1
+
+    <DllImport("ole32.dll")>
+    Private Shared Function CoCreateInstance(<[In]> ByRef rclsid As Guid, pUnkOuter As IntPtr, dwClsContext As Integer, <[In]> ByRef riid As Guid,
+                                             <MarshalAs(UnmanagedType.Interface)> ByRef ppv As Object) As Integer
+    End Function
+
+    ''' <summary>The RDC version of this computer and (MinimumVersion) the oldest it works with; a COMException where RDC is not there.</summary>
+    Friend Shared Function RDCVersion(ByRef MinimumVersion As Integer) As Integer
+        Dim Library As IRdcLibrary = CreateRdcLibrary()
+        Try
+            Dim Current, Minimum As UInteger
+            Library.GetRDCVersion(Current, Minimum)
+            MinimumVersion = CInt(Minimum)
+            Return CInt(Current)
+        Finally
+            Marshal.ReleaseComObject(Library)
         End Try
     End Function
 

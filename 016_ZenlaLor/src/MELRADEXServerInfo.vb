@@ -75,20 +75,6 @@ Friend Class MELRADEXServerInfo
   Private Shared Function NetServerGetInfo(ByVal servername As String, ByVal level As Integer, ByRef bufptr As IntPtr) As Integer
   End Function
 
-  ''' <summary>The RDC library's class and the one call of it used here (the earlier methods of its interface keep their places, unused).</summary>
-  Private Shared ReadOnly RdcLibraryClsid As New Guid("96236A85-9DBC-11DA-9E3F-0011114AE311")
-
-  <ComImport, Guid("96236A78-9DBC-11DA-9E3F-0011114AE311"), InterfaceType(ComInterfaceType.InterfaceIsIUnknown)>
-  Private Interface IRdcLibrary
-    Sub ComputeDefaultRecursionDepth()
-    Sub CreateGeneratorParameters()
-    Sub OpenGeneratorParameters()
-    Sub CreateGenerator()
-    Sub CreateComparator()
-    Sub CreateSignatureReader()
-    <PreserveSig> Function GetRDCVersion(ByRef currentVersion As Integer, ByRef minimumCompatibleAppVersion As Integer) As Integer
-  End Interface
-
   ''' <summary>
   ''' The remote differential compression version of this computer and (MinimumRDCVersion) the
   ''' oldest it works with; 0 where the RDC library is not there.
@@ -96,17 +82,8 @@ Friend Class MELRADEXServerInfo
   Friend Shared Function RDCVersion(ByRef MinimumRDCVersion As Integer) As Integer
     MinimumRDCVersion = 0
     Try
-      Dim RdcType As Type = Type.GetTypeFromCLSID(RdcLibraryClsid, False)
-      If RdcType Is Nothing Then Return 0
-      Dim Library As IRdcLibrary = CType(Activator.CreateInstance(RdcType), IRdcLibrary)
-      Try
-        Dim Current As Integer
-        If Library.GetRDCVersion(Current, MinimumRDCVersion) <> 0 Then MinimumRDCVersion = 0 : Return 0
-        Return Current
-      Finally
-        Marshal.ReleaseComObject(Library)
-      End Try
-    Catch ex As Exception When TypeOf ex Is COMException OrElse TypeOf ex Is NotSupportedException OrElse TypeOf ex Is PlatformNotSupportedException OrElse TypeOf ex Is InvalidCastException
+      Return MELRADEXDelta.RDCVersion(MinimumRDCVersion)
+    Catch ex As COMException
       MinimumRDCVersion = 0
       Return 0
     End Try

@@ -17,7 +17,7 @@ Imports Xunit
 Public Class AgentTests
     Private Const TestPort As Integer = 18751
 
-    Private Shared Function NewAgent() As SyncEndpointAgent.SyncEndpointAgent
+    Friend Shared Function NewAgent() As SyncEndpointAgent.SyncEndpointAgent
         ' MachineName reads this computer's name through kernel32 (GetComputerNameEx), which
         ' exists only on Windows: the test gives it the name that call would return.
         For Each Field As String In {"_LocalMachineName", "_LocalMachineClusterName"}
@@ -25,10 +25,15 @@ Public Class AgentTests
         Next
         ' Its constructor makes the process's common object (registered before the signature check
         ' refuses our unsigned build; the test begins behind that check).
-        Return New SyncEndpointAgent.SyncEndpointAgent
+        Dim Agent As New SyncEndpointAgent.SyncEndpointAgent
+        ' The refusal was counted as the program's first critical error, which tells its worker
+        ' threads to end (MELRADEX_TerminateProgram); behind the check there is none.
+        cMELRADEX.MELRADEX_ErrorCountCritical = 0
+        cMELRADEX.MELRADEX_TerminateProgram = False
+        Return Agent
     End Function
 
-    Private Shared Function Invoke(Agent As Object, Name As String, ParamArray Args As Object()) As Object
+    Friend Shared Function Invoke(Agent As Object, Name As String, ParamArray Args As Object()) As Object
         Try
             Return Agent.GetType.GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Agent, Args)
         Catch ex As TargetInvocationException
@@ -36,7 +41,7 @@ Public Class AgentTests
         End Try
     End Function
 
-    Private Shared Sub WriteConfig()
+    Friend Shared Sub WriteConfig()
         MELRADEXComConfig.XMLDatabaseFile = Path.Combine(Path.GetTempPath(), "AgentTests", Guid.NewGuid.ToString("N"), "ComConfig.xml")
         Dim Config As New MELRADEXComConfig(cMELRADEX)
         Config.FindOrCreateServiceConfig(MachineName.LocalMachine.ComputerName, "127.0.0.1", 0, BindingTypes.WcfNetTcp, EncryptionTypes.Both, TestPort)
