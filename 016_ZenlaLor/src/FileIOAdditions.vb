@@ -56,8 +56,9 @@ Partial Friend Class FileIOItem
 End Class
 
 Partial Friend Class FileTask
-  ''' <summary>Disposes the delta copy's file items and the task's wait handles.</summary>
+  ''' <summary>Disposes the delta copy's file items and the task's wait handles; the service's task pool lets the task go (FileTaskDisposed).</summary>
   Public Sub Dispose() Implements IDisposable.Dispose
+    If FileIOService.cFileIOService IsNot Nothing Then FileIOService.cFileIOService.FileTaskDisposed(TaskId)
     If m_CopyDeltaSource IsNot Nothing Then m_CopyDeltaSource.Dispose() : m_CopyDeltaSource = Nothing
     If m_CopyDeltaSeed IsNot Nothing Then m_CopyDeltaSeed.Dispose() : m_CopyDeltaSeed = Nothing
     For Each WaitHandle In {m_SeedBufferAvailable, m_SeedBufferCanAdd, m_BackgroundDestWriterPause, m_DeltaNeedsAvailable, m_InterTaskRequestQueueAvailable, m_DeltaBufferAvailable}

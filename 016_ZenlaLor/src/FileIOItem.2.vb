@@ -593,10 +593,10 @@ Partial Friend Class FileIOItem
                             End If
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Creating new FileStream.", True, True)
                             ' The async flag is taken from the open flags, so it matches how
-                            ' CreateFile opened the handle.
-                            m_FileStream = New System.IO.FileStream(m_FileHandle, _
-                                                       IO.FileAccess.Write, _
-                                                       65536, _
+                            ' CreateFile opened the handle (the service's stream over kernel32
+                            ' handles takes only synchronous ones).
+                            m_FileStream = New MELRADEXFileIOStream(m_FileHandle, _
+                                                       AccessFlags.Write_Data, _
                                                        (m_OpenFlagsAndAttributes And IO.FileOptions.Asynchronous) <> 0)
                             cMELRADEX.cMELRADEXLog.InsertMsg("Stream Type=" & m_FileStream.GetType.ToString, True, True)
                         End If

@@ -40,6 +40,9 @@ Partial Friend Class FileTask
     m_CopyBlockServicesToPing = New Dictionary(Of String, CopyBlockServiceToPing)(StringComparer.OrdinalIgnoreCase)
     m_UdpCopyBlocks = New SortedList(Of Integer, FileBuffer)
     m_BlocksBeforeAck = 16
+    ' The largest block SetBlocksize allows (value ours: the 512K it uses where the job sets none;
+    ' only Azure's larger blocks go beyond it).
+    m_MaxDataBlksize = 524288
   End Sub
 
   Friend ReadOnly Property TaskId As Guid

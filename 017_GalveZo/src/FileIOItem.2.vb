@@ -581,6 +581,7 @@ ErrorExit:
                                                       CurrentStreamPosition - NumBytesRead, _
                                                       NumBytesRead, m_TotalReadBytes) & Environment.NewLine & _
                                                       "Path=" & m_FilePathInfo.FullPath)
+                        End If ' the end of file is found whether or not logging is active
                         If EOF = False AndAlso
                             m_UseBackupRead = False AndAlso
                             CurrentStreamPosition > 0 Then                        ' 20111121 Assume if current StreamPosition is not 0 then a Backup Write stream has occured including a EndOfStream,
@@ -590,7 +591,6 @@ ErrorExit:
                                 EOF = (CurrentFilePosition >= CurrentFileSize)
                             End If
                         End If
-                    End If
                 End If
             End If
             If IsRead = False Then

@@ -920,9 +920,10 @@ OverwriteComplete:
                 End If
 
                 If Not m_UseBackupRead AndAlso Not m_UseBackupWrite AndAlso Not m_IsEFSFileFormat Then
-                    ' Wraps the existing handle with a 65536-byte buffer. It is asynchronous only
-                    ' when the handle was opened overlapped.
-                    m_FileStream = New System.IO.FileStream(m_FileHandle, Fyleaccess, 65536, (m_OpenFlagsAndAttributes And FILE_FLAG_OVERLAPPED) <> 0)
+                    ' Wraps the existing handle in the service's stream over kernel32 handles (the
+                    ' access bits of FileAccess are its Read_Data/Write_Data). It refuses a handle
+                    ' opened overlapped, which m_UseOverlapped never asks for.
+                    m_FileStream = New MELRADEXFileIOStream(m_FileHandle, CType(Fyleaccess, AccessFlags), (m_OpenFlagsAndAttributes And FILE_FLAG_OVERLAPPED) <> 0)
                     cMELRADEX.cMELRADEXLog.InsertMsg("Stream Type=" & m_FileStream.GetType.ToString)
 
                 End If
