@@ -77,10 +77,10 @@ Public Class FileIOTests
     End Function
 
     ''' <summary>A request of this set's job to this computer's service, sent and waited for as the worker does.</summary>
-    Private Function Send(Action As FileTaskRequest.ActionRequests, SourcePathIdx As Integer, FileName As String, ParamArray Paths As ActionPath()) As FileTaskRequest
+    Private Function Send(Action As FileTaskRequest.ActionRequests, SourcePathIdx As Integer, FileName As String, IsFolder As Boolean, ParamArray Paths As ActionPath()) As FileTaskRequest
         Dim Request As New FileTaskRequest With {.RequestId = Guid.NewGuid, .FileAction = Action, .JobId = m_Client.JobId, .JobDisplayId = m_Client.JobDisplayId,
                                                  .ComServerName = Service.ComServerName, .ComServiceAccessName = Service.AccessName,
-                                                 .PrimaryFileName = FileName, .Subfolder = "", .SourcePathIdx = SourcePathIdx, .ActionPaths = Paths}
+                                                 .PrimaryFileName = FileName, .Subfolder = "", .IsFolder = IsFolder, .SourcePathIdx = SourcePathIdx, .ActionPaths = Paths}
         Dim Done As FileTaskRequest = Service.FileIOFileTaskRequest(Request, True, 60000)
         Assert.NotSame(Request, Done)
         Return Done
@@ -116,7 +116,7 @@ Public Class FileIOTests
             SourcePath.SuperOpenParams.CurLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
             DestPath.SuperOpenParams.NewFileSize = Info.Length
             DestPath.SuperOpenParams.NewLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
-            Dim Done = Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, Name, SourcePath, DestPath)
+            Dim Done = Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, Name, False, SourcePath, DestPath)
             Assert.True(Done.ex Is Nothing, If(Done.ex Is Nothing, "", Done.ex.ToString))
             ' The copy's own report: the destination added, as an informational event on its path.
             Assert.Equal(ActionPath.ActionResults.Complete_True, Done.ActionPaths(1).ActionResult)
@@ -124,5 +124,56 @@ Public Class FileIOTests
             Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Dest, Name)))
             Assert.Equal(Info.LastWriteTimeUtc, File.GetLastWriteTimeUtc(Path.Combine(Dest, Name)))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ListsAFolderReadsItsVolumeMakesAFolderRenamesAndDeletesAFile()
+        Dim Folder = NewFolder("work")
+        File.WriteAllText(Path.Combine(Folder, "one.txt"), "one")
+        File.WriteAllText(Path.Combine(Folder, "two.txt"), "two")
+        Dim ex As MELRADEXException = Nothing
+
+        Dim Listing = Service.FindDataRequest(New MELRADEXFindData With {.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst,
+                                                                        .SearchPath = New MELRADEXPathInfo(WinPath(Folder) & "\*", False, False), .ServerName = Service.ComServerName}, "", "", ex)
+        Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
+        Assert.Equal({"one.txt", "two.txt"}, Listing.FindDataMembers.Select(Function(m) m.FileName).Where(Function(n) n <> "." AndAlso n <> "..").OrderBy(Function(n) n))
+
+        ' The service asks for a drive path's volume over the computer's admin share (\\computer\C$\...),
+        ' which the stand-in's path rule does not reach (network shares are Windows only): the
+        ' answer carries GetVolumeInformation's ERROR_PATH_NOT_FOUND.
+        Dim Volume = Service.GetVolumeInfo(New MELRADEXVolumeInfoData With {.Path = WinPath(Folder)}, "", "", ex)
+        Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
+        Assert.Equal(3, Volume.ErrorCode)
+
+        Done(Send(FileTaskRequest.ActionRequests.Create_File_Dest, -1, "made", True, NewPath(0, Folder, "made", False)))
+        Assert.True(Directory.Exists(Path.Combine(Folder, "made")))
+
+        Dim RenamePath = NewPath(0, Folder, "one.txt", False)
+        RenamePath.RootPath &= "\"
+        RenamePath.NewFileName = "three.txt"
+        Done(Send(FileTaskRequest.ActionRequests.Rename_File, -1, "one.txt", False, RenamePath))
+        Assert.Equal("one", File.ReadAllText(Path.Combine(Folder, "three.txt")))
+        Assert.False(File.Exists(Path.Combine(Folder, "one.txt")))
+
+        Done(Send(FileTaskRequest.ActionRequests.Delete_File, -1, "two.txt", False, NewPath(0, Folder, "two.txt", False)))
+        Assert.False(File.Exists(Path.Combine(Folder, "two.txt")))
+    End Sub
+
+    ''' <summary>A request the service completed without an error of its own or of a path (events at most informational).</summary>
+    Private Shared Sub Done(Request As FileTaskRequest)
+        Assert.True(Request.ex Is Nothing, If(Request.ex Is Nothing, "", Request.ex.ToString))
+        For Each Path In Request.ActionPaths
+            Assert.True(Path.ResultEx Is Nothing OrElse Path.ResultEx.EventSeverity <= MELRADEXCommon.EventSeverity.Info, Path.ActionResult.ToString & " " & If(Path.ResultEx Is Nothing, "", Path.ResultEx.ToString))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MissingSourceComesBackWithTheServicesError()
+        Dim Source = NewFolder("src"), Dest = NewFolder("dst")
+        Dim Done = Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, "missing.bin", False, NewPath(0, Source, "missing.bin", True), NewPath(1, Dest, "missing.bin", False))
+        Dim SourceResult = Done.ActionPaths(0)
+        Assert.NotNull(SourceResult.ResultEx)
+        Assert.Contains(SourceResult.ResultEx.ErrNumber, {-2, -3})
+        Assert.False(File.Exists(Path.Combine(Dest, "missing.bin")))
     End Sub
 End Class
