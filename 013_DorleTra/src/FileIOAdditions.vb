@@ -3,7 +3,7 @@
 ' (LogLevel:=, Module_:= with Type:=, and a LogDetailLevels value wider than Int32), and the
 ' log detail bits they test. The numbers are ours: each trace argument takes one of RoutinePush's
 ' codes (-2 traced as the caller is, 0 not traced, any other value traced); each detail bit is
-' the LogDetailLevels bit of the same detail, one that MELRADEXLog.DetailLevel (Int32) can hold.
+' the LogDetailLevels bit of the same detail.
 Partial Public Class MELRADEXCommon
     ''' <summary>Ten seconds in milliseconds (MELRADEX_Sleep's unit).</summary>
     Public Const Milliseconds10Seconds As Integer = 10000

@@ -116,7 +116,8 @@ Public Class MELRADEXLog
     Friend ReadOnly Property ClassGuid As Guid = Guid.NewGuid
 
 
-    Public Property DetailLevel As Integer
+    ''' <summary>The detail bits the log writes (LogDetailLevels, whose bits reach beyond Int32: the services' trace options set them).</summary>
+    Public Property DetailLevel As Long
     Public Property StartFileNameWithDate As Boolean
 
     ''' <summary>Folder to place log files in.</summary>

@@ -52,7 +52,9 @@ Public Class AgentTests
     Public Sub StartHostsTheStatusHubOnTheConfiguredPortAndStopEndsIt()
         Dim Agent = NewAgent()
         WriteConfig()
-        Assert.Null(Invoke(Agent, "OnStart", New Object() {New String() {}}))
+        ' Traced, as the start command allows (/TA sets the journal's and file-IO service's trace bits).
+        Assert.Null(Invoke(Agent, "OnStart", New Object() {New String() {"/TA"}}))
+        Assert.True(IsMELRADEXCommonInitialized, "the start stopped the agent")
         Try
             ' The journal and status services share the configured port, as the agent hosts them.
             Dim Client As New ComServiceSet(cMELRADEX, New MELRADEXComConfig(cMELRADEX)) With {.MinTimeOutForRequest = 3}
