@@ -229,6 +229,11 @@ Partial Public Class ComServiceItem
 
     ''' <summary>Sends a command through the status service to the job or program it names.</summary>
     Public Function StatusSendCommand(CommandRequest As CommandRequest) As MELRADEXExceptionData
+        ' Who asks, filled in as StatusSubscribe does: the hub keeps the asker's subscription by it.
+        With CommandRequest
+            If .RequestorJobId = Guid.Empty Then .RequestorJobId = ParentClass.SourceId
+            If Len(.RequestorMachine) = 0 Then .RequestorMachine = MachineName.LocalMachine.ComputerName
+        End With
         Return StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
     End Function
 
