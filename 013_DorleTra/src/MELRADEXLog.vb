@@ -116,8 +116,8 @@ Public Class MELRADEXLog
     Friend ReadOnly Property ClassGuid As Guid = Guid.NewGuid
 
 
-    Public Property DetailLevel As Integer
-
+    ''' <summary>The detail bits the log writes (LogDetailLevels, whose bits reach beyond Int32: the services' trace options set them).</summary>
+    Public Property DetailLevel As Long
     ''' <summary>
     ''' The status window's (030) detail levels, its /TTH and /TTB switches; values are ours: the
     ''' bits it tests when it hands its trace on (high: ServiceComm; debug: Trivial as well).

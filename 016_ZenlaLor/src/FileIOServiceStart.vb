@@ -6,6 +6,8 @@ Imports MELRADEXComServiceSetLib
 ' The part of FileIOService that the first commit lacks (written from its callers: the agent's
 ' start in 007, the service's own files, FileTask, FileIOItem and ThreadPoolItem): the service
 ' object they reach through cFileIOService, its construction and the start of its host.
+' Hosted as its own instance (StartService's ServiceHost(Me, ...)), as the journal and status services are.
+<System.ServiceModel.ServiceBehavior(InstanceContextMode:=System.ServiceModel.InstanceContextMode.Single, UseSynchronizationContext:=False, ConcurrencyMode:=System.ServiceModel.ConcurrencyMode.Multiple)>
 Partial Public Class FileIOService
   ''' <summary>The running service of this process.</summary>
   Friend Shared cFileIOService As FileIOService
@@ -123,6 +125,10 @@ Partial Public Class FileIOService
       AddHandler m_ServiceSet.ConnectionLost, AddressOf m_ServiceSet_ConnectionLost
       AddHandler m_ServiceSet.CopyBlockEvent, AddressOf ServiceSet_CopyBlockEvent
       RalveTec.SPIIOBus.ptrFileIOResponse = AddressOf m_ServiceSet.EnqueueFileIOResponse
+      ' Requests and copy-block pings that another computer's service sends back through this
+      ' program's connection to it (its callbacks) reach the service as if sent to it.
+      RalveTec.SPIIOBus.ptrFileIORequestViaCallback = AddressOf FileIORequest
+      RalveTec.SPIIOBus.ptrCallbackPingCopyBlockTask = AddressOf PingCopyBlockTask
 
       ' The worker threads start before the host, so requests are taken as soon as they arrive.
       m_ReceivedRequestThread = New Thread(AddressOf ReceiveRequestThread) With {.IsBackground = True}
