@@ -4,6 +4,9 @@
 #include "winapi.h"
 #include <stdlib.h>
 #include <string.h>
+#include <strings.h>
+#include <ctype.h>
+#include <unistd.h>
 
 static size_t utf16_len(const WCHAR *s)
 {
@@ -77,7 +80,8 @@ int utf8_to_utf16(const char *s, WCHAR *out, int out_chars)
 }
 
 /* \\?\ and \\.\ are dropped, \\?\UNC\server\share is \\server\share; backslashes become slashes;
- * a drive X: is the root /; a doubled slash at the start (a UNC path) is one. */
+ * a drive X: is the root /, and so is this computer's administrative share \\<computer>\X$; a doubled
+ * slash at the start (another UNC path) is one. */
 char *win_path(const WCHAR *path)
 {
     if (path == NULL) return NULL;
@@ -88,6 +92,16 @@ char *win_path(const WCHAR *path)
     char *s = p;
     if (strncmp(s, "//?/UNC/", 8) == 0 || strncmp(s, "//?/unc/", 8) == 0) s += 6;   /* keep "//" */
     else if (strncmp(s, "//?/", 4) == 0 || strncmp(s, "//./", 4) == 0) s += 4;
+    /* \\<this computer>\X$ (the drive's administrative share) is the drive X: */
+    char host[256];
+    if (s[0] == '/' && s[1] == '/' && gethostname(host, sizeof host) == 0) {
+        size_t h = strlen(host);
+        char *d = s + 3 + h;
+        if (strncasecmp(s + 2, host, h) == 0 && s[2 + h] == '/' && isalpha((unsigned char)d[0]) && d[1] == '$' && (d[2] == '/' || d[2] == 0)) {
+            d[1] = ':';
+            s = d;
+        }
+    }
     int drive = ((s[0] >= 'A' && s[0] <= 'Z') || (s[0] >= 'a' && s[0] <= 'z')) && s[1] == ':';
     if (drive) s += 2;
     while (s[0] == '/' && s[1] == '/') s++;

@@ -138,12 +138,11 @@ Public Class FileIOTests
         Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
         Assert.Equal({"one.txt", "two.txt"}, Listing.FindDataMembers.Select(Function(m) m.FileName).Where(Function(n) n <> "." AndAlso n <> "..").OrderBy(Function(n) n))
 
-        ' The service asks for a drive path's volume over the computer's admin share (\\computer\C$\...),
-        ' which the stand-in's path rule does not reach (network shares are Windows only): the
-        ' answer carries GetVolumeInformation's ERROR_PATH_NOT_FOUND.
+        ' The service asks for a drive path's volume over the computer's admin share (\\computer\C$\...).
         Dim Volume = Service.GetVolumeInfo(New MELRADEXVolumeInfoData With {.Path = WinPath(Folder)}, "", "", ex)
         Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
-        Assert.Equal(3, Volume.ErrorCode)
+        Assert.Equal(0, Volume.ErrorCode)
+        Assert.True(Volume.TotalNumberOfFreeBytes > 0)
 
         Done(Send(FileTaskRequest.ActionRequests.Create_File_Dest, -1, "made", True, NewPath(0, Folder, "made", False)))
         Assert.True(Directory.Exists(Path.Combine(Folder, "made")))
