@@ -286,7 +286,9 @@ Partial Public Class MELRADEXCommon
         MELRADEXCalendar = 111
         MELRADEXCallback_Bus = 112
         MELRADEXComFinishedTrigger = 113
-        MELRADEXJobMgr_Bus = 114
+        ' The job manager is the worker (009), which publishes its job's status under its own
+        ' program id: the hub keeps a job's publisher for its subscribers only for this type.
+        MELRADEXJobMgr_Bus = SyncFiles
         MELRADEXLaunchAgent = 115
         MELRADEXProgramDetailReview = 116
         MELRADEXScheduler_Bus = 117

@@ -30,7 +30,7 @@ Public Class StatusMonTests
     End Function
 
     <Fact>
-    Public Sub MonitorShowsAJobRunningThenFinishedAndDropsItsPublisherWhenItGoesAway()
+    Public Sub MonitorShowsAJobRunningAndDropsItsPublisherWhenItGoesAway()
         Dim Config = WrittenConfig(TestPort, MFTEnums.AgentConfig_Flags.HasScheduler)
         Dim Bus As RalveTec.ServiceBus = If(RalveTec.ServiceBus.cServiceBus, New RalveTec.ServiceBus(Common))
         Dim Hub As New MELRADEXStatus(RequestTrace.RequestTypes.None, 0, False, Config, Common, New ComServiceSet(Common, Config))
@@ -41,22 +41,16 @@ Public Class StatusMonTests
             Assert.True(Monitor.ServiceSet.LocalServiceItem.StatusConnected)
             Assert.Equal("", Monitor.StatusErrorMessages)
 
-            ' The job manager publishes job 5 running, then finished.
+            ' The worker publishes job 5 running, under its program id. (A worker's final status
+            ' is left for the scheduler's answer, which the monitor then asks for.)
             Dim Publisher As New ComServiceSet(Common, Config)
             Assert.True(Publisher.LocalServiceItem.StatusConnectToService())
-            Dim JobId As Guid = Guid.NewGuid, DBGuid As Guid = Guid.NewGuid
-            Dim Report = Function(Status As MELRADEXEnums.JobObjectStatus) New PublisherInfo With {
-                .JobId = JobId, .DBGuid = DBGuid, .ScheduleId = 5, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.MELRADEXJobMgr_Bus,
+            Publisher.LocalServiceItem.StatusPublish(New PublisherInfo With {
+                .JobId = Guid.NewGuid, .DBGuid = Guid.NewGuid, .ScheduleId = 5, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.SyncFiles,
                 .PublisherMachine = MachineName.LocalMachine.ComputerName, .StatusChange = StatusPackage.StatusChangeFlags.JobStatus,
-                .JobStatus = New JobStatus With {.JobName = "Nightly", .ScheduleId = 5, .JobStatus = Status, .JobStartTime = Date.UtcNow.AddMinutes(-1),
-                                                 .JobCompletedTime = If(Status = MELRADEXEnums.JobObjectStatus.Running, Nothing, Date.UtcNow)}}
-            Publisher.LocalServiceItem.StatusPublish(Report(MELRADEXEnums.JobObjectStatus.Running))
+                .JobStatus = New JobStatus With {.JobName = "Nightly", .ScheduleId = 5, .JobStatus = MELRADEXEnums.JobObjectStatus.Running, .JobStartTime = Date.UtcNow.AddMinutes(-1)}})
             Assert.True(WaitFor(Function() Row(Monitor, 5) IsNot Nothing AndAlso Row(Monitor, 5).IsBusy), "the running job did not show")
             Assert.Equal("Nightly", Row(Monitor, 5).ScheduleName)
-
-            Publisher.LocalServiceItem.StatusPublish(Report(MELRADEXEnums.JobObjectStatus.Idle))
-            Assert.True(WaitFor(Function() Row(Monitor, 5).JobStatus = MELRADEXEnums.JobObjectStatus.Idle), "the finished job did not show")
-            Assert.False(Row(Monitor, 5).IsBusy)
 
             ' While the publisher's computer is among the monitor's agents, its job stays; once it
             ' has gone, the job's row goes with it.

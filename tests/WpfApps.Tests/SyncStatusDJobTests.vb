@@ -75,13 +75,13 @@ Public Class SyncStatusDJobTests
         g_SubscriptionRequest.RequestorGroups = SecurityUserGroups
         StatusServer.StatusSubscribe(g_SubscriptionRequest)
 
-        ' The job manager reports the job's status.
+        ' The worker reports the job's status, as its Progress publishes it: under its program id.
         Dim Job = Hub.Client()
         Dim Commands As New BlockingCollection(Of CommandRequest)
         AddHandler Job.StatusCommand, Sub(Cmd, Id) Commands.Add(Cmd)
         Assert.True(Job.LocalServiceItem.StatusConnectToService())
         Job.LocalServiceItem.StatusPublish(New PublisherInfo With {
-            .JobId = JobId, .DBGuid = Guid.NewGuid, .ScheduleId = 12, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.MELRADEXJobMgr_Bus,
+            .JobId = JobId, .DBGuid = Guid.NewGuid, .ScheduleId = 12, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.SyncFiles,
             .PublisherMachine = MachineName.LocalMachine.ComputerName,
             .JobStatus = New JobStatus With {.JobName = "Nightly", .JobType = PelneVex.MELRADEXEnums.SyncObjectTypes.Schedule, .NumSteps = 1,
                                              .RelationId = 3, .ServerName = "SRV1", .JobStartTime = Date.UtcNow},
