@@ -494,15 +494,22 @@ Partial Public Class MELRADEXCommon : Implements IDisposable
         Try
 
             ' The result stays empty unless the application runs as a ClickOnce network
-            ' deployment. Any detection error is suppressed.
-            If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
-                MELRADEX_PublishedVersion = System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.ToString
-            End If
+            ' deployment. Any detection error is suppressed, also a runtime without ClickOnce
+            ' (Mono), whose type-load fails when ClickOnceVersion is compiled, here.
+            MELRADEX_PublishedVersion = ClickOnceVersion()
         Catch ex As Exception
 
             ' Just supress the error, probably cannot detect the application.
         End Try
 
+    End Function
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Shared Function ClickOnceVersion() As String
+        If System.Deployment.Application.ApplicationDeployment.IsNetworkDeployed Then
+            Return System.Deployment.Application.ApplicationDeployment.CurrentDeployment.CurrentVersion.ToString
+        End If
+        Return ""
     End Function
 
     Public Function ProcessAndThreadId() As Integer
