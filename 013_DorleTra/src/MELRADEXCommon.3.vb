@@ -267,6 +267,34 @@ Partial Public Class MELRADEXCommon
     Return Result
   End Function
 
+  Private Shared ReadOnly s_RunsOnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
+  ''' <summary>
+  ''' A Windows path as .NET's file classes take it on this computer: on Windows the path itself;
+  ''' under Mono the one rule of the Windows API stand-in (stubs/WinApiStandIn/README.md), so that
+  ''' they reach the file that the kernel32 calls reach: \\?\ and \\.\ dropped (\\?\UNC\srv\sh is
+  ''' \\srv\sh), backslashes to slashes, a drive X: and this computer's share \\name\X$ are /, a
+  ''' doubled slash at the start is one. C:\tmp\a\b.txt is /tmp/a/b.txt.
+  ''' </summary>
+  Public Shared Function MELRADEX_LocalPath(ByVal Path As String) As String
+    If Not s_RunsOnMono OrElse Path Is Nothing Then Return Path
+    Path = Path.Replace("\"c, "/"c)
+    If Path.StartsWith("//?/UNC/", StringComparison.OrdinalIgnoreCase) Then
+      Path = Path.Substring(6)
+    ElseIf Path.StartsWith("//?/") OrElse Path.StartsWith("//./") Then
+      Path = Path.Substring(4)
+    End If
+    Dim Share As String = "//" & Net.Dns.GetHostName() & "/"
+    Dim n As Integer = Share.Length
+    If Path.StartsWith(Share, StringComparison.OrdinalIgnoreCase) AndAlso Path.Length > n + 1 AndAlso Path(n + 1) = "$"c AndAlso (Path.Length = n + 2 OrElse Path(n + 2) = "/"c) Then Path = Path(n) & ":" & Path.Substring(n + 2)
+    Dim Drive As Boolean = Path.Length > 1 AndAlso Path(1) = ":"c AndAlso ((Path(0) >= "A"c AndAlso Path(0) <= "Z"c) OrElse (Path(0) >= "a"c AndAlso Path(0) <= "z"c))
+    If Drive Then Path = Path.Substring(2)
+    Do While Path.StartsWith("//")
+      Path = Path.Substring(1)
+    Loop
+    Return If(Drive AndAlso Not Path.StartsWith("/"), "/" & Path, Path)
+  End Function
+
   Public Sub MELRADEX_SplitPath(ByVal Path As String, ByRef PathParts As MELRADEXPathParts, Optional ByVal Options As PathPartFlags = PathPartFlags.DontVerify, _
                                Optional ByVal Expand As Boolean = False, Optional ByVal FullPath As Boolean = False, _
                                Optional ByVal ConvertToUNC As Boolean = True, Optional ByVal TestNetWare As Boolean = False, _

@@ -341,21 +341,21 @@ Public Class MELRADEXLog
             End If
 
             ' -Folder exists?
-            If Not Directory.Exists(LogFolder) Then
+            If Not Directory.Exists(MELRADEXCommon.MELRADEX_LocalPath(LogFolder)) Then
                 ' If creating the folder fails, the unversioned folder under the Personal folder
                 ' is tried; a second failure reaches the outer Catch, which closes the log and
                 ' shows a message.
                 Try
                     ' -Try to create folder
-                    Directory.CreateDirectory(LogFolder)
+                    Directory.CreateDirectory(MELRADEXCommon.MELRADEX_LocalPath(LogFolder))
                 Catch ex As Exception
                     Dim PersonalFolder As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
                     If Len(PersonalFolder) = 0 Then PersonalFolder = "c:\Traces"
                     ' -Default to using folder under "my documents"
                     LogFolder = PersonalFolder & String.Format("{0}\Traces\", m_cMELRADEX.BaseFolderForProduct)
-                    If Not Directory.Exists(LogFolder) Then
+                    If Not Directory.Exists(MELRADEXCommon.MELRADEX_LocalPath(LogFolder)) Then
                         ' -Try to create folder under my documents
-                        Directory.CreateDirectory(LogFolder)
+                        Directory.CreateDirectory(MELRADEXCommon.MELRADEX_LocalPath(LogFolder))
                     End If
                 End Try
             End If
@@ -375,7 +375,7 @@ Public Class MELRADEXLog
                 Dim BaseFileName As String = $"{LogFolder}{Now:yyMMdd HHmmss} {MachineNameUpper}"
                 m_LogFullPath = BaseFileName & m_LogFileNameExtension
                 Dim Index As Integer
-                Do While File.Exists(m_LogFullPath)
+                Do While File.Exists(MELRADEXCommon.MELRADEX_LocalPath(m_LogFullPath))
                     Index += 1
                     m_LogFullPath = BaseFileName & "-" & Index.ToString & m_LogFileNameExtension
                 Loop
@@ -383,13 +383,13 @@ Public Class MELRADEXLog
                 Dim BaseFileName As String = $"{LogFolder}{MachineNameUpper} {Now:yyMMdd HHmmss}"
                 m_LogFullPath = BaseFileName & m_LogFileNameExtension
                 Dim Index As Integer
-                Do While File.Exists(m_LogFullPath)
+                Do While File.Exists(MELRADEXCommon.MELRADEX_LocalPath(m_LogFullPath))
                     Index += 1
                     m_LogFullPath = BaseFileName & "-" & Index.ToString & m_LogFileNameExtension
                 Loop
             End If
 
-            m_LogWriter = New LogWriter(m_LogFullPath, Me)
+            m_LogWriter = New LogWriter(MELRADEXCommon.MELRADEX_LocalPath(m_LogFullPath), Me)
             m_LogFileSize = 0
 
             If m_GenerateInfoLines Then

@@ -21,15 +21,15 @@ Public Class BaseLibraryTests
         Return cMELRADEX
     End Function
 
+    ''' <summary>A log folder that does not exist yet, named as a program names it: a Windows path on drive C:.</summary>
     Private Shared Function NewLogFolder() As String
-        Dim Folder As String = Path.Combine(Path.GetTempPath(), "BaseTests", Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        ' The log takes drive-letter or UNC folders only: under Mono, files in "\\tmp\x\" open in /tmp/x.
-        Return If(Path.DirectorySeparatorChar = "/"c, "\\" & Folder.TrimStart("/"c).Replace("/"c, "\"c), Folder)
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "BaseTests", Guid.NewGuid().ToString("N"), "Traces")
+        Return If(Path.DirectorySeparatorChar = "/"c, "C:" & Folder.Replace("/"c, "\"c), Folder)
     End Function
 
+    ''' <summary>The log files of the folder; under Mono by the stand-in's rule (C:\tmp\x is /tmp/x).</summary>
     Private Shared Function LogText(ByVal Folder As String) As String
-        If Path.DirectorySeparatorChar = "/"c Then Folder = "/" & Folder.TrimStart("\"c).Replace("\"c, "/"c)
+        If Path.DirectorySeparatorChar = "/"c Then Folder = Folder.Substring(2).Replace("\"c, "/"c)
         Return String.Join(vbLf, Directory.GetFiles(Folder).Select(Function(f) File.ReadAllText(f)))
     End Function
 
@@ -73,18 +73,20 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
-    Public Sub Log_WritesMessageAndRoutineTraceIntoItsFile()
+    Public Sub Log_OpensInTheWindowsFolderItIsGiven_HeaderMessageAndRoutineTraceInItsFile()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim Folder As String = NewLogFolder()
         Dim Log As MELRADEXLog = c.cMELRADEXLog
         Log.LogFolder = Folder
-        Assert.True(Log.LogStart(False, False, False, 0)) ' no header: it reads Windows-only facts (OS version, deployment)
-        Assert.True(Log.LogIsActive)
+        Assert.True(Log.LogStart())
+        Assert.True(Log.LogIsOpen)
         Log.InsertMsg("hello from the base tests")
         c.MELRADEXExit(c.MELRADEXEnter("Tests.Routine"))
         Log.LogStop()
         Assert.False(Log.LogIsActive)
         Dim Text As String = LogText(Folder)
+        Assert.Contains("TraceLog for ", Text)
+        Assert.Contains("TraceFile='" & Folder & "\", Text)
         Assert.Contains("hello from the base tests", Text)
         Assert.Contains("Enter Tests.Routine", Text)
         Assert.Contains("Exit  Tests.Routine", Text)
