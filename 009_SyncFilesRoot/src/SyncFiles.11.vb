@@ -58,7 +58,7 @@ Public Class TrialRun
             sLogFolder = cSPI.cSPILog.LogFolder
          End If
          ' The folder must exist before SPILog opens its file in it.
-         If Not Directory.Exists(sLogFolder) Then Directory.CreateDirectory(sLogFolder)
+         If Not Directory.Exists(MELRADEX_LocalPath(sLogFolder)) Then Directory.CreateDirectory(MELRADEX_LocalPath(sLogFolder))
          m_TrialLog = New SPILog(cSPI, sLogFolder, cProgress.JobName, ".SPI_Preview", False)
          m_TrialLog.LogStart(False, False, False, 0)
          ' Each data line written by LogTrialRunAction must keep these 18 columns in this order,

@@ -64,11 +64,11 @@ Partial Friend Class FileIOItem
 
 			' Use built-in .NET functions if path is to root of drive or to a UNC server share
 			If Len(cMELRADEX.MELRADEX_BackslashAtEnd(FullPath.FullPath, "\")) <= 3 Then
-				FolderExists = Directory.Exists(FullPath.FullPath)
+				FolderExists = Directory.Exists(MELRADEXCommon.MELRADEX_LocalPath(FullPath.FullPath))
 				Exit Function
 			End If
 			If FullPath.IsUNC AndAlso cMELRADEX.MELRADEX_NoBackslashAtEnd(FullPath.FullPath).Split("\"c).Length <= 2 Then
-				FolderExists = Directory.Exists(FullPath.FullPath)
+				FolderExists = Directory.Exists(MELRADEXCommon.MELRADEX_LocalPath(FullPath.FullPath))
 				Exit Function
 			End If
 			Attribs = CType(WinAPIs.GetFileAttributes(FullPath.InternalPath), FileAttributes)

@@ -143,6 +143,8 @@ Public Class FileIOTests
         Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
         Assert.Equal(0, Volume.ErrorCode)
         Assert.True(Volume.TotalNumberOfFreeBytes > 0)
+        ' A drive's root is looked up through .NET's file classes, under the same path rule.
+        Assert.Equal(ActionPath.ActionResults.Complete_True, Send(FileTaskRequest.ActionRequests.FolderExists, -1, "", True, NewPath(0, "/", "", False)).ActionPaths(0).ActionResult)
 
         Done(Send(FileTaskRequest.ActionRequests.Create_File_Dest, -1, "made", True, NewPath(0, Folder, "made", False)))
         Assert.True(Directory.Exists(Path.Combine(Folder, "made")))
