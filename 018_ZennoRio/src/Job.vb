@@ -9,7 +9,8 @@ Imports MELRADEXFileIOShared
 ''' <summary>
 ''' A job that sends the journal service requests. Requests (RequestMonitor and RequestTrace) are
 ''' run one after another on a worker task, in the order received; each RequestMonitor is answered
-''' with a ResponseToRequest that carries the request's error, if any (ExData).
+''' with a ResponseToRequest (a query of a volume's journal with a ResponseQueryJournal) that carries
+''' the request's error, if any (ExData).
 ''' </summary>
 Friend Class Job
     Implements IDisposable
@@ -92,6 +93,10 @@ Friend Class Job
     Private Sub RunRequest(Request As RequestMonitor)
         Dim ProcMod As Integer
         Dim Response As New ResponseToRequest With {.RequestId = Request.RequestId}
+        ' A query of a volume's journal is answered with the journal's state (the program waits for
+        ' a ResponseQueryJournal by the request's id).
+        Dim QueryResponse As ResponseQueryJournal = Nothing
+        If Request.RequestType = RequestMonitor.RequestTypes.eQueryJournal Then QueryResponse = New ResponseQueryJournal With {.RequestId = Request.RequestId}
         Try
             ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RunRequest", -2)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RequestType={0}, RootKey={1}, RootPath={2}", Request.RequestType, Request.RootKey, Request.RootPath), True, True)
@@ -103,6 +108,16 @@ Friend Class Job
             Select Case Request.RequestType
                 Case RequestMonitor.RequestTypes.GetSpecificFiles, RequestMonitor.RequestTypes.RoleReversal
                     'no root path: nothing on a volume to set up
+                Case RequestMonitor.RequestTypes.eQueryJournal
+                    ' The journal as it is now: its id, first and next USN, maximum and used size.
+                    Dim JournalData As Volume.USN_JOURNAL_DATA = MELRADEXFileJrnl.cFileJrnlService(Request.RootPath.Substring(0, 1)).QueryJournal()
+                    With QueryResponse
+                        .JournalId = JournalData.UsnJournalID
+                        .FirstUSN = JournalData.FirstUsn
+                        .USNCurrentEnd = JournalData.NextUsn
+                        .MaximumSize = JournalData.MaximumSize
+                        .JournalSize = JournalData.NextUsn - JournalData.FirstUsn
+                    End With
                 Case RequestMonitor.RequestTypes.EndRelation
                     For Each Root As RootPath In RootsOf(Request)
                         SyncLock m_Roots
@@ -134,10 +149,15 @@ Friend Class Job
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex)
             Response.ExData = New MELRADEXExceptionData(ex)
+            If QueryResponse IsNot Nothing Then QueryResponse.ExData = Response.ExData
         Finally
             cMELRADEX.MELRADEX_RoutinePop(ProcMod)
         End Try
-        SendResponse(Request, Response)
+        If QueryResponse IsNot Nothing Then
+            SendQueryResponse(Request, QueryResponse)
+        Else
+            SendResponse(Request, Response)
+        End If
     End Sub
 
     Private Function RootsOf(Request As RequestMonitor) As List(Of RootPath)
@@ -162,6 +182,24 @@ Friend Class Job
                 Exit Sub
             End If
             m_Callback.CallbackResponse(Response)
+        Catch ex As Exception
+            MELRADEX_AssertNotify(ex, "", "")
+        End Try
+    End Sub
+
+    ''' <summary>Answers a query of a volume's journal, by the same way as SendResponse.</summary>
+    Private Sub SendQueryResponse(Request As RequestMonitor, Response As ResponseQueryJournal)
+        Try
+            If Request.ViaServiceBus Then
+                RalveTec.MELRADEXJrnlBus.CallbackJrnl.CallbackQueryJournal(Response)
+                Exit Sub
+            End If
+            If m_Callback Is Nothing Then SaveCallbackConnection(RequesterMachine)
+            If m_Callback Is Nothing Then
+                If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("No connection to {0}; journal query not answered: {1}", RequesterMachine, Response.RequestId), True, True)
+                Exit Sub
+            End If
+            m_Callback.CallbackQueryJournal(Response)
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         End Try

@@ -39,7 +39,9 @@ Public Class JournalServiceTests
         Public Function CallbackMonitorEvents(ResponseMon As ResponseMonitorEvents) As Boolean Implements ISPIFileJrnlCallback.CallbackMonitorEvents
             Return False
         End Function
+        Public ReadOnly Queries As New BlockingCollection(Of ResponseQueryJournal)
         Public Sub CallbackQueryJournal(ResponseQuery As ResponseQueryJournal) Implements ISPIFileJrnlCallback.CallbackQueryJournal
+            Queries.Add(ResponseQuery)
         End Sub
         Public Function CallbackQueryJournalWithReply(ResponseQuery As ResponseQueryJournal) As String Implements ISPIFileJrnlCallback.CallbackQueryJournalWithReply
             Return Nothing
@@ -145,5 +147,12 @@ Public Class JournalServiceTests
         Assert.Equal(Monitor.RequestId, Answer.RequestId)
         Assert.NotNull(Answer.ExData)
         Assert.NotEmpty(Answer.ExData.Message)
+        ' A query of the volume's journal is answered as a query (the worker waits for that answer).
+        Dim Query = Request(RequestMonitor.RequestTypes.eQueryJournal, Monitor.JobKey, "Q:")
+        Assert.Null(Send(Function(c) c.QueueRequest(Query)))
+        Dim QueryAnswer As ResponseQueryJournal = Nothing
+        Assert.True(Callback.Queries.TryTake(QueryAnswer, 20000))
+        Assert.Equal(Query.RequestId, QueryAnswer.RequestId)
+        Assert.NotNull(QueryAnswer.ExData)
     End Sub
 End Class
