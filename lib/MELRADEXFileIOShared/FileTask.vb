@@ -99,7 +99,6 @@ Imports DorleTra
         SPI_FileAction_Browse
         SPI_FileAction_Delete
         SQLBackup
-        SQLBackupDb
         SQLDBackup
         SQLDBackupGetMedia
         SQLDBackupIsFinished
@@ -109,7 +108,6 @@ Imports DorleTra
         SQLDRestore
         SQLDTransactionLogBackup
         SQLRestore
-        SQLRestoreDb
         SQLRestoreFile
         ScanRel
         Select_
@@ -190,6 +188,10 @@ Imports DorleTra
         eValidateArchive
         eValidateArchiveVer
         eValidateReplica
+        ' One request under two names: the worker's SQL protection steps (JobItem.GetNextSQLEvent)
+        ' send the database's backup and restore that FileTask dispatches as SqlBackup/SqlRestore.
+        SQLBackupDb = SQLBackup
+        SQLRestoreDb = SQLRestore
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
