@@ -116,7 +116,6 @@ Imports DorleTra
         SyncFolderContent
         Synchronize
         TouchItem
-        Transceive
         TrimTempFiles
         UnDelete
         UndoDeleteFolder
@@ -192,6 +191,9 @@ Imports DorleTra
         ' send the database's backup and restore that FileTask dispatches as SqlBackup/SqlRestore.
         SQLBackupDb = SQLBackup
         SQLRestoreDb = SQLRestore
+        ' The open of a copy's destinations on another computer, as FileTask.OpenFile names it (it
+        ' makes that copy's CopyBlockTask); the copy sends it as OpenFiles.
+        Transceive = OpenFiles
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -592,8 +594,6 @@ End Class
         ErrorActionAborted
         ErrorDetected
         Errored
-        Executed
-        ExistsProcessNow
         FAILED
         FATALERROR
         FailedAllRetries
@@ -607,9 +607,7 @@ End Class
         FileNotFound
         Found
         Ignored
-        InProcess
         InProgress
-        Initial
         InvalidatePath
         MkDirOk
         MkDirPending
@@ -620,7 +618,6 @@ End Class
         NotCopyRequired
         NotNeeded
         NotPerformed
-        NotProcessed
         NotRemoved
         NotSet
         NotYetProcessed
@@ -633,9 +630,7 @@ End Class
         PathIsError
         PathNotFound
         PathVerified
-        Pending
         PendingThread
-        Queued
         Removed
         Requeued
         Required
@@ -650,7 +645,6 @@ End Class
         SkippedDueToError
         SkippedInUse
         SourceRuleChanged
-        Started
         Succeeded
         Success_Compare
         TargetOfflineRetryListed
@@ -658,14 +652,11 @@ End Class
         TaskPending
         TimedOut
         Undefined
-        Unknown
         UsnNotFound
         Valid
-        Waiting
         Warning
         actionBeforeRenameCreateDir
         eCompleted
-        eNone
         eOpenerr
         eSkipped
         eSourceNotFound
@@ -677,14 +668,32 @@ End Class
         Fatal_FTPError
         Timeout_WillRetry
         UserCancel
-        ' 028's results (queue manager); PendingProcessing is 028's name of Pending
+        ' 028's results (queue manager); PendingProcessing (028's name of Pending) is below
         NodeTypeNotFound
         NodeDisabled
         NodeAlreadyProcessed
         ActionWaiting
         ActionOffline
-        PendingProcessing = Pending
         eSuccess
+        ' One state under the names each routine gives it: the path is one that this request acts on
+        ' and that has not reached its result yet (the worker sends its paths Pending, 028 names that
+        ' PendingProcessing; ProcessRequest counts Busy before it dispatches; ProcessDelete takes
+        ' Pending paths, ProcessRename/ProcessAlter and ConnectToPaths NotProcessed, ProcessCreateFolder
+        ' and the service's requeue Initial; the copy keeps its source and destinations Queued,
+        ' Unknown, ExistsProcessNow, InProcess, Executed, Started or Waiting as it goes, and closes the
+        ' Started ones; MarkAllBusyPathsAction and the hash take eNone for "busy"). Values are ours.
+        Pending = Busy
+        PendingProcessing = Busy
+        Queued = Busy
+        Started = Busy
+        Unknown = Busy
+        ExistsProcessNow = Busy
+        InProcess = Busy
+        Executed = Busy
+        Waiting = Busy
+        eNone = Busy
+        NotProcessed = Busy
+        Initial = Busy
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
@@ -874,6 +883,9 @@ End Class
         UNC_AZ = eStorageType.UNC_AZ
         UNC_S3 = eStorageType.UNC_S3
         UNC_GS = eStorageType.UNC_GS
+        ' FileTask.15's names
+        Azure = eStorageType.Azure_Blob
+        S3 = eStorageType.Amazon_S3
     End Enum
 
     <Flags()> Public Enum eAction_Flags
