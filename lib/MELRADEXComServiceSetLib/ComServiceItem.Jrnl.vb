@@ -80,8 +80,14 @@ Partial Public Class ComServiceItem
         End Try
     End Function
 
-    ''' <summary>Queues a request to watch a root path's journal; a refusal is thrown.</summary>
+    ''' <summary>
+    ''' Queues a request to watch a root path's journal; a refusal is thrown. A program's request
+    ''' names its job (the set's JobKey) and its computer when it does not itself: the service keys
+    ''' its jobs by JobKey and answers through the callback of the requesting computer.
+    ''' </summary>
     Public Sub JrnlQueueMonRequest(Request As RequestMonitor)
+        If Request.JobKey = Guid.Empty Then Request.JobKey = If(ParentClass.JobKey <> Guid.Empty, ParentClass.JobKey, ParentClass.JobId)
+        If Len(Request.RequesterMachine) = 0 Then Request.RequesterMachine = MachineName.LocalMachine.ComputerName
         Dim Result As MELRADEXExceptionData = JrnlCall(Function(Channel) Channel.QueueRequest(Request))
         If Result IsNot Nothing Then Throw Result.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
     End Sub
