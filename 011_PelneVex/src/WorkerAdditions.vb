@@ -540,20 +540,23 @@ Public Class SureSyncEnums
     eIgnoreClnAttrOn = &H100000000L
     eIncRemArchive = &H200000000L
     eOverrideReadOnly = &H400000000L
-    RuleCopyShare = &H800000000L
-    RuleCopyShareReset = &H1000000000L
-    CheckNewUserMustChangePwd = &H2000000000L
-    DoApplyDescription = &H4000000000L
-    DoApplyPermissions = &H8000000000L
-    DoApplyShareName = &H10000000000L
+    ' The share and account migration's bits (MigratePro, SyncFiles' root migration): values ours,
+    ' free bits of the rule's 32-bit Flags2 column beside RulesFlags2's, so a rule row can ask for them.
+    RuleCopyShare = &H40L
+    RuleCopyShareReset = &H80L
+    CheckNewUserMustChangePwd = &H100L
+    DoApplyDescription = &H200L
+    DoApplyPermissions = &H400L
+    DoApplyShareName = &H800L
   End Enum
-  ''' <summary>The migration's bits of a rule's Flags2 (the worker names them ArchJobEntity.ArchJobFlags2).</summary>
+  ''' <summary>The migration's bits of a rule's Flags2 (the worker names them ArchJobEntity.ArchJobFlags2).
+  ''' Values ours, free bits of the 32-bit Flags2 column (see RuleFlags2).</summary>
   <Flags> Public Enum ArchJobFlags2 As Long
-    DeleteSource = &H20000000000L
-    MigrateAttributes = &H40000000000L
-    MigrateInprodManagementSecurity = &H80000000000L
-    MigrateShares = &H100000000000L
-    NoMigrateSecurity = &H200000000000L
+    DeleteSource = &H1000L
+    MigrateAttributes = &H2000L
+    MigrateInprodManagementSecurity = &H4000L
+    MigrateShares = &H8000L
+    NoMigrateSecurity = &H10000L
   End Enum
   <Flags> Public Enum RuleFlagsEnum As Long
     RuleCopyDeletedFiles = &H100000000L
