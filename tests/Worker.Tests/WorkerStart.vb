@@ -131,7 +131,13 @@ Friend Module WorkerStart
         ServiceSet.LogDetailLevel = SPIEnums.LogDetailLevels.None
         cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
         cProgress = New Progress
-        cProgress.InitializeJob(CStr(GetField(App, "m_paramSchedule")), SPIEnums.SyncObjectTypes.Schedule)
+        ' Monitor wins over Schedule, as in AppInit.
+        Dim Monitor As String = CStr(GetField(App, "m_paramMonitor"))
+        If Len(Monitor) > 0 Then
+            cProgress.InitializeJob(Monitor, SPIEnums.SyncObjectTypes.Monitor)
+        Else
+            cProgress.InitializeJob(CStr(GetField(App, "m_paramSchedule")), SPIEnums.SyncObjectTypes.Schedule)
+        End If
         ServiceSet.MinTimeOutForRequest = cSyncDBAccess.ControlValueGet("SPIAgent_MinTimeOut", 0)
         cProgress.SaveDBInfo()
         AdjTime = cSyncDBAccess.ControlValueGet("1HrDifferential", AdjTime)
