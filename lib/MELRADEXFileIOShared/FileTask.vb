@@ -626,7 +626,6 @@ End Class
         OpenReadError
         OpenReadSharingViolation
         PathIsActive
-        PathIsBusy
         PathIsError
         PathNotFound
         PathVerified
@@ -694,6 +693,9 @@ End Class
         eNone = Busy
         NotProcessed = Busy
         Initial = Busy
+        ' The paths of a SQL protection step: the worker marks the database and its folder Found
+        ' (JobItem.BuildSQLFileTaskRequest), FileTask's SQL backup takes the paths it finds PathIsBusy.
+        PathIsBusy = Found
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long
