@@ -18,7 +18,8 @@ Public Module TestBase
     Public Sub Init()
         If MELRADEXCommonSource.IsMELRADEXCommonInitialized Then Return
         Try
-            Dim common As New MELRADEXCommon("Tests", MELRADEXCommon.ProductIds.None, "1.0", "1.0", False)
+            ' The programs' version (the services refuse a client older than themselves).
+            Dim common As New MELRADEXCommon("Tests", MELRADEXCommon.ProductIds.None, "1.0", MELRADEXCommon.MELRADEX_AssemblyFileVersion(), False)
         Catch ex As Exception
         End Try
         Assert.True(MELRADEXCommonSource.IsMELRADEXCommonInitialized)
