@@ -77,6 +77,9 @@ Partial Public Class MELRADEXCommon
         Hub = MFTHub
         MELRADEXCopySwarm = 29
         FileRelay = 30
+        ' The status window's (030) names; values are ours.
+        SPIReport = 31
+        scFolderCompare = 32
     End Enum
 
     ''' <summary>
@@ -283,7 +286,9 @@ Partial Public Class MELRADEXCommon
         MELRADEXCalendar = 111
         MELRADEXCallback_Bus = 112
         MELRADEXComFinishedTrigger = 113
-        MELRADEXJobMgr_Bus = 114
+        ' The job manager is the worker (009), which publishes its job's status under its own
+        ' program id: the hub keeps a job's publisher for its subscribers only for this type.
+        MELRADEXJobMgr_Bus = SyncFiles
         MELRADEXLaunchAgent = 115
         MELRADEXProgramDetailReview = 116
         MELRADEXScheduler_Bus = 117
@@ -334,6 +339,10 @@ Partial Public Class MELRADEXCommon
         MELRADEXProgramIdCloudCopy = 147
         MELRADEXBackup = 148
         MELRADEXBackupService = 149
+        ' The status window's (030) names: the worker publishes its job's status as SyncFiles; the
+        ' comparison program is not in the repo (value is ours).
+        SyncMirror = SyncFiles
+        SyncComparison = 150
     End Enum
 
     Public Enum MELRADEXAppOption
@@ -601,6 +610,9 @@ Partial Public Class MELRADEXCommon
         Abort = Event_JobFail
         SystemError = Event_AppFail
         Err_Fatal = Event_AppFail
+        ' The status window's (030) bit of the log's DetailLevel for high detail, beside Trivial's
+        ' bits for debug detail (MELRADEXLog.DetailLevels); value is ours.
+        ServiceComm = 8
     End Enum
 
     ''' <summary>
