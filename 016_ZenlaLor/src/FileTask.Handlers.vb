@@ -322,6 +322,8 @@ Partial Friend Class FileTask
                 .ServerName = ServerName
                 .Flags = ServerInfo.MELRADEXServerInfoFlags.Server
                 .SV_Type = WinAPIs.SV_101_TYPES.SV_TYPE_SERVER
+                ' Unknown until the look-up below gives it (the callers read it as a string).
+                .SID = ""
                 If SvrInfo.IsNt Then .SV_Type = .SV_Type Or WinAPIs.SV_101_TYPES.SV_TYPE_NT
                 .ErrorCode = SvrInfo.ErrorCode
 
