@@ -1,0 +1,179 @@
+Imports System.Collections
+Imports System.IO
+Imports DorleTra
+Imports MELRADEXComConfigLib
+Imports MELRADEXComServiceSetLib
+Imports MELRADEXFileIOShared
+Imports Xunit
+
+''' <summary>
+''' The agent's file-IO service as the worker uses it: the agent started as its service start runs
+''' it (behind the signature check, as AgentTests does), a set of this computer connected to it on
+''' the configured 127.0.0.1 port, and file tasks sent through its ComServiceItem. The service
+''' reaches files through kernel32 (the Windows API stand-in), so the requests name this machine's
+''' folders as Windows paths on drive C:, which the stand-in's rule maps back.
+''' </summary>
+Public Class FileIOTests
+    Implements IDisposable
+
+    Private ReadOnly m_Agent As SyncEndpointAgent.SyncEndpointAgent
+    Private ReadOnly m_Client As ComServiceSet
+    Private ReadOnly m_Folder As String
+
+    Public Sub New()
+        m_Agent = AgentTests.NewAgent()
+        AgentTests.WriteConfig()
+        Assert.Null(AgentTests.Invoke(m_Agent, "OnStart", New Object() {New String() {}}))
+        m_Client = New ComServiceSet(cMELRADEX, New MELRADEXComConfig(cMELRADEX)) With {.MinTimeOutForRequest = 30, .JobId = Guid.NewGuid, .JobDisplayId = "FileIOTests"}
+        Dim ex As MELRADEXException = Nothing
+        Assert.True(Service.FileIOConnectToService(ex), If(ex Is Nothing, "", ex.ToString))
+        UseCallersIdentity()
+        m_Folder = Path.Combine(Path.GetTempPath(), "FileIOTests", Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(m_Folder)
+    End Sub
+
+    ''' <summary>
+    ''' The job's file tasks run as its caller's Windows identity (the service's UseWindowsCredential
+    ''' path; logging on with the agent credentials is advapi32's LogonUser, Windows only). The
+    ''' service takes that identity from the connection's Windows security, which the NetTcp binding
+    ''' without security does not carry: the test gives the job this process's identity, as the
+    ''' connect would (Mono impersonates it where the process runs as root).
+    ''' </summary>
+    Private Sub UseCallersIdentity()
+        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
+            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
+        Dim Service As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim JobStates As IDictionary = CType(ServiceType.GetField("m_JobStates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Service), IDictionary)
+        Dim JobState As Object = JobStates(m_Client.JobId)
+        JobState.GetType.GetField("UseWindowsCredential").SetValue(JobState, True)
+        JobState.GetType.GetField("WinId").SetValue(JobState, Security.Principal.WindowsIdentity.GetCurrent())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Service.FileIODropConnection()
+        AgentTests.Invoke(m_Agent, "OnStop")
+    End Sub
+
+    Private ReadOnly Property Service As ComServiceItem
+        Get
+            Return m_Client.LocalServiceItem
+        End Get
+    End Property
+
+    ''' <summary>A folder of this machine as a Windows path on drive C:.</summary>
+    Private Shared Function WinPath(LocalPath As String) As String
+        Return "C:" & LocalPath.Replace("/"c, "\"c)
+    End Function
+
+    Private Function NewFolder(Name As String) As String
+        Return Directory.CreateDirectory(Path.Combine(m_Folder, Name)).FullName
+    End Function
+
+    ''' <summary>A path of a request to this computer's service, in the state the worker sends (Pending).</summary>
+    Private Function NewPath(Idx As Integer, Folder As String, FileName As String, IsSource As Boolean) As ActionPath
+        Return New ActionPath With {.IdxPath = Idx, .IsSourcePath = IsSource, .RootPath = WinPath(Folder), .FileName = FileName,
+                                    .ComServerName = Service.ComServerName, .ComServiceAccessName = Service.AccessName, .ServerName = Service.ComServerName,
+                                    .ActionResult = ActionPath.ActionResults.Pending, .SuperOpenParams = New MELRADEXFileRequest2, .CopyStats = New CopyStats}
+    End Function
+
+    ''' <summary>A request of this set's job to this computer's service, sent and waited for as the worker does.</summary>
+    Private Function Send(Action As FileTaskRequest.ActionRequests, SourcePathIdx As Integer, FileName As String, IsFolder As Boolean, ParamArray Paths As ActionPath()) As FileTaskRequest
+        Dim Request As New FileTaskRequest With {.RequestId = Guid.NewGuid, .FileAction = Action, .JobId = m_Client.JobId, .JobDisplayId = m_Client.JobDisplayId,
+                                                 .ComServerName = Service.ComServerName, .ComServiceAccessName = Service.AccessName,
+                                                 .PrimaryFileName = FileName, .Subfolder = "", .IsFolder = IsFolder, .SourcePathIdx = SourcePathIdx, .ActionPaths = Paths}
+        Dim Done As FileTaskRequest = Service.FileIOFileTaskRequest(Request, True, 60000)
+        Assert.NotSame(Request, Done)
+        Return Done
+    End Function
+
+    <Fact>
+    Public Sub StatusAndPathInfo()
+        Assert.NotNull(Service.GetIOServiceStatus())
+
+        ' The PathInfo request is dispatched to ProcessPathInfo (issue 14).
+        Dim IsLocal As Boolean
+        Dim ex As MELRADEXException = Nothing
+        Dim Info = Service.GetFilePathInfo(WinPath(m_Folder), IsLocal, False, False, 0, 0, "", 0, "", "", ex)
+        Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
+        Assert.True(IsLocal)
+        Assert.False(Info.IsEncrypted)
+        Assert.Null(Service.GetFilePathInfo(WinPath(Path.Combine(m_Folder, "missing")), IsLocal, False, False, 0, 0, "", 0, "", "", ex))
+        Assert.Contains(ex.ErrNumber, {-2, -3})
+    End Sub
+
+    <Fact>
+    Public Sub CopiesTwoFilesBetweenTwoFolders()
+        Dim Source = NewFolder("src"), Dest = NewFolder("dst")
+        Dim Random As New Random(14)
+        For Each Name In {"a.bin", "b.txt"}
+            Dim Bytes(100000 + Name.Length * 777) As Byte
+            Random.NextBytes(Bytes)
+            File.WriteAllBytes(Path.Combine(Source, Name), Bytes)
+            File.SetLastWriteTimeUtc(Path.Combine(Source, Name), New Date(2020, 5, 17, 8, 30, 12, DateTimeKind.Utc))
+            Dim Info As New FileInfo(Path.Combine(Source, Name))
+            Dim SourcePath = NewPath(0, Source, Name, True), DestPath = NewPath(1, Dest, Name, False)
+            SourcePath.SuperOpenParams.CurFileSize = Info.Length
+            SourcePath.SuperOpenParams.CurLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
+            DestPath.SuperOpenParams.NewFileSize = Info.Length
+            DestPath.SuperOpenParams.NewLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
+            Dim Done = Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, Name, False, SourcePath, DestPath)
+            Assert.True(Done.ex Is Nothing, If(Done.ex Is Nothing, "", Done.ex.ToString))
+            ' The copy's own report: the destination added, as an informational event on its path.
+            Assert.Equal(ActionPath.ActionResults.Complete_True, Done.ActionPaths(1).ActionResult)
+            Assert.Equal(MELRADEXCommon.EventSeverity.Info, Done.ActionPaths(1).ResultEx.EventSeverity)
+            Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Dest, Name)))
+            Assert.Equal(Info.LastWriteTimeUtc, File.GetLastWriteTimeUtc(Path.Combine(Dest, Name)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ListsAFolderReadsItsVolumeMakesAFolderRenamesAndDeletesAFile()
+        Dim Folder = NewFolder("work")
+        File.WriteAllText(Path.Combine(Folder, "one.txt"), "one")
+        File.WriteAllText(Path.Combine(Folder, "two.txt"), "two")
+        Dim ex As MELRADEXException = Nothing
+
+        Dim Listing = Service.FindDataRequest(New MELRADEXFindData With {.RequestType = MELRADEXFindData.MELRADEXFindData_Requests.FindFirst,
+                                                                        .SearchPath = New MELRADEXPathInfo(WinPath(Folder) & "\*", False, False), .ServerName = Service.ComServerName}, "", "", ex)
+        Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
+        Assert.Equal({"one.txt", "two.txt"}, Listing.FindDataMembers.Select(Function(m) m.FileName).Where(Function(n) n <> "." AndAlso n <> "..").OrderBy(Function(n) n))
+
+        ' The service asks for a drive path's volume over the computer's admin share (\\computer\C$\...),
+        ' which the stand-in's path rule does not reach (network shares are Windows only): the
+        ' answer carries GetVolumeInformation's ERROR_PATH_NOT_FOUND.
+        Dim Volume = Service.GetVolumeInfo(New MELRADEXVolumeInfoData With {.Path = WinPath(Folder)}, "", "", ex)
+        Assert.True(ex Is Nothing, If(ex Is Nothing, "", ex.ToString))
+        Assert.Equal(3, Volume.ErrorCode)
+
+        Done(Send(FileTaskRequest.ActionRequests.Create_File_Dest, -1, "made", True, NewPath(0, Folder, "made", False)))
+        Assert.True(Directory.Exists(Path.Combine(Folder, "made")))
+
+        Dim RenamePath = NewPath(0, Folder, "one.txt", False)
+        RenamePath.RootPath &= "\"
+        RenamePath.NewFileName = "three.txt"
+        Done(Send(FileTaskRequest.ActionRequests.Rename_File, -1, "one.txt", False, RenamePath))
+        Assert.Equal("one", File.ReadAllText(Path.Combine(Folder, "three.txt")))
+        Assert.False(File.Exists(Path.Combine(Folder, "one.txt")))
+
+        Done(Send(FileTaskRequest.ActionRequests.Delete_File, -1, "two.txt", False, NewPath(0, Folder, "two.txt", False)))
+        Assert.False(File.Exists(Path.Combine(Folder, "two.txt")))
+    End Sub
+
+    ''' <summary>A request the service completed without an error of its own or of a path (events at most informational).</summary>
+    Private Shared Sub Done(Request As FileTaskRequest)
+        Assert.True(Request.ex Is Nothing, If(Request.ex Is Nothing, "", Request.ex.ToString))
+        For Each Path In Request.ActionPaths
+            Assert.True(Path.ResultEx Is Nothing OrElse Path.ResultEx.EventSeverity <= MELRADEXCommon.EventSeverity.Info, Path.ActionResult.ToString & " " & If(Path.ResultEx Is Nothing, "", Path.ResultEx.ToString))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub MissingSourceComesBackWithTheServicesError()
+        Dim Source = NewFolder("src"), Dest = NewFolder("dst")
+        Dim Done = Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, "missing.bin", False, NewPath(0, Source, "missing.bin", True), NewPath(1, Dest, "missing.bin", False))
+        Dim SourceResult = Done.ActionPaths(0)
+        Assert.NotNull(SourceResult.ResultEx)
+        Assert.Contains(SourceResult.ResultEx.ErrNumber, {-2, -3})
+        Assert.False(File.Exists(Path.Combine(Dest, "missing.bin")))
+    End Sub
+End Class
