@@ -218,6 +218,8 @@ Public Class MFTEnums
     IsCopyDest = &H20000
     Service = &H40000
     UsePublicIp = &H80000
+    ' The status window's (030) configuration of a computer it reaches as a client; value is ours.
+    Client = 2048
   End Enum
 
   <Flags> Public Enum AgentConnnection_Flags
