@@ -2186,6 +2186,20 @@ PermissionsDone:
 
       Using dbContext As SyncSQLDBLib.SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
         If g_NewFileHistoryToWrite.Count > 0 Then
+          ' A row that was not read (a job keeping no history reads none) may be in the database
+          ' already, written by an earlier run: such rows are updated, the others added.
+          Dim RelIds As List(Of Integer) = (From h In g_NewFileHistoryToWrite.Values Select h.RelationId Distinct).ToList
+          Dim FileIds As List(Of Long) = (From h In g_NewFileHistoryToWrite.Values Select h.FileId Distinct).ToList
+          Dim Stored = (From h In dbContext.FileHistories.AsNoTracking
+                        Where RelIds.Contains(h.RelationId) AndAlso FileIds.Contains(h.FileId)
+                        Select h.RelationId, h.FileId, h.RootPathId).ToList
+          For Each StoredKey As SyncSQLDBLib.FileHistory.FileHistoryKey In From k In Stored Select New SyncSQLDBLib.FileHistory.FileHistoryKey With {.RelationId = k.RelationId, .FileId = k.FileId, .RootPathId = k.RootPathId}
+            Dim FHRow As SyncSQLDBLib.FileHistory = Nothing
+            If g_NewFileHistoryToWrite.TryGetValue(StoredKey, FHRow) Then
+              g_NewFileHistoryToWrite.Remove(StoredKey)
+              g_UpdatedFileHistoryToWrite(StoredKey) = FHRow
+            End If
+          Next
           dbContext.FileHistories.AddRange(g_NewFileHistoryToWrite.Values)
           If SPICommonSource.cSPI.cSPILog.LogIsActive Then
             Dim sbLog As New System.Text.StringBuilder(4096)
@@ -2287,6 +2301,17 @@ PermissionsDone:
 
     Try
       ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+      ' The item's history rows still waiting to be written are dropped rather than written just
+      ' before they are deleted (written as new, they would meet the rows an earlier run left).
+      Using SPILockWait As New SPIMutexWait(g_LockFileTables)
+        For Each Pending As Dictionary(Of SyncSQLDBLib.FileHistory.FileHistoryKey, SyncSQLDBLib.FileHistory) In {g_NewFileHistoryToWrite, g_UpdatedFileHistoryToWrite}
+          For Each PendingKey As SyncSQLDBLib.FileHistory.FileHistoryKey In (From kv In Pending
+                                                                      Where kv.Value.RelationId = FileActionsRow.RelationId AndAlso kv.Value.FileId = FileActionsRow.FileId
+                                                                      Select kv.Key).ToList
+            Pending.Remove(PendingKey)
+          Next
+        Next
+      End Using
       FlushHistoryRecords()
 
       Using SPILockWait As New SPIMutexWait(g_LockFileTables)
@@ -2311,12 +2336,14 @@ PermissionsDone:
               dbContext.FileActions.Attach(FileActionsRow)
               dbContext.Entry(FileActionsRow).State = System.Data.Entity.EntityState.Deleted
               cSyncDBAccess.SaveChanges(dbContext)
+              ' and the file's history rows with it (nothing in the database removes them with it)
+              cSyncDBAccess.ExecuteSqlCommand(dbContext, "Delete FileHistory Where RelationId=@P0 and FileId=@P1 ", New Object() {FileActionsRow.RelationId, FileActionsRow.FileId})
             End If
           Else
             If SPICommonSource.cSPI.cSPILog.LogIsActive Then
               SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Deleting FileHistory records for FileId={0:n0}", FileActionsRow.FileId), True, True)
             End If
-            cSyncDBAccess.ExecuteSqlCommand(dbContext, "Delete FileHistories Where RelationId=@P0 and FileId=@P1 ", New Object() {FileActionsRow.RelationId, FileActionsRow.FileId})
+            cSyncDBAccess.ExecuteSqlCommand(dbContext, "Delete FileHistory Where RelationId=@P0 and FileId=@P1 ", New Object() {FileActionsRow.RelationId, FileActionsRow.FileId})
           End If
         End Using
       End Using

@@ -927,6 +927,8 @@ Friend Class JobItem : Implements IDisposable
                         cProgress.SendRecRelationChanged(rel)
                     End If
                 End Using
+                ' The job's lock file (taken by JobMakeBusy) is let go with its busy columns.
+                Call (New SPISyncBusy(cSyncCommon)).JobReleaseLock(RelationId)
 
                 ' Jobs that failed initialization stop here, after the busy state was released.
                 If Not m_Initialized OrElse Roots Is Nothing Then

@@ -567,7 +567,7 @@ Friend Class NodeItem
 
                                 'Root is no longer present in the db.  
                                 'Delete history records for the roots that no longer exist. 
-                                cSyncDBAccess.ExecuteSqlCommand(cntxt, "Delete FileHistories Where RelationId=@P0 and FileId=@P1 and RootPathId=@P2 ",
+                                cSyncDBAccess.ExecuteSqlCommand(cntxt, "Delete FileHistory Where RelationId=@P0 and FileId=@P1 and RootPathId=@P2 ",
                                                                 history.RelationId, history.FileId, history.RootPathId)
                             Else
                                 Dim cacheItem As New FileCacheEntry

@@ -104,7 +104,9 @@ Friend Class RootPathSet
                 For Each r In rootPaths
                     ' On cancellation the loop stops, but roots already added stay, and the steps
                     ' after the loop still run for them.
-                    If IsJobCanceling(3) Then
+                    ' The older engine's same loop tests ssError: the literal 3 read on our numbering of
+                    ' the statuses would be Starting, which every running job has.
+                    If IsJobCanceling(SureSyncEnums.SyncStsTypes.Error) Then
                         Exit For
                     ElseIf ((r.Flags And CInt(SyncSQLDBLib.RootPaths_Flags.Added)) <> 0) Then
                         Continue For
@@ -474,7 +476,8 @@ Friend Class RootPathSet
                 Return False
             End If
             For Each r As RootPathItem In RootPathDictionary.Values
-                If IsJobCanceling(2) Then Return False
+                ' The older engine's same loop tests ssCanceling (the literal 2 is Initializing here).
+                If IsJobCanceling(SureSyncEnums.SyncStsTypes.Canceling) Then Return False
                 Dim InitMsg As String = String.Format(SPI_Msg(4467), r.Item(False))
 
                 cProgress.StartInitTask(InitMsg, True, True)

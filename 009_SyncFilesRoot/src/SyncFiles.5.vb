@@ -260,6 +260,7 @@ Partial Module SyncFiles
 
                             Case SyncActions.eCopyDestinationCreateRequest, _
                                     SyncActions.eApplyChangeFileRequest, _
+                                    SyncActions.DoToStamp, _
                                     SyncActions.eRenameRequest, _
                                     SyncActions.eDeleteDestinationRequest
 
@@ -274,7 +275,9 @@ Partial Module SyncFiles
                                 Else
                                     Select Case aSyncAction
 
-                                        Case SyncActions.eCopyDestinationCreateRequest, SyncActions.eApplyChangeFileRequest
+                                        ' A stamp (the destination's attributes, case or dates differ) copies the
+                                        ' source again, which gives the destination all three.
+                                        Case SyncActions.eCopyDestinationCreateRequest, SyncActions.eApplyChangeFileRequest, SyncActions.DoToStamp
                                             Dim FileTaskAction As SPIFileIOShared.FileTaskRequest.ActionRequests
 
                                             'Only update license information when we have confirmed the actual file action on the current destination

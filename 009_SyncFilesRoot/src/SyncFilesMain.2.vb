@@ -21,7 +21,7 @@ Namespace SyncFilesRoot
 
                 Dim SourceFileActions =
                     From a As ActionPath In Request.ActionPaths
-                    Where a.RootIndex = DestRoot.RootIndex AndAlso a.IsSourcePath
+                    Where a.RootIndex = DestRoot.RootIndex AndAlso Not a.IsSourcePath
                 Dim SourceFileActn As ActionPath = SourceFileActions.Select(Function(a) a).FirstOrDefault()
 
                 ' A negative index means there is no source path to open. OpenPathInfo then stays

@@ -49,22 +49,24 @@ Namespace SyncFilesRoot
 End Namespace
 
 Namespace SyncFilesRoot
-    ''' <summary>The built-in rule definitions (RuleDefinitions' slots 1 to 15), numbered in the order
-    ''' in which InitRuleDefinition sets them up.</summary>
+    ''' <summary>The built-in rule definitions (RuleDefinitions' slots 1 to 15): a rule's Method
+    ''' indexes them, so each takes the number of the same definition in the numbered set
+    ''' (MELRADEXSyncRuleDefinitions, whose slots are MFTEnums.Rule_DefTypes: 1 Mirror, 2 MultiMirror,
+    ''' 7 Skip, 8 Delete, 9 Move, 11 to 13 the restores), as RuleDefinitions' own slots 12 and 15 do.</summary>
     Friend Enum RuleNumbers As Short
-        eDstDel = 1
-        eSrcExists
-        eMultiNewer
-        eMultiNewer_eMultiOlder
-        eNewer
-        eNewer_eLarger
-        eNewerOrSame
-        eDstDel_eDstExists
-        eMove
-        eMove_eNoneDeleted
-        eMove_eNoneDeleted_eRestoreOrig
-        eMove_eRestoreOrig
-        eLarger
+        eSrcExists = 1
+        eMultiNewer = 2
+        eMultiNewer_eMultiOlder = 3
+        eNewer = 4
+        eNewer_eLarger = 5
+        eNewerOrSame = 6
+        eDstDel = 7
+        eDstDel_eDstExists = 8
+        eMove = 9
+        eMove_eNoneDeleted = 10
+        eMove_eNoneDeleted_eRestoreOrig = 11
+        eMove_eRestoreOrig = 13
+        eLarger = 14
     End Enum
 End Namespace
 

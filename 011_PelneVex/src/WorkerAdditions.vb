@@ -96,7 +96,9 @@ Public Class SureSyncEnums
     NotSet = 0
     Idle = 0
     eIdle = 0
-    Initializing = 2
+    ' The wait for a pass's work to complete: ProcessIdle sets WaitForCompletion, the job loop
+    ' (ProcessRelationOrMonitor) tests it as Initializing; both show message 4477.
+    Initializing = WaitForCompletion
     Starting = 3
     eActive = 4
     Monitoring = 5
@@ -281,32 +283,39 @@ Public Class SureSyncEnums
     DoToOverwrite = 27
     DoToStamp = 28
     DoToStampAttr = 29
-    eAlter = 30
-    eApplyChangeFileRequest = 31
+    ' The actions ProcessRuleDoIf gives when the source and a destination both exist are those of
+    ' ProcessRule's own branches, which its final pass and QueueActions read: a new destination to
+    ' copy to, an existing one to overwrite, one to stamp (attributes, case, dates), one to delete,
+    ' the source to copy from, the source of a move.
+    eAlter = DoToStamp
+    ' The requests that QueueActions turns into file tasks are the actions that ProcessRule gives
+    ' the roots: a destination to copy to or overwrite, one to delete from, the source to copy from.
+    eApplyChangeFileRequest = DoToOverwrite
     eArchiveRequest = 32
     eCannotChangeArchiveFileName = 33
-    eCopy = 34
-    eCopyDestinationCreateRequest = 35
+    eCopy = DoToCopy
+    eCopyDestinationCreateRequest = DoToCopy
     eCopyToArchiveRequest = 36
-    eDelete = 37
+    eDelete = DoToDelete
     eDeleteDestinationRequest = 38
-    eDeleteFolder = 39
-    eDeleteRequest = 40
+    eDeleteFolder = DoToDelete
+    eDeleteRequest = DoToDelete
     eDiveToArchiveRequest = 41
     eDoesNotExist = 42
-    eDoNothing = 43
+    eDoNothing = DoFromCopy
     eFolderNotFound = 44
     eMarkedAsNew = 45
-    eMoveToTrash = 46
+    eMoveToTrash = DoFromDelete
     eMsgNoActionAffected = 47
     eMultiChange = 48
     eRenameRequest = 49
-    eReplace = 50
+    eReplace = DoToOverwrite
     eReplicaArchiveRequest = 51
     eRuleActionCancelled = 52
-    eRuleActionCopyRequest = 53
+    eRuleActionCopyRequest = DoFromCopy
     eRuleActionIncludeExcludeError = 54
-    eRuleActionNone = 55
+    ' A root the rules leave alone: no action (ProcessRule leaves an unchanged file's roots at None).
+    eRuleActionNone = [None]
     eRuleError = 56
     eUnknown = 57
     FileActionDelExcluded = 58
@@ -318,8 +327,10 @@ Public Class SureSyncEnums
     Mismatch = 64
     MOVE_TO_DEST = 65
     MOVE_TO_SOURCE = 66
-    NO_ACTION = 67
-    NoAction = 68
+    ' No action for the root: NodeItem marks a root it found nothing to do on NO_ACTION, the lock
+    ' checks read NoAction, QueueActions takes eRuleActionNone.
+    NO_ACTION = eRuleActionNone
+    NoAction = eRuleActionNone
     NoDirAction = 69
     OverwriteNewestHist = 70
     Prop = 71
@@ -329,12 +340,15 @@ Public Class SureSyncEnums
     [Skip] = 75
     SyncAction_Alt = 76
     UNDEFINED = 77
-    Unknown = 78
+    ' A root's action before any rule gives it one (FileHist's default): no action, as QueueActions
+    ' takes it for an entry that no rule covers (a parent folder).
+    Unknown = [None]
   End Enum
   Public Enum RuleMethods As Integer
     eNone = 0
     [None] = 0
-    ARCHIVE_B2M = 1
+    ' Ours, clear of the rule definitions' numbers (1 is the mirror rule's).
+    ARCHIVE_B2M = 64
     ARCHIVE_REVERSE_D2B = 2
     ARCHIVE_THICK = 3
     ArchiveSynchBase = 4
@@ -354,7 +368,9 @@ Public Class SureSyncEnums
     DirDeleteFiles = 18
     DirDelSrcFiles = 19
     DirMigrateToNTFS = 20
-    DirMirror = 21
+    ' A rule's Method indexes the rule definitions (RuleDefinitions, RuleItem.MultiWayRule): the
+    ' mirror rule's names take its number, MFTEnums.Rule_DefTypes.Mirror.
+    DirMirror = MFTEnums.Rule_DefTypes.Mirror
     DirRestoreDeletedFiles = 22
     DirRestoreModFiles = 23
     DirRestoreMovedFiles = 24
@@ -366,7 +382,7 @@ Public Class SureSyncEnums
     eEnumerateAllFiles = 30
     eMigrateToSureBackup = 31
     eMigrateToSureSync = 32
-    eMirror = 33
+    eMirror = MFTEnums.Rule_DefTypes.Mirror
     eNotify = 34
     eSynchronize = 35
     FileListMethod = 36
@@ -376,7 +392,7 @@ Public Class SureSyncEnums
     [Ignore] = 40
     Migrate = 41
     MigratePro = 42
-    [Mirror] = 43
+    [Mirror] = MFTEnums.Rule_DefTypes.Mirror
     NoSync = 44
     ReplaceData = 45
     ReportOnly = 46
@@ -385,7 +401,7 @@ Public Class SureSyncEnums
     RM_ArchiveClean = 49
     rmMigrateShadowToShadow = 50
     rmMigrateToCIFS = 51
-    rmOneWayMirror = 52
+    rmOneWayMirror = MFTEnums.Rule_DefTypes.Mirror
     scCompare = 53
     scRestoreFileAsOfDate = 54
     scRestoreFileAsOfDateHighest = 55
@@ -451,7 +467,8 @@ Public Class SureSyncEnums
   Public Enum MirroringTypes As Integer
     Both = 1
     BothDeleting = 2
-    Source = 3
+    ' A rule path's Action: RuleSet takes the rule's source root from Action 4 (or 17).
+    Source = 4
   End Enum
   <Flags> Public Enum RootPathFlags As Long
     ptArchive = MFTEnums.RootPath_Flags.Archive

@@ -16,6 +16,13 @@ Public Class SPISyncBusy
   ''' <summary>Lock files of the busy marks that a caller took by id; they stay open while the process runs.</summary>
   Private Shared ReadOnly s_HeldLocks As New List(Of IO.FileStream)
 
+  ''' <summary>Whether a held lock is the lock file at LockFilePath: a FileStream names its file by the
+  ''' full path (under Mono with its separators made slashes), so both are compared in that form.</summary>
+  Private Shared Function IsLockOf(Held As IO.FileStream, LockFilePath As String) As Boolean
+    Return String.Equals(Held.Name, IO.Path.GetFullPath(LockFilePath), StringComparison.OrdinalIgnoreCase) OrElse
+           String.Equals(Held.Name, LockFilePath, StringComparison.OrdinalIgnoreCase)
+  End Function
+
   ''' <summary>The worker's form: the job by its id in the loaded RelationRoots table; the lock file is held until the process ends.</summary>
   Public Function JobMakeBusy(ByVal ScheduleId As Integer, ByVal RelationId As Integer, ByVal ServerId As Integer, ByVal JobId As Guid) As Boolean
     Dim FileStream As IO.FileStream = Nothing
@@ -34,13 +41,35 @@ Public Class SPISyncBusy
   Public Function ScheduleResetBusy(ByVal ScheduleId As Integer, ByVal SkipFileCheck As Boolean) As Boolean
     Dim LockFilePath As String = cSyncCommon.LockPathBasePath(False) & "_S" & ScheduleId.ToString & ".tmp"
     SyncLock s_HeldLocks
-      For Each Held As IO.FileStream In s_HeldLocks.Where(Function(f) String.Equals(f.Name, LockFilePath, StringComparison.OrdinalIgnoreCase)).ToList
+      For Each Held As IO.FileStream In s_HeldLocks.Where(Function(f) IsLockOf(f, LockFilePath)).ToList
         Held.Close()
         s_HeldLocks.Remove(Held)
       Next
     End SyncLock
     Return ScheduleResetBusy(cSyncDBAccess.Tables.Schedules.FindByScheduleId(ScheduleId), SkipFileCheck)
   End Function
+
+  ''' <summary>The worker's form, when its job ends (JobItem.Destructor, which resets the job's busy
+  ''' columns itself): the lock file held for the job since JobMakeBusy is closed and deleted, so the
+  ''' job can be made busy again by this process (a later run or a re-initialised job).</summary>
+  Public Sub JobReleaseLock(ByVal RelationId As Integer)
+    Dim LockFilePath As String = cSyncCommon.LockPathBasePath(False) & "_R" & RelationId.ToString & ".tmp"
+    Dim Released As Boolean = False
+    SyncLock s_HeldLocks
+      For Each Held As IO.FileStream In s_HeldLocks.Where(Function(f) IsLockOf(f, LockFilePath)).ToList
+        Held.Close()
+        s_HeldLocks.Remove(Held)
+        Released = True
+      Next
+    End SyncLock
+    If Released Then
+      Try
+        IO.File.Delete(LockFilePath)
+      Catch ex As Exception
+        ' Another process may hold it by now; it deletes the file itself.
+      End Try
+    End If
+  End Sub
 
   Public Function JobMakeBusy(ByVal RelationRootsRow As SyncDBLib.DBTables.RelationRootsRow, ByVal ScheduleId As Integer, ByVal ServerId As Integer, ByVal JobId As Guid, ByRef FileStream As IO.FileStream) As Boolean
     Const RoutineName As String = "JobMakeBusy"

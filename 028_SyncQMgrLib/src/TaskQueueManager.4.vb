@@ -477,7 +477,7 @@ Partial Public Class TaskQueueManager
             Throw
         Finally
             'Remove the FileId record first so that Dispose() is not called twice
-            If ftRequest IsNot Nothing Then RemoveFileId(CType(ftRequest.FileActionsRow, SyncDBLib.DBTables.FileActionsRow))
+            If ftRequest IsNot Nothing Then RemoveFileId(ftRequest.FileActionsRow)
             LockJrnlQueues.ReleaseMutex()
         End Try
 

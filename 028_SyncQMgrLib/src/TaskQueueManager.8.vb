@@ -111,7 +111,7 @@ Partial Public Class TaskQueueManager
                             ' This must come before the Remove on the next line, because it reads
                             ' the row from m_RequestQueue by key. It also keeps the BusyFileIds
                             ' reference count balanced.
-                            RemoveFileId(CType(m_RequestQueue(KVPair.Key).FileActionsRow, FileActionsRow))
+                            RemoveFileId(m_RequestQueue(KVPair.Key).FileActionsRow)
                             m_RequestQueue.Remove(KVPair.Key)
                             FileTaskRequestComplete(KVPair.Value)
                             FoundFileActionsRow = True
@@ -529,6 +529,33 @@ Partial Public Class TaskQueueManager
             If m_BusyFileIds(OldFileId) <= 0 Then
                 m_BusyFileIds.Remove(OldFileId)
                 _BusyFileIds.Remove(OldFileId)
+            End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The same for a request's FileActionsRow as either engine sets it: the DataSet row, or the
+    ''' newer worker's model entity (029's FileAction), whose FileId is read late-bound.
+    ''' </summary>
+    Private Sub AddFileId(ByVal FileActionsRow As Object)
+        If FileActionsRow Is Nothing OrElse TypeOf FileActionsRow Is FileActionsRow Then AddFileId(CType(FileActionsRow, FileActionsRow)) : Return
+        Dim FileId As Integer = CInt(FileActionsRow.FileId)
+        If m_BusyFileIds.ContainsKey(FileId) Then
+            m_BusyFileIds(FileId) += 1
+        Else
+            m_BusyFileIds.Add(FileId, 1)
+            _BusyFileIds.Add(FileId)
+        End If
+    End Sub
+
+    Private Sub RemoveFileId(ByVal FileActionsRow As Object)
+        If FileActionsRow Is Nothing OrElse TypeOf FileActionsRow Is FileActionsRow Then RemoveFileId(CType(FileActionsRow, FileActionsRow)) : Return
+        Dim FileId As Integer = CInt(FileActionsRow.FileId)
+        If m_BusyFileIds.ContainsKey(FileId) Then
+            m_BusyFileIds(FileId) -= 1
+            If m_BusyFileIds(FileId) <= 0 Then
+                m_BusyFileIds.Remove(FileId)
+                _BusyFileIds.Remove(FileId)
             End If
         End If
     End Sub

@@ -46,6 +46,9 @@ Partial Public Class ComServiceItem
         ' The service answers the computer a request came from (its ReturnRequestThread compares
         ' this name with the sender's): a program's own request starts here.
         If Len(Request.OriginComServerName) = 0 Then Request.OriginComServerName = MachineName.LocalMachine.ComputerName
+        ' The service runs a request under its job's state (the credentials the job connected
+        ' with): a program's request that names no job is the program's own job's.
+        If Request.JobId = Guid.Empty Then Request.JobId = ParentClass.JobId : Request.JobDisplayId = ParentClass.JobDisplayId
         If Not WaitForReply Then
             Using New OperationContextScope(CType(Channel, IContextChannel))
                 SetSourceHeaders()

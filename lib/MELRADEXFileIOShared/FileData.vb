@@ -163,41 +163,64 @@ End Class
         Melradex_File_Request2_Use_VSSNetworkPath = &H4000000L
         Use_VS_Snapshot_Optional = &H8000000L
         UseThroughput = &H10000000L
+        ' The worker's own flags (its older engine's SPI_File_Request_Flags2), carried in these Flags
+        ' (a DataContract enum carries only its members) and not acted on by the service.
+        File_Request2_AttribsNoSecurity = &H100000000L
+        File_Request2_CopyACL = &H200000000L
+        File_Request2_CreateTime = &H400000000L
+        File_Request2_DeleteArchTemp = &H800000000L
+        File_Request2_IsLargeFile = &H1000000000L
+        File_Request2_KeepCreateDate = &H2000000000L
+        File_Request2_LeaveArchTemp = &H4000000000L
+        File_Request2_LeaveArchTempDest = &H8000000000L
+        File_Request2_QueryModificationTime = &H10000000000L
+        File_Request2_SetArchTemp = &H20000000000L
+        File_Request2_SetTimeAfterAttributes = &H40000000000L
+        File_Request2_SetTimes = &H80000000000L
+        File_Request2_TimeoutBlock = &H100000000000L
+        File_Request2_TimeoutShareDenyRead = &H200000000000L
+        GetCurrentArchiveBit = &H400000000000L
+        PathRelativeToOpenedFolder = &H800000000000L
+        PerformSourceAndDestinationShadowFileListCFOnly = &H1000000000000L
+        SkipSourceVerify = &H2000000000000L
+        SPIWin_Req2_dwFlags3_AllowChangeForAllFiles = &H4000000000000L
+        SPIWin_Req2_dwFlags3_AllowRuleChangeOverRide = &H8000000000000L
     End Enum
 
-    ' The older engine's flag names (a flag set of their own).
+    ' The older engine's flag names, which the worker sets in the same Flags as the file-IO service's
+    ' own (MELRADEX_File_Request_Flags2): each is the service's member of that name, above the
+    ' service's bits (File_Request2_DeleteArchTemp as &H8 was the service's FailIfExists, and a copy
+    ' over an existing destination failed).
     <Flags()> Public Enum SPI_File_Request_Flags2 As Long
         None = 0
-        File_Request2_AttribsNoSecurity = &H1L
-        File_Request2_CopyACL = &H2L
-        File_Request2_CreateTime = &H4L
-        File_Request2_DeleteArchTemp = &H8L
-        File_Request2_IsLargeFile = &H10L
-        File_Request2_KeepCreateDate = &H20L
-        File_Request2_LeaveArchTemp = &H40L
-        File_Request2_LeaveArchTempDest = &H80L
-        File_Request2_QueryModificationTime = &H100L
-        File_Request2_SetArchTemp = &H200L
-        File_Request2_SetTimeAfterAttributes = &H400L
-        File_Request2_SetTimes = &H800L
-        File_Request2_TimeoutBlock = &H1000L
-        File_Request2_TimeoutShareDenyRead = &H2000L
-        GetCurrentArchiveBit = &H4000L
-        PathRelativeToOpenedFolder = &H8000L
-        PerformSourceAndDestinationShadowFileListCFOnly = &H10000L
-        SkipSourceVerify = &H20000L
-        SPIWin_Req2_dwFlags3_AllowChangeForAllFiles = &H40000L
-        SPIWin_Req2_dwFlags3_AllowRuleChangeOverRide = &H80000L
+        File_Request2_AttribsNoSecurity = MELRADEX_File_Request_Flags2.File_Request2_AttribsNoSecurity
+        File_Request2_CopyACL = MELRADEX_File_Request_Flags2.File_Request2_CopyACL
+        File_Request2_CreateTime = MELRADEX_File_Request_Flags2.File_Request2_CreateTime
+        File_Request2_DeleteArchTemp = MELRADEX_File_Request_Flags2.File_Request2_DeleteArchTemp
+        File_Request2_IsLargeFile = MELRADEX_File_Request_Flags2.File_Request2_IsLargeFile
+        File_Request2_KeepCreateDate = MELRADEX_File_Request_Flags2.File_Request2_KeepCreateDate
+        File_Request2_LeaveArchTemp = MELRADEX_File_Request_Flags2.File_Request2_LeaveArchTemp
+        File_Request2_LeaveArchTempDest = MELRADEX_File_Request_Flags2.File_Request2_LeaveArchTempDest
+        File_Request2_QueryModificationTime = MELRADEX_File_Request_Flags2.File_Request2_QueryModificationTime
+        File_Request2_SetArchTemp = MELRADEX_File_Request_Flags2.File_Request2_SetArchTemp
+        File_Request2_SetTimeAfterAttributes = MELRADEX_File_Request_Flags2.File_Request2_SetTimeAfterAttributes
+        File_Request2_SetTimes = MELRADEX_File_Request_Flags2.File_Request2_SetTimes
+        File_Request2_TimeoutBlock = MELRADEX_File_Request_Flags2.File_Request2_TimeoutBlock
+        File_Request2_TimeoutShareDenyRead = MELRADEX_File_Request_Flags2.File_Request2_TimeoutShareDenyRead
+        GetCurrentArchiveBit = MELRADEX_File_Request_Flags2.GetCurrentArchiveBit
+        PathRelativeToOpenedFolder = MELRADEX_File_Request_Flags2.PathRelativeToOpenedFolder
+        PerformSourceAndDestinationShadowFileListCFOnly = MELRADEX_File_Request_Flags2.PerformSourceAndDestinationShadowFileListCFOnly
+        SkipSourceVerify = MELRADEX_File_Request_Flags2.SkipSourceVerify
+        SPIWin_Req2_dwFlags3_AllowChangeForAllFiles = MELRADEX_File_Request_Flags2.SPIWin_Req2_dwFlags3_AllowChangeForAllFiles
+        SPIWin_Req2_dwFlags3_AllowRuleChangeOverRide = MELRADEX_File_Request_Flags2.SPIWin_Req2_dwFlags3_AllowRuleChangeOverRide
     End Enum
 
     <DataMember()> Public Flags As MELRADEX_File_Request_Flags2
     <DataMember()> Public NetType As Short
-    <DataMember()> Public CurAttributes As Integer
     <DataMember()> Public CurIOAttributes As IO.FileAttributes
     <DataMember()> Public CurFileSize As Long
     <DataMember()> Public CurLastWriteTime As Long
     <DataMember()> Public CurModificationDate As DateTime
-    <DataMember()> Public NewAttributes As Integer
     <DataMember()> Public NewIOAttributes As IO.FileAttributes
     <DataMember()> Public NewFileSize As Long
     <DataMember()> Public NewLastWriteTime As Long
@@ -211,6 +234,28 @@ End Class
     <DataMember()> Public SecurityDescriptor As Byte()
     <DataMember()> Public SecFlags As MELRADEXSecurityDescriptor.MELRADEX_SecurityDescriptor_Flags
     <DataMember()> Public SecInfo As Integer
+
+    ''' <summary>The item's attributes now, under the worker's name (009, 028): the same value as
+    ''' CurIOAttributes, which the file-IO service reads.</summary>
+    Public Property CurAttributes As Integer
+        Get
+            Return CInt(CurIOAttributes)
+        End Get
+        Set(value As Integer)
+            CurIOAttributes = CType(value, IO.FileAttributes)
+        End Set
+    End Property
+
+    ''' <summary>The attributes the item is to get (a copy's destination takes the source's), under the
+    ''' worker's name: the same value as NewIOAttributes, which the file-IO service sets.</summary>
+    Public Property NewAttributes As Integer
+        Get
+            Return CInt(NewIOAttributes)
+        End Get
+        Set(value As Integer)
+            NewIOAttributes = CType(value, IO.FileAttributes)
+        End Set
+    End Property
 End Class
 
 ''' <summary>A file's security descriptor as it travels between services.</summary>
@@ -328,16 +373,17 @@ End Class
         GetFindData
     End Enum
 
-    ' The older engine's names.
+    ' The older engine's names, which the worker sets: each takes the value of the service's
+    ' request that carries it out (FileTask's FindData dispatch). None is ours, none of them.
     Public Enum SPIFindData_Requests
-        None
-        Close
-        First
-        GetInfo
-        GetNextFindDataMember
-        IO_SearchBegin
-        IO_SearchEnd
-        IO_SearchNext
+        None = -1
+        Close = MELRADEXFindData_Requests.FindClose
+        First = MELRADEXFindData_Requests.FindFirst
+        GetInfo = MELRADEXFindData_Requests.GetFindData
+        GetNextFindDataMember = MELRADEXFindData_Requests.FindNext
+        IO_SearchBegin = MELRADEXFindData_Requests.FindFirst
+        IO_SearchEnd = MELRADEXFindData_Requests.FindClose
+        IO_SearchNext = MELRADEXFindData_Requests.FindNext
     End Enum
     <Flags()> Public Enum SPIFindData_Flags
         None = 0

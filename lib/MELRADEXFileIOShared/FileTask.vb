@@ -30,7 +30,6 @@ Imports DorleTra
         CopyBlockError
         CopyCancel
         CopyClose
-        CopyFile
         CopyFileBlock
         CopyFileReplaceExisting
         CopyFiles
@@ -112,7 +111,6 @@ Imports DorleTra
         SQLRestoreDb
         SQLRestoreFile
         ScanRel
-        Select_
         SetAttr
         ShellDelete
         SyncFolderContent
@@ -123,8 +121,6 @@ Imports DorleTra
         UndoDeleteFolder
         Unload
         UpdateArchvSec
-        WaitForNotify
-        WaitForScanNotify
         WriteData
         actionCopy
         actionCreateDir
@@ -139,8 +135,6 @@ Imports DorleTra
         eProcessSQLLog
         eScanFile
         eSqlCreateBackup
-        eValidateCopy
-        eValidateCopyDir
         eValidateDir
         eValidateRename
         eValidateRenameCopy
@@ -192,6 +186,18 @@ Imports DorleTra
         ' The open of a copy's destinations on another computer, as FileTask.OpenFile names it (it
         ' makes that copy's CopyBlockTask); the copy sends it as OpenFiles.
         Transceive = OpenFiles
+        ' The worker's requests under the names of the service's routines that carry them out: a
+        ' folder's existence (DirExists' Select_) and a copy from the source path to the destinations
+        ' to act on (QueueActions' eValidateCopy, and eValidateCopyDir when the rule's source copies),
+        ' which the worker takes back as a completed CopyFile (ProcessCompletedFileTask).
+        Select_ = FolderExists
+        eValidateCopy = CopyFile_Dest
+        eValidateCopyDir = CopyFile_Dest
+        CopyFile = CopyFile_Dest
+        ' A journal item the queue manager handed out (GetJrnlWork marks it JrnlWork), which the
+        ' worker releases when its processing ends (SyncWatch.ProcessQueue).
+        WaitForNotify = JrnlWork
+        WaitForScanNotify = JrnlWork
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long
@@ -199,8 +205,6 @@ Imports DorleTra
         COLLISION_CHECK = &H2L
         DelayFolderCreate = &H4L
         DontScan = &H8L
-        FAF_RecurseDelete = &H10L
-        FAF_RecursePurge = &H20L
         ForceMasterDirectory = &H40L
         HISTORY_USED = &H80L
         IGNORE_UNC_ROOTS = &H100L
@@ -219,6 +223,12 @@ Imports DorleTra
         scActnArchiveWithAttr = &H200000L
         scRequestActionNextLevel = &H400000L
         eOneFileOnly = &H800000L
+        ' The worker's scan (RootPathItem.ReadItem) keeps the rule test's two answers for a folder
+        ' under these names: a parent of a rule's folder, and a folder whose contents the rule
+        ' takes (RuleSet.ProcessFile's IsParentDir and UnNestDir), which SyncFiles.ProcessFolderEntry
+        ' reads back as RuleParent and UnNestDir.
+        FAF_RecurseDelete = RuleParent
+        FAF_RecursePurge = UnNestDir
     End Enum
 
     <Flags()> Public Enum FileTaskRequestFlags As Integer
@@ -417,7 +427,9 @@ Imports DorleTra
     <DataMember()> Public TaskFlags As FileTaskRequestFlags
     <DataMember()> Public ActionPaths() As ActionPath
     <DataMember()> Public SourcePathIdx As Integer
-    <DataMember()> Public TriggerPathIdx As Integer = -1
+    ''' <summary>The path whose change triggered the request; a request that names none (the worker's
+    ''' queued scans) has the first, which 028's QueueJrnlWork reads for every journal item.</summary>
+    <DataMember()> Public TriggerPathIdx As Integer
     <DataMember()> Public Buffer As FileBuffer
     <DataMember()> Public FileBuffers As List(Of FileBuffer)
     <DataMember()> Public ComServerName As String
@@ -461,7 +473,13 @@ Imports DorleTra
     <DataMember()> Public ChangeEvent As Integer
     <DataMember()> Public RetryReason As MELRADEXCommon.EventCategory
     <DataMember()> Public QueuePriority As Integer
-    <DataMember()> Public IsFolderScan As Boolean
+    ''' <summary>A scan of a folder's contents (the worker's queued scans name their folder's entries
+    ''' "*"; nothing sets this apart from that name).</summary>
+    Public ReadOnly Property IsFolderScan As Boolean
+        Get
+            Return PrimaryFileName = "*"
+        End Get
+    End Property
     <DataMember()> Public FromQueuedScan As Boolean
     <DataMember()> Public InQueueTable As Boolean
     <DataMember()> Public HasFtpActionPath As Boolean
@@ -501,7 +519,8 @@ Imports DorleTra
         Dim SubDir As String = If(Subfolder, "").Trim("\"c)
         Dim Name As String = If(String.IsNullOrEmpty(Path.FileName), If(PrimaryFileName, ""), Path.FileName)
         If IsArchiveItem AndAlso Not String.IsNullOrEmpty(Path.NewFileName) Then Name = Path.NewFileName
-        Dim Result As String = Root & "\"
+        ' A path without a root (the worker's DirExists names the whole path in FileName) is its name.
+        Dim Result As String = If(Root.Length = 0, "", Root & "\")
         If SubDir.Length > 0 Then Result &= SubDir & "\"
         Return Result & Name
     End Function
@@ -512,7 +531,8 @@ Imports DorleTra
             Select Case FileAction
                 Case ActionRequests.Copy, ActionRequests.CopyFile, ActionRequests.CopyFiles, ActionRequests.CopyFilesReverse,
                      ActionRequests.CopyFileReplaceExisting, ActionRequests.FileCopy, ActionRequests.FileCopyDelta,
-                     ActionRequests.ArchiveCopy, ActionRequests.actionCopy, ActionRequests.eCopyWithHash, ActionRequests.CopyToNetwork
+                     ActionRequests.ArchiveCopy, ActionRequests.actionCopy, ActionRequests.eCopyWithHash, ActionRequests.CopyToNetwork,
+                     ActionRequests.eValidateCopy
                     Return True
             End Select
             Return False
@@ -574,17 +594,13 @@ End Class
         AR_Failed
         Accepted
         AccessDenied
-        ActionNeeded
         AttrOnly
         BTASKOFFLINE
         Blocked
         Busy
         Canceled
-        Completed
-        CopyComplete
         CopyError
         CopyToDelayed
-        Created
         DestinationIsSource
         EncryptOk
         Err_DirectConnect
@@ -599,13 +615,11 @@ End Class
         FailedWarn
         Failure
         Failure_can_be_retried
-        FileCopied
         FileCopy
         FileInUse
         FileNotFound
         Found
         Ignored
-        InProgress
         InvalidatePath
         MkDirOk
         MkDirPending
@@ -620,7 +634,6 @@ End Class
         NotSet
         NotYetProcessed
         NotifySourceNotFound
-        OK
         OpenReadError
         OpenReadSharingViolation
         PathIsActive
@@ -629,13 +642,11 @@ End Class
         PathNotFound
         PathVerified
         PendingThread
-        Removed
         Requeued
         Required
         ResultsActive
         SOURCENEWER
         SPI_ActionResult_None
-        SPI_ActionResult_Success
         SUCCESS
         SharingViolation
         SkipAttr
@@ -643,7 +654,6 @@ End Class
         SkippedDueToError
         SkippedInUse
         SourceRuleChanged
-        Succeeded
         Success_Compare
         TargetOfflineRetryListed
         TaskCompleted
@@ -651,7 +661,6 @@ End Class
         TimedOut
         Undefined
         UsnNotFound
-        Valid
         Warning
         actionBeforeRenameCreateDir
         eCompleted
@@ -659,8 +668,6 @@ End Class
         eSkipped
         eSourceNotFound
         eTransferErr
-        Complete
-        Complete_True
         Failed_WillRetry
         Fatal
         Fatal_FTPError
@@ -672,7 +679,6 @@ End Class
         NodeAlreadyProcessed
         ActionWaiting
         ActionOffline
-        eSuccess
         ' One state under the names each routine gives it: the path is one that this request acts on
         ' and that has not reached its result yet (the worker sends its paths Pending, 028 names that
         ' PendingProcessing; ProcessRequest counts Busy before it dispatches; ProcessDelete takes
@@ -692,6 +698,28 @@ End Class
         eNone = Busy
         NotProcessed = Busy
         Initial = Busy
+        ' The worker's paths to act on: it marks them ActionNeeded (CreateFileTaskRequest), splits the
+        ' request by its Valid destinations (SplitAndQueueRequest) and checks a folder InProgress
+        ' (DirExists); the service acts on the same paths as Busy.
+        ActionNeeded = Busy
+        Valid = Busy
+        InProgress = Busy
+        ' One state under the names each routine gives it: the path's action is done. The service
+        ' sets it as its routine names it (Complete_True for an item that exists, Created, Removed,
+        ' CopyComplete and FileCopied for the copy, Complete), the worker and the queue manager test
+        ' it as Success/SUCCESS, Completed, Succeeded, OK, SPI_ActionResult_Success or eSuccess.
+        ' Values are ours.
+        Completed = SUCCESS
+        Complete = SUCCESS
+        Complete_True = SUCCESS
+        Created = SUCCESS
+        Removed = SUCCESS
+        CopyComplete = SUCCESS
+        FileCopied = SUCCESS
+        Succeeded = SUCCESS
+        OK = SUCCESS
+        SPI_ActionResult_Success = SUCCESS
+        eSuccess = SUCCESS
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long

@@ -90,7 +90,7 @@ char *win_path(const WCHAR *path)
     for (char *c = p; *c; c++)
         if (*c == '\\') *c = '/';
     char *s = p;
-    if (strncmp(s, "//?/UNC/", 8) == 0 || strncmp(s, "//?/unc/", 8) == 0) s += 6;   /* keep "//" */
+    if (strncmp(s, "//?/UNC/", 8) == 0 || strncmp(s, "//?/unc/", 8) == 0) { s += 6; s[0] = '/'; }   /* "//server/share" */
     else if (strncmp(s, "//?/", 4) == 0 || strncmp(s, "//./", 4) == 0) s += 4;
     /* \\<this computer>\X$ (the drive's administrative share) is the drive X: */
     char host[256];

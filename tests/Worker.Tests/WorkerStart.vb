@@ -19,6 +19,9 @@ Imports SyncFilesRoot.Globals
 ''' past the check).
 ''' </summary>
 Friend Module WorkerStart
+    ''' <summary>The agent that the job connects to (Nothing: none runs).</summary>
+    Friend Agent As AgentHost
+
     Friend Function StartJob(App As AppInitializeSyncFiles) As Boolean
         Dim ErrorMessage As String = ""
         Dim Success As Boolean = False
@@ -30,6 +33,7 @@ Friend Module WorkerStart
             If Not ServiceSet.LocalServiceItem.FileIOConnectToService(e) Then
                 Throw e
             End If
+            If Agent IsNot Nothing Then Agent.UseCallersIdentity(ServiceSet.JobId)
 
             Dim Args As Object() = {Nothing, Nothing, ErrorMessage}
             Dim Busy As Boolean = CBool(Invoke(App, "MakeJobBusy", Args))
@@ -128,6 +132,7 @@ Friend Module WorkerStart
 
         Dim SPICOMConfig As New MELRADEXComConfigLib.MELRADEXComConfig(cSPI, SPIBase.ProductIds.None)
         ServiceSet = New MELRADEXComServiceSetLib.ComServiceSet(cSPI, SPICOMConfig)
+        If CType(GetField(App, "m_paramJobId"), Guid) <> Guid.Empty Then ServiceSet.JobId = CType(GetField(App, "m_paramJobId"), Guid)
         ServiceSet.LogDetailLevel = SPIEnums.LogDetailLevels.None
         cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
         cProgress = New Progress

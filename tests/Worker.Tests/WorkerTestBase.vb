@@ -57,9 +57,23 @@ Public Module WorkerTestBase
         Dim Now As Date = Date.UtcNow
         Using ctx = NewContext(Db.Name)
             ctx.MELRADEX_Controls.Add(New MELRADEX_Control With {.ItemName = "DBVersion", .ItemDescription = "", .IntegerValue = 84, .DateValue = New Date(1900, 1, 1), .StringValue = "", .AlterDate = Now, .AlterUser = "t"})
-            ctx.Servers.Add(New Server With {.ServerId = 1, .ServerName = MachineName.LocalMachine.ComputerName, .AlterDate = Now, .DateChecked = Now, .IsEnabled = True,
+            ' This computer as an earlier licensed run left it: its agent running (ComAgent), licensed
+            ' for the worker's product (LicensedUse: the bits that the roots' licence checks test),
+            ' its server information read and checked (the start verifies the licence again only for
+            ' a server or root that is new or changed).
+            Dim Checked As New Date(Now.Ticks - Now.Ticks Mod TimeSpan.TicksPerSecond)
+            Dim Licensed As Integer = SyncFilesRoot.ServerLicensedUse.ProLic Or SyncFilesRoot.ServerLicensedUse.ProWebLic
+            Dim ServerType As Integer = PelneVex.WinAPIs.SV_101_TYPES.SV_TYPE_WORKSTATION Or PelneVex.WinAPIs.SV_101_TYPES.SV_TYPE_SERVER Or PelneVex.WinAPIs.SV_101_TYPES.SV_TYPE_NT
+            ctx.Servers.Add(New Server With {.ServerId = 1, .ServerName = MachineName.LocalMachine.ComputerName, .AlterDate = Now, .DateChecked = Checked, .IsEnabled = True,
                             .AgentReg1 = "", .AgentReg2 = "", .AgentTracePath = "", .AlterUser = "", .CertMatchValue = "", .ClientId = "", .DBReg1 = "", .DBReg2 = "",
-                            .DomainName = "", .Provider = "", .Security = "", .SendIPAddress = "", .ServiceVersion = "", .SID = "", .StorageAccessName = "", .LicensedUse = 0, .MonitorId = 0, .ProductUse = 0, .SchedBusyProcessId = 0})
+                            .DomainName = "", .Provider = "", .Security = "", .SendIPAddress = "", .SID = "", .StorageAccessName = "", .LicensedUse = Licensed, .MonitorId = 0, .SchedBusyProcessId = 0,
+                            .ProductUse = PelneVex.MFTEnums.ProductFlags.ComAgent, .SV_Type = ServerType,
+                            .ServiceVersion = FileVersionInfo.GetVersionInfo(Reflection.Assembly.Load("ZenlaLor").Location).FileVersion,
+                            .Security2 = QuaroTo.MELRADEXServerSet.Servers_Security2_Calc(1, 0, 0, Checked, 0, 0, 0, ServerType, 0, Licensed, PelneVex.MFTEnums.ProductFlags.ComAgent)})
+            ' The agent's listening connection (the worker's server set builds its configuration from it).
+            ctx.AgentConfigs.Add(New AgentConfig With {.AgentConfigId = Guid.NewGuid.ToString, .AgentId = 1, .AlterDate = Now, .AlterUser = "t",
+                                 .BindingType = MELRADEXComConfigLib.BindingTypes.WcfNetTcp, .EncryptionType = MELRADEXComConfigLib.EncryptionTypes.Both,
+                                 .Flags = 0, .ListenAccessName = "127.0.0.1", .PortNumber = AgentHost.Port})
             ctx.DesktopFolders.Add(New DesktopFolder With {.DesktopFolderId = 1, .FolderName = "Jobs", .FolderDescription = "", .AlterDate = Now, .AlterUser = "t", .NextSecurityId = 2})
             ctx.Securities.Add(New Security With {.SecurityId = 1, .ScheduleId = Db.ScheduleId, .GroupName = System.Security.Principal.WindowsIdentity.GetCurrent.Name.Replace("\"c, "/"c),
                                .Permissions = PelneVex.MELRADEXEnums.Permissions_.FullControl, .SID = "", .AlterDate = Now, .AlterUser = "t"})
@@ -72,15 +86,20 @@ Public Module WorkerTestBase
                                   .LastCompleted = New Date(1900, 1, 1), .LastFullScanDate = New Date(1900, 1, 1),
                                   .NextFileId = 1, .NextNodeId = 1, .NextSecurityId = 1})
             ctx.JobDefinitions.Add(New JobDefinition With {.ScheduleId = Db.ScheduleId, .RelationId = Db.RelationId, .JobStep = 1, .AlterDate = Now, .AlterUser = "t"})
-            For Each Root In {(1S, Db.SourceRootId, Source, True), (2S, Db.DestRootId, Dest, False)}
+            For Each Root In {(1S, Db.SourceRootId, WinPath(Source), True), (2S, Db.DestRootId, WinPath(Dest), False)}
                 ctx.RootPaths.Add(New RootPath With {.RelationId = Db.RelationId, .RootNumber = Root.Item1, .RootPathId = Root.Item2, .Path = Root.Item3, .IsSource = Root.Item4,
                                   .ServerId = 1, .AgentId = 1, .AlertDefnId = "", .AltRootPath = "", .ConnectionName = "", .ConnectionName2 = "", .FtpRegister1 = "", .FtpRegister2 = "",
                                   .LastVolumeName = "", .LastVolumeSerial = 0, .DateChecked = Now, .LastBackupPurgeDate = Now, .StorageType = 0,
                                   .SQLDatabase = "", .SQLInstance = "", .AlterDate = Now, .AlterUser = "t"})
                 ctx.RelationRulePaths.Add(New RelationRulePath With {.RelationId = Db.RelationId, .RuleNumber = 1, .RootNumber = Root.Item1, .RootPathId = Root.Item2,
-                                          .Action = CByte(If(Root.Item4, SureSyncEnums.MirroringTypes.Source, SureSyncEnums.MirroringTypes.Both)), .AlterDate = Now, .AlterUser = "t"})
+                                          .Action = CByte(If(Root.Item4, SureSyncEnums.MirroringTypes.Source, SureSyncEnums.MirroringTypes.Both)),
+                                          .Flags = If(Root.Item4, 0, RelationRulePaths_Flags.Selected), .AlterDate = Now, .AlterUser = "t"})
             Next
-            ctx.RelationRules.Add(New RelationRule With {.RelationId = Db.RelationId, .RuleNumber = 1, .Method = 0, .FileMask = "*.*", .SubDir = "\", .DoSubs = True, .SaveHistory = True,
+            ctx.RelationRules.Add(New RelationRule With {.RelationId = Db.RelationId, .RuleNumber = 1, .Method = SureSyncEnums.RuleMethods.Mirror, .FileMask = "*.*", .SubDir = "\", .DoSubs = True, .SaveHistory = True,
+                                  .IncludeAttr = PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_READONLY Or PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                                 PelneVex.WinAPIs.FileAttributes.Archive Or PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
+                                  .FolderIncludeAttr = PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_DIRECTORY Or PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_HIDDEN Or PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_SYSTEM Or
+                                                       PelneVex.WinAPIs.FileAttributes.FILE_ATTRIBUTE_NORMAL,
                                   .MigratedUserPassword = "", .NewGroupName = "", .NewShareName = "", .NewUserName = "",
                                   .AlterDate = Now, .AlterUser = "t", .DateHigh = New Date(1900, 1, 1), .DateLow = New Date(1900, 1, 1), .RestoreDate = New Date(1900, 1, 1)})
             ctx.SaveChanges()
@@ -94,11 +113,12 @@ Public Module WorkerTestBase
         Return Db
     End Function
 
-    ''' <summary>A worker database whose roots are folders under a new temporary folder: Source (made,
-    ''' empty) and Dest (not made).</summary>
+    ''' <summary>A worker database whose roots are two empty folders under a new temporary folder:
+    ''' Source and Dest.</summary>
     Public Function NewWorkerDatabase() As WorkerDatabase
         Dim Root As String = Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N"))
         Directory.CreateDirectory(Path.Combine(Root, "Source"))
+        Directory.CreateDirectory(Path.Combine(Root, "Dest"))
         Return NewWorkerDatabase(Path.Combine(Root, "Source"), Path.Combine(Root, "Dest"))
     End Function
 
@@ -108,16 +128,44 @@ Public Module WorkerTestBase
         cSPI.cSPILog.StartFileNameWithDate = False
         cSPI.cSPILog.LogFileNamePrefix = cSPI.ProductTracePrefix & " 00000" & " " & "SyncFiles"
         cSPI.cSPILog.LogStart(True, True, 2000)
+        cSPIW = cSPI ' AppInit's second name for the common instance
         Dim App As New AppInitializeSyncFiles
         SetField(App, "m_paramSQLServer", Server)
         SetField(App, "m_paramSQLDB", Db.Name)
         SetField(App, "m_paramReg1", MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(User, 1))
         SetField(App, "m_paramReg2", MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Password, 2))
         SetField(App, "m_paramSchedule", ScheduleName)
+        SetField(App, "m_paramJobId", Guid.NewGuid)
         SyncRunMode = SureSyncEnums.SyncRunModes.None
         ServerComputer = MachineName.LocalMachine.ComputerName
         UserIdStartingJob = cSPI.SPI_GetLogonId
         Return App
+    End Function
+
+    ''' <summary>What a new process starts with, for a job started again in this process: no common
+    ''' instance yet; the last
+    ''' run's close left TerminateProg set, and the flag by which TerminateSyncProg (a Static local)
+    ''' closes a job only once; and the busy marks' lock files that an earlier start still holds
+    ''' (every test database's schedule and job are number 1, in the one shared data folder).</summary>
+    Friend Sub AsANewProcess()
+        ' No common instance yet (InitWorker makes the tests' one; an earlier test may have left
+        ' AppInit's, whose product id is SyncFiles)
+        cMELRADEX = Nothing
+        TerminateProg = False
+        GetType(SyncFiles).GetField("$STATIC$TerminateSyncProg$001$m_TerminateNotActive", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, False)
+        Dim HeldLocks = CType(GetType(SyncCommonLib.SPISyncBusy).GetField("s_HeldLocks", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), List(Of FileStream))
+        SyncLock HeldLocks
+            For Each Held As FileStream In HeldLocks
+                Held.Close()
+            Next
+            HeldLocks.Clear()
+        End SyncLock
+    End Sub
+
+    ''' <summary>A folder of this machine as a Windows path on drive C: (the Windows API stand-in maps
+    ''' it back).</summary>
+    Public Function WinPath(LocalPath As String) As String
+        Return "C:" & LocalPath.Replace("/"c, "\"c)
     End Function
 
     Friend Sub SetField(Target As Object, Name As String, Value As Object)
