@@ -100,6 +100,8 @@ Public Class SureSyncEnums
     ' (ProcessRelationOrMonitor) tests it as Initializing; both show message 4477.
     Initializing = WaitForCompletion
     Starting = 3
+    ' SyncUsingPreview's state for the run from the preview, which Mainline runs only from Starting.
+    Sync_Completed = Starting
     eActive = 4
     Monitoring = 5
     ComparingFiles = 6
@@ -115,7 +117,6 @@ Public Class SureSyncEnums
     eSuspending = 16
     SyncStsPausing = 16
     SyncCompleted = 20
-    Sync_Completed = 20
     Completed = 20
     Complete = 20
     eOK = 20
@@ -416,12 +417,14 @@ Public Class SureSyncEnums
   End Enum
   Public Enum SyncRunModes As Integer
     [None] = 0
-    AutoPreview = PreviewThenRun ' /XP: the preview that waits for eStartSync before it runs (cProgress.WaitingForPreview)
+    ' /XP: the preview pass (Mainline's Preview), which writes its Previews rows (QueueActions'
+    ' eArchivePreview) and then waits for eStartSync before it runs (cProgress.WaitingForPreview).
+    AutoPreview = [Preview]
     CommandLineEdit = 2
     CommandLineImmediate = 3
     CreateFrom = 4
     DiffReportOnly = 5
-    eArchivePreview = 6
+    eArchivePreview = [Preview]
     eFileComparison = 7
     eReportOnly = 8
     eRunSchedule = 9
@@ -445,14 +448,18 @@ Public Class SureSyncEnums
     RmFileMonitor = 27
     RmPreview = 28
     RmSynchronize = 29
-    [Run] = 30
+    ' Mainline's wait for the preview's go-ahead, in which eStartSync ends the wait (ServiceSet_StatusCommand
+    ' tests PreviewThenRun).
+    [Run] = PreviewThenRun
     RunAsync = 31
     RunOnce = 32
     Scheduled = 33
     SettingsOnlyBackup = 34
     Simulated = 35
     SourceOnlyBackup = 36
-    Sync_Preview = 37
+    ' The run from a preview (SyncUsingPreview), which ProcessRelationOrMonitor takes as RmPreview:
+    ' it queues the work the Previews rows list (QueueWorkFromPreview).
+    Sync_Preview = RmPreview
     Synchronize = 38
     SyncRosetta = 39
     SyncRunAuto = 40

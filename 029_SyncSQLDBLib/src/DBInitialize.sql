@@ -9,3 +9,8 @@ INSERT INTO [MELRADEX_Control] ([ItemName], [ItemDescription], [IntegerValue], [
 GO
 INSERT INTO [MELRADEX_Control] ([ItemName], [ItemDescription], [IntegerValue], [Integer2Value], [FloatValue], [CurrencyValue], [DateValue], [StringValue], [AlterDate], [AlterUser]) VALUES ('DefaultPriorityId', '', 2, 0, 0, 0, '19000101', '', GETUTCDATE(), 'System')
 GO
+/* The names the worker's log and preview deletes give these tables. */
+CREATE SYNONYM [JobLogs] FOR [JobLog]
+GO
+CREATE SYNONYM [Previews] FOR [Preview]
+GO

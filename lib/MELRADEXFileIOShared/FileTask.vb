@@ -122,12 +122,9 @@ Imports DorleTra
         Unload
         UpdateArchvSec
         WriteData
-        actionCopy
         actionCreateDir
-        actionDelete
         actionDeleteToArchive
         actionMove
-        actionRename
         actionSkip
         actionSkipArchive
         eCancelTask
@@ -198,6 +195,12 @@ Imports DorleTra
         ' worker releases when its processing ends (SyncWatch.ProcessQueue).
         WaitForNotify = JrnlWork
         WaitForScanNotify = JrnlWork
+        ' A preview's row keeps the request QueueActions made (WritePreviewRecord stores its
+        ' FileAction), which the run from the preview reads back (QueueWorkFromPreview) and queues
+        ' again: a copy, a delete, a rename.
+        actionCopy = eValidateCopy
+        actionDelete = eDeleteRequest
+        actionRename = eValidateRename
     End Enum
 
     <Flags()> Public Enum FileActionsFlags As Long

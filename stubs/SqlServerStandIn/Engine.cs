@@ -25,6 +25,8 @@ sealed class Engine : IDisposable
     HashSet<string> textColumns;
     List<string> tableNames = new();
     readonly Dictionary<string, Dictionary<string, (string Type, bool NotNull)>> tableInfo = new(StringComparer.OrdinalIgnoreCase);
+    // CREATE SYNONYM's names (kept in the database's __standin_meta as synonym:<name>), read as their tables
+    readonly Dictionary<string, string> synonyms = new(StringComparer.OrdinalIgnoreCase);
 
     public Engine(int spid) { Spid = spid; }
 
@@ -50,6 +52,13 @@ sealed class Engine : IDisposable
         schemaVersion = -1;
         tableInfo.Clear();
         Exec("PRAGMA busy_timeout=30000; PRAGMA foreign_keys=ON;");
+        synonyms.Clear();
+        using (var syn = conn.CreateCommand())
+        {
+            syn.CommandText = "SELECT substr(name, 9), value FROM __standin_meta WHERE name LIKE 'synonym:%'";
+            using var r = syn.ExecuteReader();
+            while (r.Read()) synonyms[r.GetString(0)] = r.GetString(1);
+        }
         RegisterFunctions();
         Exec($@"CREATE TEMP TABLE sys_databases(name nvarchar(128) COLLATE NOCASE, database_id int, state tinyint, state_desc nvarchar(60), collation_name nvarchar(128), create_date datetime, user_access tinyint, is_read_only bit);
 CREATE TEMP TABLE sys_sysdatabases(name nvarchar(128) COLLATE NOCASE, dbid smallint, crdate datetime, filename nvarchar(260), status int, cmptlevel tinyint);
@@ -480,6 +489,7 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
 
     void Statement(List<Tok> st, TokenWriter w, bool inProc)
     {
+        if (synonyms.Count > 0) st = st.Select(x => x.IsName && synonyms.TryGetValue(x.T, out var to) ? new Tok(x.K, to) : x).ToList();
         string kw = st[0].Upper;
         bool exec = !FmtOnly;
         switch (kw)
@@ -879,6 +889,14 @@ CREATE TEMP VIEW information_schema_tables AS SELECT '{DbName.Replace("'", "''")
         {
             int col = Sql.FindTop(st, 3, x => x.Is("COLLATE"));
             Databases.Create(Unquote(st[2]), col > 0 && col + 1 < st.Count ? st[col + 1].T : null);
+            return;
+        }
+        if (st[1].Is("SYNONYM"))
+        {
+            int f = Sql.FindTop(st, 2, x => x.Is("FOR"));
+            if (f < 3 || f + 1 >= st.Count) throw Sql.Syntax(st, f < 0 ? st.Count : f);
+            Databases.SetMeta(conn, "synonym:" + st[f - 1].T, st[^1].T);
+            synonyms[st[f - 1].T] = st[^1].T;
             return;
         }
         var t = NewRewriter().Rewrite(st);

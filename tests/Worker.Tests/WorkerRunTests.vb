@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Xunit
 Imports DorleTra
+Imports PelneVex
 Imports SyncSQLDBLib
 Imports SyncFilesRoot
 Imports SyncFilesRoot.Globals
@@ -20,13 +21,64 @@ Public Class WorkerRunTests
     ''' own: its start (behind the signature checks) and Mainline, which ends with the common instance
     ''' disposed, so each run starts a new one. Gives the run's ExecId (its log rows' and statistics').</summary>
     Friend Shared Function RunJob(Db As WorkerDatabase) As Integer
-        AsANewProcess()
-        InitWorker()
-        Assert.True(StartJob(CommandLine(Db)), cMELRADEX.MELRADEXErr_LastException?.ToString)
-        Dim ExecId As Integer = cSyncCommon.ExecId
+        Dim ExecId As Integer = StartRun(Db)
         cSyncWatch.Mainline()
         Return ExecId
     End Function
+
+    ''' <summary>A run's start up to Mainline, on this thread as Main's (commands run on it); with a
+    ''' preview id, as /XP&lt;id&gt; starts it. Gives the run's ExecId.</summary>
+    Friend Shared Function StartRun(Db As WorkerDatabase, Optional PreviewId As Guid = Nothing) As Integer
+        AsANewProcess()
+        InitWorker()
+        g_MainThreadId = Threading.Thread.CurrentThread.ManagedThreadId
+        Dim App = CommandLine(Db)
+        If PreviewId <> Guid.Empty Then
+            SyncRunMode = SureSyncEnums.SyncRunModes.AutoPreview
+            g_PreviewJobId = PreviewId
+        End If
+        Assert.True(StartJob(App), cMELRADEX.MELRADEXErr_LastException?.ToString)
+        Return cSyncCommon.ExecId
+    End Function
+
+    ''' <summary>A program on this computer that talks to the job through the agent's status hub (the
+    ''' scheduler that asked for a preview, a status window): connected and subscribed under JobId,
+    ''' the commands it receives in Received.</summary>
+    Friend Class StatusClient
+        Public ReadOnly Services As MELRADEXComServiceSetLib.ComServiceSet
+        Public ReadOnly Received As New Concurrent.BlockingCollection(Of MELRADEXFileIOShared.CommandRequest)
+        Public ReadOnly JobId As Guid
+
+        Public Sub New(JobId As Guid)
+            Me.JobId = JobId
+            Services = New MELRADEXComServiceSetLib.ComServiceSet(cMELRADEX, New MELRADEXComConfigLib.MELRADEXComConfig(cMELRADEX)) With {.JobId = JobId}
+            AddHandler Services.StatusCommand, Sub(Cmd, Id) Received.Add(Cmd)
+            Dim e As MELRADEXException = Nothing
+            Assert.True(Services.LocalServiceItem.StatusConnectToService(e), e?.ToString)
+            Assert.Null(Services.LocalServiceItem.StatusSubscribe(New MELRADEXFileIOShared.SubscribeRequest With {
+                .JobId = JobId, .RequestorJobId = JobId, .SubscriberType = MELRADEXCommon.MELRADEXProgramIds.ClientGUI,
+                .DetailsNeeded = MELRADEXFileIOShared.SubscribeRequest.StatusDetailFlags.JobDone}))
+        End Sub
+
+        ''' <summary>The first command received of the type (Nothing after the time).</summary>
+        Public Function Take(CommandType As MELRADEXFileIOShared.CommandRequest.CommandTypes, Seconds As Integer) As MELRADEXFileIOShared.CommandRequest
+            Dim Until As Date = Date.UtcNow.AddSeconds(Seconds)
+            Dim Cmd As MELRADEXFileIOShared.CommandRequest = Nothing
+            Do While Date.UtcNow < Until
+                If Received.TryTake(Cmd, 500) AndAlso Cmd.CommandType = CommandType Then Return Cmd
+            Loop
+            Return Nothing
+        End Function
+
+        ''' <summary>Sends a command to the job (WorkerJobId) through the hub; the hub's refusal, if any.</summary>
+        Public Function Send(Command As MELRADEXFileIOShared.CommandRequest) As MELRADEXExceptionData
+            Command.RequestId = Guid.NewGuid
+            Command.RequestorJobId = JobId
+            Command.RequestorUserId = Environment.UserName
+            Command.RequestorGroups = Environment.UserName
+            Return Services.LocalServiceItem.StatusSendCommand(Command)
+        End Function
+    End Class
 
     ''' <summary>Work with the agent running (its ComConfig.xml naming this computer written first).</summary>
     Friend Shared Sub WithAgent(Work As Action)
@@ -117,5 +169,44 @@ Public Class WorkerRunTests
                                           r.EventSeverity = SPIBase.EventSeverity.Event_Exception)
         Assert.Contains(Logs, Function(r) r.EventSeverity = SPIBase.EventSeverity.Event_JobFail)
         Assert.Empty(Directory.GetFileSystemEntries(Path.Combine(Root, "Dest")))
+    End Sub
+    <Fact>
+    Public Sub Preview_ListsTheWorkAndCopiesNothing_AndTheRunFromItCopiesWhatItListed()
+        Dim Db = NewWorkerDatabase()
+        File.WriteAllText(Path.Combine(Db.SourcePath, "a.txt"), "first")
+        File.WriteAllText(Path.Combine(Db.SourcePath, "b.txt"), "second file")
+        WithAgent(
+            Sub()
+                Dim PreviewId As Guid = Guid.NewGuid
+                StartRun(Db, PreviewId)
+                Dim WorkerJobId As Guid = ServiceSet.JobId
+                Dim DBGuid As New Guid(cSyncCommon.GetDatabaseGUID(False))
+                ' The scheduler that asked for the preview: it is told when the preview's list is
+                ' built (rsMonitorBldPrev), looks at it, and gives the go-ahead (eStartSync).
+                Dim Scheduler As New StatusClient(PreviewId)
+                Dim Listed As List(Of Preview) = Nothing
+                Dim DestAtPreview As String() = Nothing
+                Dim Asked As MELRADEXFileIOShared.CommandRequest = Nothing
+                Dim GoAhead As MELRADEXExceptionData = Nothing
+                Dim Server = Task.Run(
+                    Sub()
+                        Asked = Scheduler.Take(MELRADEXFileIOShared.CommandRequest.CommandTypes.rsMonitorBldPrev, 120)
+                        Using ctx = NewContext(Db.Name)
+                            Listed = ctx.Previews.ToList
+                        End Using
+                        DestAtPreview = Directory.GetFileSystemEntries(Db.DestPath)
+                        GoAhead = Scheduler.Send(New MELRADEXFileIOShared.CommandRequest With {
+                            .CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eStartSync, .JobId = WorkerJobId, .DBGuid = DBGuid})
+                    End Sub)
+                cSyncWatch.Mainline()
+                Server.Wait()
+                Assert.NotNull(Asked)
+                Assert.Null(GoAhead)
+                Assert.Empty(DestAtPreview)
+                Assert.Equal({"a.txt", "b.txt"}, From p In Listed Select p.FileName Order By FileName)
+                Assert.All(Listed, Sub(p) Assert.Equal(CByte(MELRADEXFileIOShared.FileTaskRequest.ActionRequests.actionCopy), p.FileAction))
+                Assert.Equal("first", File.ReadAllText(Path.Combine(Db.DestPath, "a.txt")))
+                Assert.Equal("second file", File.ReadAllText(Path.Combine(Db.DestPath, "b.txt")))
+            End Sub)
     End Sub
 End Class

@@ -137,6 +137,7 @@ Friend Module WorkerStart
         cSPI.cSPILog.DetailLevel = ServiceSet.LogDetailLevel
         cProgress = New Progress
         cProgress.InitializeJob(CStr(GetField(App, "m_paramSchedule")), SPIEnums.SyncObjectTypes.Schedule)
+        If SyncRunMode = SureSyncEnums.SyncRunModes.AutoPreview Then cProgress.WaitingForPreview = True
         ServiceSet.MinTimeOutForRequest = cSyncDBAccess.ControlValueGet("SPIAgent_MinTimeOut", 0)
         cProgress.SaveDBInfo()
         AdjTime = cSyncDBAccess.ControlValueGet("1HrDifferential", AdjTime)
