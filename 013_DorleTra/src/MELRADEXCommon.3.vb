@@ -280,7 +280,7 @@ Partial Public Class MELRADEXCommon
     If Not s_RunsOnMono OrElse Path Is Nothing Then Return Path
     Path = Path.Replace("\"c, "/"c)
     If Path.StartsWith("//?/UNC/", StringComparison.OrdinalIgnoreCase) Then
-      Path = Path.Substring(6)
+      Path = "/" & Path.Substring(7)
     ElseIf Path.StartsWith("//?/") OrElse Path.StartsWith("//./") Then
       Path = Path.Substring(4)
     End If
