@@ -27,12 +27,12 @@ Module Globals
 
   ' The selected archive version of a file (moved here from the older engine's MSPIFileSync, which
   ' is out of the build, where it is a structure; RootPathItem keeps one and tests it for Nothing,
-  ' so here it is a class).
+  ' so here it is a class). Its callers test both indexes for < 0 as "none found" (a new one holds none).
     Public Class ArchiveNativeVersion
         Public VersionCount As Integer              'Number of versions in VersionList
-        Public FileCacheIdx As Integer              'Index to archive file list cache
+        Public FileCacheIdx As Integer = -1         'Index to archive file list cache
         Public FileVersionNum As Integer            'This is the version# from the file name in the file list cache
-        Public SelVerIdx As Integer                 '1 based index to the selected archive version
+        Public SelVerIdx As Integer = -1            '1 based index to the selected archive version
         Public SelVersionNum As Integer             'This is the version# from the selected file name
         Public SelArchiveType As ArchInternalTypes
         Public SelAttr As Integer                   'File attributes for selected version.

@@ -273,6 +273,14 @@ End Class
         SkipTraceLogging = &H100
         Streamed = &H200
         Encrypted = &H400
+        ' The worker's flags (the older engine's names) that it sets in SecFlags: members here too,
+        ' so that a request carrying them can be sent.
+        ExcludeStandardDirectoryPermissions = SPI_SecurityDescriptor_Flags.ExcludeStandardDirectoryPermissions
+        ExcludeStandardFilePermissions = SPI_SecurityDescriptor_Flags.ExcludeStandardFilePermissions
+        GenerateCi = SPI_SecurityDescriptor_Flags.GenerateCi
+        GenerateEx = SPI_SecurityDescriptor_Flags.GenerateEx
+        SaveAuditing = SPI_SecurityDescriptor_Flags.SaveAuditing
+        TraceSecurity = SPI_SecurityDescriptor_Flags.TraceSecurity
     End Enum
 
     ' The older engine's flag names (a flag set of their own).
