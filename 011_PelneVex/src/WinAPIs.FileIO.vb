@@ -406,7 +406,9 @@ Partial Public Class MELRADEXEnums
     atPreview = 41
     atPrvFolder = 42
     atPrvRFile = 43
-    atRFile = 44
+    ' A file's version in an archive root (F): the file-IO service writes it as DateVersion, the
+    ' worker reads it back as eFile and keeps and thins it as atRFile (one value, ours).
+    atRFile = DateVersion
     atRootDir = 45
     Backup_Plus_Ext = 46
     Backup_Plus_Ext_Obsolete = 47
@@ -426,7 +428,7 @@ Partial Public Class MELRADEXEnums
     eDirAdd = 61
     eDirAddCr = 62
     eDirDel = 63
-    eFile = NormalFile
+    eFile = DateVersion
     eFileCr = 64
     eNotArchive = NormalFile
     iNoArchiveType = NormalFile

@@ -734,7 +734,9 @@ End Class
         DoNotUseCurrentFileLocation = &H20L
         FtpDirExists = &H40L
         GetAllHashesOnScan = &H80L
-        GetArchiveVersion = &H100L
+        ' The worker marks a path to an archive root ArchivedVersParam; the file-IO service writes
+        ' such a path as a new archive version (one bit).
+        GetArchiveVersion = ArchivedVersParam
         IgnoreSecurityRestore = &H200L
         IsHSMRoot = &H400L
         IsNTFSVolumeFlag = &H800L
