@@ -39,8 +39,10 @@ Imports DorleTra
         CreateOrUpdate
         CreateUpdateFile
         Delete
-        DeleteFile
-        DeleteFiles
+        ' The worker's deletes of one file (ThinBackups, an archive root's versions) are the
+        ' service's Delete_File; the members after them keep their own numbers.
+        DeleteFile = Delete_File
+        DeleteFiles = Delete + 2
         DeleteFolder
         Delete_Tempfiles
         DeltaBlock
@@ -96,8 +98,8 @@ Imports DorleTra
         ResumeMigration
         RouteRequest
         SPI_FileAction_Browse
-        SPI_FileAction_Delete
-        SQLBackup
+        SPI_FileAction_Delete = Delete_File
+        SQLBackup = SPI_FileAction_Browse + 2
         SQLBackupDb
         SQLDBackup
         SQLDBackupGetMedia
@@ -649,8 +651,10 @@ End Class
         Required
         ResultsActive
         SOURCENEWER
-        SPI_ActionResult_None
-        SUCCESS
+        ' The worker's path to act on in its own requests (an archive root's version to delete) is
+        ' the service's eNone (Busy); SUCCESS keeps its own number.
+        SPI_ActionResult_None = eNone
+        SUCCESS = SOURCENEWER + 2
         SharingViolation
         SkipAttr
         Skipped
