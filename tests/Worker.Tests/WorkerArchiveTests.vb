@@ -1,0 +1,58 @@
+Imports System.IO
+Imports Xunit
+Imports PelneVex
+Imports SyncSQLDBLib
+
+''' <summary>A job whose destination is an archive root: a changed file's versions kept there and
+''' thinned by the rule's archive rule.</summary>
+Public Class WorkerArchiveTests
+
+    Public Sub New()
+        AsANewProcess()
+    End Sub
+
+    ''' <summary>Makes Db's destination an archive root (its server licensed for archives) and gives
+    ''' the rule an archive rule of one interval: a day, one version.</summary>
+    Private Shared Sub ArchiveTheDestination(Db As WorkerDatabase)
+        Dim RuleId As Guid = Guid.NewGuid
+        Using ctx = NewContext(Db.Name)
+            ctx.ArchiveRules.Add(New ArchiveRule With {.ArchiveRuleId = RuleId, .ArchiveRuleName = "Daily", .ArchiveRetention = 86400 * 30, .RecentVersions = 1,
+                                 .AlterDate = Date.UtcNow, .AlterUser = "t"})
+            ctx.ArchiveRuleIntervals.Add(New SyncSQLDBLib.ArchiveRuleInterval With {.ArchiveRuleIntervalId = Guid.NewGuid.ToString, .ArchiveRuleId = RuleId, .IntervalEnd = 86400,
+                                         .MaxVersions = 1, .Flags = MFTEnums.ArchiveRuleInterval_Flags.IG_Days, .AlterDate = Date.UtcNow, .AlterUser = "t"})
+            ctx.RelationRules.Single.ArchiveRuleId = RuleId
+            Dim Dest = ctx.RootPaths.Single(Function(r) r.RootPathId = Db.DestRootId)
+            Dest.Flags = Dest.Flags Or MFTEnums.RootPath_Flags.Archive
+            Dim Srv = ctx.Servers.Single
+            Srv.LicensedUse = Srv.LicensedUse Or SyncFilesRoot.ServerLicensedUse.ProArchiveLic
+            Srv.Security2 = QuaroTo.MELRADEXServerSet.Servers_Security2_Calc(1, 0, 0, Srv.DateChecked, 0, 0, 0, Srv.SV_Type, 0, Srv.LicensedUse, Srv.ProductUse)
+            ctx.SaveChanges()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Archive_AChangedFilesOldVersionIsKeptInTheArchive_AndThinnedByItsRule()
+        Dim Db = NewWorkerDatabase()
+        ArchiveTheDestination(Db)
+        Dim Source As String = Path.Combine(Db.SourcePath, "a.txt")
+        Dim Version = Function(n As Integer) Path.Combine(Db.DestPath, $"a.txt~{n:0000}F.~~A")
+        File.WriteAllText(Source, "first")
+        WorkerRunTests.WithAgent(
+            Sub()
+                WorkerRunTests.RunJob(Db)
+                File.WriteAllText(Source, "first, changed")
+                File.SetLastWriteTimeUtc(Source, Date.UtcNow.AddMinutes(1))
+                WorkerRunTests.RunJob(Db)
+                ' the old version kept beside the new one
+                Assert.Equal("first", File.ReadAllText(Version(1)))
+                Assert.Equal("first, changed", File.ReadAllText(Version(2)))
+
+                ' a third version: the rule keeps one a day, so the oldest goes
+                File.WriteAllText(Source, "first, changed again")
+                File.SetLastWriteTimeUtc(Source, Date.UtcNow.AddMinutes(2))
+                Dim ExecId As Integer = WorkerRunTests.RunJob(Db)
+                Assert.Equal("first, changed again", File.ReadAllText(Version(3)))
+                Assert.False(File.Exists(Version(1)), $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
+            End Sub)
+    End Sub
+End Class
