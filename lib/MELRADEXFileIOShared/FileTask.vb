@@ -98,7 +98,6 @@ Imports DorleTra
         SPI_FileAction_Browse
         SPI_FileAction_Delete
         SQLBackup
-        SQLBackupDb
         SQLDBackup
         SQLDBackupGetMedia
         SQLDBackupIsFinished
@@ -108,7 +107,6 @@ Imports DorleTra
         SQLDRestore
         SQLDTransactionLogBackup
         SQLRestore
-        SQLRestoreDb
         SQLRestoreFile
         ScanRel
         SetAttr
@@ -180,6 +178,10 @@ Imports DorleTra
         eValidateArchive
         eValidateArchiveVer
         eValidateReplica
+        ' One request under two names: the worker's SQL protection steps (JobItem.GetNextSQLEvent)
+        ' send the database's backup and restore that FileTask dispatches as SqlBackup/SqlRestore.
+        SQLBackupDb = SQLBackup
+        SQLRestoreDb = SQLRestore
         ' The open of a copy's destinations on another computer, as FileTask.OpenFile names it (it
         ' makes that copy's CopyBlockTask); the copy sends it as OpenFiles.
         Transceive = OpenFiles
@@ -640,7 +642,6 @@ End Class
         OpenReadError
         OpenReadSharingViolation
         PathIsActive
-        PathIsBusy
         PathIsError
         PathNotFound
         PathVerified
@@ -723,6 +724,9 @@ End Class
         OK = SUCCESS
         SPI_ActionResult_Success = SUCCESS
         eSuccess = SUCCESS
+        ' The paths of a SQL protection step: the worker marks the database and its folder Found
+        ' (JobItem.BuildSQLFileTaskRequest), FileTask's SQL backup takes the paths it finds PathIsBusy.
+        PathIsBusy = Found
     End Enum
 
     <Flags()> Public Enum ActionPathFlags As Long

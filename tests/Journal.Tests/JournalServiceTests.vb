@@ -168,6 +168,15 @@ Public Class JournalServiceTests
             Assert.Equal(Monitor.RequestId, Answer.RequestId)
             Assert.NotNull(Answer.ExData)
             Assert.NotEmpty(Answer.ExData.Message)
+            ' A query of the volume's journal is answered as a query (the worker waits for that answer).
+            Dim Queries As New BlockingCollection(Of ResponseQueryJournal)
+            AddHandler Job.QueryJournal, Sub(q) Queries.Add(q)
+            Dim Query = Request(Job, RequestMonitor.RequestTypes.eQueryJournal, "Q:")
+            Item.JrnlQueueQueryJournal(Query)
+            Dim QueryAnswer As ResponseQueryJournal = Nothing
+            Assert.True(Queries.TryTake(QueryAnswer, 20000))
+            Assert.Equal(Query.RequestId, QueryAnswer.RequestId)
+            Assert.NotNull(QueryAnswer.ExData)
         End Using
     End Sub
 End Class
