@@ -331,7 +331,7 @@ Public Class SyncCommon
     If Not TypeOf RootId Is Guid Then Return CInt(RootId)
     Dim Result As Object = Nothing
     cADONet.ExecuteCmd("SELECT RootNumber FROM RootPaths WHERE RootPathId = @RootPathId", CommandType.Text, 600,
-                       New Object() {RootId}, New String() {"@RootPathId"}, Result, False)
+                       New Object() {RootId}, New String() {"@RootPathId"}, Result, True)
     Return If(Result Is Nothing OrElse IsDBNull(Result), 0, CInt(Result))
   End Function
 
@@ -475,7 +475,7 @@ Public Class SyncCommon
   Public Function NumPathsMonitoredByRelation(ByVal RelationId As Integer) As Integer
     Dim Result As Object = Nothing
     cADONet.ExecuteCmd("SELECT COUNT(*) FROM RootPaths WHERE RelationId = @RelationId AND EnableMonitoring <> 0", CommandType.Text, 600,
-                       New Object() {RelationId}, New String() {"@RelationId"}, Result, False)
+                       New Object() {RelationId}, New String() {"@RelationId"}, Result, True)
     Return If(Result Is Nothing OrElse IsDBNull(Result), 0, CInt(Result))
   End Function
 
