@@ -30,7 +30,7 @@ Public Class WorkerMonitorTests
     ''' <summary>
     ''' A monitor whose source volume has no change journal (here no volume is NTFS or ReFS, which
     ''' the journal needs): the job logs that for the root and monitors without the journal. Its
-    ''' start scan copies the source, then it stays in its interval, idle, until the program is
+    ''' start scan copies the source, then it stays in its interval (its schedule Busy), idle, until the program is
     ''' told to end (MELRADEX_TerminateProgram, the work-ready signal waking its loop).
     ''' </summary>
     <Fact>
@@ -55,6 +55,7 @@ Public Class WorkerMonitorTests
                 Dim Ended As Boolean
                 Dim RunningAfterItsScan As Boolean
                 Dim StatusAfterItsScan As SureSyncEnums.SyncStsTypes
+                Dim ScheduleStatus As String = ""
                 Dim Stopper = Task.Run(
                     Sub()
                         Dim Until As Date = Date.UtcNow.AddSeconds(60)
@@ -64,6 +65,9 @@ Public Class WorkerMonitorTests
                         Threading.Thread.Sleep(3000)
                         RunningAfterItsScan = Not Ended
                         StatusAfterItsScan = Job.SyncStatus
+                        Using ctx = NewContext(Db.Name)
+                            ScheduleStatus = ctx.Schedules.Find(Db.ScheduleId).Status
+                        End Using
                         Common.MELRADEX_TerminateProgram = True
                         Watch.SignalWorkIsReady()
                     End Sub)
@@ -76,6 +80,7 @@ Public Class WorkerMonitorTests
                 Assert.Equal("first", File.ReadAllText(Path.Combine(Db.DestPath, "a.txt")))
                 Assert.True(RunningAfterItsScan, $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
                 Assert.Equal(SureSyncEnums.SyncStsTypes.Idle, StatusAfterItsScan)
+                Assert.Equal(SureSyncEnums.ScheduleStatus_Busy, ScheduleStatus) ' in its interval
                 Assert.Contains(Logs, Function(r) r.EventCategory = SPIBase.EventCategory.JobCancelRequest)
             End Sub)
     End Sub
