@@ -59,7 +59,7 @@ Public Class WorkerMonitorTests
                 Dim Stopper = Task.Run(
                     Sub()
                         Dim Until As Date = Date.UtcNow.AddSeconds(60)
-                        Do Until File.Exists(Path.Combine(Db.DestPath, "a.txt")) OrElse Date.UtcNow > Until
+                        Do Until File.Exists(Path.Combine(Db.DestPath, "a.txt")) OrElse Ended OrElse Date.UtcNow > Until
                             Threading.Thread.Sleep(200)
                         Loop
                         Threading.Thread.Sleep(3000)
@@ -68,17 +68,19 @@ Public Class WorkerMonitorTests
                         Using ctx = NewContext(Db.Name)
                             ScheduleStatus = ctx.Schedules.Find(Db.ScheduleId).Status
                         End Using
-                        Common.MELRADEX_TerminateProgram = True
-                        Watch.SignalWorkIsReady()
+                        If RunningAfterItsScan Then
+                            Common.MELRADEX_TerminateProgram = True
+                            Watch.SignalWorkIsReady()
+                        End If
                     End Sub)
                 cSyncWatch.Mainline()
                 Ended = True
                 Stopper.Wait()
 
                 Dim Logs = WorkerRunTests.JobLogs(Db, ExecId)
+                Assert.True(RunningAfterItsScan AndAlso File.Exists(Path.Combine(Db.DestPath, "a.txt")), $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
                 Assert.Contains(Logs, Function(r) r.EventCategory = SPIBase.EventCategory.ConfigurationChanged AndAlso r.FileName = WinPath(Db.SourcePath))
                 Assert.Equal("first", File.ReadAllText(Path.Combine(Db.DestPath, "a.txt")))
-                Assert.True(RunningAfterItsScan, $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
                 Assert.Equal(SureSyncEnums.SyncStsTypes.Idle, StatusAfterItsScan)
                 Assert.Equal(SureSyncEnums.ScheduleStatus_Busy, ScheduleStatus) ' in its interval
                 Assert.Contains(Logs, Function(r) r.EventCategory = SPIBase.EventCategory.JobCancelRequest)
