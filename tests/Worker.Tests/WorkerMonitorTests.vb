@@ -30,8 +30,9 @@ Public Class WorkerMonitorTests
     ''' <summary>
     ''' A monitor whose source volume has no change journal (here no volume is NTFS or ReFS, which
     ''' the journal needs): the job logs that for the root and monitors without the journal. Its
-    ''' start scan copies the source, then it stays in its interval (its schedule Busy), idle, until the program is
-    ''' told to end (MELRADEX_TerminateProgram, the work-ready signal waking its loop).
+    ''' start scan copies the source, then it stays in its interval (its schedule Busy), idle,
+    ''' until the program is told to end (MELRADEX_TerminateProgram, the work-ready signal waking
+    ''' its loop).
     ''' </summary>
     <Fact>
     Public Sub Monitor_OnAVolumeWithoutAChangeJournal_LogsIt_CopiesByItsStartScan_AndRunsUntilTheProgramEnds()
