@@ -508,7 +508,7 @@ Friend Class JobItemsSet
                             ' during init. The real name replaces it only on success.
                             Using New SPIMutexWait(cSyncCommon.LockTables)
                                 m_JobList(m_ActiveRelIdx) = JobItem
-                                RelationNames.Add(Id, "Unknown")
+                                RelationNames(Id) = "Unknown"
                             End Using
                             If Not JobItem.InitializeRelation(Me, Id, 1, AdjTime) Then
                                 CurJobItem = Nothing
@@ -535,7 +535,7 @@ Friend Class JobItemsSet
                                 Dim JobItem As New JobItem
                                 Using New SPIMutexWait(cSyncCommon.LockTables)
                                     m_JobList(I) = JobItem
-                                    RelationNames.Add(j.RelationId, "Unknown")
+                                    RelationNames(j.RelationId) = "Unknown"
                                 End Using
                                 If Not JobItem.InitializeRelation(Me, j.RelationId, I, AdjTime) Then
                                     Continue For

@@ -60,6 +60,8 @@ Namespace SyncFilesRoot
             ' tSourceRootPath stays Nothing when SourceRootIdx is unknown. The row
             ' is then handled as destination-only, and DirFound comes from DestAttr.
             tSourceRootPath = Globals.CurJobItem.Roots.RootPathDictionary.Values.FirstOrDefault(Function(r) r.RootNumber = tPreviewEnm.Current.SourceRootIdx)
+            ' CreateFileTaskRequest marks the source path of the request by this global.
+            Globals.SourceRootPathForFile = tSourceRootPath
             Globals.ActnRuleNum = tPreviewEnm.Current.RuleNum
             SourceFileId = tPreviewEnm.Current.FileId
             Globals.ActnFlags = CType(tPreviewEnm.Current.Flags, FileTaskRequest.FileActionsFlags)

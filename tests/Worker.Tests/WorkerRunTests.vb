@@ -179,10 +179,9 @@ Public Class WorkerRunTests
             Sub()
                 Dim PreviewId As Guid = Guid.NewGuid
                 StartRun(Db, PreviewId)
-                Dim WorkerJobId As Guid = ServiceSet.JobId
                 Dim DBGuid As New Guid(cSyncCommon.GetDatabaseGUID(False))
                 ' The scheduler that asked for the preview: it is told when the preview's list is
-                ' built (rsMonitorBldPrev), looks at it, and gives the go-ahead (eStartSync).
+                ' built (rsMonitorBldPrev), looks at it, and gives the job that asked the go-ahead (eStartSync).
                 Dim Scheduler As New StatusClient(PreviewId)
                 Dim Listed As List(Of Preview) = Nothing
                 Dim DestAtPreview As String() = Nothing
@@ -196,7 +195,7 @@ Public Class WorkerRunTests
                         End Using
                         DestAtPreview = Directory.GetFileSystemEntries(Db.DestPath)
                         GoAhead = Scheduler.Send(New MELRADEXFileIOShared.CommandRequest With {
-                            .CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eStartSync, .JobId = WorkerJobId, .DBGuid = DBGuid})
+                            .CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eStartSync, .JobId = Asked.RequestorJobId, .DBGuid = DBGuid})
                     End Sub)
                 cSyncWatch.Mainline()
                 Server.Wait()
