@@ -460,8 +460,10 @@ End Class
         eStartSync
         eStatusRequest
         rsMonitorBldPrev
-        scTaskGetMasterArchive
-        scTaskListArchVersion
+        ' The worker's browse commands are the folder reads that its roots answer (NodeItem and
+        ' RootPathItem.BrowseFolderContents): folders list each name once, archives every version.
+        scTaskGetMasterArchive = eBrowseFolders
+        scTaskListArchVersion = eBrowseArchives
     End Enum
 
     <Flags()> Public Enum CommandFlags
