@@ -210,7 +210,9 @@ Partial Public Class MELRADEXCommon
         SureArchive = 105
         SureArchive2GO = 106
         SyncDLL = 107
-        SyncFiles = SureSync
+        ' The worker's own product (AppInit's common object): the current SureSync, which
+        ' ProductCategoryFromId and the trace prefix know (the first SureSync id is known to neither).
+        SyncFiles = SureSync9
         SyncToGo = 108
         ' 016's names (the file-IO service): the products of its clients; numbers ours.
         MELRADEXFileIOAPI = 109
