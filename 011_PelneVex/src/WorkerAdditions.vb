@@ -133,9 +133,12 @@ Public Class SureSyncEnums
     SyncCanceled = 33
     Sync_Cancelled = 33
     JobCanceled = 33
-    CanceledE = 34
+    ' A job cancelled whole (eixTerminate: by a command, or by the program) stays cancelled to its
+    ' end (Mainline keeps CanceledE, else completes it) and is logged as cancelled by its operator
+    ' (or "System"): one status under three names.
+    CanceledE = eixTerminate
     CanceledByOperator = 35
-    stsCanceled_Operator = 35
+    stsCanceled_Operator = eixTerminate
     UserCancel = 36
     UserCancelService = 37
     eCancelAll = 38

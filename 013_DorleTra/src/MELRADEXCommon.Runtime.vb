@@ -1,11 +1,13 @@
 ' Added by the runtime helper (issue 9): members of the common class that 027 SyncObjSecurityLib
 ' names and nobody holds.
 Partial Public Class MELRADEXCommon
-    ''' <summary>Every right a security row can grant: enable, read, write, full control and both overrides.</summary>
+    ''' <summary>Every right a security row can grant: enable, read, write, full control and both overrides,
+    ''' and the rights a running job's commands ask for (browse, cancel).</summary>
     Public Const SPI_CONST_ENABLE_ALL_RIGHTS As Integer = PelneVex.MELRADEXEnums.PermissionGrantedFlags.Enable Or
         PelneVex.MELRADEXEnums.PermissionGrantedFlags.Read Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.Write Or
         PelneVex.MELRADEXEnums.PermissionGrantedFlags.FullControl Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideAdd Or
-        PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete
+        PelneVex.MELRADEXEnums.PermissionGrantedFlags.OverrideDelete Or
+        PelneVex.MELRADEXEnums.PermissionGrantedFlags.eCanBrowseFolders Or PelneVex.MELRADEXEnums.PermissionGrantedFlags.eCanCancelSyncsB
 
     ''' <summary>
     ''' Message numbers 027 names; their texts are not among the message resources of the first

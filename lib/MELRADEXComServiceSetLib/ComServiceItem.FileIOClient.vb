@@ -140,8 +140,10 @@ Partial Public Class ComServiceItem
         Browse.ExceptionData = New MELRADEXExceptionData(Reason)
     End Sub
 
-    ''' <summary>Sends the completion of a command back through the status hub.</summary>
+    ''' <summary>Sends the completion of a command back through the status hub, to the program that
+    ''' sent it (the hub routes a completion by its JobId).</summary>
     Public Function StatusSendCommandCompletion(Command As CommandRequest) As MELRADEXExceptionData
+        Command.JobId = Command.RequestorJobId
         Return Refused(StatusCall(Function(Channel) Channel.SendCommandCompletion(Command)))
     End Function
 

@@ -50,7 +50,10 @@ End Enum
         DetailSchedulerInfo = &H800000
         DetailsAgents = &H1000000
         DetailsScheduler = &H2000000
-        JobDone = &H4000000
+        ' The worker's local service asks for its job's end with JobDone: the end's parts (JobInfo and
+        ' Messages, Progress.JobCompleted) pass the worker's SendStatus, and its status timer runs, under
+        ' bit 2 alone.
+        JobDone = Summary
         StepDone = &H8000000
         LockAgentStatus = &H10000000
         LockStatus = &H20000000
@@ -451,8 +454,10 @@ End Class
         eAlterTrace
         eBrowseArchives
         eBrowseFolders
-        eCancelPackage
-        eGetAlertStats
+        ' The worker's name for the Cancel that the status window (030) and the endpoint (024) send
+        ' a job's run: one command under two names (the members after it keep their numbers).
+        eCancelPackage = Cancel
+        eGetAlertStats = eBrowseFolders + 2
         eGetEffectiveRights
         eReScanBackup
         eReScanSubFolder

@@ -30,6 +30,15 @@ Public Module WorkerTestBase
         For Each Field As String In {"_LocalMachineName", "_LocalMachineClusterName"}
             GetType(MachineName).GetField(Field, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Environment.MachineName)
         Next
+        ' The tests' one with the worker's program id, as AppInit's carries it (the status hub keeps
+        ' a job's publication, and routes commands to it, only from the worker), past its
+        ' constructor's signature check as in Init.
+        If Not MELRADEXCommonSource.IsMELRADEXCommonInitialized Then
+            Try
+                cSPI = New SPIBase("Tests", SPIBase.ProductIds.None, "1.0", SPIBase.MELRADEX_AssemblyFileVersion(), False, SPIBase.MELRADEXProgramIds.SyncFiles)
+            Catch ex As Exception
+            End Try
+        End If
         Init()
     End Sub
 
