@@ -45,7 +45,9 @@ Partial Public Class ComServiceItem
                 Dim Reply As FileIOConnectData
                 Using New OperationContextScope(CType(m_FileIOChannel, IContextChannel))
                     SetSourceHeaders()
-                    Reply = m_FileIOChannel.ConnectToService(0, AccessName, JobId, JobDisplayId, ClientData)
+                    SyncLock m_FileIOCallLock
+                        Reply = m_FileIOChannel.ConnectToService(0, AccessName, JobId, JobDisplayId, ClientData)
+                    End SyncLock
                 End Using
                 If Reply IsNot Nothing AndAlso Reply.ExData IsNot Nothing Then Throw Reply.ExData.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
                 If Reply IsNot Nothing Then FileSvcDLLVersion = If(Reply.VersionString, "")

@@ -15,6 +15,13 @@ Partial Public Class ComServiceItem
     Public Delegate Function FileIOFileTaskRequestDelegate(Request As FileTaskRequest, WaitForReply As Boolean, TimeoutMS As Integer) As FileTaskRequest
 
     Private m_FileIOChannel As IFileIOService
+    ''' <summary>
+    ''' Held over each call on the file-IO channel that waits for its reply (StatusCall and JrnlCall
+    ''' hold their channels' own): Mono's duplex client channel hands each reply that arrives to the
+    ''' call that asked first, from a queue that it does not lock, so two such calls at once on one
+    ''' channel can take each other's reply or lose one (that call then fails on its timeout).
+    ''' </summary>
+    Private ReadOnly m_FileIOCallLock As New Object
 
     ''' <summary>Set while the agent asks that new file copies wait until its current copy ends.</summary>
     Public Property DelayFileCopies As Boolean
@@ -63,7 +70,9 @@ Partial Public Class ComServiceItem
             Using New OperationContextScope(CType(Channel, IContextChannel))
                 SetSourceHeaders()
                 SharedHelper.SetFileTaskHeaders(Request)
-                Reply = Channel.FileIORequestWithReply(Request)
+                SyncLock m_FileIOCallLock
+                    Reply = Channel.FileIORequestWithReply(Request)
+                End SyncLock
             End Using
             If Reply IsNot Nothing AndAlso Reply.exData IsNot Nothing Then
                 Request.exData = Reply.exData
@@ -128,7 +137,9 @@ Partial Public Class ComServiceItem
         Dim Channel As IFileIOService = FileIOChannel()
         Using New OperationContextScope(CType(Channel, IContextChannel))
             SetSourceHeaders()
-            Return Channel.GetServiceStatus(ParentClass.JobId, ParentClass.m_clsMELRADEX.MELRADEXProgramId, MachineName.LocalMachine.ComputerName)
+            SyncLock m_FileIOCallLock
+                Return Channel.GetServiceStatus(ParentClass.JobId, ParentClass.m_clsMELRADEX.MELRADEXProgramId, MachineName.LocalMachine.ComputerName)
+            End SyncLock
         End Using
     End Function
 
@@ -137,7 +148,9 @@ Partial Public Class ComServiceItem
         Dim Channel As IFileIOService = FileIOChannel()
         Using New OperationContextScope(CType(Channel, IContextChannel))
             SetSourceHeaders()
-            Return Channel.GetCopyProgress(New CopyProgressRequest With {.JobId = ParentClass.JobId})
+            SyncLock m_FileIOCallLock
+                Return Channel.GetCopyProgress(New CopyProgressRequest With {.JobId = ParentClass.JobId})
+            End SyncLock
         End Using
     End Function
 

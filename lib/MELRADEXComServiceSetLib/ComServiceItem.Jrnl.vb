@@ -8,6 +8,8 @@ Imports MELRADEXFileIOShared
 Partial Public Class ComServiceItem
 
     Private ReadOnly m_JrnlLock As New Object
+    ''' <summary>Held over each call on the journal channel (see m_FileIOCallLock).</summary>
+    Private ReadOnly m_JrnlCallLock As New Object
     Private m_JrnlFactory As DuplexChannelFactory(Of ISPIFileJrnl)
     Private m_JrnlChannel As ISPIFileJrnl
     Private m_JrnlTracingService As RequestTrace.RequestTypes
@@ -74,7 +76,9 @@ Partial Public Class ComServiceItem
         Try
             Using New OperationContextScope(CType(Channel, IContextChannel))
                 SetSourceHeaders()
-                Return ServiceCall(Channel)
+                SyncLock m_JrnlCallLock
+                    Return ServiceCall(Channel)
+                End SyncLock
             End Using
         Catch ex As Exception When (TypeOf ex Is CommunicationException AndAlso Not TypeOf ex Is FaultException) OrElse TypeOf ex Is TimeoutException
             JrnlDropConnection()

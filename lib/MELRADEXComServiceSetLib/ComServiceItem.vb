@@ -16,6 +16,8 @@ Partial Public Class ComServiceItem
     Implements IDisposable
 
     Private ReadOnly m_StatusLock As New Object
+    ''' <summary>Held over each call on the status channel (see m_FileIOCallLock).</summary>
+    Private ReadOnly m_StatusCallLock As New Object
     Private m_StatusFactory As DuplexChannelFactory(Of ISPIStatus)
     Private m_StatusChannel As ISPIStatus
 
@@ -192,7 +194,9 @@ Partial Public Class ComServiceItem
         Try
             Using New OperationContextScope(CType(Channel, IContextChannel))
                 SetSourceHeaders()
-                Return ServiceCall(Channel)
+                SyncLock m_StatusCallLock
+                    Return ServiceCall(Channel)
+                End SyncLock
             End Using
         Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
             If DropOnFailure AndAlso Not TypeOf ex Is FaultException Then StatusConnectionLost(ex)

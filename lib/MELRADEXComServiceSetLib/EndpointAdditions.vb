@@ -70,7 +70,9 @@ Partial Public Class ComServiceItem
             Dim Result As MELRADEXExceptionData
             Using New OperationContextScope(CType(Channel, IContextChannel))
                 SetSourceHeaders()
-                Result = Channel.ExecuteRequest(New RequestTrace With {.RequestId = Guid.NewGuid, .RequestType = value, .JobId = ParentClass.JobId, .JobDisplayId = ParentClass.JobDisplayId})
+                SyncLock m_FileIOCallLock
+                    Result = Channel.ExecuteRequest(New RequestTrace With {.RequestId = Guid.NewGuid, .RequestType = value, .JobId = ParentClass.JobId, .JobDisplayId = ParentClass.JobDisplayId})
+                End SyncLock
             End Using
             If Result IsNot Nothing Then Throw Result.CreateMELRADEXException(ParentClass.m_clsMELRADEX)
             m_TracingIOService = value

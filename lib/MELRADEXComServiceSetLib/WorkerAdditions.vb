@@ -44,7 +44,9 @@ Partial Public Class ComServiceItem
         Dim Channel As IFileIOService = FileIOChannel()
         Using New OperationContextScope(CType(Channel, IContextChannel))
             SetSourceHeaders()
-            Return Channel.SetCredentials(Credentials)
+            SyncLock m_FileIOCallLock
+                Return Channel.SetCredentials(Credentials)
+            End SyncLock
         End Using
     End Function
 End Class
