@@ -498,15 +498,7 @@ Partial Public Class TaskQueueManager
         ' Detached and deleted rows are not counted, so RemoveFileId must skip them in the same
         ' way.
         If FileActionsRow Is Nothing OrElse FileActionsRow.RowState = DataRowState.Detached OrElse FileActionsRow.RowState = DataRowState.Deleted Then Return
-        With FileActionsRow
-            'Add busy file ID to indexes
-            If m_BusyFileIds.ContainsKey(.FileId) Then
-                m_BusyFileIds(.FileId) += 1
-            Else
-                m_BusyFileIds.Add(.FileId, 1)
-                _BusyFileIds.Add(.FileId)
-            End If
-        End With
+        AddFileId(FileActionsRow.FileId)
     End Sub
 
     Private Sub RemoveFileId(ByVal FileActionsRow As FileActionsRow)
@@ -521,16 +513,7 @@ Partial Public Class TaskQueueManager
             OldFileId = FileActionsRow.FileId
         End If
 
-        'Remove busy file ID from indexes
-        If m_BusyFileIds.ContainsKey(OldFileId) Then
-            m_BusyFileIds(OldFileId) -= 1
-            ' When the count reaches zero, the FileId is dropped from both the dictionary and the
-            ' set.
-            If m_BusyFileIds(OldFileId) <= 0 Then
-                m_BusyFileIds.Remove(OldFileId)
-                _BusyFileIds.Remove(OldFileId)
-            End If
-        End If
+        RemoveFileId(OldFileId)
     End Sub
 
     ''' <summary>
@@ -539,7 +522,16 @@ Partial Public Class TaskQueueManager
     ''' </summary>
     Private Sub AddFileId(ByVal FileActionsRow As Object)
         If FileActionsRow Is Nothing OrElse TypeOf FileActionsRow Is FileActionsRow Then AddFileId(CType(FileActionsRow, FileActionsRow)) : Return
-        Dim FileId As Integer = CInt(FileActionsRow.FileId)
+        AddFileId(CInt(FileActionsRow.FileId))
+    End Sub
+
+    Private Sub RemoveFileId(ByVal FileActionsRow As Object)
+        If FileActionsRow Is Nothing OrElse TypeOf FileActionsRow Is FileActionsRow Then RemoveFileId(CType(FileActionsRow, FileActionsRow)) : Return
+        RemoveFileId(CInt(FileActionsRow.FileId))
+    End Sub
+
+    'Add busy file ID to indexes
+    Private Sub AddFileId(ByVal FileId As Integer)
         If m_BusyFileIds.ContainsKey(FileId) Then
             m_BusyFileIds(FileId) += 1
         Else
@@ -548,11 +540,12 @@ Partial Public Class TaskQueueManager
         End If
     End Sub
 
-    Private Sub RemoveFileId(ByVal FileActionsRow As Object)
-        If FileActionsRow Is Nothing OrElse TypeOf FileActionsRow Is FileActionsRow Then RemoveFileId(CType(FileActionsRow, FileActionsRow)) : Return
-        Dim FileId As Integer = CInt(FileActionsRow.FileId)
+    'Remove busy file ID from indexes
+    Private Sub RemoveFileId(ByVal FileId As Integer)
         If m_BusyFileIds.ContainsKey(FileId) Then
             m_BusyFileIds(FileId) -= 1
+            ' When the count reaches zero, the FileId is dropped from both the dictionary and the
+            ' set.
             If m_BusyFileIds(FileId) <= 0 Then
                 m_BusyFileIds.Remove(FileId)
                 _BusyFileIds.Remove(FileId)
