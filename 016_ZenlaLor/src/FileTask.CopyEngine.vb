@@ -359,14 +359,17 @@ Partial Friend Class FileTask
     ''' <summary>
     ''' Opens every destination of the split. The local ones are opened side by side, each through
     ''' AsyncOpenDestination (OpenDestination); each other computer gets an OpenFiles request for
-    ''' its destinations, sent while the local files open. Returns False when a destination did not
-    ''' open; an error of this task itself is left on the task request.
+    ''' its destinations, sent while the local files open. A compare's destinations are read, never
+    ''' created: the local ones are opened as they are (OpenCompareDestination), and the other
+    ''' computers' are left to CalculateFileHash's own request. Returns False when a destination did
+    ''' not open; an error of this task itself is left on the task request.
     ''' </summary>
     Private Function OpenDestinations(ByVal SourceHandle As IntPtr) As Boolean
         Dim RoutineEntry As Integer
         Dim AllOpened As Boolean = True
         Dim LocalHandles As New List(Of WaitHandle)
         Dim RemoteHandles As New List(Of WaitHandle)
+        Dim IsCompare As Boolean = (m_TaskRequest.FileAction = FileTaskRequest.ActionRequests.Compare_File_Dest)
 
         Try
             RoutineEntry = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".OpenDestinations", -2)
@@ -376,7 +379,7 @@ Partial Friend Class FileTask
             Dim RemoteSends As New List(Of IAsyncResult)
             Dim RemoteRequests As List(Of FileTaskRequest)
             Using New MELRADEXMutexWait(m_LockCopyDests)
-                RemoteRequests = If(m_CopyRemoteDests Is Nothing, New List(Of FileTaskRequest), m_CopyRemoteDests.Values.ToList)
+                RemoteRequests = If(m_CopyRemoteDests Is Nothing OrElse IsCompare, New List(Of FileTaskRequest), m_CopyRemoteDests.Values.ToList)
             End Using
             For Each DestRequest As FileTaskRequest In RemoteRequests
                 DestRequest.FileAction = FileTaskRequest.ActionRequests.OpenFiles
@@ -389,6 +392,7 @@ Partial Friend Class FileTask
             Next
 
             Dim Opener As New AsyncOpenDestination(AddressOf OpenDestination)
+            If IsCompare Then Opener = New AsyncOpenDestination(AddressOf OpenCompareDestination)
             Dim LocalOpens As New List(Of IAsyncResult)
             For Each ap As ActionPath In DestinationPaths(m_CopyLocalDest).Where(Function(p) IsCopyPathActive(p)).ToList
                 Dim OpenResult As IAsyncResult = Opener.BeginInvoke(ap, SourceHandle, m_TaskId, Nothing, ap)
@@ -448,6 +452,29 @@ Partial Friend Class FileTask
         End Try
 
         Return AllOpened
+    End Function
+
+    ''' <summary>
+    ''' Opens one local destination of a compare as the compare opens its source: the existing file,
+    ''' read and shared for reading, so that CalculateFileHash and CompareFile read it and nothing
+    ''' changes it. Its FileIOItem is registered under the path's FileIOGuid, as OpenDestination
+    ''' registers a copy's; a failure is recorded on the path.
+    ''' </summary>
+    Private Function OpenCompareDestination(ByVal ActnPath As ActionPath, ByVal SourceHandle As IntPtr, ByVal OriginFileTaskId As Guid) As Boolean
+        Dim FileIO As FileIOItem = FileIOItem.CreateFileIOItem(JobState, OriginFileTaskId, DataBlockSize, ThreadPoolClass)
+        FileIO.TraceLogId = m_TaskRequest.JobDisplayId
+        If Not OpenFile(FileIO, ActnPath, New MELRADEXPathInfo(FullPath(ActnPath)), PelneVex.MELRADEXEnums.AccessFlags.GenericRead, IntPtr.Zero, PelneVex.MELRADEXEnums.ShareFlags.Read,
+                        PelneVex.MELRADEXEnums.CreationFlags.OpenExisting, PelneVex.MELRADEXEnums.FileFlags.BackupSemantics Or PelneVex.MELRADEXEnums.FileFlags.SequentialScan, ActnPath.OpenFlags) Then
+            InvalidateFileCopy(ActnPath, MELRADEXCommonSource.MELRADEX_Msg(2465, {}), Nothing)
+            FileIOItem.DisposeFileIOClass(FileIO)
+            Return False
+        End If
+        Using MELRADEXReaderWriterWait.CreateWriteLock(m_LockCopyLocalFileIOItems)
+            ActnPath.FileIOGuid = FileIO.FileIOGuid
+            m_TaskRequest.ActionPaths(ActnPath.IdxPath).FileIOGuid = FileIO.FileIOGuid
+            m_CopyLocalFileIOItems.Add(FileIO.FileIOGuid, FileIO)
+        End Using
+        Return True
     End Function
 
     ''' <summary>

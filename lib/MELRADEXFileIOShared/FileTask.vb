@@ -671,8 +671,10 @@ End Class
         UsnNotFound
         Warning
         actionBeforeRenameCreateDir
-        eCompleted
-        eOpenerr
+        ' A path whose hash CalculateFileHash has read is one that the compare then judges (it takes
+        ' Success_Compare and Waiting paths); the members after it keep their numbers.
+        eCompleted = Success_Compare
+        eOpenerr = actionBeforeRenameCreateDir + 2
         eSkipped
         eSourceNotFound
         eTransferErr

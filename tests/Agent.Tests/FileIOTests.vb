@@ -78,7 +78,11 @@ Public Class FileIOTests
 
     ''' <summary>A request of this set's job to this computer's service, sent and waited for as the worker does.</summary>
     Private Function Send(Action As FileTaskRequest.ActionRequests, SourcePathIdx As Integer, FileName As String, IsFolder As Boolean, ParamArray Paths As ActionPath()) As FileTaskRequest
-        Dim Request As New FileTaskRequest With {.RequestId = Guid.NewGuid, .FileAction = Action, .JobId = m_Client.JobId, .JobDisplayId = m_Client.JobDisplayId,
+        Return Send(Action, 0, SourcePathIdx, FileName, IsFolder, Paths)
+    End Function
+
+    Private Function Send(Action As FileTaskRequest.ActionRequests, Flags As FileTaskRequest.RequestFlags, SourcePathIdx As Integer, FileName As String, IsFolder As Boolean, ParamArray Paths As ActionPath()) As FileTaskRequest
+        Dim Request As New FileTaskRequest With {.RequestId = Guid.NewGuid, .FileAction = Action, .Flags = Flags, .JobId = m_Client.JobId, .JobDisplayId = m_Client.JobDisplayId,
                                                  .ComServerName = Service.ComServerName, .ComServiceAccessName = Service.AccessName,
                                                  .PrimaryFileName = FileName, .Subfolder = "", .IsFolder = IsFolder, .SourcePathIdx = SourcePathIdx, .ActionPaths = Paths}
         Dim Done As FileTaskRequest = Service.FileIOFileTaskRequest(Request, True, 60000)
@@ -123,6 +127,34 @@ Public Class FileIOTests
             Assert.Equal(MELRADEXCommon.EventSeverity.Info, Done.ActionPaths(1).ResultEx.EventSeverity)
             Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Dest, Name)))
             Assert.Equal(Info.LastWriteTimeUtc, File.GetLastWriteTimeUtc(Path.Combine(Dest, Name)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub CompareReportsEachDestinationAndLeavesItAsItWas()
+        Dim Source = NewFolder("src"), Dest = NewFolder("dst")
+        File.WriteAllText(Path.Combine(Source, "report.txt"), "the report of May")
+        ' A compare needs the source to itself (SourceFileIsLocked). Its verdict on each destination
+        ' is the path's event, and the result that event gives (Info: Complete_True, Warning: Fatal_FTPError).
+        For Each Report In {"the report of May", "the report of June"}
+            File.WriteAllText(Path.Combine(Dest, "report.txt"), Report)
+            Dim SourcePath = NewPath(0, Source, "report.txt", True)
+            SourcePath.SuperOpenParams.CurFileSize = New FileInfo(Path.Combine(Source, "report.txt")).Length
+            Dim Done = Send(FileTaskRequest.ActionRequests.Compare_File_Dest, FileTaskRequest.RequestFlags.SourceFileIsLocked, 0, "report.txt", False, SourcePath, NewPath(1, Dest, "report.txt", False))
+            Assert.True(Done.ex Is Nothing, If(Done.ex Is Nothing, "", Done.ex.ToString))
+            Dim Result = Done.ActionPaths(1)
+            Assert.NotNull(Result.ResultEx)
+            If Report.EndsWith("May") Then
+                Assert.Equal(ActionPath.ActionResults.Complete_True, Result.ActionResult)
+                Assert.Equal(MELRADEXCommon.EventSeverity.Info, Result.ResultEx.EventSeverity)
+                Assert.Contains("Destination matches source.", Result.ResultEx.Message)
+            Else
+                Assert.Equal(ActionPath.ActionResults.Fatal_FTPError, Result.ActionResult)
+                Assert.Equal(MELRADEXCommon.EventSeverity.Warning, Result.ResultEx.EventSeverity)
+                Assert.Contains("Destination data does not match source data.", Result.ResultEx.Message)
+            End If
+            ' The compare only reads its destination.
+            Assert.Equal(Report, File.ReadAllText(Path.Combine(Dest, "report.txt")))
         Next
     End Sub
 
