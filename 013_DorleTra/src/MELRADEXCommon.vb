@@ -231,7 +231,7 @@ Partial Public Class MELRADEXCommon
         End Set
     End Property
 
-    Private _MELRADEX_LogEventAppName As String
+    Private _MELRADEX_LogEventAppName As String = ""
     Public Property MELRADEX_LogEventAppName() As String
         Get
             Return _MELRADEX_LogEventAppName

@@ -41,6 +41,41 @@ Public Class WorkerTests
         End Using
     End Sub
 
+    ''' <summary>Under Mono, Command() reads the runtime's main arguments: this sets them as a start does.</summary>
+    <Runtime.InteropServices.DllImport("__Internal")>
+    Private Shared Function mono_runtime_set_main_args(argc As Integer, argv As String()) As Integer
+    End Function
+
+    <Fact>
+    Public Sub ProcessCommandLine_TakesTheWholeValueOfASwitchThatHoldsABlank()
+        InitWorker()
+        Dim App As New AppInitializeSyncFiles
+        ' The arguments of a process that a shell started with /R"Studio files".
+        mono_runtime_set_main_args(2, {"SyncFiles.exe", "/RStudio files"})
+        Assert.True(CBool(Invoke(App, "ProcessCommandLine")))
+        Assert.Equal("Studio files", GetField(App, "m_paramRelation"))
+    End Sub
+
+    <Fact>
+    Public Sub Start_OfARelationThatDoesNotExist_LeavesItsReasonInTheEventLog()
+        Dim Db = NewWorkerDatabase()
+        Dim App = CommandLine(Db)
+        SetField(App, "m_paramSchedule", "")
+        SetField(App, "m_paramRelation", "Night backups")
+        ' Mono's local event log, in a folder of this test's own.
+        Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Path.Combine(Path.GetTempPath(), "WorkerTests", Guid.NewGuid.ToString("N")))
+        Try
+            WorkerRunTests.WithAgent(Sub() Assert.False(StartJob(App)))
+            Using Log As New EventLog("Application")
+                ' The refusal's reason as MakeJobBusy gives it (messages 4704 and 4705).
+                Dim Reason As String = String.Format(SPI_Msg(4704), "Night backups") & String.Format(SPI_Msg(4705), SyncObjTypeName)
+                Assert.Contains(Log.Entries.Cast(Of EventLogEntry), Function(e) e.Message.EndsWith(Reason))
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", Nothing)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MakeJobBusy_MarksTheScheduleBusy_AndRefusesASecondStartOfIt()
         Dim Db = NewWorkerDatabase()
