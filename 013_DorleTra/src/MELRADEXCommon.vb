@@ -280,7 +280,7 @@ Partial Public Class MELRADEXCommon
             ' Every ProductIds member must appear in this Select Case, or it ends in the Throw
             ' below. MigratePro has no 9 entry.
             Case ProductIds.SureSync7, ProductIds.SureSync8, ProductIds.SureSync9 : Return ProductCategories.SureSync
-            Case ProductIds.MigratePro7, ProductIds.MigratePro8 : Return ProductCategories.MigratePro
+            Case ProductIds.MigratePro, ProductIds.MigratePro7, ProductIds.MigratePro8 : Return ProductCategories.MigratePro
             Case ProductIds.SyncLockStatus7, ProductIds.SyncLockStatus8, ProductIds.SyncLockStatus9 : Return ProductCategories.SyncLockStatus
             Case ProductIds.MELRADEXComService7, ProductIds.MELRADEXComService8, ProductIds.MELRADEXComService9 : Return ProductCategories.MELRADEXComService
             Case ProductIds.SQLProtect7, ProductIds.SQLProtect8, ProductIds.SQLProtect9 : Return ProductCategories.SQLProtect

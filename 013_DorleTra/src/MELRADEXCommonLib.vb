@@ -196,11 +196,12 @@ Partial Public Class MELRADEXCommon
         ' The configurations that the status monitor (021) reads in the MFT category.
         SchedulingService = 69
         MFTHubService = 70
-        ' The log viewer's (026) name.
-        Sync = SureSync
-        ' The status window's (030) names.
-        ProdSureSync = SureSync
-        ProdMigratePro = MigratePro
+        ' The log viewer's (026) name: the current sync product, as the worker's (SyncFiles below).
+        Sync = SureSync9
+        ' The status window's (030) names: the current sync and migration products (the migration
+        ' product has no 9).
+        ProdSureSync = SureSync9
+        ProdMigratePro = MigratePro8
         ' 009's names (the worker)
         FileEnterprise = 100
         FileShortcut = 101
@@ -284,7 +285,9 @@ Partial Public Class MELRADEXCommon
         EventLogViewer = 107
         EyeOnFiles = 108
         FileProcessor_ActiveSyncServer = 109
-        JobAgent = 110
+        ' The worker (009), which runs a job and publishes its whole status: the hub takes a job
+        ' agent's JobStatus whole (its completion time with it).
+        JobAgent = SyncFiles
         MELRADEXCalendar = 111
         MELRADEXCallback_Bus = 112
         MELRADEXComFinishedTrigger = 113

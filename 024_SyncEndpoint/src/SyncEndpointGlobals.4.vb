@@ -264,7 +264,7 @@ Partial Friend Module SyncEndpointGlobals
                     End If
                 End If
 
-                If g_SyncEndpointWindow.TraceClientJournal Then
+                If g_SyncEndpointWindow.TraceClientIO Then
                     If g_SyncEndpointWindow.TraceClientWrap Then
                         Args &= " /TIW"
                     Else

@@ -231,14 +231,18 @@ Partial Public Class ComServiceItem
         Return StatusCall(Function(Channel) Channel.Publish(PublisherInfo))
     End Function
 
-    ''' <summary>Sends a command through the status service to the job or program it names.</summary>
+    ''' <summary>
+    ''' Sends a command through the status service to the job or program it names. The hub's answer
+    ''' (its refusal, or Nothing) is also the request's ExData, where the senders read it.
+    ''' </summary>
     Public Function StatusSendCommand(CommandRequest As CommandRequest) As MELRADEXExceptionData
         ' Who asks, filled in as StatusSubscribe does: the hub keeps the asker's subscription by it.
         With CommandRequest
             If .RequestorJobId = Guid.Empty Then .RequestorJobId = ParentClass.SourceId
             If Len(.RequestorMachine) = 0 Then .RequestorMachine = MachineName.LocalMachine.ComputerName
         End With
-        Return StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
+        CommandRequest.ExData = StatusCall(Function(Channel) Channel.SendCommand(CommandRequest))
+        Return CommandRequest.ExData
     End Function
 
     Public Function StatusGetServiceStatus(JobId As Guid, ProgramType As Integer, ClientFlags As Integer) As StatusServiceStatus

@@ -24,7 +24,9 @@ End Enum
         ' AllJobMonitoring.
         Summary = &H2
         JobList = &H1
-        JobDetail = &H8000
+        ' The endpoint's (024) name for the job summaries that the hub sends (Summary): its jobs'
+        ' status.
+        JobDetail = Summary
         ExecDetail = &H8
         ' The status monitor's (021) name for the job summaries that the hub sends (Summary).
         HistoryDetail = Summary

@@ -118,6 +118,14 @@ namespace System.Windows.Controls
     public class ContextMenu : Primitives.MenuBase { }
     public class MenuItem : HeaderedItemsControl { }
     public class GridSplitter : Primitives.Thumb { }
+    // The element types of the endpoint's window (024), whose static fields its globals' status
+    // and connection handlers read (through the Telerik stand-in's tab classes).
+    public class TabControl : Primitives.Selector { }
+    public class TabItem : HeaderedContentControl { }
+}
+namespace System.Windows.Documents
+{
+    public class Hyperlink { }
 }
 namespace System.Windows.Controls.Primitives
 {

@@ -22,7 +22,8 @@ Imports SyviRel
 ''' 024's tray program behind the signature check: started as its window starts it (AppInit) on a
 ''' local model database on the stand-in and a configuration of this computer, then its jobs: a
 ''' change set downloaded from a scheduler mirrored into the local database, the monitored jobs
-''' made from it, the status window's command line of a job and a job's cancel.
+''' made from it, the status window's command line of a job, a job's status from its run and a
+''' job's cancel.
 ''' </summary>
 Public Class EndpointTests
     Private Const TestPort As Integer = 18771
@@ -187,7 +188,7 @@ Public Class EndpointTests
     End Sub
 
     <Fact>
-    Public Sub CancelStopsTheRunThroughTheLocalStatusServiceAndDropsTheJob()
+    Public Sub ARunMarksItsJobRunningAndCancelStopsItThroughTheLocalStatusService()
         Init()
         MELRADEXComConfig.XMLDatabaseFile = Path.Combine(Path.GetTempPath(), "EndpointTests", Guid.NewGuid.ToString("N"), "ComConfig.xml")
         Dim HubConfig As New MELRADEXComConfig(cMELRADEX)
@@ -205,11 +206,18 @@ Public Class EndpointTests
             AddHandler Worker.StatusCommand, Sub(Command, Id) Commands.Add(Command)
             Assert.True(Worker.LocalServiceItem.StatusConnectToService())
             Dim RunId As Guid = Guid.NewGuid
-            Worker.LocalServiceItem.StatusPublish(New PublisherInfo With {.JobId = RunId, .DBGuid = MasterGuid, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.MELRADEXJobMgr_Bus,
-                                                                         .PublisherMachine = MachineName.LocalMachine.ComputerName, .StatusChange = StatusPackage.StatusChangeFlags.JobStatus})
-
-            Dim Job As New MonitorJob("Nightly") With {.JobID = RunId, .ScheduleId = 1, .Status = MELRADEXEnums.JobObjectStatus.Running}
+            ' The monitored job is under way once its run publishes (its schedule, this database).
+            Dim Job As New MonitorJob("Nightly") With {.ScheduleId = 1, .Status = MELRADEXEnums.JobObjectStatus.Ready}
             MonitorJobs.Add(Job)
+            Worker.LocalServiceItem.StatusPublish(New PublisherInfo With {.JobId = RunId, .DBGuid = CType(GlobalValue("g_LocalDBGuid"), Guid), .ScheduleId = 1,
+                                                                         .PublisherType = MELRADEXCommon.MELRADEXProgramIds.SyncFiles, .PublisherMachine = MachineName.LocalMachine.ComputerName,
+                                                                         .JobStatus = New JobStatus With {.JobCompletedTime = MELRADEXCommon.DBDateZero}, .StatusChange = StatusPackage.StatusChangeFlags.JobStatus})
+            Dim Deadline As Date = Date.UtcNow.AddSeconds(20)
+            Do Until Job.IsRunning OrElse Date.UtcNow > Deadline
+                Threading.Thread.Sleep(50)
+            Loop
+            Assert.True(Job.IsRunning, "the run's status did not reach the monitored job")
+            Assert.Equal(RunId, Job.JobID)
             Assert.Null(Job.Cancel())
             Assert.DoesNotContain(Job, MonitorJobs)
             Dim Received As CommandRequest = Nothing

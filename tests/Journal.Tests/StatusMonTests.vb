@@ -36,10 +36,11 @@ Public Class StatusMonTests
         Dim Hub As New MELRADEXStatus(RequestTrace.RequestTypes.None, 0, False, Config, Common, New ComServiceSet(Common, Config))
         Dim Monitor As New StatusMon(Common)
         Try
-            ' The monitor connects to the schedulers of its configuration and subscribes.
+            ' The monitor connects to the schedulers of its configuration and subscribes. No scheduler
+            ' program answers its status request at the hub (the hub refuses it): listed offline.
             Monitor.AskSchedulersForJobsStatus()
             Assert.True(Monitor.ServiceSet.LocalServiceItem.StatusConnected)
-            Assert.Equal("", Monitor.StatusErrorMessages)
+            Assert.Equal("Offline: Scheduler " & Monitor.ServiceSet.LocalServiceItem.ComServerName, Monitor.StatusErrorMessages)
 
             ' The worker publishes job 5 running, under its program id. (A worker's final status
             ' is left for the scheduler's answer, which the monitor then asks for.)

@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports Xunit
+Imports DorleTra
 Imports SyviRel
 
 ''' <summary>
@@ -31,6 +32,16 @@ Public Class SyncLogTests
     Private Shared Function Retriever(ExecId As Integer, ado As MELRADEXAdoNet) As Object
         Return Activator.CreateInstance(Program.GetType("SyncLog.MELRADEXJobLogDataRetriever", True), BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic, Nothing, New Object() {ExecId, ado}, Nothing)
     End Function
+
+    <Fact>
+    Public Sub TheViewersProductIdsHaveACategoryAndATracePrefix()
+        Init()
+        ' The ids the viewer gives its common object (SyncLog.New, SyncLog_Loaded for the migration product).
+        Dim Common = MELRADEXCommonSource.cMELRADEX
+        Assert.Equal(MELRADEXCommon.ProductCategories.Sync, Common.ProductCategoryFromId(MELRADEXCommon.ProductIds.Sync))
+        Assert.Equal("SS9", Common.ProductTracePrefixFromId(MELRADEXCommon.ProductIds.Sync))
+        Assert.Equal(MELRADEXCommon.ProductCategories.Migrate, Common.ProductCategoryFromId(MELRADEXCommon.ProductIds.MigratePro))
+    End Sub
 
     <Fact>
     Public Sub PagesThroughOneRunsLogInTimeOrder()

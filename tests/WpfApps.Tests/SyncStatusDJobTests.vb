@@ -12,7 +12,8 @@ Imports SyncStatusD
 ''' <summary>
 ''' 030's start and its job, behind the signature check: AppInit takes the command line, connects to
 ''' the status hub of this computer, and the status that a job publishes reaches the window's data
-''' (Globals' status handler into FormDataSource); Stop Job's answer goes to the job as a command.
+''' (Globals' status handler into FormDataSource), up to the run's end; Stop Job's answer goes to
+''' the job as a command, and the hub's refusal comes back in Stop Job's request.
 ''' The hub runs as the agent starts it, on 127.0.0.1:TestPort; the options come from a database on
 ''' the SQL Server stand-in, saved as the program's default connection.
 ''' </summary>
@@ -57,6 +58,10 @@ Public Class SyncStatusDJobTests
         Assert.StartsWith(" /XT /R""Nightly"" /C""", Start)
         Assert.EndsWith(" /6" & g_JobIdForJob.ToString, Start)
         Assert.True(StatusServer.StatusConnected)
+        ' Stop Job before any run publishes the job: the hub's refusal is the answer Stop Job reads.
+        Dim Refused As CommandRequest = StopJobCommand(SyncCancelChoices.CancelSkipStep, "", False)
+        StatusServer.StatusSendCommand(Refused)
+        Assert.Equal(MELRADEXCommonSource.MELRADEX_Msg(4934), Refused.ExData?.Message)
 
         ' A second /R: refused (its message goes to an alert, a WPF window), the job not started.
         Assert.False(AppInit("/RNightly", "/RWeekly"))
@@ -80,16 +85,14 @@ Public Class SyncStatusDJobTests
         Dim Commands As New BlockingCollection(Of CommandRequest)
         AddHandler Job.StatusCommand, Sub(Cmd, Id) Commands.Add(Cmd)
         Assert.True(Job.LocalServiceItem.StatusConnectToService())
-        Job.LocalServiceItem.StatusPublish(New PublisherInfo With {
+        Dim Published As New PublisherInfo With {
             .JobId = JobId, .DBGuid = Guid.NewGuid, .ScheduleId = 12, .PublisherType = MELRADEXCommon.MELRADEXProgramIds.SyncFiles,
             .PublisherMachine = MachineName.LocalMachine.ComputerName,
             .JobStatus = New JobStatus With {.JobName = "Nightly", .JobType = PelneVex.MELRADEXEnums.SyncObjectTypes.Schedule, .NumSteps = 1,
-                                             .RelationId = 3, .ServerName = "SRV1", .JobStartTime = Date.UtcNow},
-            .StatusChange = StatusPackage.StatusChangeFlags.JobStatus})
-        Dim Deadline As Date = Date.UtcNow.AddMilliseconds(WaitMs)
-        Do Until g_FormDataSource.JobPackageLine = "Nightly" & vbCrLf & " " OrElse Date.UtcNow > Deadline
-            Thread.Sleep(50)
-        Loop
+                                             .RelationId = 3, .ServerName = "SRV1", .JobStartTime = Date.UtcNow, .JobCompletedTime = MELRADEXCommon.DBDateZero},
+            .StatusChange = StatusPackage.StatusChangeFlags.JobStatus}
+        Job.LocalServiceItem.StatusPublish(Published)
+        WaitUntil(Function() g_FormDataSource.JobPackageLine = "Nightly" & vbCrLf & " ")
         Assert.Equal("Nightly" & vbCrLf & " ", g_FormDataSource.JobPackageLine)
         Assert.Equal(MELRADEXCommonSource.MELRADEX_Msg(752), g_FormDataSource.JobTypeName)
         Assert.Equal("SRV1", g_FormDataSource.ServerName)
@@ -103,7 +106,20 @@ Public Class SyncStatusDJobTests
         Assert.Equal(CommandRequest.CommandFlags.Forever, Command.Flags And CommandRequest.CommandFlags.Forever)
         Assert.Equal(12, Command.ScheduleId)
         Assert.Equal(3, Command.RelationId)
+
+        ' The run's end, as the worker's Progress.JobCompleted publishes it: its completion time.
+        Published.JobStatus.JobCompletedTime = Date.UtcNow
+        Job.LocalServiceItem.StatusPublish(Published)
+        Assert.True(WaitUntil(Function() g_CurrentStatus.JobStatus.JobCompletedTime > MELRADEXCommon.DateNullValue), "the run's end did not reach the window")
     End Sub
+
+    Private Shared Function WaitUntil(Condition As Func(Of Boolean)) As Boolean
+        Dim Deadline As Date = Date.UtcNow.AddMilliseconds(WaitMs)
+        Do Until Condition() OrElse Date.UtcNow > Deadline
+            Thread.Sleep(50)
+        Loop
+        Return Condition()
+    End Function
 End Class
 
 ''' <summary>

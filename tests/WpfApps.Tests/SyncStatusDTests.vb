@@ -41,6 +41,16 @@ Public Class SyncStatusDTests
     End Function
 
     <Fact>
+    Public Sub TheWindowsProductIdsHaveACategoryAndATracePrefix()
+        Init()
+        ' The ids DetailDisplay gives its common object: the sync product's, the migration product's.
+        Dim Common = MELRADEXCommonSource.cMELRADEX
+        Assert.Equal(MELRADEXCommon.ProductCategories.Sync, Common.ProductCategoryFromId(MELRADEXCommon.ProductIds.ProdSureSync))
+        Assert.Equal("SS9", Common.ProductTracePrefixFromId(MELRADEXCommon.ProductIds.ProdSureSync))
+        Assert.Equal(MELRADEXCommon.ProductCategories.MigratePro, Common.ProductCategoryFromId(MELRADEXCommon.ProductIds.ProdMigratePro))
+    End Sub
+
+    <Fact>
     Public Sub SplitsTheOfflinePathsOffTheMessages()
         Init()
         Dim status As New FormDataSource
