@@ -254,7 +254,8 @@ Public Class SyncCommon
             Row.FileName = Fit(FileName, Tbl.FileNameColumn)
             Row.FileName2 = Fit(Rest(FileName, Tbl.FileNameColumn), Tbl.FileName2Column)
             Row.UserId = Fit(cMELRADEX.MELRADEX_GetLogonId, Tbl.UserIdColumn)
-            Row.MsgNum = If(MsgNum Is Nothing, 0, CInt(MsgNum))
+            ' ThinBackups passes a Guid here (Guid.Empty, the other overload's JobId): no message number.
+            Row.MsgNum = If(MsgNum Is Nothing OrElse TypeOf MsgNum Is Guid, 0, CInt(MsgNum))
             Row.BytesCopied = BytesCopied
             Row.Duration = Duration
             Row.ExecId = ExecId

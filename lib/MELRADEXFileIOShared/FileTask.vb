@@ -35,8 +35,10 @@ Imports DorleTra
         CopyFiles
         CopyFilesReverse
         CopyToNetwork
-        CreateFolder
-        CreateOrUpdate
+        ' A folder that ThinBackups makes (its backup root) is the service's Create_File_Dest of a
+        ' folder; the members after it keep their numbers.
+        CreateFolder = Create_File_Dest
+        CreateOrUpdate = CopyToNetwork + 2
         CreateUpdateFile
         Delete
         ' The worker's deletes of one file (ThinBackups, an archive root's versions) are the
@@ -638,8 +640,10 @@ End Class
         NotNeeded
         NotPerformed
         NotRemoved
-        NotSet
-        NotYetProcessed
+        ' ThinBackups' paths to act on (its backup root to make, a kept file to delete) are the
+        ' service's Busy; NotYetProcessed keeps its number.
+        NotSet = Busy
+        NotYetProcessed = NotRemoved + 2
         NotifySourceNotFound
         OpenReadError
         OpenReadSharingViolation

@@ -27,6 +27,18 @@ Public Class WorkerMonitorTests
         End Using
     End Sub
 
+    ''' <summary>Db's monitor started as /M starts it (behind the checks). Gives its ExecId.</summary>
+    Private Shared Function StartMonitor(Db As WorkerDatabase) As Integer
+        AsANewProcess()
+        InitWorker()
+        g_MainThreadId = Threading.Thread.CurrentThread.ManagedThreadId
+        Dim App = CommandLine(Db)
+        SetField(App, "m_paramSchedule", "")
+        SetField(App, "m_paramMonitor", ScheduleName) ' /M<name>
+        Assert.True(StartJob(App), cMELRADEX.MELRADEXErr_LastException?.ToString)
+        Return cSyncCommon.ExecId
+    End Function
+
     ''' <summary>
     ''' A monitor whose source volume has no change journal (here no volume is NTFS or ReFS, which
     ''' the journal needs): the job logs that for the root and monitors without the journal. Its
@@ -41,15 +53,8 @@ Public Class WorkerMonitorTests
         MakeMonitor(Db)
         WorkerRunTests.WithAgent(
             Sub()
-                AsANewProcess()
-                InitWorker()
-                g_MainThreadId = Threading.Thread.CurrentThread.ManagedThreadId
-                Dim App = CommandLine(Db)
-                SetField(App, "m_paramSchedule", "")
-                SetField(App, "m_paramMonitor", ScheduleName) ' /M<name>
-                Assert.True(StartJob(App), cMELRADEX.MELRADEXErr_LastException?.ToString)
+                Dim ExecId As Integer = StartMonitor(Db)
                 Assert.Equal(MELRADEXEnums.SyncObjectTypes.Monitor, SyncObjType)
-                Dim ExecId As Integer = cSyncCommon.ExecId
                 Dim Common = cMELRADEX
                 Dim Job = cSyncCommon
                 Dim Watch = cSyncWatch
@@ -85,6 +90,68 @@ Public Class WorkerMonitorTests
                 Assert.Equal(SureSyncEnums.SyncStsTypes.Idle, StatusAfterItsScan)
                 Assert.Equal(SureSyncEnums.ScheduleStatus_Busy, ScheduleStatus) ' in its interval
                 Assert.Contains(Logs, Function(r) r.EventCategory = SPIBase.EventCategory.JobCancelRequest)
+            End Sub)
+    End Sub
+
+    ''' <summary>
+    ''' A monitor whose destination keeps what it deletes in a backup root (for a day), whose folder
+    ''' is not there yet: a rescan of the backup root (eReScanBackup through the hub) makes the
+    ''' folder (ThinBackups' CreateFolder); a file kept there more than a day ago goes at the next
+    ''' rescan (its DeleteFile), logged.
+    ''' </summary>
+    <Fact>
+    Public Sub Monitor_WithABackupRoot_ItsRescanMakesTheBackupFolder_AndThinsAFileKeptLongerThanItsRetention()
+        Dim Db = NewWorkerDatabase()
+        File.WriteAllText(Path.Combine(Db.SourcePath, "a.txt"), "first")
+        MakeMonitor(Db)
+        Dim Backup As String = Path.Combine(Path.GetDirectoryName(Db.DestPath), "Backup")
+        Dim Kept As String = Path.Combine(Backup, "a.txt")
+        Using ctx = NewContext(Db.Name)
+            ctx.RootPaths.Add(New RootPath With {.RelationId = Db.RelationId, .RootNumber = 3, .RootPathId = Guid.NewGuid, .Path = WinPath(Backup), .IsBackupRoot = True, .BackupRetention = 1,
+                              .ServerId = 1, .AgentId = 1, .AlertDefnId = "", .AltRootPath = "", .ConnectionName = "", .ConnectionName2 = "", .FtpRegister1 = "", .FtpRegister2 = "",
+                              .LastVolumeName = "", .StorageType = 0, .SQLDatabase = "", .SQLInstance = "", .AlterDate = Date.UtcNow, .AlterUser = "t"})
+            ctx.RootPaths.Single(Function(r) r.RootPathId = Db.DestRootId).BackupRootPathId = 3
+            ctx.SaveChanges()
+        End Using
+        WorkerRunTests.WithAgent(
+            Sub()
+                Dim ExecId As Integer = StartMonitor(Db)
+                Dim Common = cMELRADEX
+                Dim Watch = cSyncWatch
+                Dim Window As New WorkerRunTests.StatusClient(Guid.NewGuid)
+                Dim Command As New MELRADEXFileIOShared.CommandRequest With {.CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eReScanBackup,
+                    .JobId = ServiceSet.JobId, .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False)), .FileName = ""}
+                ' Sends the rescan once Dest holds a.txt (the start scan's copy); True once Done.
+                Dim Rescan = Function(Done As Func(Of Boolean))
+                                 Dim Until As Date = Date.UtcNow.AddSeconds(60)
+                                 Do Until File.Exists(Path.Combine(Db.DestPath, "a.txt")) OrElse Date.UtcNow > Until
+                                     Threading.Thread.Sleep(200)
+                                 Loop
+                                 Window.Send(Command)
+                                 Do Until Done() OrElse Date.UtcNow > Until
+                                     Threading.Thread.Sleep(200)
+                                 Loop
+                                 Return Done()
+                             End Function
+                Dim Made, Thinned As Boolean
+                Dim Client = Task.Run(
+                    Sub()
+                        Made = Rescan(Function() Directory.Exists(Backup))
+                        If Made Then
+                            ' a.txt as the destination kept it two days ago
+                            File.WriteAllText(Kept, "first")
+                            Using Handle = WinAPIs.CreateFile(WinPath(Kept), MELRADEXEnums.AccessFlags.GENERIC_WRITE, 0, IntPtr.Zero, MELRADEXEnums.CreationFlags.OpenExisting, 0, IntPtr.Zero)
+                                WinAPIs.SetFileTime(Handle, {Date.UtcNow.AddDays(-2).ToFileTimeUtc}, Nothing, Nothing)
+                            End Using
+                            Thinned = Rescan(Function() Not File.Exists(Kept))
+                        End If
+                        Common.MELRADEX_TerminateProgram = True
+                        Watch.SignalWorkIsReady()
+                    End Sub)
+                cSyncWatch.Mainline()
+                Client.Wait()
+                Assert.True(Made AndAlso Thinned, $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
+                Assert.Contains(WorkerRunTests.JobLogs(Db, ExecId), Function(r) r.EventDesc = "Backup file deleted while thinning. " AndAlso r.FileName = WinPath(Kept))
             End Sub)
     End Sub
 End Class
