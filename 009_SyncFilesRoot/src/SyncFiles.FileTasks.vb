@@ -256,10 +256,12 @@ SetBasicInitialRootPathResult:
                                 .NewModificationDate = SPIBase.DBDateZero
                                 .CurModificationDate = tRootPath.RootFileHist.ModificationDate
                                 ' DBDateZero means no history is recorded, so the current
-                                ' attributes and size stay 0.
+                                ' attributes, size and last write time stay 0 (the service takes
+                                ' a time of 0 as no item there: a copy adds, else it replaces).
                                 If .CurModificationDate <> SPIBase.DBDateZero Then 'IsNull
                                     .CurAttributes = tRootPath.RootFileHist.Attr
                                     .CurFileSize = tRootPath.RootFileHist.FileSize
+                                    .CurLastWriteTime = .CurModificationDate.ToFileTimeUtc
                                 End If
                                 'Set the NetType
                                 If tRootPath.IsValid Then

@@ -403,7 +403,9 @@ Partial Public Class MELRADEXEnums
     atFile = NormalFile
     atIdent = 39
     atIFile = 40
-    atPreview = 41
+    ' The version listing (RootPathItem.BrowseFolderContents) takes a plain root's entry (no archive
+    ' type) as atFile and an archive root's file version (eFile) as atPreview.
+    atPreview = DateVersion
     atPrvFolder = 42
     atPrvRFile = 43
     ' A file's version in an archive root (F): the file-IO service writes it as DateVersion, the

@@ -427,7 +427,9 @@ Partial Friend Class FileIOItem
   ''' <summary>
   ''' Checks that a file is still the one the request describes: it exists, the attributes in
   ''' AttributeMask match CurIOAttributes and, with SizeAndTime, its size and last write time match
-  ''' CurFileSize and CurLastWriteTime. A given handle is asked rather than the path. FileSize and
+  ''' CurFileSize and CurLastWriteTime (the time within 2 seconds, as FileTask.CompareFileTimes
+  ''' compares: the worker's time comes from its history, which the database keeps less precisely
+  ''' than the file system). A given handle is asked rather than the path. FileSize and
   ''' LastWriteTime return what was found. A changed file gives ERROR_INVALID_DATA in m_LastError.
   ''' MaxCRCBytes is the part of the file a checksum would cover; the request carries no checksum
   ''' to compare with, so no option reads the file's data.
@@ -470,7 +472,7 @@ Partial Friend Class FileIOItem
           Exit Try
         End If
         If (Options And VFI_CRC.SizeAndTime) <> 0 AndAlso m_FileRequest2.CurLastWriteTime <> 0 AndAlso
-           (FileSize <> m_FileRequest2.CurFileSize OrElse LastWriteTime <> m_FileRequest2.CurLastWriteTime) Then
+           (FileSize <> m_FileRequest2.CurFileSize OrElse Math.Abs(LastWriteTime - m_FileRequest2.CurLastWriteTime) > TimeSpan.TicksPerSecond * 2) Then
           m_LastError = APIErrors.ERROR_INVALID_DATA
           If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"File changed: size {m_FileRequest2.CurFileSize:n0} to {FileSize:n0}, last write time {m_FileRequest2.CurLastWriteTime} to {LastWriteTime}", True, True)
           Exit Try

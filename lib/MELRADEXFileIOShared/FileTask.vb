@@ -84,8 +84,10 @@ Imports DorleTra
         QueuePowerMode
         ReSendFileBlock
         RemoveFolderSQL
-        RemoveItem
-        RemoveSubfolder
+        ' The worker's delete of an item (its completion case for a file or folder removed) is the
+        ' service's Delete_File; the members after it keep their numbers.
+        RemoveItem = Delete_File
+        RemoveSubfolder = RemoveFolderSQL + 2
         RenameFile
         RenameFiles
         RenameFolder
@@ -174,9 +176,10 @@ Imports DorleTra
         WriteFileBlockInfo
         ' 009's names (the worker)
         GenericCopy = Copy
-        ' The worker's validated deletes and archive requests (SyncFiles.QueueActions), numbered on.
-        eDeleteRequest = WriteFileBlockInfo + 1
-        eDeleteDestinationRequest
+        ' The worker's validated deletes and archive requests (SyncFiles.QueueActions), numbered on;
+        ' its delete of an item deleted from the source (a mirror's) is RemoveItem.
+        eDeleteRequest = RemoveItem
+        eDeleteDestinationRequest = WriteFileBlockInfo + 2
         eValidateArchive
         eValidateArchiveVer
         eValidateReplica

@@ -3,8 +3,8 @@ Imports Xunit
 Imports PelneVex
 Imports SyncSQLDBLib
 
-''' <summary>A job whose destination is an archive root: a changed file's versions kept there and
-''' thinned by the rule's archive rule.</summary>
+''' <summary>A job whose destination is an archive root: a changed file's versions kept there,
+''' thinned by the rule's archive rule and listed to a status window.</summary>
 Public Class WorkerArchiveTests
 
     Public Sub New()
@@ -13,7 +13,7 @@ Public Class WorkerArchiveTests
 
     ''' <summary>Makes Db's destination an archive root (its server licensed for archives) and gives
     ''' the rule an archive rule of one interval: a day, one version.</summary>
-    Private Shared Sub ArchiveTheDestination(Db As WorkerDatabase)
+    Friend Shared Sub ArchiveTheDestination(Db As WorkerDatabase)
         Dim RuleId As Guid = Guid.NewGuid
         Using ctx = NewContext(Db.Name)
             ctx.ArchiveRules.Add(New ArchiveRule With {.ArchiveRuleId = RuleId, .ArchiveRuleName = "Daily", .ArchiveRetention = 86400 * 30, .RecentVersions = 1,
@@ -31,7 +31,7 @@ Public Class WorkerArchiveTests
     End Sub
 
     <Fact>
-    Public Sub Archive_AChangedFilesOldVersionIsKeptInTheArchive_AndThinnedByItsRule()
+    Public Sub Archive_AChangedFilesOldVersionIsKeptInTheArchive_ThinnedByItsRule_AndListedToAStatusWindow()
         Dim Db = NewWorkerDatabase()
         ArchiveTheDestination(Db)
         Dim Source As String = Path.Combine(Db.SourcePath, "a.txt")
@@ -53,6 +53,13 @@ Public Class WorkerArchiveTests
                 Dim ExecId As Integer = WorkerRunTests.RunJob(Db)
                 Assert.Equal("first, changed again", File.ReadAllText(Version(3)))
                 Assert.False(File.Exists(Version(1)), $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
+
+                ' a status window lists the versions of a.txt (eBrowseArchives) while a preview
+                ' waits: the source's file and each version that the archive root keeps
+                Dim Kept = (From n In {1, 2, 3} Where File.Exists(Version(n)) Select (Db.DestRootId, n)).ToList
+                Dim Answer = WorkerBrowseTests.AskWhileThePreviewWaits(Db, New MELRADEXFileIOShared.CommandRequest With {
+                    .CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eBrowseArchives, .FileName = "\a.txt"})
+                Assert.Equal({(Db.SourceRootId, 0)}.Concat(Kept), From v In Answer.FileVerisons Where v.FileName = "a.txt" Order By v.VersionNumber Select (v.RootPathId, v.VersionNumber))
             End Sub)
     End Sub
 End Class

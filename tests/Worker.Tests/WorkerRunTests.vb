@@ -106,15 +106,16 @@ Public Class WorkerRunTests
         End Using
     End Function
 
-    ''' <summary>The files a run's log names as copied (the log row of each file task).</summary>
-    Private Shared Function CopiedFiles(Db As WorkerDatabase, ExecId As Integer) As List(Of String)
+    ''' <summary>The files a run's log names under Category (the log row of each file task): copied
+    ''' as new (InformationOnlyDetail), replaced (InformationOnly), deleted (Del).</summary>
+    Private Shared Function LoggedFiles(Db As WorkerDatabase, ExecId As Integer, Category As SPIBase.EventCategory) As List(Of String)
         Return (From r In JobLogs(Db, ExecId)
-                Where r.EventCategory = SPIBase.EventCategory.InformationOnlyDetail AndAlso r.FileName IsNot Nothing
+                Where r.EventCategory = Category AndAlso r.FileName IsNot Nothing
                 Select r.FileName.Substring(WinPath(Db.DestPath).Length)).ToList
     End Function
 
     <Fact>
-    Public Sub Run_SynchronisesTheSourceIntoTheEmptyDestination_AndASecondRunCopiesOnlyTheChangedFile()
+    Public Sub Run_SynchronisesTheSourceIntoTheEmptyDestination_AndASecondRunReplacesTheChangedFileAndDeletesTheDeletedOnes()
         Dim Db = NewWorkerDatabase()
         File.WriteAllText(Path.Combine(Db.SourcePath, "a.txt"), "first")
         File.WriteAllText(Path.Combine(Db.SourcePath, "b.txt"), "second file")
@@ -126,7 +127,7 @@ Public Class WorkerRunTests
                 Assert.Equal("first", File.ReadAllText(Path.Combine(Db.DestPath, "a.txt")))
                 Assert.Equal("second file", File.ReadAllText(Path.Combine(Db.DestPath, "b.txt")))
                 Assert.Equal("third", File.ReadAllText(Path.Combine(Db.DestPath, "sub", "c.txt")))
-                Assert.True({"\a.txt", "\b.txt", "\sub\c.txt"}.SequenceEqual(CopiedFiles(Db, ExecId).OrderBy(Function(f) f)), $"ExecId {ExecId}:" & vbLf & AllLogs(Db))
+                Assert.True({"\a.txt", "\b.txt", "\sub\c.txt"}.SequenceEqual(LoggedFiles(Db, ExecId, SPIBase.EventCategory.InformationOnlyDetail).OrderBy(Function(f) f)), $"ExecId {ExecId}:" & vbLf & AllLogs(Db))
                 Assert.Contains(JobLogs(Db, ExecId), Function(r) r.EventCategory = SPIBase.EventCategory.evc_BackupOK)
                 Using ctx = NewContext(Db.Name)
                     ' each item's history on both roots
@@ -141,16 +142,22 @@ Public Class WorkerRunTests
                     Assert.Equal(21D, Stats.BytesCopied)
                 End Using
 
-                ' b.txt changes in between: the second run copies it and nothing else.
+                ' b.txt changes, a.txt and the folder sub are deleted in between: the second run
+                ' replaces b.txt and deletes the others in the destination (the mirror), and copies
+                ' nothing else.
                 File.WriteAllText(Path.Combine(Db.SourcePath, "b.txt"), "second file, changed")
                 File.SetLastWriteTimeUtc(Path.Combine(Db.SourcePath, "b.txt"), Date.UtcNow.AddMinutes(1))
+                File.Delete(Path.Combine(Db.SourcePath, "a.txt"))
+                Directory.Delete(Path.Combine(Db.SourcePath, "sub"), True)
                 Dim ExecId2 As Integer = RunJob(Db)
                 Assert.Equal("second file, changed", File.ReadAllText(Path.Combine(Db.DestPath, "b.txt")))
-                Assert.True({"\b.txt"}.SequenceEqual(CopiedFiles(Db, ExecId2)), $"ExecId {ExecId2}:" & vbLf & AllLogs(Db))
+                Assert.False(File.Exists(Path.Combine(Db.DestPath, "a.txt")) OrElse Directory.Exists(Path.Combine(Db.DestPath, "sub")), $"ExecId {ExecId2}:" & vbLf & AllLogs(Db))
+                Assert.True({"\b.txt"}.SequenceEqual(LoggedFiles(Db, ExecId2, SPIBase.EventCategory.InformationOnly)), $"ExecId {ExecId2}:" & vbLf & AllLogs(Db))
+                Assert.Equal({"\a.txt", "\sub", "\sub\c.txt"}, LoggedFiles(Db, ExecId2, SPIBase.EventCategory.Del).OrderBy(Function(f) f))
                 Assert.Contains(JobLogs(Db, ExecId2), Function(r) r.EventCategory = SPIBase.EventCategory.evc_BackupOK)
                 Using ctx = NewContext(Db.Name)
                     Dim Stats = (From s In ctx.JobStatistics Where s.ExecId = ExecId2 Select s).First
-                    Assert.Equal(1, Stats.FilesAdded + Stats.FilesReplaced)
+                    Assert.Equal({0, 1, 2, 1}, {Stats.FilesAdded, Stats.FilesReplaced, Stats.FilesRemoved, Stats.FoldersRemoved})
                     Assert.Equal(20D, Stats.BytesCopied)
                 End Using
             End Sub)
