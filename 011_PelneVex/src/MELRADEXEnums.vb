@@ -19,14 +19,16 @@ Partial Public Class MELRADEXEnums
     Schedule
     Server
   End Enum
+  ' The bits that the agent's /TA switch sets (TraceIOSvc, TraceJournal) lie below bit 31: the
+  ' file-IO service converts its trace flags with CInt.
   <Flags> Public Enum LogDetailLevels As Long
     None = 0
     ClientIrp = &H1L
     ClientServer = &H2L
     DateAttrib = &H4L
     DebugTrace = &H8L
-    Driver = &H10L
-    Errors = &H20L
+    Driver = &H40000000000L
+    Errors = &H80000000000L
     Full = &H40L
     InternalStatus = &H80L
     IODetail = &H100L
@@ -63,8 +65,8 @@ Partial Public Class MELRADEXEnums
     TextLog = &H8000000000L
     TextLog31 = &H10000000000L
     Timing = &H20000000000L
-    TraceIOSvc = &H40000000000L
-    TraceJournal = &H80000000000L
+    TraceIOSvc = &H10L
+    TraceJournal = &H20L
     TraceMemory = &H100000000000L
     TraceServiceIO = &H200000000000L
     TraceTransStarts = &H400000000000L

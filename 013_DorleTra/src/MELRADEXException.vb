@@ -25,7 +25,8 @@ Public Class MELRADEXException
     Public Sub New(ByVal clsMELRADEX As MELRADEXCommon, ByVal NeedFileInfo As Boolean, ByVal InnerException As Exception, ByVal ErrNumber As Int32, ByVal Desc As String,
                    ByVal EventSeverity As MELRADEXCommon.EventSeverity, ByVal EventCategory As MELRADEXCommon.EventCategory, Optional ByVal Suffix As String = "")
         MyBase.New(Desc, InnerException)
-        Me.ErrNumber = ErrNumber
+        ' Int32.MinValue is the file-IO service's "no number" (CreatePathEvent's default): no error number.
+        Me.ErrNumber = If(ErrNumber = Int32.MinValue, 0, ErrNumber)
         Me.EventSeverity = EventSeverity
         Me.EventCategory = EventCategory
         Me.Suffix = If(Suffix, "")

@@ -132,7 +132,11 @@ Partial Friend Class FileIOItem
       m_LastError = APIErrors.ERROR_SUCCESS
 
       If m_IsFtp AndAlso m_FtpClass IsNot Nothing Then
-        Deleted = m_FtpClass.DeleteFile(PathInfo.FullPath, CopyStats, JobState)
+        ' The server's refusal (thrown, and logged by the FTP class) is this item's access denied.
+        Try
+          Deleted = m_FtpClass.DeleteFile(PathInfo.FullPath, CopyStats, JobState)
+        Catch ex As Exception When TypeOf ex Is FluentFTP.Exceptions.FtpException OrElse TypeOf ex Is Renci.SshNet.Common.SshException
+        End Try
         If Not Deleted Then m_LastError = APIErrors.ERROR_ACCESS_DENIED
         Success = Deleted
         Exit Try

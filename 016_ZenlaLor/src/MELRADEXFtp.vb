@@ -31,7 +31,7 @@ Friend Class MELRADEXFtp
         ImplicitTls = 2
     End Enum
 
-    ''' <summary>Idle connections by server and login; locked on itself.</summary>
+    ''' <summary>Idle connections by server and login (user and password); locked on itself.</summary>
     Private Shared ReadOnly s_Pool As New Dictionary(Of String, Stack(Of MELRADEXFtp))(StringComparer.OrdinalIgnoreCase)
     Private Const MaxIdlePerServer As Integer = 4
 
@@ -56,7 +56,7 @@ Friend Class MELRADEXFtp
     ''' <summary>A connection to the server of the properties (an idle one when there is one); it connects on first use.</summary>
     Public Shared Function GetFTPConnection(ByVal Properties As MELRADEXFtpProperties) As MELRADEXFtp
         If Properties Is Nothing Then Throw New ArgumentNullException(NameOf(Properties))
-        Dim Key As String = String.Join("|", Properties.HostName, Properties.PortNumber, Properties.UserName, Properties.FtpConnectionType, Properties.FtpSecurityType)
+        Dim Key As String = String.Join("|", Properties.HostName, Properties.PortNumber, Properties.UserName, Properties.UserPassword, Properties.FtpConnectionType, Properties.FtpSecurityType)
         SyncLock s_Pool
             Dim Idle As Stack(Of MELRADEXFtp) = Nothing
             If s_Pool.TryGetValue(Key, Idle) AndAlso Idle.Count > 0 Then Return Idle.Pop()
@@ -64,7 +64,7 @@ Friend Class MELRADEXFtp
         Return New MELRADEXFtp(Properties, Key)
     End Function
 
-    ''' <summary>Gives a connection back: a connected one waits for the next caller, others are closed.</summary>
+    ''' <summary>Gives a connection back: a logged-in one waits for the next caller, others are closed.</summary>
     Public Shared Sub ReleaseFTPConnection(ByVal Connection As MELRADEXFtp)
         If Connection Is Nothing Then Return
         Connection.m_FilePath = Nothing
@@ -124,7 +124,7 @@ Friend Class MELRADEXFtp
     Private ReadOnly Property IsConnected As Boolean
         Get
             If m_Sftp IsNot Nothing Then Return m_Sftp.IsConnected
-            If m_Ftp IsNot Nothing Then Return m_Ftp.IsConnected
+            If m_Ftp IsNot Nothing Then Return m_Ftp.IsAuthenticated
             Return False
         End Get
     End Property
@@ -231,7 +231,7 @@ Friend Class MELRADEXFtp
         Return m_Ftp.DirectoryExists(Remote)
     End Function
 
-    ''' <summary>Deletes a file; False (and logged) when the server refuses.</summary>
+    ''' <summary>Deletes a file; the server's refusal is logged and thrown.</summary>
     Public Function DeleteFile(ByVal Path As String, ByVal CopyStats As CopyStats, ByVal JobState As JobStateItem) As Boolean
         Dim RoutineId As Integer
         Try
@@ -243,7 +243,7 @@ Friend Class MELRADEXFtp
             Return True
         Catch ex As Exception When TypeOf ex Is FluentFTP.Exceptions.FtpException OrElse TypeOf ex Is Renci.SshNet.Common.SshException
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Delete of {Path} failed: {ex.Message}", True, True)
-            Return False
+            Throw
         Finally
             cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
@@ -414,16 +414,21 @@ Friend Class MELRADEXFtp
             RecoveredFileSize = 0
 
             If (DesiredAccess And PelneVex.MELRADEXEnums.AccessFlags.GENERIC_WRITE) <> 0 Then
+                ' A file not there yet is made now: an empty source writes no block (017's PrepareFtpForCopy).
                 If IsSftp Then
                     If m_Sftp.Exists(m_FilePath) Then
                         Dim Attributes = m_Sftp.GetAttributes(m_FilePath)
                         RecoveredFileSize = Attributes.Size
                         LastWriteTime = Attributes.LastWriteTimeUtc.ToFileTimeUtc()
+                    Else
+                        m_Sftp.WriteAllBytes(m_FilePath, {})
                     End If
                 ElseIf m_Ftp.FileExists(m_FilePath) Then
                     RecoveredFileSize = m_Ftp.GetFileSize(m_FilePath)
                     Dim Modified As Date = m_Ftp.GetModifiedTime(m_FilePath)
                     If Modified > Date.MinValue Then LastWriteTime = Modified.ToFileTimeUtc()
+                Else
+                    m_Ftp.UploadBytes({}, m_FilePath)
                 End If
             ElseIf Not FileExists(FilePath.FullPath, Nothing) Then
                 Throw New FileNotFoundException("The file is not on the FTP server.", FilePath.FullPath)

@@ -149,13 +149,14 @@ Public MustInherit Class MELRADEXCrypto
 
         '------------------------------------------------------------------------------------
         ' Stored registration strings (SQL logins and passwords, mail and FTP passwords, the /$
-        ' and /# switches). The stored form is "*7" and Base64 of a 16-byte synthetic vector
+        ' and /# switches). The stored form is "*6" and Base64 of a 16-byte synthetic vector
         ' (HMAC-SHA256 of the text under the key number's MAC key) followed by the text under AES
         ' with the key number's encryption key (SIV construction: deterministic and checked).
         ' A value that is not in this form, or was translated under another key number, reads
-        ' back as an empty string.
+        ' back as an empty string. "*7" is another form: a value encrypted for an agent, which its
+        ' file-IO service decrypts (ProcessValue) before it reads the stored form.
         '------------------------------------------------------------------------------------
-        Private Const TranslatedPrefix As String = "*7"
+        Private Const TranslatedPrefix As String = "*6"
         Private Shared ReadOnly TranslateSecret As Byte() =
             SHA256.Create().ComputeHash(Encoding.UTF8.GetBytes("MELRADEXLicenseLib4 registration translation"))
 

@@ -61,6 +61,10 @@ Public Class AgentTests
             Assert.True(Client.LocalServiceItem.StatusConnectToService())
             Assert.Null(Client.LocalServiceItem.StatusSubscribe(New SubscribeRequest With {
                 .SubscriberType = MELRADEXCommon.MELRADEXProgramIds.StatusMonitor, .DetailsNeeded = SubscribeRequest.StatusDetailFlags.Summary}))
+            ' The file-IO service takes a job's connect under the same trace.
+            Dim ex As MELRADEXException = Nothing
+            Client.JobDisplayId = "AgentTests"
+            Assert.True(Client.LocalServiceItem.FileIOConnectToService(ex), If(ex Is Nothing, "", ex.Message))
         Finally
             Invoke(Agent, "OnStop")
         End Try

@@ -177,4 +177,69 @@ Public Class FileIOTests
         Assert.Contains(SourceResult.ResultEx.ErrNumber, {-2, -3})
         Assert.False(File.Exists(Path.Combine(Dest, "missing.bin")))
     End Sub
+
+    ' The Agent tests' FTP server (ftp/start-ftp.sh, which .ci/run starts): its one login, and the folder it serves.
+    Private Const FtpPort As Integer = 2121
+    Private Shared ReadOnly FtpRoot As String = If(Environment.GetEnvironmentVariable("AGENT_FTP_ROOT"), "/tmp/Agent.ftp")
+
+    ''' <summary>A path in a folder of the FTP server, with the login as the database holds a root's FtpRegister1/2 (their stored form).</summary>
+    Private Function NewFtpPath(Idx As Integer, Folder As String, FileName As String, IsSource As Boolean, Optional Password As String = "ftppass") As ActionPath
+        Dim FtpPath = NewPath(Idx, "", FileName, IsSource)
+        FtpPath.RootPath = "ftp://127.0.0.1\" & Path.GetFileName(Folder)
+        FtpPath.IsFTP = True
+        FtpPath.FtpProperties = New MELRADEXFtpProperties With {.HostName = "127.0.0.1", .PortNumber = FtpPort, .UsePassive = True, .FtpPathIsAbsolute = True,
+            .UserName = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo("ftpuser", 1), .UserPassword = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Password, 2)}
+        Return FtpPath
+    End Function
+
+    ''' <summary>Copies the file of one path to the other as the worker asks for it, with the source's size and time (from its file on this machine).</summary>
+    Private Function Copy(SourcePath As ActionPath, DestPath As ActionPath, SourceFile As String) As FileTaskRequest
+        Dim Info As New FileInfo(SourceFile)
+        SourcePath.SuperOpenParams.CurFileSize = Info.Length
+        SourcePath.SuperOpenParams.CurLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
+        DestPath.SuperOpenParams.NewFileSize = Info.Length
+        DestPath.SuperOpenParams.NewLastWriteTime = Info.LastWriteTimeUtc.ToFileTimeUtc
+        Return Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, SourcePath.FileName, False, SourcePath, DestPath)
+    End Function
+
+    <Fact>
+    Public Sub FtpRootWithStoredLoginCopiesFilesToTheServerAndBack()
+        Dim Source = NewFolder("src"), Back = NewFolder("back"), OnServer = Directory.CreateDirectory(Path.Combine(FtpRoot, Guid.NewGuid.ToString("N"))).FullName
+        Dim Bytes(70000) As Byte
+        Call New Random(27).NextBytes(Bytes)
+        For Each Name In {"data.bin", "empty.txt"}
+            If Name = "empty.txt" Then Bytes = {}
+            File.WriteAllBytes(Path.Combine(Source, Name), Bytes)
+            Done(Copy(NewPath(0, Source, Name, True), NewFtpPath(1, OnServer, Name, False), Path.Combine(Source, Name)))
+            Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(OnServer, Name)))
+            Done(Copy(NewFtpPath(0, OnServer, Name, True), NewPath(1, Back, Name, False), Path.Combine(OnServer, Name)))
+            Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Back, Name)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FtpLoginWithAWrongPasswordFailsAlsoAfterAGoodOne()
+        Dim Source = NewFolder("src"), OnServer = Directory.CreateDirectory(Path.Combine(FtpRoot, Guid.NewGuid.ToString("N"))).FullName
+        File.WriteAllText(Path.Combine(Source, "a.txt"), "a")
+        Done(Copy(NewPath(0, Source, "a.txt", True), NewFtpPath(1, OnServer, "a.txt", False), Path.Combine(Source, "a.txt")))
+        ' Each try with the wrong password is refused by the server's login, the second as the first:
+        ' the destination's error, the request's own none.
+        For Each Name In {"b.txt", "c.txt"}
+            Dim Request = Copy(NewPath(0, Source, "a.txt", True), NewFtpPath(1, OnServer, Name, False, "wrong"), Path.Combine(Source, "a.txt"))
+            Assert.True(Request.ex Is Nothing, If(Request.ex Is Nothing, "", Request.ex.Message))
+            Dim Refused = Request.ActionPaths(1)
+            Assert.NotEqual(ActionPath.ActionResults.Complete_True, Refused.ActionResult)
+            Assert.Contains("Authentication failed", Refused.ResultEx.Message)
+            Assert.False(File.Exists(Path.Combine(OnServer, Name)))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FtpDeleteOfAMissingFileReportsItsFailure()
+        Dim OnServer = Directory.CreateDirectory(Path.Combine(FtpRoot, Guid.NewGuid.ToString("N"))).FullName
+        Dim Failed = Send(FileTaskRequest.ActionRequests.Delete_File, -1, "missing.txt", False, NewFtpPath(0, OnServer, "missing.txt", False)).ActionPaths(0)
+        ' The server's own refusal (550), as an error of the path.
+        Assert.True(Failed.ResultEx IsNot Nothing AndAlso Failed.ResultEx.EventSeverity > MELRADEXCommon.EventSeverity.Info, Failed.ActionResult.ToString)
+        Assert.Contains("No such file", Failed.ResultEx.Message)
+    End Sub
 End Class

@@ -14,7 +14,7 @@ Public Class CryptoTests
     Public Sub RegistrationStringComesBackOnlyUnderItsOwnKey(keyNumber As Integer)
         Const Secret As String = "sa|Pässwörd 1"
         Dim stored As String = MELRADEXCrypto.Symmetric.TranslateTo(Secret, keyNumber)
-        Assert.StartsWith("*7", stored)
+        Assert.StartsWith("*6", stored)
         Assert.DoesNotContain(Secret, stored)
         Assert.Equal(Secret, MELRADEXCrypto.Symmetric.TranslateFrom(stored, keyNumber))
         For other As Integer = 0 To 4
@@ -25,7 +25,7 @@ Public Class CryptoTests
     ' The setters of the stored registrations keep a value only when it translates back.
     <Theory>
     <InlineData("plain text")>
-    <InlineData("*7not base64!")>
+    <InlineData("*6not base64!")>
     <InlineData("")>
     Public Sub ValueNotTranslatedHereReadsBackEmpty(value As String)
         Assert.Equal("", MELRADEXCrypto.Symmetric.TranslateFrom(value, 1))
