@@ -100,65 +100,20 @@ Public Class AmazonS3
         m_Client.DeleteObject(BucketName, Prefix)
     End Sub
 
-    ''' <summary>The object's data, to read.</summary>
+    ''' <summary>The object's data, to read: kept in a temporary file (deleted when closed), so that its length and position are known as a file's are.</summary>
     Public Function OpenRead(BucketName As String, Key As String) As Stream
-        Dim Response As GetObjectResponse = m_Client.GetObject(BucketName, Key)
-        Return New ResponseStream(Response)
+        Using Response As GetObjectResponse = m_Client.GetObject(BucketName, Key)
+            Dim Data As New FileStream(Path.GetTempFileName(), FileMode.Create, FileAccess.ReadWrite, FileShare.None, 65536, FileOptions.DeleteOnClose)
+            Response.ResponseStream.CopyTo(Data)
+            Data.Position = 0
+            Return Data
+        End Using
     End Function
 
     ''' <summary>A stream whose data becomes the object when it is closed (it is kept in a temporary file till then).</summary>
     Public Function OpenWrite(BucketName As String, Key As String) As Stream
         Return New UploadStream(m_Client, BucketName, Key)
     End Function
-
-    ''' <summary>An object's data; closing it ends the response.</summary>
-    Private Class ResponseStream
-        Inherits Stream
-
-        Private ReadOnly m_Response As GetObjectResponse
-        Private m_Position As Long
-
-        Public Sub New(Response As GetObjectResponse)
-            m_Response = Response
-        End Sub
-
-        Public Overrides ReadOnly Property CanRead As Boolean = True
-        Public Overrides ReadOnly Property CanSeek As Boolean = False
-        Public Overrides ReadOnly Property CanWrite As Boolean = False
-        Public Overrides ReadOnly Property Length As Long
-            Get
-                Return m_Response.ContentLength
-            End Get
-        End Property
-        Public Overrides Property Position As Long
-            Get
-                Return m_Position
-            End Get
-            Set(value As Long)
-                Throw New NotSupportedException()
-            End Set
-        End Property
-        Public Overrides Sub Flush()
-        End Sub
-        Public Overrides Function Read(buffer() As Byte, offset As Integer, count As Integer) As Integer
-            Dim BytesRead As Integer = m_Response.ResponseStream.Read(buffer, offset, count)
-            m_Position += BytesRead
-            Return BytesRead
-        End Function
-        Public Overrides Function Seek(offset As Long, origin As SeekOrigin) As Long
-            Throw New NotSupportedException()
-        End Function
-        Public Overrides Sub SetLength(value As Long)
-            Throw New NotSupportedException()
-        End Sub
-        Public Overrides Sub Write(buffer() As Byte, offset As Integer, count As Integer)
-            Throw New NotSupportedException()
-        End Sub
-        Protected Overrides Sub Dispose(disposing As Boolean)
-            If disposing Then m_Response.Dispose()
-            MyBase.Dispose(disposing)
-        End Sub
-    End Class
 
     ''' <summary>Data for a new object, kept in a temporary file and put to S3 on close.</summary>
     Private Class UploadStream

@@ -484,12 +484,9 @@ Partial Friend Class FileTask
     Private Function PrepareDestination(ByVal FileIO As FileIOItem, ByVal ActnPath As ActionPath, ByVal ResumePoint As Long) As Boolean
         Try
             If FileIO.IsFtp Then
-                Dim EmptySource As Boolean = False
-                If m_TaskRequest.SourcePathIdx >= 0 AndAlso m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx) IsNot Nothing AndAlso
-                        m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).SuperOpenParams IsNot Nothing Then
-                    EmptySource = (m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).SuperOpenParams.CurFileSize = 0)
-                End If
-                FileIO.PrepareFtpForCopy(ResumePoint, EmptySource)
+                ' A destination always gets its upload (PrepareFtpForCopy's empty-source case is a source's, FileTask.6):
+                ' an empty source's upload writes nothing and leaves the file empty, also where one was there.
+                FileIO.PrepareFtpForCopy(ResumePoint, False)
             ElseIf Not FileIO.SetFilePosition(ResumePoint, IO.SeekOrigin.Begin) Then
                 InvalidateFileCopy(ActnPath, String.Format("Error positioning the destination at {0:n0} for the resume. Error={1}. ", ResumePoint, FileIO.LastError), FileIO.LastMELRADEXException)
                 Return False

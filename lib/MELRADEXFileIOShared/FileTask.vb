@@ -1016,8 +1016,10 @@ End Class
         End Get
     End Property
 
+    ''' <summary>A copy on this side: with what does not serialize (the path's ResultEx, which FileTask.14 adds to before it stores the copy).</summary>
     Public Function Clone() As ActionPath
-        Return DeepCopy(Me)
+        Clone = DeepCopy(Me)
+        Clone.MergeUnSerializedMembers(Me)
     End Function
 End Class
 

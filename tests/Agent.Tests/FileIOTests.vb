@@ -239,7 +239,8 @@ Public Class FileIOTests
         Dim Source = NewFolder("src"), Back = NewFolder("back"), OnServer = Directory.CreateDirectory(Path.Combine(FtpRoot, Guid.NewGuid.ToString("N"))).FullName
         Dim Bytes(70000) As Byte
         Call New Random(27).NextBytes(Bytes)
-        For Each Name In {"data.bin", "empty.txt"}
+        ' The last copy is an empty data.bin over the one on the server.
+        For Each Name In {"data.bin", "empty.txt", "data.bin"}
             If Name = "empty.txt" Then Bytes = {}
             File.WriteAllBytes(Path.Combine(Source, Name), Bytes)
             Done(Copy(NewPath(0, Source, Name, True), NewFtpPath(1, OnServer, Name, False), Path.Combine(Source, Name)))
@@ -273,5 +274,37 @@ Public Class FileIOTests
         ' The server's own refusal (550), as an error of the path.
         Assert.True(Failed.ResultEx IsNot Nothing AndAlso Failed.ResultEx.EventSeverity > MELRADEXCommon.EventSeverity.Info, Failed.ActionResult.ToString)
         Assert.Contains("No such file", Failed.ResultEx.Message)
+    End Sub
+
+    ''' <summary>data.bin in a bucket's folder (the root's first part is the bucket), with the S3 emulator's login and a region.</summary>
+    Private Function NewS3Path(Idx As Integer, Root As String, IsSource As Boolean) As ActionPath
+        Dim S3Path = NewPath(Idx, "", "data.bin", IsSource)
+        S3Path.RootPath = Root
+        S3Path.StorageType = ActionPath.StorageTypes.S3
+        S3Path.PathUserId = "S3RVER"
+        S3Path.PathPassword = "S3RVER"
+        S3Path.AmazonRegionName = "us-east-1"
+        Return S3Path
+    End Function
+
+    ''' <summary>
+    ''' A file copied to an S3 bucket and back: the Agent tests' S3 emulator (s3/start-s3.sh, which
+    ''' .ci/run starts), reached by the AWS SDK through its own variables, with its login and a region.
+    ''' </summary>
+    <Fact>
+    Public Sub S3PathCopiesAFileToTheBucketAndBack()
+        Environment.SetEnvironmentVariable("AWS_ENDPOINT_URL_S3", "http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("AGENT_S3_PORT"), "4568"))
+        Environment.SetEnvironmentVariable("AWS_REQUEST_CHECKSUM_CALCULATION", "WHEN_REQUIRED")
+        Dim Source = NewFolder("src"), Back = NewFolder("back"), Prefix = Guid.NewGuid.ToString("N")
+        Dim Bytes(70000) As Byte
+        Call New Random(6).NextBytes(Bytes)
+        File.WriteAllBytes(Path.Combine(Source, "data.bin"), Bytes)
+        Done(Copy(NewPath(0, Source, "data.bin", True), NewS3Path(1, "agent-tests\" & Prefix, False), Path.Combine(Source, "data.bin")))
+        Done(Copy(NewS3Path(0, "agent-tests\" & Prefix, True), NewPath(1, Back, "data.bin", False), Path.Combine(Source, "data.bin")))
+        Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Back, "data.bin")))
+        ' A put the server refuses (a bucket it has not) is the destination's error, in the server's words.
+        Dim Refused = Copy(NewPath(0, Source, "data.bin", True), NewS3Path(1, "missing-bucket\" & Prefix, False), Path.Combine(Source, "data.bin")).ActionPaths(1)
+        Assert.NotEqual(ActionPath.ActionResults.Complete_True, Refused.ActionResult)
+        Assert.Contains("The specified bucket does not exist", Refused.ResultEx.Message)
     End Sub
 End Class
