@@ -96,11 +96,12 @@ Public Class WorkerMonitorTests
     ''' <summary>
     ''' A monitor whose destination keeps what it deletes in a backup root (for a day), whose folder
     ''' is not there yet: a rescan of the backup root (eReScanBackup through the hub) makes the
-    ''' folder (ThinBackups' CreateFolder); a file kept there more than a day ago goes at the next
-    ''' rescan (its DeleteFile), logged.
+    ''' folder (ThinBackups' CreateFolder). a.txt deleted from the source, a rescan of the job
+    ''' (eReScanSubFolder) deletes it from the destination by moving it into the backup folder; kept
+    ''' there more than a day ago, it goes at the next backup rescan (its DeleteFile), logged.
     ''' </summary>
     <Fact>
-    Public Sub Monitor_WithABackupRoot_ItsRescanMakesTheBackupFolder_AndThinsAFileKeptLongerThanItsRetention()
+    Public Sub Monitor_WithABackupRoot_KeepsTheFileItDeletes_AndItsRescanThinsItAfterItsRetention()
         Dim Db = NewWorkerDatabase()
         File.WriteAllText(Path.Combine(Db.SourcePath, "a.txt"), "first")
         MakeMonitor(Db)
@@ -119,38 +120,43 @@ Public Class WorkerMonitorTests
                 Dim Common = cMELRADEX
                 Dim Watch = cSyncWatch
                 Dim Window As New WorkerRunTests.StatusClient(Guid.NewGuid)
-                Dim Command As New MELRADEXFileIOShared.CommandRequest With {.CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eReScanBackup,
-                    .JobId = ServiceSet.JobId, .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False)), .FileName = ""}
-                ' Sends the rescan once Dest holds a.txt (the start scan's copy); True once Done.
-                Dim Rescan = Function(Done As Func(Of Boolean))
+                ' Sends a rescan (of the backup root, or of the job's "\") once Dest holds a.txt
+                ' (the start scan's copy) or it is kept; True once Done.
+                Dim Rescan = Function(Type As MELRADEXFileIOShared.CommandRequest.CommandTypes, Done As Func(Of Boolean))
                                  Dim Until As Date = Date.UtcNow.AddSeconds(60)
-                                 Do Until File.Exists(Path.Combine(Db.DestPath, "a.txt")) OrElse Date.UtcNow > Until
+                                 Do Until File.Exists(Path.Combine(Db.DestPath, "a.txt")) OrElse File.Exists(Kept) OrElse Date.UtcNow > Until
                                      Threading.Thread.Sleep(200)
                                  Loop
-                                 Window.Send(Command)
+                                 Window.Send(New MELRADEXFileIOShared.CommandRequest With {.CommandType = Type, .CommandText = "\",
+                                     .JobId = ServiceSet.JobId, .DBGuid = New Guid(cSyncCommon.GetDatabaseGUID(False)), .FileName = ""})
                                  Do Until Done() OrElse Date.UtcNow > Until
                                      Threading.Thread.Sleep(200)
                                  Loop
                                  Return Done()
                              End Function
-                Dim Made, Thinned As Boolean
+                Dim Made, Moved, Thinned, Ended As Boolean
                 Dim Client = Task.Run(
                     Sub()
-                        Made = Rescan(Function() Directory.Exists(Backup))
-                        If Made Then
-                            ' a.txt as the destination kept it two days ago
-                            File.WriteAllText(Kept, "first")
+                        Made = Rescan(MELRADEXFileIOShared.CommandRequest.CommandTypes.eReScanBackup, Function() Directory.Exists(Backup))
+                        File.Delete(Path.Combine(Db.SourcePath, "a.txt"))
+                        Moved = Made AndAlso Rescan(MELRADEXFileIOShared.CommandRequest.CommandTypes.eReScanSubFolder, Function() File.Exists(Kept)) AndAlso
+                                Not File.Exists(Path.Combine(Db.DestPath, "a.txt")) AndAlso File.ReadAllText(Kept) = "first"
+                        If Moved Then
+                            ' kept two days ago
                             Using Handle = WinAPIs.CreateFile(WinPath(Kept), MELRADEXEnums.AccessFlags.GENERIC_WRITE, 0, IntPtr.Zero, MELRADEXEnums.CreationFlags.OpenExisting, 0, IntPtr.Zero)
                                 WinAPIs.SetFileTime(Handle, {Date.UtcNow.AddDays(-2).ToFileTimeUtc}, Nothing, Nothing)
                             End Using
-                            Thinned = Rescan(Function() Not File.Exists(Kept))
+                            Thinned = Rescan(MELRADEXFileIOShared.CommandRequest.CommandTypes.eReScanBackup, Function() Not File.Exists(Kept))
                         End If
-                        Common.MELRADEX_TerminateProgram = True
-                        Watch.SignalWorkIsReady()
+                        If Not Ended Then ' (a cancelled job has ended by itself)
+                            Common.MELRADEX_TerminateProgram = True
+                            Watch.SignalWorkIsReady()
+                        End If
                     End Sub)
                 cSyncWatch.Mainline()
+                Ended = True
                 Client.Wait()
-                Assert.True(Made AndAlso Thinned, $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
+                Assert.True(Made AndAlso Moved AndAlso Thinned, $"ExecId {ExecId}:" & vbLf & WorkerRunTests.AllLogs(Db))
                 Assert.Contains(WorkerRunTests.JobLogs(Db, ExecId), Function(r) r.EventDesc = "Backup file deleted while thinning. " AndAlso r.FileName = WinPath(Kept))
             End Sub)
     End Sub
