@@ -271,7 +271,9 @@ Public Class SureSyncEnums
     actnSkipped = 11
     Conflict = 12
     COPY_TO_DEST = 13
-    CreateDirVer = 14
+    ' A folder's version in an archive root (ProcessRule's CreateDirVer) is the copy that creates the
+    ' folder there: QueueActions' copy case gives a folder on an archive root eArchiveVersion.
+    CreateDirVer = DoToCopy
     DATE_SIZE_TO_DEST = 15
     DATE_TO_DEST = 16
     DELETE_FROM_DEST = 17

@@ -37,9 +37,14 @@ Public Class WorkerArchiveTests
         Dim Source As String = Path.Combine(Db.SourcePath, "a.txt")
         Dim Version = Function(n As Integer) Path.Combine(Db.DestPath, $"a.txt~{n:0000}F.~~A")
         File.WriteAllText(Source, "first")
+        ' beside it a folder: the archive root holds it as a folder, with its file's version in it
+        Directory.CreateDirectory(Path.Combine(Db.SourcePath, "sub"))
+        File.WriteAllText(Path.Combine(Db.SourcePath, "sub", "c.txt"), "in a folder")
         WorkerRunTests.WithAgent(
             Sub()
                 WorkerRunTests.RunJob(Db)
+                Assert.Equal(SureSyncEnums.SyncStsTypes.SyncCompleted, SyncFilesRoot.Globals.cSyncCommon.SyncStatus)
+                Assert.Equal("in a folder", File.ReadAllText(Path.Combine(Db.DestPath, "sub", "c.txt~0001F.~~A")))
                 File.WriteAllText(Source, "first, changed")
                 File.SetLastWriteTimeUtc(Source, Date.UtcNow.AddMinutes(1))
                 WorkerRunTests.RunJob(Db)
