@@ -11,23 +11,10 @@
 # (AGENT_S3_PORT changes the port).
 cd "$(dirname "$0")"
 PORT="${AGENT_S3_PORT:-4568}"
-PIDFILE=/tmp/Agent.s3.pid
-if [ "${1:-start}" = stop ]; then
-  [ -f "$PIDFILE" ] && kill "$(cat "$PIDFILE")" 2>/dev/null
-  rm -f "$PIDFILE"
-  exit 0
-fi
-if [ ! -f node_modules/@20minutes/s3rver/lib/cli.js ]; then
-  npm install --no-save --no-audit --no-fund @20minutes/s3rver@5.0.0 >/tmp/Agent.s3.npm.log 2>&1 || { echo "npm install of the S3 test server failed"; cat /tmp/Agent.s3.npm.log; exit 1; }
-fi
-if ! (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null; then
+if [ "${1:-start}" != stop ]; then
+  if [ ! -f node_modules/@20minutes/s3rver/lib/cli.js ]; then
+    npm install --no-save --no-audit --no-fund @20minutes/s3rver@5.0.0 >/tmp/Agent.s3.npm.log 2>&1 || { echo "npm install of the S3 test server failed"; cat /tmp/Agent.s3.npm.log; exit 1; }
+  fi
   mkdir -p /tmp/Agent.s3
-  nohup node s3server.js -d /tmp/Agent.s3 -a 127.0.0.1 -p "$PORT" --configure-bucket agent-tests >/tmp/Agent.s3.log 2>&1 &
-  echo $! >"$PIDFILE"
-  for i in $(seq 1 50); do
-    (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null && break
-    sleep 0.2
-  done
 fi
-(exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null || { echo "S3 test server did not start"; cat /tmp/Agent.s3.log; exit 1; }
-echo "S3 test server on 127.0.0.1:$PORT"
+exec bash ../../test-server.sh "${1:-start}" "S3 test server" "$PORT" Agent.s3 node s3server.js -d /tmp/Agent.s3 -a 127.0.0.1 -p "$PORT" --configure-bucket agent-tests

@@ -6,19 +6,4 @@
 # receives to /tmp/MailSql.smtp/ (MAILSQL_SMTP_PORT / MAILSQL_SMTP_SPOOL change these).
 cd "$(dirname "$0")"
 PORT="${MAILSQL_SMTP_PORT:-2525}"
-PIDFILE=/tmp/MailSql.smtp.pid
-if [ "${1:-start}" = stop ]; then
-  [ -f "$PIDFILE" ] && kill "$(cat "$PIDFILE")" 2>/dev/null
-  rm -f "$PIDFILE"
-  exit 0
-fi
-if ! (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null; then
-  nohup /usr/bin/python3 smtpserver.py >/tmp/MailSql.smtp.log 2>&1 &
-  echo $! >"$PIDFILE"
-  for i in $(seq 1 50); do
-    (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null && break
-    sleep 0.2
-  done
-fi
-(exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null || { echo "SMTP test server did not start"; cat /tmp/MailSql.smtp.log; exit 1; }
-echo "SMTP test server on 127.0.0.1:$PORT"
+exec bash ../../test-server.sh "${1:-start}" "SMTP test server" "$PORT" MailSql.smtp /usr/bin/python3 smtpserver.py
