@@ -770,7 +770,7 @@ namespace SyncFilesRoot
 				foreach ( QueuedScan ScanItem in RetriesToReport )
 				{
 					RootPathItem RootPathItem = null;
-					if ( Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue( ScanItem.TriggerRootPathId, out RootPathItem ) )
+					if ( Globals.CurJobItem != null && Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue( ScanItem.TriggerRootPathId, out RootPathItem ) )
 					{
 						if ( ScanItem.RelativeScanPath.EndsWith( Globals.cQueueMgr.SureSyncTempFolder ) ) continue;
 
@@ -1237,6 +1237,7 @@ namespace SyncFilesRoot
 				FoundQueuedScan.OrigWhenToScan = NewQueuedScan.WhenToScan;
 				FoundQueuedScan.ScanReason = NewQueuedScan.ScanReason;
 				UpdateDB = true;
+				RepositionReadyScan( ScanWrapper );
 			}
 
 			if ( NewQueuedScan.WhenToScan == SPIBase.DBDateSafeMax )
@@ -1252,9 +1253,8 @@ namespace SyncFilesRoot
 			// after that work has already read the folder, so NeedsRestart is set to run it again.
 			if ( Globals.cQueueMgr.QIDInUse( FoundQueuedScan.QueuedScanId ) ) CalcFlags |= ( int ) QueuedScanFlags.NeedsRestart;
 			// CalcFlags, including any NeedsRestart from the line above, is only written back when
-			// the two flag values differ. When they are equal the computed restart flag is not
-			// stored.
-			if ( NewQueuedScan.Flags != FoundQueuedScan.Flags )
+			// it differs from the stored flags.
+			if ( CalcFlags != FoundQueuedScan.Flags )
 			{
 				FoundQueuedScan.Flags = CalcFlags;
 				UpdateDB = true;
@@ -1295,6 +1295,18 @@ namespace SyncFilesRoot
 
 			// Found a duplcate scan
 			return true;
+		}
+
+		private static void RepositionReadyScan( QueuedScanWrapper ScanWrapper )
+		{
+			s_ReadyScans.Remove( ScanWrapper.ListNode );
+			LinkedListNode<QueuedScanWrapper> InsertAfterNode = s_ReadyScans.Last;
+			while ( InsertAfterNode != null && ScanWrapper.ScanEntity.WhenToScan < InsertAfterNode.Value.ScanEntity.WhenToScan )
+				InsertAfterNode = InsertAfterNode.Previous;
+			if ( InsertAfterNode == null )
+				ScanWrapper.ListNode = s_ReadyScans.AddFirst( ScanWrapper );
+			else
+				ScanWrapper.ListNode = s_ReadyScans.AddAfter( InsertAfterNode, ScanWrapper );
 		}
 
 		internal static void TraceAllPendingAndActiveScans()
