@@ -176,6 +176,7 @@ namespace SyviRel
                             if (OleCommand == null)
                             {
                                 OleCommand = new OleDbCommand();
+                                DropMELRADEXCommand = !UsePrepare;
                                 OleDbCommand withBlock2 = OleCommand;
                                 withBlock2.CommandText = SQL;
                                 withBlock2.CommandTimeout = CommandTimeout;
