@@ -195,7 +195,7 @@ namespace SyviRel
 				if (IsSqlServer)
 				{
 					// A missing adapter is created through DataAdapterInit. Commands are built
-					// only for SQL Server. The OLE DB path passes false here.
+					// for both providers. The OLE DB path passes true as well.
 					if (((SQLAdapter is null)))
 					{
 						DataAdapterInit(Tbl, true, ref SQLAdapter, ref OleAdapter);
@@ -240,7 +240,7 @@ namespace SyviRel
 				{
 					if (((OleAdapter is null)))
 					{
-						DataAdapterInit(Tbl, false, ref SQLAdapter, ref OleAdapter);
+						DataAdapterInit(Tbl, true, ref SQLAdapter, ref OleAdapter);
 					}
 
 					if ((OleDBConnection is null) || (OleDBConnection.State != ConnectionState.Open))
@@ -368,6 +368,11 @@ namespace SyviRel
 						// passed by reference for the finally block below to see the change.
 						if (HandleDataException(ex, Tbl, ref RetryNeeded, RetryEndTime, false, ref SQLState, ref NativeError, ref PreparedRetry, ref TransactionStarted))
 						{
+							if (TransactionStarted && !RetryNeeded)
+							{
+								RollbackTransaction(false);
+								TransactionStarted = false;
+							}
 							if (Operators.CompareString(SQLState, "3073", false) == 0)
 							{
 								SqlDataAdapter loc = null;
@@ -424,8 +429,8 @@ namespace SyviRel
 					}
 					finally
 					{
-						// A transaction this call opened is committed here whether the attempt
-						// succeeded or not. After a rollback inside HandleDataException,
+						// A transaction this call opened is committed here unless it was rolled
+						// back after a failure. After a rollback inside HandleDataException,
 						// TransactionStarted is already false, so nothing is committed twice.
 						if ((TransactionStarted))
 						{
@@ -672,8 +677,7 @@ namespace SyviRel
 		{
 			string Kludge1 = "";
 			int Kludge2 = 0;
-			bool Kludge3 = false;
-			return HandleDataException(ex, Tbl, ref RetryNeeded, RetryEndTime, IgnorePrimaryKeyErrors, ref Kludge1, ref Kludge2, ref PreparedRetry, ref Kludge3);
+			return HandleDataException(ex, Tbl, ref RetryNeeded, RetryEndTime, IgnorePrimaryKeyErrors, ref Kludge1, ref Kludge2, ref PreparedRetry, ref TransactionStarted);
 		}
 
 		/// <summary>
@@ -777,6 +781,7 @@ namespace SyviRel
                             cMELRADEX.cMELRADEXLog.InsertMsg("Record altered from Add to Modified due to Primary Key error. ", true, true);
                             primaryKeyError = true;
                             row.ClearErrors();
+                            row.AcceptChanges();
                             row.SetModified();
                         }
                     }
