@@ -655,10 +655,10 @@ Public Class ScanManager
 
                     ' The new flags are merged into the stored ones, and qsf_ClosedTaskPending is
                     ' added while the queue manager still uses the row's QID. The merged value is
-                    ' written only when the incoming flags differ from the stored flags.
+                    ' written only when it differs from the stored flags.
                     Dim fl As Integer = ExistingScan.Flags Or CType(ScanFlags, Integer)
                     If Globals.cQueueMgr.QIDInUse(ExistingScan.QueuedScanId) Then fl = fl Or CType(QueuedScan_Flags.qsf_ClosedTaskPending, Integer)
-                    If ScanFlags <> CType(ExistingScan.Flags, QueuedScan_Flags) Then ExistingScan.Flags = fl
+                    If fl <> ExistingScan.Flags Then ExistingScan.Flags = fl
                     ' For folder paths the reason set above is kept. Only file retries take the
                     ' newer reason here.
                     If ScanReason <> ExistingScan.ScanReason AndAlso Not ScanPath.EndsWith("\") Then
@@ -1220,7 +1220,7 @@ Public Class ScanManager
                         Dim rP As RootPathItem = Nothing
                         ' Only trigger roots of the current job item produce events. Rows from
                         ' other relations are passed over.
-                        If Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue(.TriggerRootPathId, rP) Then
+                        If Globals.CurJobItem IsNot Nothing AndAlso Globals.CurJobItem.Roots.RootPathDictionary.TryGetValue(.TriggerRootPathId, rP) Then
                             Select Case CType(.ScanReason, ScanReasons)
                                 Case ScanReasons.srMustScanFolder, ScanReasons.srMustScanFolderSub
                                     Continue For
