@@ -135,6 +135,32 @@ Public Class AdoNetTests
     End Sub
 
     <Fact>
+    Public Sub AStaleRowUndoesTheWholeUpdate()
+        Using ado = Db.Open()
+            Dim none As Object = Nothing
+            ado.ExecuteCmd("INSERT INTO Items (ItemId, Name, Amount) VALUES (401, 'a', 1)", CommandType.Text, 600, Nothing, Nothing, none, False)
+            ado.ExecuteCmd("INSERT INTO Items (ItemId, Name, Amount) VALUES (402, 'b', 1)", CommandType.Text, 600, Nothing, Nothing, none, False)
+            Dim ds As New DataSet()
+            Dim tbl As DataTable = ds.Tables.Add("Items")
+            Dim daSQL As SqlDataAdapter = Nothing
+            Dim daOle As OleDb.OleDbDataAdapter = Nothing
+            ado.DataAdapterInit(tbl, True, daSQL, daOle, True, "SELECT * FROM Items WHERE ItemId IN (401, 402) ORDER BY ItemId")
+            ado.DataAdapterFill(tbl, ds, daSQL, daOle)
+            ' Another writer changes 402 after it was read: its update finds no row.
+            ado.ExecuteCmd("UPDATE Items SET Name = 'other' WHERE ItemId = 402", CommandType.Text, 600, Nothing, Nothing, none, False)
+            tbl.Rows.Find(401)("Name") = "new"
+            tbl.Rows.Find(402)("Name") = "new"
+            Assert.Throws(Of DBConcurrencyException)(Function() ado.DataAdapterUpdate(tbl, daSQL, daOle))
+
+            Dim dt As DataTable = Nothing
+            ado.FillDataTable("SELECT Name FROM Items WHERE ItemId IN (401, 402) ORDER BY ItemId", True, dt)
+            Assert.Equal("a", dt.Rows(0)("Name"))
+            Assert.Equal("other", dt.Rows(1)("Name"))
+            Assert.False(ado.TransactionActive)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ARolledBackTransactionLeavesNoRow()
         Using ado = Db.Open()
             Dim none As Object = Nothing
