@@ -148,4 +148,38 @@ Public Class WorkerTests
             Assert.Equal({Db.SourceRootId}, ctx.FileHistories.Select(Function(h) h.RootPathId).Distinct.ToArray)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' A rescan of a folder asked again while its first request is the queue manager's work (the
+    ''' main loop's load of due scans made the queued row a journal item under the row's id): the
+    ''' request, with the row's own flags, is merged into the row and marks it qsf_ClosedTaskPending,
+    ''' by which the work's completion (ProcessCompletedScan) makes the row due again.
+    ''' </summary>
+    <Fact>
+    Public Sub QueueScanRequest_WhileTheQueueManagerHoldsThePathsScan_MarksItsRowClosedTaskPending()
+        Dim Db = NewWorkerDatabase()
+        Directory.CreateDirectory(Path.Combine(Db.SourcePath, "sub"))
+        WorkerRunTests.WithAgent(
+            Sub()
+                WorkerRunTests.StartRun(Db)
+                ' The main loop's take of its job: the relation initialized (its roots connected), the
+                ' current job, the scan cache cleared.
+                CurJobItem = JobSet.Item(1, True)
+                ScanManager.ClearScanCache()
+                Dim Request = Sub() ScanManager.QueueScanRequest(Db.RelationId, "\sub\", 0, Date.UtcNow, SureSyncEnums.ScanReasons.UserRequest, Guid.Empty, SureSyncEnums.QueuedScan_Flags.qsf_FullSub)
+                Request()
+                Dim JrnlCount As Integer, EarliestPending As Date
+                ScanManager.LoadScansIntoQueueManager(JrnlCount, EarliestPending)
+                Dim QueuedScanId As Guid
+                Using ctx = NewContext(Db.Name)
+                    QueuedScanId = ctx.QueuedScans.Single(Function(r) r.RelativeScanPath = "\SUB\").QueuedScanId
+                End Using
+                Assert.True(cQueueMgr.QIDInUse(QueuedScanId))
+                Request()
+                Using ctx = NewContext(Db.Name)
+                    Assert.Equal(CInt(SureSyncEnums.QueuedScan_Flags.qsf_FullSub Or SureSyncEnums.QueuedScan_Flags.qsf_ClosedTaskPending), ctx.QueuedScans.Find(QueuedScanId).Flags)
+                End Using
+                cSyncWatch.Mainline() ' the job runs on to its end
+            End Sub)
+    End Sub
 End Class
