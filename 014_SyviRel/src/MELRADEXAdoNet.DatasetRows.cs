@@ -1,5 +1,5 @@
-// Members of MELRADEXAdoNet that the status hub (020 GetConfiguration) calls and no file of 014
-// defined; added by the plumbing helper.
+// The data set helpers that the status hub (020 GetConfiguration) calls: its rows as log text, its
+// dates in UTC.
 using System;
 using System.Data;
 using System.Text;

@@ -1,4 +1,4 @@
-// Added for the WPF programs (026 calls it in this form): FillDataTable without NeedLock.
+// FillDataTable without NeedLock, the form in which the WPF programs (026) call it.
 using System.Data;
 using System.Data.OleDb;
 using System.Data.SqlClient;

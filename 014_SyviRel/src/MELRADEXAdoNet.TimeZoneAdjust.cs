@@ -1,7 +1,6 @@
-// Members of MELRADEXAdoNet that the endpoint window (024 UpdateJobDefinitionsAndLaunch) calls and
-// no file of 014 defined; added by the endpoint helper. A data set read from another computer's XML
-// comes with its dates moved by the difference of the two computers' time zones; the date zero
-// (1900-01-01) that empty dates hold shows how far.
+// The time-zone adjustment that the endpoint window (024 UpdateJobDefinitionsAndLaunch) calls. A
+// data set read from another computer's XML comes with its dates moved by the difference of the two
+// computers' time zones; the date zero (1900-01-01) that empty dates hold shows how far.
 using System;
 using System.Data;
 

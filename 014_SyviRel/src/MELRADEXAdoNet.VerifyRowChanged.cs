@@ -1,5 +1,4 @@
-// Added by the runtime helper (issue 9): the row check that 019 QuaroTo's server item calls
-// before it counts a row as changed.
+// The row check that 019 QuaroTo's server item calls before it counts a row as changed.
 using System.Data;
 
 namespace SyviRel
