@@ -12,9 +12,9 @@ using Microsoft.VisualBasic;
 using DorleTra;
 
 //-------------------------------------------------------
-// The fifth slice of MELRADEXAdoNet: construction and disposal, the connection string built
+// MELRADEXAdoNet's construction and disposal, the connection string built
 // from the saved connection values, the transaction stack, the command and parameter helpers
-// and the diagnostic displays that the other four slices and the programs call.
+// and the diagnostic displays that the other pieces and the programs call.
 //-------------------------------------------------------
 
 namespace SyviRel
