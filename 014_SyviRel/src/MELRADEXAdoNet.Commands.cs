@@ -223,11 +223,9 @@ namespace SyviRel
                             MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(Conversions.ToString(RecordsLoaded) + " records loaded or refreshed. TransactionNestingLevel=" + Conversions.ToString(TransactionNestingLevel), true, true);
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception TempException)
                     {
-                        Exception CaughtException = ex;
-                        ProjectData.SetProjectError(CaughtException);
-                        Exception TempException = CaughtException;
+                        ProjectData.SetProjectError(TempException);
                         string ErrMsg = "";
                         // HandleDataException returns true when it has dealt with the error,
                         // possibly setting Retry to run the loop again. If it returns false, the
@@ -298,11 +296,9 @@ namespace SyviRel
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception ee)
             {
-                Exception CaughtException = ex;
-                ProjectData.SetProjectError(CaughtException);
-                Exception ee = CaughtException;
+                ProjectData.SetProjectError(ee);
                 MELRADEXCommonSource.MELRADEX_AssertErrAttach(ee, "", "");
                 throw;
             }
@@ -461,11 +457,9 @@ namespace SyviRel
                             MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(Conversions.ToString(RecAffected) + " records affected by command. TransactionNestingLevel=" + Conversions.ToString(TransactionNestingLevel), true, true);
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception TempException)
                     {
-                        Exception CaughtException = ex;
-                        ProjectData.SetProjectError(CaughtException);
-                        Exception TempException = CaughtException;
+                        ProjectData.SetProjectError(TempException);
                         string ErrMsg = "";
                         if (HandleDataException(TempException, null, ref Retry, RetryTimeOutAt, false, ref ErrMsg, ref SQLErrorNumber, ref SaveDBCorrupt, ref CloseThisTransaction))
                         {
@@ -518,11 +512,9 @@ namespace SyviRel
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception ee)
             {
-                Exception CaughtException = ex;
-                ProjectData.SetProjectError(CaughtException);
-                Exception ee = CaughtException;
+                ProjectData.SetProjectError(ee);
                 throw;
             }
             finally
@@ -694,11 +686,9 @@ namespace SyviRel
                             MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg(Conversions.ToString(RecAffected) + " records affected by command. TransactionNestingLevel=" + Conversions.ToString(TransactionNestingLevel), true, true);
                         }
                     }
-                    catch (Exception ex)
+                    catch (Exception TempException)
                     {
-                        Exception CaughtException = ex;
-                        ProjectData.SetProjectError(CaughtException);
-                        Exception TempException = CaughtException;
+                        ProjectData.SetProjectError(TempException);
                         string ErrMsg = "";
                         if (HandleDataException(TempException, null, ref Retry, RetryTimeOutAt, false, ref ErrMsg, ref SQLErrorNumber, ref SaveDBCorrupt, ref CloseThisTransaction))
                         {
@@ -753,11 +743,9 @@ namespace SyviRel
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception ee)
             {
-                Exception CaughtException = ex;
-                ProjectData.SetProjectError(CaughtException);
-                Exception ee = CaughtException;
+                ProjectData.SetProjectError(ee);
                 throw;
             }
             finally

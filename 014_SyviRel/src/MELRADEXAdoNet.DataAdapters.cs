@@ -45,7 +45,7 @@ namespace SyviRel
 				{
 					// An adapter without a SelectCommand is disposed and replaced. An existing
 					// adapter keeps its commands and is only pointed at the current connection.
-					if (((daSQL is null) || (daSQL.SelectCommand is null)))
+					if ((daSQL is null) || (daSQL.SelectCommand is null))
 					{
                         daSQL?.Dispose();
                         daSQL = new SqlDataAdapter(SelectStmt, SQLDBConnection);
@@ -57,7 +57,7 @@ namespace SyviRel
 
 					// The connection is cycled only when no thread holds a transaction. Closing it
 					// during a transaction would end that transaction.
-					if ((m_TransactionThreadId == 0))
+					if (m_TransactionThreadId == 0)
 					{
 						daSQL.SelectCommand.Connection.Close();
 						daSQL.SelectCommand.Connection.Open();
@@ -73,7 +73,7 @@ namespace SyviRel
 				}
 				else
 				{
-					if (((daOle is null) || (daOle.SelectCommand is null)))
+					if ((daOle is null) || (daOle.SelectCommand is null))
 					{
                         daOle?.Dispose();
                         daOle = new OleDbDataAdapter(SelectStmt, OleDBConnection);
@@ -93,10 +93,9 @@ namespace SyviRel
 					}
 				}
 			}
-			catch (Exception exc)
+			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				throw;
 			}
 			finally
@@ -122,7 +121,7 @@ namespace SyviRel
 
 				// EnforceConstraints is saved before clearing and restored in finally. This lets
 				// Clear and Fill run on a table that other tables in the set reference.
-				if ((Tables != null))
+				if (Tables != null)
 				{
 					PreviousEnforceConstraints = Tables.EnforceConstraints;
 				}
@@ -131,7 +130,7 @@ namespace SyviRel
 				// rows, and rows whose primary key matches are replaced.
 				if (!Append)
 				{
-					if ((Tables != null))
+					if (Tables != null)
 					{
 						Tables.EnforceConstraints = false;
 					}
@@ -162,15 +161,14 @@ namespace SyviRel
 					CloseDB(false);
 				}
 			}
-			catch (Exception exc)
+			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				throw;
 			}
             finally
 			{
-				if ((Tables != null))
+				if (Tables != null)
 				{
 					Tables.EnforceConstraints = PreviousEnforceConstraints;
 				}
@@ -196,7 +194,7 @@ namespace SyviRel
 				{
 					// A missing adapter is created through DataAdapterInit. Commands are built
 					// for both providers. The OLE DB path passes true as well.
-					if (((SQLAdapter is null)))
+					if (SQLAdapter is null)
 					{
 						DataAdapterInit(Tbl, true, ref SQLAdapter, ref OleAdapter);
 					}
@@ -214,7 +212,7 @@ namespace SyviRel
 						SQLAdapter.UpdateCommand.Connection = SQLDBConnection;
 						// A timeout of 0 means no limit, and it is still raised to 120 by this
 						// test.
-						if ((SQLAdapter.UpdateCommand.CommandTimeout < QueryTimeout))
+						if (SQLAdapter.UpdateCommand.CommandTimeout < QueryTimeout)
 						{
 							SQLAdapter.UpdateCommand.CommandTimeout = QueryTimeout;
 						}
@@ -222,7 +220,7 @@ namespace SyviRel
 					if (SQLAdapter.InsertCommand is not null)
 					{
 						SQLAdapter.InsertCommand.Connection = SQLDBConnection;
-						if ((SQLAdapter.InsertCommand.CommandTimeout < QueryTimeout))
+						if (SQLAdapter.InsertCommand.CommandTimeout < QueryTimeout)
 						{
 							SQLAdapter.InsertCommand.CommandTimeout = QueryTimeout;
 						}
@@ -230,7 +228,7 @@ namespace SyviRel
 					if (SQLAdapter.DeleteCommand is not null)
 					{
 						SQLAdapter.DeleteCommand.Connection = SQLDBConnection;
-						if ((SQLAdapter.DeleteCommand.CommandTimeout < QueryTimeout))
+						if (SQLAdapter.DeleteCommand.CommandTimeout < QueryTimeout)
 						{
 							SQLAdapter.DeleteCommand.CommandTimeout = QueryTimeout;
 						}
@@ -238,7 +236,7 @@ namespace SyviRel
 				}
 				else
 				{
-					if (((OleAdapter is null)))
+					if (OleAdapter is null)
 					{
 						DataAdapterInit(Tbl, true, ref SQLAdapter, ref OleAdapter);
 					}
@@ -254,7 +252,7 @@ namespace SyviRel
 					if (OleAdapter.UpdateCommand is not null)
 					{
 						OleAdapter.UpdateCommand.Connection = OleDBConnection;
-						if ((OleAdapter.UpdateCommand.CommandTimeout < QueryTimeout))
+						if (OleAdapter.UpdateCommand.CommandTimeout < QueryTimeout)
 						{
 							OleAdapter.UpdateCommand.CommandTimeout = QueryTimeout;
 						}
@@ -262,7 +260,7 @@ namespace SyviRel
 					if (OleAdapter.InsertCommand is not null)
 					{
 						OleAdapter.InsertCommand.Connection = OleDBConnection;
-						if ((OleAdapter.InsertCommand.CommandTimeout < QueryTimeout))
+						if (OleAdapter.InsertCommand.CommandTimeout < QueryTimeout)
 						{
 							OleAdapter.InsertCommand.CommandTimeout = QueryTimeout;
 						}
@@ -270,17 +268,16 @@ namespace SyviRel
 					if (OleAdapter.DeleteCommand is not null)
 					{
 						OleAdapter.DeleteCommand.Connection = OleDBConnection;
-						if ((OleAdapter.DeleteCommand.CommandTimeout < QueryTimeout))
+						if (OleAdapter.DeleteCommand.CommandTimeout < QueryTimeout)
 						{
 							OleAdapter.DeleteCommand.CommandTimeout = QueryTimeout;
 						}
 					}
 				}
 			}
-			catch (Exception exc)
+			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				throw;
 			}
 			return CloseConnection;
@@ -302,7 +299,7 @@ namespace SyviRel
 			// 0 before the mutex is taken or any connection is opened.
 			DataTable ChangeTbl = Tbl.GetChanges();
 
-			if (((ChangeTbl is null)) || ChangeTbl.Rows.Count == 0)
+			if (ChangeTbl is null || ChangeTbl.Rows.Count == 0)
 			{
 				return RecordsUpdated;
 			}
@@ -325,9 +322,9 @@ namespace SyviRel
 						// null SQL adapter or an UpdateBatchSize of 1, a transaction is always
 						// started unless one is already active or a prepared retry is under way.
 						AllowSQLPrepares = false;
-						if ((!PreparedRetry && !TransactionActive))
+						if (!PreparedRetry && !TransactionActive)
 						{
-							if (((daSQL is null)) || daSQL.UpdateBatchSize == 1)
+							if (daSQL is null || daSQL.UpdateBatchSize == 1)
 							{
 								if (daSQL is null || !AllowSQLPrepares)
 								{
@@ -358,10 +355,9 @@ namespace SyviRel
 							cMELRADEX.cMELRADEXLog.InsertMsg(string.Format("{0} rows updated in {1}. TransactionNestingLevel={2}", RecordsUpdated, Tbl.TableName, TransactionNestingLevel), true, true);
 						}
 					}
-					catch (Exception exc)
+					catch (Exception ex)
 					{
-						ProjectData.SetProjectError(exc);
-						Exception ex = exc;
+						ProjectData.SetProjectError(ex);
 						string SQLState = "";
 						// HandleDataException clears RetryNeeded and PreparedRetry, and may roll
 						// back a transaction this method started, so TransactionStarted must be
@@ -382,12 +378,12 @@ namespace SyviRel
 								throw;
 							}
 
-							if ((!RetryNeeded))
+							if (!RetryNeeded)
 							// Report Exceptions to Log and abort
 							{
 								throw;
 							}
-							else if (((PreparedRetry) && IsSqlServer))
+							else if ((PreparedRetry) && IsSqlServer)
 							{
 								var cmd = daSQL;
 								SqlCommand CmdClone = CloneSQLCommand(cmd.InsertCommand);
@@ -432,7 +428,7 @@ namespace SyviRel
 						// A transaction this call opened is committed here unless it was rolled
 						// back after a failure. After a rollback inside HandleDataException,
 						// TransactionStarted is already false, so nothing is committed twice.
-						if ((TransactionStarted))
+						if (TransactionStarted)
 						{
 							CommitTransaction(false);
 						}
@@ -452,17 +448,16 @@ namespace SyviRel
 							daOle.UpdateCommand.Transaction = OLETransaction;
 							daOle.DeleteCommand.Transaction = OLETransaction;
 						}
-						if ((CloseConnection))
+						if (CloseConnection)
 						{
 							CloseDB(false);
 						}
 					}
 				} // End While
 			}
-			catch (Exception exc1)
+			catch (Exception ex1)
 			{
-				ProjectData.SetProjectError(exc1);
-				Exception ex1 = exc1;
+				ProjectData.SetProjectError(ex1);
 				throw;
 			}
 			finally
@@ -506,9 +501,9 @@ namespace SyviRel
 								cmd.DeleteCommand.CommandTimeout = 600;
 							}
 
-							if ((Table is not null))
+							if (Table is not null)
 							{
-								if ((Table.PrimaryKey is not null))
+								if (Table.PrimaryKey is not null)
 								{
 									// The loops walk backwards because RemoveAt shifts the indexes
 									// of later parameters. Only Original-version parameters whose
@@ -593,7 +588,7 @@ namespace SyviRel
 				{
 					ProjectData.SetProjectError(InvalidEx);
 					// Builder loses patience if another change happens.
-					if ((RetryCount >= 10))
+					if (RetryCount >= 10)
 					{
 						throw;
 					}
@@ -601,10 +596,9 @@ namespace SyviRel
 					RetryCount += 1;
 					ProjectData.ClearProjectError();
 				}
-				catch (Exception exc)
+				catch (Exception ex)
 				{
-					ProjectData.SetProjectError(exc);
-					Exception ex = exc;
+					ProjectData.SetProjectError(ex);
 					throw;
 				}
 			} // Retry Loop
@@ -623,10 +617,9 @@ namespace SyviRel
 					DestRow[Col.ColumnName] = SourceRow[Col];
 				}
 			}
-			catch (Exception exc)
+			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex);
 				throw;
 			}
@@ -640,7 +633,7 @@ namespace SyviRel
 				{
 					// Deleted rows are skipped, because reading their current values would throw.
 					// Every other row is added to DestTable as a new Added row.
-					if ((SourceRow.RowState != DataRowState.Deleted))
+					if (SourceRow.RowState != DataRowState.Deleted)
 					{
 						DataRow DestRow = DestTable.NewRow();
 						foreach (DataColumn Col in SourceTable.Columns)
@@ -651,10 +644,9 @@ namespace SyviRel
 					}
 				}
 			}
-			catch (Exception exc)
+			catch (Exception ex)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex = exc;
+				ProjectData.SetProjectError(ex);
 				MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex);
 				throw;
 			}
@@ -700,12 +692,12 @@ namespace SyviRel
 
 			// The test compares exact types, so subclasses of these exceptions fall through and
 			// the method returns false, meaning not handled.
-			if ((ex.GetType() == typeof(DBConcurrencyException)))
+			if (ex.GetType() == typeof(DBConcurrencyException))
 			{
 				ExceptionHandled = true;
 				DBConcurrencyException CEx = (DBConcurrencyException)ex;
 
-				if ((cMELRADEX.cMELRADEXLog.LogIsActive))
+				if (cMELRADEX.cMELRADEXLog.LogIsActive)
 				{
 					cMELRADEX.cMELRADEXLog.InsertMsg("DBConcurrencyException " + MELRADEXException.MELRADEX_ExceptionMessage(CEx), true, true);
 					cMELRADEX.cMELRADEXLog.InsertMsg(DisplayErrorRows(Tbl), true, true);
@@ -713,7 +705,7 @@ namespace SyviRel
 				// A deleted row that hit a concurrency error is accepted, which removes it from
 				// the table's changes. It is then retried only while time is left. Other rows are
 				// rolled back with RejectChanges and are not retried.
-				if ((CEx.Row.RowState == DataRowState.Deleted))
+				if (CEx.Row.RowState == DataRowState.Deleted)
 				{
 					// This happens sometimes when a DBConcurrencyException occurs during a Batch Update.
 					// It is an error in the .NET framework where the command builder does not regenerate
@@ -726,10 +718,9 @@ namespace SyviRel
 					{
 						Tbl.Rows.Remove(CEx.Row);
 					}
-					catch (Exception exc)
+					catch (Exception ex2)
 					{
-						ProjectData.SetProjectError(exc);
-						Exception ex2 = exc;
+						ProjectData.SetProjectError(ex2);
 						MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex2, "Failed to remove row from table. ");
 						ProjectData.ClearProjectError();
 					}
@@ -744,18 +735,18 @@ namespace SyviRel
 					CEx.Row.ClearErrors();
 				}
 			}
-			else if ((ex.GetType() == typeof(SqlException)))
+			else if (ex.GetType() == typeof(SqlException))
 			{
 				ExceptionHandled = true;
 				SqlException SqlEx = (SqlException)ex;
 				ExMessage = DisplayDataException(SqlEx, ref SQLState, ref NativeError);
 
-				if ((cMELRADEX.cMELRADEXLog.LogIsActive && Tbl is not null))
+				if (cMELRADEX.cMELRADEXLog.LogIsActive && Tbl is not null)
 				{
 					cMELRADEX.cMELRADEXLog.InsertMsg(DisplayErrorRows(Tbl), true, true);
 				}
 
-				if ((TransactionStarted))
+				if (TransactionStarted)
 				// Since Update failed, abandon everything and retry
 				{
 					RollbackTransaction(false);
@@ -763,7 +754,7 @@ namespace SyviRel
 				}
 
 				// Handle CRITICAL DATABASE errors.
-				if ((SqlEx.Class >= 20))
+				if (SqlEx.Class >= 20)
 				{
 					PrimaryKeyError = true;
 				}
@@ -844,18 +835,18 @@ namespace SyviRel
                     }
                 }
             }
-            else if ((ex.GetType() == typeof(OleDbException)))
+            else if (ex.GetType() == typeof(OleDbException))
             {
                 ExceptionHandled = true;
                 OleDbException SqlEx = (OleDbException)ex;
 
                 ExMessage = DisplayDataException(SqlEx, ref SQLState, ref NativeError);
 
-                if ((cMELRADEX.cMELRADEXLog.LogIsActive && Tbl is not null))
+                if (cMELRADEX.cMELRADEXLog.LogIsActive && Tbl is not null)
                 {
                     cMELRADEX.cMELRADEXLog.InsertMsg(DisplayErrorRows(Tbl), true, true);
                 }
-                if ((TransactionStarted))
+                if (TransactionStarted)
                 // Since Update failed, abandon everything and retry
                 {
                     RollbackTransaction(false);
@@ -925,7 +916,7 @@ namespace SyviRel
             }
 
             // Handle CRITICAL DATABASE errors.
-            if ((PrimaryKeyError))
+            if (PrimaryKeyError)
             {
                 string ErrMsg = string.Format(MELRADEXCommonSource.MELRADEX_Msg(7038), DatabasePath) + Constants.vbNewLine + ExMessage;
                 cMELRADEX.MELRADEX_LogEvent(ErrMsg, EventLogEntryType.Error, 0);
@@ -968,10 +959,9 @@ namespace SyviRel
 					}
 				}
 			}
-			catch (Exception exc)
+			catch (Exception ex2)
 			{
-				ProjectData.SetProjectError(exc);
-				Exception ex2 = exc;
+				ProjectData.SetProjectError(ex2);
 				MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex2);
 				ProjectData.ClearProjectError();
 			}
