@@ -1,4 +1,4 @@
-' Added by the worker helper (009): the forms in which the worker calls SyncLicense. The licences
+' The shorter forms in which the worker (009) calls SyncLicense. The licences
 ' are read through SyncCommon's database connection; the database and register arguments, which
 ' GetLicenses passes on without reading, are left empty.
 Partial Public Class SyncLicense

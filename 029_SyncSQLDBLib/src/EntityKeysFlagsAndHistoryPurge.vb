@@ -1,4 +1,4 @@
-' Added by the worker helper (009): the keys under which the worker gathers FileAction and
+' The keys under which the worker (009) gathers FileAction and
 ' FileHistory rows to write (the entity keys of the model: RelationId and FileId, and RootPathId
 ' for a history row), and the count of history deletes not yet written with its change event.
 Partial Public Class FileAction
@@ -46,7 +46,7 @@ Partial Public Class SyncSQLDB
     End Property
 End Class
 
-' Added by the worker helper (009): flag names the worker tests on the model's rows.
+' Flag names the worker tests on the model's rows.
 <Flags> Public Enum RelationRulePaths_Flags As Integer
     Selected = &H1
 End Enum
@@ -57,7 +57,7 @@ End Enum
     FTP_IgnoreCertificateErrors = &H8
 End Enum
 
-' Added by the worker helper (009): the bit of RelationRoots.Flags that marks a read-only job; the
+' The bit of RelationRoots.Flags that marks a read-only job; the
 ' worker's MakeJobBusy tests the same bit as 524288.
 <Flags> Public Enum RelationJobFlags As Integer
     RelJob_Flags_ReadOnly = 524288
@@ -72,13 +72,13 @@ Namespace Entity
     End Enum
 End Namespace
 
-' Added by the worker helper (009): the largest block a priority's copies send (0: the service's own).
+' The largest block a priority's copies send (0: the service's own).
 Partial Public Class PriorityDefinition
     Public Property MaxBlockSize As Integer
 End Class
 
-' Added by the worker helper (009), from the worker's root path validation: the history that must
-' be purged before a root path is used, and the deletes that purge it in the background.
+' The history that must be purged before a root path is used (the worker's root path validation
+' asks for it), and the deletes that purge it in the background.
 Partial Public Class SureSyncEntities
     ''' <summary>
     ''' The root paths whose history purge is pending: marked for delete (the first commit's
@@ -128,7 +128,7 @@ Partial Public Class SyncSQLDB
     End Sub
 End Class
 
-' Added by the worker helper (009): bits of RootPaths.Flags that the worker tests by these names
+' Bits of RootPaths.Flags that the worker tests by these names
 ' (values ours, on bits of the 32-bit column that the first commit's RootPath_Flags and the
 ' worker's other root flags leave free).
 <Flags> Public Enum RootPaths_Flags As Integer

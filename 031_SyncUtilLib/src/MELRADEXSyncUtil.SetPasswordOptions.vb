@@ -1,4 +1,4 @@
-' Added for the log viewer (026): the name of the ValidateDB option bit that it passes.
+' The name of the ValidateDB option bit that the log viewer (026) passes.
 Partial Public Class MELRADEXSyncUtil
     ''' <summary>Bits of ValidateDB's Options.</summary>
     Public Enum SetPasswordOptions As Integer
