@@ -135,7 +135,7 @@ Public MustInherit Class MELRADEXServiceBase
 
             ' Mono has no security audit (its behaviour throws NotImplementedException when the
             ' host opens), so there the host runs without it.
-            If Type.GetType("Mono.Runtime") Is Nothing Then
+            If Not MonoTcpPortShare.IsMono Then
                 Dim audit As New Description.ServiceSecurityAuditBehavior
                 audit.AuditLogLocation = AuditLogLocation.Application
                 audit.MessageAuthenticationAuditLevel = AuditLevel.Failure

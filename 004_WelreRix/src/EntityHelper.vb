@@ -97,9 +97,10 @@ Public Class EntityHelper
             msg.Append(Environment.NewLine)
             msg.Append(ProcessSQLException(CType(Inner, SqlException), RetryCommand, RetryTimeout, DBProviderConnectionString))
         End If
-        If TypeOf ex Is DbUpdateException AndAlso CType(ex, DbUpdateException).Entries.Any Then
+        Dim UpdateEx As DbUpdateException = TryCast(ex, DbUpdateException)
+        If UpdateEx IsNot Nothing AndAlso UpdateEx.Entries.Any Then
             msg.Append(Environment.NewLine)
-            msg.Append(DisplayEntityList(CType(ex, DbUpdateException).Entries))
+            msg.Append(DisplayEntityList(UpdateEx.Entries))
         End If
         If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(msg.ToString, True, True)
         Return New MELRADEXException(msg.ToString, ex)

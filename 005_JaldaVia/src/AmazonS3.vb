@@ -56,8 +56,7 @@ Public Class AmazonS3
         If BucketEnd >= 0 Then Parts.Add(Root.Substring(BucketEnd + 1))
         Parts.Add(If(Subfolder, ""))
         Parts.Add(If(FileName, ""))
-        Dim Key As String = String.Join("/", Parts.Select(Function(p) p.Replace("\"c, "/"c).Trim("/"c)).Where(Function(p) p.Length > 0))
-        Return Key
+        Return String.Join("/", Parts.Select(Function(p) p.Replace("\"c, "/"c).Trim("/"c)).Where(Function(p) p.Length > 0))
     End Function
 
     ''' <summary>True when the bucket can be reached; a bucket that does not exist ends in the SDK's exception.</summary>

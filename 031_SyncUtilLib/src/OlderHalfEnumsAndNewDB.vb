@@ -147,7 +147,7 @@ Partial Public Class MELRADEXSyncUtil
     ''' database's, except its version, which stays the current one. Version 3 databases keep them
     ''' in the older Control table, named by ItemCode.
     ''' </summary>
-    Private Sub CopyControlTable(Optional ByVal UpgradeFrom As Integer = 84)
+    Private Sub CopyControlTable(Optional ByVal UpgradeFrom As Integer = m_CurrentDBVersion)
         Dim RoutineIdentifier As Integer
         Dim Reader As DbDataReader = Nothing
         Try
@@ -185,7 +185,7 @@ Partial Public Class MELRADEXSyncUtil
     End Sub
 
     ''' <summary>Copies the Schedules rows in batches of 200, column by column.</summary>
-    Private Sub CopySchedulesTable(Optional ByVal UpgradeFrom As Integer = 84)
+    Private Sub CopySchedulesTable(Optional ByVal UpgradeFrom As Integer = m_CurrentDBVersion)
         Dim RoutineIdentifier As Integer
         Dim Reader As DbDataReader = Nothing
         Try
