@@ -62,8 +62,9 @@ Friend NotInheritable Class cError
 End Class
 
 ''' <summary>
-''' MELRADEXErr_Number values of a failed copy's close (FileTask.14): a Windows error attached as a
-''' DLL error code is stored negated (MELRADEX_ErrAttach), as FileTask.5 tests -5, -32 and -33.
+''' MELRADEXErr_Number values of a failed copy's close (FileTask.DestinationsOpenClose): a Windows
+''' error attached as a DLL error code is stored negated (MELRADEX_ErrAttach), as
+''' FileTask.CopyOpenSource tests -5, -32 and -33.
 ''' </summary>
 Friend Enum MELRADEX_Error_Values As Integer
   Access_Denied = -5                                        ' ERROR_ACCESS_DENIED
@@ -72,8 +73,8 @@ Friend Enum MELRADEX_Error_Values As Integer
 End Enum
 
 ''' <summary>
-''' SPIErr_Number values of a failed rename (FileTask.13), on the same negated Windows errors. A
-''' failure that carries no Windows error (0) is an exception of the common code.
+''' SPIErr_Number values of a failed rename (FileTask.RenameAndAlter), on the same negated Windows
+''' errors. A failure that carries no Windows error (0) is an exception of the common code.
 ''' </summary>
 Friend Enum SPIErrors As Integer
   BasicCommonException = 0

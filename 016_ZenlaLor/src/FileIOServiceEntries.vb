@@ -5,8 +5,8 @@ Imports MELRADEXFileIOShared
 
 ' The service's entry points that its programs call and the first commit lacks (written from the
 ' private FileIORequest that UdpFileIORequest forwards to, the bus relays of 006's SPIIOBus, the
-' browse items of FileIOService.9 and 010's browse, and the copy status FileTask keeps): file tasks,
-' copy progress and SQL browse.
+' browse items of FileIOService.NestedTypes and 010's browse, and the copy status FileTask keeps):
+' file tasks, copy progress and SQL browse.
 Partial Public Class FileIOService
 
     ''' <summary>A program's file task, queued as the UDP endpoint's are; the completed request goes back through FileIOResponse.</summary>

@@ -484,7 +484,7 @@ Partial Friend Class FileTask
     Private Function PrepareDestination(ByVal FileIO As FileIOItem, ByVal ActnPath As ActionPath, ByVal ResumePoint As Long) As Boolean
         Try
             If FileIO.IsFtp Then
-                ' A destination always gets its upload (PrepareFtpForCopy's empty-source case is a source's, FileTask.6):
+                ' A destination always gets its upload (PrepareFtpForCopy's empty-source case is a source's, FileTask.CopyResumeAndStreams):
                 ' an empty source's upload writes nothing and leaves the file empty, also where one was there.
                 FileIO.PrepareFtpForCopy(ResumePoint, False)
             ElseIf Not FileIO.SetFilePosition(ResumePoint, IO.SeekOrigin.Begin) Then

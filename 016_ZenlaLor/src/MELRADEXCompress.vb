@@ -3,8 +3,8 @@ Imports DorleTra
 
 ''' <summary>
 ''' Block compression of a file copy (missing from the first commit; written from its callers in
-''' FileTask.10 and FileIOItem): the source deflates each stream of a file into the task's target
-''' buffers, the destination inflates them back. Built on DotNetZip's zlib codec.
+''' FileTask.CopyFileBlocks and FileIOItem): the source deflates each stream of a file into the
+''' task's target buffers, the destination inflates them back. Built on DotNetZip's zlib codec.
 ''' </summary>
 Friend Class MELRADEXCompress
   Implements IDisposable
