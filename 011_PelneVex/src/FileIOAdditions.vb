@@ -3,12 +3,12 @@
 ' non-zero value traced); the numbers are ours.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
-  ''' <summary>Trace argument of MELRADEX_RoutinePush (016 FileIOItem.2).</summary>
+  ''' <summary>Trace argument of MELRADEX_RoutinePush (016 FileIOItem.WriteBlock).</summary>
   Public Enum StackFieldTypes As Integer
     stkIgnoreFields = -2
   End Enum
 
-  ''' <summary>The module a routine belongs to, passed as MELRADEX_RoutinePush's trace argument (017 FileIOItem.4): traced.</summary>
+  ''' <summary>The module a routine belongs to, passed as MELRADEX_RoutinePush's trace argument (017 FileIOItem.ReadBlock): traced.</summary>
   Public Enum ModuleIDs As Integer
     FileIO = 1
   End Enum

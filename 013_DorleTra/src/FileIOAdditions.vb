@@ -8,7 +8,7 @@ Partial Public Class MELRADEXCommon
     ''' <summary>Ten seconds in milliseconds (MELRADEX_Sleep's unit).</summary>
     Public Const Milliseconds10Seconds As Integer = 10000
 
-    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileTask.12).</summary>
+    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileTask.AttributesAndRemove).</summary>
     Public Enum MELRADEXErr_StackDetailLevel As Integer
         eOnlyIfHistoryOnStack = -2
     End Enum
@@ -18,13 +18,13 @@ Partial Public Class MELRADEXCommon
         StandardLogThreshold = -2
     End Enum
 
-    ''' <summary>Trace argument of MELRADEX_RoutinePush and a log detail bit (FileIOItem.4).</summary>
+    ''' <summary>Trace argument of MELRADEX_RoutinePush and a log detail bit (FileIOItem.GetSecurity).</summary>
     Public Enum MELRADEXLogLevels As Integer
         DefaultForRoutine = -2
         Detail = PelneVex.MELRADEXEnums.LogDetailLevels.logDetail
     End Enum
 
-    ''' <summary>Trace argument of MELRADEX_RoutinePush (017 FileIOItem.2): always traced.</summary>
+    ''' <summary>Trace argument of MELRADEX_RoutinePush (017 FileIOItem.CloseAndWait): always traced.</summary>
     Public Enum DebugLevel As Integer
         DebugAll = 1
     End Enum
@@ -36,32 +36,32 @@ Partial Public Class MELRADEXCommon
         NoLogTaskId = 2
     End Enum
 
-    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileTask.2).</summary>
+    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileTask.ForwardAndSql).</summary>
     Public Enum LogLevelsEnum As Integer
         ProcessFlow = -2
     End Enum
 
-    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileIOService.5): enter and exit are traced.</summary>
+    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileIOService.ProcessRequests): enter and exit are traced.</summary>
     Public Enum EventLogEntryTrace As Integer
         EnterExit = 1
     End Enum
 
-    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileIOService.4).</summary>
+    ''' <summary>Trace argument of MELRADEX_RoutinePush (FileIOService.QueueRequests).</summary>
     Public Enum MELRADEXLogFlags As Integer
         Normal = -2
     End Enum
 
-    ''' <summary>LogLevel argument of MELRADEX_RoutinePush (FileTask.15).</summary>
+    ''' <summary>LogLevel argument of MELRADEX_RoutinePush (FileTask.FileOpenCloseRead).</summary>
     Public Enum MELRADEXParmLogLevel As Integer
         LogDefault = -2
     End Enum
 
-    ''' <summary>Log detail bit of the file-IO service's status dumps (FileIOService.3).</summary>
+    ''' <summary>Log detail bit of the file-IO service's status dumps (FileIOService.StatusAndEvents).</summary>
     Public Enum MsgDetailLevels As Integer
         MsgDetail_FileIOService = PelneVex.MELRADEXEnums.LogDetailLevels.IODetail
     End Enum
 
-    ''' <summary>Log detail bit of the stream and security-descriptor traces (017 FileIOItem.5).</summary>
+    ''' <summary>Log detail bit of the stream and security-descriptor traces (017 FileIOItem.SetSecurity).</summary>
     Public Enum MELRADEXLogTypes As Integer
         MELRADEX_LOG_DEBUG_STREAMS = PelneVex.MELRADEXEnums.LogDetailLevels.IODetail
     End Enum

@@ -72,7 +72,7 @@
         SPI_FileRequest_SkipIfInUse = &H4000000000000000L
         SPI_FileRequest_LockDestinationAfterCopy = &H8000000000000000L
         SPI_FileRequest_BackupMode = BackupAndRestore
-        ' The older files' name (016 FileTask.5) for a source opened to read all of its streams,
+        ' The older files' name (016 FileTask.CopyOpenSource) for a source opened to read all of its streams,
         ' whose destinations must take streams (every bit is taken, so it shares BackupRead's).
         SPI_FileRequest_Action = BackupRead
     End Enum

@@ -110,15 +110,15 @@ Partial Public Class FileActionStatus
 End Class
 
 
-' ---- Names of 016's older files (FileTask.13, FileTask.19) for values the request carries. ----
+' ---- Names of 016's older files (FileTask.RenameAndAlter, FileTask.UdpAndTempFiles) for values the request carries. ----
 
-''' <summary>ActionPath.StorageType's kinds as FileTask.13 names them (MFTEnums.StorageTypes' numbers).</summary>
+''' <summary>ActionPath.StorageType's kinds as FileTask.RenameAndAlter names them (MFTEnums.StorageTypes' numbers).</summary>
 Public Enum SPIStorageType
   AzureDirectory = PelneVex.MFTEnums.StorageTypes.AzureBlob
   AzureBlobFile = PelneVex.MFTEnums.StorageTypes.AzureFile
 End Enum
 
-''' <summary>ActionPath.StorageType's kinds as FileTask.19 names them (MFTEnums.StorageTypes' numbers).</summary>
+''' <summary>ActionPath.StorageType's kinds as FileTask.UdpAndTempFiles names them (MFTEnums.StorageTypes' numbers).</summary>
 Public Enum StorageTypeEnum
   FTP = PelneVex.MFTEnums.StorageTypes.FTP
   CloudBlob = PelneVex.MFTEnums.StorageTypes.AzureBlob
@@ -127,8 +127,8 @@ Public Enum StorageTypeEnum
 End Enum
 
 ''' <summary>
-''' A bit of SuperOpenParams.Flags as FileTask.13 names it: the item takes the not-content-indexed
-''' attribute of its folder (FileTask.3 tests the same request bit as AD_Dest_Dir_NOT_CI).
+''' A bit of SuperOpenParams.Flags as FileTask.RenameAndAlter names it: the item takes the not-content-indexed
+''' attribute of its folder (FileTask.VolumeAndFolder tests the same request bit as AD_Dest_Dir_NOT_CI).
 ''' </summary>
 <Flags()> Public Enum OpenFileFlags As Long
   None = 0
@@ -136,8 +136,8 @@ End Enum
 End Enum
 
 ''' <summary>
-''' More bits of SuperOpenParams.Flags as FileTask.3 names them (a created folder's attributes).
-''' AD_Dest_Dir_NOT_CI is FileTask.13's FILE_ATTRIBUTE_NOT_CONTENT_INDEXED request bit; the other two
+''' More bits of SuperOpenParams.Flags as FileTask.VolumeAndFolder names them (a created folder's attributes).
+''' AD_Dest_Dir_NOT_CI is FileTask.RenameAndAlter's FILE_ATTRIBUTE_NOT_CONTENT_INDEXED request bit; the other two
 ''' values are ours (bits that MELRADEX_File_Request_Flags2 leaves free).
 ''' </summary>
 <Flags()> Public Enum MELRADEX_FILE_ATTRIBUTES_DATA_Flags As Long
@@ -148,7 +148,7 @@ End Enum
 End Enum
 
 ''' <summary>
-''' Bits of ActionPath.Flags as FileTask.3 names them. TF_PRESERVE_PRINCIPALS is the worker's
+''' Bits of ActionPath.Flags as FileTask.VolumeAndFolder names them. TF_PRESERVE_PRINCIPALS is the worker's
 ''' WrtSecurityAttr (the destination root writes security); the other two values are ours (bits
 ''' that neither ActionPathFlags nor PathFlags holds).
 ''' </summary>
@@ -159,19 +159,19 @@ End Enum
   TF_IGNORE_READONLY_ATTRIB = &H10000000000000L
 End Enum
 
-''' <summary>A bit of ActionPath.Flags as FileTask.4 names it: the path is an archived version (the worker's ArchivedVersParam).</summary>
+''' <summary>A bit of ActionPath.Flags as FileTask.CopyFile names it: the path is an archived version (the worker's ArchivedVersParam).</summary>
 <Flags()> Public Enum FileQueryFlags As Long
   None = 0
   IsHistory = ActionPath.ActionPathFlags.ArchivedVersParam
 End Enum
 
-''' <summary>A bit of FileTaskRequest.Flags as FileTask.10 names it; the value is ours (the one bit that no RequestFlags name holds).</summary>
+''' <summary>A bit of FileTaskRequest.Flags as FileTask.CopyFileBlocks names it; the value is ours (the one bit that no RequestFlags name holds).</summary>
 <Flags()> Public Enum TaskRequestFlags As Long
   None = 0
   AgentToAgent = &H8000000000000000L
 End Enum
 
-''' <summary>FileBuffer.BlockType's last-block bit as FileTask.19 names it.</summary>
+''' <summary>FileBuffer.BlockType's last-block bit as FileTask.UdpAndTempFiles names it.</summary>
 <Flags()> Public Enum BufBlockTypeEnum
   None = 0
   LastBlock_DisconnectPath = FileBuffer.sectDescFlags.LastBlock

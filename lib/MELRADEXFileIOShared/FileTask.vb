@@ -931,7 +931,7 @@ End Class
         UNC_AZ = eStorageType.UNC_AZ
         UNC_S3 = eStorageType.UNC_S3
         UNC_GS = eStorageType.UNC_GS
-        ' FileTask.15's names
+        ' FileTask.FileOpenCloseRead's names
         Azure = eStorageType.Azure_Blob
         S3 = eStorageType.Amazon_S3
     End Enum
@@ -1016,7 +1016,7 @@ End Class
         End Get
     End Property
 
-    ''' <summary>A copy on this side: with what does not serialize (the path's ResultEx, which FileTask.14 adds to before it stores the copy).</summary>
+    ''' <summary>A copy on this side: with what does not serialize (the path's ResultEx, which FileTask.DestinationsOpenClose adds to before it stores the copy).</summary>
     Public Function Clone() As ActionPath
         Clone = DeepCopy(Me)
         Clone.MergeUnSerializedMembers(Me)
@@ -1065,7 +1065,7 @@ End Class
 
 ''' <summary>Kinds of storage a path lies on (ActionPath.StorageType).</summary>
 Public Enum eStorageType
-    ' The numbers of MFTEnums.StorageTypes (the servers' StorageType), which FileTask.11 also
+    ' The numbers of MFTEnums.StorageTypes (the servers' StorageType), which FileTask.DeleteAndFind also
     ' writes as 2 (Azure blob) and 6 (Amazon S3).
     Azure_Blob = 2
     Azure_File = 5
