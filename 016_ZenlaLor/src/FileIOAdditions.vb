@@ -1,6 +1,8 @@
 Imports MELRADEXFileIOShared
 
-' Small types that 016/017 name but the first commit lacks (written from their callers).
+' Small types of the file-IO service that the first commit names but lacks (written from their
+' callers): a delta copy's needs, one read or write of a FileIOItem stream, and the open flags that
+' the FileCatalyst hook tests.
 
 ''' <summary>The kind of a block in a delta copy's need list (the values of MSRDC's RDCNEED_TYPE).</summary>
 Friend Enum RdcNeedType As Integer
@@ -31,40 +33,6 @@ Friend Class StreamState
   Public Offset As Integer
   Public BytesToProcess As Integer
   Public LastBlock As Boolean
-End Class
-
-Partial Friend Class FileIOItem
-  ''' <summary>Closes what the item holds open: its stream and file handle, and its compressor; its delta copy, lock, listing and FTP connection.</summary>
-  Protected Overridable Sub Dispose(disposing As Boolean)
-    If Not disposedValue Then
-      If disposing Then
-        If m_MELRADEXDelta IsNot Nothing Then m_MELRADEXDelta.Dispose() : m_MELRADEXDelta = Nothing
-        If m_FileStream IsNot Nothing Then m_FileStream.Dispose() : m_FileStream = Nothing
-        If m_FileHandle IsNot Nothing Then m_FileHandle.Dispose() : m_FileHandle = Nothing
-        If m_DestLock IsNot Nothing Then m_DestLock.Dispose() : m_DestLock = Nothing
-        If m_CompressClass IsNot Nothing Then m_CompressClass.Dispose() : m_CompressClass = Nothing
-        CloseFind()
-        If m_FtpClass IsNot Nothing Then MELRADEXFtp.ReleaseFTPConnection(m_FtpClass) : m_FtpClass = Nothing
-      End If
-      disposedValue = True
-    End If
-  End Sub
-
-  Public Sub Dispose() Implements IDisposable.Dispose
-    Dispose(True)
-  End Sub
-End Class
-
-Partial Friend Class FileTask
-  ''' <summary>Disposes the delta copy's file items and the task's wait handles; the service's task pool lets the task go (FileTaskDisposed).</summary>
-  Public Sub Dispose() Implements IDisposable.Dispose
-    If FileIOService.cFileIOService IsNot Nothing Then FileIOService.cFileIOService.FileTaskDisposed(TaskId)
-    If m_CopyDeltaSource IsNot Nothing Then m_CopyDeltaSource.Dispose() : m_CopyDeltaSource = Nothing
-    If m_CopyDeltaSeed IsNot Nothing Then m_CopyDeltaSeed.Dispose() : m_CopyDeltaSeed = Nothing
-    For Each WaitHandle In {m_SeedBufferAvailable, m_SeedBufferCanAdd, m_BackgroundDestWriterPause, m_DeltaNeedsAvailable, m_InterTaskRequestQueueAvailable, m_DeltaBufferAvailable}
-      If WaitHandle IsNot Nothing Then WaitHandle.Dispose()
-    Next
-  End Sub
 End Class
 
 ''' <summary>The bits of ActionPath.Flags that the FileCatalyst hook tests: a new archive version (the bit FileTask sets as NewFile when it builds one).</summary>

@@ -4,7 +4,8 @@ Imports MELRADEXLicenseLib4
 
 ' The part of FileIOItem that the first commit lacks and that its other files, FileTask and the
 ' service use (written from those callers): the item's fields that the code reads and sets, the
-' items of the service by id (create, find, dispose), and the item's state as properties.
+' items of the service by id (create, find, dispose), the item's own Dispose, and the item's state as
+' properties.
 Partial Friend Class FileIOItem
   Private m_FileIOGuid As Guid
   Private m_JobState As JobStateItem
@@ -61,6 +62,26 @@ Partial Friend Class FileIOItem
       s_Items.Remove(Item.m_FileIOGuid)
     End SyncLock
     Item.Dispose()
+  End Sub
+
+  ''' <summary>Closes what the item holds open: its stream and file handle, and its compressor; its delta copy, lock, listing and FTP connection.</summary>
+  Protected Overridable Sub Dispose(disposing As Boolean)
+    If Not disposedValue Then
+      If disposing Then
+        If m_MELRADEXDelta IsNot Nothing Then m_MELRADEXDelta.Dispose() : m_MELRADEXDelta = Nothing
+        If m_FileStream IsNot Nothing Then m_FileStream.Dispose() : m_FileStream = Nothing
+        If m_FileHandle IsNot Nothing Then m_FileHandle.Dispose() : m_FileHandle = Nothing
+        If m_DestLock IsNot Nothing Then m_DestLock.Dispose() : m_DestLock = Nothing
+        If m_CompressClass IsNot Nothing Then m_CompressClass.Dispose() : m_CompressClass = Nothing
+        CloseFind()
+        If m_FtpClass IsNot Nothing Then MELRADEXFtp.ReleaseFTPConnection(m_FtpClass) : m_FtpClass = Nothing
+      End If
+      disposedValue = True
+    End If
+  End Sub
+
+  Public Sub Dispose() Implements IDisposable.Dispose
+    Dispose(True)
   End Sub
 
   ''' <summary>Disposes every item of the job.</summary>

@@ -3,7 +3,7 @@ Imports MELRADEXFileIOShared
 
 ' The part of FileTask that the first commit lacks and that its other files and the service call:
 ' its construction, its identity and state, how it is started on a pool thread and how other tasks
-' hand it requests (written from those callers).
+' hand it requests, and its Dispose (written from those callers).
 Partial Friend Class FileTask
   Private ReadOnly m_JobState As JobStateItem
   ''' <summary>Requests handed over by other tasks of this service (locked on itself).</summary>
@@ -117,5 +117,15 @@ Partial Friend Class FileTask
     m_CancelThreads = True
     m_InterTaskRequestQueueAvailable.Set()
     m_DeltaNeedsAvailable.Set()
+  End Sub
+
+  ''' <summary>Disposes the delta copy's file items and the task's wait handles; the service's task pool lets the task go (FileTaskDisposed).</summary>
+  Public Sub Dispose() Implements IDisposable.Dispose
+    If FileIOService.cFileIOService IsNot Nothing Then FileIOService.cFileIOService.FileTaskDisposed(TaskId)
+    If m_CopyDeltaSource IsNot Nothing Then m_CopyDeltaSource.Dispose() : m_CopyDeltaSource = Nothing
+    If m_CopyDeltaSeed IsNot Nothing Then m_CopyDeltaSeed.Dispose() : m_CopyDeltaSeed = Nothing
+    For Each WaitHandle In {m_SeedBufferAvailable, m_SeedBufferCanAdd, m_BackgroundDestWriterPause, m_DeltaNeedsAvailable, m_InterTaskRequestQueueAvailable, m_DeltaBufferAvailable}
+      If WaitHandle IsNot Nothing Then WaitHandle.Dispose()
+    Next
   End Sub
 End Class
