@@ -1,7 +1,7 @@
-' Added by the file-IO service helper (issue 14): the names of the service's messages
-' (MELRADEX_Msg / SPI_Msg numbers) and error numbers as its callers give them. The message texts
-' are hidden and not in the repo (MELRADEX_Msg gives "Undefined Msg: N" for each); the numbers
-' are ours, in declaration order above the numbers the code gives (up to 6993).
+' The names of the file-IO service's messages (MELRADEX_Msg / SPI_Msg numbers) and error numbers as
+' its callers give them. The message texts are hidden and not in the repo (MELRADEX_Msg gives
+' "Undefined Msg: N" for each); the numbers are ours, in declaration order above the numbers the
+' code gives (up to 6993).
 
 ''' <summary>Message numbers of FileTask and FileIOService.</summary>
 Friend NotInheritable Class MELRADEXMsg

@@ -1,10 +1,10 @@
 Imports System.Runtime.InteropServices
 Imports PelneVex.MELRADEXEnums
 
-' Added by the file-IO service helper (issue 14): the Windows and server helpers that 016/017 name
-' and the first commit lacks, written from their callers. Each calls the Windows API that its job
-' needs (mpr, netapi32, advapi32, the RDC library through COM); where Windows is not there the
-' call fails and the caller's own error path runs.
+' The server classes that 016/017 name and the first commit lacks (MELRADEXServerInfo,
+' MELRADEXForceClose), written from their callers. Each calls the Windows API that its job needs
+' (mpr, netapi32, advapi32, the RDC library through COM); where Windows is not there the call fails
+' and the caller's own error path runs.
 
 ''' <summary>
 ''' A server as the file-IO service uses it: connecting and disconnecting UNC paths with

@@ -3,7 +3,7 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXFileIOShared
 
-' Written by the journal helper (issue 10) from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
+' Missing from the first commit; written from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
 ' one client job of the journal service, with its queue of requests, its roots and the connection
 ' that its answers go back through.
 ''' <summary>

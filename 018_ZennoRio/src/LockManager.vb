@@ -4,7 +4,7 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXFileIOShared
 
-' Written by the journal helper (issue 10) from its callers (MELRADEXFileJrnl, the journal bus):
+' Missing from the first commit; written from its callers (MELRADEXFileJrnl, the journal bus):
 ' the service's table of the files that the jobs hold locked, filled from the jobs' lock lists.
 ''' <summary>
 ''' One per process. Keeps, per job, the locks that the job's lock-list blocks report: a

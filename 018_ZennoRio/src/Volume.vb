@@ -4,7 +4,7 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXFileIOShared
 
-' Written by the journal helper (issue 10) from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
+' Missing from the first commit; written from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
 ' one journaled volume, found by its drive letter, with the roots that the jobs watch on it and the
 ' Win32 structures of the journal reads.
 ''' <summary>
