@@ -1,5 +1,5 @@
-' Added by the worker helper (009): members of SyncFiles that its callers name and the repo
-' lacks, written from those callers.
+' SyncFiles: a SQL protection job's step sent as a file task, and the journal work for the new
+' name of a renamed file or folder.
 Namespace SyncFilesRoot
 Partial Module SyncFiles
 

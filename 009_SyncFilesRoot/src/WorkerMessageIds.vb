@@ -1,6 +1,6 @@
-' Added by the worker helper: the names of the worker's messages (SPI_Msg numbers) as its callers
-' give them. The message texts are hidden and not in the repo, so the numbers are those of the
-' declaration order (SPI_Msg gives "Undefined Msg: N" for each).
+' The names of the worker's messages (SPI_Msg numbers) as its callers give them. The message
+' texts are hidden and not in the repo, so the numbers are those of the declaration order
+' (SPI_Msg gives "Undefined Msg: N" for each).
 Friend Enum SyncFilesMsgId
     BackupCanceled
     BackupCanceledByCmt2

@@ -1,4 +1,4 @@
-' Added by the worker helper: the rule and job classes name SureSyncEnums' flag sets as their own
+' The rule and job classes name SureSyncEnums' flag sets as their own
 ' (RuleItem.RuleFlags, RuleDefinition.RuleFlags2, JobItem.JobFlags are SureSyncEnums.RuleFlags, ...).
 Namespace SyncFilesRoot
     Partial Friend Class RuleItem
