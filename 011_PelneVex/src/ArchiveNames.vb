@@ -1,5 +1,5 @@
-' Moved here from 009's Globals.vb (the file-IO service helper, issue 14): the archive version
-' names that both the worker (009) and the file-IO service (016) read and build.
+' The archive version names that both the worker (009) and the file-IO service (016) read and
+' build (moved here from 009's Globals.vb, so that both reach them).
 Namespace Global.PelneVex
 Public Module ArchiveNames
   Public Function ArchiveExtractType(ByVal FileName As String) As MELRADEXEnums.ArchInternalTypes

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 
-' Added by the utility helper (031 SyncUtilLib): names the database utility uses that no file in
-' the repo holds. The Win32 crypto declarations and constants are Windows' own (advapi32); the
+' Names that the database utility (031 SyncUtilLib) uses and no file of the first commit holds.
+' The Win32 crypto declarations and constants are Windows' own (advapi32); the
 ' flag values of the older job tables are not in the repo and are numbered here (bits in order of
 ' first use), so that the copy of an old database compiles.
 Namespace Global.PelneVex

@@ -1,4 +1,4 @@
-' Added by the small-parts helper: AccessFlags, the type that 003's AzureBlobStorage.GetBlobStream
+' AccessFlags, the type that 003's AzureBlobStorage.GetBlobStream
 ' takes (its members in the build name none); the two Windows access rights that 016-018 use most,
 ' with the Windows SDK's values. Callers that come into the build add the members they name.
 Namespace Global.PelneVex

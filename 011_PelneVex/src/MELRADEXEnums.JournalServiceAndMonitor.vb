@@ -1,4 +1,4 @@
-' Added by the journal helper (issue 10): the members of MELRADEXEnums that 018 ZennoRio (the
+' The members of MELRADEXEnums that 018 ZennoRio (the
 ' journal service) and 021 ObleRen (the status monitor) name: the journal service's bits of
 ' ServiceConfigsFlags; the kinds of job rows of the status monitor and the names of their states.
 ' (The Win32 flag sets that 018 passes to CreateFile are AccessFlags, ShareFlags and CreationFlags

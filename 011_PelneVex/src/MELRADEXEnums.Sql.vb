@@ -1,4 +1,4 @@
-' Added by the mail/SQL helper (issue 8): the SQL Server enums that 010 FenraLia (MELRADEXSql) takes
+' The SQL Server enums that 010 FenraLia (MELRADEXSql) takes
 ' and returns. Values follow the callers: backup types 0/1/2 as ActionPath.SQLBackupFileTypes
 ' (Full_0, Differential_1, Log_2), which 016 hands to DoRestore unchanged; authentication 2 is the
 ' code whose login and password are passed on (009 JobItem: "Only when SQLAuthType is 2").

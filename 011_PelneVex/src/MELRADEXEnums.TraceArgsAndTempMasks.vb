@@ -1,4 +1,5 @@
-' Added by the file-IO service helper (issue 14): members of MELRADEXEnums that 016/017 name.
+' Members of MELRADEXEnums that the file-IO service (016/017) names: trace arguments and the
+' temporary-file masks.
 ' Trace arguments of MELRADEX_RoutinePush take its codes (-2 traced as the caller is, any other
 ' non-zero value traced); the numbers are ours.
 Namespace Global.PelneVex

@@ -1,4 +1,4 @@
-' Added by the runtime helper (issue 9): the change-journal reasons that 028 SyncQMgrLib names,
+' The change-journal reasons that 028 SyncQMgrLib names,
 ' with the values of Windows' USN_REASON_* flags, and the token privileges a server item (019)
 ' keeps and the file-IO service (016) enables.
 Namespace Global.PelneVex

@@ -1,4 +1,4 @@
-' Added by the contracts helper (issue 5): the members of MELRADEXEnums that the contracts
+' The members of MELRADEXEnums that the contracts
 ' library's data carry, as their callers name them; the rest of MELRADEXEnums is the base's.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums

@@ -1,4 +1,4 @@
-' Added by the worker helper (009): the names the worker (newer engine) uses from the enum
+' The names the worker (009, newer engine) uses from the enum
 ' library it imports as SPIStdEnumLib, written from its callers. Where MFTEnums already holds the
 ' same database flag under another name, the member takes that value; the rest are numbered in
 ' turn. WinAPIs members carry the Windows SDK's values and layouts.
@@ -688,7 +688,7 @@ Public Class SureSyncEnums
 End Class
 End Namespace
 
-' Added by the worker helper (009), from its callers: more of the sets it names under
+' From the worker's callers: more of the sets it names under
 ' MELRADEXEnums (SPIEnums), MFTEnums and WinAPIs.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
@@ -808,7 +808,7 @@ Partial Public Class WinAPIs
 End Class
 End Namespace
 
-' Added by the worker helper (009): the Win32 network-management, account and process calls that
+' The Win32 network-management, account and process calls that
 ' the worker's share and group migration (MigratePro) and its start make, as Windows declares them.
 Namespace Global.PelneVex
 Partial Public Class WinAPIs

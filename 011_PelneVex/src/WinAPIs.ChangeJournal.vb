@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32.SafeHandles
 
-' Added by the journal helper (issue 10): the Win32 declarations that 018 ZennoRio (the NTFS
+' The Win32 declarations that 018 ZennoRio (the NTFS
 ' change-journal reader) uses, as Windows defines them.
 Namespace Global.PelneVex
 Partial Public Class WinAPIs

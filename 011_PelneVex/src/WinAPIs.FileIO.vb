@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-' Added by the file-IO helper (016/017): the Win32 types that the file-IO service names, with the
+' The Win32 types that the file-IO service (016/017) names, with the
 ' values Windows defines for them (winbase.h, winnt.h, winerror.h).
 Namespace Global.PelneVex
 Partial Public Class WinAPIs

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports Microsoft.Win32.SafeHandles
 
-' Added by the mail/SQL helper (issue 8): the Win32 declarations that 010 FenraLia uses (file search
+' The Win32 declarations that 010 FenraLia uses (file search
 ' of the staging folder, logon for impersonation), as Windows defines them.
 Namespace Global.PelneVex
 Partial Public Class WinAPIs

@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports System.Text
 
-' Added by the runtime helper (issue 9): the Win32 account and SID declarations that 027
+' The Win32 account and SID declarations that 027
 ' SyncObjSecurityLib and 019 QuaroTo use (well-known SIDs, account look-up, domain controller), as Windows
 ' defines them, and the record GetAccountBySIDType fills.
 Namespace Global.PelneVex

@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-' Added by the endpoint helper (issue 17): the user32 call with which 024's window asks whether
+' The user32 call with which 024's window asks whether
 ' Windows is shutting down, as Windows defines it.
 Namespace Global.PelneVex
 Partial Public Class WinAPIs

@@ -1,4 +1,4 @@
-' Added for the status window (030): its names of the two empty dates.
+' The status window's (030) names of the two empty dates.
 Partial Public Class MELRADEXCommon
     ''' <summary>A date never set (DateZero).</summary>
     Public Const DateNothing As Date = DateZero

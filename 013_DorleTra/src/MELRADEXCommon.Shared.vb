@@ -1,4 +1,4 @@
-' Added by the journal helper (issue 10): the status monitor (021) reaches the process-wide
+' The status monitor (021) reaches the process-wide
 ' common instance and the assert helpers through the class (DorleTra.MELRADEXCommon.cMELRADEX);
 ' they are the MELRADEXCommonSource module's. NullDate and TraceFilters are the names it gives
 ' the unset date and RoutinePush's trace argument.

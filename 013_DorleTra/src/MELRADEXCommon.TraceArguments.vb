@@ -1,4 +1,4 @@
-' Added by the file-IO service helper (issue 14): the names under which 016/017 pass
+' The names under which the file-IO service (016/017) passes
 ' MELRADEX_RoutinePush its trace argument, the overloads for the named arguments they use
 ' (LogLevel:=, Module_:= with Type:=, and a LogDetailLevels value wider than Int32), and the
 ' log detail bits they test. The numbers are ours: each trace argument takes one of RoutinePush's

@@ -1,6 +1,6 @@
 Imports System.Runtime.CompilerServices
 
-' Added by the worker helper (009): the older names under which the worker calls routines of the
+' The older names under which the worker (009) calls routines of the
 ' common instance (its SPIStdBaseWLib object, cSPIW, is the same MELRADEXCommon); each hands on to
 ' the MELRADEX routine of the same job.
 Namespace Global

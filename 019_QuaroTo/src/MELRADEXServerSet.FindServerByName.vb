@@ -1,4 +1,4 @@
-' Added by the worker helper (009): the worker's name of FindServer.
+' The worker's (009) name of FindServer.
 Partial Public Class MELRADEXServerSet
     Public Function FindServerByName(ByVal ServerName As String) As MELRADEXServerItem
         Return FindServer(ServerName)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports DorleTra
 
-' Added by the utility helper (031 SyncUtilLib): members of SyncCommon that the utility's windows
+' Members of SyncCommon that the database utility's (031 SyncUtilLib) windows
 ' and its copy of old RootPaths rows call, written from those callers (the help windows of 025,
 ' 026 and 030 call DisplayHelpTopic in the same form).
 Partial Public Class SyncCommon

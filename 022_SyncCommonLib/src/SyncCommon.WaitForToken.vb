@@ -1,4 +1,4 @@
-' Added for the licence library (025) and the WPF windows: members of SyncCommon that they call.
+' WaitForToken, which the licence library (025) and the WPF windows call.
 Partial Public Class SyncCommon
     ''' <summary>
     ''' Waits, at most 30 seconds, until the database reads the control number "Token" at DBToken

@@ -1,4 +1,4 @@
-' Added by the runtime helper (issue 9): the flag bits of the Schedules and RelationRoots rows
+' The flag bits of the Schedules and RelationRoots rows
 ' that 027 SyncObjSecurityLib names as the rows' FlagsEnum.
 Partial Public Class DBTables
     Partial Public Class SchedulesRow

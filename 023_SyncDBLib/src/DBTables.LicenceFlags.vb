@@ -1,5 +1,5 @@
-' Added for the licence library (025), which counts licences from these rows: the flag bits and
-' action it reads. The configuration program that sets them is not in the repo; the values are
+' The flag bits and the action that the licence library (025) reads when it counts licences
+' from these rows. The configuration program that sets them is not in the repo; the values are
 ' bits that no other flag of the same column in the repo uses.
 Partial Public Class DBTables
     Partial Public Class SchedulesRow

@@ -1,4 +1,4 @@
-' Added by the endpoint helper (issue 17): the flag bits and the server row's names that 024
+' The flag bits and the server row's names that 024
 ' SyncEndpoint uses when it mirrors a master's configuration into its local database. The repo
 ' gives no values for these bits: the values are ours, bits that no other flag of the same
 ' columns in the repo uses.

@@ -1,5 +1,5 @@
-' Added by the utility helper (031 SyncUtilLib): the product bit of a Servers row's ProductUse
-' that the utility names. 019's MELRADEXServerItem.ProductFlags holds the other bits and leaves
+' The product bit of a Servers row's ProductUse that the database utility (031 SyncUtilLib)
+' names. 019's MELRADEXServerItem.ProductFlags holds the other bits and leaves
 ' 64 free; Scheduler takes it.
 Partial Public Class DBTables
     Partial Public Class ServersDataTable

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports DorleTra
 Imports MELRADEXFileIOShared
 
-' Added by the worker helper (009): the file-IO connection that the worker opens to each agent, and
+' The file-IO connection that the worker (009) opens to each agent, and
 ' the calls it makes through it, written from the worker's callers. Folder listings, volume, path
 ' and server information travel as the service's FindData, VolumeInfo, PathInfo and ServerInfo file
 ' tasks; a SQL browse as its Browse call, whose result comes back through the callback.

@@ -4,7 +4,7 @@ Imports DorleTra
 Imports MELRADEXComConfigLib
 Imports MELRADEXFileIOShared
 
-' Added by the file-IO service helper (issue 14): what 016's FileIOService and FileTask use of the
+' What 016's FileIOService and FileTask use of the
 ' set and its items, written from their callers. An agent's file-IO service keeps, per computer
 ' that connects to it, the callback channels of that computer's sessions (SaveOperationContext);
 ' requests and completed requests go back to a computer through its callback when it has one for

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports DorleTra
 Imports MELRADEXFileIOShared
 
-' Added by the runtime helper (issue 9): the members of the file-IO service's client side that
+' The members of the file-IO service's client side that
 ' 028 SyncQMgrLib and 019 QuaroTo call. The channel is opened by the file-IO connection
 ' (ComServiceItem.FileIOClient.vb); without it every request is refused with a communication
 ' error, which the queue manager records on the request. A caller that waits for a request's

@@ -2,13 +2,13 @@ Imports System.ServiceModel
 Imports DorleTra
 Imports MELRADEXFileIOShared
 
-' Added by the worker helper (009): the worker handles a change of an agent's DelayFileCopies
+' The worker (009) handles a change of an agent's DelayFileCopies
 ' (ComServiceItem.DelayFileCopies) through this event of the set.
 Partial Public Class ComServiceSet
     Public Event DelayFileCopiesChanged(ByVal ComService As ComServiceItem)
 End Class
 
-' Added by the worker helper (009): what the worker keeps per agent for its lock list and names in
+' What the worker keeps per agent for its lock list and names in
 ' its traces, and its calls to the agent's journal and file-IO services, written from its callers.
 Partial Public Class ComServiceItem
     ''' <summary>Lock changes waiting to go to this agent's journal service.</summary>

@@ -10,7 +10,7 @@ Partial Public Class ComServiceSet
     Public Event AgentDiscovered(ServiceItem As ComServiceItem)
 End Class
 
-' Added by the endpoint helper (issue 17): what the endpoint window (024) asks of an agent: the
+' What the endpoint window (024) asks of an agent: the
 ' state of its status channel, the service status without a request flag, whether it was found by
 ' discovery, the service traces it turns on and off, and the drop of all its connections.
 Partial Public Class ComServiceItem

@@ -1,6 +1,6 @@
 Imports MELRADEXFileIOShared
 
-' Added for the licence library (025): the form in which it asks the local service for its
+' The form in which the licence library (025) asks the local service for its
 ' status with a request flag (Refresh, GetLicense, RefreshLicenses).
 Partial Public Class ComServiceItem
     ''' <summary>The service's status for this program (no job), the request given as ClientFlags.</summary>

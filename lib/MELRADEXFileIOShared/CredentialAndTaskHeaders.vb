@@ -1,4 +1,5 @@
-' Added by the file-IO service helper (issue 14): contract data that 016's FileIOService names.
+' Contract data that 016's FileIOService names: a computer's credential, the file task's
+' headers and trace switches, the reply bit of a buffer block.
 
 ''' <summary>One computer's entry in MELRADEXCredentials.Credentials (FileIOService.SetCredentials looks for the local computer's).</summary>
 <DataContract()> Public Class MELRADEXCredential

@@ -1,6 +1,5 @@
 Imports DorleTra
-' Added by the file-IO helper (016/017): the file-IO data that its callers name and the library
-' lacked.
+' File-IO data that the file-IO service (016/017) and its callers name, beyond FileData.vb.
 
 ''' <summary>Attributes to set on a file, and the Win32 error of the attempt.</summary>
 <DataContract()> Public Class MELRADEXAttributes

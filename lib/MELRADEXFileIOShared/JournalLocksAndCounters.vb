@@ -1,5 +1,5 @@
-' Added by the journal helper (issue 10): the members of the journal data that 018 ZennoRio
-' (the change-journal service) and its clients read, beside the contracts helper's Journal.vb.
+' The members of the journal data that 018 ZennoRio (the change-journal service) and its
+' clients read, beside JournalData.vb.
 
 ''' <summary>The path of a file that the journal names by its FRN.</summary>
 <DataContract()> Public Class FilePathData

@@ -1,6 +1,5 @@
-' Added by the worker helper (009), from its callers (Progress.SendStatus and
-' LockingController.SendLockLists): a job's status and lock lists sent in pieces that fit the
-' services' message buffers.
+' A job's status and lock lists split into pieces that fit the services' message buffers, as the
+' worker (009: Progress.SendStatus and LockingController.SendLockLists) sends them.
 Partial Public Class LockList
     ''' <summary>
     ''' Moves locks from the front of this list into a new Destination.Locks until about MaxBytes

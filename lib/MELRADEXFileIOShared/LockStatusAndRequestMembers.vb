@@ -1,4 +1,4 @@
-' Added by the worker helper (009): the members of the contracts that the worker (newer engine)
+' The members of the contracts that the worker (009, newer engine)
 ' reads and sets, written from its callers.
 
 ''' <summary>What the worker's lock list names of each lock: the agent that holds it, the job and its root.</summary>

@@ -1,6 +1,6 @@
 Imports System.Runtime.Serialization
 
-' Added by the runtime helper (issue 9): what an agent reports of a server (019 QuaroTo keeps one
+' What an agent reports of a server (019 QuaroTo keeps one
 ' per server item and refreshes it from the agent): the fields of Windows' SERVER_INFO_101 with
 ' the account SID and an error code.
 <DataContract()> Public Structure ServerInfo

@@ -1,6 +1,6 @@
 Imports DorleTra
 
-' Added by the status-window helper (issue 18): the names that the job status window (030
+' The names that the job status window (030
 ' SyncStatusD) takes from the contracts.
 
 ''' <summary>
