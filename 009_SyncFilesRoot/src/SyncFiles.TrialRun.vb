@@ -16,26 +16,26 @@ Partial Module SyncFiles
     End Enum
 
    '----------------------------------------------------------------------------
-   Partial Friend NotInheritable Class er
-      Public yk As FileAction
-      Public yl As ep
+   Partial Friend NotInheritable Class FileHistoryLookup
+      Public Action As FileAction
+      Public Scope As HistoryQueryScope
 
-      Friend Function yn() As Dictionary(Of Guid, FileHistory)
+      Friend Function HistoriesByRootPath() As Dictionary(Of Guid, FileHistory)
          ' Keyed by RootPathId, so there may be only one history row per root path for this
          ' relation and file; a duplicate makes ToDictionary throw.
-         Return (From row As FileHistory In yl.yf.FileHistories
-                 Where row.RelationId = yl.yg.yh.RelationId AndAlso row.FileId = yk.FileId
+         Return (From row As FileHistory In Scope.Context.FileHistories
+                 Where row.RelationId = Scope.Outer.Job.RelationId AndAlso row.FileId = Action.FileId
                  Select row).ToDictionary(Of Guid)(Function(x) x.RootPathId)
       End Function
    End Class
-   ' What er's query reads (the rest of er and ep is not in the repo): the context (yf) and the
-   ' closure (yg) whose job (yh) gives the RelationId.
-   Friend NotInheritable Class ep
-      Public yf As SureSyncEntities
-      Public yg As eq
+   ' What FileHistoryLookup's query reads (the rest of both classes is not in the repo): the context, and
+   ' the outer closure whose job gives the RelationId.
+   Friend NotInheritable Class HistoryQueryScope
+      Public Context As SureSyncEntities
+      Public Outer As JobScope
    End Class
-   Friend NotInheritable Class eq
-      Public yh As JobItem
+   Friend NotInheritable Class JobScope
+      Public Job As JobItem
    End Class
 End Module
 

@@ -1,13 +1,13 @@
 Partial Friend Module SyncEndpointGlobals
 
-  Partial Friend NotInheritable Class t
-    Public ey As Guid
-    Public fk As List(Of Integer)
+  Partial Friend NotInheritable Class PriorityFilter
+    Public SourceDBGuid As Guid
+    Public KeptPriorityIds As List(Of Integer)
 
     Friend Function IsPriorityNotKept(ByVal p As SyncDBLib.DBTables.PriorityDefinitionsRow) As Boolean
       ' True drops the priority. Any source other than g_RemoteDBGuid drops every priority.
-      ' OrElse means fk is read only when the GUIDs match, so it can be Nothing otherwise.
-      Return ey <> g_RemoteDBGuid OrElse Not fk.Contains(p.PriorityId)
+      ' OrElse means KeptPriorityIds is read only when the GUIDs match, so it can be Nothing otherwise.
+      Return SourceDBGuid <> g_RemoteDBGuid OrElse Not KeptPriorityIds.Contains(p.PriorityId)
     End Function
 
   End Class
