@@ -364,11 +364,6 @@ namespace SyviRel
 						// passed by reference for the finally block below to see the change.
 						if (HandleDataException(ex, Tbl, ref RetryNeeded, RetryEndTime, false, ref SQLState, ref NativeError, ref PreparedRetry, ref TransactionStarted))
 						{
-							if (TransactionStarted && !RetryNeeded)
-							{
-								RollbackTransaction(false);
-								TransactionStarted = false;
-							}
 							if (Operators.CompareString(SQLState, "3073", false) == 0)
 							{
 								SqlDataAdapter loc = null;
@@ -733,6 +728,12 @@ namespace SyviRel
 					// Display the row info for us to follow
 					CEx.Row.RejectChanges();
 					CEx.Row.ClearErrors();
+				}
+				// An update that is not retried is abandoned whole, as after the errors below.
+				if (TransactionStarted && !RetryNeeded)
+				{
+					RollbackTransaction(false);
+					TransactionStarted = false;
 				}
 			}
 			else if (ex.GetType() == typeof(SqlException))
