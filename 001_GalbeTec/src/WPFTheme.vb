@@ -254,15 +254,15 @@ Public Class WPFTheme
             SetApplicationTheme()
             m_DynRsrcDictionary.Add("MELRADEXBackgroundBrush", m_MELRADEXBackgroundBrush)
             Dim MELRADEXBusyBackgroundBrush As Brush = m_MELRADEXBackgroundBrush.Clone
-            MELRADEXBusyBackgroundBrush.Opacity = 56
+            MELRADEXBusyBackgroundBrush.Opacity = 0.56
             m_DynRsrcDictionary.Add("MELRADEXBusyBackgroundBrush", MELRADEXBusyBackgroundBrush)
             m_DynRsrcDictionary.Add("MELRADEXForegroundBrush", m_MELRADEXForegroundBrush)
             m_DynRsrcDictionary.Add("MELRADEXHorizontalDottedLineBrush", m_MELRADEXHorizontalDottedLineBrush)
             m_DynRsrcDictionary.Add("MELRADEXVerticalSplitterBrush", m_MELRADEXVerticalSplitterBrush)
             m_DynRsrcDictionary.Add("MELRADEXHorizontalSplitterBrush", m_MELRADEXHorizontalSplitterBrush)
             m_DynRsrcDictionary.Add("MELRADEXBorderBrush", m_MELRADEXBorderBrush)
-            m_DynRsrcDictionary.Add("MELRADEXWarningBrush", m_MELRADEXWarningBrush)
-            m_DynRsrcDictionary.Add("MELRADEXExceptionBrush", m_MELRADEXExceptionBrush)
+            m_DynRsrcDictionary("MELRADEXWarningBrush") = m_MELRADEXWarningBrush
+            m_DynRsrcDictionary("MELRADEXExceptionBrush") = m_MELRADEXExceptionBrush
             ' Merged last, so the dictionary already holds every key when the application first
             ' resolves them.
             app.Resources.MergedDictionaries.Add(m_DynRsrcDictionary)
@@ -825,7 +825,7 @@ Optional UseYesNo As Boolean = True
                 cMELRADEX.cMELRADEXLog.InsertMsg("DisplayConfirm via MsgBox: " & Message, True, True)
                 ' In the message box fallback, only Yes counts as confirmation. A failing message
                 ' box returns False.
-                Return MsgBox(Message, MsgBoxStyle.Question Or MsgBoxStyle.YesNo Or MsgBoxStyle.Critical) = MsgBoxResult.Yes
+                Return MsgBox(Message, MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes
             Catch exMb As Exception
                 Return False
             End Try
