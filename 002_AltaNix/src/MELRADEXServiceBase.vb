@@ -178,15 +178,14 @@ Public MustInherit Class MELRADEXServiceBase
                             If ports.BindingType = BindingTypes.WcfUdp Then
                                 'no security on udp until we solve throttle data capture
                                 lEncryptionType = EncryptionTypes.Both
-                                MaxMessageSize = 65507
-                                m_MaxMessageSize = MaxMessageSize
+                                m_MaxMessageSize = 65507
                             ElseIf ports.BindingType = BindingTypes.WcfIPCDuplex Then
                                 'also, no security on ipc
                                 lEncryptionType = EncryptionTypes.Both
                             ElseIf lEncryptionType = EncryptionTypes.None Then
                                 lEncryptionType = ConnectionConfig.DefaultEncryptionType
                             End If
-                            Dim lMaxMessageSize As Integer = MaxMessageSize
+                            Dim lMaxMessageSize As Integer = If(ports.BindingType = BindingTypes.WcfUdp, 65507, MaxMessageSize)
                             If lEncryptionType = EncryptionTypes.ECDHEAndRSA Then bWantsEncryption = True
 
                             Dim wcfBindingName As String = ServiceName
@@ -353,6 +352,7 @@ Public MustInherit Class MELRADEXServiceBase
             Dim serviceModelGroup As System.ServiceModel.Configuration.ServiceModelSectionGroup = System.ServiceModel.Configuration.ServiceModelSectionGroup.GetSectionGroup(configuration)
 
             serviceModelGroup.Diagnostic.PerformanceCounters = System.ServiceModel.Diagnostics.PerformanceCounterScope.All
+            configuration.Save()
 
         Catch exp As Exception
             m_clsMELRADEX.MELRADEX_DebugNotify("Performance Counters may be corrupted. ", MsgBoxStyle.Critical, True)
@@ -474,14 +474,17 @@ Public MustInherit Class MELRADEXServiceBase
                                 Throw New ApplicationException("Unable to create required SureSyncSSL certificate. ")
                             End If
                             'bad cert - delete it - quickly
+                            Dim store As System.Security.Cryptography.X509Certificates.X509Store = Nothing
                             Try
-                                _ServerCert = Nothing
-                                Dim store As New System.Security.Cryptography.X509Certificates.X509Store(System.Security.Cryptography.X509Certificates.StoreName.My, System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
-                                store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
+                                store = New System.Security.Cryptography.X509Certificates.X509Store(System.Security.Cryptography.X509Certificates.StoreName.My, System.Security.Cryptography.X509Certificates.StoreLocation.LocalMachine)
+                                store.Open(System.Security.Cryptography.X509Certificates.OpenFlags.ReadWrite Or System.Security.Cryptography.X509Certificates.OpenFlags.OpenExistingOnly)
                                 store.Remove(ServerCert)
 
                             Catch exc As Exception
                                 MELRADEX_AssertErrAttach(exc, "Unable to delete problem certificate. ", "")
+                            Finally
+                                _ServerCert = Nothing
+                                If store IsNot Nothing Then store.Close()
                             End Try
                         End If
                     End If
