@@ -132,7 +132,7 @@ Friend Class AppInitializeSyncFiles
             '
             Dim sDatabaseCollation As DbRawSqlQuery(Of String) = scx.Database.SqlQuery(Of String)("SELECT DATABASEPROPERTYEX(@P0, 'Collation')", cSyncDBAccess.SQLDatabaseName)
             If cSPI.cSPILog.LogIsActive Then
-               cSPI.cSPILog.InsertMsg(String.Format("Database collating sequence is {0}. ", sDatabaseCollation) & "Latin1_General_CI_AS_KS_WS or Latin1_General_100_CI_AS_KS_SC is our standard. ", True, True)
+               cSPI.cSPILog.InsertMsg(String.Format("Database collating sequence is {0}. ", sDatabaseCollation.FirstOrDefault()) & "Latin1_General_CI_AS_KS_WS or Latin1_General_100_CI_AS_KS_SC is our standard. ", True, True)
             End If
          End Using
          '
@@ -495,7 +495,9 @@ Friend Class AppInitializeSyncFiles
                   '
                   ' Tell the other programs that we failed to start.
                   '
-                  cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.Holding
+                  If cSyncCommon IsNot Nothing Then
+                     cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.Holding
+                  End If
                   If cQueueMgr IsNot Nothing Then
                      cQueueMgr.CancelJob(False, True)
                   End If
