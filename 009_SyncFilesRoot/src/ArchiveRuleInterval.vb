@@ -62,12 +62,13 @@ Public Class ArchiveRuleInterval : Implements IDisposable
     Get
       ' Months and years are measured from the current UTC time, so the result moves with the
       ' calendar. For example, one month from 15 March is 31 days, or 2,678,400 seconds. Months
-      ' are tested before Years, and Days or Weeks return the stored value.
-      If (Flags And ArchiveRuleInterval_Flags.IG_Months) <> 0 Then
+      ' are tested before Years, except that a Months row stored above 50 years counts as 50
+      ' years, and Days or Weeks return the stored value.
+      If (Flags And ArchiveRuleInterval_Flags.IG_Months) <> 0 AndAlso m_RuleIntervalRow.IntervalEnd <= Seconds50Years Then
         'Use number of months past, regardless of leap years or leap seconds
         Dim [When] = Date.UtcNow : [When] = [When].AddMonths(IntervalEndNumGroups)
         Return [When].Subtract(Date.UtcNow).TotalSeconds
-      ElseIf (Flags And ArchiveRuleInterval_Flags.IG_Years) <> 0 Then
+      ElseIf (Flags And ArchiveRuleInterval_Flags.IG_Years) <> 0 OrElse (Flags And ArchiveRuleInterval_Flags.IG_Months) <> 0 Then
         Dim [When] = Date.UtcNow : [When] = [When].AddYears(IntervalEndNumGroups)
         Return [When].Subtract(Date.UtcNow).TotalSeconds
       Else
@@ -97,10 +98,13 @@ Public Class ArchiveRuleInterval : Implements IDisposable
   '----------------------------------------------------------------------
   Public ReadOnly Property IntervalGroupType As ArchiveRuleInterval_Flags
     Get
-      ' The first matching bit wins, in the order Days, Weeks, Months, Years, and no unit bit
+      ' Stored values above 50 years count as Years. Otherwise the first matching bit wins, in the
+      ' order Days, Weeks, Months, Years, and no unit bit
       ' means Days. IntervalEnd tests Months first, so a row with both Days and Months set counts
       ' in days here but in months there.
-      If (Flags And ArchiveRuleInterval_Flags.IG_Days) <> 0 Then
+      If m_RuleIntervalRow.IntervalEnd > Seconds50Years Then
+        Return ArchiveRuleInterval_Flags.IG_Years
+      ElseIf (Flags And ArchiveRuleInterval_Flags.IG_Days) <> 0 Then
         Return ArchiveRuleInterval_Flags.IG_Days
       ElseIf (Flags And ArchiveRuleInterval_Flags.IG_Weeks) <> 0 Then
         Return ArchiveRuleInterval_Flags.IG_Weeks
