@@ -69,7 +69,7 @@ Namespace SyncFilesRoot
 			Select Case e.Msg
 
 				' Messages with either value are forwarded the same way.
-				Case WMsgRASDIALEVENT, &HFFFFCCCC
+				Case WMsgRASDIALEVENT, &HCCCD
 
 					RasDialFunc1(IntPtr.Zero, e.Msg, e.WParam.ToInt32, e.LParam.ToInt32, 0)
 					Exit Sub
