@@ -797,9 +797,9 @@ Friend Class JobItem : Implements IDisposable
 
             cProgress.StartInitTask(SPI_Msg(658))
 
-            ' Initialization needs at least one root and one rule; otherwise Finally runs
-            ' Destructor.
-            m_Initialized = (Roots.RootPathDictionary.Count > 0 AndAlso Rules.RulesList.Count > 0)
+            ' Initialization needs at least one root and, outside preview mode, one rule;
+            ' otherwise Finally runs Destructor.
+            m_Initialized = (Roots.RootPathDictionary.Count > 0 AndAlso (Rules Is Nothing OrElse Rules.RulesList.Count > 0))
 
             Return m_Initialized
 
@@ -2234,9 +2234,9 @@ exit_RetryPath:
         Dim gfqReq As FileTaskRequest = Nothing
         Try
 
-            ' Only the first rule is used for SQL requests. InitializeRelation marks the job
-            ' initialized only with at least one rule, so First has an element once initialization
-            ' succeeded.
+            ' Only the first rule is used for SQL requests. Outside preview mode, InitializeRelation
+            ' marks the job initialized only with at least one rule, so First has an element once
+            ' initialization succeeded.
             Dim SourceRule As RuleItem = Rules.RulesList.First
             ActnRuleNum = SourceRule.RuleNumber
             ActnMethod = SourceRule.Method
