@@ -538,6 +538,7 @@ Friend Class JobItemsSet
                                     RelationNames(j.RelationId) = "Unknown"
                                 End Using
                                 If Not JobItem.InitializeRelation(Me, j.RelationId, I, AdjTime) Then
+                                    I += 1
                                     Continue For
                                 End If
                                 Using New SPIMutexWait(cSyncCommon.LockTables)
@@ -1434,7 +1435,7 @@ Friend Class JobItemsSet
                     If .ScheduleId < 0 Then .ScheduleId = 0  ' job package running with no schedule maps to zero
                     .Server = MachineName.LocalMachine.ComputerName
                     .SourceBytes = SourceBytes
-                    .SourceBytesForDelta = DeltaModeBytes
+                    .SourceBytesForDelta = DeltaBytes
                     .StartTime = StartTime
                     .UserId = UserIdStartingJob
                     .RootNum = 0
