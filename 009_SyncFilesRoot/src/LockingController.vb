@@ -442,6 +442,7 @@ Friend Class LockingController
                 ' The next SendLockLists pass sends this service a full list.
                 If cLockList.Flags And SPIFileIOShared.LockList.LockList_Flags.NeedFullLockList Then
                     CS.NeedFullLockList = True
+                    NeedToNotifyJrnlServices = True
                 End If
 
                 ' A full list from a service replaces everything that service held. Its old
@@ -1064,8 +1065,8 @@ Friend Class LockingController
                                     Dim Lock As LockStatus = Nothing
                                     If ListOfLocksByLockId.TryGetValue(cLock.LockId, Lock) Then
                                         ' A release that follows a queued entry for the same
-                                        ' LockId removes both, so neither is sent. Any other later
-                                        ' entry replaces the earlier one.
+                                        ' LockId replaces it, so only the release is sent. Any
+                                        ' other later entry also replaces the earlier one.
                                         If Len(cLock.ComputerName) = 0 Then
                                             If cSPI.cSPILog.LogIsActive Then _
                                                 cSPI.cSPILog.InsertMsg( _
@@ -1074,7 +1075,7 @@ Friend Class LockingController
                                                         Lock.ToString & Environment.NewLine & _
                                                         cLock.ToString, _
                                                     True, True)
-                                            ListOfLocksByLockId.Remove(cLock.LockId)
+                                            ListOfLocksByLockId(cLock.LockId) = cLock
                                         Else
                                             If cSPI.cSPILog.LogIsActive Then _
                                                 cSPI.cSPILog.InsertMsg( _
