@@ -1021,8 +1021,7 @@ Friend Module MSPIFileSync
                     ObjChanges.Flags = ObjChanges.Flags Or SyncPropFlags.gblnStatusHolding
                 Case "B" 'Backlogged
                     ObjChanges.Flags = ObjChanges.Flags Or SyncPropFlags.gblnStatusBacklogged
-                Case "D" 'Disabled
-                Case "M"    ' Schedule For Manual Execution only 
+                Case "D", "M" 'Disabled, or Schedule For Manual Execution only
                     ObjChanges.Flags = ObjChanges.Flags Or SyncPropFlags.gblnDisabled
                 Case "R"
                     ObjChanges.Flags = ObjChanges.Flags Or SyncPropFlags.gblnRunning
@@ -2002,12 +2001,12 @@ Friend Module MSPIFileSync
             CanceledFrom = ReqCanceledFrom
             ' Only records the request; IsJobCanceling applies it on its next call. CancelJob True
             ' aborts the whole job, while False cancels only the given relation.
+            m_CancelRelationId = RelationId
             If CancelJob Then
                 CancelRequestType = SyncStsTypes.eRunAborting
             Else
                 CancelRequestType = SyncStsTypes.eRunCanceling
             End If
-            m_CancelRelationId = RelationId
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
             Throw
