@@ -612,8 +612,9 @@ Friend Module MSPIRas
             ' only logged, not checked.
             ErrorCode = RasGetEntryPropertiesInit(Phonebook, RasNameX.Value, CInt(0), InOutBytes, CInt(0), CInt(0))
             cSPILog.InsertMsg("Error code out of API call = " & CType(ErrorCode, String), True, True)
-            lpRasEntry.dwSize = InOutBytes
+            lpRasEntry.dwSize = Marshal.OffsetOf(GetType(RASENTRY_X), "AltTelBuffer").ToInt32()
             cSPILog.InsertMsg("InOutBytes = " & CType(InOutBytes, String), True, True)
+            InOutBytes = Marshal.SizeOf(lpRasEntry)
             cSPILog.InsertMsg("Call RasGetEntryProperties 2", True, True)
             ErrorCode = RasGetEntryPropertiesW(Phonebook, RasNameX.Value, lpRasEntry, InOutBytes, CInt(0), CInt(0))
             cSPILog.InsertMsg("Error code out of API call = " & CType(ErrorCode, String), True, True)
@@ -689,7 +690,6 @@ Friend Module MSPIRas
         Dim NumBytes As Integer
         Dim ArrayUpper As Integer
         Dim NumEntries As Integer
-        Dim NamePtr As IntPtr
         Dim RasConnXArray() As RASCONN_X ' outgoing connection structures array
         Dim ConnectionList(,) As Object
         Try
@@ -713,6 +713,10 @@ Friend Module MSPIRas
                 End If
                 ' With the wide size and the first bound, this is 816 * 10 = 8160 bytes.
                 NumBytes = RasConnXArray(0).dwSize * ArrayUpper
+                If hMem <> System.IntPtr.Zero Then
+                    SPI_MemoryFree(hMem)
+                    hMem = System.IntPtr.Zero
+                End If
                 hMem = SPI_MemoryAllocate(NumBytes)
                 System.Runtime.InteropServices.Marshal.StructureToPtr(RasConnXArray(0), hMem, True)
                 RetVal = RasEnumConnectionsW(RasConnXArray, NumBytes, NumEntries)
@@ -722,11 +726,9 @@ Friend Module MSPIRas
                         If NumEntries < 1 Then
                             Exit Function
                         End If
-                        ReDim ConnectionList(3, NumEntries)
+                        ReDim ConnectionList(3, NumEntries - 1)
                         ' Loop through the entries returned and store the active ones in the caller's connection ref array
-                        For Index = 0 To NumEntries
-                            NamePtr = CType(hMem.ToInt64 + (Index - 1) * RasConnXArray(1).dwSize + 1, IntPtr)
-                            RasConnXArray(Index) = CType(Marshal.PtrToStructure(NamePtr, GetType(RASCONN_X)), RASCONN_X)
+                        For Index = 0 To NumEntries - 1
                             ConnectionList(0, Index) = RasConnXArray(Index).hRasConn
                             ConnectionList(1, Index) = SPICommon.SPI_CstrToVBstr(RasConnXArray(Index).szEntryName)
                             ConnectionList(2, Index) = SPICommon.SPI_CstrToVBstr(RasConnXArray(Index).szDeviceType)
@@ -738,7 +740,7 @@ Friend Module MSPIRas
                     ' NumBytes comes back holding the byte count RAS needs, and the loop tries
                     ' again with an array sized from it.
                     Case RAS_Errors.ERROR_BUFFER_TOO_SMALL
-                        ArrayUpper = NumBytes \ RasConnXArray(1).dwSize
+                        ArrayUpper = NumBytes \ RasConnXArray(0).dwSize
                     ' Ends the loop without raising, so the caller gets Nothing.
                     Case RAS_Errors.ERROR_NOT_ENOUGH_MEMORY
                         ' Memory allocation problem
