@@ -139,6 +139,8 @@ Namespace SyncFilesRoot
                     Next
                     I = N
                 Catch Ex
+                    If Closetbl Then .DataAdapterFree(.Tables.MonitorIntervals)
+                    cSPI.SPI_RoutinePop(W)
                     Throw
                 End Try
                 If Closetbl Then .DataAdapterFree(.Tables.MonitorIntervals)
@@ -188,6 +190,7 @@ Namespace SyncFilesRoot
             Dim Stack As Integer
             Dim Dif As Integer
             Dim TimeEnd As Date
+            Dim RepeatTime As Date
 
             Stack = cSPI.SPI_RoutinePush("MSPISyncScheduling.GetNextExecutionDateAndTime", -2)
             ' A base date in the past restarts from today at the schedule's RunTime.
@@ -260,12 +263,14 @@ Namespace SyncFilesRoot
                             ' on the 6th at 02:00.
                             If Schedule.SchedulesRow.RepeatUntil < Schedule.SchedulesRow.RunTime OrElse Schedule.SchedulesRow.RepeatUntil = 0 Then TimeEnd = TimeEnd.AddDays(1)
                             If .SchedulesRow.Repeat = 1 Then
-                                .SchedulesRow.NextExecution = CDate(Schedule.BaseDate.AddSeconds(Schedule.SchedulesRow.RunTime).ToString("g"))
+                                RepeatTime = Schedule.BaseDate.AddSeconds(Schedule.SchedulesRow.RunTime)
+                                .SchedulesRow.NextExecution = CDate(RepeatTime.ToString("g"))
                                 ' Steps from RunTime by RepeatInterval seconds to the first time
                                 ' not before now. Reaching the window end retries from the next
                                 ' allowed date.
                                 Do While .SchedulesRow.NextExecution < Now()
-                                    .SchedulesRow.NextExecution = CDate(.SchedulesRow.NextExecution.AddSeconds(Schedule.SchedulesRow.RepeatInterval).ToString("g"))
+                                    RepeatTime = RepeatTime.AddSeconds(Schedule.SchedulesRow.RepeatInterval)
+                                    .SchedulesRow.NextExecution = CDate(RepeatTime.ToString("g"))
                                     If .SchedulesRow.NextExecution >= TimeEnd Then      'past the repeat window, move on to the next day
                                         .BaseDate = .BaseDate.AddDays(1)
                                         .BaseTime = .SchedulesRow.RunTime
