@@ -338,9 +338,9 @@ Friend Class MigratePro
         cSPI.cSPILog.InsertMsg(String.Format("Adding share to server {0}", LocalServer) + vbCrLf + SH502.ToString, True)
       End If
 
-      ' The folder is checked and created through shi502_path as seen from the machine running
-      ' this code, before NetShareAdd is asked to share it.
-      If (IO.Directory.Exists(SH502.shi502_path) = False) Then
+      ' shi502_path is local to ServerName, so the folder is checked and created here only when
+      ' that server is this machine, before NetShareAdd is asked to share it.
+      If (String.IsNullOrEmpty(ServerName) OrElse String.Equals(ServerName, MachineName.LocalMachine.ComputerName, StringComparison.OrdinalIgnoreCase)) AndAlso (IO.Directory.Exists(SH502.shi502_path) = False) Then
         IO.Directory.CreateDirectory(SH502.shi502_path)
       End If
 
@@ -723,6 +723,10 @@ Friend Class MigratePro
               If (SourceWinShare502.shi502_security_descriptor = IntPtr.Zero) AndAlso (DestWinShare502.shi502_security_descriptor = IntPtr.Zero) Then
                 ' If both objects have no security descriptor, then assume the DACLs are equal.
                 RetBool = True
+                WinAPIs.NetApiBufferFree(LocNetShareInfo)
+                LocNetShareInfo = IntPtr.Zero
+                WinAPIs.NetApiBufferFree(DestNetShareInfo)
+                DestNetShareInfo = IntPtr.Zero
               Else
                 If (SourceWinShare502.shi502_security_descriptor <> IntPtr.Zero) AndAlso
                        (DestWinShare502.shi502_security_descriptor = IntPtr.Zero) Then
@@ -735,8 +739,8 @@ Friend Class MigratePro
                   Exit For
                 End If
                 Dim SDSource As Security.AccessControl.CommonSecurityDescriptor = Nothing
-                Dim SDBase As New Security.AccessControl.CommonSecurityDescriptor(True, True, DirectCast(Marshal.PtrToStructure(SourceWinShare502.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
-                Dim SDCompare As New Security.AccessControl.CommonSecurityDescriptor(True, True, DirectCast(Marshal.PtrToStructure(DestWinShare502.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+                Dim SDBase As New Security.AccessControl.CommonSecurityDescriptor(True, True, SDBytesFromPtr(SourceWinShare502.shi502_security_descriptor), 0)
+                Dim SDCompare As New Security.AccessControl.CommonSecurityDescriptor(True, True, SDBytesFromPtr(DestWinShare502.shi502_security_descriptor), 0)
                 ' Flags is passed ByRef. After a failed translation, SIDTranFlag_CompareFails
                 ' marks the result as "differs" rather than an error.
                 Dim Flags As SPIEnums.SIDTransform_Flags = SPIEnums.SIDTransform_Flags.SIDTranFlag_TransOPFiles Or SPIEnums.SIDTransform_Flags.SIDTranFlag_TransFolders
@@ -757,7 +761,7 @@ Friend Class MigratePro
                 Dim SIField As WinAPIs.SECURITY_INFORMATION = WinAPIs.SECURITY_INFORMATION.OwnerSecurity Or
                                                   WinAPIs.SECURITY_INFORMATION.DiskAccessControl Or
                                                   WinAPIs.SECURITY_INFORMATION.SystemSecurity
-                RetBool = CompareSecurityDescriptors(SDBase, SDCompare, SIField)
+                RetBool = CompareSecurityDescriptors(SDSource, SDCompare, SIField)
 
                 If Not RetBool Then
                   Exit For
@@ -1019,8 +1023,6 @@ Friend Class MigratePro
           End If
 
           SourceWinShare502 = DirectCast(Marshal.PtrToStructure(LocNetShareInfo, GetType(WinAPIs.SHARE_INFO_502)), WinAPIs.SHARE_INFO_502)
-          WinAPIs.NetApiBufferFree(LocNetShareInfo)
-          LocNetShareInfo = IntPtr.Zero
 
           If cSPI.cSPILog.LogIsActive Then
             cSPI.cSPILog.InsertMsg(String.Format("GetShareInfo from Server={0}, Share={1}", SourceServer.ServerName, SourceShare.Netname) & vbCrLf & SourceWinShare502.ToString, True)
@@ -1031,7 +1033,7 @@ Friend Class MigratePro
           If SourceWinShare502.shi502_security_descriptor <> IntPtr.Zero Then
             ' Must translate the user and group SIDs to the destination server and path
             Dim SDDestination As Security.AccessControl.CommonSecurityDescriptor = Nothing
-            Dim SDSource As New Security.AccessControl.CommonSecurityDescriptor(True, True, DirectCast(Marshal.PtrToStructure(SourceWinShare502.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+            Dim SDSource As New Security.AccessControl.CommonSecurityDescriptor(True, True, SDBytesFromPtr(SourceWinShare502.shi502_security_descriptor), 0)
             Dim RetFlags As SPIEnums.SIDTransform_Flags = SPIEnums.SIDTransform_Flags.SIDTranFlag_TransOPFiles Or SPIEnums.SIDTransform_Flags.SIDTranFlag_TransFolders
 
             If Not TranslateSecurity(DestAgent, DestServer, SourceAgent, SourceServer, CurRule, SDSource, SDDestination, LenSecDesc, RetFlags) Then
@@ -1042,7 +1044,7 @@ Friend Class MigratePro
 
             ' The array is one byte longer than BinaryLength, and GetBinaryForm fills it from
             ' index 0. The array is pinned so its address stays valid until NetShareAdd returns.
-            ' The handle is freed in Finally.
+            ' The handle is freed at the end of the iteration or in Finally.
             Dim SDDest(SDDestination.BinaryLength) As Byte
             SDDestination.GetBinaryForm(SDDest, 0)
             GCHDestSecDesc = GCHandle.Alloc(SDDest, GCHandleType.Pinned)
@@ -1061,6 +1063,9 @@ Friend Class MigratePro
 
             SourceWinShare502.shi502_security_descriptor = GCHDestSecDesc.AddrOfPinnedObject
           End If
+          ' The source descriptor points into this buffer, so it is freed only after the copy.
+          WinAPIs.NetApiBufferFree(LocNetShareInfo)
+          LocNetShareInfo = IntPtr.Zero
 
           ' The new share takes the chosen destination name, which may carry the migration prefix
           ' and suffix.
@@ -1122,15 +1127,13 @@ Friend Class MigratePro
               Exit Try
             Else
               WinNetShare502Source = DirectCast(Marshal.PtrToStructure(LocNetShareInfo, GetType(WinAPIs.SHARE_INFO_502)), WinAPIs.SHARE_INFO_502)
-              WinAPIs.NetApiBufferFree(LocNetShareInfo)
-              LocNetShareInfo = IntPtr.Zero
 
               Dim WinNetShare1501 As New WinAPIs.SHARE_INFO_1501
               WinNetShare1501.Init()
               ' Translate the source security descriptor for the destination
               If WinNetShare502Source.shi502_security_descriptor <> IntPtr.Zero Then
                 Dim SDDestination As Security.AccessControl.CommonSecurityDescriptor = Nothing
-                Dim SDSource As New Security.AccessControl.CommonSecurityDescriptor(True, True, DirectCast(Marshal.PtrToStructure(WinNetShare502Source.shi502_security_descriptor, GetType(Byte())), Byte()), 0)
+                Dim SDSource As New Security.AccessControl.CommonSecurityDescriptor(True, True, SDBytesFromPtr(WinNetShare502Source.shi502_security_descriptor), 0)
                 Dim RetFlags As SPIEnums.SIDTransform_Flags = SPIEnums.SIDTransform_Flags.SIDTranFlag_TransOPFiles Or SPIEnums.SIDTransform_Flags.SIDTranFlag_TransFolders
 
                 If Not TranslateSecurity(DestAgent, DestServer, SourceAgent, SourceServer, CurRule, SDSource, SDDestination, LenSecDesc, RetFlags) Then
@@ -1143,7 +1146,7 @@ Friend Class MigratePro
                 Dim SDDest(SDDestination.BinaryLength) As Byte    ' Make the byte array one bigger as on 64-bit, it gives an error if it is just the sizeof
                 SDDestination.GetBinaryForm(SDDest, 0)
                 GCHDestSecDesc = GCHandle.Alloc(SDDest, GCHandleType.Pinned)
-                WinNetShare502Source.shi502_security_descriptor = GCHDestSecDesc.AddrOfPinnedObject
+                WinNetShare1501.shi1501_security_descriptor = GCHDestSecDesc.AddrOfPinnedObject
                 SDSource = Nothing
                 SDDestination = Nothing
               Else
@@ -1160,6 +1163,8 @@ Friend Class MigratePro
                 End If
 
               End If
+              WinAPIs.NetApiBufferFree(LocNetShareInfo)
+              LocNetShareInfo = IntPtr.Zero
 
               ' Copy to unmanaged memory and set the permissions for the destination server/share
               Dim BufTransSecurity As IntPtr = cSPIW.SPI_MemoryAllocate(Marshal.SizeOf(WinNetShare1501))
@@ -1184,6 +1189,9 @@ Friend Class MigratePro
           WinAPIs.NetApiBufferFree(LocNetShareInfo)
           LocNetShareInfo = IntPtr.Zero
         End If
+        If GCHDestSecDesc.IsAllocated Then
+          GCHDestSecDesc.Free()
+        End If
 
         SourceShare.SetDestServerProcessed(DestServer.ServerId)
       Next
@@ -1196,8 +1204,8 @@ Friend Class MigratePro
       If LocNetShareInfo <> IntPtr.Zero Then
         WinAPIs.NetApiBufferFree(LocNetShareInfo)
       End If
-      ' The pinned descriptor buffer is released only here, after NetShareAdd or NetShareSetInfo
-      ' has used its address.
+      ' A pinned descriptor buffer still held after an early exit is released here, after
+      ' NetShareAdd or NetShareSetInfo has used its address.
       If GCHDestSecDesc.IsAllocated Then
         GCHDestSecDesc.Free()
       End If
@@ -1243,6 +1251,13 @@ Friend Class MigratePro
       cSPI.SPIExit(Ret)
     End Try
     Return SDLenBuff
+  End Function
+
+  Private Shared Function SDBytesFromPtr(pSD As IntPtr) As Byte()
+    Dim SDLen As Integer = GetSDLength(pSD)
+    Dim SDBytes(SDLen - 1) As Byte
+    Marshal.Copy(pSD, SDBytes, 0, SDLen)
+    Return SDBytes
   End Function
 
   ''' <summary>
@@ -1347,6 +1362,10 @@ Friend Class MigratePro
         xRet = True
       End If
 
+    Catch ex As Exception
+      SPI_AssertErrAttach(ex)
+      Throw
+    Finally
       If destContext IsNot Nothing Then
         destContext.Dispose()
         destContext = Nothing
@@ -1355,11 +1374,6 @@ Friend Class MigratePro
         DestGroup.Dispose()
         DestGroup = Nothing
       End If
-
-    Catch ex As Exception
-      SPI_AssertErrAttach(ex)
-      Throw
-    Finally
       cSPI.SPIExit(Ret)
     End Try
 
@@ -1453,7 +1467,7 @@ Friend Class MigratePro
           cSPI.cSPILog.InsertMsg(String.Format("Group account {0} does not exist on {1}", GroupName, LServer), True)
         End If
       End If
-      GroupAcct.Dispose()
+      If GroupAcct IsNot Nothing Then GroupAcct.Dispose()
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
       Throw
@@ -2141,7 +2155,7 @@ Friend Class MigratePro
           cSPI.cSPILog.InsertMsg(String.Format("User account {0} does not exist on {1}", UserName, LServer), True)
         End If
       End If
-      UserAcct.Dispose()
+      If UserAcct IsNot Nothing Then UserAcct.Dispose()
 
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
