@@ -631,7 +631,7 @@ Friend Class NodeItem
                     Next
 
                     'Create blank history records for the roots that have no history. 
-                    If rootsWithHistory.Count = 0 Then
+                    If m_JobItem.Roots.RootPathDictionary.Values.Any(Function(r) Not rootsWithHistory.Contains(r.RootPathId)) Then
                         For Each rootPath As RootPathItem In m_JobItem.Roots.RootPathDictionary.Values
                             If rootsWithHistory.Contains(rootPath.RootPathId) Then
                                 'File already has history recorded for this root. 
@@ -941,10 +941,9 @@ Friend Class NodeItem
         End Get
         Set(value As Date)
 
-            ' When no value has been loaded yet, the comparison is against DBDateSafeMax. Setting
-            ' DBDateSafeMax on an unloaded node therefore leaves it unloaded, and a later get
-            ' still returns the action row's value.
-            If If(_NextArchiveThin, DBDateSafeMax) <> value Then
+            ' The comparison goes through the getter, so the action row's value is loaded first
+            ' and a change from a stored date to DBDateSafeMax is kept for the save.
+            If NextArchiveThin <> value Then
                 _NextArchiveThin = value
                 If cSPI.cSPILog.LogIsActive Then
                     cSPI.cSPILog.InsertMsg(String.Format("NextArchiveThin.ToLocalTime={0:yyyy-MM-dd HH:mm:ss}, Path={1}",
@@ -1096,7 +1095,7 @@ Friend Class NodeItem
     Public ReadOnly Property HasSubfolders As Boolean
         Get
             Dim rtn = (From f In m_FileList.Values
-                       Where f.FileActionsRow.IsFolder
+                       Where f.FileActionsRow IsNot Nothing AndAlso f.FileActionsRow.IsFolder
                        Select True).FirstOrDefault()
             Return rtn
         End Get
@@ -1576,11 +1575,11 @@ Friend Class NodeItem
                                 Next
 
                             Next
-                            ' A rule decides SaveHistory through MultiWayRule; with no rule the
-                            ' job setting decides. The action row's SaveHistory and RuleNumber are
-                            ' written to the database only when they differ.
+                            ' With a rule, SaveHistory needs both the job setting and MultiWayRule;
+                            ' with no rule the job setting decides. The action row's SaveHistory
+                            ' and RuleNumber are written to the database only when they differ.
                             If ActnRuleItem IsNot Nothing Then
-                                ActnSaveHistory = ActnRuleItem.MultiWayRule
+                                ActnSaveHistory = m_JobItem.SavesHistory AndAlso ActnRuleItem.MultiWayRule
                             Else
                                 ActnSaveHistory = m_JobItem.SavesHistory
                             End If
@@ -1912,7 +1911,7 @@ Friend Class NodeItem
                                                 ' of the folder read back.
                                                 .SecurityDescriptor = New System.Security.AccessControl.CommonSecurityDescriptor(
                                                 ((fileInfo.dwFileAttributes And FileAttributes.Directory) <> 0),
-                                                ((fileInfo.dwFileAttributes And FileAttributes.Directory) <> 0),
+                                                False,
                                                 fileInfo.Security, 0)
                                             End If
 
@@ -2884,6 +2883,7 @@ Friend Class NodeItem
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         Dim EventIdx As Integer
+        Dim cleanupDeferred As Boolean
 
         If Not disposedValue Then
             If disposing Then
@@ -2906,6 +2906,7 @@ Friend Class NodeItem
                         If cSPI.cSPILog.LogIsActive Then
                             cSPI.cSPILog.InsertMsg("Cannot dispose CurrentNodeItem. ", True)
                         End If
+                        cleanupDeferred = True
                         Exit Try
                     End If
                     ' History is flushed before the cache and the rows are dropped.
@@ -2929,6 +2930,7 @@ Friend Class NodeItem
                                                            snode2.Value.NodeFileActionsRow.ToString, True)
                                 End If
                             Next
+                            cleanupDeferred = True
                             Exit Try
 
                         End If
@@ -2998,10 +3000,12 @@ Friend Class NodeItem
             End If
 
         End If
-        ' This is set even when disposal stopped early above, whether because the node is the
-        ' current node or because sub-nodes remained. After that, a later Dispose or
-        ' DisposeIfNotInUse call does nothing for this node.
-        Me.disposedValue = True
+        ' This is not set when disposal stopped early above, whether because the node is the
+        ' current node or because sub-nodes remained, so a later Dispose or DisposeIfNotInUse
+        ' call can still release this node.
+        If Not cleanupDeferred Then
+            Me.disposedValue = True
+        End If
     End Sub
 
     ' This code added by Visual Basic to correctly implement the disposable pattern.
