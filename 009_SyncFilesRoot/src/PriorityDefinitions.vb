@@ -126,9 +126,9 @@ Friend Class PriorityDefinitions
             End If
          End Using
       Catch ex As Exception
-         ' Errors are reported, not rethrown, so after a failure the list may hold only the rows
-         ' read so far.
+         ' Errors are reported and then rethrown, so callers do not go on with a partial list.
          AssertDebugNotify(ex)
+         Throw
       Finally
          cSPI.SPIExit(lEnter)
          ' The table lock is released here on both success and failure.
