@@ -288,10 +288,12 @@ Friend Class Progress
             Return m_CurrentStatus.JobStatistics.QueuedFolderItems
         End Get
         Set(value As Integer)
-            If m_CurrentStatus.JobStatistics.QueuedFolderItems <> value Then
-                m_CurrentStatus.JobStatistics.QueuedFolderItems = value
-                m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.Performance
-            End If
+            SyncLock m_LockStatus
+                If m_CurrentStatus.JobStatistics.QueuedFolderItems <> value Then
+                    m_CurrentStatus.JobStatistics.QueuedFolderItems = value
+                    m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.Performance
+                End If
+            End SyncLock
         End Set
     End Property
 
@@ -924,10 +926,12 @@ Friend Class Progress
 
                 Dim LatestJrnlTime As Date
                 Dim JournalCount As Integer = cQueueMgr.JrnlWorkQueueCount(LatestJrnlTime)
-                If m_CurrentStatus.JobStatistics.QueuedJrnlEvents <> JournalCount Then
-                    m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.Performance
-                    m_CurrentStatus.JobStatistics.QueuedJrnlEvents = JournalCount
-                End If
+                SyncLock m_LockStatus
+                    If m_CurrentStatus.JobStatistics.QueuedJrnlEvents <> JournalCount Then
+                        m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.Performance
+                        m_CurrentStatus.JobStatistics.QueuedJrnlEvents = JournalCount
+                    End If
+                End SyncLock
 
                 Dim QueuedFileActs As List(Of SPIFileIOShared.FileActionStatus) = Nothing
                 Dim ReplacedCount As Integer
@@ -1011,10 +1015,12 @@ Friend Class Progress
                 End SyncLock
             ElseIf NeedDetailedStatus AndAlso g_LockingController IsNot Nothing Then
                 Dim NumActiveLocks As Integer = g_LockingController.NumActiveLocks
-                If NumActiveLocks <> m_CurrentStatus.JobStatistics.NumLocks Then
-                    m_CurrentStatus.JobStatistics.NumLocks = NumActiveLocks
-                    m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.Performance
-                End If
+                SyncLock m_LockStatus
+                    If NumActiveLocks <> m_CurrentStatus.JobStatistics.NumLocks Then
+                        m_CurrentStatus.JobStatistics.NumLocks = NumActiveLocks
+                        m_CurrentStatus.StatusChange = m_CurrentStatus.StatusChange Or SPIFileIOShared.PublisherInfo.StatusChangeFlags.Performance
+                    End If
+                End SyncLock
             End If
             ' Heartbeat: when nothing changed but detailed status is wanted, a publish is forced
             ' once 40 seconds have passed since the last successful one. With the last publish at
@@ -1958,7 +1964,7 @@ Friend Class Progress
     ''' Marks every status part for the next send.
     ''' </summary>
     Public Sub ForceAllStatus()
-        SyncLock m_CurrentStatus
+        SyncLock m_LockStatus
             m_CurrentStatus.StatusChange = SPIFileIOShared.PublisherInfo.StatusChangeFlags.AllStatus
         End SyncLock
     End Sub
