@@ -275,8 +275,10 @@ Partial Friend Class RootPathItem
 						.SuperOpenParams = Nothing
 						.RequiredPrivileges = Server.PrivilegesNeeded
 						.ServerName = Server.ServerName
-						.AgentReg1 = AgentServer.AgentReg1S
-						.AgentReg2 = AgentServer.AgentReg2S
+						If AgentServer IsNot Nothing Then
+							.AgentReg1 = AgentServer.AgentReg1S
+							.AgentReg2 = AgentServer.AgentReg2S
+						End If
 						.PathUserId = PathUserId
 						.PathPassword = PathPassword
 					End With
