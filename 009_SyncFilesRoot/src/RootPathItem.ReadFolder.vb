@@ -459,7 +459,7 @@ Namespace SyncFilesRoot
                                             ' the entry is handled as an ordinary item. Clearing
                                             ' the bit on fileitem also ends both loops through the
                                             ' check after the inner loop.
-                                            If ReparseFolder.Length = RootItem.PathWithSubstitutions.Length Then
+                                            If ReparseFolder.Length = cMELRADEX.MELRADEX_BackslashAtEnd(RootItem.PathWithSubstitutions, "\").Length Then
                                                 ' Already processing this root in it's entirety
                                                 fileitem.Attr = fileitem.Attr And Not FileAttributes.ReparsePoint
                                                 Exit For
@@ -549,7 +549,7 @@ Namespace SyncFilesRoot
                                 ' a container only when the entry is a directory.
                                 .SecurityDescriptor = New CommonSecurityDescriptor( _
                                     (FindObj.dwFileAttributes And FileAttributes.Directory) <> 0 _
-                                    , (FindObj.dwFileAttributes And FileAttributes.Directory) <> 0 _
+                                    , False _
                                     , FindObj.Security _
                                     , 0 _
                                     )
