@@ -597,9 +597,8 @@ NextItem:
                     End Select
                     If ArchiveVersionInfo([iF]).ArchVersion = 0 Then GoTo NextItemSearch
 
-                    ' This pass measures age from the primary's date, not from each entry's own
-                    ' date.
-                    Dim DeltaSeconds As Double = NextEventTime.Subtract(primaryFileEventDate).TotalSeconds
+                    ' This pass measures age from each entry's own date.
+                    Dim DeltaSeconds As Double = NextEventTime.Subtract(CacheEventDate([iF])).TotalSeconds
                     subIntervalFileCount += 1
 
                     If archiveInterval Is Nothing Then               'If archiveInterval is nothing then we are past the last interval - kill the previous root path
