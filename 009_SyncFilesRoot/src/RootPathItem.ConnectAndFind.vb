@@ -72,14 +72,14 @@ Partial Friend Class RootPathItem
           ResultRequest = ComService.FileIOFileTaskRequest(FileTaskRequest, True, Integer.MaxValue)
 
           'Check results
-          If Not (FileTaskRequest.ex Is Nothing) Then
+          If Not (ResultRequest.ex Is Nothing) Then
             'Request failed
-            CurException = FileTaskRequest.ex
-          ElseIf Not (FileTaskRequest.exData Is Nothing) Then
+            CurException = ResultRequest.ex
+          ElseIf Not (ResultRequest.exData Is Nothing) Then
             'Request failed
-            CurException = FileTaskRequest.exData.CreateSPIException(cSPI)
+            CurException = ResultRequest.exData.CreateSPIException(cSPI)
           Else
-            ' This runs only when the sent request carries neither ex nor exData. The result of
+            ' This runs only when the returned request carries neither ex nor exData. The result of
             ' its single action path then decides success.
             If ResultRequest.ActionPaths(0).ActionResult <> ActionPath.ActionResults.Success Then
               CurException = ResultRequest.ActionPaths(0).ResultEx
