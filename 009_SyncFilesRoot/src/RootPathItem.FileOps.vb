@@ -123,7 +123,7 @@ Partial Friend Class RootPathItem
 					' A serialized path error is rebuilt as a live exception. With no error at
 					' all, the thread state is cleared so the attach below does not carry an
 					' earlier error.
-					If .ResultEx IsNot Nothing AndAlso .ResultExData IsNot Nothing Then
+					If .ResultEx Is Nothing AndAlso .ResultExData IsNot Nothing Then
 						.ResultEx = .ResultExData.CreateSPIException(cSPI)
 					ElseIf .ResultEx Is Nothing Then
 						cSPI.SPI_ErrClear()
@@ -392,7 +392,7 @@ Partial Friend Class RootPathItem
 				EvtSeverity = SPIBase.EventSeverity.SpiEvent_Information
 			End If
 			
-			cSyncCommon.LogEvent(EvtSeverity, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_Folder, SPI_Msg(557), Nothing, PathFromRoot(False, True, False, False, 0, 0), True, ComServiceName, True, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & PathFromRoot(False, True, False, False, 0, 0), 0)
+			cSyncCommon.LogEvent(EvtSeverity, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_Folder, SPI_Msg(557), Nothing, PathFromRoot(False, True, False, False, 0, 0), True, ComServiceName, True, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, If(CurJobItem IsNot Nothing AndAlso CurJobItem.CurrentNodeItem IsNot Nothing, CurJobItem.CurrentNodeItem.FolderId, 0), "[" & ComService.DisplayName(False) & "]" & PathFromRoot(False, True, False, False, 0, 0), 0)
 			If CurJobItem IsNot Nothing Then
 				'* Need to supress recurse the best we can without an elephants raincoat
 				NoScanSubDir = CurJobItem.SubDir
@@ -454,7 +454,7 @@ Partial Friend Class RootPathItem
                 OutStr = OutStr & String.Format("Ver={0:n0}, EventDate={1:yyyy-MM-dd HH:mm:ss}, Type={2}, Mod={3:yyyy-MM-dd HH:mm:ss}, Cr={4:yyyy-MM-dd HH:mm:ss}",
                                                                     ArchiveVersionInfo(iVer).ArchVersion, EventDateTime, ArchiveVersionInfo(iVer).ArchiveType, AlterDate, CreateDate)
                 OutStr = OutStr & vbCrLf
-                OutStr = OutStr & String.Format("    FileTime Create={0:n0}, FileTime Alter={1:n0}", ArchiveVersionInfo(iVer).CreateDate, ArchiveVersionInfo(iVer).ModificationDate)
+                OutStr = OutStr & String.Format("    FileTime Create={0:yyyy-MM-dd HH:mm:ss.fffffff}, FileTime Alter={1:yyyy-MM-dd HH:mm:ss.fffffff}", ArchiveVersionInfo(iVer).CreateDate, ArchiveVersionInfo(iVer).ModificationDate)
                 cSPI.cSPILog.InsertMsg(OutStr, True, True)
             Next
             cSPI.cSPILog.DumpWrapTrace(False)
@@ -530,7 +530,7 @@ Partial Friend Class RootPathItem
 							'* We have more than one archived version
 							'* Get distance in time between the two
 							CurInterval = (CacheEventDate(OldestEntryIndex+1) - CacheEventDate(OldestEntryIndex)).TotalSeconds
-                            If CurInterval > (MinInterval + 864000000000.0) * (VersCount + 5) Then
+                            If CurInterval > (MinInterval + 86400.0) * (VersCount + 5) Then
 								'* Big hole in front of top version; do not delete if latest archive version is less 
 								'* that 10 thinning intervals away
 								PrevPrevIdx = OldestEntryIndex
