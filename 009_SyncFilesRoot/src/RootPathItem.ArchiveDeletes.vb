@@ -294,6 +294,7 @@ Namespace SyncFilesRoot
                             If Len(Result.FileName) <> Len(m_FirstFileMask) Then
                                 cSPI.cSPILog.InsertMsg("Folder entry ignored.")
                                 IsValidEntry = False
+                                Continue Do
                             End If
                             ' With this 10-character suffix, the part before it is compared as
                             ' text, ignoring case, and the suffix is matched with Like, where each
