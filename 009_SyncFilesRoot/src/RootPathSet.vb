@@ -446,12 +446,14 @@ Friend Class RootPathSet
             End If
             ' The job reference is dropped even when the set never initialized.
             m_RelItem = Nothing
-            ' The RootPathItems are disposed and cleared only after a successful ConnectRoots.
-            If Not m_Initialized Then Return
-            For Each RootPath As RootPathItem In RootPathDictionary.Values
-                RootPath.Dispose()
-            Next
+            ' The RootPathItems are disposed only after a successful ConnectRoots.
+            If m_Initialized Then
+                For Each RootPath As RootPathItem In RootPathDictionary.Values
+                    RootPath.Dispose()
+                Next
+            End If
             RootPathDictionary.Clear()
+            RootPathsByRootIndex.Clear()
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
             Throw
