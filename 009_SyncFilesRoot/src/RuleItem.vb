@@ -298,7 +298,7 @@ Namespace SyncFilesRoot
                     DisplayStr.Append(",")
                 Next
                 ' Trims the comma left after the last id by the loop above.
-                DisplayStr.Length -= 1
+                If DisplayStr.Chars(DisplayStr.Length - 1) = ","c Then DisplayStr.Length -= 1
                 DisplayStr.Append(")")
                 DisplayStr.Append(Constants.vbCrLf)
 
