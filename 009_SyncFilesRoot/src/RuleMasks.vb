@@ -166,8 +166,8 @@ Friend Class RuleMasks
         If Left(pDirMasks(NumDirMasks).SubDirMask, 1) = "-" Then
           ' Remove the exclusion "-" indicator from the mask.
           pDirMasks(NumDirMasks).Exclude = True
-          ' Unlike file masks, the remainder is not trimmed after the "-" is removed.
-          pDirMasks(NumDirMasks).SubDirMask = Mid(pDirMasks(NumDirMasks).SubDirMask, 2)
+          ' As with file masks, the remainder is trimmed after the "-" is removed.
+          pDirMasks(NumDirMasks).SubDirMask = Trim(Mid(pDirMasks(NumDirMasks).SubDirMask, 2))
         End If
         '
         ' Test the folder mask for invalid mask characters or other conditions
@@ -577,7 +577,7 @@ Friend Class RuleMasks
         If si = -1 Then
           ' No wildcard in the mask: compare the folder with the start of the mask
           If mysub Like Left$(pDirMasks(i).DirPath, Len(mysub)).ToUpperInvariant Then IsParentDir = True
-        ElseIf Left(mysub, si) Like Left(pDirMasks(i).DirPath, si).ToUpperInvariant Then
+        ElseIf Left(mysub, si) Like Left(pDirMasks(i).DirPath, Math.Min(si, Len(mysub))).ToUpperInvariant Then
           IsParentDir = True
         End If
       End If

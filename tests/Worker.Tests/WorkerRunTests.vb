@@ -215,4 +215,23 @@ Public Class WorkerRunTests
                 Assert.Equal("second file", File.ReadAllText(Path.Combine(Db.DestPath, "b.txt")))
             End Sub)
     End Sub
+
+    <Fact>
+    Public Sub Run_LeavesOutAFolderExcludedWithASpaceAfterTheMinus()
+        Dim Db = NewWorkerDatabase()
+        Using ctx = NewContext(Db.Name)
+            ctx.RelationRules.Single.SubDir = "\|- skip"
+            ctx.SaveChanges()
+        End Using
+        Directory.CreateDirectory(Path.Combine(Db.SourcePath, "skip"))
+        File.WriteAllText(Path.Combine(Db.SourcePath, "skip", "b.txt"), "excluded")
+        Directory.CreateDirectory(Path.Combine(Db.SourcePath, "keep"))
+        File.WriteAllText(Path.Combine(Db.SourcePath, "keep", "c.txt"), "kept")
+        WithAgent(
+            Sub()
+                Dim ExecId As Integer = RunJob(Db)
+                Assert.Equal("kept", File.ReadAllText(Path.Combine(Db.DestPath, "keep", "c.txt")))
+                Assert.False(Directory.Exists(Path.Combine(Db.DestPath, "skip")), $"ExecId {ExecId}:" & vbLf & AllLogs(Db))
+            End Sub)
+    End Sub
 End Class
