@@ -371,6 +371,8 @@ Namespace SyncFilesRoot
 
 			Dim Index As Integer
 			Dim I1 As Integer
+			Dim IntervalChanged As Boolean
+			Dim Failed As Boolean
 			Dim RoutineHandle As Integer
 			Try
 				RoutineHandle = cSPI.SPI_RoutinePush("SPIArchiveRuleItem.WriteArchiveRule", -2)
@@ -379,7 +381,8 @@ Namespace SyncFilesRoot
 ' Intervals already written have ClassChanged False, so they return at once.
 WrlAgain: 
 				For Index = 1 To m_NumIntervals
-					WriteArchiveRule = m_Interval(Index).WriteArchiveRulesInterval
+					IntervalChanged = m_Interval(Index).ClassChanged
+					If Not m_Interval(Index).WriteArchiveRulesInterval AndAlso IntervalChanged Then Failed = True
 					If m_Interval(Index).DeleteRequested Then
 						m_Interval(Index).Dispose()
 						m_Interval(Index) = Nothing
@@ -395,11 +398,12 @@ WrlAgain:
 				Next Index
 
 			Catch excep As Exception
+				Failed = True
 				Call AssertDebugNotify(excep, SPI_Msg(2315, m_ArchiveRuleName, Index.ToString), MsgBoxStyle.Exclamation)
 			Finally
-				' The result is True on every path, including the early exit and after a caught
-				' exception.
-				WriteArchiveRule = True
+				' The result is True on the early exit, and False when a changed interval was not
+				' written or an exception was caught.
+				WriteArchiveRule = Not Failed
 				ClassChanged = False
 				Call cSPI.SPI_RoutinePop(RoutineHandle)
 			End Try
@@ -471,12 +475,11 @@ WrlAgain:
 				For Each Rules In cSyncDBAccess.Tables.ArchiveRules.Rows
 					With Rules
 						' Rows under one day are normalised. The Select also matches this row
-						' whenever its own IntervalEnd is non-zero, so a row of, say, 3600 seconds
-						' is always deleted. Only a row of 0 with no non-zero sibling is raised to
-						' 86400.
+						' whenever its own IntervalEnd is non-zero, so this row itself is not
+						' counted. A row with no non-zero sibling is raised to 86400.
 						If Rules.IntervalEnd < 86400 Then
 							TmpRuleRows = CType(cSyncDBAccess.Tables.ArchiveRules.Select("ArchiveRuleId=" & CStr(Rules.ArchiveRuleId) & " and IntervalEnd <> 0"), ArchiveRulesRow())
-							If TmpRuleRows.Length > 0 Then
+							If TmpRuleRows.Length > 0 AndAlso Not (TmpRuleRows.Length = 1 AndAlso TmpRuleRows(0) Is Rules) Then
 								Rules.Delete()
 								GoTo Next_Rules_Row
 							Else 
