@@ -64,17 +64,17 @@ Friend Class SPIFindData
             ' Convert to UTC
             If ConvertToUTC Then
                 ' Because this branch returns, ConvertToUTC and FixZone are never both applied.
-                FileData.ftLastWriteTime = Date.FromFileTime(FileData.ftLastWriteTime).ToUniversalTime().ToFileTime()
-                FileData.ftCreationTime = Date.FromFileTime(FileData.ftCreationTime).ToUniversalTime().ToFileTime()
-                FileData.ftLastAccessTime = Date.FromFileTime(FileData.ftLastAccessTime).ToUniversalTime().ToFileTime()
+                FileData.ftLastWriteTime = Date.SpecifyKind(Date.FromFileTimeUtc(FileData.ftLastWriteTime), DateTimeKind.Local).ToFileTime()
+                FileData.ftCreationTime = Date.SpecifyKind(Date.FromFileTimeUtc(FileData.ftCreationTime), DateTimeKind.Local).ToFileTime()
+                FileData.ftLastAccessTime = Date.SpecifyKind(Date.FromFileTimeUtc(FileData.ftLastAccessTime), DateTimeKind.Local).ToFileTime()
                 Exit Sub
 
             End If
             If FixZone Then
                 ' The offset is taken for the current moment, not for each timestamp's own date.
-                FileData.ftLastWriteTime -= System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).TotalMinutes * 60000
-                FileData.ftCreationTime -= System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).TotalMinutes * 60000
-                FileData.ftLastAccessTime -= System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).TotalMinutes * 60000
+                FileData.ftLastWriteTime -= System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).Ticks
+                FileData.ftCreationTime -= System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).Ticks
+                FileData.ftLastAccessTime -= System.TimeZone.CurrentTimeZone.GetUtcOffset(Now).Ticks
             End If
         Catch myException As Exception
             SPI_AssertErrAttach(myException)
