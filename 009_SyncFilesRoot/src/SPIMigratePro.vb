@@ -684,6 +684,7 @@ Friend Class SPIMigratePro : Implements IDisposable
 	Public Const ERROR_INVALID_NAME As Long = 123
 	Public Const ERROR_INVALID_LEVEL As Long = 124
 	Public Const ERROR_MORE_DATA As Long = 234
+	Public Const ERROR_MEMBER_IN_ALIAS As Long = 1378
 
 
 	'Share Constants
@@ -946,10 +947,10 @@ Friend Class SPIMigratePro : Implements IDisposable
 			If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("Adding share to " & _
 													"server {0}", UNCServer) & vbCrLf & SH502.ToString, True, True)
 
-			' NetShareAdd fails for a path that does not exist, so the path is created first.
-			' Directory.Exists and CreateDirectory act on the file system of the machine running
-			' this code.
-			If Directory.Exists(SH502.shi502_path) = False Then Directory.CreateDirectory(SH502.shi502_path)
+			' NetShareAdd fails for a path that does not exist, so for the local machine the path
+			' is created first. Directory.Exists and CreateDirectory act on the file system of the
+			' machine running this code.
+			If String.IsNullOrEmpty(ServerName) AndAlso Directory.Exists(SH502.shi502_path) = False Then Directory.CreateDirectory(SH502.shi502_path)
 
 			ServerRet = NetShareAdd(UNCServer, 502, SH502, RetErr)
 
@@ -1072,6 +1073,7 @@ done:
 				If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("Network share {0} has been deleted from {1}", Sh.Netname, UNCServer), True, True)
 
 			Next
+			ServerItem.ShareSet = Nothing
 
 		Catch ex As Exception
 			LocalRC = False
@@ -1295,6 +1297,7 @@ done:
 
 				'Get actual share info
 				'We need to look at the two security descriptors, so compare the share SDs and the resources
+				LocalRC = False
 				If Not GetShareInfo(SourceServer.ServerName, DestSh.Netname, 502, cport1) Then GoTo done
 
 				Dim src502 As SHARE_INFO_502 = CType(Marshal.PtrToStructure(cport1, GetType(SHARE_INFO_502)), SHARE_INFO_502)
@@ -1308,6 +1311,10 @@ done:
 				If src502.shi502_security_descriptor = IntPtr.Zero AndAlso dest502.shi502_security_descriptor = IntPtr.Zero Then
 					'No Security Descriptors, then no need to check
 					LocalRC = True
+					NetApiBufferFree(cport1)
+					cport1 = IntPtr.Zero
+					NetApiBufferFree(cport2)
+					cport2 = IntPtr.Zero
 					Continue For
 				End If
 
@@ -1576,12 +1583,14 @@ done:
 								End If
 
 								SPIMsgManager.cSPI.cSPILog.InsertMsg("Existing share will be retained on destination since it matches source. ", True, True)
-								GoTo done
+								DestSh.SetDestServerProcessed(DestServer.ServerId)
+								Continue For
 							End If
 
 							If DestShare.Path.ToUpper = path.ToUpper Then
 								SPIMsgManager.cSPI.cSPILog.InsertMsg("Existing share will be retained on destination since it matches source. ", True, True)
-								GoTo done
+								DestSh.SetDestServerProcessed(DestServer.ServerId)
+								Continue For
 							End If
 
 							ShareErrors += 1
@@ -1630,8 +1639,8 @@ CreateShare:
 						' DiscretionaryAclPresent with no DACL is a null DACL, which Windows
 						' treats as allowing all access. New Byte(n) has n + 1 elements, so the
 						' array is one byte longer than BinaryLength. The array is pinned so its
-						' address stays fixed while the Net API reads it, and Finally frees the
-						' handle.
+						' address stays fixed while the Net API reads it; the handle is freed
+						' once the share is handled.
 						Dim retVal() = New Byte(sd.BinaryLength) {}
 						sd.GetBinaryForm(retVal, 0)
 						pinnedArray = GCHandle.Alloc(retVal, GCHandleType.Pinned)
@@ -1647,6 +1656,8 @@ CreateShare:
 					If spDest.IsUNC Then
 						'Prepare to create share to replicate source path
 						'Get destination resource information
+						NetApiBufferFree(cport1)
+						cport1 = IntPtr.Zero
 						If Not GetShareInfo(DestServer.ServerName, spDest.ShareName.TrimStart("\".ToCharArray), 2, cport1) Then GoTo done
 						SrcInfo2 = CType(Marshal.PtrToStructure(cport1, GetType(SPIShareSet.SHARE_INFO_2)), SPIShareSet.SHARE_INFO_2)
 						If SPIMsgManager.cSPI.cSPILog.LogIsActive Then
@@ -1744,6 +1755,9 @@ CreateShare:
 				If ptrSD <> IntPtr.Zero Then
 					SPIAgentItem.SPIAgentMemFree(ptrSD)
 					ptrSD = IntPtr.Zero
+				End If
+				If pinnedArray.IsAllocated Then
+					pinnedArray.Free()
 				End If
 				' Marked only after the share was created or updated, so a failed share is tried
 				' again on the next call.
@@ -2031,7 +2045,7 @@ done:
 				GoTo done
 			End If
 
-			cSyncCommon.LogEvent(SPICommonLib.SPICommon.EventSeverity.Error, SPICommonLib.SPICommon.EventCategory.Unknown, (String.Format(SPIMsgManager.SPI_Msg(4348), LocalGroupName, UNCServer)))
+			cSyncCommon.LogEvent(SPICommonLib.SPICommon.EventSeverity.Information, SPICommonLib.SPICommon.EventCategory.Unknown, (String.Format(SPIMsgManager.SPI_Msg(4348), LocalGroupName, UNCServer)))
 
 			If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("Local group {0} has been deleted from {1}", LocalGroupName, UNCServer), True, True)
 
@@ -2226,7 +2240,7 @@ done:
 				If DestGrouplist.Contains(dgroup.lgrui0_name) = False Then
 					'If group is not already in list add user to local group on destination
 					errCode = NetLocalGroupAddMembers("\\" & DestServerName, dgroup.lgrui0_name, 0, ptrMemberInfo, 1)
-					If (errCode <> ERROR_SUCCESS) Then
+					If (errCode <> ERROR_SUCCESS) AndAlso errCode <> ERROR_MEMBER_IN_ALIAS Then
 						Dim errMsg = String.Format("CheckUserGroups failure adding user {0} on {1} to group {2}, error={3} ({4})", DestUserName, DestServerName, dgroup.lgrui0_name, NetAPIErrorToString(errCode), errCode.ToString)
 						SPIMsgManager.cSPI.SPI_LogEvent(errMsg, EventLogEntryType.Error, 0)
 						cSyncCommon.LogEvent(SPICommonLib.SPICommon.EventSeverity.Error, SPICommonLib.SPICommon.EventCategory.Unknown, (String.Format(errMsg)))
@@ -2315,13 +2329,18 @@ done:
 					GoTo done
 				End If
 			End If
-			' SYNCREATE is removed before the first pass so it is set only when the transform asks
+			' SYNCREATE is removed before each pass so it is set only when the transform asks
 			' for an account.
 			Dim GPFlags As SPIAgentItem.SPIAgentSIDTransform_Flags = Flags And (Not SPIAgentItem.SPIAgentSIDTransform_Flags.SPI_SID_XF_SYNCREATE)
 			Dim ptrNewSids As IntPtr
 
 			'Does agent need to create accounts?
 			Do
+				GPFlags = GPFlags And (Not SPIAgentItem.SPIAgentSIDTransform_Flags.SPI_SID_XF_SYNCREATE)
+				If ptrTrans <> IntPtr.Zero Then
+					SPIAgentItem.SPIAgentMemFree(ptrTrans)
+					ptrTrans = IntPtr.Zero
+				End If
 				'Translate the SIDs and determine of something needs to be created
 				ptrNewSids = DestServer.TranslatedSIDs(DestAgent, SourceAgent, SourceServer, CurrRule.MigratedUserPrefix, CurrRule.MigratedUserSuffix, CurrRule.MigratedGroupPrefix, CurrRule.MigratedGroupSuffix, GPFlags)
 				TraceSIDList(ptrNewSids)
@@ -2936,10 +2955,13 @@ done:
 				If SPIMsgManager.cSPI.cSPILog.LogIsActive Then SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("Adding user account {0} to {1}", UserInfo4.usri4_name, TempServerName), True, True)
 			End If
 
-			' NetUserAdd expects UF_SCRIPT to be set for a new account.
+			' NetUserAdd expects UF_SCRIPT to be set for a new account, and accepts only
+			' USER_PRIV_USER as the privilege.
 			UserInfo4.usri4_flags = UserInfo4.usri4_flags Or UF_SCRIPT
+			RetPriv = UserInfo4.usri4_priv
+			UserInfo4.usri4_priv = CInt(USER_PRIV_USER)
 			RetCode = NetUserAdd(UNCServer, 4, UserInfo4, RetErr)
-			' This runs after NetUserAdd, so it changes only the caller's ByRef copy, not the
+			' This runs after NetUserAdd, so it restores only the caller's ByRef copy, not the
 			' created account.
 			UserInfo4.usri4_priv = RetPriv
 
