@@ -195,10 +195,11 @@ Module SPIMsgManager
             Dim FormattedMsg As String
             Dim LoopIdx As Integer = 0
             Dim ReplacementMsg As String = ""
+            Dim EnglishReplacementMsg As String = ""
             For Each Insert As String In Inserts
                 FormattedMsg = Replace(Msg, "{" & LoopIdx & "}", Insert)
                 If FormattedMsg = Msg Then
-                    ReplacementMsg &= " " & FormattedMsg
+                    ReplacementMsg &= " " & Insert
                 Else
                     Msg = FormattedMsg
                 End If
@@ -206,7 +207,7 @@ Module SPIMsgManager
                 If Len(EnglishMsg) > 0 Then
                     FormattedMsg = Replace(EnglishMsg, "{" & LoopIdx & "}", Insert)
                     If FormattedMsg = EnglishMsg Then
-                        ReplacementMsg &= " " & FormattedMsg
+                        EnglishReplacementMsg &= " " & Insert
                     Else
                         EnglishMsg = FormattedMsg
                     End If
@@ -215,7 +216,7 @@ Module SPIMsgManager
                 LoopIdx += 1
             Next
             Msg &= ReplacementMsg
-            If Len(EnglishMsg) > 0 Then EnglishMsg &= ReplacementMsg
+            If Len(EnglishMsg) > 0 Then EnglishMsg &= EnglishReplacementMsg
 
             Return Msg
         Catch ex As System.Resources.MissingManifestResourceException
@@ -278,6 +279,7 @@ Module SPIMsgManager
         If Key Is Nothing Then
             Exit Sub
         ElseIf Key.SubKeyCount = 0 Then
+            Key.Close()
             Exit Sub
         End If
 
@@ -287,6 +289,7 @@ Module SPIMsgManager
             ' kept, and it is compared case-sensitively with each referenced assembly name.
             SkipVerificationAssembly.Add(keyInstance.Split(","c)(0))
         Next
+        Key.Close()
 
         Dim ReferencedAssemblies() As System.Reflection.AssemblyName = System.Reflection.Assembly.GetExecutingAssembly.GetReferencedAssemblies
 
