@@ -527,7 +527,7 @@ Friend Class SPIRelationItem
       Progress.StartInitTask(SPI_Msg(658))
       If ArchiveRuleSet IsNot Nothing Then ArchiveRuleSet.UpdateDatabase()
 
-      InitializeRelation = (m_Roots.Count > 0 AndAlso Rules.Count > 0)
+      InitializeRelation = (m_Roots.Count > 0 AndAlso (SyncRunMode = SyncRunModes.ImageOnly OrElse Rules.Count > 0))
       m_Initialized = InitializeRelation
     Catch ex As Exception
       SPIMsgManager.SPI_AssertErrAttach(ex)
@@ -772,6 +772,7 @@ Friend Class SPIRelationItem
       If ValueMax IsNot Nothing AndAlso ValueMax IsNot DBNull.Value AndAlso CInt(ValueMax) > cFileId Then
         cSyncCommon.LogEvent(EventSeverity.Information, EventCategory.TaskStarted, String.Format(SPI_Msg(4358), cFileId) & String.Format(SPI_Msg(4359), CInt(ValueMax)) & SPI_Msg(4360))
         cAdoNet.ControlValueSet("FileId" & m_RelationId, CInt(ValueMax), cFileId)
+        cFileId = CInt(ValueMax)
       End If
 
       ValueMax = Nothing
@@ -1016,7 +1017,7 @@ Friend Class SPIRelationItem
       ScanPause()
       SPIMsgManager.cSPI.cSPILog.InsertMsg(String.Format("ScanDuration={0}, NumFilesScanned={1}", m_FullScanDuration.ToString, FullScanNumFiles))
 
-      If m_FullScanDuration.TotalHours < 24 Then
+      If m_FullScanStartTime <> #1/1/1900# AndAlso m_FullScanDuration.TotalHours < 24 Then
         'Save the scan statistics in the notes, so we don't do it again in the near future
         cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.RelationRoots)
         RelationRootsRow = cSyncDBAccess.Tables.RelationRoots.FindByRelationId(Id)
@@ -1032,10 +1033,10 @@ Friend Class SPIRelationItem
         SaveFullScanStats = True
       End If
 
-      FullScanStartTime = Date.MinValue
+      FullScanStartTime = #1/1/1900#
     Catch ex As Exception
       cSyncCommon.DebugNotify(ex)
-      FullScanStartTime = Date.MinValue
+      FullScanStartTime = #1/1/1900#
     Finally
       SPIMsgManager.cSPI.SPI_RoutinePop(iRoutineIndex)
     End Try
@@ -1221,7 +1222,7 @@ Friend Class SPIRelationItem
       cSyncCommon.LogEvent(EventSeverity.UnExpectedError, EventCategory.ProgramError, "", m_Roots.Item(Index).Path, , m_Roots.Item(Index).AgentName)
     Finally
       ' Whenever the root ends up invalid, its agent is reported as dropped to the queue manager.
-      If Not m_Roots.Item(Index).IsValid Then cQueueMgr.AgentDropped(m_Roots.Item(Index).Agent.AgentIndex)
+      If Index > 0 AndAlso Not m_Roots.Item(Index).IsValid Then cQueueMgr.AgentDropped(m_Roots.Item(Index).Agent.AgentIndex)
       SPIMsgManager.cSPI.SPI_RoutinePop(iRoutineIndex)
     End Try
   End Function
@@ -1566,8 +1567,8 @@ Friend Class SPIRelationItem
         Exit Sub
       End If
 
-      ' This cache key uses Id, not RelIndex as StartNewSubfolder does.
-      m_CurrentNode = SPINodeItem.FindNodeByNodeItemId(Id.ToString & "|" & SubFolder.ToUpper)
+      ' This cache key uses RelIndex, as StartNewSubfolder does.
+      m_CurrentNode = SPINodeItem.FindNodeByNodeItemId(RelIndex.ToString & "|" & SubFolder.ToUpper)
       If m_CurrentNode IsNot Nothing Then
         m_CurrentNode.LastAccess = Date.UtcNow
         Exit Sub
