@@ -473,6 +473,7 @@ Friend Class SPIRelationSet
                      ' Initialize First
                      If Not m_RelItems(iLocal).InitializeRelation(Me, m_RelationIds(iLocal), iLocal, SyncFilesRoot.AdjTime) Then
                         m_RelItems(iLocal) = Nothing
+                        iLocal = iLocal + 1
                         Continue For
                      End If
 
@@ -1168,6 +1169,7 @@ Friend Class SPIRelationSet
 
          If MSPIRas.SPI_RasConnect(RasEntryName, hRAS, MSPIRas.RasNotifiers.RasDialFunction1, AddressOf SyncFilesRoot.RasDialFunc1, Nothing, AlreadyConnected) Then
             SyncFilesRoot.RasConnectionAdd(hRAS, RasEntryName)
+            RasConnect = True
 
             If AlreadyConnected Then
                SyncFilesRoot.cSyncCommon.LogEvent(SPICommon.EventSeverity.ssevInformation, SPICommon.EventCategory.ssecNetworkIO, SyncFilesRoot.SPIMsgManager.SPI_Msg(584, RasEntryName), "", False, "", False, 0, 0, -1, False, True)
@@ -1491,7 +1493,7 @@ Friend Class SPIRelationSet
                .ScheduleId = SyncFilesRoot.cSyncCommon.ScheduleId
                .Server = SyncFilesRoot.SPIMsgManager.cSPI.SPI_GetComputerName()
                .SourceBytes = SourceBytes
-               .SourceBytesForDelta = DeltaModeBytes
+               .SourceBytesForDelta = DeltaBytes
                .StartTime = SyncFilesRoot.Progress(StatsType)
                .UserId = SyncFilesRoot.UserId
 
