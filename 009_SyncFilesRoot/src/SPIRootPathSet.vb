@@ -489,6 +489,10 @@ Friend Class SPIRootPathSet
                     'Reload the servers
                     ServerSet.Initialize()
                 End If
+            ElseIf bSavDB Then
+                SaveDBTables()
+                'Make sure the data is updated on a db commit
+                cAdoNet.CloseDB(False)
             End If
 
         Catch ex As Exception
@@ -708,14 +712,14 @@ Friend Class SPIRootPathSet
             'Unload and redim
             'When finished, give back memory space
             m_RelItem = Nothing
-            ' m_RelItem is cleared every time. Root items are disposed only after ConnectRoots
-            ' ended with GetRootInfo True; otherwise the array is dropped without disposing them.
-            If Not m_Initialized Then
+            ' m_RelItem is cleared every time. Every root item that was created is disposed,
+            ' whether or not the build completed.
+            If m_Roots Is Nothing Then
                 Exit Try
             End If
             For i = 1 To UBound(m_Roots)
                 'Detach from agentset
-                m_Roots(i).Dispose()
+                If Not m_Roots(i) Is Nothing Then m_Roots(i).Dispose()
                 m_Roots(i) = Nothing
             Next
         Catch ex As Exception
@@ -726,6 +730,7 @@ Friend Class SPIRootPathSet
             m_Initialized = False
             'Return memory
             m_Roots = Nothing
+            ReDim Map(ArrayIncr)
             GC.SuppressFinalize(Me)
             SPIMsgManager.cSPI.SPI_RoutinePop(iHdl)
 
