@@ -63,6 +63,7 @@ Friend Class SPIRuleMasks
                 ' item it returns.
                 pFileMasks(NumMasks).mask = Trim(cSPI.SPI_ParseDelimitedString(MaskList, "|"))      'pick off a file mask
                 'test for exclusion
+                pFileMasks(NumMasks).Exclude = False
                 If Left(pFileMasks(NumMasks).mask, 1) = "-" Then
                     'ex file masks exclude folders that match the list AND the files selected
                     pFileMasks(NumMasks).Exclude = True
@@ -117,9 +118,10 @@ Friend Class SPIRuleMasks
                 If NumDirMasks > UBound(pDirMasks) Then ReDim Preserve pDirMasks(NumDirMasks + DirChunks)
                 pDirMasks(NumDirMasks).SubDirMask = Trim(cSPI.SPI_ParseDelimitedString(DirList, "|"))
                 'test for exclusion
+                pDirMasks(NumDirMasks).Exclude = False
                 If Left(pDirMasks(NumDirMasks).SubDirMask, 1) = "-" Then
                     pDirMasks(NumDirMasks).Exclude = True
-                    pDirMasks(NumDirMasks).SubDirMask = Mid(pDirMasks(NumDirMasks).SubDirMask, 2)
+                    pDirMasks(NumDirMasks).SubDirMask = Trim(Mid(pDirMasks(NumDirMasks).SubDirMask, 2))
                 End If
                 If pDirMasks(NumDirMasks).SubDirMask.IndexOfAny(BadDirChars) >= 0 Then
                     NumBadDirMasks = NumBadDirMasks + 1
@@ -485,7 +487,7 @@ Friend Class SPIRuleMasks
                         IsParentDir = True
                     End If
                 Else
-                    If Left(FullDir, FirstWildChar) Like LCase(Left(pDirMasks(i).DirPath, FirstWildChar)) Then
+                    If Left(FullDir, FirstWildChar) Like LCase(Left(pDirMasks(i).DirPath, Math.Min(FirstWildChar, Len(FullDir)))) Then
                         IsParentDir = True
                     End If
                 End If
