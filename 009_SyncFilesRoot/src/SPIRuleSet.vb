@@ -155,7 +155,8 @@ Namespace SyncFilesRoot
             SyncLock m_ThreadDataLock
                 If Not m_ThreadData.TryGetValue(Thread.CurrentThread.ManagedThreadId, ThreadVars) Then
                     ThreadVars = New ThreadVariables
-                    ThreadVars.LastSubfolder = ""
+                    ThreadVars.LastSubfolder = Subfolder.ToLower
+                    ThreadVars.LastProcessDir = DetermineProcessDir(ThreadVars.LastSubfolder)
                     m_ThreadData.Add(Thread.CurrentThread.ManagedThreadId, ThreadVars)
                 End If
                 If Subfolder.ToLower <> ThreadVars.LastSubfolder Then
@@ -234,7 +235,7 @@ Namespace SyncFilesRoot
                     End If
 
                     'Clear off the Process file flag but set the directory flag (clear off extra stuff)
-                    fa = fa Xor FileAttributes.ProcessFile
+                    fa = FileData.Attributes Xor FileAttributes.ProcessFile
 
                     'Normalized special attributes
                     If (fa And 6) = 0 Then fa = fa Or FileAttributes.Normal
@@ -294,7 +295,7 @@ Namespace SyncFilesRoot
                 Else
                     'This is a File
                     'Normalized special attributes
-                    fa = fa Xor FileAttributes.ProcessFile
+                    fa = FileData.Attributes Xor FileAttributes.ProcessFile
                     ' Adding Normal lets a rule whose IncludeAttr contains Normal match a file
                     ' that has none of the tested bits set.
                     If (fa And 7) = 0 Then fa = fa Or FileAttributes.Normal
