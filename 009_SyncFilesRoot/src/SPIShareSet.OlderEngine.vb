@@ -37,11 +37,11 @@ Friend Class SPIShareSet
 #End Region
 
     ''' <summary>
-    ''' Field order, Unicode strings and Pack:=4 give the layout that PtrToStructure reads and that
+    ''' Field order, Unicode strings and default packing give the layout that PtrToStructure reads and that
     ''' Marshal.SizeOf uses as the step between entries, so fields must not be reordered, added or
     ''' removed.
     ''' </summary>
-    <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential, Pack:=4, CharSet:=Runtime.InteropServices.CharSet.Unicode)> _
+    <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential, CharSet:=Runtime.InteropServices.CharSet.Unicode)> _
     Public Structure SHARE_INFO_2
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPWStr)> _
         Public NetName As String
