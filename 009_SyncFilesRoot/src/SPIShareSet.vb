@@ -250,7 +250,7 @@ Class ShareSet
     End Sub
 
     Protected Sub Add(share As ShareSet)
-        InnerList.Add(share)
+        InnerList.AddRange(share.InnerList)
     End Sub
 
     Protected Sub Add(netName As String, [path] As String, shareType As ShareItem.ShareTypes, remark As String)
@@ -264,7 +264,7 @@ Class ShareSet
     ''' straight from its buffer. PtrToStructure copies the LPWStr fields into managed strings, so
     ''' items stay valid after the buffer is freed.
     ''' </summary>
-    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode, Pack:=4)>
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Public Structure SHARE_INFO_2
         <MarshalAs(UnmanagedType.LPWStr)>
         Dim NetName As String
