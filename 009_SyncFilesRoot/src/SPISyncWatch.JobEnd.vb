@@ -191,8 +191,8 @@ Partial Friend Class SPISyncWatch
         Dim ThisRoutine As Integer
         Try
             ThisRoutine = cSPI.SPI_RoutinePush("SPISyncWatch.CancelJob " & CancelType.ToString(), TracingEnum.Tracing)
-            ' Does nothing while the status is RunningAuto or higher.
-            If cSyncCommon.SyncStatus >= SyncStsTypes.RunningAuto Then Return
+            ' Does nothing while the status is higher than RunningAuto.
+            If cSyncCommon.SyncStatus > SyncStsTypes.RunningAuto Then Return
             cSyncCommon.SyncStatus = CancelType
             If cQueueMgr IsNot Nothing Then
                 ' The flag is True only when this was called with CancelType RunningAuto.
