@@ -571,11 +571,11 @@ Partial Class SPISyncWatch
                             m_DirRecs(iFolderNum).RetryTime = .RetryTime
 
                             If RelSet.Item(.IdxRel, False).Roots.Item(.RootIndex).IsValid = False Then
-                                .RetryTime = DateTime.UtcNow.AddSeconds(PathRetryWait)
+                                m_DirRecs(iFolderNum).RetryTime = DateTime.UtcNow.AddSeconds(PathRetryWait)
                                 ' This only moves the retry alarm earlier; an alarm already set
                                 ' sooner is kept.
-                                If m_AlarmTimes(EnumTimerAlarms.AlarmMonitorRetry) > .RetryTime Then
-                                    AddAlarm(.RetryTime, EnumTimerAlarms.AlarmMonitorRetry)
+                                If m_AlarmTimes(EnumTimerAlarms.AlarmMonitorRetry) > m_DirRecs(iFolderNum).RetryTime Then
+                                    AddAlarm(m_DirRecs(iFolderNum).RetryTime, EnumTimerAlarms.AlarmMonitorRetry)
                                 End If
                             End If
                         End If
