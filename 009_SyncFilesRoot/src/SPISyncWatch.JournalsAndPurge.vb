@@ -187,7 +187,7 @@ Partial Friend Class SPISyncWatch
                         ' placeholder order. The names are used only by SQL Server.
                         SqlCmd = "Delete * FROM Queue WHERE RelationId=? AND QID = ?"
                     End If
-                    Dim ParmArray() As Object = New Object(1) {.IdxRel, QID}
+                    Dim ParmArray() As Object = New Object(1) {RelSet(.IdxRel, False).Id, QID}
                     Dim ParmNames() As String = New String(1) {"@RelationId", "@QID"}
                     DeletedQueueRows = cAdoNet.ExecuteCmd(SqlCmd, 1, 600, ParmArray, ParmNames, Nothing, False)
                     m_DBQueueCount = m_DBQueueCount - DeletedQueueRows
@@ -353,20 +353,20 @@ Partial Friend Class SPISyncWatch
                     If Len(DirectoryPath) <= cSyncDBAccess.Tables.Queue.QItemSubPathColumn.MaxLength Then
                         'The subfolder path is not more than one field and we can save time
                         If cAdoNet.IsSqlServer Then
-                            Sql = "DELETE FROM Queue WHERE RelationId=@RelationId And QID<>@QIDtoKeep AND QItemSubPath LIKE @LikePath + N'%' AND (Not QItemSubPath LIKE @LikePath2 + N'%\\%') "
+                            Sql = "DELETE FROM Queue WHERE RelationId=@RelationId And QID<>@QIDtoKeep AND QItemSubPath LIKE @LikePath + N'%' AND (Not QItemSubPath LIKE @LikePath2 + N'%\%') "
                             ' Rows ending in "*" are kept, matching the FileName <> "*" test on
                             ' the cached rows.
                             Sql = Sql & "AND Right(QItemSubPath, 1) <> '*' "
                         Else
-                            Sql = "DELETE * FROM Queue WHERE RelationId=? And QID<>? AND QItemSubPath LIKE ? + '%' AND (Not QItemSubPath LIKE ? + '%\\%') "
+                            Sql = "DELETE * FROM Queue WHERE RelationId=? And QID<>? AND QItemSubPath LIKE ? + '%' AND (Not QItemSubPath LIKE ? + '%\%') "
                             Sql = Sql & "AND Right(QItemSubPath, 1) <> '*'"
                         End If
                     Else
                         If cAdoNet.IsSqlServer Then
-                            Sql = "DELETE FROM Queue WHERE RelationId=@RelationId And QID<>@QIDtoKeep AND (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE @LikePath + N'%' AND (Not (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE @LikePath2 + N'%\\%') "
+                            Sql = "DELETE FROM Queue WHERE RelationId=@RelationId And QID<>@QIDtoKeep AND (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE @LikePath + N'%' AND (Not (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE @LikePath2 + N'%\%') "
                             Sql = Sql & "AND Right((QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4), 1) <> '*' "
                         Else
-                            Sql = "DELETE * FROM Queue WHERE RelationId=? And QID<>? AND (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE ? + '%' AND (Not (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE ? + '%\\%') "
+                            Sql = "DELETE * FROM Queue WHERE RelationId=? And QID<>? AND (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE ? + '%' AND (Not (QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4) LIKE ? + '%\%') "
                             Sql = Sql & "AND Right((QItemSubPath + QItemSubPath2 + QItemSubPath3 + QItemSubPath4), 1) <> '*'"
                         End If
                     End If
