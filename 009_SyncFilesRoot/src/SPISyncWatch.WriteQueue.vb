@@ -331,7 +331,7 @@ Namespace SyncFilesRoot
                                 RelSet.Count > 0 AndAlso _
                                 RelSet(m_DirRecs(MonitorIndex).IdxRel) IsNot Nothing Then
                                 DupPathIdxRel = LCase$(RelSet(m_DirRecs(MonitorIndex).IdxRel).Roots.Item(m_DirRecs(MonitorIndex).RootIndex).Path) & _
-                                    EventLastLocalPath & "\"
+                                    EventLastLocalPath_LCase & "\"
                                 ' The drive letter ("c:\sync\db\" becomes "\sync\db\") or the
                                 ' server name ("\\srv\share\db\" becomes "\share\db\") is removed
                                 ' so the path compares with m_SyncDBFolder, which must use the
@@ -354,7 +354,7 @@ Namespace SyncFilesRoot
                             End If
                     End Select
                 End If
-                If SPIDirPath.EndsWith("~~SureSync.tmp\".ToLower) Then
+                If SPIDirPath.ToLower.EndsWith("~~SureSync.tmp\".ToLower) Then
                     SkipEvent = "Event for temporary folder. "
                     SkipEventNow = True
                     Exit Try
@@ -446,17 +446,17 @@ Namespace SyncFilesRoot
                 If cSPI.cSPILog.LogIsActive Then
                     If Len(SkipEvent) > 0 Then
                         cSPI.cSPILog.InsertMsg("-->Ignoring Event. " & SkipEvent & RetStr, True, True)
-                        If SkipEventNow AndAlso _
-                            SyncRunMode <> SyncRunModes.Audit AndAlso _
-                                MonUSN Then
-                            With m_DirRecs(MonitorIndex).Volume
-
-                                .USNProcessingComplete(m_DirRecs(MonitorIndex).IdxRel, MonUSN, MonTimeStampDate)
-                            End With
-                        End If
                     Else
                         cSPI.cSPILog.InsertMsg("--->Queuing " & RetStr, True, True)
                     End If
+                End If
+                If Len(SkipEvent) > 0 AndAlso SkipEventNow AndAlso _
+                    SyncRunMode <> SyncRunModes.Audit AndAlso _
+                        MonUSN Then
+                    With m_DirRecs(MonitorIndex).Volume
+
+                        .USNProcessingComplete(m_DirRecs(MonitorIndex).IdxRel, MonUSN, MonTimeStampDate)
+                    End With
                 End If
                 cSPI.SPI_RoutinePop(h)
             End Try
