@@ -405,7 +405,7 @@ Partial Friend Class SPISyncWatch
                 If Not RuleSet.TestSubFolder(CurrSubFolder) Then Exit Try
             End If
 
-            If Not MonitorAgentSet.LocalAgent.SPIAgent_MonitorGetFindData(cSPI.SPI_NoBackslashAtEnd(FullPath, ""), StepFindData, RelItem.Roots.item(MonitorIndex).Server.NetType, RelItem.Roots.item(MonitorIndex).Agent.AgentConnect.AgentId, ErrNum) Then
+            If Not MonitorAgentSet.LocalAgent.SPIAgent_MonitorGetFindData(cSPI.SPI_NoBackslashAtEnd(FullPath, ""), StepFindData, RelItem.Roots.item(m_DirRecs(MonitorIndex).RootIndex).Server.NetType, RelItem.Roots.item(m_DirRecs(MonitorIndex).RootIndex).Agent.AgentConnect.AgentId, ErrNum) Then
                 ' Error 214 ends the call without recording an error; every other failure is
                 ' recorded.
                 If ErrNum <> 214 Then
@@ -415,7 +415,7 @@ Partial Friend Class SPISyncWatch
                 Exit Try
             End If
 
-            FindData.Attach(StepFindData, False, RelItem.Roots.item(MonitorIndex).Volume.FileSystemType = "UDF")
+            FindData.Attach(StepFindData, False, RelItem.Roots.item(m_DirRecs(MonitorIndex).RootIndex).Volume.FileSystemType = "UDF")
 
         Catch ex As Exception
             AssertDebugNotify(ex, "", MsgBoxStyle.OkOnly)
@@ -725,7 +725,7 @@ NextInterval:
             Throw
 
         Finally
-            If IntervalCandidate >= 0 Then
+            If IntervalCandidate > 0 Then
                 NextIntervalForSizeFilter = RunDateTime.Date.AddSeconds(m_Intervals(IntervalCandidate).StartTime).ToUniversalTime
             Else
                 NextIntervalForSizeFilter = #1/1/1900#  ' if end of loop reached with no interval found, file will never start in time to be copied
