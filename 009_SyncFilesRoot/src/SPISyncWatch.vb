@@ -208,7 +208,7 @@ Partial Friend Class SPISyncWatch
          ' the root: with root "C:\Data", "C:\Data*" becomes "C:\Data".
          If i2 + i3 > 0 Then
             DoSubs = True
-            If (i3 = 0) Or (i2 < i3) Then
+            If (i3 = 0) Or ((i2 > 0) And (i2 < i3)) Then
                i3 = i2
             End If
             i = InStrRev(sFile, "\", i3)
@@ -216,7 +216,7 @@ Partial Friend Class SPISyncWatch
             sFile = Left(sFile, i - 1)
          End If
          ' Check list for duplicates.
-         i = FindNewDirRec(IdxRel, RootIndex, sFile)
+         i = FindNewDirRec(IdxRel, RootIndex, sFile, DoSubs, NotifyFlags)
          If i = 0 Then
             ' With StepIdx 0 the path is ignored, and the first slot whose IdxRel and RootIndex
             ' are 0 is reused.
@@ -269,8 +269,8 @@ Partial Friend Class SPISyncWatch
                For i1 = 1 To UBound(m_NewDirRecs)
                   If i1 <> i AndAlso m_NewDirRecs(i1).IdxRel = m_NewDirRecs(i).IdxRel AndAlso
                      m_NewDirRecs(i1).RootIndex = m_NewDirRecs(i).RootIndex AndAlso
-                     (m_NewDirRecs(i1).Path & "\") Like
-                     .Path & "\*" Then
+                     (m_NewDirRecs(i1).Path & "\").StartsWith(
+                     .Path & "\", StringComparison.OrdinalIgnoreCase) Then
                      ' Include subfolder in ancestor dir to monitor.
                      With m_NewDirRecs(i1)
                         If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Removing folder since included as a subfolder. DirWatchIdx={0}, IdxRel={1}, DoSubs={2}" + vbCrLf +
@@ -367,8 +367,8 @@ Partial Friend Class SPISyncWatch
                Else
                   If BuildingNew Then
                      If m_NewDirRecs(idxItem).DoSubs Then
-                        If (Path.ToUpper & "\") Like
-                                   (m_NewDirRecs(idxItem).Path.ToUpper & "\*") Then
+                        If (Path & "\").StartsWith(
+                                   m_NewDirRecs(idxItem).Path & "\", StringComparison.OrdinalIgnoreCase) Then
                            Return idxItem
                         End If
                      Else
