@@ -153,11 +153,11 @@ Friend Class SPITimer : Implements IDisposable
 
     Public Sub StopTimer()
         If Not m_Timer Is Nothing Then
+            ' TimerFired reads this flag after the status callback and skips its restart when
+            ' it is set.
+            m_CancelTimer = True
             If m_Timer.Enabled Then
                 If Not m_Timer Is Nothing Then m_Timer.Stop()
-                ' TimerFired reads this flag after the status callback and skips its restart when
-                ' it is set.
-                m_CancelTimer = True
                 If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(ModuleName & String.Format(" Timer Stopped for EventType={0}, AlarmType={1}", m_EventType.ToString, m_AlarmType.ToString), True, True)
             End If
         End If
