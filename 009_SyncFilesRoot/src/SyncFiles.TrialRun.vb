@@ -164,9 +164,9 @@ Public Class TrialRun
                   .Append(" ")   ' UTC Create Date
                   .Append(vbTab)
                Else
-                  .Append(RootItem.RootFileHist.ModificationDate.ToString("G"))    ' Mod Date
+                  .Append(RootItem.RootFileHist.ModificationDate.ToLocalTime().ToString("G"))    ' Mod Date
                   .Append(vbTab)
-                  .Append(RootItem.RootFileHist.CreateDate.ToString("G"))          ' Create Date
+                  .Append(RootItem.RootFileHist.CreateDate.ToLocalTime().ToString("G"))          ' Create Date
                   .Append(vbTab)
                   .Append(RootItem.RootFileHist.ModificationDate.ToString("G"))    ' UTC Mod Date
                   .Append(vbTab)
