@@ -429,7 +429,8 @@ Partial Module SyncFiles
                                 DoTimeStamp = False
                             ElseIf RD.NoSrc.CopyTo = RuleDefinition.DoToTypes.eSrc Then
                                 DoTimeStamp = True
-                                RPI.RootFileHist.FileAction = SyncActions.DoToCopy
+                                Globals.SourceRootPathForFile.RootFileHist.FileAction = SyncActions.DoToCopy
+                                RPI.RootFileHist.FileAction = SyncActions.DoFromCopy
                             ElseIf RD.NoSrc.DelFrom = RuleDefinition.DoToTypes.eDest AndAlso Len(NewFileName) = 0 Then
                                 RPI.RootFileHist.FileAction = SyncActions.DoToDelete
                             ElseIf RD.NoSrc.MoveTo = RuleDefinition.DoToTypes.eSrc Then
