@@ -63,7 +63,7 @@ Partial Module SyncFiles
             SourceRoot.RootFileHist.FileAction = SyncActions.eMoveToTrash
             ProcessRuleDoIf = True
         ElseIf TODO.DelFrom = RuleDefinition.DoToTypes.eDest Then
-            If DestRoot.RootFileHist.ModificationDate = DBDateZero Then
+            If DestRoot.RootFileHist.ModificationDate <> DBDateZero AndAlso (DestRoot.RootFileHist.Attr And FileAttributes.Directory) <> 0 Then
                 DestRoot.RootFileHist.FileAction = SyncActions.eDeleteFolder
             Else
                 DestRoot.RootFileHist.FileAction = SyncActions.eDelete
