@@ -266,9 +266,10 @@ Partial Module SyncFiles
 
                                 ' Archive roots reserve 10 characters within 260, so a
                                 ' 251-character name gives 261 and is rejected. No request is
-                                ' created and the root is not marked processed.
+                                ' created, but the root is marked processed.
                                 If RootPath.IsArchiveRoot AndAlso Len(ActnFileName) + 10 > 260 Then
                                     RootPath.RootFileHist.FileAction = SyncActions.eCannotChangeArchiveFileName
+                                    ActionProcessedRootIds.Add(RootPath.RootPathId)
                                     Call cSyncCommon.LogEvent(SPIBase.EventSeverity.eError, SPIBase.EventCategory.eArchiveNaming, SPI_Msg(2434), Nothing, RootPath.PathFromRoot(True, True), False,
                                                        RootPath.ComServiceName, , , , CurJobItem.RelationId, , True, Nothing, RootPath.RootPathId, CurJobItem.CurrentNodeItem.FolderId,
                                                        "[" & RootPath.ComService.DisplayName(False) & "]" & RootPath.PathFromRoot(True, True), MFTEnums.AlertFilter_FilterTypes.eMissingArchive)
