@@ -290,10 +290,10 @@ Partial Module SyncFiles
                             .SecFlags = SPISecurityDescriptor.SPI_SecurityDescriptor_Flags.GenerateCi
                     End Select
                 End If
-                ' ReDim takes an upper bound, so the buffer is BinaryLength + 1 bytes. For
-                ' example, a 20-byte descriptor gets a 21-byte array, and GetBinaryForm writes it
-                ' from offset 0.
-                ReDim .SecurityDescriptor(cSD.BinaryLength)
+                ' ReDim takes an upper bound, so BinaryLength - 1 gives a buffer of BinaryLength
+                ' bytes. For example, a 20-byte descriptor gets a 20-byte array, and GetBinaryForm
+                ' writes it from offset 0.
+                ReDim .SecurityDescriptor(cSD.BinaryLength - 1)
                 cSD.GetBinaryForm(.SecurityDescriptor, 0)
             End With
 
@@ -356,9 +356,9 @@ Partial Module SyncFiles
          End If
          ' TerminateProg is set while WriteQueueCollectionLock is held, so writers that take the
          ' lock see a consistent value.
-         cSyncWatch.WriteQueueCollectionLock.WaitOne()
+         If cSyncWatch IsNot Nothing Then cSyncWatch.WriteQueueCollectionLock.WaitOne()
          TerminateProg = True
-         cSyncWatch.WriteQueueCollectionLock.ReleaseMutex()
+         If cSyncWatch IsNot Nothing Then cSyncWatch.WriteQueueCollectionLock.ReleaseMutex()
          If cQueueMgr IsNot Nothing Then
             cQueueMgr.CancelJob(False)
          End If
