@@ -580,6 +580,7 @@ SubFolderExists:
         '  Parameters: - TriggerRequest:
         ' *******************************************************************************
         Dim Retry As Boolean
+        Dim Retried As Boolean = False
         Dim SPIExitLvl As Integer
         Dim ErrMsg As String = ""
 
@@ -631,10 +632,11 @@ SubFolderExists:
                         cSyncCommon.SyncStatus = SyncStsTypes.eError
                     End If
                     ' Ignore the error because history can build
-                ElseIf cSyncCommon.SyncStatus = SyncStsTypes.eOK Then
+                ElseIf cSyncCommon.SyncStatus = SyncStsTypes.eOK AndAlso Not Retried Then
                     ' intent of the following is to retry the directory
                     cSPI.cSPILog.InsertMsg("Routine will be retried. ", True, True)
                     Retry = True
+                    Retried = True
                 End If
 
             Finally
