@@ -52,7 +52,7 @@ Partial Module SyncFiles
             If Not SourceRootPathForFile.IsArchiveRoot AndAlso Not DestRoot.IsArchiveRoot Then
 
                 'Skip the comparison when neither side changed since the last security scan
-                If SourceRootPathForFile.RootFileHist.ModificationDate <= Globals.CurJobItem.ScanSecurDate AndAlso _
+                If SourceRootPathForFile.RootFileHist.AccessDate <= Globals.CurJobItem.ScanSecurDate AndAlso _
                     DestRoot.RootFileHist.AccessDate <= Globals.CurJobItem.ScanSecurDate Then
                     cSPI.cSPILog.InsertMsg("Security Not compared because of no recent change. " & vbCrLf & _
                                            "UTC Rel.ScanSecurDate=" & Globals.CurJobItem.ScanSecurDate.ToString & _
@@ -225,7 +225,7 @@ Partial Module SyncFiles
             If Not FileFind.Security Is Nothing Then
                 RootItem.RootFileHist.SecurityDescriptor = _
                   New CommonSecurityDescriptor((FileFind.dwFileAttributes And WinAPIs.FileAttributes.Directory) <> 0, _
-                                               (FileFind.dwFileAttributes And WinAPIs.FileAttributes.Directory) <> 0, _
+                                               False, _
                                                FileFind.Security, 0)
             End If
 
@@ -496,7 +496,7 @@ Partial Module SyncFiles
                                             ' destination translation fails.
                                             Throw New Exception(SPI_Msg(4340))
                                         End If
-                                        aPath.SuperOpenParams.SecurityDescriptor = New Byte(ssdOutput.BinaryLength) {}
+                                        aPath.SuperOpenParams.SecurityDescriptor = New Byte(ssdOutput.BinaryLength - 1) {}
                                         ssdOutput.GetBinaryForm(aPath.SuperOpenParams.SecurityDescriptor, 0)
                                     End If
 
@@ -563,6 +563,9 @@ Partial Module SyncFiles
                     If cSPI.cSPILog.LogIsActive Then
                         'Message is not harmful
                         cSPI.cSPILog.InsertMsg("Ignoring completed journal item for a prior relation. " & vbCrLf & MyComRequest.ToString(), True, True)
+                    End If
+                    If Not cQueueMgr.ReleaseJrnlWorkItem(MyComRequest) Then
+                        jrnItemId_SkipList.Add(MyComRequest.JrnlItemNumber)
                     End If
                     Continue While
                 End If
