@@ -271,21 +271,20 @@ SetBasicInitialRootPathResult:
                                 If SourceRootPath IsNot Nothing Then
                                     If CBool(SourceRootPath.RootFileHist.Attr And FileAttributes.Directory) Then
                                         If CBool(ActnRuleItem.IncludeAttr And FileAttributes.Directory) Then
-                                            ' And binds tighter than Or, so this is Attr Or
-                                            ' (FolderForceAttrOn And Not FolderForceAttrOff). The
-                                            ' off mask only cancels bits in the on mask and never
-                                            ' clears bits already in Attr. Example: Attr = 1,
+                                            ' This is (Attr Or FolderForceAttrOn) And Not
+                                            ' FolderForceAttrOff. The off mask clears bits from
+                                            ' both the on mask and Attr. Example: Attr = 1,
                                             ' FolderForceAttrOn = 0, FolderForceAttrOff = 1 gives
-                                            ' 1.
-                                            .NewAttributes = SourceRootPath.RootFileHist.Attr Or ActnRuleItem.FolderForceAttrOn And Not ActnRuleItem.FolderForceAttrOff
+                                            ' 0.
+                                            .NewAttributes = (SourceRootPath.RootFileHist.Attr Or ActnRuleItem.FolderForceAttrOn) And Not ActnRuleItem.FolderForceAttrOff
                                         Else
                                             .NewAttributes = SourceRootPath.RootFileHist.Attr
                                         End If
                                     Else
-                                        ' Same precedence as the folder case: ForceAttrOff only
-                                        ' removes bits from ForceAttrOn, and every bit of the
-                                        ' source attributes is kept.
-                                        .NewAttributes = SourceRootPath.RootFileHist.Attr Or ActnRuleItem.ForceAttrOn And Not ActnRuleItem.ForceAttrOff
+                                        ' Same grouping as the folder case: ForceAttrOff
+                                        ' removes bits from both ForceAttrOn and the source
+                                        ' attributes.
+                                        .NewAttributes = (SourceRootPath.RootFileHist.Attr Or ActnRuleItem.ForceAttrOn) And Not ActnRuleItem.ForceAttrOff
                                     End If
                                     ' Cleared here so that for an archive root the block below
                                     ' fills it with the source create date.
@@ -317,14 +316,14 @@ SetBasicInitialRootPathResult:
                                     'setattributes - update the attributes its ModificationDate
                                     If CBool(.CurAttributes And FileAttributes.Directory) Then
                                         If CBool(ActnRuleItem.IncludeAttr And FileAttributes.Directory) Then
-                                            .NewAttributes = .CurAttributes Or ActnRuleItem.FolderForceAttrOn And Not ActnRuleItem.FolderForceAttrOff
+                                            .NewAttributes = (.CurAttributes Or ActnRuleItem.FolderForceAttrOn) And Not ActnRuleItem.FolderForceAttrOff
                                         Else
                                             .NewAttributes = .CurAttributes
                                         End If
                                     Else
-                                        ' As above, CurAttributes keeps all its bits; ForceAttrOff
-                                        ' only masks ForceAttrOn.
-                                        .NewAttributes = .CurAttributes Or ActnRuleItem.ForceAttrOn And Not ActnRuleItem.ForceAttrOff
+                                        ' As above, ForceAttrOff removes bits from both
+                                        ' CurAttributes and ForceAttrOn.
+                                        .NewAttributes = (.CurAttributes Or ActnRuleItem.ForceAttrOn) And Not ActnRuleItem.ForceAttrOff
                                     End If
                                     .NewCreateDate = SPIBase.DBDateZero
                                     .NewLastAccessDate = SPIBase.DBDateZero
