@@ -614,8 +614,8 @@ Partial Module SyncFiles
                         ' when the exception is SyncWatchPathInvalid, when a folder removal
                         ' counted files, or when an open retry is still needed.
                         If Not AllPathsInvalid AndAlso
-                               currPath.ResultEx IsNot Nothing AndAlso
-                               currPath.ResultEx.EventCategory <> SPIBase.EventCategory.SyncWatchPathInvalid _
+                               (currPath.ResultEx Is Nothing OrElse
+                               currPath.ResultEx.EventCategory <> SPIBase.EventCategory.SyncWatchPathInvalid) _
                                AndAlso ftRequest.FileRetriesAttempted >= ftRequest.FileRetriesAllowed AndAlso Not pathOpenRetryNeeded Then
                             ' On SyncFolder jobs an NtfsEfsError keeps retrying until 20 attempts;
                             ' every other case gives up at once.
@@ -934,6 +934,8 @@ Partial Module SyncFiles
                             If JobSet.WriteFileStatistics AndAlso (ftRequest.Flags And FileTaskRequest.RequestFlags.DontSaveHistory) = 0 Then
                                 ' Error and warning counts are skipped once a NoLongerNeeded path
                                 ' has been seen in this request.
+                                iErr = 0
+                                iWarn = 0
                                 If Not currPath.ResultEx Is Nothing AndAlso Not oneFileToProcess Then
                                     If currPath.ResultEx.EventSeverity > SPIBase.EventSeverity.Warning Then
                                         iErr = 1
@@ -1168,7 +1170,7 @@ Partial Module SyncFiles
                         Dim tmpNI As NodeItem
                         If CP.ParentFolderId <= 0 Then
                             tmpNI = ThisJob.FindNodeItemForSubfolder(ftRequest.Subfolder, False, False)
-                            CP.ParentFolderId = tmpNI.FolderId
+                            If tmpNI IsNot Nothing Then CP.ParentFolderId = tmpNI.FolderId
                         Else
                             tmpNI = ThisJob.FindOrCreateNodeFromFolderId(CP.ParentFolderId, Nothing)
                         End If
@@ -1176,7 +1178,8 @@ Partial Module SyncFiles
                         ' BackupRetention 0 means the node's backups are never thinned. Otherwise
                         ' the next thin time is the earlier of its current value and now plus the
                         ' retention days.
-                        If RP.BackupRetention = 0 Then
+                        If tmpNI Is Nothing Then
+                        ElseIf RP.BackupRetention = 0 Then
                             tmpNI.NextBackupThin = SPIBase.DBDateSafeMax
                         Else
                             Dim tmpThinTime As Date = Date.UtcNow.AddDays(RP.BackupRetention)
@@ -1362,7 +1365,7 @@ Partial Module SyncFiles
                                 ' Only scans parked at DBDateSafeMax are moved to now, and the
                                 ' count of changed rows decides whether the cache is cleared.
                                 updCnt += cSyncDBAccess.ExecuteSqlCommand(db, "Update QueuedScans Set WhenToScan=GetUTCDate() Where RelationId=@P0 and WhenToScan=@P1 and RelativeScanPathKey = @P2 and RelativeScanPath = @P3 ",
-                                                                              ThisJob.RelationId, SPIBase.DBDateSafeMax, tmpPathKey, skPath)
+                                                                              JobSet(tmpRelIdx, False).RelationId, SPIBase.DBDateSafeMax, tmpPathKey, skPath)
                             End Using
                         End If
                     Next
