@@ -169,6 +169,7 @@ Partial Module SyncFiles
             Do
                 'Enumerate the No Encrypt/NoCompress Destinations 
                 DestCount = 0
+                HasAnFTP = False
                 'Check for at least one FTP destination. It will be processed differently than LAN destinations
                 'Copy LAN destinations to Job Q and return FTP-only request to original request
                 For Each ActionPath In ftRequest.ActionPaths
