@@ -174,6 +174,7 @@ Module SyncScheduling
                 ' applies and that day starts at RunTime.
                 If .SchedulesRow.NextExecution <> .BaseDate Then
                     .BaseTime = .SchedulesRow.RunTime
+                    InRangeOverride = 0
                 End If
                 .BaseDate = .SchedulesRow.NextExecution.Date
                 ' The day added here is taken out of BaseDate at the line above, so BaseDate stays
