@@ -246,7 +246,7 @@ Partial Class SyncWatch
                 m_WorkIsReadyEvent.Reset()
                 ' A cancel here leaves straight for the shutdown block, skipping the rest of the
                 ' preview handling.
-                If IsJobCanceling(SyncStsTypes.Canceling) Then Exit Try
+                If IsJobCanceling(SyncStsTypes.Canceling) Then cProgress.TimerPreview.StopTimer() : Exit Try
                 If cProgress.WaitingForPreview Then
                     m_WorkIsReadyEvent.WaitOne(10000)
                 Else
