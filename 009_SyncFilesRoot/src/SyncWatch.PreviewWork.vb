@@ -82,7 +82,7 @@ Namespace SyncFilesRoot
               Globals.DirFound = ((tPreviewEnm.Current.SourceAttr And FileAttributes.Directory) <> 0)
               tSourceFileHist = tSourceRootPath.RootFileHist
               If tPreviewEnm.Current.SourceModDate = DBDateZero Then
-                tSourceFileHist.ModificationDate = DBDateZero
+                tSourceFileHist.AccessDate = DBDateZero
               Else
                 tSourceFileHist.AccessDate = tPreviewEnm.Current.SourceModDate
               End If
