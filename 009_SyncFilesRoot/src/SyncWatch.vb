@@ -458,7 +458,12 @@ GetNextJournalItem:
                 ' If we didn't get any SQL work and there are scans queued for the current job, add them here
                 ' 
                 If JrnlWork Is Nothing Then
-                    LoadScansIntoQueueManager(NumJrnlEvents, EarliestPending)
+                    If NextQueuedScanDate < EarliestPending AndAlso (SelfGenChanges < 200 OrElse NumJrnlEvents < 10) AndAlso
+                                .RequestQueueCount < 40 AndAlso .DelayedRequestCountForNonTemp < 40 AndAlso
+                                NextQueuedScanDate <= Date.UtcNow.AddMinutes(15) AndAlso
+                                Not ActiveInterval Is Nothing Then
+                        LoadScansIntoQueueManager(NumJrnlEvents, EarliestPending)
+                    End If
                     JrnlWork = .GetJrnlWork(m_TimeForNextJrnlWork, False)
                     If JrnlWork Is Nothing Then
                         ' 
