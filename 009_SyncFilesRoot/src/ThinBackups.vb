@@ -92,11 +92,12 @@ Friend Class ThinBackups
                 Dim WaitTimeout As TimeSpan = TimeSpan.FromDays(1)
                 ' DBDateSafeMax means nothing is scheduled. A due time already passed gives a 1
                 ' second wait. Up to an hour away gives the exact remainder, e.g. 40 minutes.
-                ' Anything later gives a one day wait, unless WakeBackupThread signals sooner.
+                ' Anything later gives a one hour wait before checking again. With nothing
+                ' scheduled the wait is one day, unless WakeBackupThread signals sooner.
                 If m_NextThinRootTime < DBDateSafeMax Then
                     WaitTimeout = m_NextThinRootTime - Date.UtcNow
                     If WaitTimeout.TotalHours <= 0 Then WaitTimeout = TimeSpan.FromSeconds(1)
-                    If WaitTimeout.TotalHours > 1 Then WaitTimeout = TimeSpan.FromDays(1)
+                    If WaitTimeout.TotalHours > 1 Then WaitTimeout = TimeSpan.FromHours(1)
                 End If
                 m_WorkerWait.WaitOne(WaitTimeout)
                 If m_StopWorker OrElse cSPI.MELRADEX_TerminateProgram Then Exit Do
@@ -264,6 +265,7 @@ Friend Class ThinBackups
                             Dim FilesToDelete As New List(Of SPIFIndDataMember)
 
                             StartFolderEnumeration(BackupTargetPath, BackupRoot)
+                            If Not BackupRoot.BackupPathIsValid Then Exit Sub
                             Do
                                 Dim FileEntry As SPIFIndDataMember = GetNextFolderEntry(BackupTargetPath, BackupRoot)
                                 If FileEntry Is Nothing Then Exit Do
@@ -659,6 +661,22 @@ Friend Class ThinBackups
                 End Select
                 Thread.Sleep(3000)
             Loop
+            If m_SPIFindData.ErrorCode <> WinAPIs.ErrorCodes.ERROR_SUCCESS Then
+                Select Case m_SPIFindData.ErrorCode
+                    Case 2, 3, WinAPIs.ErrorCodes.ERROR_NO_MORE_FILES
+                        'No Files Found
+                    Case Else
+                        cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
+                                             SPIBase.EventCategory.EventCategory_CompVersUpdateError,
+                                             "Unable to enumerate backup folder. ",
+                                             Nothing, Directory, False, Root.ComServiceName, False, 0, 0,
+                                             m_RelItem.RelationId, False, True, Nothing, Root.RootPathId, 0,
+                                             "[" & Root.ComService.DisplayName(False) & "]" & Directory,
+                                             AlertFilter_FilterTypes.Thinning)
+                        'On Error assume something is wrong and allow the folder to rediscover
+                        Root.BackupPathIsValid = False
+                End Select
+            End If
             ' The begin reply may already carry the first batch of entries.
             If m_SPIFindData.FindDataMembers IsNot Nothing AndAlso m_SPIFindData.FindDataMembers.Length > 0 Then
                 m_FindDataMembers = New Queue(Of SPIFindDataMember)(m_SPIFindData.FindDataMembers)
