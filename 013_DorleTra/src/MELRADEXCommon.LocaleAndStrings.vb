@@ -676,12 +676,12 @@ Partial Public Class MELRADEXCommon
         If Decimals >= 0 Then
             ' Preprocess value by moving the decimal point we want first to just left of the ones column (shifting right).
             ' Then round off the ones column and move the decimal to its original place (shifting left).
-            Return CDec((CInt(CDbl(Value) * 10 ^ Decimals)) / 10 ^ Decimals)
+            Return CDec((CLng(CDbl(Value) * 10 ^ Decimals)) / 10 ^ Decimals)
         End If
 
         ' Preprocess value by moving the decimal point we want to just right of the ones column (shifting left).
         ' Then round off the ones column and move the decimal to its original place (shifting right).
-        Return CDec((CInt(CDbl(Value) / 10 ^ Decimals)) * 10 ^ Decimals)
+        Return CDec((CInt(CDbl(Value) / 10 ^ (-Decimals))) * 10 ^ (-Decimals))
 
 
     End Function
