@@ -833,10 +833,10 @@ Partial Public Class MELRADEXCommon
     If Convert.ToDouble(TempDec) < 2.147483648E+09 Then ' 2,147,483,648.0
       Return Convert.ToInt32(TempDec)
     Else
-      ' Values from 2,147,483,648 up are mapped by this formula rather than by two's complement:
-      ' "80000000" returns -1 and "FFFFFFFF" returns -2,147,483,648. Anything above "FFFFFFFF",
-      ' such as "100000000", falls below the Int32 range and makes CInt throw.
-      Return CInt(-1 * (Convert.ToDouble(TempDec) - 2.147483648E+09) - 1)     ' Values greater than 2,147,483,647 get ugly.
+      ' Values from 2,147,483,648 up are mapped by two's complement:
+      ' "80000000" returns -2,147,483,648 and "FFFFFFFF" returns -1. Anything above "FFFFFFFF",
+      ' such as "100000000", is outside the UInt32 range and makes Convert.ToUInt32 throw.
+      Return BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToUInt32(TempDec)), 0)
     End If
 
   End Function
@@ -925,9 +925,9 @@ Partial Public Class MELRADEXCommon
     End Select
     ByteStr = Trim(ByteStr)
     If IsNumeric(ByteStr) Then
-      ' CLng rounds the number before the unit is applied, and it uses banker's rounding. "1.5K"
-      ' gives 2 × 1024 = 2048 here, while the Decimal overload gives 1536.
-      NumBytes = CLng(ByteStr) * CLng(1024 ^ TmpUnits)
+      ' CLng rounds the product after the unit is applied, and it uses banker's rounding. "1.5K"
+      ' gives 1536 here, as the Decimal overload does.
+      NumBytes = CLng(CType(ByteStr, Decimal) * CDec(1024 ^ TmpUnits))
       Result = True
     End If
 
