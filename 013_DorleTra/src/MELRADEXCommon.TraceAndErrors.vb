@@ -208,7 +208,7 @@ Partial Public Class MELRADEXCommon
 			' then re-measures and sleeps or spins for the rest.
 			If TimeCaps.PeriodMin > 1 Then
 				'PeriodMin Sleeps are 1.5*TimeCaps.PeriodMin, so reduce the sleep time so we will not oversleep
-				TimeLeft = SleepEx(CType(Int(LoopTimeLeft - (TimeCaps.PeriodMin * 1.5)), Int32), ReturnOnAnyEvent)
+				TimeLeft = SleepEx(CType(Math.Max(0.0, Int(LoopTimeLeft - (TimeCaps.PeriodMin * 1.5))), Int32), ReturnOnAnyEvent)
 			Else
 				TimeLeft = SleepEx(CType(Int(LoopTimeLeft), Int32), ReturnOnAnyEvent)
 			End If
@@ -329,9 +329,9 @@ Partial Public Class MELRADEXCommon
 			Select Case Trace
 				Case -2
 					'We are in a normally traced routine if this is the only thing on the stack.
-					If ThreadInfo.ProgFlow.Count > 1 Then
-						' The flag is inherited from the top entry only when two or more entries
-						' exist. With zero or one entry, the new routine is always traced.
+					If ThreadInfo.ProgFlow.Count > 0 Then
+						' The flag is inherited from the top entry whenever one exists. With an
+						' empty stack, the new routine is always traced.
 						.TraceStack = ThreadInfo.ProgFlow.Item(ThreadInfo.ProgFlow.Count - 1).TraceStack
 					Else
 						.TraceStack = True
@@ -795,7 +795,7 @@ Partial Public Class MELRADEXCommon
 
 	Public Function MELRADEX_MarshalMultiString(ByVal ptrBuffer As IntPtr, ByVal BufferSize As Int32) As String()
 		Dim Start As Int32, FoundAt As Int32
-		Dim lpString As String = Marshal.PtrToStringUni(ptrBuffer, BufferSize)
+		Dim lpString As String = Marshal.PtrToStringUni(ptrBuffer, BufferSize \ 2)
 		Dim StringArray As String() = New String(-1) {}
 		' Start is 1-based for InStr and Mid. An empty string (two nulls in a row) or no further
 		' null ends the list, so "ab\0cd\0\0" gives {"ab", "cd"}.
