@@ -61,7 +61,7 @@ Partial Public Class MELRADEXCommon : Implements IDisposable
 
                 ' Loop through each thread and clear the log task ID.
                 For Each ThreadStatus As MELRADEXCommon.ThreadStatus In m_ThreadList.Values()
-                    If ThreadStatus.LogTaskId = CurLogTaskId Then
+                    If String.Equals(ThreadStatus.LogTaskId, CurLogTaskId, StringComparison.OrdinalIgnoreCase) Then
                         ThreadStatus.LogTaskId = ""
                         ThreadStatus.cMELRADEXLog = Nothing
                     End If
@@ -455,7 +455,7 @@ Partial Public Class MELRADEXCommon : Implements IDisposable
     End Function
 
     Public Sub ReplaceFileContents(ByVal Path As String, ByVal NewContent As String, Optional ByVal Encoding As System.Text.Encoding = Nothing)
-        Dim SrcFileStream As System.IO.FileStream
+        Dim SrcFileStream As System.IO.FileStream = Nothing
         Dim EnterLogId As Integer
         Try
             EnterLogId = MELRADEXEnter("MELRADEXCommon.ReplaceFileContents", EnterExitTraceLevels.Normal)
@@ -482,6 +482,7 @@ Partial Public Class MELRADEXCommon : Implements IDisposable
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
+            If SrcFileStream IsNot Nothing Then SrcFileStream.Close()
             MELRADEXExit(EnterLogId)
         End Try
     End Sub
