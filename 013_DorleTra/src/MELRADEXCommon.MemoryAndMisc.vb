@@ -223,7 +223,7 @@ Partial Public Class MELRADEXCommon
             If Not m_x64Acquired Then
                 'System.Environment.Is64BitOperatingSystem does not run on XP or Vista.
                 '   It would throw an  exception. We look at an environment variable instead.
-                m_x64OS = (Len(Environment.ExpandEnvironmentVariables("%ProgramFiles(x86)%")) > 0)
+                m_x64OS = (Len(Environment.GetEnvironmentVariable("ProgramFiles(x86)")) > 0)
                 ' The setting is read once per instance and cached.
                 m_x64Acquired = True
             End If
@@ -300,7 +300,7 @@ Partial Public Class MELRADEXCommon
         Try
             Indent = MELRADEXEnter("MELRADEXCommon.ValidEMailAddress", EnterExitTraceLevels.Normal)
             If Len(EMailAddress) = 0 Then Return False
-            Return Regex.IsMatch(EMailAddress, "\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*")
+            Return Regex.IsMatch(EMailAddress, "^\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*\z")
         Catch ex As Exception
             MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
@@ -738,8 +738,8 @@ Partial Public Class MELRADEXCommon
                 .Replace(Chr(34), "_"c)                     'Replace the " symbol
                 .Replace(ChrW(&H2018), Chr(&H27))           'Replace the opening single quote smart character with an ASCII apostrophe
                 .Replace(ChrW(&H2019), Chr(&H27))           'Replace the closing single quote smart character with an ASCII apostrophe
-                .Replace(ChrW(&H93), Chr(&H27))             'Replace the opening double quote smart character with an ASCII apostrophe
-                .Replace(ChrW(&H94), Chr(&H27))             'Replace the clocing double quote smart character with an ASCII apostrophe
+                .Replace(ChrW(&H201C), Chr(&H27))           'Replace the opening double quote smart character with an ASCII apostrophe
+                .Replace(ChrW(&H201D), Chr(&H27))           'Replace the clocing double quote smart character with an ASCII apostrophe
                 .Replace(Environment.NewLine, "_")          'We should not get this due to the above replacements
                 .Replace(Chr(&H9), "_"c)
                 .Replace(Chr(&HD), "_"c)
