@@ -471,7 +471,7 @@ Partial Public Class MELRADEXCommon
         WNNC_NET_RDR2SAMPLE = &H250000    'Rdr2Sample
         WNNC_NET_CSC = &H260000     '       Microsoft Offline Files via CSC
         WNNC_NET_3IN1 = &H270000    '       3-in-1
-        WNNC_NET_EXTENDNET = &H2A0000   ' ExtendNet
+        WNNC_NET_EXTENDNET = &H290000   ' ExtendNet
         WNNC_NET_OBJECT_DIRE = &H300000 'Object Dire
         WNNC_NET_MASFAX = &H310000       '   MasFax
         WNNC_NET_HOB_NFS = &H320000      '   Hob NFS
@@ -1053,7 +1053,7 @@ Partial Public Class MELRADEXCommon
         ERROR_INVALID_DRIVE = &HF   '15
         ERROR_HANDLE_EOF = &H26     '38
         ERROR_INVALID_NAME = &H7B                   '123
-        ERROR_EXTENDED_ERROR = &H4C8  '1208
+        ERROR_EXTENDED_ERROR = &H4B8  '1208
     End Enum
 
 
@@ -1622,7 +1622,8 @@ Partial Public Class MELRADEXCommon
         SyncLock (syncObj)
             ' A Process object caches its processor times until Refresh is called, so a new
             ' one is fetched on every call to read current figures.
-            With System.Diagnostics.Process.GetCurrentProcess    'don't use Static because we want to make sure we have an update
+            Using CurrentProcess As System.Diagnostics.Process = System.Diagnostics.Process.GetCurrentProcess    'don't use Static because we want to make sure we have an update
+            With CurrentProcess
                 ' UTC keeps daylight-saving shifts out of the measured interval.
                 Dim AccessMoment2 As DateTime = DateTime.UtcNow
                 If LastAccessMoment2 = #1/1/1900# Then
@@ -1672,6 +1673,7 @@ Partial Public Class MELRADEXCommon
                 End If
                 Return PreviousCPUUse2
             End With
+            End Using
         End SyncLock
     End Function
 
