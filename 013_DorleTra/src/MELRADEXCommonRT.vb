@@ -108,6 +108,7 @@ Public Class BufferManager
         ' re-use a buffer from the pool
         m_BufferList.Remove(NewBuffer)
         ReturnBuffer = NewBuffer.Bytes
+        Array.Clear(ReturnBuffer, 0, ReturnBuffer.Length)
         m_BytesInPool -= ReturnBuffer.Length
 
         If IsMELRADEXCommonInitialized AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -505,6 +506,7 @@ Public Class MachineName
         Throw New ApplicationException("The Computer Name cannot be altered for the local machine.")
       End If
       _ComputerName = value
+      _ComputerNameUpper = Nothing
     End Set
   End Property
 
@@ -519,6 +521,7 @@ Public Class MachineName
         Throw New ApplicationException("The Domain Name cannot be altered for the local machine.")
       End If
       _DomainName = value
+      _DomainNameUpper = Nothing
     End Set
   End Property
   Public Property IncludeDomainInDisplayName As Boolean
@@ -690,11 +693,8 @@ Public Class MachineName
   End Function
 
   Public Overloads Function GetHashCode(obj As MachineName) As Integer Implements IEqualityComparer(Of MachineName).GetHashCode
-    If Len(obj.DomainName) > 0 Then
-      Return (obj.DomainNameUpper & "\" & obj.ComputerNameUpper).GetHashCode
-    Else
-      Return obj.ComputerNameUpper.GetHashCode
-    End If
+    ' Equals ignores the domain when either side has none, so only the computer name is hashed.
+    Return obj.ComputerNameUpper.GetHashCode
 
   End Function
 
