@@ -598,7 +598,12 @@ Public Class MELRADEXLog
                 ' discarded any wrap trace.
                 LogStart(m_IncludeTimeStamp, m_IncludeDurations, m_GenerateInfoLines, WrapTraceSize:=0)
                 m_SplittingTrace = False
-                ThreadOptions.ThreadBufferedLinesMax = ThreadBufferedLinesMax
+                BufferedLinesMax = ThreadBufferedLinesMax
+                If m_ThreadOptionList.TryGetValue(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions) = False Then
+                    ThreadOptions = New ThreadOptions
+                    ThreadOptions.ManagedThreadId = Thread.CurrentThread.ManagedThreadId
+                    m_ThreadOptionList.Add(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions)
+                End If
 
             End If
 
