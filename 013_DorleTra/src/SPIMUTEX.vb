@@ -181,6 +181,22 @@ Public Class MELRADEXMutexTraced
     Return True
   End Function
 
+  ''' <summary>
+  ''' Single try on the underlying mutex; on success records ownership like the other waits.
+  ''' </summary>
+  Private Function WaitZero(ByVal callerThreadId As Int32) As Boolean
+    If Not m_Mutex.WaitOne(0) Then Return False
+    SyncLock m_Mutex
+      m_MutexThreadId = callerThreadId
+      m_NestLevel += 1
+      If m_NestLevel = 1 Then
+        m_LockId += 1
+        m_LockStartTime = MELRADEX_TimerValue()
+      End If
+    End SyncLock
+    Return True
+  End Function
+
   Public Function WaitOne(ByVal millisecondsTimeout As Integer) As Boolean
 
     Dim callerThreadId As Int32 = System.Threading.Thread.CurrentThread.ManagedThreadId
@@ -196,9 +212,9 @@ Public Class MELRADEXMutexTraced
       End If
     End SyncLock
 
-    ' A zero timeout goes straight to the underlying mutex and writes no log entries.
+    ' A zero timeout tries the underlying mutex once and writes no log entries.
     If millisecondsTimeout = 0 Then
-      Return m_Mutex.WaitOne(0)
+      Return WaitZero(callerThreadId)
     End If
 
     Dim waitTime As Double = 0
@@ -254,7 +270,7 @@ Public Class MELRADEXMutexTraced
     End SyncLock
 
     If millisecondsTimeout = 0 Then
-      Return m_Mutex.WaitOne(0)
+      Return WaitZero(callerThreadId)
     End If
 
     Dim waitTime As Double = 0
@@ -308,7 +324,7 @@ Public Class MELRADEXMutexTraced
     End SyncLock
 
     If timeout = TimeSpan.Zero Then
-      Return m_Mutex.WaitOne(0)
+      Return WaitZero(callerThreadId)
     End If
 
     Dim waitTime As Double = 0
@@ -362,7 +378,7 @@ Public Class MELRADEXMutexTraced
     End SyncLock
 
     If timeout = TimeSpan.Zero Then
-      Return m_Mutex.WaitOne(0)
+      Return WaitZero(callerThreadId)
     End If
 
     Dim waitTime As Double = 0

@@ -167,6 +167,24 @@ Public Class BaseLibraryTests
     End Sub
 
     <Fact>
+    Public Sub TracedMutex_TakenWithAZeroTimeout_IsFreeForOthersOnceReleased()
+        RefusedCommon()
+        Dim Mtx As New MELRADEXMutexTraced("BaseTestsZero")
+        Dim Released As New ManualResetEventSlim(False), Done As New ManualResetEventSlim(False)
+        Dim Owner As New Thread(Sub()
+                                    If Mtx.WaitOne(0) Then Mtx.ReleaseMutex()
+                                    Released.Set()
+                                    Done.Wait() ' the owner stays alive, so the mutex is not abandoned
+                                End Sub)
+        Owner.Start()
+        Released.Wait()
+        Assert.True(Mtx.WaitOne(2000))
+        Mtx.ReleaseMutex()
+        Done.Set()
+        Owner.Join()
+    End Sub
+
+    <Fact>
     Public Sub Sleep_ReturnsAfterItsWholeDuration()
         Dim c As MELRADEXCommon = RefusedCommon()
         Dim Watch As Stopwatch = Stopwatch.StartNew()
