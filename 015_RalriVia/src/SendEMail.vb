@@ -524,8 +524,8 @@ Public Class SendEMail
 
                     sb.Replace("‘"c, "'"c)
                     sb.Replace("’"c, "'"c)
-                    sb.Replace(ChrW(&H93), ControlChars.Quote)
-                    sb.Replace(ChrW(&H94), "'"c)
+                    sb.Replace(ChrW(&H201C), ControlChars.Quote)
+                    sb.Replace(ChrW(&H201D), "'"c)
 
                     'Not HMTLText, so it must be plain text.
                     Builder.TextBody = sb.ToString
@@ -554,8 +554,8 @@ Public Class SendEMail
 
                 sb.Replace("‘"c, "'"c)
                 sb.Replace("’"c, "'"c)
-                sb.Replace(ChrW(&H93), ControlChars.Quote)
-                sb.Replace(ChrW(&H94), "'"c)
+                sb.Replace(ChrW(&H201C), ControlChars.Quote)
+                sb.Replace(ChrW(&H201D), "'"c)
                 Builder.TextBody = sb.ToString
                 sb = Nothing
 
@@ -836,7 +836,7 @@ Public Class SendEMail
             sb.Append("Bcc: ")
             For Each addr As MailboxAddress In EMailMsg.Bcc
                 If Len(addr.Name) > 0 Then
-                    sb.AppendFormat("{0}<{1}>, ", addr.Address, addr.Name)
+                    sb.AppendFormat("{0}<{1}>, ", addr.Name, addr.Address)
                 Else
                     sb.AppendFormat("{0}, ", addr.Address)
                 End If
@@ -1223,7 +1223,8 @@ Public Class SendEMail
                 ' Cid numbers start at 1 on each call. The same string names the resource and
                 ' the src reference, so the two must stay identical.
                 Dim strCid As String = "MELRADEXImg_" & intCid.ToString
-                Builder.LinkedResources.Add(strCid, ms, New MimeKit.ContentType("image", strImageType))
+                Dim resImage As MimeEntity = Builder.LinkedResources.Add(strCid, ms, New MimeKit.ContentType("image", strImageType))
+                resImage.ContentId = strCid
 
                 ' The whole attribute, from src= to the closing quote, is replaced, so the
                 ' output carries no Base64 text.
@@ -1272,8 +1273,8 @@ Public Class SendEMail
             With sb
                 .Replace("‘"c, "'"c)
                 .Replace("’"c, "'"c)
-                .Replace(ChrW(&H93), ControlChars.Quote)
-                .Replace(ChrW(&H94), "'"c)
+                .Replace(ChrW(&H201C), ControlChars.Quote)
+                .Replace(ChrW(&H201D), "'"c)
             End With
 
             Builder.TextBody = sb.ToString

@@ -96,6 +96,18 @@ Public Class MailTests
         Assert.True(Watch.Elapsed.TotalSeconds >= 9, Watch.Elapsed.ToString())
     End Sub
 
+    <Fact>
+    Public Sub EmbeddedImageIsLinkedUnderTheCidThatTheHtmlNames()
+        Dim Png As String = Convert.ToBase64String(New Byte() {&H89, &H50, &H4E, &H47, 13, 10, 26, 10})
+        Dim Msg As New MimeMessage
+        Using Mail As SendEMail = NewSendEMail()
+            Mail.LoadMessageBody(Msg, "<p>Chart</p><img src=""data:image/png;base64," & Png & """ alt=""chart"">", "Chart")
+        End Using
+        Assert.Contains("src=""cid:MELRADEXImg_1""", Msg.HtmlBody)
+        Dim Image As MimeEntity = Assert.Single(Msg.BodyParts.Where(Function(p) p.ContentType.MimeType = "image/png"))
+        Assert.Equal("MELRADEXImg_1", Image.ContentId)
+    End Sub
+
     ' The rules SendEmail applies before anything is sent: recipients are cleaned of prefixes,
     ' brackets and quotes (a name before "<" becomes the display name), then checked.
     <Theory>
