@@ -172,7 +172,7 @@ Partial Friend Class FileIOItem
                 Dim physicalBytesWritten As Integer = 0
                 Dim dataBytesInBuffer As Integer = 0
                 If bufferHasData Then
-                    ThrottleDestinationWrites(NumBytesToWrite, DestLimitBytesPerMS, DestMachineUpper)
+                    ThrottleDestinationWrites(sizeToBuffer, DestLimitBytesPerMS, DestMachineUpper)
                     If WriteBlock(dataBuffer, sizeToBuffer, physicalBytesWritten, dataBytesInBuffer, BlockType, HeaderBytesInBuffer, FlushStream) = False Then Exit Try
                     ' Header bytes belong only to the first decompressed chunk. Later chunks from
                     ' the same input are pure data.
@@ -195,7 +195,7 @@ Partial Friend Class FileIOItem
             ' Inflate state and the pooled buffer survive across calls so a stream can span many
             ' blocks. They are released only at source EOS, and the buffer goes back to
             ' BufferManager.
-            If compressSource AndAlso ((BlockType And FileBuffer.sectDescFlags.sectInflatedSourceEOS) <> 0) Then
+            If compressSource AndAlso sourceAtEOS Then
                 m_CompressClass = Nothing
                 BufferManager.ReleaseBuffer(m_DecompressedBuffer.Buffer)
                 m_DecompressedBuffer = Nothing
