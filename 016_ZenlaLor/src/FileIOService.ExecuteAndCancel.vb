@@ -142,9 +142,9 @@ Partial Public Class FileIOService
                     ElseIf .RequestType = RequestTrace.RequestTypes.LogCollectStop Then
                         ' Turn off all auxillary trace that had been turned on. This is the same
                         ' mechanism that is used by the hub service to the client service and vice versa.
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
-                            m_ServiceTraceFlags = m_ServiceTraceFlags And (Not ServiceStickyTraceFlag)
-                        End If
+                        m_ServiceTraceFlags = m_ServiceTraceFlags And (Not ServiceStickyTraceFlag) And
+                                              (Not LogDetailLevels.NetworkTraffic) And (Not LogDetailLevels.SizesSerializedIO)
+                        SharedHelper.TraceSerializedSizes = False
                     End If
                 End If
 
