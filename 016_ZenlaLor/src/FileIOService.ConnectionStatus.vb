@@ -87,9 +87,9 @@ Partial Public Class FileIOService
                     End If
 
                     ' This is checked only when a collection ran above, and tracing starts only if
-                    ' the log is already open.
+                    ' the log is not already open.
                     If TotalMemoryAfterGC >= 4000000000 Then
-                        If cMELRADEX.cMELRADEXLog.LogIsOpen Then
+                        If Not cMELRADEX.cMELRADEXLog.LogIsOpen Then
                             cMELRADEX.cMELRADEXLog.LogStart(True, True, 0)
                             cMELRADEX.cMELRADEXLog.MemoryStatsStart()
                             cMELRADEX.cMELRADEXLog.DetailLevel = cMELRADEX.cMELRADEXLog.DetailLevel Or LogDetailLevels.ldTraceReqRsp
