@@ -235,7 +235,7 @@ Partial Public Class FileIOService
                 If Not m_LogicalDriveThrottles.TryGetValue(Drive.ToUpperInvariant, DiskThrottleInfo) Then
                     InitializationNeeded = True
                     DiskThrottleInfo = New DiskThrottleInfo
-                    m_LogicalDriveThrottles.Add(Drive, DiskThrottleInfo)
+                    m_LogicalDriveThrottles.Add(Drive.ToUpperInvariant, DiskThrottleInfo)
                 End If
             End SyncLock
             If InitializationNeeded Then
