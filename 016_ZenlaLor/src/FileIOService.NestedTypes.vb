@@ -126,6 +126,9 @@ Partial Public Class FileIOService
         ' Windows caps WaitAll at 64 handles and throws NotSupportedException above that, so
         ' groups stay at 60.
         Const maxHandlesPerWait As Integer = 60
+        If HandleList.Count = 0 Then
+            Return True
+        End If
         If HandleList.Count < maxHandlesPerWait Then
             Return Threading.WaitHandle.WaitAll(HandleList.ToArray, TimeoutPeriod)
         End If
@@ -141,7 +144,9 @@ Partial Public Class FileIOService
                 ' passed, so the total wait can run past TimeoutPeriod. For example, 130 handles
                 ' form groups of 60, 60 and 10; if the first group uses the whole timeout, the
                 ' other two wait 100 ms each.
-                If tsRemaining.TotalMilliseconds < 100 Then
+                If TimeoutPeriod.TotalMilliseconds = Threading.Timeout.Infinite Then
+                    tsRemaining = TimeoutPeriod
+                ElseIf tsRemaining.TotalMilliseconds < 100 Then
                     tsRemaining = TimeSpan.FromMilliseconds(100)
                 End If
                 Dim GpResult As Boolean = Threading.WaitHandle.WaitAll(Gp.ToArray, tsRemaining)
@@ -156,7 +161,9 @@ Partial Public Class FileIOService
         If Gp.Count > 0 Then
             'Wait for any remaining
             Dim tsRemaining As TimeSpan = EndTime - Date.UtcNow
-            If tsRemaining.TotalMilliseconds < 100 Then
+            If TimeoutPeriod.TotalMilliseconds = Threading.Timeout.Infinite Then
+                tsRemaining = TimeoutPeriod
+            ElseIf tsRemaining.TotalMilliseconds < 100 Then
                 tsRemaining = TimeSpan.FromMilliseconds(100)
             End If
             Dim GpResult As Boolean = Threading.WaitHandle.WaitAll(Gp.ToArray, tsRemaining)
