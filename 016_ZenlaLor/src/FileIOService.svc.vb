@@ -191,8 +191,6 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
             'If FileIO Connection Configuration window is testing a connection, just verify that all the config data
             'is present to connect to the other side.  In that case the parameter RequestId is the configuration ID
             'for the FileIO connection to be tested.
-            If (TestOptions And MFTEnums.TestConnection_Options.TestConfigurationOnly) = 0 OrElse DestConfigId <> Guid.Empty Then
-
                 ' Queries below run against the dataset returned by CloneConfigDataset rather than
                 ' m_ServiceSet's own.
                 Dim clsMELRADEXComConfig As MELRADEXComConfigLib.DBAgentConfig = m_ServiceSet.clsMELRADEXComConfig.CloneConfigDataset
@@ -220,13 +218,12 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
                     End If
                 End If
 
-            End If
-
             ' OperationContext.Current is tied to the calling thread and is not available on the
             ' task's thread. It is captured here so the callback channel can be reached later.
             Dim context = OperationContext.Current
 
             'Start the connection test in the background
+            If (TestOptions And MFTEnums.TestConnection_Options.TestConfigurationOnly) = 0 Then
             Task.Factory.StartNew(Sub()
 
                                       'Run the test and send the results to the requesting agent
@@ -234,6 +231,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
                                                               Me.m_ServiceSet.FindOrCreateServiceItem(sourceMachine, "", MFTEnums.AgentConfig_Flags.FileIO))
 
                                   End Sub, TaskCreationOptions.LongRunning)
+            End If
 
 
         Catch ex As Exception

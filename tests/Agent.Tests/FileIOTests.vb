@@ -210,6 +210,20 @@ Public Class FileIOTests
         Assert.False(File.Exists(Path.Combine(Dest, "missing.bin")))
     End Sub
 
+    <Fact>
+    Public Sub ConfigurationOnlyTestOfAComputerWithoutConfigurationIsRefused()
+        ' Options flag 1 (TestConfigurationOnly), as a job sends it: only that the configuration for
+        ' the other computer is present is checked; this one has none for it.
+        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
+            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
+        Dim FileIOService As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim Result = CType(ServiceType.GetMethod("TestOutboundConnection").Invoke(FileIOService, New Object() {Guid.NewGuid, m_Client.JobDisplayId, "NOCONFIGHOST", Guid.Empty,
+                                                                                                       CInt(PelneVex.MFTEnums.TestConnection_Options.TestConfigurationOnly)}), MELRADEXExceptionData)
+        Assert.NotNull(Result)
+        Assert.Equal(1010, Result.ErrNumber)
+        Assert.Contains("NOCONFIGHOST", Result.Message)
+    End Sub
+
     ' The Agent tests' FTP server (ftp/start-ftp.sh, which .ci/run starts): its one login, and the folder it serves.
     Private Const FtpPort As Integer = 2121
     Private Shared ReadOnly FtpRoot As String = If(Environment.GetEnvironmentVariable("AGENT_FTP_ROOT"), "/tmp/Agent.ftp")
