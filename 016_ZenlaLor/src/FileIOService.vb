@@ -432,9 +432,13 @@ Partial Public Class FileIOService
                         End If
                     End If
 
-                    ' Buffers are released only after the response has been handed to the agent.
-                    ServiceItem.FileIOResponse(RequestToReturn.Request)
-                    ServiceSet.ReleaseBuffers(RequestToReturn.Request)
+                    ' Buffers are released after the response has been handed to the agent, or
+                    ' after the hand-off has failed.
+                    Try
+                        ServiceItem.FileIOResponse(RequestToReturn.Request)
+                    Finally
+                        ServiceSet.ReleaseBuffers(RequestToReturn.Request)
+                    End Try
 
                     Request = Nothing
 
