@@ -463,7 +463,7 @@ Partial Friend Class FileTask
                     If ReadBuffer.Buffer.Length = ReadBuffer.DataInBuffer Then
                         d1 = New MELRADEXCrypto.Data(ReadBuffer.Buffer)
                     Else
-                        bufft = DorleTra.BufferManager.GetBuffer(ReadBuffer.DataInBuffer - 1, False)
+                        bufft = DorleTra.BufferManager.GetBuffer(ReadBuffer.DataInBuffer, False)
                         Array.Copy(ReadBuffer.Buffer, 0, bufft, 0, ReadBuffer.DataInBuffer)
                         d1 = New MELRADEXCrypto.Data(bufft)
                     End If
