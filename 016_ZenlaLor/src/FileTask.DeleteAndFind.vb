@@ -59,7 +59,7 @@ Partial Friend Class FileTask : Implements IDisposable
             Case 1223 'The operation was canceled by the user.
                ' Every other busy path is also marked UserCancel, so no target is retried after a
                ' cancel.
-               CreatePathEvent(ActnPath, 6, 72, "The action was canceled by the user. ", cMELRADEX.MELRADEXErr_LastException)
+               CreatePathEvent(ActnPath, 6, 72, "The action was canceled by the user. ", CopyException)
                ActnPath.ActionResult = ActionPathResults.UserCancel
                'Mark ActionPaths of all other Targets as Failed. Do not retry.
                MarkAllBusyPathsAction(ActionPathResults.UserCancel)
@@ -346,6 +346,8 @@ Partial Friend Class FileTask : Implements IDisposable
                         .ActionResult = ActionPathResults.Fatal_FTPError
                         .ResultExData = New MELRADEXExceptionData(0, MELRADEX_Msg(4971), 30, 53)
                      End If
+                     MELRADEXFtp.ReleaseFTPConnection(LocalFtp)
+                     LocalFtp = Nothing
                      Continue For
                   End If
                   Dim FileIOItem As FileIOItem = Nothing
@@ -514,7 +516,7 @@ Partial Friend Class FileTask : Implements IDisposable
                0 - ActionPath.ResultEx.ErrNumber <> MELRADEXException.MELRADEXErrNumbers.Err_64_NetPathNameNotFound AndAlso
                0 - ActionPath.ResultEx.ErrNumber <> MELRADEXException.MELRADEXErrNumbers.Err_1816_NotEnoughQuota AndAlso
                0 - ActionPath.ResultEx.ErrNumber <> MELRADEXException.MELRADEXErrNumbers.Err_21_DeviceNotReady AndAlso
-               0 - ActionPath.ResultEx.ErrNumber <> MELRADEXException.MELRADEXErrNumbers.Err_53_NetworkPathNotFound) Then
+               0 - ActionPath.ResultEx.ErrNumber <> 67) Then
                ActionPath.ActionResult = ActionPathResults.Failed_WillRetry 'Next retry will have less file size and fewer files for target.
             ElseIf ActionPath.ResultEx.EventCategory = MELRADEXCommon.EventCategory.Relaunch OrElse   'This is a relaunchable fatal error
             ActionPath.ResultEx.EventCategory = MELRADEXCommon.EventCategory.ConnectionLost Then
