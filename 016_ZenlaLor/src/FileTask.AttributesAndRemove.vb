@@ -225,7 +225,7 @@ Partial Friend Class FileTask
                 ' path.
                 .NetType = 0
                 .SecInfo = CopySecurityFlags
-                .SecurityDescriptor = New System.Security.AccessControl.CommonSecurityDescriptor(m_TaskRequest.IsFolder, m_TaskRequest.IsFolder, SecurityDescriptor, 0)
+                .SecurityDescriptor = New System.Security.AccessControl.CommonSecurityDescriptor(m_TaskRequest.IsFolder, False, SecurityDescriptor, 0)
             End With
 
             ioItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize, Nothing)
@@ -556,6 +556,7 @@ Partial Friend Class FileTask
                 ftpLocal = MELRADEXFtp.GetFTPConnection(m_CurActionPath.FtpProperties)
                 If ftpLocal.RemoveDirectory(FullPath(m_CurActionPath), (m_CurActionPath.Flags And ActionPath.eAction_Flags.TruncateDelete) <> 0, m_CurActionPath.CopyStats, JobState) Then
                     m_CurActionPath.ActionResult = ActionPath.ActionResults.Removed
+                    retStatus = True
                 Else
                     m_CurActionPath.ActionResult = ActionPath.ActionResults.NotRemoved
                 End If
@@ -578,6 +579,7 @@ Partial Friend Class FileTask
 
                 ' The folder is named by the path's FileId, inside the bucket taken from RootPath.
                 s3Client.DeleteFolder(bucketName, m_CurActionPath.FileId.ToString(), (m_CurActionPath.Flags And ActionPath.eAction_Flags.TruncateDelete) <> 0)
+                retStatus = True
 
             ElseIf m_CurActionPath.StorageType = eStorageType.Azure_Blob Then
                 Dim azureStorageTaskProfile As New JaldaVia.AzureStorageAccountProfile
