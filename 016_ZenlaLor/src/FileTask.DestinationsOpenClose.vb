@@ -279,7 +279,7 @@ Partial Friend Class FileTask
                     ' A failure to create the parent folders is only logged. The open is still
                     ' attempted.
                     If Not MakeNestedDirs(ActnPath, directoryexists, DestinationPathCreated, Nothing) Then
-                        CreatePathEvent(ActnPath, CType(MELRADEXCommon.EventCategory.CantOpenParent, MELRADEXCommon.EventSeverity), MELRADEXCommon.EventCategory.CantOpenParent, String.Format(MELRADEXCommonSource.MELRADEX_Msg(4975, {}), FullPath(ActnPath)), Nothing, Integer.MinValue)
+                        CreatePathEvent(ActnPath, MELRADEXCommon.EventSeverity.Error_, MELRADEXCommon.EventCategory.CantOpenParent, String.Format(MELRADEXCommonSource.MELRADEX_Msg(4975, {}), FullPath(ActnPath)), Nothing, Integer.MinValue)
                     End If
                     ' With NewFile clear, a unique archive name is built and its version stored
                     ' back. NewFile is then set, so a later open of this path rebuilds the same
@@ -369,7 +369,7 @@ Partial Friend Class FileTask
             Dim FileShare As ShareFlags = ShareFlags.None
             ' This tests the path's own open flags, not the merged OpenFlags built above.
             If (ActnPath.OpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.Overwrite_Read_Only_Files) <> 0 Then
-                FileAccess = AccessFlags.GENERIC_READ
+                FileAccess = AccessFlags.GENERIC_READ Or AccessFlags.GENERIC_WRITE
                 FileShare = ShareFlags.ShareDelete
             End If
 

@@ -131,6 +131,23 @@ Public Class FileIOTests
     End Sub
 
     <Fact>
+    Public Sub CopyToAPathThatMayOverwriteReadOnlyFilesWritesIt()
+        Dim Source = NewFolder("src"), Dest = NewFolder("dst")
+        Dim Bytes(70000) As Byte
+        Call New Random(33).NextBytes(Bytes)
+        File.WriteAllBytes(Path.Combine(Source, "c.bin"), Bytes)
+        File.WriteAllText(Path.Combine(Dest, "c.bin"), "old")
+        Dim SourcePath = NewPath(0, Source, "c.bin", True), DestPath = NewPath(1, Dest, "c.bin", False)
+        SourcePath.SuperOpenParams.CurFileSize = Bytes.Length
+        DestPath.SuperOpenParams.NewFileSize = Bytes.Length
+        ' The destination's own open flags allow read-only files to be overwritten: it is still opened for writing.
+        DestPath.OpenFlags = MELRADEXFileRequest.MELRADEX_File_Request_Flags.Overwrite_Read_Only_Files
+        Dim Done = Send(FileTaskRequest.ActionRequests.CopyFile_Dest, 0, "c.bin", False, SourcePath, DestPath)
+        Assert.Equal(ActionPath.ActionResults.Complete_True, Done.ActionPaths(1).ActionResult)
+        Assert.Equal(Bytes, File.ReadAllBytes(Path.Combine(Dest, "c.bin")))
+    End Sub
+
+    <Fact>
     Public Sub CompareReportsEachDestinationAndLeavesItAsItWas()
         Dim Source = NewFolder("src"), Dest = NewFolder("dst")
         File.WriteAllText(Path.Combine(Source, "report.txt"), "the report of May")
