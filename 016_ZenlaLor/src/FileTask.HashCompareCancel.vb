@@ -193,9 +193,12 @@ Partial Friend Class FileTask
                      End If
                   End If
                End SyncLock
-               ' Exit Function still runs Finally, so handles are released and the result reflects
-               ' only the errors recorded so far.
-               If CancelAction Then Exit Function
+               ' Exit Function still runs Finally, so handles are released and the result is
+               ' reported as a failure.
+               If CancelAction Then
+                  HasError = True
+                  Exit Function
+               End If
             Loop
 
             For idx As Integer = 0 To lFileIOAsyncFileUtility.Count - 1
@@ -255,7 +258,10 @@ Partial Friend Class FileTask
             ' Cancellation is checked before each 5-minute wait, so a cancel is seen within one
             ' wait slice.
             Do
-               If CancelAction Then Exit Function
+               If CancelAction Then
+                  HasError = True
+                  Exit Function
+               End If
                RemoteSpareTime = TimeSpan.FromMinutes(5)
             Loop Until FileIOService.WaitOnAllHandles(lWaits, RemoteSpareTime)
 
@@ -597,6 +603,7 @@ Partial Friend Class FileTask
             If ActnPath.ArchiveVersion = NewVersionNum Then
                CreatePathEvent(m_CurActionPath, EventSeverity.eError, EventCategory.eConsistency, SPI_Msg(2473, lArchiveVersions.ToString))
                '   ArchIncBackupCloseErr:  then the requested archive limit of ({0}) files was exceeded. Verify archive type and file retention settings.
+               UniqueName = ""
                Exit Do
             End If
             UniqueName = ArchiveBuildName(FullPath, NewVersionNum, ArchiveType)
