@@ -152,6 +152,9 @@ Implements IDisposable
 
                            FileIOService.cFileIOService.SendRequestToRemotes(ftq, SPIEx, m_ParentSourceId, m_ParentSourceAgent)
                         End With
+                        CurrentNeeStateObjectd.ReadBuffer = Nothing
+                        CurrentNeeStateObjectd.BytesRemaining = 0
+                        FilePositionChange = 0
                      End Try
                   Else
                      ' Going forward, only the distance from the current stream position is
@@ -330,10 +333,10 @@ Implements IDisposable
          If CurrentNeeStateObjectd.ReadBuffer IsNot Nothing Then
             'Send the data block
             Dim CorrectComplete As Boolean = False
+            Dim SavedBlockTypeFlags As sectDescFlags = sectDescFlags.none
             Do
                If m_TaskRequest.AgentCompressLevel <> 0 Then
                   Dim OutputBufferComplete As Boolean = False
-                  Dim SavedBlockTypeFlags As sectDescFlags = sectDescFlags.none
                   ' No bytes left means this is the final input, so the compressor is asked to
                   ' flush.
                   Dim FinishDecompress As Boolean = CurrentNeeStateObjectd.BytesRemaining = 0
