@@ -499,6 +499,7 @@ Partial Friend Class FileTask
                            Else
                               exReposition = New DorleTra.MELRADEXException("Error repositioning to stream", ex)
                            End If
+                           CreateTaskException(exReposition)
                            CancelAction = True
                            Exit Do
                         End Try
@@ -586,6 +587,7 @@ Partial Friend Class FileTask
 
       Catch ex As Exception
          MELRADEXCommonSource.MELRADEX_AssertNotify(ex, "", "")
+         CancelAction = True
       Finally
          Try
             ' The consumer is woken on every exit path, including cancel and read failure.
