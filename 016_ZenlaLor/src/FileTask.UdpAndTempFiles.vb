@@ -53,9 +53,10 @@ Partial Friend Class FileTask : Implements IDisposable
             BufNumber = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResendFileBlock", -2)
             Dim ListOfBufs As New List(Of FileBuffer)
             Dim SavedBuffer As FileBuffer = Nothing
-            ' Buffers are gathered under the list lock, and that lock is released before the
-            ' copy-destination mutex is taken and the sends begin. A slow resend therefore does
-            ' not hold up ReleaseUdpBuffers.
+            ' The copy-destination mutex is taken before the buffers are gathered under the list
+            ' lock and is held until the sends end. ReleaseUdpBuffers takes the same mutex, so a
+            ' block cannot go back to the pool while it is being resent.
+            m_LockCopyDests.WaitOne() : LockTaken = True
             SyncLock m_UdpCopyBlocks
                 If ResendAllSavedBuffers Then
                     ListOfBufs = m_UdpCopyBlocks.Values.Where(Function(a) a.CurSequenceNumber <= SeqToResend).ToList
@@ -72,7 +73,6 @@ Partial Friend Class FileTask : Implements IDisposable
             End SyncLock
             'Resend buffers requested
             'Enter location, get file data request, and build new WriteData request
-            m_LockCopyDests.WaitOne() : LockTaken = True
             ' The destination is looked up again for each buffer. If the server has left
             ' m_CopyRemoteDests, the whole resend stops, and the Finally block still releases the
             ' mutex.
@@ -136,10 +136,12 @@ Partial Friend Class FileTask : Implements IDisposable
   ''' enumerated.
   ''' </summary>
   Private Sub ReleaseUdpBuffers(ToSeqNumber As Integer)
+    Dim LockTaken As Boolean = False
     Try
       If cMELRADEX.cMELRADEXLog.LogIsActive Then
         cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing Udp blocks through sequence={ToSeqNumber}", True, True)
       End If
+      m_LockCopyDests.WaitOne() : LockTaken = True
       SyncLock m_UdpCopyBlocks
         Dim ListOfSequences As List(Of Integer) = m_UdpCopyBlocks.Keys.Where(Function(a) a <= ToSeqNumber).ToList
         For Each SeqNum As Integer In ListOfSequences
@@ -152,6 +154,8 @@ Partial Friend Class FileTask : Implements IDisposable
       End SyncLock
     Catch ex As Exception
       Throw
+    Finally
+      If LockTaken Then m_LockCopyDests.ReleaseMutex() : LockTaken = False
     End Try
   End Sub
   ''' <summary>
