@@ -163,6 +163,10 @@ Partial Friend Class FileTask
               MarkAllBusyPathsAction(ActionPath.ActionResults.CopyError)
               Exit Try
             End If
+            SyncLock m_LockFileCopyStatus
+              m_FileCopyStatus.FileSize += m_LowestResumePoint
+            End SyncLock
+            NumOfStreamsSkipped = 0
             m_LowestResumePoint = 0
           End If
         End If
@@ -438,6 +442,7 @@ Partial Friend Class FileTask
 
             'Verify that the hash value matches
             If blnSkipHashCheck = False Then
+              bytS = Nothing
               If ap.CopyStats IsNot Nothing Then
                 With ap.CopyStats
                   bytS = .HashValue
