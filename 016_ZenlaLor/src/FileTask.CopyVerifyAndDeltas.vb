@@ -149,6 +149,7 @@ Partial Class FileTask
         Dim AsyncProcessDeltaCopyFunc As ProcessDeltaCopyAsync = Nothing
         Dim ProcId As Integer
         Dim ProcessingFailed As Boolean = False
+        Dim Completed As Boolean = False
 
         CopyWithDeltas = False
 
@@ -332,6 +333,7 @@ Partial Class FileTask
             If AsyncResultProcessDeltaCopy IsNot Nothing Then
                 AsyncProcessDeltaCopyFunc.EndInvoke(AsyncResultProcessDeltaCopy)
             End If
+            Completed = True
         Catch ex As Exception
             CreateTaskException(ex)
         Finally
@@ -364,9 +366,9 @@ Partial Class FileTask
                 m_DeltaNeedsThread = Nothing
             End If
 
-            ' Set in Finally, so this is the value returned on every path, including the early
-            ' exits and caught exceptions; only targets marked offline below make it False.
-            CopyWithDeltas = Not ProcessingFailed
+            ' Set in Finally, so this is the value returned on every path; early exits, caught
+            ' exceptions and targets marked offline make it False.
+            CopyWithDeltas = Completed AndAlso Not ProcessingFailed
             cMELRADEX.MELRADEX_RoutinePop(ProcId)
         End Try
     End Function
