@@ -100,11 +100,11 @@ Partial Friend Class FileTask
                             Exit For
                         Else
                             If LCopyLocalFileItem.DeltaPath.IsUNC Then
-                                If m_CopyDeltaSeed IsNot Nothing Then
+                                If m_CopyDeltaSeed Is Nothing Then
                                     m_CopyDeltaSeed = LCopyLocalFileItem
                                 End If
                             Else
-                                If m_CopyDeltaSeed IsNot Nothing Then
+                                If m_CopyDeltaSeed Is Nothing Then
                                     m_CopyDeltaSeed = LCopyLocalFileItem
                                 End If
                             End If
