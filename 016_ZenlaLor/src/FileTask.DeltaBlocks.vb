@@ -193,9 +193,9 @@ Partial Friend Class FileTask
 			If DeltaBlockRequest.FileBuffers IsNot Nothing AndAlso DeltaBlockRequest.FileBuffers.Count > 0 Then fb = DeltaBlockRequest.FileBuffers(0)
 			Dim qKey As New DeltaBufferQueueKey With {.RecursionLevel = fb.SignatureRecursionLevel, .BlockSeqNum = fb.SequenceNumber, .BlockOffset = fb.BlockOffset}
 			SyncLock m_DeltaBufferQueue
-				' Add throws on a duplicate key. The catch below only notifies, so that block is
-				' dropped and no resume is sent.
-				m_DeltaBufferQueue.Add(qKey, DeltaBlockRequest)
+				' A block with the same key as one still queued replaces it, so the resume below
+				' is still sent.
+				m_DeltaBufferQueue(qKey) = DeltaBlockRequest
 				If cMELRADEXLog.LogIsActive Then cMELRADEXLog.InsertMsg(String.Format("Enqueue RequestId={0}, m_DeltaBufferQueue={1:n0}, Key={2}", DeltaBlockRequest.RequestId, m_DeltaBufferQueue.Count, qKey))
 				' Set follows the Add, so a woken reader always finds the entry.
 				m_DeltaBufferAvailable.Set()
