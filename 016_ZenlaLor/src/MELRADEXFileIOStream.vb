@@ -151,7 +151,7 @@ Public Class MELRADEXFileIOStream
          ' Each pass moves the pointer and the position forward by the bytes actually written,
          ' until none are left.
          Do While WriteLeftInBuf > 0
-            If Not WinAPIs.WriteFile(m_FileHandle, pData, count, NumBytesWrite, IntPtr.Zero) Then
+            If Not WinAPIs.WriteFile(m_FileHandle, pData, WriteLeftInBuf, NumBytesWrite, IntPtr.Zero) Then
                Throw New ComponentModel.Win32Exception(Runtime.InteropServices.Marshal.GetLastWin32Error(), "Error on WriteFile. ")
             End If
             m_CurFilePosition += NumBytesWrite
