@@ -255,7 +255,7 @@ Public Class SPIEFSStream
 
             ' If Remaining is 0, then we are in the end of file, flush out the last buffer.
             If Remaining = 0 Then
-                If Not (m_NextEFSByte = Nothing) Then
+                If Not (m_NextEFSByte = Nothing) OrElse Not m_IOStarted OrElse m_EFSBufferLength > 0 Then
                     If Not m_IOStarted Then
                         m_IOStarted = True
                     Else
@@ -281,6 +281,7 @@ Public Class SPIEFSStream
                 ' Releasing the callback with length 0 makes WriteEncryptedFileRaw finish.
                 m_EFSBufferLength = 0
                 m_ReturnToEFS.Set()
+                m_NextEFSByte = Nothing
                 Exit Sub
             End If
 
@@ -359,9 +360,16 @@ Public Class SPIEFSStream
             Try
                 cMELRADEX.MELRADEX_RoutinePush(Module_:="SPIEFSStream.Dispose")
 
+                ' Sends the zero-length end marker when the write worker has not finished.
+                ' EFSWriteFile sets m_EOF only after WriteEncryptedFileRaw returns.
+                If m_pvEFSContext <> System.IntPtr.Zero AndAlso CanWrite AndAlso Not m_EOF Then
+                    Dim Buffer(0) As Byte
+                    Write(Buffer, 0, 0)
+                End If
+
                 Dim Timeout As TimeSpan = TimeSpan.FromSeconds(60)
                 ' m_EFSIOExited starts signaled and only a running worker resets it, so a stream
-                ' that never transferred data does not wait here.
+                ' whose worker never started does not wait here.
                 If Not m_EFSIOExited.WaitOne(Timeout) Then
                     ' We got a timeout
                     m_EFSIOExitedTimeout = True
@@ -371,12 +379,6 @@ Public Class SPIEFSStream
                                            True, True)
                 End If
                 If m_pvEFSContext <> System.IntPtr.Zero Then
-                    ' Sends the zero-length end marker when the write worker has not finished.
-                    ' EFSWriteFile sets m_EOF only after WriteEncryptedFileRaw returns.
-                    If CanWrite AndAlso Not m_EOF Then
-                        Dim Buffer(0) As Byte
-                        Write(Buffer, 0, 0)
-                    End If
                     CloseEncryptedFileRaw(m_pvEFSContext)
                     ' Clearing the context keeps a second Dispose from closing it again.
                     m_pvEFSContext = System.IntPtr.Zero
@@ -527,12 +529,13 @@ Public Class SPIEFSStream
 
     Private Sub EFSWriteFile(ByVal State As Object)
         Dim Index As Integer
+        Dim RetCode As Integer
 
         Try
             cMELRADEX.LogTaskId = m_LogId
             Index = cMELRADEX.MELRADEX_RoutinePush("SPIEFSStream.EFSWriteFile")
             m_EFSIOExited.Reset()
-            WriteEncryptedFileRaw(AddressOf EFSWriteCallback, Nothing, m_pvEFSContext)
+            RetCode = WriteEncryptedFileRaw(AddressOf EFSWriteCallback, Nothing, m_pvEFSContext)
             ' A nonzero last length means WriteEncryptedFileRaw returned before this stream sent
             ' its zero-length end marker.
             If m_LastWriteDataLength Then
@@ -547,6 +550,9 @@ Public Class SPIEFSStream
             ' Dispose reads this to skip the closing zero-length Write once the transfer has
             ' finished.
             m_EOF = True
+            If (RetCode) Then
+                Throw New MELRADEXException(cMELRADEX, String.Format("WriteEncryptedFileRaw completed with error code:{0}", RetCode), RetCode)
+            End If
         Catch ex As Exception
             MELRADEX_AssertNotify(ex)
         Finally
