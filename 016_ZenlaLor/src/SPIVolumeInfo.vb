@@ -56,11 +56,15 @@ Public Class SPIVolumeInfo
                 ' Set other informational values.
                 Dim VolNameBuf As New StringBuilder(MAX_PATH)
                 Dim FileSysBuf As New StringBuilder(MAX_PATH)
+                ' GetVolumeInformation takes only a volume root: the drive or share of the path
+                ' ("\\server\C$\data\" asks for "\\server\C$\").
+                Dim VolRoot As String = New SPIPathInfo(m_Path).DriveOrShare
+                If VolRoot.Length = 0 Then VolRoot = m_Path Else VolRoot &= "\"
 
                 ' On failure the name, file system, serial, length and flags are cleared, and the
                 ' setter returns without throwing. Callers must check LastError. m_DriveType keeps
                 ' its earlier value.
-                If GetVolumeInformation(m_Path,
+                If GetVolumeInformation(VolRoot,
                                         VolNameBuf, MAX_PATH,
                                         m_SerialNumber,
                                         m_MaxNameLength,
