@@ -379,8 +379,10 @@ Partial Friend Class FileIOItem
                 ' --- Check for existence of the copy source file in the snapshot.
                 If VerifyFile(Nothing, PathInfo.InternalPath(False), 4, 500000, IO.FileAttributes.ReadOnly Or IO.FileAttributes.Hidden, CurFileSize, CurLastWriteTime) Then
                     ' --- get setup to calculate the snapshot expiration
-                    m_FileRequest2.CurFileSize = CurFileSize
-                    m_FileRequest2.CurLastWriteTime = CurLastWriteTime
+                    If m_FileRequest2 IsNot Nothing Then
+                        m_FileRequest2.CurFileSize = CurFileSize
+                        m_FileRequest2.CurLastWriteTime = CurLastWriteTime
+                    End If
                     ' This is the seconds left until the eight-minute mark, plus five. For a
                     ' snapshot taken three minutes ago it gives 300 + 5 = 305. A deadline already
                     ' passed falls back to 60 seconds.
@@ -425,15 +427,17 @@ Partial Friend Class FileIOItem
                         If cMELRADEX.cMELRADEXLog.LogIsActive Then
                             cMELRADEX.cMELRADEXLog.InsertMsg("Using recent VSS snapshot even though source no longer matches.", True, True)
                         End If
-                        If cMELRADEX.cMELRADEXLog.LogIsActive Then
+                        If cMELRADEX.cMELRADEXLog.LogIsActive AndAlso m_FileRequest2 IsNot Nothing Then
                             ' These log lines must run before the assignments below, which
                             ' overwrite the values being compared.
                             If m_FileRequest2.CurFileSize <> CurFileSize Then cMELRADEX.cMELRADEXLog.InsertMsg($"Source CurFileSize updated from {m_FileRequest2.CurFileSize:n0} to {CurFileSize:n0}", True, True)
                             If m_FileRequest2.CurLastWriteTime <> CurLastWriteTime Then cMELRADEX.cMELRADEXLog.InsertMsg($"Source CurLastWriteTime updated from {DateTime.FromFileTime(m_FileRequest2.CurLastWriteTime)} to {DateTime.FromFileTime(CurLastWriteTime)}", True, True)
                         End If
 
-                        m_FileRequest2.CurFileSize = CurFileSize
-                        m_FileRequest2.CurLastWriteTime = CurLastWriteTime
+                        If m_FileRequest2 IsNot Nothing Then
+                            m_FileRequest2.CurFileSize = CurFileSize
+                            m_FileRequest2.CurLastWriteTime = CurLastWriteTime
+                        End If
                         _SnapshotExpireSeconds = CInt((DirectSnapshotExpires - DateTime.UtcNow).TotalSeconds) + 5
                         If _SnapshotExpireSeconds <= 0 Then _SnapshotExpireSeconds = 60
                         FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.Melradex_File_Request_Expired_Snapshot_On_Success
