@@ -307,7 +307,7 @@ Partial Friend Class FileIOItem
         Dim RoutineHandle As Integer
 
         ' Runs before the routine push and the Try, so this early return owes no pop.
-        If FileOffset = CurrentFilePosition Then
+        If MoveMethod = SeekOrigin.Begin AndAlso FileOffset = CurrentFilePosition Then
             Return True
         Else
             MyRet = False
