@@ -78,6 +78,10 @@ Partial Friend Class FileIOItem
                 FromPath = FilePath
             End If
             If IsCloudPath Then
+                If MelradexSD.SecurityDescriptor Is Nothing Then
+                    RV = True
+                    GoTo ExitFunction
+                End If
                 Dim DateOffset As Integer
 
                 Dim SDStream As WinAPIs.MELRADEX_SimStream
@@ -103,10 +107,12 @@ Partial Friend Class FileIOItem
 
                 Try
                     ' The header must precede the descriptor, and its DataLength equals the number
-                    ' of descriptor bytes that follow. A write failure is only logged.
+                    ' of descriptor bytes that follow. A write failure is logged and reported.
                     m_FileStream.Write(HeaderBuffer, 0, DateOffset)
                     m_FileStream.Write(SDBuffer, 0, SDBuffer.Length)
+                    RV = True
                 Catch ex As Exception
+                    m_LastError = Marshal.GetLastWin32Error
                     If cMELRADEX.cMELRADEXLog.LogIsActive() Then
                         cMELRADEX.cMELRADEXLog.InsertMsg("WriteFile error writing archive dates stream. Error=" & ex.Message, True, True)
                     End If
@@ -318,7 +324,7 @@ Partial Friend Class FileIOItem
                         ' bytes, not the whole buffer.
                         Dim SDBytes2(GetSidLen - 1) As Byte
                         Marshal.Copy(pSDBytes, SDBytes2, 0, GetSidLen)
-                        WinSD = New CommonSecurityDescriptor(IsFolder, IsFolder, SDBytes2, 0)
+                        WinSD = New CommonSecurityDescriptor(IsFolder, False, SDBytes2, 0)
                         ReDim SDBytes2(-1)
                     End If
                 Loop While TryAgain
@@ -366,13 +372,12 @@ Partial Friend Class FileIOItem
                     ReDim CommonBytes(-1)
                 End If
 
-                ' The protected and auto-inherited auditing flags are tested separately here, so
-                ' both bits can be added.
+                ' Protected takes precedence: inherited auditing is requested only when the
+                ' SACL is not protected.
                 If (CInt(MelradexSD.SecurityDescriptor.ControlFlags) And CInt(ControlFlags.SystemAclProtected)) <> 0 Then
                     SecInfo0 = SecInfo0 Or CType(WinAPIs.SECURITY_INFORMATION.PROTECTED_SACL_SECURITY_INFORMATION, WinAPIs.SECURITY_INFORMATION)
                     SDF &= "Do not inherit auditing; "
-                End If
-                If (CInt(MelradexSD.SecurityDescriptor.ControlFlags) And CInt(ControlFlags.SystemAclAutoInherited)) <> 0 Then
+                ElseIf (CInt(MelradexSD.SecurityDescriptor.ControlFlags) And CInt(ControlFlags.SystemAclAutoInherited)) <> 0 Then
                     SecInfo0 = SecInfo0 Or CType(WinAPIs.SECURITY_INFORMATION.UNPROTECTED_SACL_SECURITY_INFORMATION, WinAPIs.SECURITY_INFORMATION)
                     SDF &= "Inherit auditing; "
                 End If
