@@ -185,6 +185,7 @@ Friend Class JournalIO
         Catch ex As Exception
             ' The error is annotated and rethrown, so the caller never gets a half-built instance.
             MELRADEX_AssertErrAttach(ex)
+            Dispose()
             Throw
         Finally
             cMELRADEX.MELRADEX_RoutinePop(iRoutineKey)
@@ -284,14 +285,25 @@ Friend Class JournalIO
             Return READ_USN_JOURNAL_DATA.BytesToWaitFor <= 16
         End Get
     End Property
+    <DllImport("kernel32.dll", EntryPoint:="CancelIoEx", SetLastError:=True)>
+    Private Shared Function JournalCancelIoEx(hFile As SafeFileHandle, lpOverlapped As IntPtr) As Boolean
+    End Function
+
+    <DllImport("kernel32.dll", EntryPoint:="GetOverlappedResult", SetLastError:=True)>
+    Private Shared Function JournalGetOverlappedResult(hFile As SafeFileHandle, lpOverlapped As IntPtr, ByRef lpNumberOfBytesTransferred As Integer, bWait As Boolean) As Boolean
+    End Function
+
     ''' <summary>
-    ''' Win32 CancelIo cancels only I/O started by the calling thread on this handle; nothing is
-    ''' cancelled unless IOBusy is set.
+    ''' Cancels the pending journal read on this handle, whichever thread started it, and waits
+    ''' for it to complete; nothing is cancelled unless IOBusy is set.
     ''' </summary>
     Friend Sub CancelJournalIO()
         If Me.IOBusy Then
             Try
-                CancelIo(Me.JournalRootHandle)
+                If JournalCancelIoEx(Me.JournalRootHandle, m_ptrOverlap) Then
+                    Dim iBytes As Integer
+                    JournalGetOverlappedResult(Me.JournalRootHandle, m_ptrOverlap, iBytes, True)
+                End If
                 ' IOBusy stays True if CancelIo threw.
                 Me.IOBusy = False
             Catch ex As Exception
