@@ -734,6 +734,7 @@ Public Class MELRADEXFileJrnl
                 Return
             End If
 
+            SyncLock Job
             If JobLockList.ClientVersion <> 0 Then
                 Job.ClientVersion = JobLockList.ClientVersion
             End If
@@ -773,10 +774,11 @@ Public Class MELRADEXFileJrnl
                     For ix As Integer = 0 To Job.LockListQueue.Count - 1
                         LockManager.LockManagerInstance.ProcessLockListFromJob(Job.LockListQueue.Values(ix), Job.JobKey)
                     Next
+                    Job.ExpectedLockListBlockNumber = Job.LockListQueue.Keys(Job.LockListQueue.Count - 1) + 1
                     Job.LockListQueue.Clear()
-                    Job.ExpectedLockListBlockNumber = JobLockList.BlockNumber + 1
                 End If
             End If
+            End SyncLock
 
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
@@ -847,7 +849,7 @@ Public Class MELRADEXFileJrnl
                     SyncLock m_JrnlOpContexts
                         Dim clsSavedContext As OperationContext = Nothing
                         If m_JrnlOpContexts.TryGetValue(RequestorMachine.ToUpperInvariant, clsSavedContext) Then
-                            If Not clsSavedContext.SessionId Is ClientNetworkCallbackContext.SessionId Then
+                            If clsSavedContext.SessionId <> ClientNetworkCallbackContext.SessionId Then
                                 'The CallbackChannel is Faulted. ReCreate it
                                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("OperationContext changed and old value is being removed.", True, True)
                                 clsSavedContext = Nothing

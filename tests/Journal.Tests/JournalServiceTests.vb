@@ -152,6 +152,28 @@ Public Class JournalServiceTests
     End Sub
 
     <Fact>
+    Public Sub AfterTooManyBlocksOutOfSequenceTheNextExpectedIsTheOneAfterTheHighest()
+        ' Block 1 never comes: blocks 12 down to 2 wait for it until there are too many, then all
+        ' are taken, and the job's next block, 13, is the one expected.
+        Dim Answers As New BlockingCollection(Of ResponseToRequest)
+        Using Job As ComServiceSet = ConnectedJob(Answers)
+            Dim Item As ComServiceItem = Job.LocalServiceItem
+            Item.JrnlQueueMonRequest(Request(Job, RequestMonitor.RequestTypes.GetSpecificFiles, ""))
+            Assert.True(Answers.TryTake(Nothing, 20000))
+            Dim Block = Function(n As Long) New LockList With {.JobKey = Job.JobKey, .BlockNumber = n,
+                .Locks = New List(Of LockStatus) From {New LockStatus With {.LockId = Guid.NewGuid, .Folder = "\DATA\", .FileName = "F" & n & ".TXT"}}}
+            Dim Stats As Func(Of JrnlJobStatistics) = Function() Send(Function(c) c.GetServiceStatus(Guid.Empty, 0, Machine, MELRADEXCommon.MELRADEX_AssemblyFileVersion(), JrnlServiceStatus.JrnlStatusRq_ClientFlags.ReturnStatistics)).Jobs.Single(Function(j) j.JobKey = Job.JobKey)
+            Item.JrnlSendLockList(Block(0))
+            Assert.True(WaitFor(Function() Stats().ExpectedLockListBlockNumber = 1L), "block 0 was not taken")
+            For n As Long = 12 To 2 Step -1
+                Item.JrnlSendLockList(Block(n))
+            Next
+            Assert.True(WaitFor(Function() Stats().LocksHeld = 12), "the waiting blocks were not taken")
+            Assert.Equal(13L, Stats().ExpectedLockListBlockNumber)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub JournalRequestOnAPathWithoutNTFSJournalIsAnsweredToTheJobWithTheServicesError()
         Dim Answers As New BlockingCollection(Of ResponseToRequest)
         Using Job As ComServiceSet = ConnectedJob(Answers)
