@@ -76,7 +76,7 @@ Public Class MELRADEXServerItem
           If m_SvrInfo.Provider <> .Provider Then m_SvrInfo.Provider = .Provider
           If m_SvrInfo.VersionMajor <> .VersionMajor Then m_SvrInfo.VersionMajor = .VersionMajor
           If m_SvrInfo.VersionMinor <> .VersionMinor Then m_SvrInfo.VersionMinor = .VersionMinor
-          If m_SvrInfo.NetType <> .NetType Then m_SvrInfo.NetType = .NetType
+          If m_SvrInfo.NetType <> ((CInt(.NetType) << 16) Or .NetSubType) Then m_SvrInfo.NetType = (CInt(.NetType) << 16) Or .NetSubType
           If m_SvrInfo.Flags <> .SV_Flags Then m_SvrInfo.Flags = .SV_Flags
         End With
       End If
@@ -311,9 +311,14 @@ Public Class MELRADEXServerItem
     For Each ch As ConnectionItem In Me.ConnectionsFromAgent
       If ch.HasChanges Then ch.RejectChanges()
     Next
-    ' After Clear, the collection stays empty and is not reloaded from the table by the
-    ' ConnectionsFromAgent getter.
+    ' After Clear, the same collection is reloaded from the AgentConnections table.
     Me.ConnectionsFromAgent.Clear()
+    For Each a As DBServers.AgentConnectionsRow In (From s In g_ServersTables.AgentConnections _
+                                                    Where s.SourceAgentId = ServerId _
+                                                    Order By s.AccessName
+                                                    Select s).ToList
+      _ConnectionsFromAgent.Add(New ConnectionItem(Me, a))
+    Next
     Me.SignalAllPropertiesChanged()
   End Sub
 
@@ -2233,7 +2238,7 @@ Public Class MELRADEXServerItem
         rrow.AlterDate = DateTime.UtcNow
         rrow.AccessName = ""
         With rrow
-          .AgentConfigId = System.Guid.Empty.ToString
+          .AgentConfigId = AgentConfigId
           .BestBytesPerMS = 0
           .Compression = 0
           .ConnectionId = System.Guid.NewGuid.ToString

@@ -42,4 +42,23 @@ Public Class ServerSetTests
         End Using
         Assert.Same(Added, ServerSet.FindServer("newpc"))
     End Sub
+
+    <Fact>
+    Public Sub ServerItem_FindsTheConnectionItAddedForAConfig_AndKeepsItsSavedConnectionsOnRejectChanges()
+        Init()
+        Dim ServerSet As MELRADEXServerSet = NewServerSet(NewModelDatabase())
+        ServerSet.InitializeFromDatabase()
+        Dim Server As MELRADEXServerItem = ServerSet.FindOrAddServer("AGENTPC", 0, "")
+        Dim ConfigId As String = Guid.NewGuid.ToString
+        Dim ErrorMessage As String = ""
+        Dim Connection As ConnectionItem = Server.FindOrAddAgentConnection(Server.ServerId, ConfigId, ErrorMessage)
+        Assert.Equal("", ErrorMessage)
+        Assert.Same(Connection, Server.FindOrAddAgentConnection(Server.ServerId, ConfigId, ErrorMessage))
+        Assert.Single(Server.ConnectionsFromAgent)
+
+        ' Once written, the connection is the server's own; cancelling later edits keeps it.
+        Assert.True(ServerSet.UpdateDatabase())
+        Server.RejectChanges()
+        Assert.Equal(ConfigId, Assert.Single(Server.ConnectionsFromAgent).AgentConfigId)
+    End Sub
 End Class
