@@ -223,7 +223,7 @@ Public Class MELRADEXServerSet
 
             ' In scheduler-only mode the dataset stops checking constraints, so filling the child
             ' tables does not throw on rows that break its relations.
-            If OnlySchedulers Then g_ServersTables.EnforceConstraints = False
+            g_ServersTables.EnforceConstraints = Not OnlySchedulers
 
             If m_daOLEAgentConfigs IsNot Nothing Then
                 m_daOLEAgentConfigs.Dispose()
@@ -819,8 +819,9 @@ Public Class MELRADEXServerSet
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
+        Finally
+            cMELRADEX.MELRADEX_RoutinePop(Routine)
         End Try
-        cMELRADEX.MELRADEX_RoutinePop(Routine)
     End Function
 
     ' ------------------------------------------------------------------------
