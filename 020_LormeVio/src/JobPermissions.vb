@@ -59,6 +59,7 @@ Public Class JobPermissions
         Dim ScheduleDictionary As Dictionary(Of String, MELRADEXEnums.PermissionGrantedFlags) = Nothing
         ' A non-empty rule set id takes precedence, and the schedule id is then ignored. Schedule
         ' id 0 means there is no schedule.
+        SyncLock m_RuleSetPermissions
         If RuleSetId <> Guid.Empty Then
             If Not m_RuleSetPermissions.TryGetValue(RuleSetId, ScheduleDictionary) Then
                 Return Result
@@ -68,6 +69,7 @@ Public Class JobPermissions
                 Return Result
             End If
         End If
+        End SyncLock
 
         ' Once a table is found, even View and ViewDetails must come from a grant. A user whose
         ' groups match nothing ends up with None.
