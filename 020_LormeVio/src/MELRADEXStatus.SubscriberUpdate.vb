@@ -155,10 +155,10 @@ Partial Public Class MELRADEXStatus
 
                                 ' If the subscriber wants the SureSync Endpoint Summary
                                 ' OR
-                                ' the PublishersJobKey is defined (This will occur on almost all jobs) AND
-                                ' we have a filter or Publisher's list of machines is nothing (likely occurs right after manager start)
+                                ' the filter names the Publisher's machine AND
+                                ' the Publisher's list of machines is nothing or lacks it (likely occurs right after manager start)
                                 If .Request.SubscriberType <> MELRADEXProgramIds.SureSyncStatus OrElse Len(.Request.ClientMachine) = 0 OrElse
-                                    ((AffectedMachine = PublisherMachine) AndAlso PublishersJobKey <> Guid.Empty AndAlso
+                                    ((AffectedMachine = PublisherMachine) AndAlso
                                         (Pub_EndpointClientStatus Is Nothing OrElse
                                         Not Pub_EndpointClientStatus.ContainsKey(AffectedMachine))) Then
 
@@ -254,6 +254,8 @@ Partial Public Class MELRADEXStatus
                             End If
 
                         End If ' IsEndPointInfo (SureSyncEndpoint)
+                    Else
+                        Exit Sub
                     End If
 
                     ' Do main status update for subscriber
