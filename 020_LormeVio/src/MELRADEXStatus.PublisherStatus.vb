@@ -219,11 +219,10 @@ With JobItem.PublisherCurrentStatus
 
         .DBGuid = PubStatusInfo.DBGuid
 
-        ' This tests the stored .Flags, not the incoming report's. Neither flag
-        ' merge in this method clears EndpointClient, so once it is stored, every
-        ' later report from another machine takes this branch, even a report
-        ' without that flag.
-        If .Flags And StatusPackage.StatusPkg_Flags.EndpointClient AndAlso Not IsLocalMachine Then
+        ' This tests the incoming report's flags, not the stored .Flags, so only
+        ' a report that carries the endpoint-client flag and comes from another
+        ' machine takes this branch.
+        If (PubStatusInfo.Flags And StatusPackage.StatusPkg_Flags.EndpointClient) AndAlso Not IsLocalMachine Then
             If JobItem.EndpointClientStatus Is Nothing Then
                 ' One entry per reporting machine, matched case-insensitively. The
                 ' key is also upper-cased, so stored keys are upper-case.
