@@ -195,7 +195,7 @@ Partial Public Class MELRADEXStatus
 					'New server copy
 					Dim srvR As DBAgentConfig.ServiceConfigsRow = (From s As DBAgentConfig.ServiceConfigsRow In NewConfig.ServiceConfigs
 																   Where
-																   s.ComputerName = routeAgent.s.ComputerName
+																   s.ComputerName.ToUpperInvariant = routeAgent.s.ComputerName.ToUpperInvariant
 																   Select s).FirstOrDefault
 					If srvR Is Nothing Then
 						srvR = NewConfig.ServiceConfigs.NewServiceConfigsRow
