@@ -14,6 +14,9 @@ Partial Public Class MELRADEXStatus
 
     ' Track the publishers
 
+    ' Guards replacement of the remote to local id maps and the local DBGuid
+    Private ReadOnly m_RemoteToLocalMapLock As New Object()
+
 
 
     Private Sub AddSubscriptionToList(NewSubscription As Subscription, _
@@ -178,7 +181,7 @@ Partial Public Class MELRADEXStatus
                 PublisherInfo.PublisherType = MELRADEXProgramIds.MELRADEXSysObjMgr_Bus Then
             ' Only SysObjMgr_Bus reports update these. The whole map is replaced by the latest
             ' one published, not merged, and the local DBGuid is taken from the same report.
-            SyncLock m_RemoteToLocalScheduleId
+            SyncLock m_RemoteToLocalMapLock
                 ' Retain the latest value published
                 m_RemoteToLocalScheduleId = PublisherInfo.RemoteToLocalScheduleId
 
@@ -193,7 +196,7 @@ Partial Public Class MELRADEXStatus
                         PublisherInfo.PublisherType = MELRADEXProgramIds.MELRADEXSysObjMgr_Bus Then
 
             ' The latest map published replaces the old one whole.
-            SyncLock m_RemoteToLocalExecId
+            SyncLock m_RemoteToLocalMapLock
                 m_RemoteToLocalExecId = PublisherInfo.RemoteToLocalExecId
             End SyncLock
 
