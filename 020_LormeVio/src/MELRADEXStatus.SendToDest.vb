@@ -112,6 +112,7 @@ Partial Public Class MELRADEXStatus
                                 ' is built and NumberOfSegments is never zero.
                                 Do
                                     Dim StatusAlertSegment As New List(Of StatusAlert)
+                                    SegmentSize = 0
                                     While StatusAlerts.Count > 0
                                         Dim StatusAlert As StatusAlert = StatusAlerts.Dequeue
                                         ' An item is added before the size check, so every segment
@@ -131,6 +132,10 @@ Partial Public Class MELRADEXStatus
                                 For Each segment As List(Of StatusAlert) In StatusAlertsSegments
                                     .SegmentNumber += 1
                                     .StatusAlerts = segment
+                                    SegmentSize = 0
+                                    For Each SegmentAlert As StatusAlert In segment
+                                        SegmentSize += SegmentAlert.ClassSize
+                                    Next
 
                                     ' The same Cmd object is reused for every segment, so
                                     ' MoreSegments must be cleared on the last one or it would
@@ -160,6 +165,7 @@ Partial Public Class MELRADEXStatus
                                 Dim SegmentSize As Integer = 0
                                 Do
                                     Dim LogRecoirdSegment As New List(Of LogRecord)
+                                    SegmentSize = 0
                                     While LogRecords.Count > 0
                                         Dim LogRecord As LogRecord = LogRecords.Dequeue
                                         LogRecoirdSegment.Add(LogRecord)
@@ -176,6 +182,10 @@ Partial Public Class MELRADEXStatus
                                 For Each segment As List(Of LogRecord) In LogRecoirdSegments
                                     .SegmentNumber += 1
                                     .LogRecords = segment.ToArray
+                                    SegmentSize = 0
+                                    For Each SegmentRecord As LogRecord In segment
+                                        SegmentSize += SegmentRecord.ClassSize
+                                    Next
 
                                     If .SegmentNumber = .NumberOfSegments Then
                                         .Flags = .Flags And Not CommandRequest.CommandFlags.MoreSegments
