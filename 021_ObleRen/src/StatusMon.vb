@@ -545,9 +545,11 @@ Public Class StatusMon : Implements INotifyPropertyChanged, IDisposable
         Finally
             ' The timer is restarted in Finally, so the next timed pass comes about three minutes
             ' after every pass, failed or not.
-            m_Timer.Start()
             DorleTra.MELRADEXCommon.cMELRADEX.MELRADEX_RoutinePop(iMethodNdx)
             m_LockAskSched.ReleaseMutex()
+            If Not Me.disposedValue Then
+                m_Timer.Start()
+            End If
 
         End Try
     End Sub
@@ -1276,7 +1278,7 @@ Public Class StatusMon : Implements INotifyPropertyChanged, IDisposable
                         ' is added once with this service's ComServerGuid.
                         ' RemoveDisconnectedSchedulers later checks SchedulerList against live
                         ' connections.
-                        If (Len(.PublisherMachine) > 0 AndAlso Not item.IsSyncEndpoint) OrElse .PublisherType <> MELRADEXCommon.MELRADEXProgramIds.MELRADEX_PROGID_SSS Then
+                        If Len(.PublisherMachine) > 0 AndAlso (Not item.IsSyncEndpoint OrElse .PublisherType <> MELRADEXCommon.MELRADEXProgramIds.MELRADEX_PROGID_SSS) Then
                             ' Publisher is something other than a remote scheduler
 
                             ' Add Scheduler to the list of schedulers that published status for this job
@@ -1664,12 +1666,14 @@ Public Class StatusMon : Implements INotifyPropertyChanged, IDisposable
             If bInsertNewRow Then
                 ' Let code below add this to the collection
             ElseIf (item.ParentNode Is Nothing AndAlso GroupStatus.ParentGroupId = 0 AndAlso GroupStatus.ParentGroupIdGuid = Guid.Empty) OrElse
-                   (item.ParentNode IsNot Nothing AndAlso GroupStatus.ParentGroupId = item.ParentNode.DesktopFolderId AndAlso GroupStatus.ParentGroupIdGuid = item.ParentNode.DesktopFolderIdGuid) Then
+                   (item.ParentNode IsNot Nothing AndAlso GroupStatus.ParentGroupId = item.ParentNode.ScheduleId AndAlso GroupStatus.ParentGroupIdGuid = item.ParentNode.RuleSetId) Then
                 ' No change in parent
                 Exit Function
             Else
                 ' Move group
                 DeleteJobGroup(strGroupKey, item)
+                .DesktopFolderId = GroupStatus.ParentGroupId
+                .DesktopFolderIdGuid = GroupStatus.ParentGroupIdGuid
             End If
             If DorleTra.MELRADEXCommon.cMELRADEX.cMELRADEXLog.LogIsActive Then
                 DorleTra.MELRADEXCommon.cMELRADEX.cMELRADEXLog.InsertMsg("Adding JobStatusItem Group for Tree: " & Environment.NewLine & item.ToString(), True, True)
@@ -1785,6 +1789,9 @@ Public Class StatusMon : Implements INotifyPropertyChanged, IDisposable
 	Protected Overridable Sub Dispose(disposing As Boolean)
 		If Not Me.disposedValue Then
 			If disposing Then
+				Me.disposedValue = True
+				m_Timer.Stop()
+				m_Timer.Dispose()
 
 				Dim iMethodNdx As Integer
 
