@@ -267,6 +267,7 @@ Public Class AlertMessage
             Dim Alert As AlertItem = d.DelayedAlerts(i)
             If QueueAll OrElse CheckTime >= Alert.DelayExpireTime Then
               d.AlertsToSend.Add(Alert)
+              QueuedDelayedAlerts = True
               d.DelayedAlerts.RemoveAt(i)
               If cSPI.cSPILog.LogIsActive Then _
                   cSPI.cSPILog.InsertMsg(String.Format("Ready to send AlertName={0}, AlertType={1}",
@@ -296,7 +297,7 @@ Public Class AlertMessage
     Try
       StackLevel = cSPI.SPI_RoutinePush(ModuleName & ".AlertSatisfied")
 
-      If ScheduleId < 0 Then ScheduleId = 0
+      ' The schedule id is matched as stored, including a negative value.
       If cSPI.cSPILog.LogIsActive Then _
           cSPI.cSPILog.InsertMsg(String.Format("AlertType={0}, ScheduleId={1}, RelationId={2}, DestRootId={3}, NodeId={4}", AlertType, ScheduleId, RelationId, DestRootId, NodeId) & vbCrLf &
                                  "FileName=" & FileName, True)
@@ -342,7 +343,7 @@ Public Class AlertMessage
         For Each d In m_AlertDestinations.Values
           For i As Integer = d.DelayedAlerts.Count - 1 To 0 Step -1
             Dim Alert As AlertItem = d.DelayedAlerts(i)
-            If Alert.AlertType = CType(AlertType, Integer) AndAlso Alert.ScheduleId = ScheduleId AndAlso Alert.RelationId = RelationId AndAlso
+            If Alert.AlertType = CType(AlertType, Integer) AndAlso Alert.ScheduleId = ScheduleId AndAlso Alert.RelationId = RelationId AndAlso Alert.SourceRootId = SourceRootId AndAlso
              Alert.DestRootId = DestRootId AndAlso (AlertType = AlertFilter_FilterTypes.RootOffline OrElse
                                                     (Alert.NodeId = NodeId AndAlso Alert.FileName = FileName)) Then
               d.DelayedAlerts.RemoveAt(i)
@@ -350,7 +351,7 @@ Public Class AlertMessage
           Next
           For i As Integer = d.AlertsToSend.Count - 1 To 0 Step -1
             Dim Alert As AlertItem = d.AlertsToSend(i)
-            If Alert.AlertType = CType(AlertType, Integer) AndAlso Alert.ScheduleId = ScheduleId AndAlso Alert.RelationId = RelationId AndAlso
+            If Alert.AlertType = CType(AlertType, Integer) AndAlso Alert.ScheduleId = ScheduleId AndAlso Alert.RelationId = RelationId AndAlso Alert.SourceRootId = SourceRootId AndAlso
              Alert.DestRootId = DestRootId AndAlso (AlertType = AlertFilter_FilterTypes.RootOffline OrElse
                                                     (Alert.NodeId = NodeId AndAlso Alert.FileName = FileName)) Then
               d.AlertsToSend.RemoveAt(i)
