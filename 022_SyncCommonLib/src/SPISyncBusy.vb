@@ -548,9 +548,9 @@ Public Class SPISyncBusy
               .Tables.EnforceConstraints = EnforceConstraintSave
               SchedulesRow = cSyncDBAccess.Tables.Schedules.FindByScheduleId(L_Sched)
               RefilledTable = True
-              ' After a refill, a row still in B or M ends the loop without writing. Any other
-              ' status is written again on the next pass until the timeout.
-              If SchedulesRow.Status = "B" OrElse SchedulesRow.Status = "M" Then
+              ' After a refill, a row no longer in B or M ends the loop without writing. A row
+              ' still in B or M is written again on the next pass until the timeout.
+              If Not (SchedulesRow.Status = "B" OrElse SchedulesRow.Status = "M") Then
                 ' If the other process wasn't busy at all, it might be waiting for an event from
                 ' this thread and will never see that it's not busy.
                 RowLooksGood = True
