@@ -307,7 +307,7 @@ Partial Public Class SyncDBAccess
                 If RowsFound Is Nothing Then
                     'Insert, retry if the insert fails. Another process might have beaten us to it.
                     RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                 New Object() {0D, #1/1/1900#, 0.0, 0, 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), NewValue},
+                                                 New Object() {0D, #1/1/1900#, 0.0, 0, 0, "", ItemName, DateTime.UtcNow, NetUserId, NewValue},
                                                  New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     RowsAffected = 1
                 Else
@@ -320,7 +320,7 @@ Partial Public Class SyncDBAccess
                     End If
                     'Update. Avoid an update conflict on rows found or original value parameters.
                     RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET StringValue = @StringValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and StringValue = @Original_StringValue", CommandType.Text, 600,
-                                                New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, cSPI.SPI_StringFromObj(RowsFound)},
+                                                New Object() {NewValue, DateTime.UtcNow, NetUserId, ItemName, cSPI.SPI_StringFromObj(RowsFound)},
                                                 New String() {"@StringValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_StringValue"}, Nothing, False)
                 End If
                 ' Zero rows means the stored value changed after it was read, so the loop reads it
@@ -365,7 +365,7 @@ Partial Public Class SyncDBAccess
                 If RowsFound Is Nothing Then
                     'Insert, retry if the insert fails. Another process might have beaten us to it.
                     RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                 New Object() {0D, #1/1/1900#, 0.0, NewValue, 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ""},
+                                                 New Object() {0D, #1/1/1900#, 0.0, NewValue, 0, "", ItemName, DateTime.UtcNow, NetUserId, ""},
                                                  New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     RowsAffected = 1
                 Else
@@ -383,7 +383,7 @@ Partial Public Class SyncDBAccess
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
                         RowsAffected = cADONet.ExecuteCmd(m_SQLIncrCtl, CommandType.Text, 600,
-                                                New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CInt(RowsFound)},
+                                                New Object() {NewValue, DateTime.UtcNow, NetUserId, ItemName, CInt(RowsFound)},
                                                 New String() {"@IntegerValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue"}, Nothing, False)
                     End If
                 End If
@@ -429,7 +429,7 @@ Partial Public Class SyncDBAccess
                 If RowsFound Is Nothing Then
                     'Insert, retry if the insert fails. Another process might have beaten us to it.
                     RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                 New Object() {0D, #1/1/1900#, 0.0, Math.Abs(CInt(NewValue)), 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ""},
+                                                 New Object() {0D, #1/1/1900#, 0.0, Math.Abs(CInt(NewValue)), 0, "", ItemName, DateTime.UtcNow, NetUserId, ""},
                                                  New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     RowsAffected = 1
                 Else
@@ -446,7 +446,7 @@ Partial Public Class SyncDBAccess
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
                         RowsAffected = cADONet.ExecuteCmd(m_SQLIncrCtl, CommandType.Text, 600,
-                                                New Object() {Math.Abs(CInt(NewValue)), DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CInt(RowsFound)},
+                                                New Object() {Math.Abs(CInt(NewValue)), DateTime.UtcNow, NetUserId, ItemName, CInt(RowsFound)},
                                                 New String() {"@IntegerValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_IntegerValue"}, Nothing, False)
                     End If
                 End If
@@ -489,7 +489,7 @@ Partial Public Class SyncDBAccess
                 If RowsFound Is Nothing Then
                     'Insert, retry if the insert fails. Another process might have beaten us to it.
                     RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                 New Object() {0D, NewValue, 0.0, 0, 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ""},
+                                                 New Object() {0D, NewValue, 0.0, 0, 0, "", ItemName, DateTime.UtcNow, NetUserId, ""},
                                                  New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     RowsAffected = 1
                 Else
@@ -506,7 +506,7 @@ Partial Public Class SyncDBAccess
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
                         RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and DateValue = @Original_DateValue", CommandType.Text, 600,
-                                                New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CDate(RowsFound)},
+                                                New Object() {NewValue, DateTime.UtcNow, NetUserId, ItemName, CDate(RowsFound)},
                                                 New String() {"@DateValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_DateValue"}, Nothing, False)
                     End If
                 End If
@@ -549,7 +549,7 @@ Partial Public Class SyncDBAccess
                 If RowsFound Is Nothing Then
                     'Insert, retry if the insert fails. Another process might have beaten us to it.
                     RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                 New Object() {0D, #1/1/1900#, NewValue, 0, 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ""},
+                                                 New Object() {0D, #1/1/1900#, NewValue, 0, 0, "", ItemName, DateTime.UtcNow, NetUserId, ""},
                                                  New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     RowsAffected = 1
                 Else
@@ -566,7 +566,7 @@ Partial Public Class SyncDBAccess
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
                         RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET FloatValue = @FloatValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and FloatValue = @Original_FloatValue", CommandType.Text, 600,
-                                                New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CDbl(RowsFound)},
+                                                New Object() {NewValue, DateTime.UtcNow, NetUserId, ItemName, CDbl(RowsFound)},
                                                 New String() {"@FloatValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_FloatValue"}, Nothing, False)
                     End If
                 End If
@@ -609,7 +609,7 @@ Partial Public Class SyncDBAccess
                 If RowsFound Is Nothing Then
                     'Insert, retry if the insert fails. Another process might have beaten us to it.
                     RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                 New Object() {NewValue, #1/1/1900#, 0.0, 0, 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ""},
+                                                 New Object() {NewValue, #1/1/1900#, 0.0, 0, 0, "", ItemName, DateTime.UtcNow, NetUserId, ""},
                                                  New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                     RowsAffected = 1
                 Else
@@ -626,7 +626,7 @@ Partial Public Class SyncDBAccess
                     Else
                         'Update. Avoid an update conflict on rows found or original value parameters.
                         RowsAffected = cADONet.ExecuteCmd(m_SQLIncrDecCtl, CommandType.Text, 600,
-                                                New Object() {NewValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName, CDec(RowsFound)},
+                                                New Object() {NewValue, DateTime.UtcNow, NetUserId, ItemName, CDec(RowsFound)},
                                                 New String() {"@CurrencyValue", "@AlterDate", "@AlterUser", "@ItemName", "@Original_CurrencyValue"}, Nothing, False)
                     End If
                 End If
@@ -681,7 +681,7 @@ Partial Public Class SyncDBAccess
                     If .Rows.Count = 0 Then
                         'Insert, retry if the insert fails. Another process might have beaten us to it.
                         RowsAffected = cADONet.ExecuteCmd(m_SQLInsertCtl, CommandType.Text, 600,
-                                                     New Object() {iNewValue2, DateValue, 0.0, iNewValue, 0, "", ItemName, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ""},
+                                                     New Object() {iNewValue2, DateValue, 0.0, iNewValue, 0, "", ItemName, DateTime.UtcNow, NetUserId, ""},
                                                      New String() {"@CurrencyValue", "@DateValue", "@FloatValue", "@IntegerValue", "@Integer2Value", "@ItemDescription", "@ItemName", "@AlterDate", "@AlterUser", "@StringValue"}, Nothing, False)
                         RowsAffected = 1
                     Else
@@ -700,7 +700,7 @@ Partial Public Class SyncDBAccess
                         Else
                             'Update. Avoid an update conflict on rows found or original value parameters.
                             RowsAffected = cADONet.ExecuteCmd("UPDATE MELRADEX_Control SET IntegerValue = @IntegerValue, CurrencyValue = @CurrencyValue, DateValue = @DateValue, AlterDate = @AlterDate, AlterUser = @AlterUser WHERE ItemName = @ItemName and IntegerValue = @Original_IntegerValue and CurrencyValue = @Original_CurrencyValue", CommandType.Text, 600,
-                                        New Object() {iNewValue, CDec(iNewValue2), DateValue, DateTime.UtcNow, cSPI.SPI_GetLogonId(), ItemName,
+                                        New Object() {iNewValue, CDec(iNewValue2), DateValue, DateTime.UtcNow, NetUserId, ItemName,
                                                         CInt(.Rows(0)("IntegerValue")), CDec(.Rows(0)("CurrencyValue"))},
                                         New String() {"@IntegerValue", "@CurrencyValue", "@DateValue", "@AlterDate", "@AlterUser", "@ItemName",
                                                         "@Original_IntegerValue", "@Original_CurrencyValue"}, Nothing, False)
@@ -751,7 +751,7 @@ Partial Public Class SyncDBAccess
             ' use the existing argument values first.
             If Not (NextNum = 0 OrElse EndOfRange = 0) Then
                 ' Example: a NextNum of 101 and an EndOfRange of 110 give 102 without touching the
-                ' database. The table is read only when the next number is not below EndOfRange.
+                ' database. The table is read only when the next number is above EndOfRange.
                 If Mod11 Then
                     ControlNumIncrement = cADONet.CheckDigitMod11Next(NextNum)
                 Else
@@ -759,7 +759,7 @@ Partial Public Class SyncDBAccess
                 End If
                 ' Exit Function still runs Finally, which copies the result into NextNum, logs and
                 ' releases the lock.
-                If ControlNumIncrement < EndOfRange Then Exit Function
+                If ControlNumIncrement <= EndOfRange Then Exit Function
             End If
 
             Do
@@ -785,11 +785,12 @@ Partial Public Class SyncDBAccess
                     ' Increment cannot overflow. The bound is computed in Decimal, so
                     ' Integer.MaxValue - Increment cannot itself overflow when Increment is
                     ' negative.
-                    If CInt(RowsFound) >= CDec(Integer.MaxValue) - Increment Then RowsFound = 1
+                    Dim BaseNum As Integer = CInt(RowsFound)
+                    If BaseNum >= CDec(Integer.MaxValue) - Increment Then BaseNum = 1
                     If Mod11 Then
-                        ControlNumIncrement = cADONet.CheckDigitMod11Next(CInt(RowsFound))
+                        ControlNumIncrement = cADONet.CheckDigitMod11Next(BaseNum)
                     Else
-                        ControlNumIncrement = CInt(RowsFound) + 1
+                        ControlNumIncrement = BaseNum + 1
                     End If
                     EndOfRange = ControlNumIncrement + Increment - 1
                     If EndOfRange < ControlNumIncrement Then EndOfRange = ControlNumIncrement

@@ -52,4 +52,43 @@ Public Class SyncSQLDBTests
             Assert.Equal(2, dba.ControlValueGet("DefaultPriorityId", 0))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub DataSet_ControlNumIncrement_HandsOutTheLastNumberOfABlock()
+        Init()
+        Using ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet()
+            Dim dba As New SyncDBAccess(cMELRADEX, ado)
+            Dim NextNum As Integer = 0
+            Dim EndOfRange As Integer = 0
+            Assert.Equal(1, dba.ControlNumIncrement("TestId", 2, False, NextNum, EndOfRange))
+            Assert.Equal(2, dba.ControlNumIncrement("TestId", 2, False, NextNum, EndOfRange))
+            Assert.Equal(3, dba.ControlNumIncrement("TestId", 2, False, NextNum, EndOfRange))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataSet_ControlNumIncrement_NearTheIntegerMaximum_RestartsFromOne()
+        Init()
+        Dim ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet()
+        Dim dba As New SyncDBAccess(cMELRADEX, ado)
+        Assert.True(dba.ControlValueSet("TestTop", Integer.MaxValue - 1))
+        Dim Incremented = Task.Run(Function() dba.ControlNumIncrement("TestTop"))
+        Assert.True(Incremented.Wait(TimeSpan.FromSeconds(30)), "ControlNumIncrement did not return")
+        Assert.Equal(2, Incremented.Result)
+        Assert.Equal(2, dba.ControlValueGet("TestTop", 0))
+        ' Disposed only after the call has returned: a call still retrying holds the lock that
+        ' Dispose waits for.
+        ado.Dispose()
+    End Sub
+
+    ''' <summary>The DataSet side's connection to a new model database.</summary>
+    Private Shared Function NewModelAdoNet() As SyviRel.MELRADEXAdoNet
+        Dim Name As String = NewModelDatabase()
+        Dim ado As New SyviRel.MELRADEXAdoNet(cMELRADEX)
+        ado.DBInfoFolder = Path.Combine(Path.GetTempPath(), Name) & Path.DirectorySeparatorChar
+        ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(User, 1)
+        ado.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Password, 2)
+        ado.SaveConnectionInfo("", "", "", Server, Name)
+        Return ado
+    End Function
 End Class
