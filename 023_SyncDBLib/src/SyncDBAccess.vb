@@ -471,6 +471,7 @@ Public Class SyncDBAccess
         Try
             Entry_Level = cSPI.SPI_RoutinePush(ModuleName & "." & ProcName & " " & TableName)
             cADONet.LockAdoNet.WaitOne()
+            DataAdapterGet(Tbl, TableName, daSQL, daOle)
             If Not daSQL Is Nothing Then
                 daSQL.Dispose()
                 daSQL = Nothing
