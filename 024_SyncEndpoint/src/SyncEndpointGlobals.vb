@@ -85,15 +85,17 @@ Partial Friend Module SyncEndpointGlobals
         End Get
         Set(value As Boolean)
             ' The value is written only when it differs from the cache or was never loaded, so
-            ' setting before any read always writes. The cache is updated before the write, so
-            ' reads return the new value even if the write throws.
+            ' setting before any read always writes. The cache is updated before the write and
+            ' restored to its previous value if the write throws.
             If Not _LPEnabled.HasValue OrElse value <> _LPEnabled.Value Then
+                Dim PrevLPEnabled As Boolean? = _LPEnabled
                 _LPEnabled = value
                 Try
                     LockDBUpdates()
                     cSyncCommon.cSyncDBAccess.ControlValueSet("LPEnabled", value)
                     cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.MELRADEX_Control)
                 Catch ex As Exception
+                    _LPEnabled = PrevLPEnabled
                     SPI_AssertErrAttach(ex)
                 Finally
                     ' The release sits in Finally, so the lock is freed even when the update
@@ -238,7 +240,7 @@ Partial Friend Module SyncEndpointGlobals
                 .DetailsNeeded = SubscribeRequest.StatusDetailFlags.DetailsScheduler + SubscribeRequest.StatusDetailFlags.StatusClientDetails +
                         SubscribeRequest.StatusDetailFlags.StatusServersDetails
                 ' The identity comparison adds agent details only for the local service item.
-                If Object.ReferenceEquals(SchedItem, ServiceSet.LocalServiceItem) Then .DetailsNeeded = .DetailsNeeded Or SubscribeRequest.StatusDetailFlags.DetailsAgents
+                If Object.ReferenceEquals(SchedItem.ComService, ServiceSet.LocalServiceItem) Then .DetailsNeeded = .DetailsNeeded Or SubscribeRequest.StatusDetailFlags.DetailsAgents
                 .JobId = Guid.Empty
                 .RequestorGroups = ""
             End With
@@ -440,8 +442,10 @@ Partial Friend Module SyncEndpointGlobals
 
             ' Only one scheduler connection is started at a time; while this flag is True, every
             ' later call returns here, even for a different scheduler.
-            If g_ConnectingToScheduler Then Return
-            g_ConnectingToScheduler = True
+            SyncLock g_UtilityLock
+                If g_ConnectingToScheduler Then Return
+                g_ConnectingToScheduler = True
+            End SyncLock
             ' When queued with BeginInvoke, Finally removes the item from the guard list before
             ' ConnectToScheduler runs, so the guard covers only the connect check above, not the
             ' scheduler connection itself.
