@@ -613,7 +613,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         If JobPackage IsNot Nothing Then JobPackage.Dispose() : JobPackage = Nothing
+         If JobPackage IsNot Nothing Then JobPackage = Nothing
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
 
@@ -639,7 +639,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         If JobPackage IsNot Nothing Then JobPackage.Dispose() : JobPackage = Nothing
+         If JobPackage IsNot Nothing Then JobPackage = Nothing
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
 
@@ -1636,7 +1636,7 @@ Public Class SyncEndpointWindow
 
          ' Without a network, the version check is not attempted.
          If Not My.Computer.Network.IsAvailable Then
-            g_WPFThemes.DisplayAlert("You are not currently connected to a network. ", , , WindowStartupLocation.CenterOwner, , 400)
+            Response = "You are not currently connected to a network. "
             Exit Sub
          End If
 
