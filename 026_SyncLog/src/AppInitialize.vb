@@ -101,7 +101,7 @@ Friend Class AppInitialize
                     Else
                         cSPI.cSPILog.LogStart(True, True, 0)
                     End If
-                ElseIf cSPI.cSPILog.LogIsActive AndAlso Not cSPI.cSPILog.LogIsOpen AndAlso Not m_paramTraceWrap Then
+                ElseIf cSPI.cSPILog.LogIsActive AndAlso Not m_paramTraceWrap Then
                     cSPI.cSPILog.LogStop()
                 End If
 
