@@ -146,8 +146,8 @@ Public Class PathConverter
         Dim Type As String
         Dim FileAndFolder As String
 
-        ' Only the type binding is checked for an unresolved value.
-        If values(0) Is DependencyProperty.UnsetValue Then
+        ' Both bindings are checked for an unresolved value.
+        If values(0) Is DependencyProperty.UnsetValue OrElse values(1) Is DependencyProperty.UnsetValue Then
             Return ""
         End If
         ' Appending "" turns a null into an empty string, so Len and Format always get a
