@@ -123,6 +123,9 @@ Partial Public Class TaskQueueManager
 
                                 ' The returned request replaces the sent one, so the merge below
                                 ' works on the service's results.
+                                If ReturnedFileTaskRequest.FileAction = FileTaskRequest.ActionRequests.CopyToNetwork Then
+                                    ReturnedFileTaskRequest.FileAction = request.FileAction
+                                End If
                                 RequestsToSend(i) = ReturnedFileTaskRequest
                             Catch ex As Exception
                                 MELRADEX_AssertErrAttach(ex)
@@ -295,7 +298,7 @@ Partial Public Class TaskQueueManager
                                 ' Only a name that differs ignoring case is a full rename that
                                 ' sets RenameMatched. A case-only change still updates
                                 ' NewFileName.
-                                If Not .Subfolder.Equals(ExistingQueueItem.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse Not .PrimaryFileName.Equals(ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
+                                If Not .Subfolder.Equals(ExistingQueueItem.Subfolder, StringComparison.InvariantCultureIgnoreCase) OrElse Not (.Subfolder & .PrimaryFileName).Equals(ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).NewFileName, StringComparison.InvariantCultureIgnoreCase) Then
                                     ' This is a actual rename event.
                                     ' Now make the existing queue item have the .Subfolder & .PrimaryFileName to use as a check for duplicate rename new's appearing later.
                                     RenameMatched = True
@@ -352,10 +355,11 @@ Partial Public Class TaskQueueManager
             ' The path lookup runs only when the FRN lookup found nothing.
             If ExistingQueueItem Is Nothing AndAlso m_JrnlWorkQueueIndexes.TryGetValue(JournalKey, ExistingQueueItem) Then
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Matched on path for JrnlItemNumber={0}, QID={1}", ExistingQueueItem.JrnlItemNumber, ExistingQueueItem.QID.ToString), True)
-                ' When the new event brings an FRN key, the existing item's other FRN keys are
+                ' When the new event brings an FRN key on the item's trigger path, the existing
+                ' item's other FRN keys are
                 ' dropped from the index and their FRNs zeroed. This leaves at most one FRN key
                 ' per item.
-                If JrnlIndexKey IsNot Nothing Then
+                If JrnlIndexKey IsNot Nothing AndAlso Request.TriggerPathIdx = ExistingQueueItem.TriggerPathIdx Then
                     For Each aPath In ExistingQueueItem.ActionPaths
                         If aPath.FRN.FRN1 <> 0 OrElse aPath.FRN.FRN2 <> 0 Then
                             Dim JrnlIndexKey_2 As New System.Text.StringBuilder(256)
