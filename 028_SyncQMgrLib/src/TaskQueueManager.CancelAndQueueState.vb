@@ -414,6 +414,7 @@ Partial Public Class TaskQueueManager
         If cMELRADEX.cMELRADEXLog.LogIsActive Then
           cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("QueueIndexes={0:n0}, JrnlWorkQueueIndexes={1:n0}, JrnlWorkQueue={2:n0}, CompletedJrnlWork={3:n0}, BusyRequests={4:n0}", m_QueueIndexes.Count, m_JrnlWorkQueueIndexes.Count, m_JrnlWorkQueue.Count, m_CompletedJrnlWork.Count, m_BusyRequests.Count) _
                                 & vbCrLf & String.Format("SentToService={0:n0}, DelayedRequestQueue={1:n0}, RequestQueue={2:n0}, CompletedRequestQueue={3:n0}", m_SentToServiceCount, m_DelayedRequestQueue.Count, m_RequestQueue.Count, m_CompletedRequestQueue.Count), True, True)
+        End If
           ' With all of these empty, the remaining m_QueueIndexes entries have nothing backing
           ' them. They are logged as unexpected and the result is True.
           If m_BusyRequests.Count = 0 AndAlso m_SentToServiceCount = 0 AndAlso m_RequestQueue.Count = 0 AndAlso m_DelayedRequestQueue.Count = 0 AndAlso m_CompletedRequestQueue.Count = 0 Then
@@ -426,13 +427,12 @@ Partial Public Class TaskQueueManager
                 .Append(lPair.Value)
                 .Append(vbCrLf)
               Next
-              If Msg.Length > 0 Then
+              If Msg.Length > 0 AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg(Msg.ToString, True, True)
               End If
             End With
             AllTaskRequestsComplete = True
           End If
-        End If
       Else
         AllTaskRequestsComplete = True
       End If
