@@ -172,12 +172,13 @@ Partial Public Class TaskQueueManager
                     If Not existingSyncPathAction.IsSourcePath AndAlso
                        existingSyncPathAction.ActionResult = ActionPath.ActionResults.TaskPending AndAlso
                        Not ftRequest.FileAction = FileTaskRequest.ActionRequests.BackupFile AndAlso
-                       (syncPathAction.DestinationTypeFlag And existingSyncPathAction.DestinationTypeFlag) <> ActionPath.DestinationTypeFlags.Unknown AndAlso
-                       cSPI.cSPILog.LogIsActive Then
-                      cSPI.cSPILog.InsertMsg(String.Format("Unable to merge Requests due to differing destination types. " &
-                                                           "NodeItemId={0}, FileName={1}, DestinationTypeFlags={2}. ",
-                                                           ftRequest.NodeItemId, ftRequest.PrimaryFileName, syncPathAction.DestinationTypeFlag.ToString),
-                                             True, True)
+                       (syncPathAction.DestinationTypeFlag And existingSyncPathAction.DestinationTypeFlag) <> ActionPath.DestinationTypeFlags.Unknown Then
+                      If cSPI.cSPILog.LogIsActive Then
+                        cSPI.cSPILog.InsertMsg(String.Format("Unable to merge Requests due to differing destination types. " &
+                                                             "NodeItemId={0}, FileName={1}, DestinationTypeFlags={2}. ",
+                                                             ftRequest.NodeItemId, ftRequest.PrimaryFileName, syncPathAction.DestinationTypeFlag.ToString),
+                                               True, True)
+                      End If
                       Exit Function
                     End If
                   Next
@@ -476,6 +477,9 @@ Partial Public Class TaskQueueManager
 
         ' Delayed requests are listed after those taken from m_RequestQueue.
         For Each objRequest As FileTaskRequest In m_DelayedRequestQueue
+          If StatusList IsNot Nothing AndAlso StatusList.Count >= 20 Then
+            Exit For
+          End If
 
           If objRequest.PrimaryFileName <> SureSyncTempFolder Then
             If StatusList Is Nothing Then
