@@ -174,6 +174,7 @@ Friend Class WorkerThreadItem : Implements IDisposable
                     ' a later StartTask's Set always comes after this Reset.
                     m_WaitForWork.Reset()
                     m_IdleExpiration = Date.UtcNow.AddMinutes(2)
+                    If m_IdleExpiration < m_NextIdleExpire Then m_NextIdleExpire = m_IdleExpiration
                     m_ActiveWorkerThreads.Remove(Me)
                     m_IdleThreadPool.AddFirst(Me)
                 End SyncLock
@@ -192,6 +193,10 @@ Friend Class WorkerThreadItem : Implements IDisposable
             End SyncLock
 
         Catch ex As Exception
+            SyncLock (m_LockThreadPool)
+                m_ActiveWorkerThreads.Remove(Me)
+                m_IdleThreadPool.Remove(Me)
+            End SyncLock
             SPI_AssertNotify(ex, "", "")
         Finally
             cSPI.SPI_RoutinePop(PrevStack)
