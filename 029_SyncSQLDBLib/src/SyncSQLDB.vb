@@ -145,7 +145,7 @@ Partial Public Class SyncSQLDB
     ''' last block handed out. The caller keeps LastNumAllocated and EndOfRange between calls, so
     ''' most numbers come without a database round trip. Example with Increment 10 and a stored 0:
     ''' the table path returns 1, sets EndOfRange to 10 and stores 10; the next calls compute 2
-    ''' through 9 locally.
+    ''' through 10 locally.
     ''' </summary>
     Public Function ControlNumIncrement(ByVal ItemName As String, Optional ByVal Increment As Integer = 1, Optional ByVal Mod11 As Boolean = False, Optional ByRef LastNumAllocated As Integer = 0, Optional ByRef EndOfRange As Integer = 0) As Integer
         Dim Pop As Integer
@@ -163,10 +163,10 @@ Partial Public Class SyncSQLDB
                 Else
                     Result = LastNumAllocated + 1
                 End If
-                ' The locally computed number is used only while it is strictly below EndOfRange;
-                ' once it reaches it, a fresh block is read from the table. The jump stays inside
-                ' the Try, so the Finally block still records the number and releases the mutex.
-                If Result < EndOfRange Then GoTo SkipTheLock
+                ' The locally computed number is used while it is not above EndOfRange, the last
+                ' number of the block; past it, a fresh block is read from the table. The jump stays
+                ' inside the Try, so the Finally block still records the number and releases the mutex.
+                If Result <= EndOfRange Then GoTo SkipTheLock
             End If
 
             Using EntitiesContext = CreateDBContext()
@@ -326,6 +326,7 @@ SkipTheLock:
                 End If
             End With
             DBProviderConnectionString = csb.ConnectionString
+            _EntityConnectionString = ""
             csb = Nothing
 
             Using EntitiesContext = CreateDBContext()

@@ -54,6 +54,31 @@ Public Class SyncSQLDBTests
     End Sub
 
     <Fact>
+    Public Sub CreateNewDatabase_ASecondOnTheSameInstance_IsCreated()
+        Init()
+        Dim First As String = NewDatabaseName()
+        Dim Second As String = NewDatabaseName()
+        Dim db As New SyncSQLDB(cMELRADEX)
+        db.CreateNewDatabase(Server, First, "C:\Data\" & First & ".mdf", User, Password, Nothing)
+        db.CreateNewDatabase(Server, Second, "C:\Data\" & Second & ".mdf", User, Password, Nothing)
+        Assert.Null(db.ValidateDB(SyncSQLDB.ValidateDB_Options.None, New DbMRUItem With {.SQLInstanceName = Server, .DatabaseName = Second, .Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(User, 1), .Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Password, 2)}, Nothing))
+        Assert.Equal(84, db.ControlValueGet("DBVersion", 0))
+    End Sub
+
+    <Fact>
+    Public Sub ControlNumIncrement_HandsOutTheLastNumberOfABlock()
+        Init()
+        Dim Name As String = NewDatabaseName()
+        Dim db As New SyncSQLDB(cMELRADEX)
+        db.CreateNewDatabase(Server, Name, "C:\Data\" & Name & ".mdf", User, Password, Nothing)
+        Dim LastNum As Integer = 0
+        Dim EndOfRange As Integer = 0
+        Assert.Equal(1, db.ControlNumIncrement("TestId", 2, False, LastNum, EndOfRange))
+        Assert.Equal(2, db.ControlNumIncrement("TestId", 2, False, LastNum, EndOfRange))
+        Assert.Equal(3, db.ControlNumIncrement("TestId", 2, False, LastNum, EndOfRange))
+    End Sub
+
+    <Fact>
     Public Sub DataSet_ControlNumIncrement_HandsOutTheLastNumberOfABlock()
         Init()
         Using ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet()
