@@ -457,7 +457,7 @@ Friend Class AppInitialize
                             ElseIf UCase(CmdValue) = "T" Then
                                 CmdSkipPreview = True
                             Else
-                                sbMsg.Append(String.Format(SPI_Msg(MsgKey.Msg_SS_CmdParameterUsedTwice), CmdOperator))
+                                sbMsg.Append(String.Format(SPI_Msg(MsgKey.Msg_SS_InvalidCmdOperatorValue), CmdOperator, CmdValue))
                                 sbMsg.Append(vbCrLf)
                             End If
 
