@@ -146,7 +146,8 @@ Class DetailDisplay
 
                     cSPI.cSPILog.InsertMsg("Starting Process: " & spiProcessPath & " " + g_StartCmdOperands.ToString)
 
-                    System.Diagnostics.Process.Start(pInfo)
+                    Using startedProcess As System.Diagnostics.Process = System.Diagnostics.Process.Start(pInfo)
+                    End Using
                     ' The five-minute start timeout in ProcessTimerEvent counts from this moment,
                     ' the actual launch.
                     g_StartJobSent = System.DateTime.UtcNow
@@ -1433,7 +1434,7 @@ Class DetailDisplay
 
                     g_SubscriptionRequest.ClientMachine = Nothing
                 Else
-                    g_SubscriptionRequest.ClientMachine = comboMachine.Text
+                    g_SubscriptionRequest.ClientMachine = CStr(comboMachine.SelectedItem)
                 End If
 
                 If Not StatusServer Is Nothing Then StatusServer.StatusSubscribe(g_SubscriptionRequest)
