@@ -475,6 +475,7 @@ Friend Module Globals
                         OldStatus.PublisherDetailLevel = .PublisherDetailLevel
                         OldStatus.PublisherMachine = .PublisherMachine
                         OldStatus.PublisherType = .PublisherType
+                        RefreshStatus = True
 
                         ' Pending actions follow the same empty-array and clock-adjustment rules
                         ' as file actions.
