@@ -163,7 +163,7 @@ Partial Public Class MELRADEXSyncUtil
                     Dim UNCBackupPath As String
 
                     UNCBackupPath = m_BakDatabasePath
-                    If sa(0).ToLower <> cMELRADEX.MELRADEX_GetComputerName().ToLower Then
+                    If sa(0).ToLower <> cMELRADEX.MELRADEX_GetComputerName().ToLower AndAlso sa(0) <> "." AndAlso sa(0).ToLower <> "(local)" AndAlso sa(0).ToLower <> "localhost" Then
                         ' The backup path is local to the SQL Server machine. When that
                         ' machine is remote, the path is mapped to its administrative share so
                         ' File.Exists can see it from here. For example, server "SRV\INST" and
@@ -334,6 +334,7 @@ Partial Public Class MELRADEXSyncUtil
                     End Using
                 End If
                 SQLConnect = New SqlConnection(SQLConnectString)
+                Try
                 SQLConnect.Open()
 
                 '2017-Feb-16  MELRADEX 23835 - We need to add a check for an existing database before we overwrite the current one
@@ -407,11 +408,14 @@ Partial Public Class MELRADEXSyncUtil
                     SQLConnect.Dispose()
                     SQLConnect = Nothing
                 End If
+                Finally
+                    If SQLConnect IsNot Nothing Then SQLConnect.Dispose()
+                End Try
 
                 MELRADEX_CreateDBStatus(MELRADEX_Msg(6252))
 
-                cAdoNet.Register1 = OldRegister1
-                cAdoNet.Register2 = OldRegister2
+                cOldAdoNet.Register1 = OldRegister1
+                cOldAdoNet.Register2 = OldRegister2
 
                 ' When BakDBPath was set, OldDBName now ends in "_old", so the old side reads
                 ' from the restored copy.
