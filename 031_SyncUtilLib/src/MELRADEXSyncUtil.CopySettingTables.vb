@@ -359,8 +359,13 @@ Partial Public Class MELRADEXSyncUtil
 
         Catch ex As Exception
             Throw
+        Finally
+            If drNode IsNot Nothing Then
+                drNode.Close()
+                drNode = Nothing
+            End If
+            cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
         End Try
-        cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
     End Sub
 #End Region 'Copy FtpProfiles Table
 
@@ -658,6 +663,7 @@ Partial Public Class MELRADEXSyncUtil
                     If cSyncDBAccess.Tables.PriorityDefinitions.Rows.Count >= 200 Then
                         cSyncDBAccess.DataAdapterUpdate(cSyncDBAccess.Tables.PriorityDefinitions)
                         cSyncDBAccess.Tables.PriorityDefinitions.Clear()
+                        cSyncDBAccess.DataAdapterFill(cSyncDBAccess.Tables.PriorityDefinitions, False, 0)
 
                     End If
 
@@ -685,8 +691,13 @@ Partial Public Class MELRADEXSyncUtil
 
         Catch ex As Exception
             Throw
+        Finally
+            If drNode IsNot Nothing Then
+                drNode.Close()
+                drNode = Nothing
+            End If
+            cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
         End Try
-        cMELRADEX.MELRADEX_RoutinePop(RoutineIdentifier)
     End Sub
 #End Region '  Copy PriorityDefinitions Table
 
