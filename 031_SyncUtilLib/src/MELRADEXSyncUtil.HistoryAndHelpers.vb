@@ -168,13 +168,13 @@ Partial Public Class MELRADEXSyncUtil
               (.GetInt32(OrdAttributes) And 16) = 0 Then
               Continue While
             End If
+            If .IsDBNull(OrdFileId) Then Continue While
             Dim FHRow As DBTables.FileHistoryRow =
               cSyncDBAccess.Tables.FileHistory.FindByRelationIdFileIdRootNumber(RelRow.RelationId,
                                                                                 .GetInt32(OrdFileId),
                                                                                 .GetInt16(OrdRootNumber))
             If FHRow Is Nothing Then
               FHRow = cSyncDBAccess.Tables.FileHistory.NewFileHistoryRow
-              If .IsDBNull(OrdFileId) Then Continue While
               FileName = MaxTextValue(.GetString(OrdFileName), "File History for file=" & .GetString(OrdFileName), True)
               CreateDate = .GetDecimal(OrdFCreateDate)
               FHRow.RelationId = RelRow.RelationId
@@ -226,6 +226,9 @@ Partial Public Class MELRADEXSyncUtil
       MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
+      If dr IsNot Nothing Then
+        dr.Close() : dr = Nothing
+      End If
       cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
     End Try
   End Sub
