@@ -121,6 +121,7 @@ Partial Public Class MELRADEXSyncUtil
                     Exit Try '========>
                 End If
                 Dim sDBWarning As String = ""
+                m_CopyToExistingDB = False
                 Try
                     If oNewAdoNet.IsJet Then
                         oNewAdoNet.Register1 = ""
