@@ -244,6 +244,7 @@ Public Class OpenDatabase
                         ' The new Jet file is created from the connection string built from the
                         ' stored path.
                         catNew.Create(cAdoNet.DBConnString)
+                        CallByName(catNew.ActiveConnection, "Close", CallType.Method)
 
                         cAdoNet.ConnectionPooling = False ' Turn back off
                         ' This is set only after Create returns, so a failed create leaves the
@@ -738,7 +739,7 @@ Public Class OpenDatabase
                 txtAccount.Text = ""
                 txtPassword.Password = ""
             Else
-                rbExistingAccess.IsChecked = False
+                rbExistingAccess.IsChecked = True
             End If
 
             EnableControls()
@@ -796,7 +797,7 @@ Public Class OpenDatabase
             If m_DBFormat = "SQL" Then
                 rbExistingSQL.IsChecked = True
             Else
-                rbExistingAccess.IsChecked = False
+                rbExistingAccess.IsChecked = True
             End If
 
 
