@@ -450,7 +450,11 @@ Friend Class MELRADEXAdoXUtility
             If Not FromFinalize Then
                 Dim Routine As Integer = cSPI.SPI_RoutinePush(ModuleName & "." & "Dispose")
                 If Not DBCatalog Is Nothing Then
+                    Dim cn As ADODB.Connection = DirectCast(DBCatalog.ActiveConnection, ADODB.Connection)
                     DBCatalog.ActiveConnection = Nothing
+                    If Not cn Is Nothing AndAlso cn.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                        cn.Close()
+                    End If
                     DBCatalog = Nothing
                 End If
                 Call cSPI.SPI_RoutinePop(Routine)

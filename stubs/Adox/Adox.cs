@@ -29,7 +29,10 @@ namespace ADODB
         public void Open(string ConnectionString = "", string UserID = "", string Password = "", int Options = -1) { ComObject.Open(ConnectionString, UserID, Password, Options); }
         public object Execute(string CommandText) { return ComObject.Execute(CommandText); }
         public void Close() { ComObject.Close(); }
+        public ObjectStateEnum State { get { return (ObjectStateEnum)(int)ComObject.State; } }
     }
+
+    public enum ObjectStateEnum { adStateClosed = 0 }
 }
 
 namespace ADOX
