@@ -16,6 +16,14 @@ Partial Public Class MELRADEXSyncUtil
 
     Private m_PassKeyErrorFlagged As Boolean
 
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Private Shared Function CryptDestroyHash(ByVal hHash As IntPtr) As Boolean
+    End Function
+
+    <DllImport("advapi32.dll", SetLastError:=True)>
+    Private Shared Function CryptReleaseContext(ByVal hProv As IntPtr, ByVal dwFlags As Integer) As Boolean
+    End Function
+
     ''' <summary>
     ''' Swaps files in two steps: the old database moves to the backup path, then the new one takes
     ''' the old name. The order is required because File.Move fails when the destination already
@@ -137,8 +145,8 @@ Partial Public Class MELRADEXSyncUtil
 
                             Else
                                 ' The decrypted text is read back through a 256-character buffer.
-                                Dim bufDecrypted = New System.Text.StringBuilder(256)
-                                If Not WinAPIs.CryptDecrypt(HKey, (New IntPtr(0)), True, 0, bufDecrypted, bufDecrypted.Capacity) Then
+                                Dim bufDecrypted = New System.Text.StringBuilder(SourceText, 256)
+                                If Not WinAPIs.CryptDecrypt(HKey, (New IntPtr(0)), True, 0, bufDecrypted, Len(SourceText)) Then
                                     If cSPI.cSPILog.LogIsActive Then
                                         Dim nError As Integer = Marshal.GetLastWin32Error()
                                         cSPI.cSPILog.InsertMsg($"Error={nError} 0x{nError:x}, {SPICommon.DecodeAPIError(nError)}, from CryptDecrypt. Encrypted value set to an empty string. ", True, True)
@@ -147,6 +155,7 @@ Partial Public Class MELRADEXSyncUtil
                                         Globals.g_WPFThemes.DisplayAlert(SPI_Msg(SE.SPIAlertMsg6494) & SPI_Msg(SE.SPIAlertMsg6495), , , WindowStartupLocation.CenterOwner, , 400)
                                         m_PassKeyErrorFlagged = True
                                     End If
+                                    WinAPIs.CryptDestroyKey(HKey)
 
                                 Else
                                     ' We've got the translated final string. Encrypt it.
@@ -159,8 +168,10 @@ Partial Public Class MELRADEXSyncUtil
                                 End If
 
                             End If
+                            CryptDestroyHash(HHash)
 
                         End If
+                        CryptReleaseContext(HProvider, 0)
 
                     End If
 
