@@ -98,18 +98,19 @@ Public Module MELRADEXCommonSource
         Catch ex As FormatException
             ' Replace the placeholders that can be replaced; the other inserts are appended.
             Dim ReplacementMsg As String = ""
+            Dim EnglishReplacementMsg As String = ""
             Dim LoopIdx As Integer = 0
             For Each Insert As String In Inserts
                 Dim FormattedMsg As String = Replace(Msg, "{" & LoopIdx & "}", Insert)
-                If FormattedMsg = Msg Then ReplacementMsg &= " " & FormattedMsg Else Msg = FormattedMsg
+                If FormattedMsg = Msg Then ReplacementMsg &= " " & Insert Else Msg = FormattedMsg
                 If Len(EnglishMsg) > 0 Then
                     FormattedMsg = Replace(EnglishMsg, "{" & LoopIdx & "}", Insert)
-                    If FormattedMsg = EnglishMsg Then ReplacementMsg &= " " & FormattedMsg Else EnglishMsg = FormattedMsg
+                    If FormattedMsg = EnglishMsg Then EnglishReplacementMsg &= " " & Insert Else EnglishMsg = FormattedMsg
                 End If
                 LoopIdx += 1
             Next
             Msg &= ReplacementMsg
-            If Len(EnglishMsg) > 0 Then EnglishMsg &= ReplacementMsg
+            If Len(EnglishMsg) > 0 Then EnglishMsg &= EnglishReplacementMsg
             Return Msg
         Catch ex As System.Resources.MissingManifestResourceException
             MELRADEX_AssertErrAttach(ex)
@@ -152,11 +153,13 @@ Public Module MELRADEXCommonSource
     ''' <summary>Refuses a referenced assembly that is registered for skipped strong-name verification.</summary>
     Private Sub TrapSkipVerifications()
         Dim Key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\StrongName\Verification", False)
-        If Key Is Nothing OrElse Key.SubKeyCount = 0 Then Exit Sub
+        If Key Is Nothing Then Exit Sub
+        If Key.SubKeyCount = 0 Then Key.Close() : Exit Sub
         Dim SkipVerificationAssembly As New List(Of String)
         For Each keyInstance As String In Key.GetSubKeyNames
             SkipVerificationAssembly.Add(keyInstance.Split(","c)(0))
         Next
+        Key.Close()
         For Each Referenced As System.Reflection.AssemblyName In System.Reflection.Assembly.GetExecutingAssembly.GetReferencedAssemblies
             If SkipVerificationAssembly.Contains(Referenced.Name) Then
                 Throw New ApplicationException("Skip verification is not allowed on dependent assemblies. ")
