@@ -496,7 +496,7 @@ skipemit:
                 End If
                 If (.Flags And PublisherInfo.PublisherFlags.HubWriter) <> PublisherInfo.PublisherFlags.None Then
                     ' Then translate the remote ScheduleID and DBGuid values to the local values
-                    SyncLock m_RemoteToLocalScheduleId
+                    SyncLock m_RemoteToLocalMapLock
                         If Not m_RemoteToLocalScheduleId.TryGetValue(.JobKey, .ScheduleId) Then
                             ' A) ABORT the publish.
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -529,7 +529,7 @@ skipemit:
                     End If
                     .PublisherMachine = MachineName.LocalMachine.ComputerNameUpper
 
-                    SyncLock m_RemoteToLocalExecId
+                    SyncLock m_RemoteToLocalMapLock
                         ' Better to have no valus instead of an invalid one actually, so just ignore a failed translation without comment here.
                         Dim TempExecId As Integer
                         If m_RemoteToLocalExecId.TryGetValue(.JobKey, TempExecId) Then
