@@ -759,7 +759,7 @@ Friend Class RuleSet
 
 FilePassesRuleMask:
                 ProcessFile = True
-                Attribs = Attribs Xor WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
+                Attribs = FileData.dwFileAttributes Xor WinAPIs.FileAttributes.FILE_ATTRIBUTE_NOT_CONTENT_INDEXED
                 'When dir is a Parent of a match, DoSubs should apply to subdirs
                 If IsDirectory Then
                     ' A ReportOnly rule that processes subdirectories does not leave the folder
