@@ -156,7 +156,7 @@ Partial Friend Class FileIOItem
                                 Exit Try
                             End If
 
-                            MelradexSD.SecurityDescriptor = New CommonSecurityDescriptor(isContainer:=IsFolder, isDS:=IsFolder, binaryForm:=SimStreamBuff, offset:=0)
+                            MelradexSD.SecurityDescriptor = New CommonSecurityDescriptor(isContainer:=IsFolder, isDS:=False, binaryForm:=SimStreamBuff, offset:=0)
                             ReDim SimStreamBuff(-1)
                             ReDim XmlBuff(-1)
 
@@ -411,7 +411,7 @@ Partial Friend Class FileIOItem
                 Marshal.Copy(pOutBuf, DataBuff, 0, SdLen)
 
                 MelradexSD.SecurityDescriptor = New CommonSecurityDescriptor(isContainer:=IsFolder,
-                                                                        isDS:=IsFolder,
+                                                                        isDS:=False,
                                                                         binaryForm:=DataBuff,
                                                                         offset:=0)
 
@@ -456,7 +456,7 @@ Partial Friend Class FileIOItem
                     Marshal.Copy(ppSD, XmlBuff, 0, SdLen)
 
                     MelradexSD.SecurityDescriptor = New CommonSecurityDescriptor(isContainer:=IsFolder,
-                                                                            isDS:=IsFolder,
+                                                                            isDS:=False,
                                                                             binaryForm:=XmlBuff,
                                                                             offset:=0)
                     ReDim XmlBuff(-1)
