@@ -533,8 +533,6 @@ namespace SyviRel
 				{
 					LockAdoNet.WaitOne();
 					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
-					// NetUserId is filled in here, but the INSERT and UPDATE below record
-					// MELRADEX_GetLogonId() in AlterUser.
 					if (Strings.Len(NetUserId) == 0)
 					{
 						NetUserId = cMELRADEX.MELRADEX_GetLogonId();
@@ -576,7 +574,7 @@ namespace SyviRel
 								"",
 								ItemName,
 								DateTime.UtcNow,
-								cMELRADEX.MELRADEX_GetLogonId(),
+								NetUserId,
 								NewValue
 							}, new string[]
 							{
@@ -622,7 +620,7 @@ namespace SyviRel
 							{
 								NewValue,
 								DateTime.UtcNow,
-								cMELRADEX.MELRADEX_GetLogonId(),
+								NetUserId,
 								ItemName,
 								cMELRADEX.MELRADEX_StringFromObj(RuntimeHelpers.GetObjectValue(ValueEx))
 							}, new string[]
@@ -692,7 +690,7 @@ namespace SyviRel
 								"",
 								ItemName,
 								DateTime.UtcNow,
-								cMELRADEX.MELRADEX_GetLogonId(),
+								NetUserId,
 								""
 							}, new string[]
 							{
@@ -743,7 +741,7 @@ namespace SyviRel
 								{
 									NewValue,
 									DateTime.UtcNow,
-									cMELRADEX.MELRADEX_GetLogonId(),
+									NetUserId,
 									ItemName,
 									Conversions.ToInteger(ValueEx)
 								}, new string[]
@@ -816,7 +814,7 @@ namespace SyviRel
 								"",
 								ItemName,
 								DateTime.UtcNow,
-								cMELRADEX.MELRADEX_GetLogonId(),
+								NetUserId,
 								""
 							}, new string[]
 							{
@@ -862,7 +860,7 @@ namespace SyviRel
 								{
 									Math.Abs(-(NewValue ? 1 : 0)),
 									DateTime.UtcNow,
-									cMELRADEX.MELRADEX_GetLogonId(),
+									NetUserId,
 									ItemName,
 									Conversions.ToInteger(ValueEx)
 								}, new string[]
