@@ -382,6 +382,18 @@ Partial Friend Class SyncWatch
     End Sub
 
 
+    ''' <summary>
+    ''' New scans are loaded only when the next queued scan is due before EarliestPending, the
+    ''' queues are under their limits (if enough queued backups are available, no new ones are
+    ''' loaded), the scan is due within 15 minutes and an interval is active.
+    ''' </summary>
+    Private Function MayLoadQueuedScans(SelfGenChanges As Integer, NumJrnlEvents As Integer, EarliestPending As Date) As Boolean
+        Return NextQueuedScanDate < EarliestPending AndAlso (SelfGenChanges < 200 OrElse NumJrnlEvents < 10) AndAlso
+               cQueueMgr.RequestQueueCount < 40 AndAlso cQueueMgr.DelayedRequestCountForNonTemp < 40 AndAlso
+               NextQueuedScanDate <= Date.UtcNow.AddMinutes(15) AndAlso
+               Not ActiveInterval Is Nothing
+    End Function
+
     ' ----------------------------------------------------------------------------
     ' ----------------------------------------------------------------------------
     Private Function GetNextEvent() As FileTaskRequest
@@ -414,22 +426,8 @@ Partial Friend Class SyncWatch
                 End If
 
                 NumJrnlEvents = .JrnlWorkQueueCount(EarliestPending)
-                ' New scans are loaded only when the next queued scan is due before
-                ' EarliestPending, the queues are under their limits, the scan is due within 15
-                ' minutes and an interval is active.
-                If NextQueuedScanDate < EarliestPending Then
-                    ' 
-                    ' If enough queued backup are available (with ready date less than now), don't load new ones
-                    ' 
-                    If SelfGenChanges < 200 OrElse NumJrnlEvents < 10 Then
-                        If .RequestQueueCount < 40 AndAlso .DelayedRequestCountForNonTemp < 40 AndAlso
-                                    NextQueuedScanDate <= Date.UtcNow.AddMinutes(15) AndAlso
-                                    Not ActiveInterval Is Nothing Then
-
-                            LoadScansIntoQueueManager(NumJrnlEvents, EarliestPending)
-
-                        End If
-                    End If
+                If MayLoadQueuedScans(SelfGenChanges, NumJrnlEvents, EarliestPending) Then
+                    LoadScansIntoQueueManager(NumJrnlEvents, EarliestPending)
                 End If
                 If JobSet.HasArchiveRoots OrElse JobSet.HasBackupRoots Then
                     If SyncRunMode = SyncRunModes.SyncRunAuto Then
@@ -458,10 +456,7 @@ GetNextJournalItem:
                 ' If we didn't get any SQL work and there are scans queued for the current job, add them here
                 ' 
                 If JrnlWork Is Nothing Then
-                    If NextQueuedScanDate < EarliestPending AndAlso (SelfGenChanges < 200 OrElse NumJrnlEvents < 10) AndAlso
-                                .RequestQueueCount < 40 AndAlso .DelayedRequestCountForNonTemp < 40 AndAlso
-                                NextQueuedScanDate <= Date.UtcNow.AddMinutes(15) AndAlso
-                                Not ActiveInterval Is Nothing Then
+                    If MayLoadQueuedScans(SelfGenChanges, NumJrnlEvents, EarliestPending) Then
                         LoadScansIntoQueueManager(NumJrnlEvents, EarliestPending)
                     End If
                     JrnlWork = .GetJrnlWork(m_TimeForNextJrnlWork, False)
