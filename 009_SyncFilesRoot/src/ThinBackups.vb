@@ -590,6 +590,17 @@ Friend Class ThinBackups
         Public Property WhenToThin As DateTime
     End Class
 #Region "SPI Folder Enumeration"
+    ''' <summary>Logs that the backup folder Directory of Root could not be enumerated.</summary>
+    Private Sub LogEnumerationError(ByVal Directory As String, ByVal Root As RootPathItem)
+        cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
+                             SPIBase.EventCategory.EventCategory_CompVersUpdateError,
+                             "Unable to enumerate backup folder. ",
+                             Nothing, Directory, False, Root.ComServiceName, False, 0, 0,
+                             m_RelItem.RelationId, False, True, Nothing, Root.RootPathId, 0,
+                             "[" & Root.ComService.DisplayName(False) & "]" & Directory,
+                             AlertFilter_FilterTypes.Thinning)
+    End Sub
+
     Private Sub StartFolderEnumeration(ByVal Directory As String, ByVal Root As RootPathItem)
         Dim EnterId As Integer
         Try
@@ -666,13 +677,7 @@ Friend Class ThinBackups
                     Case 2, 3, WinAPIs.ErrorCodes.ERROR_NO_MORE_FILES
                         'No Files Found
                     Case Else
-                        cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
-                                             SPIBase.EventCategory.EventCategory_CompVersUpdateError,
-                                             "Unable to enumerate backup folder. ",
-                                             Nothing, Directory, False, Root.ComServiceName, False, 0, 0,
-                                             m_RelItem.RelationId, False, True, Nothing, Root.RootPathId, 0,
-                                             "[" & Root.ComService.DisplayName(False) & "]" & Directory,
-                                             AlertFilter_FilterTypes.Thinning)
+                        LogEnumerationError(Directory, Root)
                         'On Error assume something is wrong and allow the folder to rediscover
                         Root.BackupPathIsValid = False
                 End Select
@@ -698,23 +703,11 @@ Friend Class ThinBackups
             End Select
             ' Logged only if an error is still set after the cases above.
             If cSPI.MELRADEXErr_Number Then
-                cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
-                                   SPIBase.EventCategory.EventCategory_CompVersUpdateError,
-                                   "Unable to enumerate backup folder. ",
-                                   Nothing, Directory, False, Root.ComServiceName, False, 0, 0,
-                                   m_RelItem.RelationId, False, True, Nothing, Root.RootPathId, 0,
-                                   "[" & Root.ComService.DisplayName(False) & "]" & Directory,
-                                   AlertFilter_FilterTypes.Thinning)
+                LogEnumerationError(Directory, Root)
             End If
         Catch ex As Exception
             cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
-            cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
-                                 SPIBase.EventCategory.EventCategory_CompVersUpdateError,
-                                 "Unable to enumerate backup folder. ",
-                                 Nothing, Directory, False, Root.ComServiceName, False, 0, 0,
-                                 m_RelItem.RelationId, False, True, Nothing, Root.RootPathId, 0,
-                                 "[" & Root.ComService.DisplayName(False) & "]" & Directory,
-                                 AlertFilter_FilterTypes.Thinning)
+            LogEnumerationError(Directory, Root)
         Finally
             cSPI.SPIExit(EnterId)
         End Try
@@ -745,13 +738,7 @@ Friend Class ThinBackups
 
         Catch ex As Exception
             cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
-            cSyncCommon.LogEvent(SPIBase.EventSeverity.Errors,
-                                 SPIBase.EventCategory.EventCategory_CompVersUpdateError,
-                                 "Unable to enumerate backup folder. ",
-                                 Nothing, Directory, False, Root.ComServiceName, False, 0, 0,
-                                 m_RelItem.RelationId, False, True, Nothing, Root.RootPathId, 0,
-                                 "[" & Root.ComService.DisplayName(False) & "]" & Directory,
-                                 AlertFilter_FilterTypes.Thinning)
+            LogEnumerationError(Directory, Root)
         End Try
         ' Nothing is returned both at the end of the folder and after an error. Either way the
         ' caller stops enumerating.
