@@ -542,6 +542,18 @@ Public Class MELRADEXLog
     End Sub
 #End Region
 #Region " -InsertMsg "
+    ''' <summary>The calling thread's options, made on its first message. Options are keyed by the
+    ''' native thread id; the managed id is kept only for header text. The caller holds m_LogLock.</summary>
+    Private Function CurrentThreadOptions() As ThreadOptions
+        Dim ThreadOptions As ThreadOptions = Nothing
+        If m_ThreadOptionList.TryGetValue(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions) = False Then
+            ThreadOptions = New ThreadOptions
+            ThreadOptions.ManagedThreadId = Thread.CurrentThread.ManagedThreadId
+            m_ThreadOptionList.Add(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions)
+        End If
+        Return ThreadOptions
+    End Function
+
     ''' <summary>Write a message to the log, along with indented date/time info</summary>
     ''' <param name="Message">Message to put in log</param>
     ''' <param name="AutoIndent">True (default) if we should automatically add enough spaces to indent message based on the current stack depth of PROCEDURE. and PROPERTY. functions.</param>
@@ -573,14 +585,7 @@ Public Class MELRADEXLog
             ' -Wait for the lock to be acquired
             m_LogLock.WaitOne()
 
-            Dim ThreadOptions As ThreadOptions = Nothing
-            ' Options are keyed by the native thread id and created on a thread's first message;
-            ' the managed id is kept only for header text.
-            If m_ThreadOptionList.TryGetValue(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions) = False Then
-                ThreadOptions = New ThreadOptions
-                ThreadOptions.ManagedThreadId = Thread.CurrentThread.ManagedThreadId
-                m_ThreadOptionList.Add(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions)
-            End If
+            Dim ThreadOptions As ThreadOptions = CurrentThreadOptions()
 
             ' The split check runs before the current message is formatted, so the marker line
             ' ends the old file and this message opens the new one. LogStop flushes every thread's
@@ -599,11 +604,7 @@ Public Class MELRADEXLog
                 LogStart(m_IncludeTimeStamp, m_IncludeDurations, m_GenerateInfoLines, WrapTraceSize:=0)
                 m_SplittingTrace = False
                 BufferedLinesMax = ThreadBufferedLinesMax
-                If m_ThreadOptionList.TryGetValue(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions) = False Then
-                    ThreadOptions = New ThreadOptions
-                    ThreadOptions.ManagedThreadId = Thread.CurrentThread.ManagedThreadId
-                    m_ThreadOptionList.Add(MELRADEXCommon.GetCurrentThreadId(), ThreadOptions)
-                End If
+                ThreadOptions = CurrentThreadOptions()
 
             End If
 
