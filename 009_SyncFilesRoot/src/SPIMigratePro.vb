@@ -950,7 +950,7 @@ Friend Class SPIMigratePro : Implements IDisposable
 			' NetShareAdd fails for a path that does not exist, so for the local machine the path
 			' is created first. Directory.Exists and CreateDirectory act on the file system of the
 			' machine running this code.
-			If String.IsNullOrEmpty(ServerName) AndAlso Directory.Exists(SH502.shi502_path) = False Then Directory.CreateDirectory(SH502.shi502_path)
+			If (String.IsNullOrEmpty(ServerName) OrElse String.Equals(ServerName, SPIMsgManager.cSPI.SPI_GetComputerName, StringComparison.OrdinalIgnoreCase)) AndAlso Directory.Exists(SH502.shi502_path) = False Then Directory.CreateDirectory(SH502.shi502_path)
 
 			ServerRet = NetShareAdd(UNCServer, 502, SH502, RetErr)
 
