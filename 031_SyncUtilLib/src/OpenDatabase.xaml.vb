@@ -244,7 +244,7 @@ Public Class OpenDatabase
                         ' The new Jet file is created from the connection string built from the
                         ' stored path.
                         catNew.Create(cAdoNet.DBConnString)
-                        CallByName(catNew.ActiveConnection, "Close", CallType.Method)
+                        DirectCast(catNew.ActiveConnection, ADODB.Connection).Close()
 
                         cAdoNet.ConnectionPooling = False ' Turn back off
                         ' This is set only after Create returns, so a failed create leaves the
