@@ -37,11 +37,7 @@ Public Class SyncSQLDBTests
             ctx.Servers.Add(New SyncSQLDBLib.Server With {.ServerId = 3, .ServerName = "Server3", .AlterDate = Date.UtcNow, .DateChecked = Date.UtcNow})
             EntityHelper.SaveChanges(ctx, ProviderConnectionString(Name))
         End Using
-        Using ado As New SyviRel.MELRADEXAdoNet(cMELRADEX)
-            ado.DBInfoFolder = Path.Combine(Path.GetTempPath(), Name) & Path.DirectorySeparatorChar
-            ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(User, 1)
-            ado.Register2 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(Password, 2)
-            ado.SaveConnectionInfo("", "", "", Server, Name)
+        Using ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet(Name)
             Dim dba As New SyncDBAccess(cMELRADEX, ado)
             dba.DataAdapterInit(dba.Tables.Servers, True)
             dba.DataAdapterFill(dba.Tables.Servers)
@@ -81,7 +77,7 @@ Public Class SyncSQLDBTests
     <Fact>
     Public Sub DataSet_ControlNumIncrement_HandsOutTheLastNumberOfABlock()
         Init()
-        Using ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet()
+        Using ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet(NewModelDatabase())
             Dim dba As New SyncDBAccess(cMELRADEX, ado)
             Dim NextNum As Integer = 0
             Dim EndOfRange As Integer = 0
@@ -94,7 +90,7 @@ Public Class SyncSQLDBTests
     <Fact>
     Public Sub DataSet_ControlNumIncrement_NearTheIntegerMaximum_RestartsFromOne()
         Init()
-        Dim ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet()
+        Dim ado As SyviRel.MELRADEXAdoNet = NewModelAdoNet(NewModelDatabase())
         Dim dba As New SyncDBAccess(cMELRADEX, ado)
         Assert.True(dba.ControlValueSet("TestTop", Integer.MaxValue - 1))
         Dim Incremented = Task.Run(Function() dba.ControlNumIncrement("TestTop"))
@@ -106,9 +102,8 @@ Public Class SyncSQLDBTests
         ado.Dispose()
     End Sub
 
-    ''' <summary>The DataSet side's connection to a new model database.</summary>
-    Private Shared Function NewModelAdoNet() As SyviRel.MELRADEXAdoNet
-        Dim Name As String = NewModelDatabase()
+    ''' <summary>The DataSet side's connection to the model database Name.</summary>
+    Private Shared Function NewModelAdoNet(Name As String) As SyviRel.MELRADEXAdoNet
         Dim ado As New SyviRel.MELRADEXAdoNet(cMELRADEX)
         ado.DBInfoFolder = Path.Combine(Path.GetTempPath(), Name) & Path.DirectorySeparatorChar
         ado.Register1 = MELRADEXLicenseLib4.MELRADEXCrypto.Symmetric.TranslateTo(User, 1)
