@@ -296,6 +296,7 @@ Partial Public Class MELRADEXSyncUtil
                 'TEKLIBX-128: Sync record to new database
                 'Add the DSNLess connection string to the SPIAdonet object.
                 cAdoNet.DBConnString = DirectCast(catalog.ActiveConnection, ADODB.Connection).ConnectionString
+                DirectCast(catalog.ActiveConnection, ADODB.Connection).Close()
             Else
                 ' Reusing an existing database takes its connection values from the m_New* fields,
                 ' so those must already be set before this call.
@@ -446,6 +447,7 @@ Partial Public Class MELRADEXSyncUtil
                 ' CREATE DATABASE. It is disposed on both branches below once it is no longer
                 ' needed.
                 Dim sourceSqlConnection As New SqlClient.SqlConnection(sqlBuf)
+                Try
                 sourceSqlConnection.Open()
                 Dim DataBaseTable As DataTable = sourceSqlConnection.GetSchema("DataBases")
                 ' Found starts True and is cleared only when a database with the same name already
@@ -520,6 +522,11 @@ Partial Public Class MELRADEXSyncUtil
                     sourceSqlConnection.Dispose()
                     sourceSqlConnection = Nothing
                 End If
+                Finally
+                    If sourceSqlConnection IsNot Nothing Then
+                        sourceSqlConnection.Dispose()
+                    End If
+                End Try
             End If
 
         Catch ex As Exception
@@ -581,6 +588,7 @@ Partial Public Class MELRADEXSyncUtil
             'TEKLIBX-128: Sync record to new database
             'Add the DSNLess connection string to the SPIAdonet object.
             cAdoNet.DBConnString = DirectCast(catalog.ActiveConnection, ADODB.Connection).ConnectionString
+            DirectCast(catalog.ActiveConnection, ADODB.Connection).Close()
 
             cAdoNet.OpenDatabase("", False, True)
         Catch ex As Exception
