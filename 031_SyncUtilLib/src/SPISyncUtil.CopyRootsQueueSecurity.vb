@@ -331,7 +331,7 @@ Partial Public Class MELRADEXSyncUtil
 
 			ServerName = SPIPathInfo.ServerName(False).ToUpperInvariant()
 
-			Dim res = (From s In cSyncDBAccess.Tables.Servers Where s.ServerName = ServerName Select s).ToArray
+			Dim res = (From s In cSyncDBAccess.Tables.Servers Where s.ServerName.ToUpperInvariant() = ServerName Select s).ToArray
 
 			If (res IsNot Nothing) AndAlso (res.Length > 0) Then
 				ServerRow = res(0)
