@@ -97,8 +97,13 @@ Partial Public Class MELRADEXSyncUtil
             End If
         Catch ex As Exception
             Throw
+        Finally
+            If Reader IsNot Nothing Then
+                Reader.Close()
+                Reader = Nothing
+            End If
+            SPICommonSource.cSPI.SPI_RoutinePop(RoutineId)
         End Try
-        SPICommonSource.cSPI.SPI_RoutinePop(RoutineId)
     End Sub
 
     ''' <summary>
@@ -194,8 +199,13 @@ Partial Public Class MELRADEXSyncUtil
             Globals.cSyncDBAccess.Tables.JobDefinitions.Clear()
         Catch ex As Exception
             Throw
+        Finally
+            If Reader IsNot Nothing Then
+                Reader.Close()
+                Reader = Nothing
+            End If
+            SPICommonSource.cSPI.SPI_RoutinePop(RoutineId)
         End Try
-        SPICommonSource.cSPI.SPI_RoutinePop(RoutineId)
     End Sub
 
     ''' <summary>
