@@ -156,7 +156,7 @@ Partial Public Class MELRADEXSyncUtil
          iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CreateDesktopFoldersTable", SPIProcessCodes.cOld2New)
 
          ' The check is on the in-memory table, so rows added by a copy that ran earlier stop the
-         ' default row. Exit Try continues after End Try, so the pop below still runs.
+         ' default row. Exit Try still runs the Finally, so the routine is popped.
          If Globals.cSyncDBAccess.Tables.DesktopFolders.Rows.Count > 0 Then Exit Try 'If we've already got DesktopFolder info, do nothing
 
          'Write message indicating what we are doing
@@ -191,9 +191,9 @@ Partial Public Class MELRADEXSyncUtil
 
       Catch ex As Exception
          Throw
+      Finally
+         cSPI.SPI_RoutinePop(iCallId)
       End Try
-
-      cSPI.SPI_RoutinePop(iCallId)
 
    End Sub
 
