@@ -420,7 +420,7 @@ Partial Public Class MELRADEXSyncUtil
                         FileactionsRow.RuleNumber = .GetInt16(ch_RuleNumber)
                         FileactionsRow.SaveHistory = .GetBoolean(ch_SaveHistory)
                         FileactionsRow.ArchiveVersion = 0
-                        FileactionsRow.Flags = .GetInt32(ch_Flags) And Not 8000
+                        FileactionsRow.Flags = .GetInt32(ch_Flags) And Not &H8000
                         ' Pre-50 sources lose FA_HasBackupRecord.
                         If UpgradeFrom < 50 Then
                             FileactionsRow.Flags = FileactionsRow.Flags And Not PelneVex.ArchFlags.FA_HasBackupRecord
