@@ -295,8 +295,9 @@ Partial Public Class MELRADEXSyncUtil
 
     Catch ex As System.Exception
       Throw
+    Finally
+      cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
     End Try
-    cMELRADEX.MELRADEX_RoutinePop(RoutineLevel)
   End Function
 
 #End Region
