@@ -110,8 +110,7 @@ Partial Public Class MELRADEXSyncUtil
               FARow.RuleNumber = .GetInt16(OrdRuleNumber)
               FARow.SaveHistory = .GetBoolean(OrdSaveHistory)
               FARow.ArchiveVersion = 0
-              ' -8001 is Not 8000, so this clears the bits of &H1F40 and keeps every other flag.
-              FARow.Flags = (.GetInt32(OrdFlags) And -8001)
+              FARow.Flags = (.GetInt32(OrdFlags) And Not &H8000)
               cSyncDBAccess.Tables.FileActions.AddFileActionsRow(FARow)
               RecCount += 1
               If FARow.FileId > MaxFileId Then MaxFileId = FARow.FileId
