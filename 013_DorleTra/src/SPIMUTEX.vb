@@ -164,14 +164,7 @@ Public Class MELRADEXMutexTraced
     End If
 
     SyncLock m_Mutex
-      m_MutexThreadId = callerThreadId
-      m_NestLevel += 1
-      ' Only the outermost acquisition starts a new LockId and hold timer; nested levels share
-      ' them.
-      If m_NestLevel = 1 Then
-        m_LockId += 1
-        m_LockStartTime = MELRADEX_TimerValue()
-      End If
+      RecordOwnership(callerThreadId)
       If cMELRADEXLog.LogIsActive Then
         cMELRADEXLog.InsertMsg(String.Format("Locked Mutex {0}, LockId={1:n0}, LockWait={2:n2}ms, NestLevel={3:n0}", m_MutexName, m_LockId,
              If(waitTime = 0, 0, MELRADEX_TimerValue() - waitTime), m_NestLevel) & AddCaller(), True, True)
@@ -182,17 +175,26 @@ Public Class MELRADEXMutexTraced
   End Function
 
   ''' <summary>
+  ''' Records the caller as the owner once the underlying mutex is taken; called under
+  ''' SyncLock m_Mutex. Only the outermost acquisition starts a new LockId and hold timer; nested
+  ''' levels share them.
+  ''' </summary>
+  Private Sub RecordOwnership(ByVal callerThreadId As Int32)
+    m_MutexThreadId = callerThreadId
+    m_NestLevel += 1
+    If m_NestLevel = 1 Then
+      m_LockId += 1
+      m_LockStartTime = MELRADEX_TimerValue()
+    End If
+  End Sub
+
+  ''' <summary>
   ''' Single try on the underlying mutex; on success records ownership like the other waits.
   ''' </summary>
   Private Function WaitZero(ByVal callerThreadId As Int32) As Boolean
     If Not m_Mutex.WaitOne(0) Then Return False
     SyncLock m_Mutex
-      m_MutexThreadId = callerThreadId
-      m_NestLevel += 1
-      If m_NestLevel = 1 Then
-        m_LockId += 1
-        m_LockStartTime = MELRADEX_TimerValue()
-      End If
+      RecordOwnership(callerThreadId)
     End SyncLock
     Return True
   End Function
@@ -234,12 +236,7 @@ Public Class MELRADEXMutexTraced
 
     If Inited Then
       SyncLock m_Mutex
-        m_MutexThreadId = callerThreadId
-        m_NestLevel += 1
-        If m_NestLevel = 1 Then
-          m_LockId += 1
-          m_LockStartTime = MELRADEX_TimerValue()
-        End If
+        RecordOwnership(callerThreadId)
         If cMELRADEXLog.LogIsActive Then
           cMELRADEXLog.InsertMsg(String.Format("Locked Mutex {0}, LockId={1:n0}, LockWait={2:n2}ms, NestLevel={3:n0}", m_MutexName, m_LockId,
                If(waitTime = 0, 0, MELRADEX_TimerValue() - waitTime), m_NestLevel) & AddCaller(), True, True)
@@ -290,12 +287,7 @@ Public Class MELRADEXMutexTraced
 
     If Inited Then
       SyncLock m_Mutex
-        m_MutexThreadId = callerThreadId
-        m_NestLevel += 1
-        If m_NestLevel = 1 Then
-          m_LockId += 1
-          m_LockStartTime = MELRADEX_TimerValue()
-        End If
+        RecordOwnership(callerThreadId)
         If cMELRADEXLog.LogIsActive Then
           cMELRADEXLog.InsertMsg(String.Format("Locked Mutex {0}, LockId={1:n0}, LockWait={2:n2}ms, NestLevel={3:n0}", m_MutexName, m_LockId,
                If(waitTime = 0, 0, MELRADEX_TimerValue() - waitTime), m_NestLevel) & AddCaller(), True, True)
@@ -344,12 +336,7 @@ Public Class MELRADEXMutexTraced
 
     If Inited Then
       SyncLock m_Mutex
-        m_MutexThreadId = callerThreadId
-        m_NestLevel += 1
-        If m_NestLevel = 1 Then
-          m_LockId += 1
-          m_LockStartTime = MELRADEX_TimerValue()
-        End If
+        RecordOwnership(callerThreadId)
         If cMELRADEXLog.LogIsActive Then
           cMELRADEXLog.InsertMsg(String.Format("Locked Mutex {0}, LockId={1:n0}, LockWait={2:n2}ms, NestLevel={3:n0}", m_MutexName, m_LockId,
                If(waitTime = 0, 0, MELRADEX_TimerValue() - waitTime), m_NestLevel) & AddCaller(), True, True)
@@ -398,12 +385,7 @@ Public Class MELRADEXMutexTraced
 
     If Inited Then
       SyncLock m_Mutex
-        m_MutexThreadId = callerThreadId
-        m_NestLevel += 1
-        If m_NestLevel = 1 Then
-          m_LockId += 1
-          m_LockStartTime = MELRADEX_TimerValue()
-        End If
+        RecordOwnership(callerThreadId)
         If cMELRADEXLog.LogIsActive Then
           cMELRADEXLog.InsertMsg(String.Format("Locked Mutex {0}, LockId={1:n0}, LockWait={2:n2}ms, NestLevel={3:n0}", m_MutexName, m_LockId,
                If(waitTime = 0, 0, MELRADEX_TimerValue() - waitTime), m_NestLevel) & AddCaller(), True, True)
