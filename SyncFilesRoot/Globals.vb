@@ -380,7 +380,7 @@ Module Globals
 
   Friend Function IsArchiveFile(ByRef FileName As String) As Boolean
 
-    'SPI-145: Archive versions must retain original extension.
+    ' Archive versions must retain original extension.
     If Len(FileName) > 10 AndAlso Right(FileName, 4) = ".~~A" _
        AndAlso Mid(FileName, Len(FileName) - 10 + 1, 1) = "~" Then
       Return IsNumeric(Mid(FileName, Len(FileName) - 10 + 2, 4))
@@ -442,7 +442,7 @@ Module Globals
         If .FileIOConnected AndAlso .StatusConnected Then
           g_LastLocalAgentConnectionLoss = SPIBase.DBDateZero
         ElseIf (Date.UtcNow - g_LastLocalAgentConnectionLoss).TotalMinutes > 10 Then
-          'Cancel operation if connection lost for ten minutes. SPI-284
+          'Cancel operation if connection lost for ten minutes.
           cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
           SPICommonSource.cSPI.SPI_ErrClear()
           cSyncCommon.LogEvent(SPIBase.EventSeverity.Error, SPIBase.EventCategory.CategorySPISyncError, SPICommonSource.SPI_Msg(6665))
@@ -524,7 +524,6 @@ PermissionsDone:
             CancelFlags = Command.Flags
 
             If Command.RelationId = 0 OrElse Command.ScheduleId = 0 Then
-              'SPI-304
               cSyncCommon.SyncStatus = SureSyncEnums.SyncStsTypes.eixTerminate
             ElseIf CurJobItem Is Nothing OrElse CurJobItem.RelationId <> Command.RelationId Then
               SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Ignoring request to cancel RelationId={0} because that Job is not busy. ", Command.RelationId), True, True)

@@ -244,7 +244,7 @@ Friend Class JobItemsSet
                         cSPI.SPI_ErrRaise()
                     End If
                     cSyncCommon.SchedLastStarted = sched.LastStarted
-                    ' SUR-1161 - Behavior change. Prior to SureSync version 7, all E-mail was optionally sent at the start
+                    ' Behavior change. Prior to SureSync version 7, all E-mail was optionally sent at the start
                     '           and then optionally sent again at the end of the job. Now we are guaranteed to never send the first
                     '           so there is no possibility of a duplicate E-mail.
                     SchedPriorityIdx = sched.PriorityId
@@ -483,7 +483,7 @@ Friend Class JobItemsSet
                         ServerName = ServerSet(ServerId).ServerName.ToUpperInvariant
                         If ServerName <> MachineName.LocalMachine.ComputerNameUpper AndAlso Not g_ServerNameList.Contains(ServerName) Then
                             g_ServerNameList.Add(ServerName)
-                            ' SUR-960 - Failed connections appear in Job restart because we no longer try to Find config for MFT Coms
+                            ' Failed connections appear in Job restart because we no longer try to Find config for MFT Coms
                             ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(ServerName, "", AgentConfig_Flags.AgentFlags_Com, MFTEnums.BindingTypes.NetTCP, MFTEnums.EncryptionTypes.Transport, 0)
                         End If
                     Next
@@ -548,7 +548,7 @@ Friend Class JobItemsSet
                                 ' monitor. Returning here skips the start script and leaves
                                 ' m_Initialized False.
                                 If SyncObjType = SyncObjectTypes.Monitor AndAlso cSyncCommon.NumPathsMonitoredByRelation(RelationId:=j.RelationId) = 0 Then
-                                    ' SUR-191 Relationship cannot be monitored
+                                    ' Relationship cannot be monitored
                                     cSPI.SPI_ErrClear()
                                     cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Critical, SPIBase.EventCategory.evc_RTMLackingMonitoredFolders, String.Format(SPI_Msg(SyncQMgrMsgId.NoMonitoredFolders), m_JobList(I).Name), , , True, , , , , m_JobList(I).RelationId, , , , , , , AlertFilter_FilterTypes.FilterType_Job)
                                     cSyncWatch.CancelJob(SyncStsTypes.stsCanceled_Operator)
@@ -950,7 +950,7 @@ Friend Class JobItemsSet
                 If SyncObjType = SyncObjectTypes.Monitor AndAlso cSyncWatch.ActiveInterval IsNot Nothing Then RunEndScript()
 
                 ' we have one schedule record that is running entitled Schedule.Status = "BUSY", so now we reset that indicator to some other value
-                ' SUR-1025 Fixed a bug with the heartbeat code where we use the incorrect variable for cSyncCommon.ScheduleId.
+                ' Fixed a bug with the heartbeat code where we use the incorrect variable for cSyncCommon.ScheduleId.
                 If cSyncCommon.ScheduleId > 0 Then
                     Using sdba As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted, 0, False)
                         Dim schedule As Schedule = EntityHelper.ExecuteLinqQuery(Function() (From s In sdba.Schedules.AsNoTracking
@@ -1027,7 +1027,7 @@ Friend Class JobItemsSet
                         ' A server with no matching communication service item is skipped. It is
                         ' logged only while tracing is active.
                         If ComServiceItem Is Nothing Then
-                            ' SUR-248 There are normal error cases where this could occur. Do not log a SureSync type error or turn on tracing
+                            ' There are normal error cases where this could occur. Do not log a SureSync type error or turn on tracing
                             If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Failed to find ServerName={0}", ServerName), True)
                         Else
                             Try
@@ -1085,7 +1085,7 @@ Friend Class JobItemsSet
                     Command = """" & Command & """"
                 End If
 
-                ' 2/12/10 SUR-112 Display the job start and end scripts
+                ' Display the job start and end scripts
                 cProgress.StartInitTask(String.Format(SPI_Msg(SyncFilesMsgId.LoadScript), Script.Name, Command), True)
 
                 ' Shell waits because ShellWait is True. A timeout of -1 waits without limit,
@@ -1654,10 +1654,10 @@ Friend Class JobItemsSet
                     End If
                 End If
 
-                ' SUR-1045 - reset the failure count
+                ' Reset the failure count
                 psched.FailCount = 0
 
-                ' Here we shed the busy flag so the schedule does not stay busy due to errors (SUR-1034)
+                ' Here we shed the busy flag so the schedule does not stay busy due to errors
                 psched.Flags = psched.Flags And Not (SchedulesFlags.Flags_RunOnceAtInitDone Or SchedulesFlags.Flags_SureSyncIsBusy)
 
                 If cSPI.cSPILog.LogIsActive Then
@@ -1878,7 +1878,6 @@ Friend Class JobItemsSet
             ' Completed passes False so its final totals survive until the closing log entries.
             If ClearStats Then
                 BytesDeleted = 0
-                ' SUR-943
                 BytesTransmitted = 0
                 SourceBytes = 0
                 SourceBytesForDelta = 0

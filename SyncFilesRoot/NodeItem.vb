@@ -572,7 +572,7 @@ Friend Class NodeItem
                             Else
                                 Dim cacheItem As New FileCacheEntry
                                 With cacheItem
-                                    'Issue 315 Update the fields that are output 
+                                    ' Update the fields that are output 
                                     'during a backup thin db update, b/c the date 
                                     'that the file was backed up is stored in 
                                     'the history record, and is available in the action record. 
@@ -1074,7 +1074,7 @@ Friend Class NodeItem
                 For Each rootItem As RootPathItem In Globals.CurJobItem.Roots.RootPathDictionary.Values
                     Dim rootcache As FileCacheEntry
                     rootcache = rootItem.RootCacheEntry.FileCacheEntry
-                    'Addresses issue 169 to prevent looping when root changes to a fuse drive. 
+                    ' Prevent looping when root changes to a fuse drive. 
                     If rootcache IsNot Nothing AndAlso
                             (CInt(rootcache.Attr) And 1024) <> 0 AndAlso
                             DataMember.FileIOAttributes = rootcache.Attr AndAlso
@@ -1378,7 +1378,6 @@ Friend Class NodeItem
 
                             ' Clean up previous file's caching data 
                             ' so it doesn't affect the current and future file processing. 
-                            ' BUG-80 hotfix for V6.0
                             rtItem.RootFileHist = New FileHist()
                             rtItem.RootCacheEntry.ArchiveVersions.Clear()
                             rtItem.RootCacheEntry.FileCacheEntry = Nothing
@@ -1623,7 +1622,6 @@ Friend Class NodeItem
                     End SyncLock
 
 
-                    'Issue 612
                     If Not ValidHistory AndAlso Not DirFound Then
 
                         ' A name with neither usable history nor a folder entry has its history
@@ -1728,7 +1726,7 @@ Friend Class NodeItem
                                 ' time, and its ModificationDate is cleared again at the end of
                                 ' this root's pass.
                                 If ActnRuleNum <> 0 AndAlso .CreateDate <> DBDateZero Then
-                                    'Issue 209 Do not create archive folder record or 209a modify time stamp on 
+                                    ' Do not create archive folder record or modify time stamp on 
                                     'folders that do not need to be archived.  
                                     'This will prevent new archive folder records that are never going to created on the archive device. 
                                     Select Case ActnMethod
@@ -1747,7 +1745,7 @@ Friend Class NodeItem
                             End If
 
                             If SyncRunMode = SureSyncEnums.SyncRunModes.EXEC_BACKUP_THIN Then
-                                'Issue 288. If there are no successful destinations then differentiate between 
+                                ' If there are no successful destinations then differentiate between 
                                 'what to do if the directory only exists in history versus what to do when the file only 
                                 'exists in history. 
                                 If DirFound Then
@@ -1797,7 +1795,7 @@ Friend Class NodeItem
                                 .ArchiveBuildAVInfo()
                                 If .ArchiveSelVerIdx < 0 Then
                                     'These archive roots should always have at least a "0" archive version.  
-                                    'Bug: 281 Restoring files from the history view may result in an error.  Restoring from the browse view works. 
+                                    ' Restoring files from the history view may result in an error.  Restoring from the browse view works. 
                                     'Added logic here to put in a "0" based archive record when the ArchiveSelVer is not right.  This
                                     'was failing on the restore of directories with #5 archive option.  
                                     If (ActnMethod = SureSyncEnums.RuleMethods.ARCHIVE_THICK OrElse
@@ -1930,7 +1928,7 @@ Friend Class NodeItem
                                     End If
 
                                     If Not DirFound AndAlso (cItemRootItem2.ArchiveSelAttr And FileAttributes.Directory) <> 0 Then
-                                        'Issue 92. If the archive version does not exist for the archive folder then it
+                                        ' If the archive version does not exist for the archive folder then it
                                         'might have been a file in a previous version. If the archive selected version is a folder then 
                                         'we want to force the removal of any files in the folder. 
                                         DirFound = True

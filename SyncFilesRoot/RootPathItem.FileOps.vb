@@ -269,7 +269,6 @@ Partial Friend Class RootPathItem
 						' is empty.
 						.HostName = Server.AgentAccessName
 						If String.IsNullOrEmpty(.HostName) Then
-							'BUG #110469551 COMMENTS: 29 SPIns16522
 							'* Default to hostname
 							.HostName = Server.ServerName
 						End If
@@ -567,7 +566,7 @@ Partial Friend Class RootPathItem
 				ArchFileName = PathWithSubstitutions & CurJobItem.SubDir & ActnFileName
 				Dim FileDeletionOptions As New SPIFileRequest2
 				If Not DeleteFile(CurJobItem.SubDir, ActnFileName, FileDeletionOptions) Then
-					'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
+					'* Handle case of another process having locked this file for seamless backups; ignore
 					If cSPI.MELRADEX_ThreadException.ErrNumber <> -2 AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> -3 Then
 						cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 						Exit Sub
@@ -597,7 +596,7 @@ Partial Friend Class RootPathItem
                     ' passes empty options.
                     FileDeletionOptions.CurAttributes = ArchiveVersionInfo(CacheIdx).Attr
                     If Not DeleteFile(CurJobItem.SubDir, VerFileName, FileDeletionOptions) Then
-						'* BUG #98162188: Handle case of another process having locked this file for seamless backups; ignore
+						'* Handle case of another process having locked this file for seamless backups; ignore
 						If cSPI.MELRADEX_ThreadException.ErrNumber <> -2 AndAlso cSPI.MELRADEX_ThreadException.ErrNumber <> -3 Then
 							cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_Delete_file, SPI_Msg(2469), Nothing, ArchFileName, False, ComService.DisplayName(False), False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, "[" & ComService.DisplayName(False) & "]" & ArchFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 							Exit Sub

@@ -205,7 +205,7 @@ Namespace SyncFilesRoot
                             ' A file that fails the file masks is still taken only from the lock
                             ' procedure, only when its name starts with "~$", and only when the
                             ' rule is not NoUnNestMove.
-                            If ForLocking = False Then Continue For 'Fix for SP69389
+                            If ForLocking = False Then Continue For
                             If FileName.StartsWith("~$") = False Then Continue For
                             If (m_Rules(RuleCount).Method = RuleMethods.NoUnNestMove) Then Continue For
                         End If
@@ -270,7 +270,6 @@ Namespace SyncFilesRoot
                                 'we will assume the user wants to operate on all folders at the top of the sub-folder tree,
                                 'which is actually the sub-folders listed in the SUBS= parameter.
                                 'When IncludeExcludeFolderAttributes=Yes, eh?
-                                'SP81252, SP81254, SP81256
                                 IsParentDir = False
                                 Continue For
                             End If
@@ -286,7 +285,6 @@ Namespace SyncFilesRoot
                             'datanote: since we specifically excluded folders with the directory attribute,
                             'we will assume the user wants to not operate on all folders at the top 
                             'of the sub-folder tree.
-                            'SP81252, SP81254, SP81256
                             IsParentDir = False
                             Continue For
                         End If
@@ -542,7 +540,7 @@ Namespace SyncFilesRoot
         End Property
 #End Region
 
-        Public ArchiveRuleId As Integer             ' If destination root is encrypted, we write the second encryption key pass phrase to this Rule ID in the cResource table. (SP63776)
+        Public ArchiveRuleId As Integer             ' If destination root is encrypted, we write the second encryption key pass phrase to this Rule ID in the cResource table.
         ' Restore Version fields
         Public RestoreDate As Date                  ' Date for SmartRestore of Archives
         ' optional migration rule prefixes and suffixes

@@ -199,7 +199,7 @@ Partial Module SyncFiles
 
                     'Clone the Request into LAN request
                     Dim ftLANRequest As FileTaskRequest = ftRequest.Clone(False, True, False)
-                    'If coming from the Retry Queue... then set the Request Row (Bug 5749)
+                    'If coming from the Retry Queue... then set the Request Row
                     ftLANRequest.FileActionsRow = ftRequest.FileActionsRow
                     ftLANRequest.ParentRequestId = Nothing
 
