@@ -25,9 +25,8 @@ Module Globals
 
   Friend DifferMask As FileDifferences
 
-  ' The selected archive version of a file (moved here from the older engine's MSPIFileSync, which
-  ' is out of the build, where it is a structure; RootPathItem keeps one and tests it for Nothing,
-  ' so here it is a class). Its callers test both indexes for < 0 as "none found" (a new one holds none).
+  ' The selected archive version of a file (a class: RootPathItem keeps one and tests it for
+  ' Nothing). Its callers test both indexes for < 0 as "none found" (a new one holds none).
     Public Class ArchiveNativeVersion
         Public VersionCount As Integer              'Number of versions in VersionList
         Public FileCacheIdx As Integer = -1         'Index to archive file list cache

@@ -168,7 +168,7 @@ Namespace SyncFilesRoot
         End Enum
     End Class
 
-    ''' <summary>Bits of Schedules.Flags that the worker tests under these names (value ours, past the 32-bit column's bits, which the first commit's and the SQL flags take).</summary>
+    ''' <summary>Bits of Schedules.Flags that the worker tests under these names (value ours, past the 32-bit column's bits, which MFTEnums.Schedule_Flags and the SQL flags take).</summary>
     <Flags> Friend Enum SyncScheduleFlags As Long
         DisableContinuousLogging = &H2000000000L
     End Enum
