@@ -1183,16 +1183,16 @@ Friend Class JobItemsSet
                     LogEventSeverity = SPIBase.EventSeverity.sev_Warning
                 End If
             End If
-            Dim With_0 As JobStatistics = cProgress.CurrentJobStatistics
+            Dim JobStats As JobStatistics = cProgress.CurrentJobStatistics
 
             Dim ElapsedSeconds As Double = cProgress.JobDuration.TotalSeconds
 
             If SyncRunMode = SyncRunModes.Restore Then
-                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsFolders) & SPI_Msg(SyncFilesMsgId.BackupStatsFolders2), With_0.FoldersAdded.ToString("#,##0"), With_0.FoldersAltered.ToString("#,##0"), With_0.FoldersDeleted.ToString("#,##0"), With_0.FoldersScanned.ToString("#,##0"))
+                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsFolders) & SPI_Msg(SyncFilesMsgId.BackupStatsFolders2), JobStats.FoldersAdded.ToString("#,##0"), JobStats.FoldersAltered.ToString("#,##0"), JobStats.FoldersDeleted.ToString("#,##0"), JobStats.FoldersScanned.ToString("#,##0"))
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
-                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsFiles), cSPI.SPI_FormatByteCount(With_0.BytesCopied), cSPI.SPI_FormatByteCount(BytesDeleted), With_0.FilesAdded.ToString("#,##0"), With_0.FilesReplaced.ToString("#,##0"), With_0.FilesAltered.ToString("#,##0"), With_0.FilesDeleted.ToString("#,##0"), With_0.FilesScanned.ToString("#,##0"))
+                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsFiles), cSPI.SPI_FormatByteCount(JobStats.BytesCopied), cSPI.SPI_FormatByteCount(BytesDeleted), JobStats.FilesAdded.ToString("#,##0"), JobStats.FilesReplaced.ToString("#,##0"), JobStats.FilesAltered.ToString("#,##0"), JobStats.FilesDeleted.ToString("#,##0"), JobStats.FilesScanned.ToString("#,##0"))
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
-                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsWarnings), SyncObjTypeName, With_0.NumWarnings, With_0.NumExceptions)
+                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsWarnings), SyncObjTypeName, JobStats.NumWarnings, JobStats.NumExceptions)
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
 
                 If cSyncCommon.SyncStatus = SyncStsTypes.stsCanceled_Operator Then
@@ -1203,7 +1203,7 @@ Friend Class JobItemsSet
                     If JobSet.RelationAborted Then
                         ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupCanceled) & SPI_Msg(SyncFilesMsgId.BackupDuration), SyncObjTypeName, JobSet.Name, cSPI.SPI_FormatDuration(ElapsedSeconds, False, True))
                         cSPI.SPI_ErrClear()
-                        cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupCancel, ErrMsg,,, False,,, With_0.BytesCopied, ElapsedSeconds)
+                        cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupCancel, ErrMsg,,, False,,, JobStats.BytesCopied, ElapsedSeconds)
                     Else
                         ' These resets happen after UpdateStatusAndReschedule has already used
                         ' both values to decide on a retry, because Completed calls this routine
@@ -1215,7 +1215,7 @@ Friend Class JobItemsSet
                         ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupCancelManual) & SPI_Msg(SyncFilesMsgId.BackupCanceledByCmt2), SyncObjTypeName, JobSet.Name, CanceledBy, CanceledFrom, cSPI.SPI_FormatDuration(ElapsedSeconds, False, True))
                         If Len(CancelComment) > 0 Then ErrMsg &= String.Format("Cmt='{0}'", CancelComment)
                         cSPI.SPI_ErrClear()
-                        cSyncCommon.LogEvent(LogEventSeverity, SPIBase.EventCategory.evc_Queue, ErrMsg,,, False,,, With_0.BytesCopied, ElapsedSeconds)
+                        cSyncCommon.LogEvent(LogEventSeverity, SPIBase.EventCategory.evc_Queue, ErrMsg,,, False,,, JobStats.BytesCopied, ElapsedSeconds)
                     End If
                 Else
                     If cProgress IsNot Nothing Then
@@ -1224,7 +1224,7 @@ Friend Class JobItemsSet
                     End If
 
                     ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupComplete) & SPI_Msg(SyncFilesMsgId.BackupDuration), SyncObjTypeName, JobSet.Name, cSPI.SPI_FormatDuration(ElapsedSeconds, False, True))
-                    cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupOK, ErrMsg,,, False,,, With_0.BytesCopied, ElapsedSeconds)
+                    cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupOK, ErrMsg,,, False,,, JobStats.BytesCopied, ElapsedSeconds)
                 End If
             ElseIf SyncRunMode <> SyncRunModes.Preview Then ' normal operations path
                 JobSet.WriteStatistics(BytesDeleted, BytesTransmitted, SourceBytes, SourceBytesForDelta, LocalDeltaBytes, DeltaModeBytes, Nothing, False)
@@ -1238,10 +1238,10 @@ Friend Class JobItemsSet
                     EOJAlertRecord.Message &= String.Format("Statistics for Job: {0}", Name)
                 End If
 
-                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.JobStatsFolders), SyncObjTypeName, With_0.FoldersAdded, With_0.FoldersAltered, With_0.FoldersDeleted, With_0.FoldersScanned)
+                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.JobStatsFolders), SyncObjTypeName, JobStats.FoldersAdded, JobStats.FoldersAltered, JobStats.FoldersDeleted, JobStats.FoldersScanned)
                 EOJAlertRecord.Message &= vbCrLf & ErrMsg
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
-                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.JobStatsFiles), SyncObjTypeName, cSPI.SPI_FormatByteCount(With_0.BytesCopied), cSPI.SPI_FormatByteCount(BytesDeleted), With_0.FilesAdded, With_0.FilesReplaced, With_0.FilesAltered, With_0.FilesDeleted, With_0.FilesScanned)
+                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.JobStatsFiles), SyncObjTypeName, cSPI.SPI_FormatByteCount(JobStats.BytesCopied), cSPI.SPI_FormatByteCount(BytesDeleted), JobStats.FilesAdded, JobStats.FilesReplaced, JobStats.FilesAltered, JobStats.FilesDeleted, JobStats.FilesScanned)
                 EOJAlertRecord.Message &= vbCrLf & ErrMsg
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
                 If SyncObjType = SyncObjectTypes.Monitor Then
@@ -1250,13 +1250,13 @@ Friend Class JobItemsSet
                     EOJAlertRecord.Message &= vbCrLf & ErrMsg
                     cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
                 End If
-                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.JobStatsWarnings), SyncObjTypeName, With_0.NumWarnings, With_0.NumExceptions, cSPI.SPI_FormatByteCount(BytesTransmitted))
+                ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.JobStatsWarnings), SyncObjTypeName, JobStats.NumWarnings, JobStats.NumExceptions, cSPI.SPI_FormatByteCount(BytesTransmitted))
                 EOJAlertRecord.Message &= vbCrLf & ErrMsg
                 cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, ErrMsg,,,,,,,,)
                 ' Job statistics are handed to the server log agent only when it already exists
                 ' and no reconnect is pending.
                 If cSyncCommon.ServerLogAgent IsNot Nothing AndAlso Not cSyncCommon.MustConnectToServerLogAgent Then
-                    cSyncCommon.JobStatistics = With_0
+                    cSyncCommon.JobStatistics = JobStats
                 End If
 
                 If cSyncCommon.SyncStatus = SyncStsTypes.stsCanceled_Operator Then
@@ -1264,7 +1264,7 @@ Friend Class JobItemsSet
                         ErrMsg = String.Format(SPI_Msg(SyncFilesMsgId.BackupCanceled) & SPI_Msg(SyncFilesMsgId.BackupDuration), SyncObjTypeName, JobSet.Name, cSPI.SPI_FormatDuration(ElapsedSeconds, False, True))
                         EOJAlertRecord.Message &= vbCrLf & ErrMsg
                         cSPI.SPI_ErrClear()
-                        cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Queue, ErrMsg,,, False,,, With_0.BytesCopied, ElapsedSeconds)
+                        cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Queue, ErrMsg,,, False,,, JobStats.BytesCopied, ElapsedSeconds)
                     Else
                         AnyRelationAborted = False
                         JobPathsInvalidated = 0
@@ -1274,7 +1274,7 @@ Friend Class JobItemsSet
                         If Len(CancelComment) > 0 Then ErrMsg &= String.Format(" Cmt='{0}'", CancelComment)
                         EOJAlertRecord.Message &= vbCrLf & ErrMsg
                         cSPI.SPI_ErrClear()
-                        cSyncCommon.LogEvent(LogEventSeverity, SPIBase.EventCategory.evc_Queue, ErrMsg,,, False,,, With_0.BytesCopied, ElapsedSeconds)
+                        cSyncCommon.LogEvent(LogEventSeverity, SPIBase.EventCategory.evc_Queue, ErrMsg,,, False,,, JobStats.BytesCopied, ElapsedSeconds)
                     End If
                     cProgress.ForceAllStatus()
                     cProgress.StartInitTask("Job Canceled", True)    ' starts off the bar
@@ -1286,11 +1286,11 @@ Friend Class JobItemsSet
                     cProgress.ForceAllStatus()
                     cProgress.StartInitTask("Job Completed", True)  ' fill the rest of the bar
                     EOJAlertRecord.Message &= vbCrLf & ErrMsg
-                    cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupOK, ErrMsg,,, False,,, With_0.BytesCopied, ElapsedSeconds)
+                    cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupOK, ErrMsg,,, False,,, JobStats.BytesCopied, ElapsedSeconds)
                 End If
             Else ' preview mode, not a real run
-                If With_0.NumWarnings > 0 Then
-                    cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsWarnings), SyncObjTypeName, With_0.NumWarnings, With_0.NumExceptions))
+                If JobStats.NumWarnings > 0 Then
+                    cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Statistics, String.Format(SPI_Msg(SyncFilesMsgId.BackupStatsWarnings), SyncObjTypeName, JobStats.NumWarnings, JobStats.NumExceptions))
                     If cSyncCommon.SyncStatus = SyncStsTypes.stsCanceled_Operator Then
                         If Len(CanceledBy) = 0 Then CanceledBy = "System"
                         If Len(CanceledFrom) = 0 Then CanceledFrom = MachineName.LocalMachine.ComputerName
@@ -1298,7 +1298,7 @@ Friend Class JobItemsSet
                         CancelMsg = String.Format("Preview canceled: {0}, by {1} on {2}. Duration {3}. ", JobSet.Name, CanceledBy, CanceledFrom, cSPI.SPI_FormatDuration(ElapsedSeconds, False, True))
                         If Len(CancelComment) > 0 Then CancelMsg &= String.Format("Cmt='{0}'", CancelComment)
                         cSPI.SPI_ErrClear()
-                        cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Queue, CancelMsg, , , , , , With_0.BytesCopied, ElapsedSeconds)
+                        cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_Queue, CancelMsg, , , , , , JobStats.BytesCopied, ElapsedSeconds)
                     Else
                         cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Info, SPIBase.EventCategory.evc_BackupOK, SPI_Msg(SyncFilesMsgId.PreviewCompleted, {JobSet.Name, cSPI.SPI_FormatDuration(ElapsedSeconds, False, True)}))
                     End If
@@ -1313,7 +1313,7 @@ Friend Class JobItemsSet
                     End Using
                 End If
             End If
-            With_0 = Nothing
+            JobStats = Nothing
 
 
             If Len(EOJAlertRecord.Message) > 0 Then
@@ -1635,12 +1635,12 @@ Friend Class JobItemsSet
                     ' Last-run figures are recorded only for runs without aborted relations or
                     ' invalidated paths.
                     If Not AnyRelationAborted AndAlso JobPathsInvalidated = 0 Then
-                        Dim With_1 As JobStatistics = cProgress.CurrentJobStatistics
-                        psched.LastNumFilesScanned = With_1.FilesScanned + With_1.FoldersScanned
-                        psched.LastNumFiles = With_1.FilesAdded + With_1.FilesAltered + With_1.FilesDeleted + With_1.FilesReplaced + With_1.FoldersAdded + With_1.FoldersAltered + With_1.FoldersDeleted
+                        Dim JobStats As JobStatistics = cProgress.CurrentJobStatistics
+                        psched.LastNumFilesScanned = JobStats.FilesScanned + JobStats.FoldersScanned
+                        psched.LastNumFiles = JobStats.FilesAdded + JobStats.FilesAltered + JobStats.FilesDeleted + JobStats.FilesReplaced + JobStats.FoldersAdded + JobStats.FoldersAltered + JobStats.FoldersDeleted
                         psched.LastCompleted = DateTime.UtcNow
                         psched.LastDuration = cProgress.JobDuration.TotalSeconds
-                        psched.LastBytesPerSecond = With_1.BytesCopied / (psched.LastDuration + 1)
+                        psched.LastBytesPerSecond = JobStats.BytesCopied / (psched.LastDuration + 1)
                     End If
 
                     If psched.Repeat <> 0 OrElse psched.SchedInterval <> 0 Then
