@@ -1022,8 +1022,7 @@ Friend Class NodeItem
 
     Public ReadOnly Property ParentNodeItem As NodeItem
         Get
-            Dim rtn As NodeItem = m_ParentNodeItem
-            Return rtn
+            Return m_ParentNodeItem
         End Get
     End Property
     ''' <summary>

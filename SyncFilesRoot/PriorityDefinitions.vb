@@ -149,8 +149,7 @@ Friend Class PriorityDefinitions
 
    Public ReadOnly Property Id(Index As Integer) As Integer
       Get
-         Dim lPriorityId As Integer = m_PriorityDefs(Index).PriorityID
-         Return lPriorityId
+         Return m_PriorityDefs(Index).PriorityID
       End Get
    End Property
 
@@ -162,50 +161,43 @@ Friend Class PriorityDefinitions
 
    Public ReadOnly Property MaxNetLoad(Index As Integer) As Byte
       Get
-         Dim lMaxNetLoad As Byte = m_PriorityDefs(Index).MaxNetLoad
-         Return lMaxNetLoad
+         Return m_PriorityDefs(Index).MaxNetLoad
       End Get
    End Property
 
    Public ReadOnly Property EventDelay(Index As Integer) As Double
       Get
-         Dim lEventDelay As Double = m_PriorityDefs(Index).EventDelay
-         Return lEventDelay
+         Return m_PriorityDefs(Index).EventDelay
       End Get
 
    End Property
    Public ReadOnly Property TaskPriority(Index As Integer) As ThreadPriority
       Get
-         Dim lTaskPriority = m_PriorityDefs(Index).TaskPriority
-         Return lTaskPriority
+         Return m_PriorityDefs(Index).TaskPriority
       End Get
    End Property
 
    Public ReadOnly Property NumThreads(Index As Integer) As Integer
       Get
-         Dim lNumThreads As Integer = m_PriorityDefs(Index).NumThreads
-         Return lNumThreads
+         Return m_PriorityDefs(Index).NumThreads
       End Get
    End Property
 
    Public ReadOnly Property Flags(Index As Integer) As Integer
       Get
-         Dim lFlags As Integer = m_PriorityDefs(Index).Flags
-         Return lFlags
+         Return m_PriorityDefs(Index).Flags
       End Get
    End Property
 
    Public ReadOnly Property PriorityMaxBlockSize(Index As Integer) As Integer
       Get
-         Dim lPriorityMaxBlockSize As Integer = m_PriorityDefs(Index).PriorityMaxBlockSize
-         Return lPriorityMaxBlockSize
+         Return m_PriorityDefs(Index).PriorityMaxBlockSize
       End Get
    End Property
 
    Public ReadOnly Property PeakBandwidth(Index As Integer) As Integer
       Get
-         Dim lPeakBandwidth As Integer = m_PriorityDefs(Index).PeakBandwidth
-         Return lPeakBandwidth
+         Return m_PriorityDefs(Index).PeakBandwidth
       End Get
    End Property
 
