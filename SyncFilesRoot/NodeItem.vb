@@ -1974,7 +1974,7 @@ Friend Class NodeItem
 
                                     ActnFlags = ActnFlags Or cCurCacheEntry.ActnFlags
 
-                                    .RootFileHist.Flags = CType(.RootFileHist.Flags Or cCurCacheEntry.HistFlags, ActionPath.FileHistoryFlags)
+                                    .RootFileHist.Flags = .RootFileHist.Flags Or cCurCacheEntry.HistFlags
 
                                     .RootFileHist.ArchiveSelVer = cCurCacheEntry.ArchVersion
                                     .RootFileHist.ArchiveType = cCurCacheEntry.ArchiveType

@@ -419,7 +419,7 @@ Namespace SyncFilesRoot
                             .RootPathId = m_RootPathRow.RootPathId
                             .OrigAttr = 0
                             .OrigModDate = DBDateZero
-                            .RuleNumber = CInt(RuleNo)
+                            .RuleNumber = RuleNo
                             .NextRelDate = NextRelDate
 
                             ' The descriptor stays Nothing when the find data holds no security

@@ -459,7 +459,7 @@ SubFolderExists:
                                             ' Not ForceAttrOff. For example, a ReadOnly source
                                             ' with On = Hidden and Off = ReadOnly expects a copy
                                             ' that is Hidden only.
-                                            If CompareAttr(DestFileHist.Attr, CType(cFileTasks.SourceRootPathForFile.RootFileHist.Attr Or ActnRuleItem.FolderForceAttrOn, WinAPIs.FileAttributes) And Not ActnRuleItem.FolderForceAttrOff, True, OverrideReadOnly) Then
+                                            If CompareAttr(DestFileHist.Attr, (cFileTasks.SourceRootPathForFile.RootFileHist.Attr Or ActnRuleItem.FolderForceAttrOn) And Not ActnRuleItem.FolderForceAttrOff, True, OverrideReadOnly) Then
                                                 DestFileHist.Differ = DestFileHist.Differ Or FileDifferences.eAttr
                                             End If
                                         End If
@@ -471,7 +471,7 @@ SubFolderExists:
                                             DestFileHist.Differ = DestFileHist.Differ Or FileDifferences.eAttr
                                         End If
                                     Else
-                                        If CompareAttr(DestFileHist.Attr, CType(cFileTasks.SourceRootPathForFile.RootFileHist.Attr Or ActnRuleItem.ForceAttrOn, WinAPIs.FileAttributes) And Not ActnRuleItem.ForceAttrOff, True, OverrideReadOnly) Then
+                                        If CompareAttr(DestFileHist.Attr, (cFileTasks.SourceRootPathForFile.RootFileHist.Attr Or ActnRuleItem.ForceAttrOn) And Not ActnRuleItem.ForceAttrOff, True, OverrideReadOnly) Then
                                             DestFileHist.Differ = DestFileHist.Differ Or FileDifferences.eAttr
                                         End If
                                     End If

@@ -361,7 +361,7 @@ Namespace SyncFilesRoot
                                 .NewCreateDate = SPIBase.DBDateZero
                             End If
                             If .NewCreateDate = SPIBase.DBDateZero Then
-                                .NewCreateDate = CDate(Date.UtcNow)
+                                .NewCreateDate = Date.UtcNow
                             End If
 
                             ' originDate is the later of the destination's modification and create
@@ -388,7 +388,7 @@ Namespace SyncFilesRoot
                             ' pushed strictly past it. For example, with originDate at 10:00:05
                             ' and the current time at 10:00:03, the result is 10:00:07.
                             If SourceDate <= originDate Then
-                                .NewCreateDate = CDate(Date.UtcNow)
+                                .NewCreateDate = Date.UtcNow
                                 If .NewCreateDate <= originDate Then
                                     .NewCreateDate = CDate(originDate.AddSeconds(2))
                                 End If

@@ -334,7 +334,7 @@ Partial Friend Class SyncWatch
                     ' Retry counts are reset for every initialized relation before
                     ' LoadQueuedRetriesForJobSet runs, so retries left from an earlier run start
                     ' again at zero. The Where clause skips rows that are already zero.
-                    cSyncDBAccess.ExecuteSqlCommand(CType(DB, SureSyncEntities), "Update QueuedScans Set RetryCount=0, OpenRetryCount=0 " +
+                    cSyncDBAccess.ExecuteSqlCommand(DB, "Update QueuedScans Set RetryCount=0, OpenRetryCount=0 " +
                                                         " Where RelationId=@P0 " +
                                                         " and (RetryCount<>0 or OpenRetryCount<>0)",
                                                         JobItem.RelationId)

@@ -623,7 +623,7 @@ Friend Class VolumeInfo
           .Rules = Nothing
           .StartJournalId = m_JournalId
           ' Zero is sent unless the caller asked to start from NextUSNtoRead.
-          .StartUSN = CType(If(UseNextUSNtoRead, NextUSNtoRead, 0), Long)
+          .StartUSN = If(UseNextUSNtoRead, NextUSNtoRead, 0)
           .StopUSN = StopJournalUSN
 
           ' A reduced queue size is requested for large jobs: over 1,000,000 files scanned or a
