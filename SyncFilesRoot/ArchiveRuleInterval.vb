@@ -10,13 +10,13 @@ Public Class ArchiveRuleInterval : Implements IDisposable
   ''' <summary>
   ''' Weeks, months and years are fixed lengths of 604,800, 2,592,000 and 31,536,000 seconds.
   ''' </summary>
-  Friend Const Seconds1Week As Double = 86400 * 7
-  Friend Const Seconds1Month As Double = 86400 * 30
-  Friend Const Seconds1Year As Double = 86400 * 365
+  Friend Const Seconds1Week As Double = SecondsPerDay * 7
+  Friend Const Seconds1Month As Double = SecondsPerDay * 30
+  Friend Const Seconds1Year As Double = SecondsPerDay * 365
   ''' <summary>
   ''' This is 1,576,800,000 seconds, the cap used by IntervalEndNumGroups.
   ''' </summary>
-  Private Const Seconds50Years As Double = 86400 * 365 * 50
+  Private Const Seconds50Years As Double = SecondsPerDay * 365 * 50
 
   Private m_RuleIntervalRow As SyncSQLDBLib.ArchiveRuleInterval
   Private _IntervalUnitList As List(Of IntervalUnit)
@@ -132,7 +132,7 @@ Public Class ArchiveRuleInterval : Implements IDisposable
       ' CInt rounds half to even. For example, 45 days under IG_Months is 3,888,000 / 2,592,000 =
       ' 1.5 and gives 2, while 10 days under IG_Weeks is about 1.43 and gives 1.
       If (IvlFlags And ArchiveRuleInterval_Flags.IG_Days) <> 0 Then
-        Return CInt(IvlEnd / 86400)
+        Return CInt(IvlEnd / SecondsPerDay)
       ElseIf (IvlFlags And ArchiveRuleInterval_Flags.IG_Weeks) <> 0 Then
         Return CInt(IvlEnd / Seconds1Week)
       ElseIf (IvlFlags And ArchiveRuleInterval_Flags.IG_Months) <> 0 Then
@@ -140,7 +140,7 @@ Public Class ArchiveRuleInterval : Implements IDisposable
       ElseIf (IvlFlags And ArchiveRuleInterval_Flags.IG_Years) <> 0 Then
         Return CInt(IvlEnd / Seconds1Year)
       Else
-        Return CInt(IvlEnd / 86400)
+        Return CInt(IvlEnd / SecondsPerDay)
       End If
     End Get
   End Property

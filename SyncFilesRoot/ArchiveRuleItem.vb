@@ -91,7 +91,7 @@ Public Class ArchiveRuleItem : Implements IDisposable
     Get
       ' CInt rounds half to even. For example, 129,600 seconds is 1.5 days and gives 2, and
       ' 216,000 seconds is 2.5 days and also gives 2.
-      Return CInt(m_ArchiveRuleRow.ArchiveRetention / 86400) 'end of interval in days
+      Return CInt(m_ArchiveRuleRow.ArchiveRetention / SecondsPerDay) 'end of interval in days
     End Get
   End Property
 #End Region

@@ -1047,7 +1047,7 @@ Partial Module SyncFiles
                 If ftRequest.OpenRetryDelay = 30 Then
                     'Only produce errors to protection file system or when we wait for the backup time. 
                     If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Forcing 8 minute delay for retry. ", True, True)
-                    ftRequest.OpenRetryDelay = 8 * 60
+                    ftRequest.OpenRetryDelay = 8 * SecondsPerMinute
                 End If
                 ttlRetryTime = Date.UtcNow.AddSeconds(ftRequest.OpenRetryDelay)
                 ftRequest.Flags = ftRequest.Flags And Not FileTaskRequest.RequestFlags.WaitForSQLTransBackup
@@ -1272,7 +1272,7 @@ Partial Module SyncFiles
                 If ftRequest.OpenRetryDelay = 30 Then
                     'Only produce errors to protection file system or when we wait for the backup time. 
                     If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg("Forcing 8 minute delay for retry. ", True, True)
-                    ftRequest.OpenRetryDelay = 8 * 60
+                    ftRequest.OpenRetryDelay = 8 * SecondsPerMinute
                 End If
                 ttlRetryTime = Date.UtcNow.AddSeconds(ftRequest.OpenRetryDelay)
             End If
