@@ -220,11 +220,11 @@ Friend Class AppInitializeSyncFiles
             '
             If cSPI.cSPILog.LogIsOpen() Then
                ' The old folder is captured before LogStop so the restart message can name it.
-               Dim SameSubFolder As String = If(cSPI.cSPILog.LogFolder, "")
+               Dim OldLogFolder As String = If(cSPI.cSPILog.LogFolder, "")
                cSPI.cSPILog.LogStop()
                cSPI.cSPILog.LogFolder = stg
                cSPI.cSPILog.LogStart(True, True, 0)
-               cSPI.cSPILog.InsertMsg("Trace restarted because location changed from path=" & SameSubFolder, True, True)
+               cSPI.cSPILog.InsertMsg("Trace restarted because location changed from path=" & OldLogFolder, True, True)
             Else
                cSPI.cSPILog.LogFolder = stg
             End If

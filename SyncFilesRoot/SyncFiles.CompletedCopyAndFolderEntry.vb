@@ -16,16 +16,16 @@ Namespace SyncFilesRoot
 Partial Module SyncFiles
 
 	Friend Function TotalNumberOfVolumes(ByVal RelId As Integer) As Integer
-		Static PriorSuffix As Integer
+		Static PriorRelId As Integer
 		Static PriorResult As Integer
 		Static PriorData As Boolean
 
 		' The cache resets only when the object type is not a job and the relation id changes. For
 		' jobs, the first total computed is returned on every later call, whatever RelId is
 		' passed.
-		If SyncObjType <> SPIEnums.SyncObjectTypes.Job AndAlso RelId <> PriorSuffix Then
+		If SyncObjType <> SPIEnums.SyncObjectTypes.Job AndAlso RelId <> PriorRelId Then
 			'.  reset the static variables.
-			PriorSuffix = RelId
+			PriorRelId = RelId
 			PriorData = False
 		End If
 		'.  Cache the supoort result for performance.
@@ -44,15 +44,15 @@ Partial Module SyncFiles
 	End Function
 
 	Friend Function HasRemovableDrive(ByVal RelId As Integer) As Boolean
-		Static PriorSuffix As Integer
+		Static PriorRelId As Integer
 		Static PriorResult As Boolean
 		Static PriorData As Boolean
 
 		' Same reset rule as TotalNumberOfVolumes. Each function keeps its own static cache, so
 		' one can be stale while the other is fresh.
-		If SyncObjType <> SPIEnums.SyncObjectTypes.Job AndAlso RelId <> PriorSuffix Then
+		If SyncObjType <> SPIEnums.SyncObjectTypes.Job AndAlso RelId <> PriorRelId Then
 			'.  reset the static variables.
-			PriorSuffix = RelId
+			PriorRelId = RelId
 			PriorData = False
 		End If
 		'.  Cache the supoort result for performance.
