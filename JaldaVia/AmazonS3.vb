@@ -6,8 +6,8 @@ Imports MELRADEXFileIOShared
 Imports Amazon.S3.Model
 
 ''' <summary>
-''' The Amazon S3 account of a path: its keys and its region (written from the file-IO service's
-''' callers, like AzureStorageAccountProfile beside it).
+''' The Amazon S3 account of a path: its keys and its region, like AzureStorageAccountProfile
+''' beside it.
 ''' </summary>
 Public Class AmazonS3Profile
     ''' <summary>The secret access key.</summary>
@@ -19,10 +19,10 @@ Public Class AmazonS3Profile
 End Class
 
 ''' <summary>
-''' The S3 objects of the file-IO service (missing from the first commit; written from its callers
-''' in 016 FileTask and FileIOItem) on the AWS SDK: bucket and object existence, deletes, and the
-''' streams that an item reads or writes. A path's root begins with its bucket; the rest of the
-''' root, the subfolder and the file name make the object's key.
+''' The S3 objects of the file-IO service (016 FileTask and FileIOItem use them) on the AWS SDK:
+''' bucket and object existence, deletes, and the streams that an item reads or writes. A path's
+''' root begins with its bucket; the rest of the root, the subfolder and the file name make the
+''' object's key.
 ''' </summary>
 Public Class AmazonS3
     Private Const ModuleName As String = "AmazonS3"
