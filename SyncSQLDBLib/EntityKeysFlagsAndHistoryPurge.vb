@@ -81,9 +81,9 @@ End Class
 ' asks for it), and the deletes that purge it in the background.
 Partial Public Class SureSyncEntities
     ''' <summary>
-    ''' The root paths whose history purge is pending: marked for delete (the first commit's
-    ''' RootPath_Flags.RootIsBeingDeleted) while FileHistories still holds rows of them. ProgId is
-    ''' the program that asks (MELRADEXProgramIds); every program sees the same pending purges.
+    ''' The root paths whose history purge is pending: marked for delete
+    ''' (MFTEnums.RootPath_Flags.RootIsBeingDeleted) while FileHistories still holds rows of them.
+    ''' ProgId is the program that asks (MELRADEXProgramIds); every program sees the same pending purges.
     ''' </summary>
     Public Function HistPurgeNeeded(ByVal ProgId As Integer) As IQueryable(Of RootPath)
         Dim Marked As Integer = PelneVex.MFTEnums.RootPath_Flags.RootIsBeingDeleted
@@ -129,7 +129,7 @@ Partial Public Class SyncSQLDB
 End Class
 
 ' Bits of RootPaths.Flags that the worker tests by these names
-' (values ours, on bits of the 32-bit column that the first commit's RootPath_Flags and the
+' (values ours, on bits of the 32-bit column that MFTEnums.RootPath_Flags and the
 ' worker's other root flags leave free).
 <Flags> Public Enum RootPaths_Flags As Integer
     ''' <summary>A row added for the relation that is not one of its roots yet.</summary>
