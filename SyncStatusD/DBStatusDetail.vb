@@ -1,6 +1,6 @@
 ' The status window's two grid tables, as DetailDisplay fills and reads them: the files being
 ' copied (one row per file and set of destinations) and the locked files (one row per computer,
-' folder and file). A typed DataSet, written from those callers.
+' folder and file). A typed DataSet.
 Public Class DBStatusDetail
     Inherits DataSet
 

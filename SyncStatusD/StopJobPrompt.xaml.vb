@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Asks how to stop the job (Stop Job): stop the current step or the whole job, or keep it running,
-''' with the reason sent along and whether it stops for good. Written from DetailDisplay's Stop Job
-''' command, which sends the answer as a Cancel (or CancelJob) command.
+''' with the reason sent along and whether it stops for good. DetailDisplay's Stop Job command
+''' shows it and sends the answer as a Cancel (or CancelJob) command.
 ''' </summary>
 Class StopJobPrompt
 

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Starts or stops the running job's trace (Start Trace): sends the job an alter-trace command with
 ''' its trace request through the status service, as the worker takes it (its log, and memory
-''' statistics when asked). Written from DetailDisplay's trace command.
+''' statistics when asked). DetailDisplay's trace command opens it.
 ''' </summary>
 Class TraceOptions
 
