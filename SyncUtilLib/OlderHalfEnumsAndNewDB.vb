@@ -2,10 +2,9 @@ Imports System.Data.Common
 Imports MELRADEXLicenseLib4
 Imports SyncDBLib
 
-' Names that the older (SPI) half of the utility uses and that nothing in the repo holds, written
-' from their callers (031). Message numbers follow the names where a name carries one; the
-' others are numbers beyond the first commit's (the message catalogue is not in the repo, so any
-' of them reads "Undefined Msg: N" until it is).
+' Names that the older (SPI) half of the utility uses. Message numbers follow the names where a
+' name carries one; the others are ours, numbers beyond those the code names (the message
+' catalogue is not in the repo, so any of them reads "Undefined Msg: N").
 
 ''' <summary>Alert texts by message number (SPI_Msg(SE.SPIAlertMsg3231) = SPI_Msg(3231)).</summary>
 Friend Enum SE As Integer
@@ -100,9 +99,8 @@ Partial Public Class MELRADEXSyncUtil
     End Function
 End Class
 
-' Members of the utility that its conversions and checks call and that no file in the repo holds,
-' written from those callers: the new database's set-up and the copies of the control and
-' schedule tables, which come first in every conversion.
+' Members of the utility that its conversions and checks call: the new database's set-up and the
+' copies of the control and schedule tables, which come first in every conversion.
 Partial Public Class MELRADEXSyncUtil
 
     ''' <summary>
@@ -110,7 +108,7 @@ Partial Public Class MELRADEXSyncUtil
     ''' schema, control values and priorities), then makes sure the default priorities are there.
     ''' CreateDefaults is True for a database created for use (ValidateDB) and False for the target
     ''' of a copy; both get the same starting rows, which the copies then replace. Returns True
-    ''' once the database is set up. A Jet file's tables have no creator in the repo.
+    ''' once the database is set up. A Jet file's tables are not created: it throws NotSupportedException.
     ''' </summary>
     Private Function InitializeNewDB(ByVal CreateDefaults As Boolean) As Boolean
         Dim RoutineIdentifier As Integer
