@@ -226,7 +226,7 @@ Partial Public Class MELRADEXSyncUtil
 
                     Try
                         If LCase(DBName2) <> LCase(OldDBName) Then
-                            '2016-Feb-11: MELRADEX 23290:  Replication Requires Backup plan for SQL.  This is a server configuration issue and doesn't stop us from continuing
+                            '2016-Feb-11: Replication Requires Backup plan for SQL.  This is a server configuration issue and doesn't stop us from continuing
                             'Try renaming the logical DB file but wrapped in a try/catch so we can recover (dev will need to manually rename the logical DB name)
                             Cmd = "Alter Database [" & Replace(OldDBName, "]", "]]") & "] "
                             Cmd = Cmd & "Modify File(Name='" & Replace(DBName2, "'", "''") & "', NewName='" & Replace(OldDBName, "'", "''") & "') "
@@ -337,7 +337,7 @@ Partial Public Class MELRADEXSyncUtil
                 Try
                 SQLConnect.Open()
 
-                '2017-Feb-16  MELRADEX 23835 - We need to add a check for an existing database before we overwrite the current one
+                '2017-Feb-16  We need to add a check for an existing database before we overwrite the current one
                 Dim DBList As DataTable = SQLConnect.GetSchema("DataBases")
                 ' Names are compared case-insensitively and only the first match is examined.
                 ' CopyData is cleared only when the existing database opens and has no tables.
