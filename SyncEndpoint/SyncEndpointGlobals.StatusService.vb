@@ -71,7 +71,7 @@ Partial Module SyncEndpointGlobals
                 SubscribeRequest.JobId = Guid.Empty
                 SubscribeRequest.RequestorGroups = GetClientSecurityGroups()
 
-                ' There is a bug in the status subscribe code when multiple clients try subscribing at exactly the same time (Mantis 3905)
+                ' There is a bug in the status subscribe code when multiple clients try subscribing at exactly the same time
                 ' Because our status subscription request is still result in an error (even though it works correctly, only the first request is an error)
                 ' ignoring the subscription, eventually we settle down so we will just ignore the error result here
                 Try
