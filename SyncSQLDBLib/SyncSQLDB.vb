@@ -274,8 +274,7 @@ SkipTheLock:
 
     Public Function SaveChanges(ByVal EntitiesContext As SureSyncEntities) As Integer
         Dim CallerInfo As String = SPICommon.StackFrame(True, 2)
-        Dim Result As Integer = WelreRix.EntityHelper.SaveChanges(EntitiesContext, DBProviderConnectionString, CallerInfo)
-        Return Result
+        Return WelreRix.EntityHelper.SaveChanges(EntitiesContext, DBProviderConnectionString, CallerInfo)
     End Function
 
     ''' <summary>
@@ -417,8 +416,7 @@ SkipTheLock:
 
     Public Function ExecuteSqlCommand(ByVal EntitiesContext As SureSyncEntities, ByVal sql As String, ByVal ParamArray parameters() As Object) As Integer
         Dim CallerInfo As String = SPICommon.StackFrame(True, 2)
-        Dim Result As Integer = WelreRix.EntityHelper.ExecuteSqlCommand(EntitiesContext, sql, DBProviderConnectionString, CallerInfo, parameters)
-        Return Result
+        Return WelreRix.EntityHelper.ExecuteSqlCommand(EntitiesContext, sql, DBProviderConnectionString, CallerInfo, parameters)
     End Function
 
     Public Function ControlValueGet(ByVal ItemName As String, ByVal DefaultValue As String) As String
