@@ -128,8 +128,7 @@ Partial Public Class MELRADEXSyncUtil
     ''' <returns></returns>
     Private Function DblQuotes(ByRef SQLString As String) As String
         ' For example, "it's" becomes "it''s" for use inside a quoted SQL literal.
-        Dim retStr As String = Replace(SQLString, "'", "''")
-        Return retStr
+        Return Replace(SQLString, "'", "''")
     End Function
 
 #End Region
