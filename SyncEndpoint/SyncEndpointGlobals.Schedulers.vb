@@ -42,7 +42,7 @@ Partial Module SyncEndpointGlobals
             Next
             If SchedItem Is Nothing Then
                 Dim NewConfig = ServiceSet.clsSPIComConfig.FindOrCreateServiceConfig(ServiceItem.ComServerName, "",
-                CType(32, PelneVex.MFTEnums.AgentConfig_Flags),
+                PelneVex.MFTEnums.AgentConfig_Flags.Defaulted,
                 SPIComConfigLib.BindingTypes.WcfIPCDuplex,
                 SPIComConfigLib.EncryptionTypes.Both, 0,
                 PelneVex.MFTEnums.Server_ServiceConfigsFlags.None)
@@ -145,7 +145,7 @@ Partial Module SyncEndpointGlobals
                                 g_SyncEndpointWindow.PopUpDisplayTime, SPI_Msg(5355), System.Windows.Forms.ToolTipIcon.Info, BalloonTip.TipTypes.ConnectStateChanged, "")
                 End If
             Catch ex As Exception
-                cSPI.SPI_ErrAttach(0, "", True, False, -1, False, CType(0, DorleTra.MELRADEXCommon.EventSeverity), CType(0, DorleTra.MELRADEXCommon.EventCategory), ex, "")
+                cSPI.SPI_ErrAttach(0, "", True, False, -1, False, DorleTra.MELRADEXCommon.EventSeverity.Event_None, DorleTra.MELRADEXCommon.EventCategory.None, ex, "")
                 SchedItem.ReportedAsConnected = False
                 SchedItem.ToolTipMessage = String.Format(SPI_Msg(5717),
                                         SchedItem.ComService.DisplayName(False)) & DorleTra.MELRADEXException.MELRADEX_ExceptionMessage(ex)

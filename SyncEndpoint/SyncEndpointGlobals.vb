@@ -152,9 +152,9 @@ Partial Friend Module SyncEndpointGlobals
             SvrList = ServiceSet.clsSPIComConfig.ServiceConfigList()
             Dim ss As ServiceConfig
             For Each ss In SvrList
-                ' Only entries with the 128 bit set in Flags become scheduler items; all others
+                ' Only entries with the scheduler bit set in Flags become scheduler items; all others
                 ' are skipped.
-                If (CInt(ss.Flags) And 128) <> 0 Then
+                If (CInt(ss.Flags) And MFTEnums.Server_ServiceConfigsFlags.Flg_ScheduleSync) <> 0 Then
                     Dim newItem As SchedulerServiceItem
                     Dim bAdded As Boolean = False
                     SyncLock g_Servers
@@ -169,7 +169,7 @@ Partial Friend Module SyncEndpointGlobals
                         Next
                     End SyncLock
                     If Not bAdded Then
-                        Dim comService As ComServiceItem = ServiceSet.FindOrCreateServiceItem(ss.ComputerName, "", CType(32, MFTEnums.AgentConfig_Flags))
+                        Dim comService As ComServiceItem = ServiceSet.FindOrCreateServiceItem(ss.ComputerName, "", MFTEnums.AgentConfig_Flags.Defaulted)
                         newItem = New SchedulerServiceItem(ss, comService)
                         NewList.Add(newItem)
                         If cSPI.cSPILog.LogIsActive Then
