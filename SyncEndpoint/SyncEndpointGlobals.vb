@@ -154,7 +154,7 @@ Partial Friend Module SyncEndpointGlobals
             For Each ss In SvrList
                 ' Only entries with the scheduler bit set in Flags become scheduler items; all others
                 ' are skipped.
-                If (CInt(ss.Flags) And MFTEnums.Server_ServiceConfigsFlags.Flg_ScheduleSync) <> 0 Then
+                If (ss.Flags And MFTEnums.Server_ServiceConfigsFlags.Flg_ScheduleSync) <> 0 Then
                     Dim newItem As SchedulerServiceItem
                     Dim bAdded As Boolean = False
                     SyncLock g_Servers
