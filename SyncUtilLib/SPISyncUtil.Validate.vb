@@ -314,9 +314,9 @@ KeepTrying:
                             ' Yes clears bit 4 so the form creates a new database; No sets it so
                             ' the form opens an existing one.
                             If bPrompt = MsgBoxResult.Yes Then
-                                newOptions = newOptions And Not 4
+                                newOptions = newOptions And Not SetPasswordOptions.DisplayForCurrentPassword
                             Else
-                                newOptions = newOptions Or 4
+                                newOptions = newOptions Or SetPasswordOptions.DisplayForCurrentPassword
                             End If
                         End If
 
@@ -324,7 +324,7 @@ KeepTrying:
                         Dim optOpenForm As New OpenDatabase
                         SetWinOwner(optOpenForm)
                         bOpenForm1 = True
-                        If (newOptions And 4) = 0 Then
+                        If (newOptions And SetPasswordOptions.DisplayForCurrentPassword) = 0 Then
                             optOpenForm.CreateNewDB()
                         Else
                             optOpenForm.OpenExistingDB()
