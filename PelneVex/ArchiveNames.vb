@@ -1,5 +1,5 @@
 ' The archive version names that both the worker (009) and the file-IO service (016) read and
-' build (moved here from 009's Globals.vb, so that both reach them).
+' build.
 Namespace Global.PelneVex
 Public Module ArchiveNames
   Public Function ArchiveExtractType(ByVal FileName As String) As MELRADEXEnums.ArchInternalTypes

@@ -1,6 +1,6 @@
 Imports System.Runtime.InteropServices
 
-' Names that the database utility (031 SyncUtilLib) uses and no file of the first commit holds.
+' Names that the database utility (031 SyncUtilLib) uses.
 ' The Win32 crypto declarations and constants are Windows' own (advapi32); the
 ' flag values of the older job tables are not in the repo and are numbered here (bits in order of
 ' first use), so that the copy of an old database compiles.

@@ -1,6 +1,6 @@
 ' AccessFlags, the type that 003's AzureBlobStorage.GetBlobStream
-' takes (its members in the build name none); the two Windows access rights that 016-018 use most,
-' with the Windows SDK's values. Callers that come into the build add the members they name.
+' takes; the two Windows access rights that 016-018 use most,
+' with the Windows SDK's values.
 Namespace Global.PelneVex
 Partial Public Class MELRADEXEnums
   <Flags> Public Enum AccessFlags As Integer

@@ -1,5 +1,5 @@
 ' The names the worker (009, newer engine) uses from the enum
-' library it imports as SPIStdEnumLib, written from its callers. Where MFTEnums already holds the
+' library it imports as SPIStdEnumLib. Where MFTEnums already holds the
 ' same database flag under another name, the member takes that value; the rest are numbered in
 ' turn. WinAPIs members carry the Windows SDK's values and layouts.
 Imports System.Runtime.InteropServices
@@ -490,7 +490,7 @@ Public Class SureSyncEnums
     ptNoDates = MFTEnums.RootPath_Flags.NoDates
     ptPermissions = MFTEnums.RootPath_Flags.Permissions
     ptSuprsVolCheck = MFTEnums.RootPath_Flags.SuprsVolCheck
-    ' RootPaths.Flags is a 32-bit column: the names that the first commit's RootPath_Flags holds
+    ' RootPaths.Flags is a 32-bit column: the names that MFTEnums.RootPath_Flags holds
     ' take its bits; the rest are ours (those past bit 31 never match a row's flags).
     DeleteRequested = MFTEnums.RootPath_Flags.RootIsBeingDeleted
     FileScanFinished = &H1000000L
@@ -518,9 +518,9 @@ Public Class SureSyncEnums
     Flags_None = 0
     Flags_TraceJob = MFTEnums.Schedule_Flags.TraceJob
     Flags_WriteFileStatistics = MFTEnums.Schedule_Flags.WriteFileStatistics
-    ' Schedules.Flags is a 32-bit column: the names that the first commit's Schedule_Flags holds
+    ' Schedules.Flags is a 32-bit column: the names that MFTEnums.Schedule_Flags holds
     ' take its bits (and Flags_EnterpriseEdition the bit MakeJobBusy tests as 16777216); the SQL
-    ' backup bits and the custom SQL backup take bits that the first commit leaves free; the rest
+    ' backup bits and the custom SQL backup take bits that MFTEnums.Schedule_Flags leaves free; the rest
     ' are ours past bit 31 (only ever cleared or never set by the worker).
     Flags_AtlantaProEdition = &H100000000L
     Flags_CancelAtIntervalEnd = MFTEnums.Schedule_Flags.CancelCopiesAtIntervalEnd

@@ -444,7 +444,7 @@ Partial Public Class MELRADEXEnums
 End Class
 
 ' The file-IO item's (016/017 FileIOItem) Win32 calls, as Windows declares them, and the records
-' it keeps beside a file's data (written from their callers: the record layouts are ours).
+' it keeps beside a file's data (the record layouts are ours).
 Partial Public Class WinAPIs
   ''' <summary>
   ''' The header of one record in an archive simulation or a saved security stream: the kind of
