@@ -1,4 +1,4 @@
-' Members of MELRADEXCommon that its other files use and none of them declares.
+' A field of MELRADEXCommon that its other files use.
 Partial Public Class MELRADEXCommon
 
     ''' <summary>The program's folder, cached by MELRADEX_GetAppPath.</summary>

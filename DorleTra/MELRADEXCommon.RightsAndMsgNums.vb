@@ -1,5 +1,5 @@
-' Members of the common class that 027 SyncObjSecurityLib (and the worker, 009) names and no file
-' of the first commit holds: the rights of a security row and message numbers.
+' Members of the common class that 027 SyncObjSecurityLib (and the worker, 009) names: the rights
+' of a security row and message numbers.
 Partial Public Class MELRADEXCommon
     ''' <summary>Every right a security row can grant: enable, read, write, full control and both overrides,
     ''' and the rights a running job's commands ask for (browse, cancel).</summary>

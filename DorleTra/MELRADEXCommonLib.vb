@@ -36,12 +36,11 @@ Partial Public Class MELRADEXCommon
         SyncEndpoint = 9
         MFTHub = 10
         MELRADEXSyncWeb = 11
-        ' Names that the status hub (020) reads; numbers beyond the first commit's.
+        ' Names that the status hub (020) reads; numbers ours.
         Maestro = 12
         SyncScheduler = 13
         SyncSchedulerJobServiceBusOffline = 14
-        ' Names that the licence library (025) uses: two older spellings, then numbers beyond the
-        ' first commit's.
+        ' Names that the licence library (025) uses: two older spellings, then numbers ours.
         Sync = SureSync
         MigPro = MigratePro
         ServeredPlus = 15
@@ -140,8 +139,7 @@ Partial Public Class MELRADEXCommon
         MELRADEXComService9 = 54
         SQLProtect9 = 55
         SyncEndpoint9 = 56
-        ' Names that the service base (002) and the status hub (020) read; numbers beyond the
-        ' first commit's.
+        ' Names that the service base (002) and the status hub (020) read; numbers ours.
         FileMover = 60
         FileMoverPlus = 61
         FileMoverStandard = 62
@@ -156,7 +154,7 @@ Partial Public Class MELRADEXCommon
         SyncEndpoint = SyncEndpoint9
         Unknown = None
         ' Names that the licence library (025) uses: older spellings, then the licensed products
-        ' and add-ons on numbers beyond the first commit's.
+        ' and add-ons; numbers ours.
         NoProduct = None
         NoSet = None
         MIGPRO = MigratePro
@@ -273,8 +271,7 @@ Partial Public Class MELRADEXCommon
         Website = 21
         Communications = 22
         ClientAgentConfig = 23
-        ' Programs that the status hub (020) names as subscribers and publishers; numbers beyond
-        ' the first commit's.
+        ' Programs that the status hub (020) names as subscribers and publishers; numbers ours.
         AppHost = 100
         AutoIngestWizard = 101
         AutomateStateService = 102
