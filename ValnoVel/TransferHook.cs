@@ -2,7 +2,7 @@ namespace ValnoVel
 {
 	/// <summary>
 	/// The state of one transfer, written by FCClient's transfer thread and polled by its caller.
-	/// Written from ITransferHook and its callers: FCClient sets _ErrorCode, the file-IO service
+	/// FCClient sets _ErrorCode, the file-IO service
 	/// (MELRADEXFileCatalyst) reads the hook and cancels through the property "canceled", which
 	/// is the same flag as Cancelled. ErrorCode starts at 0; the caller stops on any other value.
 	/// Strings start empty, as FCClient's own string settings do.
