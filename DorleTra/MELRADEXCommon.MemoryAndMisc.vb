@@ -64,7 +64,7 @@ Partial Public Class MELRADEXCommon
         ' the user memory that follows it.
         If Marker.MarkerString <> "MELRADEX_MemoryMarkr" OrElse
            Marker.MarkerInt <> &H12345678 OrElse
-           CType(Marker.ptrUserMemory, IntPtr) <> ptrAfterMemory Then
+           Marker.ptrUserMemory <> ptrAfterMemory Then
             cMELRADEXLog.InsertMsg("Memory prefix is corrupted. " & System.Environment.NewLine & MELRADEX_DumpMemory(ptrBuffer, MarkerSize), True, True)
             Throw New ApplicationException(String.Format("Memory prefix is corrupted at 0x{0:x}", CType(ptrAfterMemory, Long)))
         End If
@@ -74,7 +74,7 @@ Partial Public Class MELRADEXCommon
         ' The suffix must be a field-for-field copy of the prefix, GUID included, so a write past
         ' the end of the user buffer changes at least one field.
         If suffixMarker.MemoryGUID <> Marker.MemoryGUID OrElse
-           CType(suffixMarker.ptrUserMemory, IntPtr) <> CType(Marker.ptrUserMemory, IntPtr) OrElse
+           suffixMarker.ptrUserMemory <> Marker.ptrUserMemory OrElse
            suffixMarker.MarkerString <> Marker.MarkerString OrElse
            suffixMarker.MarkerInt <> Marker.MarkerInt OrElse
            suffixMarker.UserBuffSize <> Marker.UserBuffSize Then

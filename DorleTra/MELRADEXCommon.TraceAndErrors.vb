@@ -766,13 +766,13 @@ Partial Public Class MELRADEXCommon
 		' 1/1/1900, so 1/1/1900 01:30 gives 5400. After 2000 only the time of day counts.
 		' Everything else counts from 1/3/1900, so 1/5/1900 00:00:10 gives 172810.
 		If DateVal < #1/1/1900# Then
-			Return CDbl(DateVal.Subtract(DateTime.MinValue).TotalSeconds) '== (DateVal - DateTime.MinValue).TotalSeconds
+			Return DateVal.Subtract(DateTime.MinValue).TotalSeconds '== (DateVal - DateTime.MinValue).TotalSeconds
 		ElseIf DateVal < #1/3/1900# Then
-			Return CDbl(DateVal.Subtract(#1/1/1900#).TotalSeconds) '== (DateVal - #1/1/1900#).TotalSeconds
+			Return DateVal.Subtract(#1/1/1900#).TotalSeconds '== (DateVal - #1/1/1900#).TotalSeconds
 		ElseIf DateVal > #1/1/2000# Then
 			Return DateVal.TimeOfDay.TotalSeconds
 		Else
-			Return CDbl(DateVal.Subtract(#1/3/1900#).TotalSeconds) '== (DateVal - #1/3/1900#).TotalSeconds)
+			Return DateVal.Subtract(#1/3/1900#).TotalSeconds '== (DateVal - #1/3/1900#).TotalSeconds)
 		End If
 	End Function
 

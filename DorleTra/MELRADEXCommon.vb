@@ -49,7 +49,7 @@ Partial Public Class MELRADEXCommon
     ''' The stored value therefore depends on the machine's time zone at the time the class is
     ''' first used.
     ''' </summary>
-    Public Shared ReadOnly MinFileTime As Long = CDate(DBDateZero).ToFileTime
+    Public Shared ReadOnly MinFileTime As Long = DBDateZero.ToFileTime
     ''' <summary>
     ''' This upper bound, 12/31/2099, lies beyond both ForeverDate and DBDateSafeMax.
     ''' </summary>
