@@ -353,8 +353,7 @@ Partial Public Class MELRADEXCommon
     Public ReadOnly Property BaseFolderForProduct() As String
         Get
             ' Gives a relative path with a leading backslash, no drive and no trailing backslash.
-            Dim Result As String = "\" & "BravaDor" & "\" & m_ProductName
-            Return Result
+            Return "\" & "BravaDor" & "\" & m_ProductName
         End Get
     End Property
 #End Region

@@ -235,14 +235,12 @@ Partial Public Class MELRADEXCommon
 
   Public Function MELRADEX_WinMajor() As Integer
     ' Returns Windows Major Version
-    Dim iRc As Integer = System.Environment.OSVersion.Version.Major
-    Return iRc
+    Return System.Environment.OSVersion.Version.Major
   End Function
 
   Public Function MELRADEX_WinMinor() As Integer
     ' Returns Windows Minor Version
-    Dim iRc As Integer = System.Environment.OSVersion.Version.Minor
-    Return iRc
+    Return System.Environment.OSVersion.Version.Minor
   End Function
 #End Region
 
