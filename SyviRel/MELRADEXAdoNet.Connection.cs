@@ -415,7 +415,6 @@ namespace SyviRel
 
         public string FormatSQLCommands(string SQL, string[] Params =null, bool ForStoredProcedure = false, object[] ObjParams =null)
         {
-            string r;
             int i;
             string k;
             var S = SQL;
@@ -469,21 +468,18 @@ namespace SyviRel
                     S = Replace(S, "<" + o.ToString() + ">", k);
                 }
             }
-            r = S;
-            return r;
+            return S;
         }
 
         public string SqlLike(string InputStr)
         {
             InputStr = Replace(InputStr, "*", "%");
-            string retval = Replace(InputStr, "?", "_");
-            return retval;
+            return Replace(InputStr, "?", "_");
 
         }
 
         public string SqlRemoveLikeCharacters(string InputStr)
         {
-            string r;
             int n;
             StringBuilder B = new StringBuilder(256);
             {
@@ -500,8 +496,7 @@ namespace SyviRel
                     }
                 }
             }
-            r = B.ToString();
-            return r;
+            return B.ToString();
         }
 
         public string SQLDateTime(DateTime OrigDateAndTime, bool ForParam=false)
