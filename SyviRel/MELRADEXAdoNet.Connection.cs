@@ -416,7 +416,7 @@ namespace SyviRel
         public string FormatSQLCommands(string SQL, string[] Params =null, bool ForStoredProcedure = false, object[] ObjParams =null)
         {
             int i;
-            string k;
+            string ParamText;
             var S = SQL;
             if (m_SQLServer == true) {
                 // For use when MessageDebugAndPresent used to run SQL for debug
@@ -440,32 +440,32 @@ namespace SyviRel
                 S = Replace(S, "<True>", "True");
                 S = Replace(S, "<N>", "");
             }
-            int o = 0;
+            int ParamNumber = 0;
             if (Params != null) {
-                int o1 = UBound(Params, 1);
-                for (i = 0; i <= o1; i++) {
-                    k = Params[i];
-                    o += 1;
+                int LastIndex = UBound(Params, 1);
+                for (i = 0; i <= LastIndex; i++) {
+                    ParamText = Params[i];
+                    ParamNumber += 1;
                     if (ForStoredProcedure) {
-                        S = Replace(S, "'<" + o.ToString() + ">'", k); // QUOTED CHECK MUST BE DONE FIRST
-                        S = Replace(S, "#<" + o.ToString() + ">#", k); // QUOTED CHECK MUST BE DONE FIRST
+                        S = Replace(S, "'<" + ParamNumber.ToString() + ">'", ParamText); // QUOTED CHECK MUST BE DONE FIRST
+                        S = Replace(S, "#<" + ParamNumber.ToString() + ">#", ParamText); // QUOTED CHECK MUST BE DONE FIRST
                     } else {
-                        k = Replace(k, "'", "''");
+                        ParamText = Replace(ParamText, "'", "''");
                     }
-                    S = Replace(S, "<" + o.ToString() + ">", k);
+                    S = Replace(S, "<" + ParamNumber.ToString() + ">", ParamText);
                 }
             } else if (ObjParams != null) {
-                int o1 = UBound(ObjParams, 1);
-                for (i = 0; i <= o1; i++) {
-                    k = MELRADEX_StringFromObj(ObjParams[i]);
-                    o += 1;
+                int LastIndex = UBound(ObjParams, 1);
+                for (i = 0; i <= LastIndex; i++) {
+                    ParamText = MELRADEX_StringFromObj(ObjParams[i]);
+                    ParamNumber += 1;
                     if (ForStoredProcedure) {
-                        S = Replace(S, "'<" + o.ToString() + ">'", k); // QUOTED CHECK MUST BE DONE FIRST
-                        S = Replace(S, "#<" + o.ToString() + ">#", k); // QUOTED CHECK MUST BE DONE FIRST
+                        S = Replace(S, "'<" + ParamNumber.ToString() + ">'", ParamText); // QUOTED CHECK MUST BE DONE FIRST
+                        S = Replace(S, "#<" + ParamNumber.ToString() + ">#", ParamText); // QUOTED CHECK MUST BE DONE FIRST
                     } else {
-                        k = Replace(k, "'", "''");
+                        ParamText = Replace(ParamText, "'", "''");
                     }
-                    S = Replace(S, "<" + o.ToString() + ">", k);
+                    S = Replace(S, "<" + ParamNumber.ToString() + ">", ParamText);
                 }
             }
             return S;
