@@ -72,7 +72,7 @@ namespace ValnoVel
 		private string _FileToTransfer = "";
 		private string _CommandLineArgs = "";
 		private static string codeBase = Assembly.GetExecutingAssembly().CodeBase;
-		private static FileInfo fileinFo = new FileInfo(codeBase.Replace("file:///", string.Empty));
+		private static FileInfo assemblyFileInfo = new FileInfo(codeBase.Replace("file:///", string.Empty));
 		private string _Cookie = "";
 		private bool _CreateNoWindow = true;
 		private int _WindowStyle = 1;
@@ -872,8 +872,8 @@ namespace ValnoVel
 				this.procInfo.UseShellExecute = true;
 				// The jar below is named relative to this directory, so FileCatalystCL.jar must
 				// sit next to this assembly.
-				this.procInfo.WorkingDirectory = fileinFo.DirectoryName;
-				str += fileinFo.DirectoryName + "\n";
+				this.procInfo.WorkingDirectory = assemblyFileInfo.DirectoryName;
+				str += assemblyFileInfo.DirectoryName + "\n";
 
 				this.procInfo.FileName = "java";
 				string prefix = string.Empty;
