@@ -794,33 +794,33 @@ Public Class PriorityQueue(Of T As IComparable(Of T))
 
       li -= 1
       ' last index (after removal)
-      Dim ci As Integer = 0
+      Dim pi As Integer = 0
       ' start at front of pq
 
       Do
-        ' 2ci+1, the left child.
-        Dim rc As Integer = ci << 1 Or 1
+        ' 2pi+1, the left child.
+        Dim ci As Integer = pi << 1 Or 1
         ' left child
-        If rc > li Then
+        If ci > li Then
           Exit Do
         End If
-        Dim cc As Integer = rc + 1
+        Dim rc As Integer = ci + 1
         ' right child
-        If cc <= li AndAlso data(cc).CompareTo(data(rc)) < 0 Then
+        If rc <= li AndAlso data(rc).CompareTo(data(ci)) < 0 Then
           ' if there is a right child, use smaller child
-          rc = cc
+          ci = rc
         End If
         ' Stops once the parent is no larger than its smaller child.
-        If data(ci).CompareTo(data(rc)) <= 0 Then
+        If data(pi).CompareTo(data(ci)) <= 0 Then
           Exit Do
         End If
 
         ' parent is already smaller than children, stop
-        Dim tmp As T = data(ci)
-        data(ci) = data(rc)
-        data(rc) = tmp
+        Dim tmp As T = data(pi)
+        data(pi) = data(ci)
+        data(ci) = tmp
         ' swap parent with child
-        ci = rc
+        pi = ci
       Loop
 
       Return frontItem
@@ -877,15 +877,15 @@ Public Class PriorityQueue(Of T As IComparable(Of T))
         Return True
       End If
       Dim li As Integer = data.Count - 1
-      For ci As Integer = 0 To data.Count - 1
-        Dim rc As Integer = 2 * ci + 1
-        Dim cc As Integer = 2 * ci + 2
+      For pi As Integer = 0 To data.Count - 1
+        Dim lc As Integer = 2 * pi + 1
+        Dim rc As Integer = 2 * pi + 2
 
-        If rc <= li AndAlso data(ci).CompareTo(data(rc)) > 0 Then
+        If lc <= li AndAlso data(pi).CompareTo(data(lc)) > 0 Then
           Return False
         End If
 
-        If cc <= li AndAlso data(ci).CompareTo(data(cc)) > 0 Then
+        If rc <= li AndAlso data(pi).CompareTo(data(rc)) > 0 Then
           Return False
         End If
       Next
