@@ -857,23 +857,23 @@ Partial Public Class MELRADEXCommon
     End Property
     Public Property LogTaskId() As String
         Get
-            Dim log As ThreadStatus
+            Dim Status As ThreadStatus
             ' SyncLock is reentrant for the same thread, so CurrentThreadStatus can take this lock
             ' again inside. Reading the id also refreshes the task log's last-access time.
             SyncLock m_ThreadList
-                log = CurrentThreadStatus
-                If Len(log.LogTaskId) > 0 AndAlso m_TaskLogs.ContainsKey(log.LogTaskId) Then
-                    m_TaskLogs(log.LogTaskId).LogTaskId_LastAccess = DateTime.UtcNow
+                Status = CurrentThreadStatus
+                If Len(Status.LogTaskId) > 0 AndAlso m_TaskLogs.ContainsKey(Status.LogTaskId) Then
+                    m_TaskLogs(Status.LogTaskId).LogTaskId_LastAccess = DateTime.UtcNow
                 End If
             End SyncLock
-            Return log.LogTaskId
+            Return Status.LogTaskId
         End Get
         Set(ByVal value As String)
             '-Thread-safe routine for managing the multi-threaded aspect of this
             '- solves problem of multiple threads using the same threadontext (thread)
             '- variables to store thread-specific values. Old one did not account for
             '- multiple threads using the same thread context id.
-            Dim log As ThreadStatus = CurrentThreadStatus
+            Dim Status As ThreadStatus = CurrentThreadStatus
 
             ' Threads that set the same non-empty id share one MELRADEXLog, created on first use with
             ' the id as its file-name prefix. Clearing the id only detaches this thread; the
@@ -887,15 +887,15 @@ Partial Public Class MELRADEXCommon
                         cLogInfo.cMELRADEXLog.LogFileNamePrefix = value
                         m_TaskLogs.Add(value, cLogInfo)
                     End If
-                    log.cMELRADEXLog = cLogInfo.cMELRADEXLog
+                    Status.cMELRADEXLog = cLogInfo.cMELRADEXLog
                     cLogInfo.LogTaskId_LastAccess = DateTime.UtcNow
                 End SyncLock
-            ElseIf Len(log.LogTaskId) > 0 Then
-                log.cMELRADEXLog = Nothing
+            ElseIf Len(Status.LogTaskId) > 0 Then
+                Status.cMELRADEXLog = Nothing
             End If
 
             ' Nothing is stored as "".
-            log.LogTaskId = If(value, "") ' NOTE: this framework is for per thread usage. CAREFUL MANAGENT OF THIS LogId object is REQUIRED!
+            Status.LogTaskId = If(value, "") ' NOTE: this framework is for per thread usage. CAREFUL MANAGENT OF THIS LogId object is REQUIRED!
         End Set
     End Property
     Public Sub LogTaskIdClose()
