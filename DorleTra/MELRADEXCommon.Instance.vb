@@ -199,7 +199,7 @@ Partial Public Class MELRADEXCommon : Implements IDisposable
     Private Sub UnhandledExceptionHandler(ByVal sender As Object, ByVal args As UnhandledExceptionEventArgs)
         MELRADEX_ErrAttach(0, String.Format("Unhandled Exception, IsTerminating={0}", args.IsTerminating), True, False, -1, False, EventSeverity.Event_AppFail, EventCategory.Exception, CType(args.ExceptionObject, Exception), "")
         ' The message style depends on whether the runtime is already terminating the process.
-        MELRADEX_DebugNotify("", CType(If(args.IsTerminating, QS_TIMER, MsgBoxStyle.Exclamation), MsgBoxStyle), False)
+        MELRADEX_DebugNotify("", If(args.IsTerminating, MsgBoxStyle.Critical, MsgBoxStyle.Exclamation), False)
         DumpWrapTracesForAllTasks()
 
     End Sub

@@ -30,7 +30,7 @@ Partial Public Class MELRADEXCommon
         ' Update flags to indicate completion in progress.
         Dim Answer As String
         ' Make a buffer of null characters.
-        Answer = New String(ControlChars.NullChar, QS_PAINT)
+        Answer = New String(ControlChars.NullChar, 32)
 
         ' Get languageID.
         GetLocaleInfo(LocaleDefaultType.LOCALE_USER_DEFAULT, LocaleTypes.LOCALE_ILANGUAGE, Answer, Len(Answer))
@@ -44,7 +44,7 @@ Partial Public Class MELRADEXCommon
         LocaleSubLangId = CInt(LocaleLangId \ 1024)
 
         ' Get 24 hr clock flag.          
-        Answer = New String(ControlChars.NullChar, QS_PAINT)
+        Answer = New String(ControlChars.NullChar, 32)
         ' Only the first character is read. It must be a digit, because CDbl of a null character
         ' throws.
         GetLocaleInfo(LocaleDefaultType.LOCALE_USER_DEFAULT, LocaleTypes.LOCALE_ITIME, Answer, Len(Answer))
@@ -53,13 +53,13 @@ Partial Public Class MELRADEXCommon
         Locale24HrClock = CBool(CDbl(Left(Answer, 1)) = 1)
 
         ' Get Time Separator to use.
-        Answer = New String(ControlChars.NullChar, QS_PAINT)
+        Answer = New String(ControlChars.NullChar, 32)
         GetLocaleInfo(LocaleDefaultType.LOCALE_USER_DEFAULT, LocaleTypes.LOCALE_STIME, Answer, Len(Answer))
         ' Convert C style string to VB string for more convenient use there after.
         LocaleTimeSeparator = Trim$(MELRADEX_CstrToVBstr(Answer))
 
         ' Get Thousands Separator to use.       
-        Answer = New String(ControlChars.NullChar, QS_PAINT)
+        Answer = New String(ControlChars.NullChar, 32)
         GetLocaleInfo(LocaleDefaultType.LOCALE_USER_DEFAULT, LocaleTypes.LOCALE_STHOUSAND, Answer, Len(Answer))
         ' Convert C style string to VB string for more convenient use there after.
         sThousand = Trim$(MELRADEX_CstrToVBstr(Answer))
@@ -226,7 +226,7 @@ Partial Public Class MELRADEXCommon
         MELRADEX_LocaleInitialize()
 
         ' Initialize
-        Dim ResultsSB As New Text.StringBuilder(QS_HOTKEY)
+        Dim ResultsSB As New Text.StringBuilder(128)
 
         ' Days requested and duration is big enough to justify them
         If Duration > 86400 AndAlso ShowDays Then
@@ -716,7 +716,7 @@ Partial Public Class MELRADEXCommon
         End If
         ' HighInt is widened with CLng before the shift, so the shift is done on 64 bits and its
         ' bits are not lost.
-        Return (CLng(HighInt) << QS_PAINT) Or LowULong
+        Return (CLng(HighInt) << 32) Or LowULong
     End Function
 
 
@@ -741,7 +741,7 @@ Partial Public Class MELRADEXCommon
         ' the vacated high bits. The low part below is masked to 0..4294967295 and folded back
         ' into Integer range. Example: LongValue -1 gives a low part of 4294967295, which becomes
         ' LowInt -1 instead of overflowing CInt.
-        HighULong = LongValue >> QS_PAINT
+        HighULong = LongValue >> 32
 
         ' Restore sign bit in high order integer if possible.
         If HighULong > Integer.MaxValue Then

@@ -376,11 +376,11 @@ Partial Public Class MELRADEXCommon
             'Direct .NET says a SID with 2 subauthorities will require 16 characters
             'Our present Windows platforms support up to 15 sub authorities, so
             '   allow for  (15 * 4) + 12  bytes
-            SIDSize = QS_ALLINPUT
+            SIDSize = 255
             ' This buffer comes from MELRADEX_MemoryAllocate, so the Finally block must free it
             ' with MELRADEX_MemoryFree and not with any other free call.
-            UserSIDPtr = MELRADEX_MemoryAllocate(QS_ALLINPUT)
-            NameSize = QS_ALLINPUT
+            UserSIDPtr = MELRADEX_MemoryAllocate(255)
+            NameSize = 255
             NameUnused = New StringBuilder(NameSize)
             Dim wszAccName As String = Environment.MachineName
             Dim ReferencedDomainName As String = Environment.MachineName

@@ -98,7 +98,7 @@ Partial Public Class MELRADEXCommon
 			' path with write access fails with a sharing violation. DeleteOnClose has the OS
 			' remove the file when the last handle closes, which also happens when the process
 			' ends.
-			RetVal = New FileStream(Path, FileMode.Create, FileAccess.ReadWrite, FileShare.Read, QS_TIMER, FileOptions.DeleteOnClose)
+			RetVal = New FileStream(Path, FileMode.Create, FileAccess.ReadWrite, FileShare.Read, 16, FileOptions.DeleteOnClose)
 			cMELRADEXLog.InsertMsg("MELRADEX_FileLockSet Locked Path=" & Path, True, True)
 		Catch ex As DirectoryNotFoundException
 			' DirectoryNotFoundException derives from IOException, so this Catch must stay ahead

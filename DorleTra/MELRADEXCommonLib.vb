@@ -1115,8 +1115,8 @@ Partial Public Class MELRADEXCommon
         ''' shorter one fails to marshal.
         ''' </summary>
         Public Sub Initialize()
-            ReDim StandardName(QS_PAINT - 1)
-            ReDim DaylightName(QS_PAINT - 1)
+            ReDim StandardName(32 - 1)
+            ReDim DaylightName(32 - 1)
         End Sub
     End Structure
 
