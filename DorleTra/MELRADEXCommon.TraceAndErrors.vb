@@ -165,7 +165,7 @@ Partial Public Class MELRADEXCommon
 			' Wakes on timeout or on any queued input. Without ReturnOnAnyEvent the loop pumps
 			' messages and waits again for the rest of the time; with it, the first wake ends the
 			' sleep.
-			MsgWaitForMultipleObjectsEx(0, IntPtr.Zero, TimeLeft, QS_ALLINPUT, 2)
+			MsgWaitForMultipleObjectsEx(0, IntPtr.Zero, TimeLeft, QS_ALLINPUT, MWMO_ALERTABLE)
 		Loop Until ReturnOnAnyEvent
 	End Sub
 
