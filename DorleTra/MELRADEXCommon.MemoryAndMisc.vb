@@ -122,7 +122,7 @@ Partial Public Class MELRADEXCommon
     Public Function MELRADEX_MemoryReport() As String
         MELRADEX_MemoryReport = ""
         Dim Indent As Integer
-        Dim Result As New StringBuilder(FORMAT_MESSAGE_FROM_SYSTEM)
+        Dim Result As New StringBuilder(4096)
         Try
             Indent = MELRADEXEnter("MELRADEXCommon.MELRADEX_MemoryReport", EnterExitTraceLevels.Normal)
             With Result
@@ -455,7 +455,7 @@ Partial Public Class MELRADEXCommon
 
         'At this point, both arrays are not Nothing and are the same length
         Dim AllEntriesMatch As Boolean = True
-        If Array1.Length > EVENTLOG_AUDIT_FAILURE Then
+        If Array1.Length > 10 Then
             ' The parallel branch has no early exit. Every pair is compared, and any mismatch
             ' clears the shared flag.
             Parallel.For(0, Array1.Length, Sub(LoopVariant)

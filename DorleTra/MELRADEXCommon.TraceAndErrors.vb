@@ -557,7 +557,7 @@ Partial Public Class MELRADEXCommon
 		Try
 			StackLevels = cMELRADEX.MELRADEXEnter("MELRADEXCommon." & Reflection.MethodBase.GetCurrentMethod().Name)
 
-			Dim sBuffer As New StringBuilder(FORMAT_MESSAGE_FROM_SYSTEM)
+			Dim sBuffer As New StringBuilder(4096)
 			' Only the low 16 bits are decoded, so a value such as &H80070002 becomes 2.
 			APIErrorCode = Math.Abs(APIErrorCode And &HFFFF)
 			' Zero decodes to an empty string; Exit Try still runs the Finally.
