@@ -4,7 +4,7 @@ Imports DorleTra
 Imports MELRADEXFileIOShared
 
 ' The file-IO connection that the worker (009) opens to each agent, and
-' the calls it makes through it, written from the worker's callers. Folder listings, volume, path
+' the calls it makes through it. Folder listings, volume, path
 ' and server information travel as the service's FindData, VolumeInfo, PathInfo and ServerInfo file
 ' tasks; a SQL browse as its Browse call, whose result comes back through the callback.
 Partial Public Class ComServiceItem

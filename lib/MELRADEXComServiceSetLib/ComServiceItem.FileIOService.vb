@@ -5,7 +5,7 @@ Imports MELRADEXComConfigLib
 Imports MELRADEXFileIOShared
 
 ' What 016's FileIOService and FileTask use of the
-' set and its items, written from their callers. An agent's file-IO service keeps, per computer
+' set and its items. An agent's file-IO service keeps, per computer
 ' that connects to it, the callback channels of that computer's sessions (SaveOperationContext);
 ' requests and completed requests go back to a computer through its callback when it has one for
 ' the request's SourceId, else through this program's own connection to its service. Completed

@@ -9,7 +9,7 @@ Partial Public Class ComServiceSet
 End Class
 
 ' What the worker keeps per agent for its lock list and names in
-' its traces, and its calls to the agent's journal and file-IO services, written from its callers.
+' its traces, and its calls to the agent's journal and file-IO services.
 Partial Public Class ComServiceItem
     ''' <summary>Lock changes waiting to go to this agent's journal service.</summary>
     Public Property PendingLockStatus As New List(Of LockStatus)

@@ -13,7 +13,7 @@ Imports DorleTra
   <DataMember()> Public ErrorCode As Integer
 End Class
 
-' ---- Members of the file-IO data that 016/017 use (types from their callers). ----
+' ---- Members of the file-IO data that 016/017 use. ----
 
 Partial Public Class ActionPath
   <Flags()> Public Enum FlagValues As Long

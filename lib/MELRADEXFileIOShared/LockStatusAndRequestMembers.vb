@@ -1,5 +1,5 @@
 ' The members of the contracts that the worker (009, newer engine)
-' reads and sets, written from its callers.
+' reads and sets.
 
 ''' <summary>What the worker's lock list names of each lock: the agent that holds it, the job and its root.</summary>
 Partial Public Class LockStatus

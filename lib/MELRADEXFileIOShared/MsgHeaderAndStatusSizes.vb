@@ -29,8 +29,7 @@ Public Class MELRADEXMsgHeader(Of T)
     End Function
 End Class
 
-' Members of the status hub's data that 020 (its older SPIStatus files joined in) reads and the
-' contracts did not yet hold.
+' Members of the status hub's data that 020 reads.
 
 ''' <summary>The size of a contract object as the channel serializes it (DataContractSerializer).</summary>
 Friend Module ContractSize

@@ -1,5 +1,5 @@
-' Types that the callers name in declarations but whose members no caller in the build uses yet
-' (their users, 009, 016 and 017, do not compile yet).
+' Contract types that the services and their callers name (the members of MELRADEXCredentials and
+' MELRADEXSerialized lie in the files beside this one), and the file versions of a browse.
 
 
 
