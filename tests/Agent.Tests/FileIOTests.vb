@@ -94,7 +94,7 @@ Public Class FileIOTests
     Public Sub StatusAndPathInfo()
         Assert.NotNull(Service.GetIOServiceStatus())
 
-        ' The PathInfo request is dispatched to ProcessPathInfo (issue 14).
+        ' The PathInfo request is dispatched to ProcessPathInfo.
         Dim IsLocal As Boolean
         Dim ex As MELRADEXException = Nothing
         Dim Info = Service.GetFilePathInfo(WinPath(m_Folder), IsLocal, False, False, 0, 0, "", 0, "", "", ex)
