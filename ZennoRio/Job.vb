@@ -3,8 +3,7 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXFileIOShared
 
-' Missing from the first commit; written from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
-' one client job of the journal service, with its queue of requests, its roots and the connection
+' One client job of the journal service, with its queue of requests, its roots and the connection
 ' that its answers go back through.
 ''' <summary>
 ''' A job that sends the journal service requests. Requests (RequestMonitor and RequestTrace) are

@@ -4,8 +4,7 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXFileIOShared
 
-' Missing from the first commit; written from its callers (MELRADEXFileJrnl, the journal bus):
-' the service's table of the files that the jobs hold locked, filled from the jobs' lock lists.
+' The service's table of the files that the jobs hold locked, filled from the jobs' lock lists.
 ''' <summary>
 ''' One per process. Keeps, per job, the locks that the job's lock-list blocks report: a
 ''' NewFullLockList block replaces the job's locks, a Closed entry removes its lock, any other

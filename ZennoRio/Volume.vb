@@ -4,8 +4,7 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 Imports MELRADEXFileIOShared
 
-' Missing from the first commit; written from its callers (MELRADEXFileJrnl, JournalIO, RootPath):
-' one journaled volume, found by its drive letter, with the roots that the jobs watch on it and the
+' One journaled volume, found by its drive letter, with the roots that the jobs watch on it and the
 ' Win32 structures of the journal reads.
 ''' <summary>
 ''' A local NTFS/ReFS volume whose change journal the service reads. MELRADEXFileJrnl keeps one
