@@ -5,8 +5,7 @@ Imports EncryptionTypes = MELRADEXComConfigLib.EncryptionTypes
 
 ''' <summary>
 ''' One listening configuration of an agent (an AgentConfigs row of its server): port, binding,
-''' encryption and access name. Missing from the first commit; written from MELRADEXServerItem
-''' and MELRADEXServerSet.
+''' encryption and access name.
 ''' </summary>
 Public Class AgentConfig
   Public ReadOnly Property ServerItem As MELRADEXServerItem
@@ -71,7 +70,7 @@ End Class
 
 ''' <summary>
 ''' One route from an agent (an AgentConnections row): source, routing and destination agents and
-''' the configuration it connects to. Missing from the first commit; written from MELRADEXServerItem.
+''' the configuration it connects to.
 ''' </summary>
 Public Class ConnectionItem
   Public ReadOnly Property ServerItem As MELRADEXServerItem
