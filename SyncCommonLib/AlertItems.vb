@@ -1,7 +1,7 @@
 ''' <summary>
 ''' An alert held in AlertMessage's send and delay queues: the values of its saved Alerts row
 ''' (the row itself leaves the in-memory table once saved) and, when delayed, its expiry time
-''' (UTC). Missing from the first commit; written from AlertMessage.
+''' (UTC).
 ''' </summary>
 Public Class AlertItem
   Public Property AlertId As Integer

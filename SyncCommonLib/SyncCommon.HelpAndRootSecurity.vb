@@ -2,8 +2,8 @@ Imports System.IO
 Imports DorleTra
 
 ' Members of SyncCommon that the database utility's (031 SyncUtilLib) windows
-' and its copy of old RootPaths rows call, written from those callers (the help windows of 025,
-' 026 and 030 call DisplayHelpTopic in the same form).
+' and its copy of old RootPaths rows call (the help windows of 025, 026 and 030 call
+' DisplayHelpTopic in the same form).
 Partial Public Class SyncCommon
 
   ''' <summary>

@@ -7,8 +7,7 @@ Imports MELRADEXComServiceSetLib
 ''' <summary>
 ''' The state one program keeps about the job it runs: the job's ids and status, its error
 ''' counts and levels, the job log (JobLog rows) with the alerts that its entries raise, control
-''' values and the lock-file folder. Missing from the first commit; written from its callers
-''' (009 above all, 022, 024-031).
+''' values and the lock-file folder. Its callers are 009 above all, 022 and 024-031.
 ''' </summary>
 Public Class SyncCommon
   ' The job status (SyncStsTypes) and the other sets of SureSyncEnums, under the names the
@@ -36,9 +35,9 @@ Public Class SyncCommon
     ssschedOnHold = &H1
     ssschedDeleted = SyncDBLib.DBTables.SchedulesRow.FlagsEnum.MaskDeleted
     ssschedHoldCancelsLastInterval = &H4
-    ' &H8 is the first commit's InheritSecurity bit (MFTEnums.Schedule_Flags), which the worker's
-    ' MakeJobBusy reads; the daily termination takes the first commit's DailyTerm bit, and trace
-    ' control (value ours) its trace-details bit.
+    ' &H8 is MFTEnums.Schedule_Flags.InheritSecurity, which the worker's MakeJobBusy reads; the
+    ' daily termination takes Schedule_Flags.DailyTerm, and trace control (value ours)
+    ' Schedule_Flags.TraceDetails.
     ssschedUseDailyTerminateTime = PelneVex.MFTEnums.Schedule_Flags.DailyTerm
     ssschedTraceJob = &H10
     ssschedTraceControl = PelneVex.MFTEnums.Schedule_Flags.TraceDetails
