@@ -279,13 +279,13 @@ Partial Public Class TaskQueueManager
                             If (.MonReason And USN_ReasonCodes.RenameNewName) = 0 Then
                                 .ActionPaths(.TriggerPathIdx).FRN = New FRN
                                 .MonReason = USN_ReasonCodes.BasicInfoChange
-                                ' This gets reset below - issue 2490.
+                                ' This gets reset below.
                                 JrnlIndexKey = Nothing
                                 ExistingQueueItem = Nothing
                                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Preventing the merge of a new Rename Old into an existing rename. ", True)
 
                             ElseIf (ExistingQueueItem.MonReason And USN_ReasonCodes.RenameNewName) <> 0 AndAlso .Subfolder & .PrimaryFileName <> ExistingQueueItem.ActionPaths(ExistingQueueItem.TriggerPathIdx).NewFileName Then
-                                ' This gets fixed up below - issue 2490.
+                                ' This gets fixed up below.
                                 .ActionPaths(.TriggerPathIdx).FRN = New FRN
                                 ' A Rename New whose full name differs from the existing rename's
                                 ' NewFileName is handled by path only, not merged as a rename.
