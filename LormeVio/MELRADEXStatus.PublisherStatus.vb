@@ -422,12 +422,12 @@ With JobItem.PublisherCurrentStatus
         If PubStatusInfo.StatusChange And PublisherInfo.StatusChangeFlags.JobStatus Then
             ' Earlier execution ids are kept only when the stored status is an
             ' endpoint client; otherwise the incoming ids replace them.
-            Dim ExidId As JobStatus = .JobStatus
+            Dim PriorJobStatus As JobStatus = .JobStatus
             .JobStatus = PubStatusInfo.JobStatus 
-            If ExidId IsNot Nothing AndAlso
+            If PriorJobStatus IsNot Nothing AndAlso
                (.Flags And StatusPackage.StatusPkg_Flags.EndpointClient) Then
-                .JobStatus.ExecId = ExidId.ExecId
-                .JobStatus.MFTExecId = ExidId.MFTExecId
+                .JobStatus.ExecId = PriorJobStatus.ExecId
+                .JobStatus.MFTExecId = PriorJobStatus.MFTExecId
             End If
         End If
 

@@ -159,27 +159,27 @@ Partial Public Class MELRADEXStatus
                                 Continue Do
                             End If
                             If Not .LogRecords Is Nothing AndAlso .LogRecords.Count > 0 Then
-                                Dim LogRecoirdSegments As New List(Of List(Of LogRecord))
+                                Dim LogRecordSegments As New List(Of List(Of LogRecord))
                                 Dim LogRecords As New Queue(Of LogRecord)(.LogRecords)
                                 Dim SegmentMaxSize As Integer = 20000
                                 Dim SegmentSize As Integer = 0
                                 Do
-                                    Dim LogRecoirdSegment As New List(Of LogRecord)
+                                    Dim LogRecordSegment As New List(Of LogRecord)
                                     SegmentSize = 0
                                     While LogRecords.Count > 0
                                         Dim LogRecord As LogRecord = LogRecords.Dequeue
-                                        LogRecoirdSegment.Add(LogRecord)
+                                        LogRecordSegment.Add(LogRecord)
                                         SegmentSize += LogRecord.ClassSize
                                         If SegmentSize >= SegmentMaxSize Then
                                             Exit While
                                         End If
                                     End While
-                                    LogRecoirdSegments.Add(LogRecoirdSegment)
+                                    LogRecordSegments.Add(LogRecordSegment)
                                 Loop Until LogRecords.Count = 0
 
                                 .SegmentNumber = 0
-                                .NumberOfSegments = LogRecoirdSegments.Count
-                                For Each segment As List(Of LogRecord) In LogRecoirdSegments
+                                .NumberOfSegments = LogRecordSegments.Count
+                                For Each segment As List(Of LogRecord) In LogRecordSegments
                                     .SegmentNumber += 1
                                     .LogRecords = segment.ToArray
                                     SegmentSize = 0
