@@ -55,7 +55,7 @@ Partial Public Class MELRADEXStatus
 #Region "Subscriber client logic for connecting with the server"
 
     Public Function Subscribe(Request As SubscribeRequest) As MELRADEXExceptionData Implements ISPIStatus.Subscribe
-        Dim m As Integer = CInt(0)
+        Dim m As Integer = 0
         Dim subItem As Subscription = Nothing
         Dim Ex As MELRADEXExceptionData = Nothing
         Dim ClientExpiration As DateTime = t0
