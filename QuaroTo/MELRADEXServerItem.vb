@@ -1520,7 +1520,7 @@ Public Class MELRADEXServerItem
       StackLevel = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ForceNewServerInfo")
       ' Only the server type is cleared. The next UseServer call sees the 0 and queries the server
       ' again.
-      m_SvrInfo.SV_Type = CType(0, SV_101_TYPES)
+      m_SvrInfo.SV_Type = SV_101_TYPES.None
     Catch ex As Exception
       MELRADEX_AssertErrAttach(ex)
       Throw
@@ -1552,7 +1552,7 @@ Public Class MELRADEXServerItem
         '   for a server that runs the communications agent.
         Me.ServersRow.Flags = Me.ServersRow.Flags And Not ServersFlags.FTP
         'Setting the server type to 0 will result in the server information being read again.
-        m_SvrInfo.SV_Type = CType(0, SV_101_TYPES)
+        m_SvrInfo.SV_Type = SV_101_TYPES.None
       End If
       ' A server type of 0 always forces a re-read. Both the constructor and ForceNewServerInfo
       ' leave it at 0 to request one.
@@ -1947,7 +1947,7 @@ Public Class MELRADEXServerItem
       With m_SvrInfo
         .ServerName = ServerName
         .Comment = ""
-        .SV_Type = CType(0, SV_101_TYPES)
+        .SV_Type = SV_101_TYPES.None
         'A value of 0 is returned if the attribute cannot be determined
         .VersionMajor = 0
         .VersionMinor = 0
@@ -2022,7 +2022,7 @@ Public Class MELRADEXServerItem
             .DateChecked = DateTime.UtcNow
             .Flags = .Flags Or ServersFlags.FTP
           ElseIf IsSyncEndpointClient Then
-            m_SvrInfo.SV_Type = CType(SV_101_TYPES.SV_TYPE_WORKSTATION, SV_101_TYPES)
+            m_SvrInfo.SV_Type = SV_101_TYPES.SV_TYPE_WORKSTATION
             m_SvrInfo.VersionMajor = 0
             m_SvrInfo.VersionMinor = 0
             m_SvrInfo.SID = ""
@@ -2034,7 +2034,7 @@ Public Class MELRADEXServerItem
             .Flags = .Flags Or ServersFlags.SyncEndpointClient Or _
                   ServersFlags.SyncEndpointClientEnabled
           ElseIf m_ComService Is Nothing Then
-            m_SvrInfo.SV_Type = CType(0, SV_101_TYPES)
+            m_SvrInfo.SV_Type = SV_101_TYPES.None
             m_SvrInfo.VersionMajor = 0
             m_SvrInfo.VersionMinor = 0
             m_SvrInfo.SID = ""
