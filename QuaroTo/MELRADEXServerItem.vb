@@ -284,8 +284,7 @@ Public Class MELRADEXServerItem
 
   Public ReadOnly Property DisplayName As String
     Get
-      Dim DName As String = ServerName
-      Return DName
+      Return ServerName
     End Get
   End Property
 
@@ -2046,11 +2045,10 @@ Public Class MELRADEXServerItem
           Else
             RaiseEvent GettingServerInfo(Me)
             Dim ee As MELRADEXException = Nothing
-            Dim grr As ServerInfo = Me.ComService.GetServerInfo(Me.ServerName, Me.AgentReg1, Me.AgentReg2, Me.PrivilegesNeeded, ee)
+            Dim gr As ServerInfo = Me.ComService.GetServerInfo(Me.ServerName, Me.AgentReg1, Me.AgentReg2, Me.PrivilegesNeeded, ee)
             If ee IsNot Nothing AndAlso ee.EventSeverity >= EventSeverity.Error Then
               MELRADEX_AssertNotify(ee, String.Format(MELRADEX_Msg(4930), Me.ServerName))
             Else
-              Dim gr As ServerInfo = grr
               If gr.SV_Type Then
                 If gr.VersionMajor > 0 Then
                   If cMELRADEX.cMELRADEXLog.LogIsActive Then _
