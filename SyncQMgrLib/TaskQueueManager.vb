@@ -445,7 +445,7 @@ Partial Public Class TaskQueueManager
 
                 If pathCnt = 0 Then
                     cMELRADEX.MELRADEX_ErrClear()
-                    Request.ex = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(6455), CType(50, EventSeverity), EventCategory.AgentsCom, "")
+                    Request.ex = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(6455), EventSeverity.Event_Warning, EventCategory.AgentsCom, "")
 
                     '**********************************************************************************************************************************************************
                     '** make sure the DelayedRequestQueue is considered after this Request is complete in case there were Move -> Delete sequences that were held up **
@@ -483,7 +483,7 @@ Partial Public Class TaskQueueManager
                             cMELRADEX.MELRADEX_ErrClear()
                             If .ActionPaths(.SourcePathIdx).ActionResult = ActionResults.NodeDisabled OrElse
                                 .ActionPaths(.SourcePathIdx).ActionResult = ActionResults.NodeTypeNotFound Then
-                                .ActionPaths(.SourcePathIdx).ResultEx = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(6456), CType(6, EventSeverity), EventCategory.ConnectionAttempt, "")
+                                .ActionPaths(.SourcePathIdx).ResultEx = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(6456), EventSeverity.Event_Trace, EventCategory.ConnectionAttempt, "")
                             End If
                         End If
 
@@ -538,7 +538,7 @@ Partial Public Class TaskQueueManager
 
             If ComServiceAccessNames.Count = 0 Then
                 cMELRADEX.MELRADEX_ErrClear()
-                Request.ex = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(6457), CType(30, EventSeverity), EventCategory.ConnectionAttempt, "")
+                Request.ex = New MELRADEXException(cMELRADEX, Nothing, 0, MELRADEX_Msg(6457), EventSeverity.Event_Exception, EventCategory.ConnectionAttempt, "")
 
                 Me.FileTaskRequestComplete(Request)
 
