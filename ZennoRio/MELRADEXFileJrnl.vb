@@ -872,7 +872,7 @@ Public Class MELRADEXFileJrnl
                     If NewCallbackSaved Then
                         'This serviceQueueItem will be available to clsSPIjrnl.Response and other. So that
                         'when processing Jrnl requests the client service is inactive flags will be cleared.
-                        Dim clsServiceItem As MELRADEXComServiceSetLib.ComServiceItem = ServiceSet.FindOrCreateServiceItem(RequestorMachine, "", CType(32, PelneVex.MFTEnums.AgentConfig_Flags))
+                        Dim clsServiceItem As MELRADEXComServiceSetLib.ComServiceItem = ServiceSet.FindOrCreateServiceItem(RequestorMachine, "", PelneVex.MFTEnums.AgentConfig_Flags.Defaulted)
                         'This will clear the ServiceIsBusy and ServiceInactive flag so that the clients Response can be sent
                         ServiceSet.AgentConnectionEstablished(clsServiceItem)
                     End If
