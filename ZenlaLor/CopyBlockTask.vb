@@ -1,8 +1,8 @@
 Imports MELRADEXFileIOShared
 
 ''' <summary>
-''' The destination side of a copy whose source task runs on another agent (missing from the first
-''' commit; written from its callers in FileIOService and FileTask). The service keeps one per
+''' The destination side of a copy whose source task runs on another agent (used by FileIOService
+''' and FileTask). The service keeps one per
 ''' origin file task and hands it the CopyBlock requests of that task; when the destination task
 ''' runs in this service, SetupForLocal joins the two and the requests go straight to it.
 ''' A task that sees no traffic for InactivityTimeout is cancelled and dropped.

@@ -4,8 +4,8 @@ Imports PelneVex.WinAPIs
 Imports MELRADEXFileIOShared
 Imports MELRADEXLicenseLib4
 
-' FileIOItem's cloud paths (missing from the first commit; written from its callers in FileTask and
-' the item's own files): an Azure blob or an S3 object opened as the item's stream, and its close.
+' FileIOItem's cloud paths (used by FileTask and the item's own files): an Azure blob or an S3
+' object opened as the item's stream, and its close.
 ' Where a destination cannot keep a file's streams (a blob, an object, an FTP file), its archive
 ' attributes (security descriptor and archive dates) go into its data as MELRADEX_SimStream
 ' records, as SetSecurityDescriptor does for a cloud path. The Azure calls are JaldaVia's

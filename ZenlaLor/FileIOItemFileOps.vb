@@ -5,8 +5,8 @@ Imports PelneVex
 Imports PelneVex.WinAPIs
 Imports MELRADEXFileIOShared
 
-' The file operations of FileIOItem that the first commit calls but lacks (written from their
-' callers in FileIOItem, FileTask and MELRADEXDelta): close, delete, rename, remove a folder, file
+' The file operations of FileIOItem that FileIOItem, FileTask and MELRADEXDelta call: close,
+' delete, rename, remove a folder, file
 ' times, archive dates, NTFS compression, the unchanged-file check, the destination folder and the
 ' backup folder. They keep the class's way: Win32 calls on the item's paths, the Win32 error in
 ' m_LastError, exceptions attached and rethrown unless the item is disposed.

@@ -4,7 +4,7 @@ Imports PelneVex
 Imports PelneVex.WinAPIs
 Imports MELRADEXFileIOShared
 
-' FileIOItem's folder listing (missing from the first commit; written from its callers in FileTask):
+' FileIOItem's folder listing (used by FileTask):
 ' a search started by FindFirstFile and continued by FindNextFile hands back its entries in sets
 ' that fit a message (and FilesToReturn, when set), FindClose ends it, GetFindData describes one
 ' file. Local paths are listed with Windows' FindFirstFile/FindNextFile, FTP paths through

@@ -2,8 +2,8 @@ Imports System.IO
 Imports Microsoft.Win32.SafeHandles
 Imports MELRADEXLicenseLib4
 
-' The part of FileIOItem that the first commit lacks and that its other files, FileTask and the
-' service use (written from those callers): the item's fields that the code reads and sets, the
+' The part of FileIOItem that its other files, FileTask and the
+' service use: the item's fields that the code reads and sets, the
 ' items of the service by id (create, find, dispose), the item's own Dispose, and the item's state as
 ' properties.
 Partial Friend Class FileIOItem

@@ -1,8 +1,8 @@
 Imports System.IO
 Imports PelneVex.WinAPIs
 
-' The part of FileIOItem that the first commit lacks and that FileTask and the item's other files
-' read (written from those callers): where the item stands in the streams of its file. With
+' The part of FileIOItem that FileTask and the item's other files
+' read: where the item stands in the streams of its file. With
 ' BackupRead the open file is a MELRADEXBackupStream of several streams, and positions count
 ' within the current one; otherwise the file is its one data stream.
 Partial Friend Class FileIOItem

@@ -1,8 +1,8 @@
 Imports MELRADEXFileIOShared
 Imports MELRADEXLicenseLib4
 
-' FileIOItem's file utility requests (missing from the first commit; written from their callers in
-' FileTask): a close, plain or successful (CloseSuccess: the rename over the target, security,
+' FileIOItem's file utility requests (called from FileTask): a close, plain or successful
+' (CloseSuccess: the rename over the target, security,
 ' times and attributes), with the item's statistics (GetStatistics), and a new hash of the file
 ' (ReReadForCRC). FileUtility is the same request run through AsyncFileUtility.
 Partial Friend Class FileIOItem

@@ -3,9 +3,9 @@ Imports DorleTra
 Imports MELRADEXComServiceSetLib
 Imports MELRADEXFileIOShared
 
-' The service's entry points that its programs call and the first commit lacks (written from the
-' private FileIORequest that UdpFileIORequest forwards to, the bus relays of 006's SPIIOBus, the
-' browse items of FileIOService.NestedTypes and 010's browse, and the copy status FileTask keeps):
+' The service's entry points that its programs call (beside the private FileIORequest that
+' UdpFileIORequest forwards to, the bus relays of 006's SPIIOBus, the browse items of
+' FileIOService.NestedTypes and 010's browse, and the copy status FileTask keeps):
 ' file tasks, copy progress and SQL browse.
 Partial Public Class FileIOService
 

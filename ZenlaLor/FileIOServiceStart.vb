@@ -3,7 +3,7 @@ Imports System.Runtime.InteropServices
 Imports MELRADEXComConfigLib
 Imports MELRADEXComServiceSetLib
 
-' The part of FileIOService that the first commit lacks (written from its callers: the agent's
+' The part of FileIOService that its callers reach (the agent's
 ' start in 007, the service's own files, FileTask, FileIOItem and ThreadPoolItem): the service
 ' object they reach through cFileIOService, its construction and the start of its host.
 ' Hosted as its own instance (StartService's ServiceHost(Me, ...)), as the journal and status services are.

@@ -1,8 +1,7 @@
 Imports MELRADEXFileIOShared
 
-' Small types of the file-IO service that the first commit names but lacks (written from their
-' callers): a delta copy's needs, one read or write of a FileIOItem stream, and the open flags that
-' the FileCatalyst hook tests.
+' Small types of the file-IO service: a delta copy's needs, one read or write of a FileIOItem
+' stream, and the open flags that the FileCatalyst hook tests.
 
 ''' <summary>The kind of a block in a delta copy's need list (the values of MSRDC's RDCNEED_TYPE).</summary>
 Friend Enum RdcNeedType As Integer

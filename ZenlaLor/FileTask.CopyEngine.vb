@@ -5,8 +5,8 @@ Imports DorleTra.MELRADEXCommon
 Imports MELRADEXComServiceSetLib
 Imports MELRADEXFileIOShared
 
-' FileTask's copy engine, which the first commit lacks (written from its callers in the other
-' FileTask files, the service, CopyBlockTask and DeltaSignatureItem): how a copy request is split
+' FileTask's copy engine (used by the other FileTask files, the service, CopyBlockTask and
+' DeltaSignatureItem): how a copy request is split
 ' into the destinations on this computer and one request per other computer, how those
 ' destinations are opened, written, waited on, paused and resumed, and the threads that serve the
 ' requests other tasks hand to this one (delta needs and blocks, pauses, copy blocks).

@@ -3,8 +3,7 @@ Imports PelneVex
 Imports MELRADEXFileIOShared
 Imports MELRADEXComServiceSetLib
 
-' The request handlers that FileTask.ProcessRequest dispatches to and that the first commit lacks
-' (written from that dispatch, the request and path types, and the handlers beside them): archive
+' Request handlers that FileTask.ProcessRequest dispatches to: archive
 ' entries, files created, opened and closed for a copy, and what the service finds of a path or a
 ' server. File work goes through FileIOItem and the task's own helpers, as in the other handlers.
 Partial Friend Class FileTask

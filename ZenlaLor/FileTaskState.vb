@@ -1,9 +1,9 @@
 Imports System.Threading
 Imports MELRADEXFileIOShared
 
-' The part of FileTask that the first commit lacks and that its other files and the service call:
+' The part of FileTask that its other files and the service call:
 ' its construction, its identity and state, how it is started on a pool thread and how other tasks
-' hand it requests, and its Dispose (written from those callers).
+' hand it requests, and its Dispose.
 Partial Friend Class FileTask
   Private ReadOnly m_JobState As JobStateItem
   ''' <summary>Requests handed over by other tasks of this service (locked on itself).</summary>

@@ -3,8 +3,8 @@ Imports System.Security.Principal
 Imports PelneVex.MELRADEXEnums
 
 ''' <summary>
-''' What the file-IO service keeps per job between requests (missing from the first commit;
-''' written from its callers in FileIOService, FileTask and ThreadPoolItem): the job's ids and
+''' What the file-IO service keeps per job between requests (used by FileIOService, FileTask and
+''' ThreadPoolItem): the job's ids and
 ''' limits, its idle worker threads, the privileges wanted per server, the caller's Windows
 ''' identity, the copy actions in progress and the cancel that is still to be handed back.
 ''' </summary>

@@ -3,8 +3,8 @@ Imports DorleTra
 Imports DorleTra.MELRADEXCommon
 
 ''' <summary>
-''' Runs a job's script for the file-IO service (missing from the first commit; written from its
-''' caller, FileTask.ProcessExecuteScript). The command line's first part (quoted or up to the
+''' Runs a job's script for the file-IO service (called from FileTask.ProcessExecuteScript). The
+''' command line's first part (quoted or up to the
 ''' first space) is the program, the rest its arguments, with environment variables expanded.
 ''' With the request's credentials (Reg1 and Reg2, as the task's thread logs on with them) the
 ''' program runs as that user, otherwise as the service. A time-out of 0 waits for the end however

@@ -6,7 +6,7 @@ Imports PelneVex.WinAPIs
 ''' <summary>
 ''' A file opened with backup semantics, as a Stream of its backup data (the format of Windows'
 ''' BackupRead and BackupWrite: for each stream a WIN32_STREAM_ID header, the stream's name, then
-''' its data). Missing from the first commit; written from its callers (FileIOItem, FileTask).
+''' its data), used by FileIOItem and FileTask.
 ''' Reading goes stream by stream: a read never passes the end of the current stream, the first
 ''' read of a stream returns its header (HeaderBytesInLastBuffer), and positions count within the
 ''' current stream's data. Seeks move within the current stream (BackupSeek); going back means

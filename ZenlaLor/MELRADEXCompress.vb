@@ -2,8 +2,8 @@ Imports Ionic.Zlib
 Imports DorleTra
 
 ''' <summary>
-''' Block compression of a file copy (missing from the first commit; written from its callers in
-''' FileTask.CopyFileBlocks and FileIOItem): the source deflates each stream of a file into the
+''' Block compression of a file copy (used by FileTask.CopyFileBlocks and FileIOItem): the source
+''' deflates each stream of a file into the
 ''' task's target buffers, the destination inflates them back. Built on DotNetZip's zlib codec.
 ''' </summary>
 Friend Class MELRADEXCompress

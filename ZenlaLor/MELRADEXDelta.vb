@@ -3,8 +3,8 @@ Imports MELRADEXFileIOShared
 Imports MELRADEXLicenseLib4
 
 ''' <summary>
-''' The delta copy of a file (missing from the first commit; written from its callers in FileIOItem
-''' and FileTask) on Windows' Remote Differential Compression, the MSRDC library reached through
+''' The delta copy of a file (used by FileIOItem and FileTask) on Windows' Remote Differential
+''' Compression, the MSRDC library reached through
 ''' COM. The source side generates the signatures of its file (StartSignatureGeneration,
 ''' GetSignatureHeaders); the destination side opens the old copy of the file as the seed
 ''' (Open, SeedFile), generates the seed's signatures with the source's parameters

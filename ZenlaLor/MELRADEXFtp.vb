@@ -5,8 +5,8 @@ Imports MELRADEXLicenseLib4
 Imports MELRADEXThrottleLib
 
 ''' <summary>
-''' The FTP/SFTP connections of the file-IO service (the first commit names the class but lacks
-''' it; written from its callers in FileIOItem, FileTask and MELRADEXFileCatalyst): a pool of
+''' The FTP/SFTP connections of the file-IO service (used by FileIOItem, FileTask and
+''' MELRADEXFileCatalyst): a pool of
 ''' connections per server and login (GetFTPConnection, ReleaseFTPConnection), the bandwidth a
 ''' transfer may use (TargetBandWidth), and on a connection the file operations, the check of the
 ''' server's temp folder, and the stream of one transfer (OpenFile, then PrepareForCopy). FTP and

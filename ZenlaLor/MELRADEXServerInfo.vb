@@ -1,8 +1,8 @@
 Imports System.Runtime.InteropServices
 Imports PelneVex.MELRADEXEnums
 
-' The server classes that 016/017 name and the first commit lacks (MELRADEXServerInfo,
-' MELRADEXForceClose), written from their callers. Each calls the Windows API that its job needs
+' The server classes that 016/017 name (MELRADEXServerInfo,
+' MELRADEXForceClose). Each calls the Windows API that its job needs
 ' (mpr, netapi32, advapi32, the RDC library through COM); where Windows is not there the call fails
 ' and the caller's own error path runs.
 
