@@ -425,7 +425,7 @@ Partial Friend Class FileTask
             ' A TransmitDeltas event skips the compare and is cleared, but the path still counts
             ' as verified.
             If ap.ResultEx IsNot Nothing AndAlso ap.ResultEx.EventCategory = EventCategory.TransmitDeltas Then
-              'Test for case 13636. Just skip this hash check to avoid false positives.
+              'Just skip this hash check to avoid false positives.
               blnSkipHashCheck = True
               ap.ResultEx = Nothing
             End If

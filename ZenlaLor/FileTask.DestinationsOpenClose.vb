@@ -418,7 +418,7 @@ Partial Friend Class FileTask
                                 err &= MELRADEXCommonSource.MELRADEX_Msg(470, {cMELRADEX.MELRADEXErr_Description})
                             End If
                             CreatePathEvent(ActnPath, MELRADEXCommon.EventSeverity.Info, MELRADEXCommon.EventCategory.FileNewerThanFileBeingCopied, err, Nothing, Integer.MinValue)
-                            'Issue10543: Do not send 8.3 file errors
+                            ' Do not send 8.3 file errors
                             If Not (Path2.FileNameAndExt.Contains("~") AndAlso Path2.FileNameAndExt.Length = 12) Then
                                 ActnPath.ActionResult = ActionPath.ActionResults.FailedWarn
                             End If
