@@ -54,7 +54,7 @@ Partial Friend Class FileIOItem
         Const RoutineName As String = "WriteBlock"
         Dim lvRetVal As Boolean
         Dim XferRoutine As String
-        Dim Hid As Integer
+        Dim RoutineId As Integer
         Dim StartPos As Integer = 0
         Dim EndPos As Integer = 0
         Dim ArchiveStreamName As String
@@ -68,7 +68,7 @@ Partial Friend Class FileIOItem
 
 
         Try
-            Hid = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, MELRADEXEnums.StackFieldTypes.stkIgnoreFields)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, MELRADEXEnums.StackFieldTypes.stkIgnoreFields)
 
             lvRetVal = False
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("NumBytesToWrite=" & NumBytesToWrite.ToString("n0") & ", " & _
@@ -696,7 +696,7 @@ Partial Friend Class FileIOItem
             End If
         Finally
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("NumBytesWritten=" & NumBytesWritten.ToString("n0") & ", DataBytesWritten=" & DataBytesWritten.ToString("n0"), True, True)
-            cMELRADEX.MELRADEX_RoutinePop(Hid)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return lvRetVal
 
@@ -707,7 +707,7 @@ Partial Friend Class FileIOItem
                                   ByVal FileCopyStatus As MELRADEXFileIOShared.FileActionStatus) As Boolean
         Const RoutineName As String = "ReReadForCRC"
         Dim lvBuffer() As Byte
-        Dim Hid As Integer, LocalNumBytesRead As Integer
+        Dim RoutineId As Integer, LocalNumBytesRead As Integer
         Dim CurBufMax As Integer
         Dim lvRetVal As Boolean
 
@@ -719,7 +719,7 @@ Partial Friend Class FileIOItem
         Try
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = RalveTec.ServiceBus.DefaultBufferedLinesMax
 
-            Hid = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, MELRADEXEnums.StackFieldTypes.stkIgnoreFields)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & RoutineName, MELRADEXEnums.StackFieldTypes.stkIgnoreFields)
             ' Since we will be reading up to 2 MB at a time,
             ' initialize a 2MB byte buffer for CRC reads; for remote reads,
             ' we'll initialize a 1/2 MB+ array
@@ -794,7 +794,7 @@ Partial Friend Class FileIOItem
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Hid)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = CurBufMax
         End Try
         Return lvRetVal

@@ -31,7 +31,7 @@ Partial Public Class FileIOService
 
   Public Function ConnectToService(Type As Integer, AccessName As String, JobId As Guid, JobDisplayId As String, ClientData As FileIOConnectData) As FileIOConnectData Implements IFileIOService.ConnectToService
 
-    Dim Tlv As Integer = 0
+    Dim RoutineId As Integer = 0
     Const ModName As String = "ConnectToService"
 
     Dim FileIOSessionId As String = ""
@@ -72,7 +72,7 @@ Partial Public Class FileIOService
       Else
         cMELRADEX.LogTaskId = ServiceLogTaskId
       End If
-      Tlv = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & ModName)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & ModName)
 
       Dim SourceId As Guid = Nothing
       Dim SessionId As String = ""
@@ -337,8 +337,8 @@ Partial Public Class FileIOService
       If cMELRADEX.cMELRADEXLog.LogIsActive Then
         cMELRADEX.cMELRADEXLog.InsertMsg("Response with GalveZo Version: " & Environment.NewLine & Response.ToString, True)
       End If
-      ' Tlv is still 0 if the log setup throws before the push.
-      cMELRADEX.MELRADEX_RoutinePop(Tlv)
+      ' RoutineId is still 0 if the log setup throws before the push.
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
 
     Return Response

@@ -48,7 +48,7 @@ Partial Public Class FileIOService
     ''' throws to the caller.
     ''' </summary>
     Public Function ExecuteRequest(ByVal Request As RequestTrace) As MELRADEXExceptionData Implements IFileIOService.ExecuteRequest
-        Dim PushStatus As Integer
+        Dim RoutineId As Integer
         Dim ExData As MELRADEXExceptionData = Nothing
         Dim LocalSourceId As System.Guid
         Const RoutineName As String = ModuleName & ".ExecuteRequest"
@@ -56,7 +56,7 @@ Partial Public Class FileIOService
 
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            PushStatus = cMELRADEX.MELRADEX_RoutinePush(RoutineName, PelneVex.MELRADEXEnums.LogDetailLevels.Service)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(RoutineName, PelneVex.MELRADEXEnums.LogDetailLevels.Service)
 
             Dim SourceMachine As String = ""
             Dim SessionId As String = ""
@@ -233,7 +233,7 @@ Partial Public Class FileIOService
                 .Message = MELRADEX_Msg(4911) & .Message
             End With
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PushStatus)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return ExData
@@ -246,7 +246,7 @@ Partial Public Class FileIOService
         ' (JobId isn't used by RequestType.CopyFileBlock tasks.) The actual Terminate of the tasks is async. 
         ' So the entire Cancel will not have completed when this returns. The cancel is forced and never query's
         ' the caller. This is an abnormal termination of the tasks involved.
-        Dim PushStatus As Integer
+        Dim RoutineId As Integer
         Const RoutineName As String = ModuleName & ".CancelJobTasks"
 
         Const TraceFlags As LogDetailLevels = LogDetailLevels.Service Or LogDetailLevels.Minutia
@@ -255,7 +255,7 @@ Partial Public Class FileIOService
         Dim LogMaxSaved As Integer = cMELRADEX.cMELRADEXLog.BufferedLinesMax
         Try
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-            PushStatus = cMELRADEX.MELRADEX_RoutinePush(RoutineName, TraceFlags)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(RoutineName, TraceFlags)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("JobId={0}, SourceId={1}",
                                                       JobId, SourceId))
@@ -336,7 +336,7 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PushStatus)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = LogMaxSaved
         End Try
     End Sub
@@ -348,12 +348,12 @@ Partial Public Class FileIOService
     Private Sub CancelRequest(ByVal RequestId As Guid)
         ' If in FileTask then schedule terminate (return of error result). When that happens the ServiceSet wil call 
         ' the client set which will return the termination to the client.
-        Dim PushStatus As Integer
+        Dim RoutineId As Integer
         Const RoutineName As String = ModuleName & ".CancelRequest"
 
         Const TraceFlags As LogDetailLevels = LogDetailLevels.Service Or LogDetailLevels.Minutia
         Try
-            PushStatus = cMELRADEX.MELRADEX_RoutinePush(RoutineName, TraceFlags)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(RoutineName, TraceFlags)
             Dim FileTaskToCancel As FileTask = Nothing
             SyncLock LockFileTaskPool
                 For Each CurTask In m_FileTaskPool.Values
@@ -392,7 +392,7 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PushStatus)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -411,14 +411,14 @@ Partial Public Class FileIOService
 
 #Region "IDisposable Support"
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        Dim PushStatus As Integer
+        Dim RoutineId As Integer
         If Not Me.disposedValue Then
             If disposing AndAlso IsMELRADEXCommonInitialized Then
                 Dim SaveLogTaskId As String = cMELRADEX.LogTaskId
                 Try
                     cMELRADEX.LogTaskId = ServiceLogTaskId
                     Const RoutineName As String = ModuleName & ".Dispose"
-                    PushStatus = cMELRADEX.MELRADEX_RoutinePush(RoutineName,
+                    RoutineId = cMELRADEX.MELRADEX_RoutinePush(RoutineName,
                                                        LogDetailLevels.Service Or LogDetailLevels.System)
                     ' The terminate flag is set before the host is aborted and the worker threads
                     ' are told to stop.
@@ -494,7 +494,7 @@ Partial Public Class FileIOService
                 Catch ex As Exception
                     MELRADEX_AssertNotify(ex)
                 Finally
-                    cMELRADEX.MELRADEX_RoutinePop(PushStatus)
+                    cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                     cMELRADEX.LogTaskIdClose()
                 End Try
                 ' The caller's log task id is restored after this routine's id has been closed.

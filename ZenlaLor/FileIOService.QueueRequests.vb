@@ -39,10 +39,10 @@ Partial Public Class FileIOService
 #Region "Public Methods"
     'This sub should no longer be necessary once FileTasks terminate themselves and get cleaned up, removing themselves from the dictionary
     Friend Function TerminateCopyBlockTasksForJob(JobState As JobStateItem, SourceId As Guid) As Boolean
-        Dim osPush As Integer
+        Dim RoutineId As Integer
         Dim CopyBlockTaskFound As Boolean
         Try
-            osPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TerminateCopyBlockTasksForJob", MELRADEXCommon.MELRADEXLogFlags.Normal)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TerminateCopyBlockTasksForJob", MELRADEXCommon.MELRADEXLogFlags.Normal)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing CopyBlockTasks for JobDisplayId={JobState.JobDisplayId}, JobId={JobState.JobId}, SourceId={SourceId}", True, True)
             End If
@@ -74,20 +74,20 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(osPush)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return CopyBlockTaskFound
     End Function
 
     Public Sub RemoveRequestFromServiceWaitQueue(request As FileTaskRequest)
-        Dim osPush As Integer
+        Dim RoutineId As Integer
         Try
-            osPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RemoveRequestFromServiceWaitQueue", MELRADEXCommon.MELRADEXLogFlags.Normal)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RemoveRequestFromServiceWaitQueue", MELRADEXCommon.MELRADEXLogFlags.Normal)
             m_ServiceSet.FileIORequestAborted(request.RequestId)
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(osPush)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -101,10 +101,10 @@ Partial Public Class FileIOService
             End If
         End SyncLock
         If IsMELRADEXCommonInitialized Then
-            Dim osPush As Integer
+            Dim RoutineId As Integer
             Try
                 cMELRADEX.LogTaskId = ServiceLogTaskId
-                osPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".m_FileIOTimer_Elapsed", MELRADEXCommon.MELRADEXLogFlags.Normal)
+                RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".m_FileIOTimer_Elapsed", MELRADEXCommon.MELRADEXLogFlags.Normal)
                 Dim LastJobReference As DateTime = DateTime.UtcNow
                 LastJobReference.AddSeconds(-60.0)
 
@@ -179,7 +179,7 @@ Partial Public Class FileIOService
                 SyncLock m_FileIOTimer
                     m_FileIOTimer.Enabled = True
                 End SyncLock
-                cMELRADEX.MELRADEX_RoutinePop(osPush)
+                cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                 cMELRADEX.ThreadRelease()
             End Try
         End If
@@ -456,7 +456,7 @@ Partial Public Class FileIOService
 
 
     Private Sub ReceiveRequestThread()
-        Dim osPush As Integer
+        Dim RoutineId As Integer
         Dim Request As FileTaskRequest = Nothing
         If Len(Thread.CurrentThread.Name) = 0 Then Thread.CurrentThread.Name = "FileIOReceiveRequest"
 #If DEBUG Then
@@ -466,7 +466,7 @@ Partial Public Class FileIOService
         Try
 #End If
         MELRADEXCommonSource.cMELRADEX.LogTaskId = ServiceLogTaskId
-        osPush = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReceiveRequestThread", MELRADEXCommon.MELRADEXLogFlags.Normal)
+        RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReceiveRequestThread", MELRADEXCommon.MELRADEXLogFlags.Normal)
         Do While True
             Try
                 MELRADEXCommonSource.cMELRADEX.LogTaskId = ServiceLogTaskId
@@ -510,7 +510,7 @@ Partial Public Class FileIOService
             MELRADEX_AssertNotify(ex, "", "")
         Finally
 #End If
-        cMELRADEX.MELRADEX_RoutinePop(osPush)
+        cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         cMELRADEX.ThreadRelease()
 #If DEBUG Then
 #Else

@@ -28,7 +28,7 @@ Partial Public Class FileIOService
     Public Overloads Function SetCredentials(Credentials As MELRADEXCredentials) _
         As MELRADEXExceptionData Implements IFileIOService.SetCredentials, IUdpFileIOService.SetCredentials
 
-        Dim CallerLogPoint As Integer
+        Dim RoutineId As Integer
         Dim BufferedLinesMax As Integer
         Dim Result As MELRADEXExceptionData = Nothing
         Dim ClientSessionId As String
@@ -44,7 +44,7 @@ Partial Public Class FileIOService
             ' restores it even when the call fails.
             BufferedLinesMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-            CallerLogPoint = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetCredentials", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetCredentials", -2)
             CallingMachineName = ""
             ClientSessionId = ""
             ServiceItem = ExtractHeaderValues(SourceId, ClientSessionId, CallingMachineName)
@@ -135,7 +135,7 @@ Partial Public Class FileIOService
                 .Message = "SetCredentials request failed. " & .Message
             End With
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(CallerLogPoint)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = BufferedLinesMax
         End Try
         Return Result
@@ -148,7 +148,7 @@ Partial Public Class FileIOService
     Private Sub InitializeDiskThrottling(Drive As String,
                                          DiskThrottleInfo As DiskThrottleInfo)
 
-        Dim CallerLogPoint As Integer
+        Dim RoutineId As Integer
         Dim CategoryName As String
         Dim PerfCounterCat As PerformanceCounterCategory
         Dim InstanceNames() As String
@@ -156,7 +156,7 @@ Partial Public Class FileIOService
         Dim DiskThrottleInfoTemp As DiskThrottleInfo
 
         Try
-            CallerLogPoint = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".InitializeDiskThrottling", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".InitializeDiskThrottling", -2)
             CategoryName = "LogicalDisk"
             If PerformanceCounterCategory.Exists(CategoryName, MachineName.LocalMachine.ComputerName) Then
                 PerfCounterCat = New PerformanceCounterCategory(CategoryName)
@@ -203,7 +203,7 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(CallerLogPoint)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -475,7 +475,7 @@ Partial Public Class FileIOService
     Private Function ConnectToPaths(Request As FileTaskRequest,
                                     JobState As JobStateItem) As Boolean
 
-        Dim CallerLogPoint As Integer
+        Dim RoutineId As Integer
         Dim ResultName As String
         Dim ConnectionsAttempted As Boolean
 
@@ -487,7 +487,7 @@ Partial Public Class FileIOService
 
         ConnectionsAttempted = False
         Try
-            CallerLogPoint = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToPaths", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToPaths", -2)
             For Each ActionPath In Request.ActionPaths.Where(Function(ap) ap IsNot Nothing)
                 With ActionPath
                     ' Only unprocessed, non-FTP paths that belong to this request's server are
@@ -527,7 +527,7 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(CallerLogPoint)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return ConnectionsAttempted
     End Function
@@ -538,7 +538,7 @@ Partial Public Class FileIOService
                                    JobState As JobStateItem) _
         As MELRADEXException
 
-        Dim CallerLogPoint As Integer
+        Dim RoutineId As Integer
         Dim ConnectionResult As MELRADEXException
         Dim UNCPathItem As UNCPathConnection
 
@@ -555,7 +555,7 @@ Partial Public Class FileIOService
 
         UNCPathItem = Nothing
         Try
-            CallerLogPoint = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToPath", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToPath", -2)
             Dim Reg1c As String
             Dim Reg2c As String
             Dim Reg1e As String
@@ -637,7 +637,7 @@ Partial Public Class FileIOService
             If UNCPathItem IsNot Nothing Then _
                 UNCPathItem.ConnectionResult = ConnectionResult
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(CallerLogPoint)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return ConnectionResult
     End Function

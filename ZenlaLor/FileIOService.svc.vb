@@ -21,13 +21,13 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
 
     'Returns Nothing or an exception object describing the error.
     Friend Function ConnectToPathsForJobId(ByVal JobId As Guid) As MELRADEXException
-        Dim PoppedAt As Integer
+        Dim RoutineId As Integer
         Dim MultipleExceptionCodes As MELRADEXException = Nothing
         Try
             ' All connection attempts below run while holding m_LockUNCPathConnections, so two
             ' threads never connect to the same share at once. The Finally releases it on every
             ' exit path, including exceptions.
-            PoppedAt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToPathsForJobId", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ConnectToPathsForJobId", -2)
             'Wait to be the single thread running. Release the lock when we are done.
             Me.m_LockUNCPathConnections.WaitOne()
             Dim ThreadId As Integer = System.Threading.Thread.CurrentThread.ManagedThreadId
@@ -135,7 +135,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
                 MultipleExceptionCodes.AddMessage(result.Message)
             End If
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PoppedAt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             Me.m_LockUNCPathConnections.ReleaseMutex()
         End Try
         Return MultipleExceptionCodes
@@ -167,7 +167,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
         'This code is called from FileIOService.TestOutboundConnection throughout a number of
         'services.  Please consider impacts to multiple services when making further enhancements.
         '****************************************************************************************
-        Dim PoppedAt As Integer
+        Dim RoutineId As Integer
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
             ' Log entries are tagged with the job display id when one is given, otherwise with the
@@ -175,7 +175,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
             If Len(JobDisplayId) > 0 Then cMELRADEX.LogTaskId = JobDisplayId
 
 
-            PoppedAt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TestOutboundConnection", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TestOutboundConnection", -2)
 
             Dim TestOptions As MFTEnums.TestConnection_Options = CType(Options, MFTEnums.TestConnection_Options)
 
@@ -239,7 +239,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
             Dim Err As New MELRADEXExceptionData(ex) With {.ErrNumber = 1010, .EventSeverity = MELRADEXCommon.EventSeverity.Error, .EventCategory = MELRADEXCommon.EventCategory.Service_Port_File, .Message = $"Exception caught testing connection from '{MachineName.LocalMachine.ComputerName}' to '{DestComputerName}'. " & Environment.NewLine & MELRADEXException.MELRADEX_ExceptionMessage(ex)}
             Return Err
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PoppedAt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         'Return immediately with no errors. The results are returned in a separate message.
@@ -258,7 +258,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
         'This code is called from FileIOService.TestOutboundConnection throughout a number of
         'services.  Please consider impacts to multiple services when making further enhancements.
         '****************************************************************************************
-        Dim PoppedAt As Integer
+        Dim RoutineId As Integer
         ' The generated id remains only if the Try below fails before RequestId is copied into the
         ' response.
         Dim response As ConnectionStatus = New ConnectionStatus
@@ -274,7 +274,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
 
         Try
             cMELRADEX.LogTaskId = JobDisplayId
-            PoppedAt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TestOutboundConnection2", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TestOutboundConnection2", -2)
 
             response.ClientMachineName = MachineName.LocalMachine.ComputerName
             response.ConnectionStatus = ConnectionStatus.ConnectionStatuses.TestConnection
@@ -470,7 +470,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
             ' A failure to deliver the callback is only logged, and the requester gets no result.
             MELRADEX_AssertErrAttach(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PoppedAt)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return
@@ -531,13 +531,13 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
     Private Sub CreateOutboundConnectionsToHubs()
         cMELRADEX.LogTaskId = ServiceLogTaskId
 
-        Dim PoppedAt As Integer
+        Dim RoutineId As Integer
         ' Only agents whose local item is marked ClientCreatesConnection make outbound connections
         ' to hubs.
         If Me.m_ServiceSet.LocalServiceItem.ClientCreatesConnection Then
             Try
 
-                PoppedAt = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodBase.GetCurrentMethod().Name, -2)
+                RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodBase.GetCurrentMethod().Name, -2)
 
                 'NOTE: The services in clsMELRADEXComConfig.ServiceConfigs can include named pipes connections if
                 'the configuration archive is being restored on this machine.  In that case, it still connects
@@ -569,7 +569,7 @@ Partial Public Class FileIOService : Inherits MELRADEXServiceBase : Implements I
             Catch ex As Exception
                 MELRADEX_AssertErrAttach(ex, "", "")
             Finally
-                cMELRADEX.MELRADEX_RoutinePop(PoppedAt)
+                cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             End Try
         End If
     End Sub

@@ -28,7 +28,7 @@ Partial Public Class FileIOService
 
 #Region "Private Methdos"
     Private Sub FileIORequest(Request As FileTaskRequest, IsOneWay As Boolean)
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Dim LogLineMax As Integer
         Try
 
@@ -49,7 +49,7 @@ Partial Public Class FileIOService
             ' does not outlast it.
             LogLineMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FileIORequest", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FileIORequest", -2)
 
             SourceMachine = ""
             SessionId = ""
@@ -68,13 +68,13 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = LogLineMax
         End Try
     End Sub
 
     Private Sub DisconnectFromService(JobId As Guid) Implements IFileIOService.DisconnectFromService
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Dim LogLineMax As Integer
         Try
             Dim SourceMachine As String
@@ -85,7 +85,7 @@ Partial Public Class FileIOService
             cMELRADEX.LogTaskId = ServiceLogTaskId
             LogLineMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DisconnectFromService", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DisconnectFromService", -2)
 
             SourceMachine = ""
             SessionId = ""
@@ -115,15 +115,15 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = LogLineMax
         End Try
     End Sub
 
     Private Sub QueueRequestForReturn(RequestToReturn As RequestToReturn)
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Try
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueueRequestForReturn", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueueRequestForReturn", -2)
 
             ' The job-state lock and the pool lock are taken one after the other, never nested
             ' here.
@@ -148,17 +148,17 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Friend Function FileTaskRequestComplete(Request As FileTaskRequest) As MELRADEXException
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Dim RequestToReturn As RequestToReturn
         Dim ex As MELRADEXException = Nothing
         Try
             cMELRADEX.LogTaskId = Request.JobDisplayId
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FileTaskRequestComplete", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FileTaskRequestComplete", -2)
 
             RequestToReturn = New RequestToReturn()
             RequestToReturn.Request = Request
@@ -170,14 +170,14 @@ Partial Public Class FileIOService
             ' This returns Nothing when queuing succeeded.
             ex = cMELRADEX.MELRADEXErr_LastException
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return ex
     End Function
 
     Friend Function SendRequestToRemotes(ByRef Request As FileTaskRequest, ByRef MELRADEXEx As MELRADEXException, ParentSourceId As Guid, ParentSourceAgent As ComServiceItem, Optional ForwardingRequest As Boolean = False) As Boolean
         Dim AllowAsync As Boolean
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Dim Progress As Boolean
         Dim ResponseExpected As Boolean
         Dim DestinationCom As ComServiceItem
@@ -199,7 +199,7 @@ Partial Public Class FileIOService
                 cMELRADEX.cMELRADEXLog.LogFileNamePrefix = ServiceLogTaskId
             End If
 
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendRequestToRemotes", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendRequestToRemotes", -2)
 
             'The exception needs to ride along on the next host.
             If Not Request.ex Is Nothing Then
@@ -304,7 +304,7 @@ Partial Public Class FileIOService
                 Request.ex = MELRADEXEx
                 Call cMELRADEX.cMELRADEXLog.InsertMsg(MELRADEXEx.ToString, True, True)
             End If
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Progress
@@ -345,14 +345,14 @@ Partial Public Class FileIOService
 
     Private Sub ReturnRequestThread()
         Dim RequestToReturn As RequestToReturn = Nothing
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Try
             Dim Request As FileTaskRequest
             Dim ServiceItem As ComServiceItem
 
 
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReturnRequestThread", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReturnRequestThread", -2)
 
             If Len(Thread.CurrentThread.Name) = 0 Then
                 Thread.CurrentThread.Name = "FileIOReturnRequest"
@@ -452,7 +452,7 @@ Partial Public Class FileIOService
             MELRADEX_AssertNotify(ex, "", "")
         Finally
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.ThreadRelease()
         End Try
     End Sub

@@ -26,11 +26,11 @@ Partial Public Class FileIOService
     ''' as copies), of the job CopyProgressRequest names or, for Guid.Empty, of all jobs.
     ''' </summary>
     Public Function GetCopyProgress(CopyProgressRequest As CopyProgressRequest) As FileActionStatus() Implements IFileIOService.GetCopyProgress
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Dim Progress As New List(Of FileActionStatus)
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetCopyProgress", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetCopyProgress", -2)
             SyncLock LockFileTaskPool
                 For Each Task As FileTask In m_FileTaskPool.Values
                     If CopyProgressRequest.JobId <> Guid.Empty AndAlso Task.JobState.JobId <> CopyProgressRequest.JobId Then Continue For
@@ -42,7 +42,7 @@ Partial Public Class FileIOService
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return Progress.ToArray
     End Function
@@ -53,14 +53,14 @@ Partial Public Class FileIOService
     ''' through BrowseResponse, and a failure to start it as the result's ExceptionData.
     ''' </summary>
     Public Sub Browse(BrowseRequest As BrowseRequest) Implements IFileIOService.Browse
-        Dim LI As Integer
+        Dim RoutineId As Integer
         Dim SourceId As Guid
         Dim SessionId As String = ""
         Dim SourceMachine As String = ""
         Dim ServiceItem As ComServiceItem = Nothing
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            LI = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Browse", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Browse", -2)
             ServiceItem = ExtractHeaderValues(SourceId, SessionId, SourceMachine)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"SourceMachine={SourceMachine}, SourceId={SourceId}, SessionId={SessionId}, RequestId={BrowseRequest.RequestId}, RequestType={BrowseRequest.RequestType}", True, True)
 
@@ -82,7 +82,7 @@ Partial Public Class FileIOService
             BrowseRequest.ExceptionData = New MELRADEXExceptionData(ex)
             BrowseComplete(BrowseRequest, ServiceItem, SourceId)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(LI)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 

@@ -21,10 +21,10 @@ Partial Friend Class FileTask : Implements IDisposable
         ' Azure has no blob rename, so the blob is copied to the new name and the original is
         ' deleted along with its snapshots. The function returns False when the container cannot
         ' be parsed, when the copy status is not Success, or when any exception occurs.
-        Dim BufNumber As Integer
+        Dim RoutineId As Integer
         Dim RetVal As Boolean = False
         Try
-            BufNumber = cMELRADEX.MELRADEX_RoutinePush(Me.ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(Me.ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
             'Get the source file access information
             Dim AccountInfo As New AzureStorageAccountProfile
             AccountInfo.AccessName = ActnPath.ServerName
@@ -61,7 +61,7 @@ Partial Friend Class FileTask : Implements IDisposable
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(BufNumber)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return RetVal
     End Function

@@ -55,7 +55,7 @@ Partial Friend Class FileTask
                                     Optional ForceEOFOnCompletion As Boolean = False,
                                     Optional StopAtEndOfStream As Boolean = False,
                                     Optional SourceFileIOIsDeltaSeed As Boolean = False) As Boolean
-        Dim SPIret As Integer
+        Dim RoutineId As Integer
         Dim FnRetVal As Boolean
         Dim TotalStreamSize As Long, BytesToRead As Integer, BytesToWrite As Integer, BytesProcessed As Integer
         Dim BytesLeftToCopy As Long
@@ -79,7 +79,7 @@ Partial Friend Class FileTask
         FnRetVal = False
 
         Try
-            SPIret = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".CopyFileBlocks")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".CopyFileBlocks")
 
             ' Used to size the read buffer and to cap reads at the end of a stream. For example,
             ' NextStreamLength 1000 plus a 20-byte header gives 1020, but a CurrentStreamSize of
@@ -715,7 +715,7 @@ Partial Friend Class FileTask
                     TargetBuffer = Nothing
                 End If
             End If
-            cMELRADEX.MELRADEX_RoutinePop(SPIret)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
 ' Every GoTo ExitSub leaves the Try, so the Finally releases and RoutinePop run first. FnRetVal is

@@ -42,12 +42,12 @@ Partial Class FileTask
     ''' </summary>
     Private Function CopyFileVerifyCopy(ByVal SourceActionPath As ActionPath, ByVal VerifySourceCRCOnClose As Boolean, ByRef DeleteTempDestFiles As Boolean, ByVal SourceFileIO As FileIOItem, ByVal SourceHashValue As Byte(), ByVal SourceOpenFlags As MELRADEXFileIOShared.MELRADEXFileRequest.MELRADEX_File_Request_Flags, ByVal HashProvider As MELRADEXCrypto.Hash.Provider) As Boolean
 
-        Dim ProcId As Integer
+        Dim RoutineId As Integer
         ' Stays False unless every check passes, and also on the cancel and find-data failures.
         Dim RetVal As Boolean = False
 
         Try
-            ProcId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CopyFileVerifyCopy", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CopyFileVerifyCopy", -2)
             If Me.CancelAction Then
                 CreatePathEvent(SourceActionPath, EventSeverity.HandledErr, EventCategory.FileCopySubsystem, MELRADEX_Msg(4955), Nothing, Integer.MinValue)
                 MarkAllBusyPathsAction(ActionPath.ActionResults.FATALERROR)
@@ -131,7 +131,7 @@ Partial Class FileTask
             Throw
         Finally
 
-            cMELRADEX.MELRADEX_RoutinePop(ProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return RetVal
@@ -147,14 +147,14 @@ Partial Class FileTask
         Dim AsyncDeltaMethods As AsyncSendRequestToRemotes = Nothing
         Dim AllSendRequestToRemotesAsyncWaitHandles As New List(Of WaitHandle)
         Dim AsyncProcessDeltaCopyFunc As ProcessDeltaCopyAsync = Nothing
-        Dim ProcId As Integer
+        Dim RoutineId As Integer
         Dim ProcessingFailed As Boolean = False
         Dim Completed As Boolean = False
 
         CopyWithDeltas = False
 
         Try
-            ProcId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CopyWithDeltas", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CopyWithDeltas", -2)
 
             'Tell the download services when to timeout if one of the targets stream
             'stops communicating.
@@ -369,7 +369,7 @@ Partial Class FileTask
             ' Set in Finally, so this is the value returned on every path; early exits, caught
             ' exceptions and targets marked offline make it False.
             CopyWithDeltas = Completed AndAlso Not ProcessingFailed
-            cMELRADEX.MELRADEX_RoutinePop(ProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 

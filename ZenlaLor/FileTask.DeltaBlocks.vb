@@ -80,12 +80,12 @@ Partial Friend Class FileTask
 		'Remove the first available in the queue.  If none availble, wait for one.
 		Static fileBufQueue As Queue(Of FileBuffer) = Nothing
 		GetNextDeltaBlock = False
-		Dim iStart As Integer
+		Dim RoutineId As Integer
 		Try
 			Dim WaitTimeoutSeconds As Integer = 60
 			Dim Err0 As String = ""
 
-			iStart = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".GetNextDeltaBlock", -2)
+			RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName + ".GetNextDeltaBlock", -2)
 
 			' fileBufQueue is Static, so it lasts between calls on this instance and holds the
 			' leftover buffers of the last multi-buffer request. They are handed out before the
@@ -178,16 +178,16 @@ Partial Friend Class FileTask
 			MELRADEX_AssertErrAttach(ex)
 			Throw
 		Finally
-			cMELRADEX.MELRADEX_RoutinePop(iStart)
+			cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 	End Function
 
 	''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 	Private Sub EnqueueDeltaBlockRequest(ByVal DeltaBlockRequest As FileTaskRequest)
 		''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-		Dim iStart As Integer
+		Dim RoutineId As Integer
 		Try
-			iStart = cMELRADEX.MELRADEX_RoutinePush(ModuleName + "." + System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
+			RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName + "." + System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 			Dim fb As FileBuffer = DeltaBlockRequest.Buffer
 			' The key must come from the same buffer GetNextDeltaBlock checks first.
 			If DeltaBlockRequest.FileBuffers IsNot Nothing AndAlso DeltaBlockRequest.FileBuffers.Count > 0 Then fb = DeltaBlockRequest.FileBuffers(0)
@@ -240,7 +240,7 @@ Partial Friend Class FileTask
 		Catch ex As Exception
 			MELRADEX_AssertNotify(ex)
 		Finally
-			cMELRADEX.MELRADEX_RoutinePop(iStart)
+			cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 	End Sub
 

@@ -14,7 +14,7 @@ Partial Friend Class FileTask
                                  ByVal HeaderBuffer As MELRADEXFileIOShared.FileBuffer,
                                  Optional ByVal DestinationOnSource As Boolean = False)
 
-        Dim AFrame As Integer
+        Dim RoutineId As Integer
         Dim SeedDataBuffer As MELRADEXFileIOShared.FileBuffer = Nothing
         Dim LCopyLocalFileItem As FileIOItem
         Dim SeedBufferTask As System.Threading.Tasks.Task = Nothing
@@ -30,7 +30,7 @@ Partial Friend Class FileTask
             ' The log id is set before the routine push so this routine's entries carry the job's
             ' display id.
             cMELRADEX.LogTaskId = m_TaskRequest.JobDisplayId 'Set log file id
-            AFrame = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessDeltaCopy", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessDeltaCopy", -2)
 
             'Check header
             If (HeaderBuffer.BlockType And MELRADEXFileIOShared.FileBuffer.sectDescFlags.Signatures) = 0 Then
@@ -808,7 +808,7 @@ Partial Friend Class FileTask
 
             ' This matches the push at the start and runs on every exit, including early Exit Sub
             ' and exceptions.
-            cMELRADEX.MELRADEX_RoutinePop(AFrame)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 
         End Try
     End Sub

@@ -33,11 +33,11 @@ Partial Friend Class FileTask
     Private Function CloseDestinations(ByVal CloseSuccess As Boolean, ByVal DeleteFiles As Boolean) As Boolean
         Dim rtn As Boolean = False
         Dim DestError As Boolean = False
-        Dim iFunctionalUnit As Integer
+        Dim RoutineId As Integer
 
         Dim WaitHandles As New List(Of Threading.WaitHandle)
         Try
-            iFunctionalUnit = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CloseDestinations", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CloseDestinations", -2)
 
             ' The mutex guards m_CopyRemoteDests for the whole close and is released in Finally,
             ' including after an exception.
@@ -250,7 +250,7 @@ Partial Friend Class FileTask
             ReleaseWaitHandles(WaitHandles)
             ' True only when no path recorded an error and no exception was raised.
             rtn = Not (DestError)
-            cMELRADEX.MELRADEX_RoutinePop(iFunctionalUnit)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return rtn
@@ -266,10 +266,10 @@ Partial Friend Class FileTask
     Private Function OpenDestination(ByVal ActnPath As ActionPath, ByVal SourceHandle As IntPtr, ByVal OriginFileTaskId As Guid) As Boolean
         Dim rtn As Boolean = False
         Dim FileIO As FileIOItem = Nothing
-        Dim iFunctionalUnit As Integer
+        Dim RoutineId As Integer
         Try
             cMELRADEX.LogTaskId = m_TaskRequest.JobDisplayId
-            iFunctionalUnit = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".OpenDestination", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".OpenDestination", -2)
             Dim ThisFile As MELRADEXPathInfo
             If (ActnPath.Flags And ActionPath.ActionPathFlags.GetArchiveVersion) <> 0 Then
                 If ActnPath.StorageType = MELRADEXCoreObjectTypes.Folder Then
@@ -454,7 +454,7 @@ Partial Friend Class FileTask
                     FileIOItem.DisposeFileIOClass(FileIO)
                 End If
             End If
-            cMELRADEX.MELRADEX_RoutinePop(iFunctionalUnit)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return rtn

@@ -47,10 +47,10 @@ Partial Friend Class FileTask : Implements IDisposable
     ''' already released is logged and the request is ignored.
     ''' </summary>
     Public Sub ResendFileBlock(ByVal SeqToResend As Integer, ByVal ToServerName As String, ByVal ResendAllSavedBuffers As Boolean)
-        Dim BufNumber As Integer
+        Dim RoutineId As Integer
         Dim LockTaken As Boolean = False
         Try
-            BufNumber = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResendFileBlock", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResendFileBlock", -2)
             Dim ListOfBufs As New List(Of FileBuffer)
             Dim SavedBuffer As FileBuffer = Nothing
             ' The copy-destination mutex is taken before the buffers are gathered under the list
@@ -126,7 +126,7 @@ Partial Friend Class FileTask : Implements IDisposable
             ' Cleared on every exit path so a wait on the busy flag cannot loop forever.
             m_RemoteRequestIsBusy = False
             If LockTaken Then m_LockCopyDests.ReleaseMutex() : LockTaken = False
-            cMELRADEX.MELRADEX_RoutinePop(BufNumber)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -164,10 +164,10 @@ Partial Friend Class FileTask : Implements IDisposable
   ''' creation time of the oldest newer file is kept in FileRecoveryLastWriteTime.
   ''' </summary>
   Private Sub ProcessDeleteTempFiles()
-    Dim BufNumber As Integer
+    Dim RoutineId As Integer
     Dim CurDir As FileIOItem = Nothing
     Try
-      BufNumber = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessDeleteTempFiles", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessDeleteTempFiles", -2)
       'Setup a class to do the file finds 
       Dim FindData As MELRADEXFindData = New MELRADEXFindData With {.FileIOGuid = Guid.NewGuid, .FilesToReturn = 1000}
       CurDir = FileIOItem.GetFileIOClass(FindData.FileIOGuid, Me.ThreadPoolClass)
@@ -247,7 +247,7 @@ Partial Friend Class FileTask : Implements IDisposable
       ' logging does not name a stale path.
       If CurDir IsNot Nothing Then CurDir.Dispose() : CurDir = Nothing
       m_CurActionPath = Nothing
-      cMELRADEX.MELRADEX_RoutinePop(BufNumber)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
 
@@ -258,10 +258,10 @@ Private Function CreateArchAttrSimStream(ByVal FileIOCls As FileIOItem, ByVal Ac
     ' For cloud blob, S3, FTP and SFTP destinations, this sets WriteOnlyArchAttr and runs the
     ' close routine so only the separate archive attributes file is written. Other storage types
     ' do nothing and still return True.
-    Dim BufNumber As Integer
+    Dim RoutineId As Integer
     Dim RetVal As Boolean = False
     Try
-        BufNumber = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CreateArchAttrSimStream", -2)
+        RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CreateArchAttrSimStream", -2)
         'ArchiveAttributes are stored in a separate file for cloud storage
         If ActnPath.StorageType = StorageTypeEnum.CloudBlob Then
             ActnPath.Flags = ActnPath.Flags Or ActionPath.ActionPathFlags.WriteOnlyArchAttr
@@ -281,7 +281,7 @@ Private Function CreateArchAttrSimStream(ByVal FileIOCls As FileIOItem, ByVal Ac
     Catch ex As Exception
         CreateTaskException(ex)
     Finally
-        cMELRADEX.MELRADEX_RoutinePop(BufNumber)
+        cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     Return RetVal
 End Function

@@ -38,7 +38,7 @@ Partial Friend Class FileTask : Implements IDisposable
     '==
     Friend Sub ProcessRequest()
         Dim cRoutine As String = ModuleName & ".ProcessRequest"
-        Dim LogCPC As Integer
+        Dim RoutineId As Integer
         Dim IsResponseRequired As Boolean = True
         Dim IsCopyAction As Boolean = False
         Dim NumBusyPaths As Integer
@@ -47,7 +47,7 @@ Partial Friend Class FileTask : Implements IDisposable
 
             ' add extra blank line so that new request is split from last request (for easier reading)
             cMELRADEXLog.InsertMsg("", True, True)
-            LogCPC = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(cRoutine, -2)
 
             ' Get some soon used fields
             m_ThreadIdForRequest = CurrentThread.ManagedThreadId
@@ -708,7 +708,7 @@ Partial Friend Class FileTask : Implements IDisposable
             End Try
 
             ' Pairs with the push made at the start of the request.
-            cMELRADEX.MELRADEX_RoutinePop(LogCPC)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub

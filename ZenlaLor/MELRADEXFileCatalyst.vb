@@ -49,9 +49,9 @@ Friend Class MELRADEXFileCatalyst
 
    Public Sub CopyFile()
       Const MethodName As String = "CopyFile"
-      Dim HC As Integer
+      Dim RoutineId As Integer
       Try
-         HC = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
+         RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
 
          ' A remote source means a download. Any other source means an upload to the remote
          ' destination.
@@ -66,7 +66,7 @@ Friend Class MELRADEXFileCatalyst
          Throw
 
       Finally
-         cMELRADEX.MELRADEX_RoutinePop(HC)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       End Try
 
    End Sub
@@ -74,10 +74,10 @@ Friend Class MELRADEXFileCatalyst
 
    Private Sub UploadFile()
       Const MethodName As String = "UploadFile"
-      Dim HC As Integer
+      Dim RoutineId As Integer
       Dim iPercent As Integer = 0
       Try
-         HC = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
+         RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
 
          ' Each run creates a new hook, so CopyStatus always shows the most recent transfer.
          m_CopyStatus = New TransferHook()
@@ -185,16 +185,16 @@ Friend Class MELRADEXFileCatalyst
          Throw
 
       Finally
-         cMELRADEX.MELRADEX_RoutinePop(HC)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub DownloadFile()
       Const MethodName As String = "DownloadFile"
-      Dim HC As Integer
+      Dim RoutineId As Integer
       Dim iPercent As Integer = 0
       Try
-         HC = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
+         RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
 
          m_CopyStatus = New TransferHook()
          Dim TransferStatusType As Type
@@ -287,17 +287,17 @@ Friend Class MELRADEXFileCatalyst
          Throw
 
       Finally
-         cMELRADEX.MELRADEX_RoutinePop(HC)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub BuildClient(Request As FileTaskRequest)
       Const MethodName As String = "BuildClient"
-      Dim HC As Integer
+      Dim RoutineId As Integer
       Dim ActivePath As ActionPath
 
       Try
-         HC = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
+         RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & MethodName, -2)
 
          'Init default vars
          ActivePath = Nothing
@@ -419,7 +419,7 @@ Friend Class MELRADEXFileCatalyst
          Throw
 
       Finally
-         cMELRADEX.MELRADEX_RoutinePop(HC)
+         cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       End Try
 
    End Sub

@@ -34,9 +34,9 @@ Friend Class ThreadPoolItem
 #Region "Thread pool management"
     Friend Shared Sub StartTask(ByVal JobId As Guid, ByVal FileTask As FileTask)
 
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
 
             Dim PoolItem As ThreadPoolItem = Nothing
 
@@ -60,15 +60,15 @@ Friend Class ThreadPoolItem
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Friend Shared Sub ReleaseJobIdThreads(ByVal JobState As JobStateItem)
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Dim PoolItem As ThreadPoolItem
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, -2)
 
             SyncLock JobState.IdleThreadPool
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Releasing {JobState.IdleThreadPool.Count:n0} Threads for JobId={JobState.JobId}", True, True)
@@ -85,16 +85,16 @@ Friend Class ThreadPoolItem
         Catch ex As Exception
             MELRADEX_AssertNotify(ex)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Friend Shared Sub ReleaseIdleThreads(ByVal JobList As List(Of JobStateItem))
         If Date.UtcNow < s_NextIdleExpire Then Exit Sub
 
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReleaseIdleThreads", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ReleaseIdleThreads", -2)
             s_NextIdleExpire = #8/15/2089# 'We will cruise the thread pool every 20 seconds or so
 
             For Each JobState As JobStateItem In JobList
@@ -126,17 +126,17 @@ Friend Class ThreadPoolItem
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub ThreadWork()
         If Len(Thread.CurrentThread.Name) = 0 Then Thread.CurrentThread.Name = "FileTask"
 
-        Dim threadId As Integer
+        Dim RoutineId As Integer
 
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ThreadWork", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ThreadWork", -2)
 
             Do While m_Terminate = False
                 m_WaitForWork.WaitOne()
@@ -271,7 +271,7 @@ Friend Class ThreadPoolItem
                     m_EnabledPrivileges = Nothing
                 End If
 
-                cMELRADEX.MELRADEX_RoutinePop(threadId)
+                cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                 cMELRADEX.cMELRADEXLog.FlushBufferedLines()
                 cMELRADEX.ThreadRelease()
 
@@ -282,9 +282,9 @@ Friend Class ThreadPoolItem
     End Sub
 
     Friend Shared Sub TerminateAllThreads(ByVal JobList As List(Of JobStateItem))
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TerminateAllThreads", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TerminateAllThreads", -2)
 
             For Each JobState As JobStateItem In JobList
                 SyncLock JobState.IdleThreadPool
@@ -308,7 +308,7 @@ Friend Class ThreadPoolItem
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 #End Region
@@ -316,10 +316,10 @@ Friend Class ThreadPoolItem
 #Region "Thread Instance Security/Privilege management"
     Friend Function SetPrivileges(ByVal DesiredPrivileges As TokenPrivileges, ByVal ServerName As String) As Boolean
         SetPrivileges = False 'assume the worst
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Try
             If Len(ServerName) = 0 Then ServerName = DorleTra.MachineName.LocalMachine.ComputerName
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetPrivileges", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetPrivileges", -2)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"Server={ServerName}, DesiredPrivileges={DesiredPrivileges.ToString()}", True, True)
             If Not m_EnabledPrivileges.ContainsKey(ServerName) Then m_EnabledPrivileges.Add(ServerName, 0)
 
@@ -359,16 +359,16 @@ Friend Class ThreadPoolItem
             MELRADEX_AssertErrAttach(ex)
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 
     Friend Function ResetPrivileges(ByVal ServerName As String) As Boolean
         'Remove the server listed in our privilege dictionary. Fail (return False) only if we cannot set the new state.
         ResetPrivileges = False
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResetPrivileges", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ResetPrivileges", -2)
             Dim OldState As TokenPrivileges = Nothing
             If m_EnabledPrivileges.TryGetValue(ServerName, OldState) = False Then Exit Function
             Dim DesiredState As TokenPrivileges = OldState 'copy current settings
@@ -379,12 +379,12 @@ Friend Class ThreadPoolItem
             MELRADEX_AssertErrAttach(ex)
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 
     Private Function SetImpersonation(ByVal Reg1 As String, ByVal Reg2 As String, ByVal TaskRequest As FileTaskRequest) As Boolean
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Dim logonHandle As IntPtr
         Dim cc As String = ""
         Dim PW As String = ""
@@ -392,7 +392,7 @@ Friend Class ThreadPoolItem
 
         SetImpersonation = False
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetImpersonation", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetImpersonation", -2)
 
             If m_JobState IsNot Nothing AndAlso m_JobState.UseWindowsCredential Then
                 newId = m_JobState.WinId 'Try to get the job object identity
@@ -565,16 +565,16 @@ SkipForKnownCredentials:
             TaskRequest.ex = New MELRADEXException(cMELRADEX, True, ex, 0, "Failed the authenticate request. ", EventSeverity.Warning, EventCategory.Network, "")
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 #End Region
 
     Friend Function CreateMemoryMappedFile(ByVal size As Long, ByVal id As String) As MemoryMappedFile
-        Dim threadId As Integer
+        Dim RoutineId As Integer
         Dim mmf As MemoryMappedFile = Nothing
         Try
-            threadId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CreateMemoryMappedFile", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CreateMemoryMappedFile", -2)
             If m_CurrentImpersonationContext IsNot Nothing Then m_CurrentImpersonationContext.Undo()
             mmf =
             MemoryMappedFile.CreateNew(id, size, MemoryMappedFileAccess.ReadWrite,
@@ -585,7 +585,7 @@ SkipForKnownCredentials:
             MELRADEX_AssertErrAttach(ex)
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(threadId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return mmf
     End Function
