@@ -39,11 +39,11 @@ Partial Friend Class FileIOItem
     ''' class.
     ''' </summary>
     Public Function FileExists(ByVal FilePath As MELRADEXPathInfo) As Boolean
-        Dim PreviousModuleName As Integer
+        Dim RoutineId As Integer
         Dim Success As Boolean = False
 
         Try
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FileExists")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FileExists")
 
             m_LastError = APIErrors.ERROR_SUCCESS
             m_LastException = Nothing
@@ -84,7 +84,7 @@ Partial Friend Class FileIOItem
                     cMELRADEX.cMELRADEXLog.InsertMsg($"FileExists={Success}, Path={FilePath.InternalPath(False)}, m_LastError={m_LastError} {MELRADEXCommon.DecodeAPIError(CInt(m_LastError))}", True, True)
                 End If
             End If
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Success
@@ -137,11 +137,11 @@ Partial Friend Class FileIOItem
 
 #Region "Public Function GetFileAttributes"
     Public Function GetFileAttributes(ByVal PathInfo As MELRADEXPathInfo) As IO.FileAttributes
-        Dim PreviousModuleName As Integer
+        Dim RoutineId As Integer
         Dim Attributes As IO.FileAttributes = CType(-1, IO.FileAttributes)
 
         Try
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetFileAttributes")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetFileAttributes")
             SetLastError(0)
             m_LastError = APIErrors.ERROR_SUCCESS
 
@@ -164,7 +164,7 @@ Partial Friend Class FileIOItem
             ' and ERROR_CANCELLED is recorded.
             m_LastError = APIErrors.ERROR_CANCELLED
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Attributes
@@ -173,14 +173,14 @@ Partial Friend Class FileIOItem
 
 #Region "Public Function SetFileAttributes"
     Public Function SetFileAttributes(ByVal AttributeBlock As MELRADEXAttributes) As Boolean
-        Dim PreviousModuleName As Integer
+        Dim RoutineId As Integer
         Dim Success As Boolean
         Dim HandleWasOpen As Boolean = False
 
         Success = False
 
         Try
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetFileAttributes")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetFileAttributes")
 
             ' Compression change requested
             If (CInt(AttributeBlock.Flags) And 2) <> 0 Then
@@ -221,20 +221,20 @@ Partial Friend Class FileIOItem
                 Throw
             End If
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Success
     End Function
 
     Private Function SetFileAttributes(ByVal PathInfo As MELRADEXPathInfo, ByVal FileAttributes As IO.FileAttributes) As Boolean
-        Dim PreviousModuleName As Integer
+        Dim RoutineId As Integer
         Dim Success As Boolean = False
 
         m_LastError = APIErrors.ERROR_SUCCESS
 
         Try
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetFileAttributes")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetFileAttributes")
 
             ' Strip the attributes that cannot be set this way.
             FileAttributes = FileAttributes And Not (IO.FileAttributes.Directory Or IO.FileAttributes.Device Or IO.FileAttributes.SparseFile Or IO.FileAttributes.ReparsePoint Or IO.FileAttributes.Compressed Or IO.FileAttributes.Encrypted)
@@ -259,7 +259,7 @@ Partial Friend Class FileIOItem
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg($"m_LastError={m_LastError}, FileAttributes={FileAttributes.ToString}, Path={PathInfo.InternalPath(False)}", True, True)
             End If
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Success
@@ -268,7 +268,7 @@ Partial Friend Class FileIOItem
 
 #Region "Private Function GetVssSnapshot"
     Private Function GetVssSnapshot(ByVal FileRequest As MELRADEXFileRequest) As Boolean
-        Dim PreviousModuleName As Integer
+        Dim RoutineId As Integer
         Dim AcceptSnapshot As Boolean
         Dim ForceNewSnapshot As Boolean
         Dim Success As Boolean
@@ -292,7 +292,7 @@ Partial Friend Class FileIOItem
             ' The caller's buffered-line limit, saved above, is restored in Finally even when an
             ' exception is rethrown.
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax                   ' Set max to default size.
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetVssSnapshot")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetVssSnapshot")
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg(FileRequest.ToString)
             End If
@@ -454,7 +454,7 @@ Partial Friend Class FileIOItem
                 Throw
             End If
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = DirectUseBufferedLinesMax
         End Try
 
@@ -471,7 +471,7 @@ Partial Friend Class FileIOItem
     ''' subfolder reaches the caller.
     ''' </summary>
     Private Function DeleteFolderContents(ByVal DirPath As MELRADEXPathInfo, ByVal CopyStats As CopyStats, ByVal OnlyTempFolder As Boolean, ByRef NeedRetry As Boolean, ByVal MaxTruncTime As Date, ByVal SkipTemporaryFiles As Boolean, ByVal SkipHiddenSystemFiles As Boolean, ByVal RetryingFolderNotEmpty As Boolean) As Boolean
-        Dim PreviousModuleName As Integer
+        Dim RoutineId As Integer
         Dim FindFileHandle As MELRADEXSafeFindHandle = Nothing
         Dim FindFileData As WIN32_FIND_DATA
         Dim SearchPath As String
@@ -483,7 +483,7 @@ Partial Friend Class FileIOItem
         CompletelyEmpty = False
 
         Try
-            PreviousModuleName = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DeleteFolderContents")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".DeleteFolderContents")
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg($"DirPath={DirPath.InternalPath(False)}{Environment.NewLine}    OnlyTempFolder={OnlyTempFolder}, NeedRetry={NeedRetry}, SkipTemporaryFiles={SkipTemporaryFiles}, SkipHiddenSystemFiles={SkipHiddenSystemFiles}, RetryingFolderNotEmpty={RetryingFolderNotEmpty}, MaxTruncTime={MaxTruncTime.ToLocalTime():yyyy-MM-dd HH:mm:ss}")
@@ -631,7 +631,7 @@ NextFile:
                     If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg($"FindClose Failure. Handle=0x{FindFileHandle.HandlePtr:x}, Error=0x{err:x} {MELRADEXCommon.DecodeAPIError(err)}")
                 End If
             End If
-            cMELRADEX.MELRADEX_RoutinePop(PreviousModuleName)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return CompletelyEmpty

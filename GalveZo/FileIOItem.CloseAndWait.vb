@@ -52,7 +52,7 @@ Partial Class FileIOItem
                                   ByVal BackupFolderPath As MELRADEXPathInfo, _
                                   ByVal ActnPath As ActionPath, _
                                   ByVal FileTask As FileTaskRequest) As Boolean
-        Dim Progress As Integer
+        Dim RoutineId As Integer
         Dim RenameSuccess As Boolean
         Dim CimSetNTFSCompression As Boolean = False
         Dim FileIsNotOpen As Boolean
@@ -67,7 +67,7 @@ Partial Class FileIOItem
         SaveMaxBufferedLines = cMELRADEX.cMELRADEXLog.BufferedLinesMax
         Try
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = ServiceBus.DefaultBufferedLinesMax
-            Progress = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CloseSuccess", DebugLevel.DebugAll)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CloseSuccess", DebugLevel.DebugAll)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(RequestInfo.ToString & Environment.NewLine & ActnPath.ToString)
             FileIsNotOpen = ((m_OpenDesiredAccess And FileStreamAccessFlags.GENERIC_WRITE) = 0)
 
@@ -499,7 +499,7 @@ ErrorExit:
             ' This assignment overrides any earlier Return value, so m_LastError alone decides
             ' success or failure.
             CloseSuccess = (m_LastError = DefaultAPIErrors.ERROR_SUCCESS)
-            cMELRADEX.MELRADEX_RoutinePop(Progress)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = SaveMaxBufferedLines
         End Try
     End Function
@@ -510,7 +510,7 @@ ErrorExit:
     ''' every stream.
     ''' </summary>
     Private Function GetStatistics(ByVal RequestInfo As MELRADEXFileUtility) As Boolean
-        Dim Progress As Integer
+        Dim RoutineId As Integer
 
         GetStatistics = False
         Try
@@ -531,7 +531,7 @@ ErrorExit:
                 Throw
             End If
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Progress)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 
@@ -543,11 +543,11 @@ ErrorExit:
     Private Function WaitOnIo(ByVal IsRead As Boolean, _
                             ByVal StreamState As StreamState, _
                           Optional ByVal NumBytesRead As Integer = 0) As Boolean
-        Dim Progress As Integer
+        Dim RoutineId As Integer
 
         WaitOnIo = False
         Try
-            Progress = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".WaitOnIo")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".WaitOnIo")
             m_LastError = DefaultAPIErrors.ERROR_SUCCESS
 
             If EOF Then                                 'If EOF is true then error already occurred before this single instance call, don't want to double process
@@ -664,7 +664,7 @@ ErrorExit:
                     End If
                 End If
             End If
-            cMELRADEX.MELRADEX_RoutinePop(Progress)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 
@@ -676,7 +676,7 @@ ErrorExit:
     Private Function CRCCalcToPosition(ByVal Buffer() As Byte, _
                                        ByVal NumberOfBytesToRead As Integer, _
                                        ByVal toOffset As Long) As Boolean
-        Dim Progress As Integer
+        Dim RoutineId As Integer
         Dim BytesRead As Integer                         'Use to read already CRC'd data in work file
         Dim ReadLoopCount As Integer
         Dim BytesLeft As Long
@@ -684,7 +684,7 @@ ErrorExit:
 
         CRCCalcToPosition = False
         Try
-            Progress = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CRCCalcToPosition")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CRCCalcToPosition")
             BytesLeft = toOffset
             BytesThisLoop = NumberOfBytesToRead
             Do
@@ -705,7 +705,7 @@ ErrorExit:
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Progress)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 End Class
