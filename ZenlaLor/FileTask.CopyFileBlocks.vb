@@ -287,7 +287,7 @@ Partial Friend Class FileTask
 
                         Dim tmpPath As ActionPath = m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx)
                         If tmpPath IsNot Nothing Then
-                            Dim hdldSplunk As Boolean = False
+                            Dim ErrorHandled As Boolean = False
 
                             ' Error -33 with the WaitForExclusiveOnError flag set raises a notice
                             ' and marks the path OpenReadSharingViolation instead of invalidating
@@ -297,11 +297,11 @@ Partial Friend Class FileTask
                                     CreatePathEvent(tmpPath, EventSeverity.Notice, EventCategory.SharingViolationOnByPassRetry, String.Empty, SourceFileIO.LastMELRADEXException)
                                     tmpPath.ActionResult = ActionPath.ActionResults.OpenReadSharingViolation
                                     MarkAllBusyPathsAction(ActionPath.ActionResults.OpenReadError)
-                                    hdldSplunk = True
+                                    ErrorHandled = True
                                 End If
                             End If
 
-                            If Not hdldSplunk Then
+                            If Not ErrorHandled Then
                                 cMELRADEX.MELRADEX_ErrAttach(0, "", True, False, SourceFileIO.LastError)
                                 InvalidateFileCopy(m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx), "", SourceFileIO.LastMELRADEXException)
                             End If

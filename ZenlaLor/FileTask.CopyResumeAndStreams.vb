@@ -41,8 +41,8 @@ Partial Friend Class FileTask
       'Setup the position for operations to each file that already exist.
       If ((m_TaskRequest.Flags And FileTaskRequest.RequestFlags.AlwaysCopyFromBeginning) = FileTaskRequest.RequestFlags.None) AndAlso
        ((SourceOpenFlags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.EnableFSCTL_SET_SPARSE) = MELRADEXFileRequest.MELRADEX_File_Request_Flags.None) Then
-        Dim dtCorralSrcLWT As Date = Date.FromFileTimeUtc(SourceActionPath.SuperOpenParams.CurLastWriteTime)
-        Dim lngCorralSrcSize As Long = SourceActionPath.SuperOpenParams.CurFileSize
+        Dim dtSrcLWT As Date = Date.FromFileTimeUtc(SourceActionPath.SuperOpenParams.CurLastWriteTime)
+        Dim lngSrcSize As Long = SourceActionPath.SuperOpenParams.CurFileSize
         'We are trying to do a resume here.
         For Each ap As ActionPath In m_TaskRequest.ActionPaths.Where(Function(p) p IsNot Nothing)
           ' All destinations share one source read position, so the resume point is the lowest one
@@ -67,15 +67,15 @@ Partial Friend Class FileTask
             End If
 
             'Make sure that the resume temp file is smaller than the source file
-            If ap.FileRecoverySize > lngCorralSrcSize Then
+            If ap.FileRecoverySize > lngSrcSize Then
               If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("File resume canceled due to source file size is less than resume point.", True, True)
               m_LowestResumePoint = 0
               Exit For
             End If
 
             'If the temp file is older then the source, discard the temp file
-            If Date.FromFileTimeUtc(ap.FileRecoveryLastWriteTime) < dtCorralSrcLWT.AddSeconds(4) Then
-              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File resume canceled due to temp file older {0} than source {1}.", Date.FromFileTimeUtc(ap.FileRecoveryLastWriteTime), dtCorralSrcLWT), True, True)
+            If Date.FromFileTimeUtc(ap.FileRecoveryLastWriteTime) < dtSrcLWT.AddSeconds(4) Then
+              If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("File resume canceled due to temp file older {0} than source {1}.", Date.FromFileTimeUtc(ap.FileRecoveryLastWriteTime), dtSrcLWT), True, True)
               m_LowestResumePoint = 0
               Exit For
             End If

@@ -80,24 +80,24 @@ Implements IDisposable
 
          DeltaFileRequest = DeltaRequestState.DeltaRequestNowProcessing
 
-         Dim CurrentNeeStateObjectd = DeltaRequestState.CurrentNeed
+         Dim CurrentNeed = DeltaRequestState.CurrentNeed
          FileBufferToSend = Nothing
 
          ' A missing read buffer starts a new block at the need's offset. NextOutputOffset is
          ' reset only when no compressed block is pending, because a pending one carries its
          ' offset over.
-         If CurrentNeeStateObjectd.ReadBuffer Is Nothing Then
-            With CurrentNeeStateObjectd
+         If CurrentNeed.ReadBuffer Is Nothing Then
+            With CurrentNeed
                .ReadBuffer = New SPIFileIOShared.FileBuffer
                With .ReadBuffer
-                  .BlockOffset = CurrentNeeStateObjectd.FileOffset
+                  .BlockOffset = CurrentNeed.FileOffset
                   .BlockType = sectDescFlags.none
                   .BufferOffset = 0
                   .BytesProcessed = 0
                   .DataInBuffer = 0
 
-                  If CurrentNeeStateObjectd.CompressedBuffer Is Nothing Then
-                     DeltaRequestState.NextOutputOffset = CurrentNeeStateObjectd.FileOffset
+                  If CurrentNeed.CompressedBuffer Is Nothing Then
+                     DeltaRequestState.NextOutputOffset = CurrentNeed.FileOffset
                   End If
                End With
             End With
@@ -105,8 +105,8 @@ Implements IDisposable
 
          Dim FilePositionReset As Boolean = False
          'Get the next data block
-         If CurrentNeeStateObjectd.FileOffset <> m_CopyDeltaSource.CurrentFilePosition Then
-            Dim FilePositionChange As Long = CurrentNeeStateObjectd.FileOffset
+         If CurrentNeed.FileOffset <> m_CopyDeltaSource.CurrentFilePosition Then
+            Dim FilePositionChange As Long = CurrentNeed.FileOffset
             Dim Origin As IO.SeekOrigin = IO.SeekOrigin.Begin
 
             If m_CopyDeltaSource.UsingBackupRead Then
@@ -116,7 +116,7 @@ Implements IDisposable
                   ' offset is then applied from there as a relative move.
                   If FilePositionChange < m_CopyDeltaSource.CurrentStreamPosition Then
                      Try
-                        .RepositionToStream(.StreamId, .StreamName, CurrentNeeStateObjectd.FileOffset <> 0)
+                        .RepositionToStream(.StreamId, .StreamName, CurrentNeed.FileOffset <> 0)
                      Catch ex As Exception
                         Dim sex As SPIException = Nothing
                         If TypeOf (ex) Is SPIException Then
@@ -152,8 +152,8 @@ Implements IDisposable
 
                            FileIOService.cFileIOService.SendRequestToRemotes(ftq, SPIEx, m_ParentSourceId, m_ParentSourceAgent)
                         End With
-                        CurrentNeeStateObjectd.ReadBuffer = Nothing
-                        CurrentNeeStateObjectd.BytesRemaining = 0
+                        CurrentNeed.ReadBuffer = Nothing
+                        CurrentNeed.BytesRemaining = 0
                         FilePositionChange = 0
                      End Try
                   Else
@@ -196,8 +196,8 @@ Implements IDisposable
 
                   FileIOService.cFileIOService.SendRequestToRemotes(ftq, SPIEx, m_ParentSourceId, m_ParentSourceAgent)
 
-                  CurrentNeeStateObjectd.ReadBuffer = Nothing
-                  CurrentNeeStateObjectd.BytesRemaining = 0
+                  CurrentNeed.ReadBuffer = Nothing
+                  CurrentNeed.BytesRemaining = 0
                End With
             End If
             ' A landing at file position 0, or for backup reads at stream position 0 or end of
@@ -207,21 +207,21 @@ Implements IDisposable
             If m_CopyDeltaSource.UsingBackupRead Then
                FilePositionReset = m_CopyDeltaSource.CurrentStreamPosition = 0 OrElse m_CopyDeltaSource.EndOfStream
             End If
-            cSPI.cSPILog.InsertMsg($"Before Read BytesRemaining={CurrentNeeStateObjectd.BytesRemaining:n0}, RepositionedToBegining={FilePositionReset}", True, True)
+            cSPI.cSPILog.InsertMsg($"Before Read BytesRemaining={CurrentNeed.BytesRemaining:n0}, RepositionedToBegining={FilePositionReset}", True, True)
          End If
 
          ' DataProcessingFinished forces one pass even with no bytes left. It is cleared straight
          ' away, so it acts only once.
-         If CurrentNeeStateObjectd.BytesRemaining <> 0 OrElse (DeltaFileRequest.Flags And SPIFileIOShared.DeltaRequest.DeltaRequestFlags.DataProcessingFinished) <> 0 Then
+         If CurrentNeed.BytesRemaining <> 0 OrElse (DeltaFileRequest.Flags And SPIFileIOShared.DeltaRequest.DeltaRequestFlags.DataProcessingFinished) <> 0 Then
             ' A BufferOffset of 0 means the buffer has not been filled yet.
-            If CurrentNeeStateObjectd.ReadBuffer IsNot Nothing AndAlso CurrentNeeStateObjectd.ReadBuffer.BufferOffset = 0 Then
+            If CurrentNeed.ReadBuffer IsNot Nothing AndAlso CurrentNeed.ReadBuffer.BufferOffset = 0 Then
                'Read and send the block of data
                Dim BlockSize As Integer
-               Dim BytesInReadBuffer As Long = CurrentNeeStateObjectd.BytesRemaining
+               Dim BytesInReadBuffer As Long = CurrentNeed.BytesRemaining
                DeltaFileRequest.Flags = DeltaFileRequest.Flags And Not SPIFileIOShared.DeltaRequest.DeltaRequestFlags.DataProcessingFinished
                BlockSize = DataBlockSize
 
-               If CurrentNeeStateObjectd.BytesRemaining < BlockSize Then BlockSize = CInt(CurrentNeeStateObjectd.BytesRemaining)
+               If CurrentNeed.BytesRemaining < BlockSize Then BlockSize = CInt(CurrentNeed.BytesRemaining)
 
                ' Stream header bytes are expected only after the position lands on a stream start.
                ' On a short block they are added to the size, capped at DataBlockSize: 1,000 bytes
@@ -240,14 +240,14 @@ Implements IDisposable
 
                ' A pooled buffer is reused only at exactly BlockSize. Otherwise it goes back to
                ' the pool and a new one is taken.
-               If CurrentNeeStateObjectd.ReadBuffer.Buffer IsNot Nothing AndAlso
-                     CurrentNeeStateObjectd.ReadBuffer.Buffer.Length <> BlockSize Then
-                  With CurrentNeeStateObjectd.ReadBuffer
+               If CurrentNeed.ReadBuffer.Buffer IsNot Nothing AndAlso
+                     CurrentNeed.ReadBuffer.Buffer.Length <> BlockSize Then
+                  With CurrentNeed.ReadBuffer
                      BufferManager.ReleaseBuffer(.Buffer)
                      .Buffer = BufferManager.GetBuffer(BlockSize)
                   End With
-               ElseIf CurrentNeeStateObjectd.ReadBuffer.Buffer Is Nothing Then
-                  CurrentNeeStateObjectd.ReadBuffer.Buffer = BufferManager.GetBuffer(BlockSize)
+               ElseIf CurrentNeed.ReadBuffer.Buffer Is Nothing Then
+                  CurrentNeed.ReadBuffer.Buffer = BufferManager.GetBuffer(BlockSize)
                End If
 
                ' Header space is excluded from the data byte count. For example, with BlockSize
@@ -258,7 +258,7 @@ Implements IDisposable
                If CancelAction Then Exit Function
                ' When the read fails, the error is reported, the buffer goes back to the pool and
                ' the need is emptied.
-               If m_CopyDeltaSource.ReadBlock(CurrentNeeStateObjectd.ReadBuffer.Buffer, 0, CInt(BytesInReadBuffer), CurrentNeeStateObjectd.ReadBuffer.DataInBuffer, 0, CurrentNeeStateObjectd.ReadBuffer.BlockType) = False Then
+               If m_CopyDeltaSource.ReadBlock(CurrentNeed.ReadBuffer.Buffer, 0, CInt(BytesInReadBuffer), CurrentNeed.ReadBuffer.DataInBuffer, 0, CurrentNeed.ReadBuffer.BlockType) = False Then
                   Dim ftq As New SPIFileIOShared.FileTaskRequest(0)
                   With ftq
                      Dim ex As SPIException = Nothing
@@ -286,51 +286,51 @@ Implements IDisposable
 
                      FileIOService.cFileIOService.SendRequestToRemotes(ftq, ex, m_ParentSourceId, m_ParentSourceAgent)
 
-                     BufferManager.ReleaseBuffer(CurrentNeeStateObjectd.ReadBuffer.Buffer)
-                     CurrentNeeStateObjectd.ReadBuffer = Nothing
-                     CurrentNeeStateObjectd.BytesRemaining = 0
+                     BufferManager.ReleaseBuffer(CurrentNeed.ReadBuffer.Buffer)
+                     CurrentNeed.ReadBuffer = Nothing
+                     CurrentNeed.BytesRemaining = 0
                   End With
                Else
                   'Keep track of how much we've read
-                  With CurrentNeeStateObjectd
+                  With CurrentNeed
                      ' DataInBuffer includes any header bytes, but BytesRemaining and FileOffset
                      ' count only file data. With DataInBuffer 1,020 and a 20-byte header, both
                      ' move by 1,000. Setting BufferOffset to DataInBuffer marks the buffer as
                      ' filled, so a later call that is still compressing it does not read again.
                      .ReadBuffer.HeaderBytesInBuffer = 0
                      If FilePositionReset Then .ReadBuffer.HeaderBytesInBuffer = m_CopyDeltaSource.HeaderBytesInLastBuffer
-                     .BytesRemaining -= (CurrentNeeStateObjectd.ReadBuffer.DataInBuffer - CurrentNeeStateObjectd.ReadBuffer.HeaderBytesInBuffer)
+                     .BytesRemaining -= (CurrentNeed.ReadBuffer.DataInBuffer - CurrentNeed.ReadBuffer.HeaderBytesInBuffer)
                      .FileOffset += (.ReadBuffer.DataInBuffer - .ReadBuffer.HeaderBytesInBuffer)
                      .ReadBuffer.BufferOffset = .ReadBuffer.DataInBuffer
                   End With
 
-                  cSPI.cSPILog.InsertMsg($"After Read BytesRemaining={CurrentNeeStateObjectd.BytesRemaining:n0}", True, True)
+                  cSPI.cSPILog.InsertMsg($"After Read BytesRemaining={CurrentNeed.BytesRemaining:n0}", True, True)
 
                   If m_TaskRequest.AgentCompressLevel <> 0 Then
-                     If CurrentNeeStateObjectd.CompressClass Is Nothing Then
-                        CurrentNeeStateObjectd.CompressClass = New SPICompress
-                        CurrentNeeStateObjectd.CompressClass.Initialize(Ionic.Zlib.CompressionMode.Compress)
+                     If CurrentNeed.CompressClass Is Nothing Then
+                        CurrentNeed.CompressClass = New SPICompress
+                        CurrentNeed.CompressClass.Initialize(Ionic.Zlib.CompressionMode.Compress)
                      End If
 
                      ' Each compressed block gets a DataBlockSize buffer. Its BlockOffset is the
                      ' logical file offset of the first data it carries.
-                     If CurrentNeeStateObjectd.CompressedBuffer Is Nothing Then
+                     If CurrentNeed.CompressedBuffer Is Nothing Then
                         DeltaRequestState.LogicalBytesInCompressedBlock = 0
-                        CurrentNeeStateObjectd.CompressedBuffer = New SPIFileIOShared.FileBuffer
-                        CurrentNeeStateObjectd.CompressedBuffer.Buffer = BufferManager.GetBuffer(DataBlockSize, True)
-                        If FilePositionReset Then CurrentNeeStateObjectd.CompressedBuffer.HeaderBytesInBuffer = CurrentNeeStateObjectd.ReadBuffer.HeaderBytesInBuffer
-                        CurrentNeeStateObjectd.CompressClass.SetOutputBuffer(CurrentNeeStateObjectd.CompressedBuffer.Buffer, 0)
-                        CurrentNeeStateObjectd.CompressedBuffer.BlockOffset = DeltaRequestState.NextOutputOffset
+                        CurrentNeed.CompressedBuffer = New SPIFileIOShared.FileBuffer
+                        CurrentNeed.CompressedBuffer.Buffer = BufferManager.GetBuffer(DataBlockSize, True)
+                        If FilePositionReset Then CurrentNeed.CompressedBuffer.HeaderBytesInBuffer = CurrentNeed.ReadBuffer.HeaderBytesInBuffer
+                        CurrentNeed.CompressClass.SetOutputBuffer(CurrentNeed.CompressedBuffer.Buffer, 0)
+                        CurrentNeed.CompressedBuffer.BlockOffset = DeltaRequestState.NextOutputOffset
                      End If
 
-                     CurrentNeeStateObjectd.CompressClass.SetInputBuffer(CurrentNeeStateObjectd.ReadBuffer.Buffer, 0, CurrentNeeStateObjectd.ReadBuffer.DataInBuffer)
-                     CurrentNeeStateObjectd.CompressedBuffer.BlockType = CurrentNeeStateObjectd.CompressedBuffer.BlockType Or CurrentNeeStateObjectd.ReadBuffer.BlockType Or sectDescFlags.Compressed
+                     CurrentNeed.CompressClass.SetInputBuffer(CurrentNeed.ReadBuffer.Buffer, 0, CurrentNeed.ReadBuffer.DataInBuffer)
+                     CurrentNeed.CompressedBuffer.BlockType = CurrentNeed.CompressedBuffer.BlockType Or CurrentNeed.ReadBuffer.BlockType Or sectDescFlags.Compressed
                   End If
                End If
             End If
          End If
 
-         If CurrentNeeStateObjectd.ReadBuffer IsNot Nothing Then
+         If CurrentNeed.ReadBuffer IsNot Nothing Then
             'Send the data block
             Dim CorrectComplete As Boolean = False
             Dim SavedBlockTypeFlags As sectDescFlags = sectDescFlags.none
@@ -339,44 +339,44 @@ Implements IDisposable
                   Dim OutputBufferComplete As Boolean = False
                   ' No bytes left means this is the final input, so the compressor is asked to
                   ' flush.
-                  Dim FinishDecompress As Boolean = CurrentNeeStateObjectd.BytesRemaining = 0
+                  Dim FinishDecompress As Boolean = CurrentNeed.BytesRemaining = 0
 
-                  If CurrentNeeStateObjectd.CompressedBuffer Is Nothing Then
+                  If CurrentNeed.CompressedBuffer Is Nothing Then
                      DeltaRequestState.LogicalBytesInCompressedBlock = 0
-                     CurrentNeeStateObjectd.CompressedBuffer = New SPIFileIOShared.FileBuffer
-                     CurrentNeeStateObjectd.CompressedBuffer.Buffer = BufferManager.GetBuffer(DataBlockSize, True)
-                     CurrentNeeStateObjectd.CompressClass.SetOutputBuffer(CurrentNeeStateObjectd.CompressedBuffer.Buffer, 0)
-                     CurrentNeeStateObjectd.CompressedBuffer.BlockOffset = DeltaRequestState.NextOutputOffset
-                     CurrentNeeStateObjectd.CompressedBuffer.BlockType = CurrentNeeStateObjectd.CompressedBuffer.BlockType Or SavedBlockTypeFlags Or sectDescFlags.Compressed
+                     CurrentNeed.CompressedBuffer = New SPIFileIOShared.FileBuffer
+                     CurrentNeed.CompressedBuffer.Buffer = BufferManager.GetBuffer(DataBlockSize, True)
+                     CurrentNeed.CompressClass.SetOutputBuffer(CurrentNeed.CompressedBuffer.Buffer, 0)
+                     CurrentNeed.CompressedBuffer.BlockOffset = DeltaRequestState.NextOutputOffset
+                     CurrentNeed.CompressedBuffer.BlockType = CurrentNeed.CompressedBuffer.BlockType Or SavedBlockTypeFlags Or sectDescFlags.Compressed
                      SavedBlockTypeFlags = sectDescFlags.none
                   End If
 
                   ' The returned logical byte counts add up until a compressed block is complete.
                   ' CorrectComplete reports that the input was all consumed, and
                   ' OutputBufferComplete that the output buffer is full.
-                  DeltaRequestState.LogicalBytesInCompressedBlock += CurrentNeeStateObjectd.CompressClass.DeflateBuffer(FinishDecompress, CorrectComplete, CurrentNeeStateObjectd.CompressedBuffer.DataInBuffer, OutputBufferComplete)
+                  DeltaRequestState.LogicalBytesInCompressedBlock += CurrentNeed.CompressClass.DeflateBuffer(FinishDecompress, CorrectComplete, CurrentNeed.CompressedBuffer.DataInBuffer, OutputBufferComplete)
                   If cSPI.cSPILog.LogIsActive Then
-                     cSPI.cSPILog.InsertMsg($"DeflateBuffer: InputBufferCompete={CorrectComplete}, OutputBufferFull={OutputBufferComplete}, OutputDataLength={CurrentNeeStateObjectd.CompressedBuffer.DataInBuffer:n0}" & Environment.NewLine &
+                     cSPI.cSPILog.InsertMsg($"DeflateBuffer: InputBufferCompete={CorrectComplete}, OutputBufferFull={OutputBufferComplete}, OutputDataLength={CurrentNeed.CompressedBuffer.DataInBuffer:n0}" & Environment.NewLine &
                                             $"FinishDeflate={FinishDecompress}, LogicalBytesInCompressedBlock={DeltaRequestState.LogicalBytesInCompressedBlock:n0}")
                   End If
 
                   If OutputBufferComplete Then
-                     FileBufferToSend = CurrentNeeStateObjectd.CompressedBuffer
+                     FileBufferToSend = CurrentNeed.CompressedBuffer
 
                      FileBufferToSend.BytesProcessed = CInt(DeltaRequestState.LogicalBytesInCompressedBlock)
                      ' The next compressed block starts where this one's logical data ends, less
                      ' any header bytes. For example, offset 0 with 70,000 logical bytes, 20 of
                      ' them header, moves NextOutputOffset to 69,980.
-                     DeltaRequestState.NextOutputOffset += DeltaRequestState.LogicalBytesInCompressedBlock - CurrentNeeStateObjectd.CompressedBuffer.HeaderBytesInBuffer
+                     DeltaRequestState.NextOutputOffset += DeltaRequestState.LogicalBytesInCompressedBlock - CurrentNeed.CompressedBuffer.HeaderBytesInBuffer
 
-                     CurrentNeeStateObjectd.CompressedBuffer = Nothing
+                     CurrentNeed.CompressedBuffer = Nothing
                      ' The read buffer's input is only partly consumed, so it goes on into the
                      ' next compressed block. hiPriority is cleared so the rest of that input no
                      ' longer carries it, and the Section1/Section2 flags are removed from the
                      ' block being sent now.
                      If CorrectComplete = False Then
                         'Clear the flag that the data is in the read buffer this compressed block is taking will be carried over to next block
-                        CurrentNeeStateObjectd.ReadBuffer.BlockType = CurrentNeeStateObjectd.ReadBuffer.BlockType And Not SPIFileIOShared.FileBuffer.sectDescFlags.hiPriority
+                        CurrentNeed.ReadBuffer.BlockType = CurrentNeed.ReadBuffer.BlockType And Not SPIFileIOShared.FileBuffer.sectDescFlags.hiPriority
 
                         SavedBlockTypeFlags = FileBufferToSend.BlockType And (sectDescFlags.Section1 Or sectDescFlags.Section2)
                         cSPI.cSPILog.InsertMsg($"SavedBlockTypeFlags = {SavedBlockTypeFlags}")
@@ -386,15 +386,15 @@ Implements IDisposable
 
                   If CorrectComplete Then
                      'Release the input read buffer
-                     BufferManager.ReleaseBuffer(CurrentNeeStateObjectd.ReadBuffer.Buffer)
-                     CurrentNeeStateObjectd.ReadBuffer = Nothing
+                     BufferManager.ReleaseBuffer(CurrentNeed.ReadBuffer.Buffer)
+                     CurrentNeed.ReadBuffer = Nothing
 
                      'Check if we need to set the last block for the file flag on the output compressed block
                      If FinishDecompress Then
                         If OutputBufferComplete = False Then
-                           FileBufferToSend = CurrentNeeStateObjectd.CompressedBuffer
+                           FileBufferToSend = CurrentNeed.CompressedBuffer
                            FileBufferToSend.BytesProcessed = CInt(DeltaRequestState.LogicalBytesInCompressedBlock)
-                           CurrentNeeStateObjectd.CompressedBuffer = Nothing
+                           CurrentNeed.CompressedBuffer = Nothing
                            DeltaRequestState.NextOutputOffset += DeltaRequestState.LogicalBytesInCompressedBlock
                            OutputBufferComplete = True
                         End If
@@ -409,18 +409,18 @@ Implements IDisposable
                      If CorrectComplete Then
                         If OutputBufferComplete Then
                            'Terminate the compressor
-                           CurrentNeeStateObjectd.CompressClass = Nothing
+                           CurrentNeed.CompressClass = Nothing
                         End If
                      End If
                   End If
                Else
                   ' Uncompressed data is sent straight from the read buffer, so the loop runs
                   ' exactly once.
-                  FileBufferToSend = CurrentNeeStateObjectd.ReadBuffer
+                  FileBufferToSend = CurrentNeed.ReadBuffer
 
-                  CurrentNeeStateObjectd.ReadBuffer = Nothing
+                  CurrentNeed.ReadBuffer = Nothing
                   CorrectComplete = True
-                  If CurrentNeeStateObjectd.BytesRemaining = 0 Then
+                  If CurrentNeed.BytesRemaining = 0 Then
                      FileBufferToSend.BlockType = FileBufferToSend.BlockType Or SPIFileIOShared.FileBuffer.sectDescFlags.SECTION33
                   End If
                End If
@@ -471,7 +471,7 @@ Implements IDisposable
          End If
 
          'Completed with this need.  Check if we're done with the batch
-         If CurrentNeeStateObjectd.BytesRemaining = 0 Then
+         If CurrentNeed.BytesRemaining = 0 Then
             If LastNeedInBatch Then
                If DeltaRequestState.DeltaFileRequest IsNot Nothing Then
                   'Send the EOD marker
