@@ -839,16 +839,16 @@ OverwriteComplete:
                 End If
 
                 'Open stream different ways depending on request
-                Dim Fyleaccess As System.IO.FileAccess
+                Dim StreamAccess As System.IO.FileAccess
                 ' The stream access comes only from the requested rights. AddOpenAccess can give
                 ' the handle read rights that the stream does not use.
-                Fyleaccess = 0
+                StreamAccess = 0
                 If (m_OpenDesiredAccess And AccessFlags.GENERIC_WRITE) <> 0 Then
-                    Fyleaccess = Fyleaccess Or System.IO.FileAccess.Write
+                    StreamAccess = StreamAccess Or System.IO.FileAccess.Write
                 End If
 
                 If (m_OpenDesiredAccess And AccessFlags.GENERIC_READ) <> 0 Then
-                    Fyleaccess = Fyleaccess Or System.IO.FileAccess.Read
+                    StreamAccess = StreamAccess Or System.IO.FileAccess.Read
                 End If
 
                 'Open the file with right type of file stream.
@@ -858,7 +858,7 @@ OverwriteComplete:
                                                          ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.UseNonBufferedIO) <> 0), _
                                                          m_CopySecurity, m_BackupSecurity, m_RestoreSecurity, False, _
                                                          ((FileRequest.Flags And MELRADEXFileRequest.MELRADEX_File_Request_Flags.EFS) <> 0), _
-                                                         Fyleaccess, TraceLogId, IsRestoreCopyAction)
+                                                         StreamAccess, TraceLogId, IsRestoreCopyAction)
 
                     'Set flag to indicate backupread was able to get streams
                     If (m_OpenDesiredAccess And AccessFlags.GENERIC_WRITE) = 0 Then
@@ -923,7 +923,7 @@ OverwriteComplete:
                     ' Wraps the existing handle in the service's stream over kernel32 handles (the
                     ' access bits of FileAccess are its Read_Data/Write_Data). It refuses a handle
                     ' opened overlapped, which m_UseOverlapped never asks for.
-                    m_FileStream = New MELRADEXFileIOStream(m_FileHandle, CType(Fyleaccess, AccessFlags), (m_OpenFlagsAndAttributes And FILE_FLAG_OVERLAPPED) <> 0)
+                    m_FileStream = New MELRADEXFileIOStream(m_FileHandle, CType(StreamAccess, AccessFlags), (m_OpenFlagsAndAttributes And FILE_FLAG_OVERLAPPED) <> 0)
                     cMELRADEX.cMELRADEXLog.InsertMsg("Stream Type=" & m_FileStream.GetType.ToString)
 
                 End If
