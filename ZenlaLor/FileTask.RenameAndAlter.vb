@@ -36,14 +36,14 @@ Partial Friend Class FileTask
         ' Once set, this stays True for every later path in the same call, so those paths also
         ' skip the existence checks below.
         Dim SurrogatePathExist As Boolean = False
-        Dim tstJobState As FileIOItem = Nothing
+        Dim ioItem As FileIOItem = Nothing
 
         Try
 
             'Log Entry 
             intEntryID = cSPI.SPI_RoutinePush(ModuleName & ".ProcessRename")
 
-            tstJobState = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
+            ioItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
 
             'Process each path that was changed. 
             For intPathIdx As Integer = 0 To m_TaskRequest.ActionPaths.Length - 1
@@ -92,10 +92,10 @@ Partial Friend Class FileTask
                             If m_TaskRequest.IsFolder Then
 
                                 'Check if new folder already exists
-                                If tstJobState.FolderExists(DestPath) Then
+                                If ioItem.FolderExists(DestPath) Then
 
                                     'Check if old folder exists
-                                    If tstJobState.FolderExists(SrcPath) Then
+                                    If ioItem.FolderExists(SrcPath) Then
                                         CreatePathEvent(m_CurActionPath, EventSeverity.Warning, EventCategory.FileSystem,
                                                         String.Format("Unable to rename folder because the New folder name already exists. Path={0}", DestPath.FullPath))
                                         m_CurActionPath.ActionResult = SPIFileIOShared.ActionPath.ActionResults.Warning
@@ -106,8 +106,8 @@ Partial Friend Class FileTask
                             Else
 
                                 'Check if new file already exists
-                                If tstJobState.FileExists(DestPath) Then
-                                    If tstJobState.FileExists(SrcPath) Then
+                                If ioItem.FileExists(DestPath) Then
+                                    If ioItem.FileExists(SrcPath) Then
                                         CreatePathEvent(m_CurActionPath, EventSeverity.Warning, EventCategory.FileSystem,
                                                         String.Format("Unable to rename file because the New file name already exists. Path={0}", DestPath.FullPath))
                                         'Preserve the result here because synchronization jobs may replace the file with the correct file. 
@@ -162,7 +162,7 @@ Partial Friend Class FileTask
             ' current.
             CreatePathEvent(m_CurActionPath, EventSeverity.Error, EventCategory.InternalError, "", ex)
         Finally
-            FileIOItem.DisposeFileIOClass(tstJobState)
+            FileIOItem.DisposeFileIOClass(ioItem)
             cSPI.SPI_RoutinePop(intEntryID)
         End Try
 
@@ -224,12 +224,12 @@ Partial Friend Class FileTask
 
             Else   'Local file system path
 
-                Dim tstJobState As FileIOItem = Nothing
+                Dim ioItem As FileIOItem = Nothing
                 Dim LogEvent As Boolean = False
 
                 Try
-                    tstJobState = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
-                    With tstJobState
+                    ioItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
+                    With ioItem
                         If Not .RenameFile(ExistingName, NewName, MoveFileOptions.ReplaceExisting, False, True,
                                            ActnPath.CopyStats,
                                            Nothing, ActnPath.FRN, tstSourceFileExists, ActnPath.SuperOpenParams.BkupFileCreateDate, tstDestFileExists) Then
@@ -284,7 +284,7 @@ Partial Friend Class FileTask
                     ' before the outer Catch logs it.
                     Throw
                 Finally
-                    FileIOItem.DisposeFileIOClass(tstJobState)
+                    FileIOItem.DisposeFileIOClass(ioItem)
                 End Try
 
                 If LogEvent Then Exit Try   ' LogEvent is true on an error condition so leave.
@@ -315,7 +315,7 @@ Partial Friend Class FileTask
 
         Dim intEntryID As Integer
         Dim ObjectPathInfo As MELRADEXFileIOShared.MELRADEXPathInfo
-        Dim tstJobState As FileIOItem = Nothing
+        Dim ioItem As FileIOItem = Nothing
 
         Try
 
@@ -468,8 +468,8 @@ Partial Friend Class FileTask
                        (m_CurActionPath.SuperOpenParams.CurModificationDate <> m_CurActionPath.SuperOpenParams.NewModificationDate) Then
                         ' A FileIOItem is created here for each path that needs a time change; the
                         ' Finally disposes the one held when the loop ends.
-                        tstJobState = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
-                        Dim er As Integer = tstJobState.SetFileTimes(ObjectPathInfo, m_CurActionPath.SuperOpenParams)
+                        ioItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
+                        Dim er As Integer = ioItem.SetFileTimes(ObjectPathInfo, m_CurActionPath.SuperOpenParams)
                         If er <> 0 Then
                             cSPI.SPI_ErrAttach(0, "", True, False, er)
                             CreatePathEvent(m_CurActionPath, EventSeverity.Error, EventCategory.InvalidOperation, "", cSPI.SPIErr_LastException)
@@ -500,7 +500,7 @@ Partial Friend Class FileTask
             CreateTaskException(ex) 'Handles logging the error.
 
         Finally
-            If tstJobState IsNot Nothing Then tstJobState.Dispose() : tstJobState = Nothing
+            If ioItem IsNot Nothing Then ioItem.Dispose() : ioItem = Nothing
 
             cSPI.SPI_RoutinePop(intEntryID)
 
