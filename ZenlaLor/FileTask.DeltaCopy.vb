@@ -527,7 +527,7 @@ Partial Friend Class FileTask
                         If SignatureLevel > 0 Then
                             ' The last argument is True only when this is the final need in the
                             ' queue.
-                            If Not m_CopyDeltaSeed.DeltaClass.CopySeedSignaturesForNeed(SignatureLevel, NextNeed.fileOffset, NextNeed.blockLength, CBool(RequestNeeds.Count = 0)) Then
+                            If Not m_CopyDeltaSeed.DeltaClass.CopySeedSignaturesForNeed(SignatureLevel, NextNeed.fileOffset, NextNeed.blockLength, RequestNeeds.Count = 0) Then
                                 CreateTaskException(m_CopyDeltaSeed.DeltaClass.GenerateSignatureError)
                                 MarkAllBusyPathsAction(MELRADEXFileIOShared.ActionPath.ActionResults.Errored)
                                 Exit Sub

@@ -162,8 +162,8 @@ Partial Friend Class FileTask
         Dim iStackId As Integer
         ' The ids and parent names are saved here and put back in Finally, so the caller sees
         ' the original request. FileAction and Flags are not restored and stay changed.
-        Dim OrigSourceId As Guid = CType(m_TaskRequest.SourceId, Guid)
-        Dim OrigRequestId As Guid = CType(m_TaskRequest.RequestId, Guid)
+        Dim OrigSourceId As Guid = m_TaskRequest.SourceId
+        Dim OrigRequestId As Guid = m_TaskRequest.RequestId
         Dim origAccessName As String = m_ParentAccessName
         Dim origServerName As String = m_ParentServerName
         ProcessForwardRequest = False
@@ -285,7 +285,7 @@ Partial Friend Class FileTask
                 If Len(ex.StackTrace) > 0 Then
                     .SetStackTrace(ex.StackTrace)
                 Else
-                    CType(m_TaskRequest.ex, Exception).Source = DorleTra.MELRADEXCommon.StackTrace(cMELRADEX.DebugMode, 2)
+                    m_TaskRequest.ex.Source = DorleTra.MELRADEXCommon.StackTrace(cMELRADEX.DebugMode, 2)
                 End If
             End If
         End With
