@@ -375,10 +375,10 @@ Partial Friend Class FileIOItem
                 ' Protected takes precedence: inherited auditing is requested only when the
                 ' SACL is not protected.
                 If (CInt(MelradexSD.SecurityDescriptor.ControlFlags) And CInt(ControlFlags.SystemAclProtected)) <> 0 Then
-                    SecInfo0 = SecInfo0 Or CType(WinAPIs.SECURITY_INFORMATION.PROTECTED_SACL_SECURITY_INFORMATION, WinAPIs.SECURITY_INFORMATION)
+                    SecInfo0 = SecInfo0 Or WinAPIs.SECURITY_INFORMATION.PROTECTED_SACL_SECURITY_INFORMATION
                     SDF &= "Do not inherit auditing; "
                 ElseIf (CInt(MelradexSD.SecurityDescriptor.ControlFlags) And CInt(ControlFlags.SystemAclAutoInherited)) <> 0 Then
-                    SecInfo0 = SecInfo0 Or CType(WinAPIs.SECURITY_INFORMATION.UNPROTECTED_SACL_SECURITY_INFORMATION, WinAPIs.SECURITY_INFORMATION)
+                    SecInfo0 = SecInfo0 Or WinAPIs.SECURITY_INFORMATION.UNPROTECTED_SACL_SECURITY_INFORMATION
                     SDF &= "Inherit auditing; "
                 End If
             End If
