@@ -17,7 +17,7 @@ Public Class AlertsWindow
     ''' runs listed in Schedules.
     ''' </summary>
     Public Sub DisplayWindow(ServerName As String, ScheduleId As Integer, RuleSetId As Guid, Schedules As List(Of ScheduleListItem))
-        Dim spiCtx As Integer = m_Manager.Common.MELRADEX_RoutinePush("AlertsWindow.DisplayWindow")
+        Dim RoutineId As Integer = m_Manager.Common.MELRADEX_RoutinePush("AlertsWindow.DisplayWindow")
         Try
             Me.Title = String.Format("Alerts: {0} ({1})", ServerName, If(RuleSetId = Guid.Empty, CStr(ScheduleId), RuleSetId.ToString))
             listSchedules.ItemsSource = Schedules
@@ -25,7 +25,7 @@ Public Class AlertsWindow
         Catch ex As Exception
             m_Manager.Theme.DebugNotify(ex, Me)
         Finally
-            m_Manager.Common.MELRADEX_RoutinePop(spiCtx)
+            m_Manager.Common.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 End Class
