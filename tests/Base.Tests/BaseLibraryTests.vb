@@ -109,11 +109,11 @@ Public Class BaseLibraryTests
     <Fact>
     Public Sub Tracing_TheFileIOServicesArguments_NoTraceLeavesTheRoutineUntraced_DetailBitsAboveInt32TraceIt()
         Dim c As MELRADEXCommon = RefusedCommon()
-        Dim Untraced As Integer = c.MELRADEX_RoutinePush(Module_:="Tests.Untraced", Type:=MELRADEXCommon.LogAttr.NoTrace Or MELRADEXCommon.LogAttr.NoLogTaskId)
+        Dim UntracedRoutineId As Integer = c.MELRADEX_RoutinePush(Module_:="Tests.Untraced", Type:=MELRADEXCommon.LogAttr.NoTrace Or MELRADEXCommon.LogAttr.NoLogTaskId)
         Assert.False(c.MELRADEX_TraceStack)
-        Dim Traced As Integer = c.MELRADEX_RoutinePush("Tests.Traced", PelneVex.MELRADEXEnums.LogDetailLevels.Service Or PelneVex.MELRADEXEnums.LogDetailLevels.System)
+        Dim TracedRoutineId As Integer = c.MELRADEX_RoutinePush("Tests.Traced", PelneVex.MELRADEXEnums.LogDetailLevels.Service Or PelneVex.MELRADEXEnums.LogDetailLevels.System)
         Assert.True(c.MELRADEX_TraceStack)
-        c.MELRADEX_RoutinePop(Untraced)
+        c.MELRADEX_RoutinePop(UntracedRoutineId)
     End Sub
 
     <Fact>
