@@ -41,12 +41,12 @@ Partial Friend Class FileIOItem
 	''' <returns>True if folder exists. Falso otherwise.</returns>
 	''' <remarks></remarks>
 	Public Function FolderExists(FullPath As MELRADEXPathInfo) As Boolean
-		Dim FirstRoutineLine As Integer
+		Dim RoutineId As Integer
 		Dim Attribs As FileAttributes
 
 		FolderExists = False
 		Try
-			FirstRoutineLine = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FolderExists", -2)
+			RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".FolderExists", -2)
 
 			m_LastError = 0 ' Clear Last Error.
 
@@ -109,7 +109,7 @@ Partial Friend Class FileIOItem
 				End If
 			End If
 
-			cMELRADEX.MELRADEX_RoutinePop(FirstRoutineLine)
+			cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 		End Try
 	End Function
 

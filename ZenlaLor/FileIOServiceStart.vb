@@ -78,7 +78,7 @@ Partial Public Class FileIOService
   ''' </summary>
   Public Sub New(ServiceTrace As RequestTrace.RequestTypes, ServiceTraceFlags As LogDetailLevels, TraceMemory As Boolean,
                  CallersMELRADEXCommon As MELRADEXCommon, clsServiceSet As ComServiceSet)
-    Dim hWork As Integer
+    Dim RoutineId As Integer
     Try
       MyBase.ModuleName = ModuleName
       cMELRADEX = CallersMELRADEXCommon
@@ -100,7 +100,7 @@ Partial Public Class FileIOService
         m_ServiceUsingWrapTrace = True
       End If
       If TraceMemory Then cMELRADEX.cMELRADEXLog.MemoryStatsStart()
-      hWork = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New")
 
       m_ServiceStartTime = DateTime.UtcNow
       LockFileTaskPool = New Object
@@ -143,7 +143,7 @@ Partial Public Class FileIOService
       MELRADEX_AssertErrAttach(ex)
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(hWork)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
 End Class

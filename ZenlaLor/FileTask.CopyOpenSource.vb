@@ -34,13 +34,13 @@ Partial Class FileTask
    '/// </summary>
    '/// <param name="JobDisplayId">Database Display Id of the Task_Job record that initiated the request.</param>
    Private Sub AttemptDirectConnection(ByVal Service As ComServiceItem, ByVal JobDisplayId As String)
-      Dim SPIRtnCode As Integer
+      Dim RoutineId As Integer
 
       Try
          ' The task id is set before the push so the routine's log entries belong to the job that
          ' made the request.
          cSPI.LogTaskId = JobDisplayId
-         SPIRtnCode = cSPI.SPI_RoutinePush(ModuleName & ".AttemptDirectConnection")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".AttemptDirectConnection")
          ' Connect to service.
          Dim ErrorException As SPIException = Nothing
          Service.FileIOConnectToService(Guid.Empty, ErrorException, m_TaskRequest.JobId, JobDisplayId)
@@ -51,7 +51,7 @@ Partial Class FileTask
          SPI_AssertErrAttach(ex)
 
       Finally
-         cSPI.SPI_RoutinePop(SPIRtnCode)
+         cSPI.SPI_RoutinePop(RoutineId)
          ' The thread is released on every exit, including after an exception.
          cSPI.ThreadRelease()
 
@@ -66,7 +66,7 @@ Partial Class FileTask
    '/// <param name="SourceFileIO">Source FileIO Item</param>
    '/// <param name="VerifySourceCRCOnClose">True if verifying source crc on close; else false</param>
    Private Function CopyFileOpenSource(ByRef SourceOpenFlags As MELRADEXFileRequest.MELRADEX_File_Request_Flags, ByVal SourceActionPath As ActionPath, ByVal SourceFileIO As FileIOItem, ByRef SourceHasEAStreams As Boolean, ByRef FileWasOpened As Boolean, ByRef VerifySourceCRCOnClose As Boolean, ByRef NoStreamSupportForDests As Boolean) As Boolean
-      Dim SPIRtnCode As Integer
+      Dim RoutineId As Integer
       Dim SrcHandle As Integer, SrcAlreadyOpened As Boolean
       Dim SrcFileSize As Long
       Dim lOpenFlags As MELRADEXEnums.FileFlags
@@ -74,7 +74,7 @@ Partial Class FileTask
 
       Dim RtnValue As Boolean = False
       Try
-         SPIRtnCode = cSPI.SPI_RoutinePush(ModuleName & ".CopyFileOpenSource")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".CopyFileOpenSource")
 
          ' Use this value to allow open of busy file by other processes
          Dim ShareFlags As MELRADEXEnums.ShareFlags
@@ -345,7 +345,7 @@ Partial Class FileTask
          Throw
 
       Finally
-         cSPI.SPI_RoutinePop(SPIRtnCode)
+         cSPI.SPI_RoutinePop(RoutineId)
 
       End Try
 

@@ -502,7 +502,7 @@ Implements IDisposable
    ''' before the Try.
    ''' </summary>
    Private Sub RequestDeltaBufferReply(DeltaReqState As DeltaRequestState, DeltaBuffer As SPIFileIOShared.FileBuffer)
-      Dim RETCode As Integer
+      Dim RoutineId As Integer
 
       With DeltaReqState
          .BufferSentCount += 1
@@ -515,7 +515,7 @@ Implements IDisposable
       End If
 
       Try
-         RETCode = cSPI.SPI_RoutinePush($"{ModuleName}.RequestDeltaBufferReply")
+         RoutineId = cSPI.SPI_RoutinePush($"{ModuleName}.RequestDeltaBufferReply")
 
          If cSPI.cSPILog.LogIsActive Then
             cSPI.cSPILog.InsertMsg($"Sending reply request for delta buffer.  SequenceNumber={DeltaBuffer.SequenceNumber}, RecursionLevel={DeltaReqState.DeltaRequestNowProcessing.SignatureLevel}, BufferSentCount={DeltaReqState.BufferSentCount}")
@@ -563,7 +563,7 @@ Implements IDisposable
          ' Unlike ReturnDeltaError, failures here go back to the caller.
          Throw
       Finally
-         cSPI.SPI_RoutinePop(RETCode)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
 
 

@@ -42,12 +42,12 @@ Partial Friend Class FileTask
 
       Dim HasError As Boolean = False
 
-      Dim iSPIEvent As Integer = -1
+      Dim RoutineId As Integer = -1
 
       Try
          cSPI.LogTaskId = m_TaskRequest.JobDisplayId
 
-         iSPIEvent = cSPI.SPI_RoutinePush(ModuleName & ".CalculateFileHash")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".CalculateFileHash")
 
          ' The status is built only once per task. Later calls keep the existing object, including
          ' its start time.
@@ -303,18 +303,18 @@ Partial Friend Class FileTask
          ReleaseWaitHandles(lWaitsLocalIO)
 
          CalculateFileHash = Not HasError
-         cSPI.SPI_RoutinePop(iSPIEvent)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
 
    End Function
    Private Function ValidateFileAttributes(ActionPath As ActionPath) As Boolean
       Dim lLastActionPath As ActionPath = Nothing
-      Dim iSPIEvent As Integer
+      Dim RoutineId As Integer
 
       ValidateFileAttributes = False
 
       Try
-         iSPIEvent = cSPI.SPI_RoutinePush(ModuleName & ".ValidateFileAttributes")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ValidateFileAttributes")
 
          lLastActionPath = m_CurActionPath
          m_CurActionPath = ActionPath
@@ -352,7 +352,7 @@ Partial Friend Class FileTask
          ' argument stays as m_CurActionPath after return.
          If lLastActionPath IsNot Nothing Then m_CurActionPath = lLastActionPath
 
-         cSPI.SPI_RoutinePop(iSPIEvent)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Function
 
@@ -419,7 +419,7 @@ Partial Friend Class FileTask
 
    Private Sub MarkAllBusyPathsAction(withAction As ActionPath.ActionResults)
 
-      Dim iSPIEvent As Integer = cSPI.SPI_RoutinePush(ModuleName & ".MarkAllBusyPathsAction " &
+      Dim RoutineId As Integer = cSPI.SPI_RoutinePush(ModuleName & ".MarkAllBusyPathsAction " &
                                                          withAction.ToString)
 
       If m_TaskRequest.ActionPaths IsNot Nothing Then
@@ -431,12 +431,12 @@ Partial Friend Class FileTask
          Next
       End If
 
-      cSPI.SPI_RoutinePop(iSPIEvent)
+      cSPI.SPI_RoutinePop(RoutineId)
    End Sub
 
    Public Sub CancelActions()
 
-      Dim iSPIEvent As Integer
+      Dim RoutineId As Integer
 
       ' Nothing is done if a cancel is already under way, the copy lock was never set up, or no
       ' request thread is recorded. Comparing with Nothing here means comparing with 0.
@@ -447,7 +447,7 @@ Partial Friend Class FileTask
       Try
          cSPI.LogTaskId = JobState.JobDisplayId
 
-         iSPIEvent = cSPI.SPI_RoutinePush(ModuleName & ".CancelActions")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".CancelActions")
 
          CancelAction = True
          ' The SQL task is cancelled before the disposal check, so it is stopped even when the
@@ -550,7 +550,7 @@ Partial Friend Class FileTask
          cSPI.SPI_ErrAttach(Nothing, , True, , -1, , , , ex)
       Finally
          m_RemoteRequestIsBusy = False
-         cSPI.SPI_RoutinePop(iSPIEvent)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -560,10 +560,10 @@ Partial Friend Class FileTask
    ''' </summary>
    Private Function ArchiveBuildUniqueName(ActnPath As ActionPath, ByVal FullPath As String, ArchiveType As ArchInternalTypes, ByRef NewVersionNum As Integer) As String
       Dim UniqueName As String = ""
-      Dim iSPIEvent As Integer
+      Dim RoutineId As Integer
 
       Try
-         iSPIEvent = cSPI.SPI_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
          Dim lArchiveVersions As Integer = 9999 '  Archive files have up to 4 digits to specify version #.
          If cSPI.IsMFT Then lArchiveVersions = Int32.MaxValue
@@ -654,7 +654,7 @@ Partial Friend Class FileTask
          SPI_AssertErrAttach(ex)
          Throw
       Finally
-         cSPI.SPI_RoutinePop(iSPIEvent)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
 
       ArchiveBuildUniqueName = UniqueName

@@ -173,7 +173,7 @@ Public Class MELRADEXFileIOStream
    ''' The handle is cleared after disposal, so a second Dispose does nothing to it.
    ''' </summary>
    Protected Overrides Sub Dispose(disposing As Boolean)
-      Dim HC As Integer
+      Dim RoutineId As Integer
       If disposing Then
          Try
             cMELRADEX.MELRADEX_RoutinePush("MELRADEXFileIOStream.Dispose", -2)
@@ -185,7 +185,7 @@ Public Class MELRADEXFileIOStream
             MELRADEX_AssertErrAttach(MELRADEXEx, "", "")
             Throw
          Finally
-            cMELRADEX.MELRADEX_RoutinePop(HC)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
          End Try
       End If
 
