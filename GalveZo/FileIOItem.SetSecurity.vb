@@ -56,7 +56,7 @@ Partial Friend Class FileIOItem
         Dim Ptr_Owner As IntPtr = IntPtr.Zero
         Dim Ptr_DACL As IntPtr = IntPtr.Zero
         Dim Ptr_SACL As IntPtr = IntPtr.Zero
-        Dim Routine0 As Integer
+        Dim RoutineId As Integer
         ' The log buffering limit is changed for the length of this call and restored in Finally.
         Dim TempLogSetting As Integer = cMELRADEX.cMELRADEXLog.BufferedLinesMax
 
@@ -65,7 +65,7 @@ Partial Friend Class FileIOItem
 
             ' The token returned here must reach MELRADEX_RoutinePop in Finally, so every exit
             ' goes through ExitFunction rather than Return.
-            Routine0 = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetSecurityDescriptor", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SetSecurityDescriptor", -2)
 
             WinAPIs.SetLastError(0)
             m_LastError = WinAPIs.APIErrors.NOERROR
@@ -517,7 +517,7 @@ ExitFunction:
             If Ptr_SACL <> IntPtr.Zero Then
                 cMELRADEX.MELRADEX_MemoryFree(Ptr_SACL)
             End If
-            cMELRADEX.MELRADEX_RoutinePop(Routine0)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = TempLogSetting
         End Try
         Return RV
