@@ -36,7 +36,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 	Private WithEvents m_timer As New System.Timers.Timer
 
 	Protected Overrides Sub OnStart(ByVal args As String())
-		Dim lpi As Integer
+		Dim RoutineId As Integer
 		Try
 			cSPI.LogTaskId = ModuleName
 			' This extends the start timeout by 8 seconds.
@@ -46,7 +46,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			If Len(System.Threading.Thread.CurrentThread.Name) = 0 Then
 				System.Threading.Thread.CurrentThread.Name = "Service Thread"
 			End If
-			lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnStart", SPI_LogPriority.LowLevelTest)
+			RoutineId = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnStart", SPI_LogPriority.LowLevelTest)
 
 			Dim CmdOperands As String = Join(args, " ")
 			ProcessCommandLine(CmdOperands)
@@ -127,16 +127,16 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			Me.Stop()
 		Finally
 			' Stop (OnStop) may have disposed and cleared cSPI already.
-			If IsMELRADEXCommonInitialized Then cSPI.SPI_RoutinePop(lpi)
+			If IsMELRADEXCommonInitialized Then cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 	End Sub
 
 	Protected Overrides Sub OnStop()
-		Dim lpi As Integer
+		Dim RoutineId As Integer
 		Try
 			If IsMELRADEXCommonInitialized Then
 				cSPI.LogTaskId = ModuleName
-				lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnStop", SPI_LogPriority.LowLevelTest)
+				RoutineId = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnStop", SPI_LogPriority.LowLevelTest)
 				cSPI.MELRADEX_TerminateProgram = True
 			End If
 
@@ -172,7 +172,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			' cSPI is disposed and cleared here, so the IsMELRADEXCommonInitialized checks guard
 			' against OnStop and OnShutdown both running.
 			If IsMELRADEXCommonInitialized Then
-				cSPI.SPI_RoutinePop(lpi)
+				cSPI.SPI_RoutinePop(RoutineId)
 				cSPI.Dispose()
 				cSPI = Nothing
 			End If
@@ -180,7 +180,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 	End Sub
 
 	Private Function ProcessCommandLine(ByVal CmdOperands As String) As Boolean
-		Dim lpi As Integer
+		Dim RoutineId As Integer
 		Dim strGotcha As String
 		Dim strParameter As String
 		Dim strOption As String
@@ -190,7 +190,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 
 		ProcessCommandLine = False
 		Try
-			lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.ProcessCommandLine", SPI_LogPriority.LowLevelTest)
+			RoutineId = cSPI.SPI_RoutinePush("SyncEndpointAgent.ProcessCommandLine", SPI_LogPriority.LowLevelTest)
 			' Each pass takes the next space-delimited token off CmdOperands, and the loop ends
 			' when nothing is left.
 			Do While Len(CmdOperands)
@@ -323,18 +323,18 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 		Finally
 		End Try
 		' This pop is outside the Try, so it runs after the Catch as well.
-		cSPI.SPI_RoutinePop(lpi)
+		cSPI.SPI_RoutinePop(RoutineId)
 
 	End Function 'ProcessCommandLine
 
 	Protected Overrides Sub OnShutdown()
 		MyBase.OnShutdown()
-		Dim lpi As Integer
+		Dim RoutineId As Integer
 
 		If IsMELRADEXCommonInitialized Then
 			Try
 				cSPI.LogTaskId = ModuleName
-				lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnShutdown", SPI_LogPriority.LowLevelTest)
+				RoutineId = cSPI.SPI_RoutinePush("SyncEndpointAgent.OnShutdown", SPI_LogPriority.LowLevelTest)
 				cSPI.MELRADEX_TerminateProgram = True
 
 				If m_FileIOService Is Nothing = False Then
@@ -352,7 +352,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			Catch e As Exception
 				SPI_AssertErrAttach(e, "", "")
 			Finally
-				cSPI.SPI_RoutinePop(lpi)
+				cSPI.SPI_RoutinePop(RoutineId)
 				cSPI.Dispose()
 				cSPI = Nothing
 			End Try
@@ -361,7 +361,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 
 	Sub New()
 		MyBase.New()
-		Dim lpi As Integer
+		Dim RoutineId As Integer
 		InitializeComponent()
 
 		Try
@@ -375,7 +375,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			' The log is opened here so that failures before OnStart can still be recorded.
 			cSPI.cSPILog.LogStart(True, True, 1000)
 
-			lpi = cSPI.SPI_RoutinePush("SyncEndpointAgent.New", SPI_LogPriority.LowLevelTest)
+			RoutineId = cSPI.SPI_RoutinePush("SyncEndpointAgent.New", SPI_LogPriority.LowLevelTest)
 			' OnShutdown is called only when CanShutdown is True.
 			CanShutdown = True
 			' Under .NET 4.0 an unobserved task exception ends the process when the task is
@@ -386,7 +386,7 @@ Public Class SyncEndpointAgent : Inherits ServiceBase
 			SPI_AssertNotify(e, "", "")
 
 		Finally
-			cSPI.SPI_RoutinePop(lpi)
+			cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 	End Sub
 
