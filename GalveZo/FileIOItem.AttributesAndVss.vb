@@ -273,9 +273,9 @@ Partial Friend Class FileIOItem
         Dim ForceNewSnapshot As Boolean
         Dim Success As Boolean
         Dim StaticPath As String
-        Dim DirectUseBufferedLinesMax As Integer
+        Dim SaveBufferedLinesMax As Integer
         Dim SnapshotDateTaken As DateTime
-        Dim DirectSnapshotExpires As DateTime
+        Dim SnapshotExpires As DateTime
         Dim CurFileSize As Long
         Dim CurLastWriteTime As Long
         Dim SnapshotPath As String
@@ -285,7 +285,7 @@ Partial Friend Class FileIOItem
         ' in this function. Retry codes 13 or seek errors before byte 100,000 and directory
         ' update errors will occur until rewriting this function. 
 
-        DirectUseBufferedLinesMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
+        SaveBufferedLinesMax = cMELRADEX.cMELRADEXLog.BufferedLinesMax
         Success = False
 
         Try
@@ -364,7 +364,7 @@ Partial Friend Class FileIOItem
                 ' A snapshot counts as current for eight minutes after it was taken. That deadline
                 ' sets the expiry seconds below and decides whether an ERROR_INVALID_DATA verify
                 ' forces a fresh snapshot.
-                DirectSnapshotExpires = SnapshotDateTaken.AddMinutes(8)
+                SnapshotExpires = SnapshotDateTaken.AddMinutes(8)
 
                 ' --- Remap the path to match the snapshot. That is, the volume name changes.
                 StaticPath = SnapshotPath
@@ -386,7 +386,7 @@ Partial Friend Class FileIOItem
                     ' This is the seconds left until the eight-minute mark, plus five. For a
                     ' snapshot taken three minutes ago it gives 300 + 5 = 305. A deadline already
                     ' passed falls back to 60 seconds.
-                    _SnapshotExpireSeconds = CInt((DirectSnapshotExpires - DateTime.UtcNow).TotalSeconds) + 5
+                    _SnapshotExpireSeconds = CInt((SnapshotExpires - DateTime.UtcNow).TotalSeconds) + 5
                     If _SnapshotExpireSeconds <= 0 Then _SnapshotExpireSeconds = 60
                     m_VSSSnapshotPath = SnapshotPath
                     m_DestinationPathInfo.FullPath = StaticPath
@@ -417,7 +417,7 @@ Partial Friend Class FileIOItem
 
                     ' --- If we're this far down the line, the verify of the source file
                     ' --- in the VSS snapshot failed with ERROR_INVALID_DATA.
-                    If DirectSnapshotExpires < DateTime.UtcNow Then
+                    If SnapshotExpires < DateTime.UtcNow Then
                         ' With an expired snapshot a new one is taken on the next pass. Within the
                         ' eight minutes the stale snapshot is used instead, and the request is
                         ' flagged Expired_Snapshot_On_Success.
@@ -438,7 +438,7 @@ Partial Friend Class FileIOItem
                             m_FileRequest2.CurFileSize = CurFileSize
                             m_FileRequest2.CurLastWriteTime = CurLastWriteTime
                         End If
-                        _SnapshotExpireSeconds = CInt((DirectSnapshotExpires - DateTime.UtcNow).TotalSeconds) + 5
+                        _SnapshotExpireSeconds = CInt((SnapshotExpires - DateTime.UtcNow).TotalSeconds) + 5
                         If _SnapshotExpireSeconds <= 0 Then _SnapshotExpireSeconds = 60
                         FileRequest.Flags = FileRequest.Flags Or MELRADEXFileRequest.MELRADEX_File_Request_Flags.Melradex_File_Request_Expired_Snapshot_On_Success
                         m_VSSSnapshotPath = SnapshotPath
@@ -455,7 +455,7 @@ Partial Friend Class FileIOItem
             End If
         Finally
             cMELRADEX.MELRADEX_RoutinePop(RoutineId)
-            cMELRADEX.cMELRADEXLog.BufferedLinesMax = DirectUseBufferedLinesMax
+            cMELRADEX.cMELRADEXLog.BufferedLinesMax = SaveBufferedLinesMax
         End Try
 
         Return Success
@@ -500,10 +500,10 @@ Partial Friend Class FileIOItem
 
             ' FindFirstFile is retried for up to 30 seconds on ERROR_NETNAME_DELETED. With the
             ' 5-second pause below, that allows about six attempts.
-            Dim DirectRetryUntil As Double = MELRADEXCommon.HighResTimer() + 30000
-            Dim DirectFileNotFound As Boolean                                      ' Set when FindFirstFile must be retried.
+            Dim RetryUntil As Double = MELRADEXCommon.HighResTimer() + 30000
+            Dim RetryFindFirstFile As Boolean                                      ' Set when FindFirstFile must be retried.
             Do
-                DirectFileNotFound = False
+                RetryFindFirstFile = False
 
                 '; Each loop iteration will re-execute FindFirstFile.
                 FindFileHandle = WinAPIs.FindFirstFile(SearchFor, FindFileData)
@@ -515,7 +515,7 @@ Partial Friend Class FileIOItem
 
                     ' The time check comes before the error switch. Once the window is over, even
                     ' a not-found result leaves with False.
-                    If MELRADEXCommon.HighResTimer() >= DirectRetryUntil Then Exit Try
+                    If MELRADEXCommon.HighResTimer() >= RetryUntil Then Exit Try
 
                     Select Case m_LastError
                         Case APIErrors.ERROR_FILE_NOT_FOUND, APIErrors.ERROR_NO_MORE_FILES
@@ -526,18 +526,18 @@ Partial Friend Class FileIOItem
                         Case APIErrors.ERROR_NETNAME_DELETED
                             Thread.Sleep(5000)
                             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Retrying IO operation after ERROR_NETNAME_DELETED")
-                            DirectFileNotFound = True
+                            RetryFindFirstFile = True
                             Continue Do             ' Retry the FindFirstFile
                         Case Else
                             ' Other error such as network down. Exit
                             Exit Try
                     End Select
                 End If
-            Loop While DirectFileNotFound
+            Loop While RetryFindFirstFile
 
-            Dim DirectProcessNextFile As Boolean = True
+            Dim ProcessNextFile As Boolean = True
 
-            Do While DirectProcessNextFile
+            Do While ProcessNextFile
                 ' An empty name means nothing was found or the listing had already ended, so the
                 ' folder counts as empty.
                 If String.IsNullOrEmpty(FindFileData.cFileName) Then 'fix for bug-fix - CopyWorker sometimes try's to delete even though folder is already empty
@@ -564,15 +564,15 @@ Partial Friend Class FileIOItem
                         If Not (SkipHiddenSystemFiles AndAlso CBool(FindFileData.dwFileAttributes And IO.FileAttributes.Hidden)) Then
                             If Not SkipTemporaryFiles Then GoTo NextFile
 
-                            Dim directIsTempFileMatch As Boolean = False
+                            Dim IsTempFileMatch As Boolean = False
                             ' The masks are compared against the lower-cased name. Under binary
                             ' comparison, a mask containing capitals never matches.
                             Dim dirFilename As String = FindFileData.cFileName.ToLowerInvariant()
 
                             For Each DirEnumMask As String In MELRADEXEnums.TemporaryFileMasks
-                                If dirFilename Like DirEnumMask Then directIsTempFileMatch = True : Exit For
+                                If dirFilename Like DirEnumMask Then IsTempFileMatch = True : Exit For
                             Next
-                            If Not directIsTempFileMatch Then GoTo NextFile
+                            If Not IsTempFileMatch Then GoTo NextFile
                         End If
                     End If
 
@@ -606,7 +606,7 @@ NextFile:
                         ' the listing.
                         m_LastError = APIErrors.ERROR_SUCCESS
                         FindFileData.cFileName = String.Empty
-                        DirectProcessNextFile = False
+                        ProcessNextFile = False
                         CompletelyEmpty = True
                     Else
                         ' ----- Some other error was encountered. Exit with false.

@@ -179,8 +179,8 @@ Partial Class FileIOItem
                 If (m_FileRequest2.Flags And MELRADEX_File_Request_Flags2.MELRADEX_RENAME) <> 0 AndAlso
                    ActnPath.StorageType <> StorageTypes.UNC_AZ AndAlso
                    ActnPath.StorageType <> StorageTypes.UNC_S3 Then
-                    Dim fnTagFilter As Long
-                    Dim FileCreateDate As Long = 0
+                    Dim FileSize As Long
+                    Dim LastWriteTime As Long = 0
                     Dim DestSecDesc As MELRADEXSecurityDescriptor
                     Dim bUseBackupPrivilege As Boolean
                     Dim ArchExtract As MELRADEXEnums.ArchInternalTypes
@@ -205,7 +205,7 @@ Partial Class FileIOItem
                     Else
                         If (m_FileRequest2.Flags And MELRADEX_File_Request_Flags2.MELRADEX_GEN_SAME_VOLUME_NAME) = 0 Then
                             'This check is to verify that temp file exist
-                            If Not VerifyFile(Nothing, m_DestinationPathInfo.InternalPath, VFI_CRC.None, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden, fnTagFilter, FileCreateDate) Then
+                            If Not VerifyFile(Nothing, m_DestinationPathInfo.InternalPath, VFI_CRC.None, 500000, FileAttributes.ReadOnly Or FileAttributes.Hidden, FileSize, LastWriteTime) Then
                                 'Generally we would not have sent the temp name to the pool if it did not exist, but under rare situations
                                 'deadlocks with the file system. We should repair though.
                                 If cMELRADEX.IsMFT Then
