@@ -285,7 +285,7 @@ Partial Friend Class FileTask
         Dim archivedirPath As MELRADEXPathInfo
         ' Starts with one element. GetFileSecurity resizes it, and it is stored on the path only
         ' when that call succeeds.
-        Dim deptSecurityBLOB(0) As Byte
+        Dim SecurityBLOB(0) As Byte
         Dim retStatus As Boolean = False
 
         Try
@@ -318,12 +318,12 @@ Partial Friend Class FileTask
                     If (.SuperOpenParams.SecurityDescriptor Is Nothing) AndAlso (Not BypassSettingSecurity) Then
                         If SourceActionPath IsNot Nothing Then
                             If Not GetFileSecurity(New MELRADEXPathInfo(FullPath(SourceActionPath), False, False, 0, False, 0, ""), .SuperOpenParams.SecInfo,
-                                                    deptSecurityBLOB, SourceActionPath.SuperOpenParams.SecFlags, SourceActionPath) Then
+                                                    SecurityBLOB, SourceActionPath.SuperOpenParams.SecFlags, SourceActionPath) Then
                                 .ResultEx.EventSeverity = EventSeverity.Warning_setting_value_to_default
                                 .ResultEx.EventCategory = EventCategory.CopyCategory
                                 .ResultEx.AddMessagePrefix(MELRADEX_Msg(MELRADEXMsg.eArchFileSecurityNotChanged))
                             Else
-                                .SuperOpenParams.SecurityDescriptor = deptSecurityBLOB
+                                .SuperOpenParams.SecurityDescriptor = SecurityBLOB
                             End If
                         Else
                             ' Without a source path there is nothing to copy from. This is

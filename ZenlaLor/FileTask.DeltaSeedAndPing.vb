@@ -175,7 +175,7 @@ Partial Friend Class FileTask
    Private Sub m_CopyBlockPingTimer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles m_CopyBlockPingTimer.Elapsed
 
       Dim CurServicePing As CopyBlockServiceToPing
-      Dim rngServicesPinged As HashSet(Of String)
+      Dim ServicesPinged As HashSet(Of String)
       Dim Item As CopyBlockServiceToPing
 
       Try
@@ -191,7 +191,7 @@ Partial Friend Class FileTask
 
          If m_CopyBlockServicesToPing.Count = 0 Then Exit Sub
 
-         rngServicesPinged = New HashSet(Of String)
+         ServicesPinged = New HashSet(Of String)
 
          ' Each pass rescans the dictionary under its lock and takes the first key not yet pinged.
          ' A failed service is removed outside the enumeration. The loop ends once every remaining
@@ -210,7 +210,7 @@ Partial Friend Class FileTask
                         Item.SourceId = Guid.Empty
                      End If
                   End If
-                  If rngServicesPinged.Contains(Item.Key) = False Then
+                  If ServicesPinged.Contains(Item.Key) = False Then
                      CurServicePing = Item
                      Exit For
                   End If
@@ -223,7 +223,7 @@ Partial Friend Class FileTask
                      cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("FileIOPingCopyBlockTask TaskId={0}, SourceId={1}", m_TaskId, CurServicePing.SourceId), True, True)
                   End If
 
-                  rngServicesPinged.Add(CurServicePing.Key)
+                  ServicesPinged.Add(CurServicePing.Key)
                   CurServicePing.ComService.FileIOPingCopyBlockTask(m_TaskId, m_TaskRequest.JobId, CurServicePing.SourceId)
                   JobState.LastJobReference = DateTime.UtcNow
                Catch ex As Exception
@@ -662,7 +662,7 @@ Partial Friend Class FileTask
       ' A disposed task ignores connection-loss notices.
       If Me.disposedValue Then Exit Sub
 
-      Dim rngResume As PauseResumeState
+      Dim DestPause As PauseResumeState
 
       If m_LockCopyDests IsNot Nothing Then
          Try
@@ -733,7 +733,7 @@ Partial Friend Class FileTask
                Using (New DorleTra.MELRADEXMutexWait(m_LockCopyDests))
                   ' The background destination writer is woken only if this computer had
                   ' registered a pause, so it can pick up the error instead of waiting.
-                  If m_BackgroundDestWriterPauseRequesters.TryGetValue(ComputerNameUpper, rngResume) Then
+                  If m_BackgroundDestWriterPauseRequesters.TryGetValue(ComputerNameUpper, DestPause) Then
                      m_BackgroundDestWriterPause.Set()
                   End If
                End Using
