@@ -158,7 +158,7 @@ Partial Public Class MELRADEXStatus
     ''' a later call will not abort the host.
     ''' </summary>
     Protected Overridable Sub Dispose(disposing As Boolean)
-        Dim hWork As Integer
+        Dim RoutineId As Integer
         If Not Me.disposedValue Then
             If disposing AndAlso IsMELRADEXCommonInitialized Then
                 Dim CurrentTaskId As String = cMELRADEX.LogTaskId
@@ -166,15 +166,15 @@ Partial Public Class MELRADEXStatus
                     ' The service's log task id is used while disposing; the caller's id is
                     ' put back in Finally.
                     cMELRADEX.LogTaskId = m_ServiceLogTaskId
-                    hWork = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose")
+                    RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose")
                     ' Abort ends the host at once without waiting for calls in progress,
                     ' unlike Close.
                     m_ServiceHost.Abort() 'We're in a saved session, want to stop it, quick
                 Catch ex As Exception
                     MELRADEX_AssertNotify(ex)
                 Finally
-                    ' Runs even when the push failed; hWork is then still 0.
-                    cMELRADEX.MELRADEX_RoutinePop(hWork)
+                    ' Runs even when the push failed; RoutineId is then still 0.
+                    cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                     cMELRADEX.LogTaskIdClose()
                     cMELRADEX.LogTaskId = CurrentTaskId
                 End Try
@@ -190,7 +190,7 @@ Partial Public Class MELRADEXStatus
 #End Region
 
     Public Sub New(ByVal ServiceTrace As MELRADEXFileIOShared.RequestTrace.RequestTypes, ByVal ServiceTraceFlags As LogDetailLevels, ByVal TraceMemory As Boolean, ByVal clsMELRADEXComConfig As MELRADEXComConfig, ByVal CallersMELRADEXCommon As MELRADEXCommon, ByVal clsServiceSet As ComServiceSet)
-        Dim hWork As Integer
+        Dim RoutineId As Integer
         Try
 
             ModuleName = "MELRADEXStatus"
@@ -249,8 +249,8 @@ Partial Public Class MELRADEXStatus
             End If
 
             ' The routine push comes after logging is configured. If anything before it
-            ' throws, Finally pops with hWork still 0.
-            hWork = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New")
+            ' throws, Finally pops with RoutineId still 0.
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New")
 
             cMELRADEX.TraceDLLVersion()
 
@@ -298,7 +298,7 @@ Partial Public Class MELRADEXStatus
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(hWork)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -315,12 +315,12 @@ Partial Public Class MELRADEXStatus
     '================================================================================
     Private Function SendCommandOrResponse(ByVal CommandRequest As CommandRequest) As MELRADEXExceptionData Implements ISPIStatus.SendCommandOrResponse
         Dim Err As MELRADEXExceptionData = Nothing
-        Dim hWork As Integer
+        Dim RoutineId As Integer
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
             Dim CurrSub As Subscription
             Dim DestinationSub As Subscription
-            hWork = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendCommandOrResponse")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendCommandOrResponse")
 
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(CommandRequest.ToString, True, True)
 
@@ -560,18 +560,18 @@ Partial Public Class MELRADEXStatus
             Err = New MELRADEXExceptionData(ex)
         Finally
             If Err IsNot Nothing AndAlso cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Error returned: " & Err.ToString, True, True)
-            cMELRADEX.MELRADEX_RoutinePop(hWork)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return Err
     End Function
 
     Private Sub RestartServices()
-        Dim hWork As Integer
+        Dim RoutineId As Integer
         Dim JobId As Guid
         Dim ComputerName As String
         Dim ComputerSiteId As String
         Try
-            hWork = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RestartServices")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RestartServices")
 
             'Get calling IP address. Only accept from self
             ComputerName = ""
@@ -619,7 +619,7 @@ Partial Public Class MELRADEXStatus
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(hWork)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 
         End Try
     End Sub

@@ -14,14 +14,14 @@ Partial Public Class MELRADEXStatus
     ''' subscription instead of passing the error on.
     ''' </summary>
     Private Sub CallbackToPublisher(ByVal StatusNeedChangeInfo As PublisherRequest, ByVal Callback As ISPIStatusCallback, ByVal OpContext As OperationContext, ByVal PublisherJobId As Guid, ByVal PublisherMachineName As String, ByVal ClientSupportsTwoWayCallbacks As Boolean)
-        Dim Status As Integer
+        Dim RoutineId As Integer
         Dim Subscription As Subscription
 
         Try
             ' The log task id is set before the push so that this routine's log entries carry the
             ' service's id.
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            Status = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CallbackToPublisher", MELRADEXCommon.EventCategory.Undefined)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CallbackToPublisher", MELRADEXCommon.EventCategory.Undefined)
 
             ' The publisher's job id is stamped on the request as its RuleSetId before sending.
             StatusNeedChangeInfo.RuleSetId = PublisherJobId
@@ -74,7 +74,7 @@ Partial Public Class MELRADEXStatus
         Finally
             ' Pop pairs with the push above and must run on every exit, including after an
             ' exception.
-            cMELRADEX.MELRADEX_RoutinePop(Status)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.ThreadRelease()
         End Try
     End Sub
@@ -85,11 +85,11 @@ Partial Public Class MELRADEXStatus
     ''' back to its requester.
     ''' </summary>
     Private Sub SendCommandToDest(ByVal Cmds As Queue(Of CommandRequest), ByVal SubscriberType As MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal SubscriberClientVersion As Integer, ByVal ClientSupportsTwoWayCallbacks As Boolean, ByVal Callback As ISPIStatusCallback, ByVal OpContext As OperationContext)
-        Dim Status As Integer
+        Dim RoutineId As Integer
 
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            Status = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendCommandToDest", MELRADEXCommon.EventCategory.Undefined)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendCommandToDest", MELRADEXCommon.EventCategory.Undefined)
 
             Do Until Cmds.Count = 0
                 Dim Cmd As CommandRequest = Cmds.Dequeue
@@ -328,7 +328,7 @@ Partial Public Class MELRADEXStatus
             ' Errors outside the per-command handlers are reported and not rethrown.
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Status)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.ThreadRelease()
         End Try
     End Sub
@@ -367,12 +367,12 @@ Partial Public Class MELRADEXStatus
     ''' subscription.
     ''' </summary>
     Private Sub SendObjChangeToDest(ByVal ObjChanges As List(Of ObjectChange), ByVal SubscriberType As MELRADEXProgramIds, ByVal SubscriberJobId As Guid, ByVal SubscriberUser As String, ByVal SubscriberMachine As String, ByVal SubscriberDetailsNeeded As SubscribeRequest.StatusDetailFlags, ByVal SubscriberComServiceId As Guid, ByVal ClientSupportsTwoWayCallbacks As Boolean, ByVal OpContext As OperationContext, ByVal Callback As ISPIStatusCallback)
-        Dim Status As Integer
+        Dim RoutineId As Integer
         Dim ObjChg As ObjectChange
 
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            Status = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendObjChangeToDest", MELRADEXCommon.EventCategory.Undefined)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendObjChangeToDest", MELRADEXCommon.EventCategory.Undefined)
 
             For Each ObjChg In ObjChanges
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("CallbackObjectChanged to SubscriberType={0}, Subscriber JobId={1}, SubscriberUser={2} on {3}, SubscriberDetailsNeeded={4}", SubscriberType.ToString, SubscriberJobId.ToString, SubscriberUser, SubscriberMachine, SubscriberDetailsNeeded.ToString) & Environment.NewLine & ObjChg.ToString, True, True)
@@ -418,7 +418,7 @@ Partial Public Class MELRADEXStatus
             ' Errors outside the per-change handler are reported and not rethrown.
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(Status)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.ThreadRelease()
         End Try
     End Sub

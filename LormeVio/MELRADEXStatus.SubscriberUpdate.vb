@@ -15,11 +15,11 @@ Partial Public Class MELRADEXStatus
                                 RefreshLockList As Boolean, Pub_EndpointClientStatus As Dictionary(Of String, PublisherInfo),
                                 Pub_PublisherCurrentStatus As PublisherInfo, PublishersJobKey As Guid, Pub_PublisherLockStatus As Dictionary(Of Guid, LockStatus))
         Const RoutineName As String = "UpdateStatusForSubscriber"
-        Dim RetryCount As Integer
+        Dim RoutineId As Integer
         Dim SubReadLock As MELRADEXReaderWriterWait = Nothing
 
         Try
-            RetryCount = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 
             ' Do a quick check to see if disposal started that no lock was created for
             Using cMELRADEXSecurityDefinerRead As MELRADEXReaderWriterWait = MELRADEXReaderWriterWait.CreateReadLock(m_LockSubscriptionDictionary)
@@ -289,7 +289,7 @@ Partial Public Class MELRADEXStatus
                 SubReadLock = Nothing
             End If
             ' Must pair with the push at the start and receive its returned value.
-            cMELRADEX.MELRADEX_RoutinePop(RetryCount)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub  ' UpdateStatusForSubscriber
 

@@ -42,10 +42,10 @@ Partial Public Class MELRADEXStatus
     ''' computer's configuration and writes it (a program's MergeConfig call, or the bus's MergeConfigCallback).
     ''' </summary>
     Private Function MergeConfig(ConnectionDB As String, JobDisplayId As String, Options As Integer) As MELRADEXExceptionData Implements ISPIStatus.MergeConfig
-        Dim m As Integer
+        Dim RoutineId As Integer
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
-            m = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".MergeConfig")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".MergeConfig")
             Dim Config As New DBAgentConfig
             Using Reader As New IO.StringReader(ConnectionDB)
                 Config.ReadXml(Reader, XmlReadMode.IgnoreSchema)
@@ -57,7 +57,7 @@ Partial Public Class MELRADEXStatus
             MELRADEX_AssertNotify(X)
             Return New MELRADEXExceptionData(X)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(m)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
     ''' <summary>The zero date of the hub's times (no time set).</summary>

@@ -55,14 +55,14 @@ Partial Public Class MELRADEXStatus
 #Region "Subscriber client logic for connecting with the server"
 
     Public Function Subscribe(Request As SubscribeRequest) As MELRADEXExceptionData Implements ISPIStatus.Subscribe
-        Dim m As Integer = 0
+        Dim RoutineId As Integer = 0
         Dim subItem As Subscription = Nothing
         Dim Ex As MELRADEXExceptionData = Nothing
         Dim ClientExpiration As DateTime = t0
 
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId ' This tells if the service is connected and has already started the log task.
-            m = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Subscribe")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Subscribe")
             If cMELRADEX.cMELRADEXLog.LogIsActive Then
                 cMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
             End If
@@ -211,7 +211,7 @@ Partial Public Class MELRADEXStatus
                     End If
                 End If
             End If
-            cMELRADEX.MELRADEX_RoutinePop(m)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return Ex
     End Function
@@ -306,13 +306,13 @@ skipemit:
     End Function
 
     Public Function TraceRequest(Request As MELRADEXFileIOShared.RequestTrace) As DorleTra.MELRADEXExceptionData Implements ISPIStatus.TraceRequest
-        Dim m As Integer
+        Dim RoutineId As Integer
         Dim Ex As MELRADEXExceptionData = Nothing
 
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
 
-            m = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TraceRequest")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".TraceRequest")
 
             With Request
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then
@@ -403,7 +403,7 @@ skipemit:
                 .Message = MELRADEX_Msg(4911) & .Message
             End With
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(m)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Ex
@@ -431,14 +431,14 @@ skipemit:
     ''' The result will be a written altered status line with the Serialized PublisherInfo written into the Status record.
     ''' </summary>
     Public Function Publish(PublisherInfo As PublisherInfo) As MELRADEXExceptionData Implements ISPIStatus.Publish
-        Dim m As Integer
+        Dim RoutineId As Integer
         Dim Ex As MELRADEXExceptionData = Nothing
         Dim PubW As PubInfoWrapper
 
         Try
             cMELRADEX.LogTaskId = m_ServiceLogTaskId
 
-            m = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Publish")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Publish")
             With PublisherInfo
 
                 ' In a hub system, clear these flags as only the hubs care about these and so that we don't forward this info.
@@ -557,7 +557,7 @@ skipemit:
             MELRADEX_AssertNotify(X)
             Ex = New MELRADEXExceptionData(X)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(m)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return Ex
