@@ -90,14 +90,14 @@ Friend Class Job
     End Sub
 
     Private Sub RunRequest(Request As RequestMonitor)
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Dim Response As New ResponseToRequest With {.RequestId = Request.RequestId}
         ' A query of a volume's journal is answered with the journal's state (the program waits for
         ' a ResponseQueryJournal by the request's id).
         Dim QueryResponse As ResponseQueryJournal = Nothing
         If Request.RequestType = RequestMonitor.RequestTypes.eQueryJournal Then QueryResponse = New ResponseQueryJournal With {.RequestId = Request.RequestId}
         Try
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RunRequest", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".RunRequest", -2)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("RequestType={0}, RootKey={1}, RootPath={2}", Request.RequestType, Request.RootKey, Request.RootPath), True, True)
             If LockException IsNot Nothing Then
                 Dim LockEx As MELRADEXException = LockException
@@ -150,7 +150,7 @@ Friend Class Job
             Response.ExData = New MELRADEXExceptionData(ex)
             If QueryResponse IsNot Nothing Then QueryResponse.ExData = Response.ExData
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         If QueryResponse IsNot Nothing Then
             SendQueryResponse(Request, QueryResponse)

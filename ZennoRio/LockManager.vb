@@ -56,9 +56,9 @@ Friend Class LockManager
     End Function
 
     Friend Sub ProcessLockListFromJob(JobLockList As LockList, JobKey As Guid)
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Try
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessLockListFromJob", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ProcessLockListFromJob", -2)
             SyncLock m_JobLocks
                 Dim Locks As Dictionary(Of Guid, LockStatus) = Nothing
                 If Not m_JobLocks.TryGetValue(JobKey, Locks) Then
@@ -81,7 +81,7 @@ Friend Class LockManager
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 

@@ -92,7 +92,7 @@ Public Class MELRADEXFileJrnl
                    ByVal CallersMELRADEXCommon As MELRADEXCommon, _
                    ByVal clsServiceSet As MELRADEXComServiceSetLib.ComServiceSet)
 
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
 
         Try
             'Following are used in MELRADEX_RoutineNew and to reduce the time spent in Routine New, we set them first
@@ -157,7 +157,7 @@ Public Class MELRADEXFileJrnl
                 cMELRADEX.cMELRADEXLog.MemoryStatsStart()
             End If
 
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New", -2)
 
             'If I routine push before doing the Trace, then the trace file name will contain the service file name. If the trace is not for a service
             'the file name will not contain the service name.
@@ -194,7 +194,7 @@ Public Class MELRADEXFileJrnl
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -205,7 +205,7 @@ Public Class MELRADEXFileJrnl
 
     ' This code added by Visual Basic to correctly implement the disposable pattern.
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         If Not Me.disposedValue Then
             If disposing Then
                 'Thread(s) can still be running and calling into MELRADEXCommon, so it is best to dispose or destroy MELRADEXCommon last
@@ -216,7 +216,7 @@ Public Class MELRADEXFileJrnl
                     Dim Save_cMELRADEXLogTaskId As String = cMELRADEX.LogTaskId
                     Try
                         cMELRADEX.LogTaskId = ServiceLogTaskId
-                        ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", -2)
+                        RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", -2)
 
                         LockManager.LockManagerInstance.StopDriverTraceForJob(Guid.Empty)
                         LockManager.LockManagerInstance.Dispose()
@@ -245,7 +245,7 @@ Public Class MELRADEXFileJrnl
                     Catch ex As Exception
                         MELRADEX_AssertNotify(ex, "", "")
                     Finally
-                        cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+                        cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                         cMELRADEX.LogTaskIdClose()
                     End Try
                     cMELRADEX.LogTaskId = Save_cMELRADEXLogTaskId
@@ -310,10 +310,10 @@ Public Class MELRADEXFileJrnl
 #Region " Private Job Classes "
 
     Public Function QueueRequest(Request As RequestMonitor) As MELRADEXExceptionData Implements MELRADEXFileIOShared.ISPIFileJrnl.QueueRequest
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Try
             SetLogTaskIdFromJobDisplayId(Request.JobDisplayId, Request.RequesterMachine)
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueueRequest", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueueRequest", -2)
 
             If Request.JobKey = Guid.Empty Then
                 Throw New ApplicationException("Missing JobKey")
@@ -419,7 +419,7 @@ Public Class MELRADEXFileJrnl
             MELRADEX_AssertNotify(ex, "", "")
             Return New MELRADEXExceptionData(ex)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return Nothing
     End Function
@@ -442,9 +442,9 @@ Public Class MELRADEXFileJrnl
     End Sub
 
     Friend Sub QueueJobDispose(ByVal Job As Job)
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Try
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueueJobDispose", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".QueueJobDispose", -2)
             Using WriteLock As MELRADEXReaderWriterWait = MELRADEXReaderWriterWait.CreateWriteLock(m_LockJobs)
                 If m_Jobs.ContainsKey(Job.JobKey) AndAlso Not m_JobsToDispose.Contains(Job) Then
                     m_JobsToDispose.Enqueue(Job)
@@ -453,7 +453,7 @@ Public Class MELRADEXFileJrnl
         Catch ex As Exception
             MELRADEX_AssertNotify(ex, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 #End Region
@@ -518,7 +518,7 @@ Public Class MELRADEXFileJrnl
     ''' the sender is not delayed waiting for the receiver to respond.
     ''' </remarks>
     Public Function ExecuteRequest(ByVal Request As MELRADEXFileIOShared.RequestTrace) As MELRADEXExceptionData Implements MELRADEXFileIOShared.ISPIFileJrnl.ExecuteRequest
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Try
             Dim JobIdForTraceFile As String = ""
             If Len(Request.JobDisplayId) = 0 Then
@@ -536,7 +536,7 @@ Public Class MELRADEXFileJrnl
                 SetLogTaskIdFromJobDisplayId(Request.JobDisplayId, Request.RequesterMachine)
             End If
 
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ExecuteRequest", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ExecuteRequest", -2)
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(Request.ToString, True, True)
             DiscardOldJobClasses()
 
@@ -677,7 +677,7 @@ Public Class MELRADEXFileJrnl
             Return retex
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return Nothing
     End Function
@@ -707,10 +707,10 @@ Public Class MELRADEXFileJrnl
     ''' <param name="JobLockList"></param>
     ''' <remarks></remarks>
     Public Sub ExchangeLockLists(ByVal JobLockList As MELRADEXFileIOShared.LockList) Implements MELRADEXFileIOShared.ISPIFileJrnl.ExchangeLockLists
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ExchangeLockLists", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".ExchangeLockLists", -2)
 
             If JobLockList Is Nothing Then
                 If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg("Missing JobLockList, request ignored.", True, True)
@@ -784,7 +784,7 @@ Public Class MELRADEXFileJrnl
             MELRADEX_AssertErrAttach(ex, "", "")
             cMELRADEX.MELRADEX_DebugNotify(ex, "", MsgBoxStyle.Critical)
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -805,14 +805,14 @@ Public Class MELRADEXFileJrnl
                                      ByVal ClientVersionString As String, _
                                      ByVal ClientFlags As Int32) As JrnlServiceStatus Implements MELRADEXFileIOShared.ISPIFileJrnl.GetServiceStatus
 
-        Dim ProcMod As Integer
+        Dim RoutineId As Integer
         Dim NewCallbackSaved As Boolean = False
 
         Dim clsServiceStatus As New JrnlServiceStatus
 
         Try
             cMELRADEX.LogTaskId = ServiceLogTaskId
-            ProcMod = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetServiceStatus", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".GetServiceStatus", -2)
 
             With clsServiceStatus
                 .CurrentUTCTime = Date.UtcNow
@@ -919,7 +919,7 @@ Public Class MELRADEXFileJrnl
             If cMELRADEX.cMELRADEXLog.LogIsActive Then cMELRADEX.cMELRADEXLog.InsertMsg(String.Format("Request: ProgramType={0}, RequestorMachine={1}, JobId={2}, ClientFlags={3}, NewCallbackSaved={4}",
                                    CType(ProgramType, MELRADEXCommon.MELRADEXProgramIds).ToString, RequestorMachine, JobId.ToString, CType(ClientFlags, JrnlServiceStatus.JrnlStatusRq_ClientFlags).ToString, NewCallbackSaved) & _
                       Environment.NewLine & "Response: " & clsServiceStatus.ToString, True, True)
-            cMELRADEX.MELRADEX_RoutinePop(ProcMod)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
         Return clsServiceStatus
     End Function
