@@ -23,7 +23,7 @@ Public Class PurgeLogs
     End Function
 
     Private Shared Sub PurgeObsoleteLogs(cSyncDBAccess As SyncDBLib.SyncDBAccess)
-        Dim LastMethodUsed As Integer
+        Dim RoutineId As Integer
         Dim RecordsDeleted As Integer
         Dim i As Integer
         Dim j As Integer
@@ -36,7 +36,7 @@ Public Class PurgeLogs
         Try
             ' The value returned here is restored by RoutinePop in the Finally block, which runs
             ' on every exit.
-            LastMethodUsed = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".PurgeObsoleteLogs", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".PurgeObsoleteLogs", -2)
 
             AdoNetDB = New MELRADEXAdoNet(cMELRADEX)
             AdoNetDB.DBConnString = cSyncDBAccess.cADONet.DBConnString
@@ -508,7 +508,7 @@ Public Class PurgeLogs
                 AdoNetDB.Dispose()
                 AdoNetDB = Nothing
             End If
-            cMELRADEX.MELRADEX_RoutinePop(LastMethodUsed)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             cMELRADEX.cMELRADEXLog.FlushBufferedLines()
         End Try
     End Sub
