@@ -13,9 +13,9 @@ Partial Public Class TaskQueueManager
   ''' full cancel also stops the pump thread and leaves the manager terminating.
   ''' </summary>
   Public Sub CancelJob(CancelRelationOnly As Boolean, Optional CancelBusyTasks As Boolean = True)
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.CancelJob", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.CancelJob", -2)
       If cMELRADEX.cMELRADEXLog.LogIsActive Then
         cMELRADEX.cMELRADEXLog.InsertMsg($"CancelRelationOnly={CancelRelationOnly}, CancelBusyTasks={CancelBusyTasks}", True, True)
       End If
@@ -116,19 +116,19 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
   Public Sub AgentDropped(ServiceGuid As Guid)
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AgentDropped", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AgentDropped", -2)
 
     Catch xEx As Exception
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
   ''' <summary>
@@ -137,9 +137,9 @@ Partial Public Class TaskQueueManager
   ''' thread. Each WaitOne needs its own ReleaseMutex.
   ''' </summary>
   Private Sub ClearQueues(CancelRelationOnly As Boolean)
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ClearQueues", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ClearQueues", -2)
       LockJrnlQueues.WaitOne()
 
       ClearJrnlQueue()
@@ -164,7 +164,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       LockJrnlQueues.ReleaseMutex()
     End Try
   End Sub
@@ -173,9 +173,9 @@ Partial Public Class TaskQueueManager
   ''' would lose the requests that still own a lock.
   ''' </summary>
   Private Sub ClearJrnlQueue()
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ClearJrnlQueue", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ClearJrnlQueue", -2)
       LockJrnlQueues.WaitOne()
 
       For Each KVP As KeyValuePair(Of String, FileTaskRequest) In m_JrnlWorkQueue
@@ -196,7 +196,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       LockJrnlQueues.ReleaseMutex()
     End Try
   End Sub
@@ -205,9 +205,9 @@ Partial Public Class TaskQueueManager
   ''' The request itself is excluded by reference.
   ''' </summary>
   Public Function QIDInUse(ftRequest As FileTaskRequest) As Boolean
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush($"TaskQueueManager.QIDInUse QID={ftRequest.QID.ToString}", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush($"TaskQueueManager.QIDInUse QID={ftRequest.QID.ToString}", -2)
       LockJrnlQueues.WaitOne()
       ' An empty QID is never considered in use.
       If ftRequest.QID = Guid.Empty Then
@@ -259,7 +259,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       LockJrnlQueues.ReleaseMutex()
     End Try
   End Function
@@ -340,9 +340,9 @@ Partial Public Class TaskQueueManager
   ''' searches m_CompletedJrnlWork, which the request overload does not.
   ''' </summary>
   Public Function QIDInUse(QID As Guid) As Boolean
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush($"TaskQueueManager.QIDInUse QID={QID.ToString}", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush($"TaskQueueManager.QIDInUse QID={QID.ToString}", -2)
       LockJrnlQueues.WaitOne()
       If QID = Guid.Empty Then
         Return False
@@ -391,7 +391,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       LockJrnlQueues.ReleaseMutex()
     End Try
   End Function
@@ -400,9 +400,9 @@ Partial Public Class TaskQueueManager
   ''' effect and returns True.
   ''' </summary>
   Public Function AllTaskRequestsComplete() As Boolean
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AllTaskRequestsComplete", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AllTaskRequestsComplete", -2)
       LockJrnlQueues.WaitOne()
       If m_Terminating Then
         ClearQueues(False)
@@ -440,7 +440,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       LockJrnlQueues.ReleaseMutex()
     End Try
   End Function
@@ -448,9 +448,9 @@ Partial Public Class TaskQueueManager
   ''' While terminating, this clears all queues and returns True, as AllTaskRequestsComplete does.
   ''' </summary>
   Public Function AllJrnlRequestsComplete() As Boolean
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AllJrnlRequestsComplete", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AllJrnlRequestsComplete", -2)
       LockJrnlQueues.WaitOne()
       If m_Terminating Then
         ClearQueues(False)
@@ -474,7 +474,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       LockJrnlQueues.ReleaseMutex()
     End Try
   End Function
@@ -484,9 +484,9 @@ Partial Public Class TaskQueueManager
   ''' case-insensitively.
   ''' </summary>
   Private Function FindRequest(NodeItemId As String, FileName As String, IncludeBusy As Boolean) As FileTaskRequest
-    Dim lLockMeta As Integer
+    Dim RoutineId As Integer
     Try
-      lLockMeta = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.FindRequest", -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.FindRequest", -2)
       ' Uppercased once here so each comparison below only uppercases the stored name.
       FileName = FileName.ToUpperInvariant()
       For Each request As FileTaskRequest In m_RequestQueue.Values
@@ -511,7 +511,7 @@ Partial Public Class TaskQueueManager
       MELRADEX_AssertErrAttach(xEx, "", "")
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(lLockMeta)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Function
 End Class

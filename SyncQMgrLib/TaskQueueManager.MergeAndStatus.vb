@@ -20,11 +20,11 @@ Partial Public Class TaskQueueManager
   ''' </summary>
   Private Function MergeRequestActions(ftRequest As FileTaskRequest) As Boolean
     Const cfName As String = "TaskQueueManager.MergeRequestActions"
-    Dim nRecords As Integer
+    Dim RoutineId As Integer
     Try
       ' The count returned here is handed back to SPI_RoutinePop in Finally, so the routine
       ' record is popped on every exit, including throws.
-      nRecords = cSPI.SPI_RoutinePush(cfName, -2)
+      RoutineId = cSPI.SPI_RoutinePush(cfName, -2)
       Dim ftExisting As FileTaskRequest = FindRequest(ftRequest.NodeItemId, ftRequest.PrimaryFileName, False)
 
       If ftExisting Is Nothing Then
@@ -212,7 +212,7 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(nRecords)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
   End Function
 
@@ -256,10 +256,10 @@ Partial Public Class TaskQueueManager
 
     Const cfName As String = "TaskQueueManager.GetActiveFileCopyStatus"
     Static LastReportedActive As Boolean
-    Dim nRecords As Integer
+    Dim RoutineId As Integer
 
     Try
-      nRecords = cSPI.SPI_RoutinePush(cfName, -2)
+      RoutineId = cSPI.SPI_RoutinePush(cfName, -2)
 
       Dim CopySourceComServers As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
       ' populate status for active queued requests
@@ -382,7 +382,7 @@ Partial Public Class TaskQueueManager
         End If
       End If
 
-      cSPI.SPI_RoutinePop(nRecords)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
   End Sub ' GetActiveFileCopyStatus
 
@@ -393,10 +393,10 @@ Partial Public Class TaskQueueManager
   Public Sub GetQueuedEventStatus(ByRef StatusList As List(Of FileActionStatus), ByRef LastQueueCount As Integer, ByRef LastQueuedPath As String)
 
     Const cfName As String = "TaskQueueManager.GetQueuedEventStatus"
-    Dim nRecords As Integer
+    Dim RoutineId As Integer
 
     Try
-      nRecords = cSPI.SPI_RoutinePush(cfName, -2)
+      RoutineId = cSPI.SPI_RoutinePush(cfName, -2)
 
       Me.LockJrnlQueues.WaitOne()
 
@@ -539,7 +539,7 @@ Partial Public Class TaskQueueManager
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPI_RoutinePop(nRecords)
+      cSPI.SPI_RoutinePop(RoutineId)
 
       ' The mutex is released in Finally so that an exception while building the list does not
       ' leave the queues locked.

@@ -17,12 +17,12 @@ Partial Public Class TaskQueueManager
     ''' decrements m_SentToServiceCount once per call, however many requests there are.
     ''' </summary>
     Friend Sub AsyncSendRequests(ByVal RequestsToSend As List(Of FileTaskRequest))
-        Dim cntr As Integer
+        Dim RoutineId As Integer
         ' Must Be Set To Zero for each group of tasks to be sent
         Dim ReturnedFileTaskRequest As FileTaskRequest
         Try
             cMELRADEX.cMELRADEXLog.BufferedLinesMax = 30
-            cntr = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AsyncSendRequests")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.AsyncSendRequests")
 
             Dim sendStart As Integer = 0
             Do While sendStart < RequestsToSend.Count
@@ -194,7 +194,7 @@ Partial Public Class TaskQueueManager
             Catch ex As Exception
                 MELRADEX_AssertNotify(ex)
             Finally
-                cMELRADEX.MELRADEX_RoutinePop(cntr)
+                cMELRADEX.MELRADEX_RoutinePop(RoutineId)
                 If LockJrnlQueues IsNot Nothing Then LockJrnlQueues.ReleaseMutex()
                 cMELRADEX.cMELRADEXLog.FlushBufferedLines()
             End Try
@@ -218,10 +218,10 @@ Partial Public Class TaskQueueManager
     ''' </summary>
     Public Function QueueJrnlWork(ByVal Request As FileTaskRequest, Optional ByRef RenameMatched As Boolean = False, Optional ByVal ClearFRN As Boolean = False) As Boolean
         Dim result As Boolean
-        Dim cntr As Integer
+        Dim RoutineId As Integer
         Dim ExistingQueueItem As FileTaskRequest = Nothing
         Try
-            cntr = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.QueueJrnlWork")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.QueueJrnlWork")
             Me.LockJrnlQueues.WaitOne()
             RenameMatched = False
             If Request Is Nothing Then Throw New ApplicationException("FileTaskRequest is nothing.")
@@ -481,7 +481,7 @@ Partial Public Class TaskQueueManager
             Throw
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(cntr)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             Me.LockJrnlQueues.ReleaseMutex()
         End Try
 
@@ -493,9 +493,9 @@ Partial Public Class TaskQueueManager
     ''' left unchanged.
     ''' </summary>
     Public Sub ReQueueJrnlWork(ByVal Request As FileTaskRequest, ByVal NewWhenToProcess As Date)
-        Dim cntr As Integer
+        Dim RoutineId As Integer
         Try
-            cntr = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ReQueueJrnlWork")
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("TaskQueueManager.ReQueueJrnlWork")
             Me.LockJrnlQueues.WaitOne()
 
             With Request
@@ -515,7 +515,7 @@ Partial Public Class TaskQueueManager
             Throw
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(cntr)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             Me.LockJrnlQueues.ReleaseMutex()
         End Try
 
