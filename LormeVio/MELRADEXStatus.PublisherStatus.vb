@@ -248,11 +248,11 @@ With JobItem.PublisherCurrentStatus
                 ' The incoming JobStatus replaces the entry's, but the execution
                 ' ids already held for this machine are kept.
                 If PubStatusInfo.StatusChange And PublisherInfo.StatusChangeFlags.JobStatus Then
-                    Dim ExecId As JobStatus = .JobStatus
+                    Dim PriorJobStatus As JobStatus = .JobStatus
                     .JobStatus = PubStatusInfo.JobStatus 
-                    If ExecId IsNot Nothing Then
-                        .JobStatus.ExecId = ExecId.ExecId
-                        .JobStatus.MFTExecId = ExecId.MFTExecId
+                    If PriorJobStatus IsNot Nothing Then
+                        .JobStatus.ExecId = PriorJobStatus.ExecId
+                        .JobStatus.MFTExecId = PriorJobStatus.MFTExecId
                     End If
                 End If
 
