@@ -330,8 +330,8 @@ Public Class MELRADEXServerSet
                 If cAdoNet.JetPath.Substring(1, 1) = ":" Then
                     DBName = DBName + " on " & MachineName.LocalMachine.ComputerName
                 ElseIf cAdoNet.JetPath.StartsWith("\\") Then
-                    Dim tst As String = cMELRADEX.MELRADEX_GetDirFromPath(cAdoNet.JetPath, False)
-                    DBName = DBName + " in " & tst
+                    Dim JetFolder As String = cMELRADEX.MELRADEX_GetDirFromPath(cAdoNet.JetPath, False)
+                    DBName = DBName + " in " & JetFolder
                 End If
             Else
                 DBName = cAdoNet.DatabasePath
