@@ -22,7 +22,7 @@ Partial Public Class MELRADEXStatus
             RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 
             ' Do a quick check to see if disposal started that no lock was created for
-            Using cMELRADEXSecurityDefinerRead As MELRADEXReaderWriterWait = MELRADEXReaderWriterWait.CreateReadLock(m_LockSubscriptionDictionary)
+            Using SubscriptionsReadLock As MELRADEXReaderWriterWait = MELRADEXReaderWriterWait.CreateReadLock(m_LockSubscriptionDictionary)
                 ' Recheck for basic subscription level values... almost all are protected by the SubscriptionLock in one way or another
                 If SubItem.SubscriptionLock Is Nothing Then
                     ' A SubscriptionLock of Nothing is taken to mean the subscription has been
