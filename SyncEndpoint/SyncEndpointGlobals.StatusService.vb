@@ -27,7 +27,7 @@ Partial Module SyncEndpointGlobals
         ' connect logs nothing. Message 5501 is logged only on the first success after a failure
         ' has set this to False.
         Static RegistrationComplete As Boolean = True
-        Dim ProcID As Integer
+        Dim RoutineId As Integer
 
         ' When already connected, no new subscription is made unless ForceNewSubscription is True.
         If ServiceSet.LocalServiceItem.StatusConnected AndAlso ForceNewSubscription = False Then
@@ -37,7 +37,7 @@ Partial Module SyncEndpointGlobals
 
         ConnectToLocalStatusService = False
         Try
-            ProcID = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.ConnectToLocalStatusService", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.ConnectToLocalStatusService", -2)
 
             Dim RetVal As MELRADEXException = Nothing
 
@@ -91,7 +91,7 @@ Partial Module SyncEndpointGlobals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcID)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Function
@@ -102,12 +102,12 @@ Partial Module SyncEndpointGlobals
     ''' </summary>
     Friend Function GetLocalMachineSID() As String
         Dim Win32Err As Integer
-        Dim ProcID As Integer
+        Dim RoutineId As Integer
 
         ' The result stays "" if an exception is thrown before the call returns.
         GetLocalMachineSID = ""
         Try
-            ProcID = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.GetLocalMachineSID", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.GetLocalMachineSID", -2)
 
             ' Win32Err is only reported when logging is active. The returned string is passed back
             ' whatever its value.
@@ -123,7 +123,7 @@ Partial Module SyncEndpointGlobals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcID)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Function
 
@@ -132,17 +132,17 @@ Partial Module SyncEndpointGlobals
     ''' </summary>
     Private Sub ServiceSet_StatusCommand(CommandRequest As CommandRequest, ComServiceId As Guid) Handles ServiceSet.StatusCommand
         ' Not implemented here - not needed
-        Dim ProcId As Integer
+        Dim RoutineId As Integer
 
         Try
             ' Commands are accepted and ignored. Only the push and pop are done, so the trace
             ' stack stays balanced.
-            ProcId = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.ServiceSet_StatusCommand", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.ServiceSet_StatusCommand", -2)
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -420,10 +420,10 @@ Partial Module SyncEndpointGlobals
     ''' </summary>
     ''' <param name="StatusPackages"></param>
     Private Sub ServiceSet_StatusPackages(StatusPackages() As StatusPackage, ComServiceId As Guid) Handles ServiceSet.StatusPackages
-        Dim ProcID As Integer
+        Dim RoutineId As Integer
 
         Try
-            ProcID = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.ServiceSet_StatusPackages", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("SyncEndpointGlobals.ServiceSet_StatusPackages", -2)
 
             If SyncEndpointWindow.ShutDown Then Exit Sub
 
@@ -492,7 +492,7 @@ Partial Module SyncEndpointGlobals
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
 
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(ProcID)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
     End Sub
 

@@ -4,16 +4,16 @@ Partial Public Class SyncEndpointWindow
     ''' database now holds them, and the Jobs grid's list shown anew.
     ''' </summary>
     Friend Sub UpdateJobStatusesAndRoot()
-        Dim LogStarted As Integer
+        Dim RoutineId As Integer
 
         Try
-            LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".UpdateJobStatusesAndRoot")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".UpdateJobStatusesAndRoot")
             CreateMonitorJobs()
             MonitorGridView.Items.Refresh()
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
         Finally
-            cSPI.SPI_RoutinePop(LogStarted)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 End Class

@@ -45,7 +45,7 @@ Public Class SyncEndpointWindow
    End Property
 
    Sub New()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       System.Threading.Thread.CurrentThread.Name = "Main Thread"
 
@@ -61,7 +61,7 @@ Public Class SyncEndpointWindow
 
       Try
 
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".New")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".New")
 
          g_WPFThemes = New WPFTheme(cSPI, Application.Current)
 
@@ -133,7 +133,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          SPI_AssertNotify(ex)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
          ' Cleared in Finally so the busy overlay never stays up after a failed start.
          BusyIndicator.IsBusy = False
       End Try
@@ -141,10 +141,10 @@ Public Class SyncEndpointWindow
 
    'Called from the SyncEndpointWindow Box once it has been opened!!!
    Friend Sub PromptForJobDetailsServerConfig()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".PromptForJobDetailsServerConfig")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".PromptForJobDetailsServerConfig")
 
          g_WPFThemes.DisplayAlert(SPI_Msg(6290) & SPI_Msg(6291), Me, Nothing, WindowStartupLocation.CenterOwner, SPI_Msg(6292), 400)
          tabServers.IsSelected = True
@@ -152,15 +152,15 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          SPI_AssertNotify(ex)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub BuildNotifyIcon()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".BuildNotifyIcon")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".BuildNotifyIcon")
 
          NotifyIcon = New System.Windows.Forms.NotifyIcon()
 
@@ -200,15 +200,15 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub MenuDisplayJobs_Click(ByVal sender As Object, ByVal e As EventArgs)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".MenuDisplayJobs_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".MenuDisplayJobs_Click")
 
          ' The tray menu is disabled while a menu action runs, so a second click cannot start
          ' another one. The Finally re-enables it even after an error.
@@ -229,15 +229,15 @@ Public Class SyncEndpointWindow
          SPI_AssertNotify(ex)
       Finally
          NotifyIcon.ContextMenuStrip.Enabled = True
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub MenuDisplayServers_Click(ByVal sender As Object, ByVal e As EventArgs)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".MenuDisplayServers_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".MenuDisplayServers_Click")
          NotifyIcon.ContextMenuStrip.Enabled = False
 
          tabServers.IsSelected = True
@@ -254,15 +254,15 @@ Public Class SyncEndpointWindow
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
          NotifyIcon.ContextMenuStrip.Enabled = True
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub MenuShutdown_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdShutdown.Click
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".MenuShutdown_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".MenuShutdown_Click")
 
          ShutdownApp(False)
       Catch ex As Exception
@@ -270,16 +270,16 @@ Public Class SyncEndpointWindow
       Finally
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    'Shutdown the app the best we can
    Friend Sub ShutdownApp(ByVal IsClosing As Boolean)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".ShutdownApp")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ShutdownApp")
 
          Me.Cursor = Cursors.Wait
          Me.IsEnabled = False
@@ -314,15 +314,15 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub MenuDisplayOptions_Click(ByVal sender As Object, ByVal e As EventArgs)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".MenuDisplayOptions_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".MenuDisplayOptions_Click")
          NotifyIcon.ContextMenuStrip.Enabled = False
 
          tabOptions.IsSelected = True
@@ -338,7 +338,7 @@ Public Class SyncEndpointWindow
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
          NotifyIcon.ContextMenuStrip.Enabled = True
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -351,10 +351,10 @@ Public Class SyncEndpointWindow
    End Sub
 
    Private Sub btnConnections_Click(sender As Object, e As RoutedEventArgs) Handles btnConnections.Click
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".btnConnections_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".btnConnections_Click")
 
          ' The flag stays raised while the connections dialog is open, and is lowered once it
          ' returns.
@@ -371,16 +371,16 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          SPI_AssertNotify(ex)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
    Private Sub ConnectToAgents()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Dim i As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".ConnectToAgents")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ConnectToAgents")
 
          ' Try connecting to any Agents that are not connected 
          For i = ServiceSet.Count - 1 To 0 Step -1
@@ -400,16 +400,16 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          SPI_AssertErrAttach(ex)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 #End Region
 
    Private Sub SyncEndpointWindow_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SyncEndpointWindow_Closing")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SyncEndpointWindow_Closing")
 
          ' Check if we are starting a windows shutdown, before allowing the form to close
          If WinAPIs.GetSystemMetrics(WinAPIs.SystemMetricsRequest.SM_SHUTTINGDOWN) <> 0 Then
@@ -465,16 +465,16 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          SPI_AssertNotify(ex)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
 
    Private Sub SyncEndpointWindow_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SyncEndpointWindow_Loaded")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SyncEndpointWindow_Loaded")
 
          g_WPFThemes.SetWindowToTheme(Me)
          ' The tab headers take the tab control's foreground so they match the theme just applied.
@@ -501,7 +501,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          SPI_AssertNotify(ex)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -526,7 +526,7 @@ Public Class SyncEndpointWindow
    End Property
 
    Private Sub NotifyIcon_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles NotifyIcon.DoubleClick
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       If NotifyIcon Is Nothing Then Exit Sub
       If NotifyIcon.ContextMenuStrip Is Nothing Then Exit Sub
@@ -535,7 +535,7 @@ Public Class SyncEndpointWindow
       ' so double-clicks are ignored then.
       If NotifyIcon.ContextMenuStrip.Enabled Then
          Try
-            LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".NotifyIcon_DoubleClick")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".NotifyIcon_DoubleClick")
             tabJobs.IsSelected = True
             Me.Visibility = Visibility.Visible
 
@@ -543,7 +543,7 @@ Public Class SyncEndpointWindow
          Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
          Finally
-            cSPI.SPI_RoutinePop(LogStarted)
+            cSPI.SPI_RoutinePop(RoutineId)
          End Try
       End If
    End Sub
@@ -551,11 +551,11 @@ Public Class SyncEndpointWindow
 #Region "Monitor Jobs"
    Private Sub StopStartJob_Click(sender As Object, e As RoutedEventArgs)
 
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim JobPackage As MonitorJob = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".StopStartJob_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".StopStartJob_Click")
 
          Me.Cursor = Cursors.Wait
          Me.IsEnabled = False
@@ -582,17 +582,17 @@ Public Class SyncEndpointWindow
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
 
    End Sub
 
    Private Sub DetailedStatus_Click(sender As Object, e As RoutedEventArgs)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim JobPackage As MonitorJob = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".DetailedStatus_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".DetailedStatus_Click")
 
          Me.Cursor = Cursors.Wait
          Me.IsEnabled = False
@@ -617,16 +617,16 @@ Public Class SyncEndpointWindow
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub JobLog_Click(sender As Object, e As RoutedEventArgs)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim JobPackage As MonitorJob = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".JobLog_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".JobLog_Click")
 
          Me.Cursor = Cursors.Wait
          Me.IsEnabled = False
@@ -643,16 +643,16 @@ Public Class SyncEndpointWindow
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Function GetMonitorJobObjFromGridRow(OriginalSource As Object) As MonitorJob
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim JobPackage As MonitorJob = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".GetMonitorJobObjFromGridRow")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".GetMonitorJobObjFromGridRow")
 
          ' Starts from the button's parent in the cell template and walks up to the GridViewRow.
          ' Returns Nothing when the source is neither button type, no row is found, or the row
@@ -672,17 +672,17 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
       Return JobPackage
    End Function
 
    Private Sub CancelActiveMonitorJobs()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim JobPackage As MonitorJob
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".CancelActiveMonitorJobs")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".CancelActiveMonitorJobs")
 
          'Create any monitorjobs and start them
          CreateMonitorJobs()
@@ -693,15 +693,15 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub CancelMonitorJob(ByVal JobPackage As MonitorJob)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".CancelMonitorJob")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".CancelMonitorJob")
 
          ' Stop the currently running Job. 
          Dim cex As SPIExceptionData
@@ -734,15 +734,15 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub EnableDisable_Click(sender As Object, e As RoutedEventArgs) Handles cmdEnableDisable.Click
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".EnableDisable_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".EnableDisable_Click")
 
          Me.Cursor = Cursors.Wait
          Me.IsEnabled = False
@@ -813,12 +813,12 @@ Public Class SyncEndpointWindow
          Me.Cursor = Cursors.Arrow
          Me.IsEnabled = True
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Friend Sub SetAppStatusIcon()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim IconFileName As String
       Dim ToolTip As String
 
@@ -827,7 +827,7 @@ Public Class SyncEndpointWindow
       If StartingShutDown Then Exit Sub
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SetAppStatusIcon")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SetAppStatusIcon")
 
          ToolTip = ""
 
@@ -904,18 +904,18 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub LoadIconFromResources(ByVal IconFileName As String, ByVal ToolTip As String)
 
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       If NotifyIcon Is Nothing Then Exit Sub
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".LoadIconFromResources")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".LoadIconFromResources")
 
          ' Load the new icon
          Dim rm As New System.Resources.ResourceManager(System.Reflection.Assembly.GetExecutingAssembly.GetName.Name & ".SyncEndpointResources", System.Reflection.Assembly.GetExecutingAssembly)
@@ -935,7 +935,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 #End Region
@@ -945,14 +945,14 @@ Public Class SyncEndpointWindow
    ''' skipped.
    ''' </summary>
    Private Sub SendTraceCommands(ByVal RequestType As RequestTrace.RequestTypes, ByVal LogDetailLevel As SPIEnums.LogDetailLevels)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim JobsChecked As List(Of MonitorJob)
       Dim RunningJob As MonitorJob
       Dim CmdRequest As CommandRequest
 
       With ServiceSet.LocalServiceItem
          Try
-            LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SendTraceCommands")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SendTraceCommands")
 
             JobsChecked = New List(Of MonitorJob)
 
@@ -1027,17 +1027,17 @@ Public Class SyncEndpointWindow
          Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me)
          Finally
-            cSPI.SPI_RoutinePop(LogStarted)
+            cSPI.SPI_RoutinePop(RoutineId)
          End Try
       End With
    End Sub
 
    Private Sub SendStatusServiceTraceCommand(ByVal StartTrace As Boolean)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim SPIException As SPIException = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SendStatusServiceTraceCommand")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SendStatusServiceTraceCommand")
 
          ' Link to newly created Service configurations
          ServiceSet.LocalServiceItem.ComputerConfig = ServiceSet.clsSPIComConfig.ReloadComputerConfig(ServiceSet.LocalServiceItem.ComServerName)
@@ -1066,16 +1066,16 @@ Public Class SyncEndpointWindow
       Finally
          ServiceSet.LocalServiceItem.ForceSendingTraceCommand = False
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub SendJrnlServiceTraceCommand(ByVal StartTrace As Boolean)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim SPIException As SPIException = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SendJrnlServiceTraceCommand")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SendJrnlServiceTraceCommand")
 
          ServiceSet.LocalServiceItem.ForceSendingTraceCommand = True
          If Not ServiceSet.LocalServiceItem.JrnlConnectToService(SPIException) Then
@@ -1097,16 +1097,16 @@ Public Class SyncEndpointWindow
       Finally
          ServiceSet.LocalServiceItem.ForceSendingTraceCommand = False
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
    Private Sub SendIOServiceTraceCommand(ByVal StartTrace As Boolean)
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim SPIException As SPIException = Nothing
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".SendIOServiceTraceCommand")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SendIOServiceTraceCommand")
 
          ServiceSet.LocalServiceItem.ForceSendingTraceCommand = True
          If Not ServiceSet.LocalServiceItem.FileIOConnectToService(SPIException) Then
@@ -1128,7 +1128,7 @@ Public Class SyncEndpointWindow
       Finally
          ServiceSet.LocalServiceItem.ForceSendingTraceCommand = False
 
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -1290,11 +1290,11 @@ Public Class SyncEndpointWindow
    End Sub
 
    Private Sub ShowHelp()
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim helplink As String
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".ShowHelp")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ShowHelp")
 
          Select Case CType(tabStatus.SelectedItem, RadTabItem).Name
             Case "tabJobs" : helplink = "http://www.bravador.example/suresync/HelpFile_v7/#endpoint/endpoint_client/jobs.htm%3FTocPath%3DEndpoint|Endpoint%2520Client|_____2 "
@@ -1307,7 +1307,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -1398,26 +1398,26 @@ Public Class SyncEndpointWindow
    End Sub
 
    Private Sub linkSPIWebsite_Click(sender As Object, e As RoutedEventArgs) Handles linkSPIWebsite.Click, linkGetUpdates.Click
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".linkSPIWebsite_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".linkSPIWebsite_Click")
 
          System.Diagnostics.Process.Start(CType(sender, Documents.Hyperlink).NavigateUri.AbsoluteUri)
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
 #End Region
 
    Private Sub m_Timer_Elapsed(sender As Object, e As Timers.ElapsedEventArgs) Handles m_Timer.Elapsed
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".m_Timer_Elapsed")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".m_Timer_Elapsed")
 
          ' System.Timers.Timer raises Elapsed on a thread-pool thread. VerifyJobStatus touches the
          ' window and is always run on the dispatcher.
@@ -1425,7 +1425,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -1433,7 +1433,7 @@ Public Class SyncEndpointWindow
 	' So we can have more code which only calls the Scheduler database when there is evidence that we need to
 	' At least is the Scheduler Server is available. 
 	Private Sub VerifyJobStatus()
-		Dim LogStarted As Integer
+		Dim RoutineId As Integer
 		Dim JobSchedRecord As DBTables.SchedulesRow
 		Dim SchedSvcItem As SchedulerServiceItem
 		Dim SchedulerFound As Boolean
@@ -1445,7 +1445,7 @@ Public Class SyncEndpointWindow
       If StartingShutDown Then Exit Sub
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".VerifyJobStatus")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".VerifyJobStatus")
 
          ' The database lock is taken inside the Try so that every Exit Sub below still reaches
          ' the Finally that releases g_LockDBUpdates. The shutdown check above stays outside the
@@ -1599,7 +1599,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
          g_LockDBUpdates.ReleaseMutex()
       End Try
    End Sub
@@ -1607,10 +1607,10 @@ Public Class SyncEndpointWindow
 #Region "Version Checking and Updates"
 
    Private Sub tabStatus_SelectionChanged(sender As Object, e As Telerik.Windows.Controls.RadSelectionChangedEventArgs) Handles tabStatus.SelectionChanged
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".tabStatus_SelectionChanged")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".tabStatus_SelectionChanged")
 
          ' The job list is recreated each time the Jobs tab is selected, so it reflects the
          ' current configuration.
@@ -1618,7 +1618,7 @@ Public Class SyncEndpointWindow
       Catch ex As Exception
          g_WPFThemes.DebugNotify(ex, Me)
       Finally
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
@@ -1627,12 +1627,12 @@ Public Class SyncEndpointWindow
    End Sub
 
    Private Sub cmdCkUpdates_Click(sender As Object, e As RoutedEventArgs) Handles cmdCkUpdates.Click
-      Dim LogStarted As Integer
+      Dim RoutineId As Integer
       Dim Response As String = ""
       Dim UpdateAvaialble As Boolean
 
       Try
-         LogStarted = cSPI.SPI_RoutinePush(ModuleName & ".btnCkUpdates_Click")
+         RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".btnCkUpdates_Click")
 
          ' Without a network, the version check is not attempted.
          If Not My.Computer.Network.IsAvailable Then
@@ -1658,7 +1658,7 @@ Public Class SyncEndpointWindow
          g_WPFThemes.DisplayAlert(Response, , , WindowStartupLocation.CenterOwner, , 400)
          Me.IsEnabled = True
          Me.Cursor = Cursors.Arrow
-         cSPI.SPI_RoutinePop(LogStarted)
+         cSPI.SPI_RoutinePop(RoutineId)
       End Try
    End Sub
 
