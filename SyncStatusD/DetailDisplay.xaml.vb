@@ -48,10 +48,10 @@ Class DetailDisplay
 #Region " Form Initialization and closing "
     Private Sub InitializeForm()
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.InitializeForm")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.InitializeForm")
 
             Me.DataContext = g_FormDataSource
             g_FormDataSource.Messages = SPI_Msg(msgs.msg6230_JobRunningWait)
@@ -183,7 +183,7 @@ Class DetailDisplay
             g_FormDataSource.Messages = SPIException.MELRADEX_ExceptionMessage(ex)
 
         Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -193,7 +193,7 @@ Class DetailDisplay
 
     Private Sub SyncStatusDetail_Closed(sender As Object, e As System.EventArgs) Handles Me.Closed
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         ' Closing can come back here, so the teardown below must run only once.
         If mClosed Then
@@ -206,7 +206,7 @@ Class DetailDisplay
                 ' ProcessTimerEvent and does not re-arm the timer.
                 cSPI.MELRADEX_TerminateProgram = True
 
-                spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Closed")
+                RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Closed")
 
                 If Not m_Timer Is Nothing Then m_Timer.Stop()
 
@@ -231,7 +231,7 @@ Class DetailDisplay
                 Throw
 
             Finally
-                cSPI.SPI_RoutinePop(spiCtx)
+                cSPI.SPI_RoutinePop(RoutineId)
                 ' cSPI is disposed after the pop, because SPI_RoutinePop needs it.
                 cSPI.Dispose()
                 cSPI = Nothing
@@ -243,10 +243,10 @@ Class DetailDisplay
 
     Private Sub DetailDisplay_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.DetailDisplay_Closing")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.DetailDisplay_Closing")
 
             ' The window cannot be closed while it is disabled.
             If Not Me.IsEnabled Then e.Cancel = True
@@ -255,7 +255,7 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
 
@@ -265,7 +265,7 @@ Class DetailDisplay
     Private Sub SyncStatusDetail_Initialized(sender As Object, e As System.EventArgs) Handles Me.Initialized
 
         Dim AppInit As New AppInitialize
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
 
@@ -275,7 +275,7 @@ Class DetailDisplay
             ' Logging starts before the first RoutinePush, so that entry is logged too.
             cSPI.cSPILog.LogStart(True, True, 1000)
 
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Initialized")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Initialized")
 
             If AppInit.AppInit() Then
                 AppInit = Nothing
@@ -303,7 +303,7 @@ Class DetailDisplay
             ' The Closed handler disposes cSPI and sets it to Nothing, so the pop runs only while
             ' cSPI is still initialized.
             If IsMELRADEXCommonInitialized() Then
-                cSPI.SPI_RoutinePop(spiCtx)
+                cSPI.SPI_RoutinePop(RoutineId)
             End If
 
         End Try
@@ -316,9 +316,9 @@ Class DetailDisplay
                                            Flags As SPIFileIOShared.FileActionStatus.FileActionFlags) _
      As String
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
-        spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.BytesCopiedForDisplay")
+        RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.BytesCopiedForDisplay")
         BytesCopiedForDisplay = ""
 
         Try
@@ -349,7 +349,7 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex)
 
         Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
 
@@ -357,7 +357,7 @@ Class DetailDisplay
 
 	Private Sub UpdateFormDisplay()
 
-		Dim spiCtx As Integer
+		Dim RoutineId As Integer
 		Dim lockObj As Object = g_LockCurrentStatus
 		Static inUpdateFormDisplay As Boolean
 		Static oldJobObjStatus As JobObjectStatus
@@ -370,7 +370,7 @@ Class DetailDisplay
 			' cannot leave the display stuck.
 			inUpdateFormDisplay = True
 			Try
-				spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.UpdateFormDisplay")
+				RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.UpdateFormDisplay")
 				' The timer thread, command handlers and this routine all read g_CurrentStatus
 				' under this same lock object, so a status update cannot land halfway through a
 				' rebuild.
@@ -674,7 +674,7 @@ Class DetailDisplay
                 g_WPFThemes.DebugNotify(ex)
 
             Finally
-                cSPI.SPI_RoutinePop(spiCtx)
+                cSPI.SPI_RoutinePop(RoutineId)
                 inUpdateFormDisplay = False
 
             End Try
@@ -685,11 +685,11 @@ Class DetailDisplay
     Private Sub RegistryValuesGet()
 
         Dim regKeyObj As RegistryKey = Nothing
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
         Dim regValue As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.RegistryValuesGet")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.RegistryValuesGet")
 
             ' Registry Settings
             regKeyObj = Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusD", False)
@@ -734,7 +734,7 @@ Class DetailDisplay
 
             End If
 
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -743,10 +743,10 @@ Class DetailDisplay
     Private Sub RegistryValuesSet()
 
         Dim regKeyObj As RegistryKey = Nothing
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.RegistryValuesSet")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.RegistryValuesSet")
 
             ' Registry Settings
             regKeyObj = Registry.CurrentUser.OpenSubKey(cSPI.ProductRegBaseKeyWithVer & "\SyncStatusD", True)
@@ -776,7 +776,7 @@ Class DetailDisplay
 
             End If
 
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -841,7 +841,7 @@ Class DetailDisplay
     ' Return value indicates whether timer should be reset.
     Private Function ProcessTimerEvent() As Boolean
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
         Dim jobKilledDueToTimeout As Boolean
         Dim jobCompletedNormally As Boolean
         Dim jobStartTime As System.DateTime
@@ -940,12 +940,12 @@ Class DetailDisplay
 #Region " Ribbon Menu Handlers "
 	Private Sub btnResetGrid_Click(sender As Object, e As RoutedEventArgs)
 
-		Dim spiCtx As Integer
+		Dim RoutineId As Integer
 		Dim col As GridViewColumn
 
 
 		Try
-			spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.btnResetGrid_Click")
+			RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.btnResetGrid_Click")
 
 			For Each col In DirectCast(Me.gridFiles, telerik.Windows.Controls.GridView.GridViewDataControl).Columns
 				' Setting Auto on a column that is already Auto would be no change. The zero width
@@ -962,16 +962,16 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub CmdStop_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.CmdStop_Executed")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.CmdStop_Executed")
 
             Dim waitBox As New StopJobPrompt
             waitBox.Owner = Me
@@ -1009,7 +1009,7 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -1026,10 +1026,10 @@ Class DetailDisplay
 
     Private Sub CmdTrace_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.CmdTrace_Executed")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.CmdTrace_Executed")
 
             Dim frmTrace As New TraceOptions
             frmTrace.Owner = Me
@@ -1042,19 +1042,19 @@ Class DetailDisplay
             SPI_AssertNotify(ex, "Unable to send Start Trace request. ")
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
 
     Private Sub CmdForceScan_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
         Dim commandReq As CommandRequest
         Dim retVal As Boolean
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.CmdForceScan_Executed")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.CmdForceScan_Executed")
 
             commandReq = New CommandRequest()
             With commandReq
@@ -1109,15 +1109,15 @@ Class DetailDisplay
             SPI_AssertNotify(ex, "Unable to send re-scan request. ")
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
 
 	Private Sub CmdEntStatus_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
-		Dim spiCtx As Integer
+		Dim RoutineId As Integer
 		Try
-			spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.CmdEntStatus_Executed")
+			RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.CmdEntStatus_Executed")
 
 			Dim args As String = ""
 			Dim strSyncStatusPath As String
@@ -1150,13 +1150,13 @@ Class DetailDisplay
 			g_WPFThemes.DebugNotify(ex, Me)
 
 		Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 
 		End Try
 	End Sub
 
 	Private Sub CmdJobLog_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
-		Dim spiCtx As Integer = cSPI.SPI_RoutinePush("DetailDisplay.CmdJobLog_Executed")
+		Dim RoutineId As Integer = cSPI.SPI_RoutinePush("DetailDisplay.CmdJobLog_Executed")
 
 		Try
 			Dim execId As Integer
@@ -1194,7 +1194,7 @@ Class DetailDisplay
 			SPI_AssertNotify(ex, SPI_Msg(msgs.msg6481_CantGetJobLog))
 
 		Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 
 		End Try
 	End Sub
@@ -1204,10 +1204,10 @@ Class DetailDisplay
     End Sub
 
     Private Sub CmdToggleFreeze_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.CmdToggleFreeze_Executed")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.CmdToggleFreeze_Executed")
             ' While frozen, UpdateFormDisplay returns at once. ProcessTimerEvent still runs its
             ' timeouts and updates the elapsed time.
             m_FreezeDisplay = Not m_FreezeDisplay
@@ -1222,17 +1222,17 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
 
 
     Private Sub SyncStatusDetail_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Loaded")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.SyncStatusDetail_Loaded")
 
             ' As our last task, fit the window size onto the current available screen space so we don't wind up cut off.
             WPFScreen.FitOntoScreen(Me)
@@ -1242,7 +1242,7 @@ Class DetailDisplay
             SPI_AssertNotify(ex)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -1283,9 +1283,9 @@ Class DetailDisplay
 	End Sub
 
 	Private Sub btnOptions_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles btnOptions.Click
-		Dim spiCtx As Integer
+		Dim RoutineId As Integer
 		Try
-			spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.btnOptions_Click")
+			RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.btnOptions_Click")
 			' The Start Trace item appears only when Shift is held as the Options menu opens.
 			If Keyboard.IsKeyDown(Key.LeftShift) OrElse Keyboard.IsKeyDown(Key.RightShift) Then
 				MenuActionsStartTrace.Visibility = Windows.Visibility.Visible
@@ -1296,7 +1296,7 @@ Class DetailDisplay
 			g_WPFThemes.DebugNotify(ex, Me)
 
 		Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 	End Sub
 
@@ -1305,10 +1305,10 @@ Class DetailDisplay
 	End Sub
 
 	Private Sub chkShowLocks_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles radioLockNone.Checked, radioLockBlocked.Checked
-		Dim spiCtx As Integer
+		Dim RoutineId As Integer
 
 		Try
-			spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.chkShowLocks_Click")
+			RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.chkShowLocks_Click")
 			' Checked fires for IsChecked="True" while the XAML is still loading, before
 			' gridLockedFiles is created.
 			If gridLockedFiles Is Nothing Then Exit Sub
@@ -1334,7 +1334,7 @@ Class DetailDisplay
 			g_WPFThemes.DebugNotify(ex, Me)
 
 		Finally
-			cSPI.SPI_RoutinePop(spiCtx)
+			cSPI.SPI_RoutinePop(RoutineId)
 
 		End Try
 	End Sub
@@ -1369,10 +1369,10 @@ Class DetailDisplay
 	End Sub
 
 	Private Sub btnReleaseLock_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-		Dim spiCtx As Integer
+		Dim RoutineId As Integer
 
 		Try
-			spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.btnReleaseLock_Click")
+			RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.btnReleaseLock_Click")
 
 			' The row comes from the cell hosting the button. This depends on the button sitting
 			' directly in a GridViewCell in the CellTemplate.
@@ -1410,18 +1410,18 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
 
     Private Sub comboMachine_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles comboMachine.SelectionChanged
 
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         If m_Initialized Then
             Try
-                spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.comboMachine_SelectionChanged")
+                RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.comboMachine_SelectionChanged")
                 ' A negative index resets to the first entry, which raises this event again with
                 ' index 0.
                 If comboMachine.SelectedIndex < 0 Then
@@ -1443,7 +1443,7 @@ Class DetailDisplay
 				g_WPFThemes.DebugNotify(ex, Me)
 
 			Finally
-				cSPI.SPI_RoutinePop(spiCtx)
+				cSPI.SPI_RoutinePop(RoutineId)
 
 			End Try
 		End If
@@ -1471,10 +1471,10 @@ Class DetailDisplay
     End Sub
 
     Private Sub cmdAlerts_Executed(sender As Object, e As Input.ExecutedRoutedEventArgs)
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("DetailDisplay.cmdAlerts_Executed")
+            RoutineId = cSPI.SPI_RoutinePush("DetailDisplay.cmdAlerts_Executed")
             e.Handled = True
 
             Dim imageSrc As BitmapFrame = BitmapFrame.Create(New Uri("pack://application:,,,/SyncStatusD;component/Graphics/SureSync Watermark-128.png", UriKind.RelativeOrAbsolute))
@@ -1504,7 +1504,7 @@ Class DetailDisplay
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub

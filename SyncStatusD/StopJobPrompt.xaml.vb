@@ -9,7 +9,7 @@ Class StopJobPrompt
 
     ''' <summary>Shows the prompt; the answer, with the reason (Msg) and the stop-for-good choice (IsForever).</summary>
     Friend Function GetUserResponse(ByRef Msg As String, ByRef IsForever As Boolean) As SyncCancelChoices
-        Dim spiCtx As Integer = cSPI.SPI_RoutinePush("StopJobPrompt.GetUserResponse")
+        Dim RoutineId As Integer = cSPI.SPI_RoutinePush("StopJobPrompt.GetUserResponse")
         Try
             g_WPFThemes.SetWindowToTheme(Me)
             Me.ShowDialog()
@@ -17,7 +17,7 @@ Class StopJobPrompt
             IsForever = (chkForever.IsChecked = True)
             Return m_Response
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Function
 

@@ -20,10 +20,10 @@ Class TraceOptions
     End Sub
 
     Private Sub SendTraceRequest(RequestType As SPIFileIOShared.RequestTrace.RequestTypes, Items As LogTraceItems)
-        Dim spiCtx As Integer
+        Dim RoutineId As Integer
 
         Try
-            spiCtx = cSPI.SPI_RoutinePush("TraceOptions.SendTraceRequest")
+            RoutineId = cSPI.SPI_RoutinePush("TraceOptions.SendTraceRequest")
 
             Dim commandReq As New CommandRequest
             With commandReq
@@ -55,7 +55,7 @@ Class TraceOptions
             g_WPFThemes.DebugNotify(ex, Me)
 
         Finally
-            cSPI.SPI_RoutinePop(spiCtx)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
