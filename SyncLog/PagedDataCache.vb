@@ -340,10 +340,10 @@ Friend Class MELRADEXJobLogDataRetriever
     Dim commaSeparatedListOfColumnNamesValue As String = Nothing
     Public Function SupplyPageOfData(lowerPageBoundary As Integer, rowsPerPage As Integer) As DataTable Implements IDataPageRetriever.SupplyPageOfData
         Dim sql As String
-        Dim intXactId As Integer
+        Dim RoutineId As Integer
         Dim dtJobLog As DataTable = Nothing
         Try
-            intXactId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
 
             Dim dt As DBTables.JobLogDataTable = New DBTables.JobLogDataTable()
             sql = ""
@@ -430,7 +430,7 @@ Friend Class MELRADEXJobLogDataRetriever
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cMELRADEX.MELRADEX_RoutinePop(intXactId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         ' This returns Nothing when any step throws. The exception is reported, not rethrown.
