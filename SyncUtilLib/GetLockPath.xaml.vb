@@ -15,10 +15,10 @@ Public Class GetLockPath
 #End Region
 
   Sub GetLockFolder(ByVal cSyncDB As SyncDBLib.SyncDBAccess)
-    Dim iReturn As Integer : Const ThisMethod As String = ModuleName & "." & "GetLockFolder"
+    Dim RoutineId As Integer : Const ThisMethod As String = ModuleName & "." & "GetLockFolder"
 
     Try
-      iReturn = cMELRADEX.MELRADEX_RoutinePush(ThisMethod, -2)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush(ThisMethod, -2)
       Me.Title = MELRADEX_Msg(5589)
       If cMELRADEX.ProductCategory = 6 Then
         Me.Icon = BitmapFrame.Create(New Uri("pack://application:,,,/SyncUtilLib;component/MigratePro Icon.ico", UriKind.RelativeOrAbsolute))
@@ -40,7 +40,7 @@ Public Class GetLockPath
       g_WPFThemes.DebugNotify(ex, Nothing, "", "")
     Finally
       ' Pop in Finally so the routine stack stays paired with the push even when an error occurs.
-      cMELRADEX.MELRADEX_RoutinePop(iReturn)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
 

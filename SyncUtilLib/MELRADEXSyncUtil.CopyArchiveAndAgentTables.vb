@@ -30,12 +30,12 @@ Partial Public Class MELRADEXSyncUtil
     ''' ArchiveRuleIntervals from the same rows.
     ''' </summary>
     Private Sub CopyArchiveRulesTable(Optional ByVal UpgradeFrom As Integer = 84)
-        Dim iProcId As Integer
+        Dim RoutineId As Integer
         Dim OldDataReader As System.Data.Common.DbDataReader = Nothing
         Dim iMaxArchiveRuleId As Integer = 0
 
         Try
-            iProcId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyArchiveRulesTable", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyArchiveRulesTable", -2)
 
             'Update Welcome Message----------
             m_WelcomeForm.WelcomeMessage = MELRADEX_Msg(978)
@@ -255,7 +255,7 @@ Partial Public Class MELRADEXSyncUtil
                 OldDataReader.Close()
                 OldDataReader = Nothing
             End If
-            cMELRADEX.MELRADEX_RoutinePop(iProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -263,13 +263,13 @@ Partial Public Class MELRADEXSyncUtil
     ''' Copies ArchiveRuleIntervals as stored, for sources of 70 and up, flushing every 200 rows.
     ''' </summary>
     Private Sub CopyArchiveRuleIntervalsTable(Optional ByVal UpgradeFrom As Integer = 84)
-        Dim iProcId As Integer
+        Dim RoutineId As Integer
         Dim OldDataReader As System.Data.Common.DbDataReader = Nothing
 
         Try
             ' Below 70 the intervals were already written by CopyArchiveRulesTable. The early Exit
             ' Sub inside the Try still runs the Finally, so this push is always popped.
-            iProcId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyArchiveRuleIntervalsTable", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyArchiveRuleIntervalsTable", -2)
 
             'Nothing to do-------
             If UpgradeFrom < 70 Then Exit Sub
@@ -359,7 +359,7 @@ Partial Public Class MELRADEXSyncUtil
                 OldDataReader.Close()
                 OldDataReader = Nothing
             End If
-            cMELRADEX.MELRADEX_RoutinePop(iProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -368,13 +368,13 @@ Partial Public Class MELRADEXSyncUtil
     ''' Copies AgentAdapters unchanged from sources of 80 and up.
     ''' </summary>
     Private Sub CopyAgentAdaptersTable(Optional ByVal UpgradeFrom As Integer = 84)
-        Dim iProcId As Integer
+        Dim RoutineId As Integer
         Dim OldDataReader As System.Data.Common.DbDataReader = Nothing
 
         Try
             ' Adapters are copied only from sources of 80 and up. For older ones the method
             ' returns, and the Finally still pops the push.
-            iProcId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyAgentAdaptersTable", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyAgentAdaptersTable", -2)
 
             'Nothing to do-------
             If UpgradeFrom < 80 Then Exit Sub
@@ -451,7 +451,7 @@ Partial Public Class MELRADEXSyncUtil
                 OldDataReader.Close()
                 OldDataReader = Nothing
             End If
-            cMELRADEX.MELRADEX_RoutinePop(iProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -460,11 +460,11 @@ Partial Public Class MELRADEXSyncUtil
     ''' into new AgentConnections rows and adds a shared config row where none is flagged.
     ''' </summary>
     Private Sub CopyAgentConfigsTable(Optional ByVal UpgradeFrom As Integer = 84)
-        Dim iProcId As Integer
+        Dim RoutineId As Integer
         Dim OldDataReader As System.Data.Common.DbDataReader = Nothing
 
         Try
-            iProcId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyAgentConfigsTable", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyAgentConfigsTable", -2)
 
             'Nothing to do-------
             If UpgradeFrom < 70 Then Exit Sub
@@ -693,7 +693,7 @@ Partial Public Class MELRADEXSyncUtil
                 OldDataReader.Close()
                 OldDataReader = Nothing
             End If
-            cMELRADEX.MELRADEX_RoutinePop(iProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -702,13 +702,13 @@ Partial Public Class MELRADEXSyncUtil
     ''' Copies AgentConnections unchanged from sources of 80 and up, in batches of 200.
     ''' </summary>
     Private Sub CopyAgentConnectionsTable(Optional ByVal UpgradeFrom As Integer = 84)
-        Dim iProcId As Integer
+        Dim RoutineId As Integer
         Dim OldDataReader As System.Data.Common.DbDataReader = Nothing
 
         Try
             ' Below 80, connections are built by CopyAgentConfigsTable instead. This copy runs
             ' only from 80 and takes every row as stored.
-            iProcId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyAgentConnectionsTable", -2)
+            RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CopyAgentConnectionsTable", -2)
 
             'Nothing to do-------
             If UpgradeFrom < 80 Then Exit Sub
@@ -813,7 +813,7 @@ Partial Public Class MELRADEXSyncUtil
                 OldDataReader.Close()
                 OldDataReader = Nothing
             End If
-            cMELRADEX.MELRADEX_RoutinePop(iProcId)
+            cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub

@@ -13,11 +13,11 @@ Partial Class MELRADEXSyncUtil
 #Region "DEFAULT RULES"
 
     Private Sub CreateDefaultArchiveRules()
-        Dim intRtnCode As Integer
+        Dim RoutineId As Integer
         Dim lngRowCount As Integer
 
         Try
-            intRtnCode = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CreateDefaultArchiveRules", -2)
+            RoutineId = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.CreateDefaultArchiveRules", -2)
 
             ' load data from server
             cSyncDBAccess.DataAdapterInit(cSyncDBAccess.Tables.ArchiveRules, True, False, "")
@@ -261,7 +261,7 @@ Partial Class MELRADEXSyncUtil
             ' the defaults were saved.
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(intRtnCode)
+            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
     End Sub

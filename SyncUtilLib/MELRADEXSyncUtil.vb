@@ -50,12 +50,12 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <returns></returns>
   ''' <remarks></remarks>
   Private Function ConvertDatabase83to84() As Boolean
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim Ok As Boolean = False
     Try
       ' The handle from RoutinePush is passed to RoutinePop in Finally, so every exit pops it.
       ' GetCurrentMethod yields the same text as the literal names in the other steps.
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil." & System.Reflection.MethodBase.GetCurrentMethod().Name)
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil." & System.Reflection.MethodBase.GetCurrentMethod().Name)
 
       ' DEFAULT 0 gives every existing row a value, which NOT NULL requires; smallint caps the
       ' timeout at 32767 seconds, while AgentConfigs.TimeoutSeconds is int.
@@ -71,7 +71,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
     Catch ex As Exception
       MELRADEX_AssertErrAttach(ex, "", "")
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     Return Ok
   End Function
@@ -86,10 +86,10 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <returns></returns>
   ''' <remarks></remarks>
   Private Function ConvertDatabase73to74() As Boolean
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim Ok As Boolean = False
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase73to74")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase73to74")
 
       cAdoNet.ExecuteCmd("ALTER TABLE AgentConfigs ADD TimeoutSeconds int Not NULL DEFAULT 0 ") 'Default Timeout in Seconds
 
@@ -102,7 +102,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
     Catch ex As Exception
       MELRADEX_AssertErrAttach(ex, "", "")
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     Return Ok
   End Function
@@ -123,10 +123,10 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <returns></returns>
   ''' <remarks></remarks>
   Private Function ConvertDatabase72to74() As Boolean
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim Ok As Boolean = False
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase72to74")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase72to74")
 
       ' Both columns are added in one ALTER TABLE; their DEFAULT values match the Update that
       ' follows.
@@ -144,7 +144,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
     Catch ex As Exception
       MELRADEX_AssertErrAttach(ex, "", "")
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     ' Ok carries the result of ConvertDatabase73to74, which adds AgentConfigs.TimeoutSeconds and
     ' writes DBVersion 74; this method never writes the version itself.
@@ -163,10 +163,10 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <returns></returns>
   ''' <remarks></remarks>
   Private Function ConvertDatabase6x7xtoCurrent(UpgradeFrom As Integer) As Boolean
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim ok As Boolean = False
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase6x7xtoCurrent")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase6x7xtoCurrent")
       CancelRequested = False
 
       ' Versions below 62 are first converted by ConvertDatabase60to62 while the old database is
@@ -266,7 +266,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
         cOldAdoNet.Dispose()
         cOldAdoNet = Nothing
       End If
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     Return ok
   End Function
@@ -278,10 +278,10 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <returns></returns>
   ''' <remarks></remarks>
   Private Function ConvertDatabase5xToCurrent(ByRef UpgradeFrom As Integer) As Boolean
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim ok As Boolean = False
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase5xToCurrent")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase5xToCurrent")
 
       CopyDatabasePrepare(m_NewSQLDatabase, m_NewSQLServer, m_NewSQLFailServer, m_NewDataSource, m_NewRegister1, m_NewRegister2, "~~New.mdb")
       'CopyDatabasePrepare specifies the new database
@@ -358,7 +358,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
         cOldAdoNet.Dispose()
         cOldAdoNet = Nothing
       End If
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     Return ok
   End Function
@@ -369,11 +369,11 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <returns></returns>
   ''' <remarks></remarks>
   Private Function ConvertDatabase32ToCurrent() As Boolean
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim ok As Boolean = False
 
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase32ToCurrent")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase32ToCurrent")
 
       CopyDatabasePrepare(m_NewSQLDatabase, m_NewSQLServer, m_NewSQLFailServer, m_NewDataSource, m_NewRegister1, m_NewRegister2, "~~New.mdb")
 
@@ -459,7 +459,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
           cOldAdoNet.Dispose()
           cOldAdoNet = Nothing
         End If
-        cMELRADEX.MELRADEX_RoutinePop(MyName)
+        cMELRADEX.MELRADEX_RoutinePop(RoutineId)
       Catch ex As Exception
       End Try
     End Try
@@ -474,11 +474,11 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
   ''' <remarks></remarks>
   Private Function ConvertDatabase4xToCurrent(ByRef UpgradeFrom As Integer) As Boolean
 
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Dim ok As Boolean = False
 
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase4xToCurrent")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.ConvertDatabase4xToCurrent")
 
       CopyDatabasePrepare(m_NewSQLDatabase, m_NewSQLServer, m_NewSQLFailServer, m_NewDataSource, m_NewRegister1, m_NewRegister2, "~~New.mdb")
       'CopyDatabasePrepare specifies the new database
@@ -559,7 +559,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
         cOldAdoNet.Dispose()
         cOldAdoNet = Nothing
       End If
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
     Return ok
 
@@ -570,9 +570,9 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
 #Region "Set Default Priorities"
 
   Private Sub SetDefaultPriorities()
-    Dim MyName As Integer
+    Dim RoutineId As Integer
     Try
-      MyName = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.SetDefaultPriorities")
+      RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXSyncUtil.SetDefaultPriorities")
 
       ' Seeds only an empty table. The check counts rows held in memory, and the Clear after the
       ' update empties it again, so existing rows must be loaded before this call or they will not
@@ -660,7 +660,7 @@ Partial Public Class MELRADEXSyncUtil : Implements IDisposable
       ' Rethrows with the original stack; the Finally still pops the routine.
       Throw
     Finally
-      cMELRADEX.MELRADEX_RoutinePop(MyName)
+      cMELRADEX.MELRADEX_RoutinePop(RoutineId)
     End Try
   End Sub
 

@@ -20,7 +20,7 @@ Partial Public Class MELRADEXSyncUtil
     Const ThisMethod As String = "SPISyncUtil.ConvertDatabase31To32"
 
     Dim SQL As String
-    Dim PrevDBTimeOut As Integer
+    Dim RoutineId As Integer
 
     ' Add the FtpProfileID field to the RootPaths table, 
     ' and add the 3.2 version FtpProfiles table.
@@ -29,7 +29,7 @@ Partial Public Class MELRADEXSyncUtil
     Try
       ' The previous timeout returned here is restored in Finally on every exit path, including
       ' failures.
-      PrevDBTimeOut = cSPI.SPI_RoutinePush(ThisMethod, -2)
+      RoutineId = cSPI.SPI_RoutinePush(ThisMethod, -2)
       Globals.CancelRequested = False
 
       myCatalog = New MELRADEXAdoXUtility
@@ -123,7 +123,7 @@ Partial Public Class MELRADEXSyncUtil
         g_WPFThemes.DebugNotify(ex)
       End If
     Finally
-      cSPI.SPI_RoutinePop(PrevDBTimeOut)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
   End Function
 
@@ -134,13 +134,13 @@ Partial Public Class MELRADEXSyncUtil
   Private Function ConvertDatabase60to62(UpgradeFrom As Integer) As Boolean
     Const ThisMethod As String = "SPISyncUtil.ConvertDatabase60to62"
     Dim SQL As String
-    Dim PrevDBTimeOut As Integer
+    Dim RoutineId As Integer
 
     ' Add two Integer columns to the Queue table, FileRetries, and OpenRetries
     ' Add four small Integer columns to the Servers table, 
     ' AgentVerMajor, AgentVerMinor, AgentRelMajor, and AgentRelMinor
     Try
-      PrevDBTimeOut = cSPI.SPI_RoutinePush(ThisMethod, -2)
+      RoutineId = cSPI.SPI_RoutinePush(ThisMethod, -2)
       Globals.CancelRequested = False
 
       If UpgradeFrom = 60 Then
@@ -210,7 +210,7 @@ Partial Public Class MELRADEXSyncUtil
     Catch ex As Exception
       g_WPFThemes.DebugNotify(ex)
     Finally
-      cSPI.SPI_RoutinePop(PrevDBTimeOut)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
   End Function
 
@@ -220,10 +220,10 @@ Partial Public Class MELRADEXSyncUtil
   ''' </summary>
   Private Function ConvertDatabase71to74() As Boolean
     Const ThisMethod As String = "SPISyncUtil.ConvertDatabase71to74"
-    Dim PrevDBTimeOut As Integer
+    Dim RoutineId As Integer
 
     Try
-      PrevDBTimeOut = cSPI.SPI_RoutinePush(ThisMethod, -2)
+      RoutineId = cSPI.SPI_RoutinePush(ThisMethod, -2)
       If cAdoNet.IsJet Then
         cAdoNet.ExecuteCmd("ALTER TABLE Servers ALTER COLUMN AgentReg1 text", CommandType.Text, 600)
         cAdoNet.ExecuteCmd("ALTER TABLE Servers ALTER COLUMN AgentReg2 text", CommandType.Text, 600)
@@ -243,7 +243,7 @@ Partial Public Class MELRADEXSyncUtil
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPI_RoutinePop(PrevDBTimeOut)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
 
   End Function
@@ -253,10 +253,10 @@ Partial Public Class MELRADEXSyncUtil
   ''' </summary>
   Private Function ConvertDatabase80to81() As Boolean
     Const ThisMethod As String = "SPISyncUtil.ConvertDatabase80to81"
-    Dim PrevDBTimeOut As Integer
+    Dim RoutineId As Integer
 
     Try
-      PrevDBTimeOut = cSPI.SPI_RoutinePush(ThisMethod, -2)
+      RoutineId = cSPI.SPI_RoutinePush(ThisMethod, -2)
       If cAdoNet.IsJet Then
         ' NOT NULL requires the empty-string default, so that rows already in RootPaths get a
         ' value for the new column.
@@ -272,7 +272,7 @@ Partial Public Class MELRADEXSyncUtil
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPI_RoutinePop(PrevDBTimeOut)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
 
   End Function
@@ -282,12 +282,12 @@ Partial Public Class MELRADEXSyncUtil
   ''' to be related via FK to other tables
   ''' </summary>
   Private Function ConvertDatabase81to82() As Boolean
-    Dim PrevDBTimeOut As Integer
+    Dim RoutineId As Integer
 
     Try
       ' The method name comes from reflection, so the routine label follows the method if it is
       ' renamed.
-      PrevDBTimeOut = cSPI.SPI_RoutinePush("SPISyncUtil." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
+      RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 
       If cAdoNet.IsJet Then
         'break old links
@@ -318,7 +318,7 @@ Partial Public Class MELRADEXSyncUtil
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPI_RoutinePop(PrevDBTimeOut)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
 
   End Function
@@ -327,10 +327,10 @@ Partial Public Class MELRADEXSyncUtil
   ''' Drops the old Jet relationships of RelationRoots and Schedules to DesktopFolders
   ''' </summary>
   Private Function ConvertDatabase82to83() As Boolean
-    Dim PrevDBTimeOut As Integer
+    Dim RoutineId As Integer
 
     Try
-      PrevDBTimeOut = cSPI.SPI_RoutinePush("SPISyncUtil." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
+      RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil." & System.Reflection.MethodBase.GetCurrentMethod().Name, -2)
 
       If cAdoNet.IsJet Then
         'break old links
@@ -358,7 +358,7 @@ Partial Public Class MELRADEXSyncUtil
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPI_RoutinePop(PrevDBTimeOut)
+      cSPI.SPI_RoutinePop(RoutineId)
     End Try
 
   End Function

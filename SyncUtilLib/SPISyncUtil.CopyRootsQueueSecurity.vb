@@ -20,7 +20,7 @@ Partial Public Class MELRADEXSyncUtil
 	''' </summary>
 	Private Sub CopyRootPathsTable(Optional ByVal UpgradeFrom As Integer = 84)
 
-		Dim L As Integer
+		Dim RoutineId As Integer
 
 		Dim Reader As Common.DbDataReader = Nothing
 
@@ -44,7 +44,7 @@ Partial Public Class MELRADEXSyncUtil
 		Dim ordAlterUser As Integer
 
 		Try
-			L = cSPI.SPI_RoutinePush("SPISyncUtil.CopyRootPathsTable")
+			RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyRootPathsTable")
 
 
 			m_WelcomeForm.WelcomeMessage = SPI_Msg(969) ' Copying Root Paths table...
@@ -306,7 +306,7 @@ Partial Public Class MELRADEXSyncUtil
 				Reader.Close()
 				Reader = Nothing
 			End If
-			cSPI.SPI_RoutinePop(L)
+			cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 	End Sub
 
@@ -429,7 +429,7 @@ Partial Public Class MELRADEXSyncUtil
 	''' Copies the Queue table only when UpgradeFrom is 60 or higher; below that nothing is copied.
 	''' </summary>
 	Private Sub CopyQueueTable(Optional ByVal UpgradeFrom As Integer = 84)
-		Dim L As Integer
+		Dim RoutineId As Integer
 		Dim Reader As Common.DbDataReader = Nothing
 
 		Dim QRunTime As DateTime
@@ -456,7 +456,7 @@ Partial Public Class MELRADEXSyncUtil
 		Dim ordOrigQRunTime As Integer
 
 		Try
-			L = cSPI.SPI_RoutinePush("SPISyncUtil.CopyQueueTable")
+			RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyQueueTable")
 
 			If UpgradeFrom >= 60 Then
 
@@ -612,7 +612,7 @@ Partial Public Class MELRADEXSyncUtil
 				Reader.Close()
 				Reader = Nothing
 			End If
-			cSPI.SPI_RoutinePop(L)
+			cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 
 	End Sub
@@ -623,7 +623,7 @@ Partial Public Class MELRADEXSyncUtil
 	''' </summary>
 	Private Sub CopyAgentLogonsTable(Optional ByVal UpgradeFrom As Integer = 84)
 
-		Dim L As Integer
+		Dim RoutineId As Integer
 		Dim Reader As Common.DbDataReader = Nothing
 
 		Dim SQL As String
@@ -639,7 +639,7 @@ Partial Public Class MELRADEXSyncUtil
 
 
 		Try
-			L = cSPI.SPI_RoutinePush("SPISyncUtil.CopyAgentLogonsTable")
+			RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyAgentLogonsTable")
 
 			If (UpgradeFrom >= 70) OrElse (UpgradeFrom < 60) Then
 				Exit Try
@@ -725,7 +725,7 @@ Partial Public Class MELRADEXSyncUtil
 				Reader.Close()
 				Reader = Nothing
 			End If
-			cSPI.SPI_RoutinePop(L)
+			cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 	End Sub
 
@@ -733,7 +733,7 @@ Partial Public Class MELRADEXSyncUtil
 	''' Copies the Security table, converting the part of each SID after the first "|".
 	''' </summary>
 	Private Sub CopySecurityTable(Optional ByVal UpgradeFrom As Integer = 84)
-		Dim L As Integer
+		Dim RoutineId As Integer
 
 		Dim Reader As Common.DbDataReader = Nothing
 
@@ -748,7 +748,7 @@ Partial Public Class MELRADEXSyncUtil
 		Dim ordAlterUser As Integer
 
 		Try
-			L = cSPI.SPI_RoutinePush("SPISyncUtil.CopySecurityTable")
+			RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil.CopySecurityTable")
 
 			m_WelcomeForm.WelcomeMessage = SPI_Msg(3263) ' Copying Security table...
 
@@ -865,7 +865,7 @@ Partial Public Class MELRADEXSyncUtil
 				Reader.Close()
 				Reader = Nothing
 			End If
-			cSPI.SPI_RoutinePop(L)
+			cSPI.SPI_RoutinePop(RoutineId)
 		End Try
 	End Sub
 

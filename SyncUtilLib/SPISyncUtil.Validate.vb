@@ -189,7 +189,7 @@ VersionFailed:
                                    SevereDBErrorCallback As SPIAdoNet.SevereDBErrorDelegate,
                                    Optional ByRef Options As Integer = 0,
                                    Optional Prompt As PromptOptions = PromptOptions.PromptNever) As Integer
-        Dim routineName As Integer
+        Dim RoutineId As Integer
         Dim errorNum As Integer
         Dim lReturn As Integer
         Dim bAsked As Boolean
@@ -201,7 +201,7 @@ VersionFailed:
         errorNum = 6
         'Open database at the place that user specifies
         Try
-            routineName = cSPI.SPI_RoutinePush("SPISyncUtil.ValidateDB", -2)
+            RoutineId = cSPI.SPI_RoutinePush("SPISyncUtil.ValidateDB", -2)
             m_CopyError = Nothing
             ' The caller's NoUserInterface setting is saved here and restored in the Finally.
             ' PromptNever suppresses all dialogs for the length of this call.
@@ -603,7 +603,7 @@ KeepTrying:
                 ' Rethrowing here skips SPI_RoutinePop below.
                 Throw
             End Try
-            cSPI.SPI_RoutinePop(routineName)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
         Return errorNum
     End Function

@@ -199,10 +199,10 @@ Partial Public Class MELRADEXSyncUtil
         ' below and not rethrown, any failure reaches the wizard as a False result rather than as
         ' e.Error.
         e.Result = False
-        Dim hr As Integer
+        Dim RoutineId As Integer
 
         Try
-            hr = cSPI.SPI_RoutinePush(sRoutineId)
+            RoutineId = cSPI.SPI_RoutinePush(sRoutineId)
 
             CopyControlTable(m_CurrentDBVersion)
 
@@ -270,7 +270,7 @@ Partial Public Class MELRADEXSyncUtil
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(hr)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -291,13 +291,13 @@ Partial Public Class MELRADEXSyncUtil
 
     Private Sub m_UpgradeDatabase_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles m_UpgradeDatabase.DoWork
         Const sRoutineId As String = "SPISyncUtil.m_UpgradeDatabase_DoWork"
-        Dim hr As Integer
+        Dim RoutineId As Integer
         Dim CurrentDBVersion As Integer
 
         Try
             Dim bAns As Boolean
 
-            hr = cSPI.SPI_RoutinePush(sRoutineId)
+            RoutineId = cSPI.SPI_RoutinePush(sRoutineId)
 
             ' A missing argument leaves the version at 0. Versions below 31 match no branch below
             ' and reach e.Result = True without any conversion.
@@ -357,7 +357,7 @@ Partial Public Class MELRADEXSyncUtil
             ' failure.
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(hr)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -391,10 +391,10 @@ Partial Public Class MELRADEXSyncUtil
     ''' </summary>
     Private Sub RemoveLocalAgentReferences()
         Const sRoutineId As String = "SPISyncUtil.RemoveLocalAgentReferences"
-        Dim hr As Integer
+        Dim RoutineId As Integer
 
         Try
-            hr = cSPI.SPI_RoutinePush(sRoutineId)
+            RoutineId = cSPI.SPI_RoutinePush(sRoutineId)
 
             ' Does this DB even need to be fixed up?
 
@@ -519,7 +519,7 @@ Partial Public Class MELRADEXSyncUtil
             Return
 
         Finally
-            cSPI.SPI_RoutinePop(hr)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
