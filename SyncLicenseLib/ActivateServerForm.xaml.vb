@@ -36,10 +36,10 @@ Public Class ActivateServerForm
     Public Sub DisplayActivations(ParentForm As Windows.Window, clsSyncLicense As SyncLicense)
         Const RoutineName As String = "DisplayActivations"
 
-        Dim intResult As Integer
+        Dim RoutineId As Integer
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             'Save reference for drop down lists
             m_cSyncLicense = clsSyncLicense
@@ -52,7 +52,7 @@ Public Class ActivateServerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -60,7 +60,7 @@ Public Class ActivateServerForm
     Private Sub FillServersList()
         Const RoutineName As String = "FillServersList"
 
-        Dim intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+        Dim RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
         Try
 
@@ -214,7 +214,7 @@ Public Class ActivateServerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -283,10 +283,10 @@ Public Class ActivateServerForm
         Const RoutineName As String = "PrepareActivationExport"
 
         Dim boolPrepareActivation As Boolean = False
-        Dim intResult As Integer
+        Dim RoutineId As Integer
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             ' First set all servers to denied activation  
             For Each LicenseSummary As KeyValuePair(Of ProductIds, SPI_LicenseSummary) In m_cSyncLicense.cSPILicense.LicenseSummaries
@@ -384,7 +384,7 @@ Public Class ActivateServerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
         Return boolPrepareActivation
@@ -470,10 +470,10 @@ Public Class ActivateServerForm
     Private Sub ExportActivation_Click(sender As Object, e As RoutedEventArgs)
         Const RoutineName As String = "ExportActivation_Click"
 
-        Dim intResult As Integer
+        Dim RoutineId As Integer
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             BusyIndicator.BusyContent = SPI_Msg(SPI_Msg_IDs.ksTRMsgPrepareOfflineLicenseActivation)
             BusyIndicator.IsBusy = True
@@ -492,7 +492,7 @@ Public Class ActivateServerForm
 
         Finally
             BusyIndicator.IsBusy = False
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -506,10 +506,10 @@ Public Class ActivateServerForm
     Private Sub ActivateServerForm_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Const RoutineName As String = "ActivateServerForm_Loaded"
 
-        Dim intResult As Integer
+        Dim RoutineId As Integer
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             g_WPFThemes.SetWindowToTheme(Me)
             g_WPFThemes.SetRadGridviewTheme(ServerGrid)
@@ -545,21 +545,21 @@ Public Class ActivateServerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Nothing, "", "")
         Finally
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub btnExportExcel_Click(sender As Object, e As RoutedEventArgs) Handles btnExportExcel.Click
         Const RoutineName As String = "btnExportExcel_Click"
 
-        Dim intResult As Integer
+        Dim RoutineId As Integer
         ' The visibility of the Days and Bytes columns is captured before the Try so Finally can
         ' restore it after a cancel or a failed export.
         Dim boolDays As Boolean = ServerGrid.Columns("colDays").IsVisible
         Dim boolBytes As Boolean = ServerGrid.Columns("colBytes").IsVisible
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             Dim DefaultExtension As String = "xml"
             Dim dlg As New Microsoft.Win32.SaveFileDialog With {
@@ -608,17 +608,17 @@ Public Class ActivateServerForm
             ServerGrid.Columns("colBytes").IsVisible = boolBytes
             ServerGrid.Columns("colActivated").IsVisible = False
 
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub ServerGrid_ElementExporting(sender As Object, e As GridViewElementExportingEventArgs) Handles ServerGrid.ElementExporting
         Const RoutineName As String = "ServerGrid_ElementExporting"
 
-        Dim intResult As Integer
+        Dim RoutineId As Integer
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
 
             Select Case e.Element
 
@@ -633,7 +633,7 @@ Public Class ActivateServerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -645,10 +645,10 @@ Public Class ActivateServerForm
     Private Sub chkShowActivated_Click(sender As Object, e As RoutedEventArgs) Handles chkShowDeactivated.Click, chkShowActivated.Click, chkShowUnactivated.Click
         Const RoutineName As String = "chkShowActivated_Click"
 
-        Dim intResult As Integer
+        Dim RoutineId As Integer
 
         Try
-            intResult = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & "." & RoutineName, -2)
             Dim eActOptions As ServerActivationItem.ActivationDisplayOptions
 
             ' Exit if we are not initialized
@@ -746,7 +746,7 @@ Public Class ActivateServerForm
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(intResult)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 

@@ -23,10 +23,10 @@ Public Class ExportActivationForm
 
     Public Sub DisplayExport(ParentForm As Window, clsSyncLicense As SyncLicense)
 
-        Dim iReturn As Integer
+        Dim RoutineId As Integer
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("ExportActivationForm.DisplayExport", -2)
+            RoutineId = cSPI.SPI_RoutinePush("ExportActivationForm.DisplayExport", -2)
 
             ' The licence object must be stored before ShowDialog, which blocks until the dialog
             ' closes.
@@ -39,7 +39,7 @@ Public Class ExportActivationForm
         Catch ex As Exception
             SyncLicense.g_WPFThemes.DebugNotify(ex, Me, "", "")
         Finally
-            cSPI.SPI_RoutinePop(iReturn)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
@@ -49,10 +49,10 @@ Public Class ExportActivationForm
     End Sub
     Private Sub Export_Click(sender As Object, e As RoutedEventArgs)
 
-        Dim iReturn As Integer
+        Dim RoutineId As Integer
 
         Try
-            iReturn = cSPI.SPI_RoutinePush("ExportActivationForm.cmdExport_Click", -2)
+            RoutineId = cSPI.SPI_RoutinePush("ExportActivationForm.cmdExport_Click", -2)
             ' The busy indicator is raised before validation, so every early exit below must clear
             ' it. On the success path it stays raised until RunWorkerCompleted clears it.
             Me.BusyIndicator.IsBusy = True
@@ -85,7 +85,7 @@ Public Class ExportActivationForm
             SyncLicense.g_WPFThemes.DebugNotify(ex, Me, "", "")
             Me.DialogResult = New Nullable(Of Boolean)(False)
         Finally
-            cSPI.SPI_RoutinePop(iReturn)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub

@@ -53,10 +53,10 @@ Partial Public Class LicenseForm
     ''' </summary>
     Public Sub DisplayLicenses6(clsSyncLicense As SyncLicense, ByVal LicMsg As String, ByVal ParentForm As System.Windows.Window)
 
-        Dim hMsg As Integer
+        Dim RoutineId As Integer
 
         Try
-            hMsg = cSPI.SPI_RoutinePush("LicenseForm.DisplayLicenses6", -2)
+            RoutineId = cSPI.SPI_RoutinePush("LicenseForm.DisplayLicenses6", -2)
             m_cSyncLicense = clsSyncLicense
 
             If (cSPI.ProductCategory = ProductCategories.MigratePro) Then
@@ -121,7 +121,7 @@ Partial Public Class LicenseForm
             SyncLicense.g_WPFThemes.DebugNotify(ex, Me, "", "")
         End Try
 
-        cSPI.SPI_RoutinePop(hMsg)
+        cSPI.SPI_RoutinePop(RoutineId)
     End Sub
 
     ''' <summary>
@@ -130,7 +130,7 @@ Partial Public Class LicenseForm
     ''' </summary>
     Private Sub LoadLicenseDisplay(ByVal LicMsg As String, ByVal RefreshLicenses As Boolean)
 
-        Dim hMsg As Integer
+        Dim RoutineId As Integer
         Dim Msgs As String = ""
         Dim license As String
         Dim iAlertAvailable As Integer
@@ -145,7 +145,7 @@ Partial Public Class LicenseForm
         Dim iProductSleepers As Integer
 
         Try
-            hMsg = cSPI.SPI_RoutinePush("LicenseForm.LoadLicenseDisplay", -2)
+            RoutineId = cSPI.SPI_RoutinePush("LicenseForm.LoadLicenseDisplay", -2)
 
             '-------------------------------------------------------------
             '- Re-establish license data for each SPI program
@@ -415,7 +415,7 @@ Partial Public Class LicenseForm
             SyncLicense.g_WPFThemes.DebugNotify(ex, Me, "", "")
         End Try
 
-        cSPI.SPI_RoutinePop(hMsg)
+        cSPI.SPI_RoutinePop(RoutineId)
 
     End Sub
 
@@ -425,10 +425,10 @@ Partial Public Class LicenseForm
     ''' DisplayLicenses6 and reaches its handler.
     ''' </summary>
     Private Sub UpdateSID(ByVal Machine As SPILicenseLib4.SPILicense.SPI_ActiveMachine, ByRef LocalServerSet As SPIServerSet)
-        Dim hMsg As Integer
+        Dim RoutineId As Integer
 
         Try
-            hMsg = cSPI.SPI_RoutinePush("LicenseForm.UpdateSID", -2)
+            RoutineId = cSPI.SPI_RoutinePush("LicenseForm.UpdateSID", -2)
 
             If (Len(Machine.SID) > 0) Then
                 Exit Try
@@ -467,7 +467,7 @@ Partial Public Class LicenseForm
             Throw
 
         Finally
-            cSPI.SPI_RoutinePop(hMsg)
+            cSPI.SPI_RoutinePop(RoutineId)
 
         End Try
 
@@ -525,10 +525,10 @@ Partial Public Class LicenseForm
     End Sub
 
     Private Sub ImportLicense_Click(sender As Object, e As RoutedEventArgs)
-        Dim hMsg As Integer
+        Dim RoutineId As Integer
 
         Try
-            hMsg = cSPI.SPI_RoutinePush("LicenseForm.ImportLicense_Click", -2)
+            RoutineId = cSPI.SPI_RoutinePush("LicenseForm.ImportLicense_Click", -2)
 
             ' The window stays disabled while the child dialog runs. Re-enabling it in Finally
             ' keeps it usable even when the import fails.
@@ -549,17 +549,17 @@ Partial Public Class LicenseForm
         Finally
             Me.IsEnabled = True
 
-            cSPI.SPI_RoutinePop(hMsg)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
 
     Private Sub Activations_Click(sender As Object, e As RoutedEventArgs)
 
-        Dim hMsg As Integer
+        Dim RoutineId As Integer
 
         Try
-            hMsg = cSPI.SPI_RoutinePush("LicenseForm.Activations_Click", -2)
+            RoutineId = cSPI.SPI_RoutinePush("LicenseForm.Activations_Click", -2)
 
             Me.IsEnabled = False
 
@@ -577,7 +577,7 @@ Partial Public Class LicenseForm
         Finally
             Me.IsEnabled = True
 
-            cSPI.SPI_RoutinePop(hMsg)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
