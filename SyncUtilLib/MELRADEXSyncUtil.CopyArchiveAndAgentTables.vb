@@ -72,7 +72,7 @@ Partial Public Class MELRADEXSyncUtil
 
             With OldDataReader
                 Dim iArchiveRuleIdOrdinal As Integer = .GetOrdinal("ArchiveRuleId")
-                Dim sArchiveRuleName As Integer = .GetOrdinal("ArchiveRuleName")
+                Dim iArchiveRuleNameOrdinal As Integer = .GetOrdinal("ArchiveRuleName")
                 Dim iFlagsOrdinal As Integer = .GetOrdinal("Flags")
                 Dim iLastAlterDateOrdinal As Integer
                 Dim iLastAlterUserOrdinal As Integer
@@ -128,7 +128,7 @@ Partial Public Class MELRADEXSyncUtil
                     If ArchiveRuleGuid(.GetValue(iArchiveRuleIdOrdinal)) <> iLastArchiveRuleId Then
                         rowArchiveRule = cSyncDBAccess.Tables.ArchiveRules.NewArchiveRulesRow
                         rowArchiveRule.ArchiveRuleId = ArchiveRuleGuid(.GetValue(iArchiveRuleIdOrdinal))
-                        rowArchiveRule.ArchiveRuleName = .GetString(sArchiveRuleName)
+                        rowArchiveRule.ArchiveRuleName = .GetString(iArchiveRuleNameOrdinal)
                         rowArchiveRule.Flags = .GetInt32(iFlagsOrdinal)
                         rowArchiveRule.RecentVersions = OldDataReader.GetInt32(iRecentVersions)
 
