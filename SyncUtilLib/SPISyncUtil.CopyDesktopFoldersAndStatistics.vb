@@ -32,7 +32,7 @@ Partial Public Class MELRADEXSyncUtil
       Try
 
          ' The push is inside Try so the Finally pop matches it on every exit path.
-         iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyDesktopFoldersTable", SPIProcessCodes.cOld2New)
+         iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyDesktopFoldersTable", -2)
 
          ' Below version 50 nothing is cleared or copied, and the table keeps what was loaded.
          ' Exit Sub inside Try still runs the Finally, so the routine is popped.
@@ -153,7 +153,7 @@ Partial Public Class MELRADEXSyncUtil
 
       Try
 
-         iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CreateDesktopFoldersTable", SPIProcessCodes.cOld2New)
+         iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CreateDesktopFoldersTable", -2)
 
          ' The check is on the in-memory table, so rows added by a copy that ran earlier stop the
          ' default row. Exit Try still runs the Finally, so the routine is popped.
@@ -211,7 +211,7 @@ Partial Public Class MELRADEXSyncUtil
 
       Try
 
-         iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyJobStatisticsTable", SPIProcessCodes.cOld2New)
+         iCallId = cSPI.SPI_RoutinePush("SPISyncUtil.CopyJobStatisticsTable", -2)
 
          'Write message indicating what we are doing
          m_WelcomeForm.WelcomeMessage = SPI_Msg(3269)

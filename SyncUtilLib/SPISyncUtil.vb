@@ -46,7 +46,7 @@ Partial Public Class MELRADEXSyncUtil
         ' itself throws.
         Dim cFuncTrace As Integer
         Try
-            cFuncTrace = cSPI.SPI_RoutinePush(ModuleName & "." & MethodBase.GetCurrentMethod().Name, SPITracingLogLevel._move_under_ApiCall)
+            cFuncTrace = cSPI.SPI_RoutinePush(ModuleName & "." & MethodBase.GetCurrentMethod().Name, -2)
             cSPI.TraceDLLVersion()
 
             ' This constructor only works without a user interface. With one, construction
@@ -70,7 +70,7 @@ Partial Public Class MELRADEXSyncUtil
         cSPI = clsSPI
         Dim cFuncTrace As Integer
         Try
-            cFuncTrace = cSPI.SPI_RoutinePush(ModuleName & "." & MethodBase.GetCurrentMethod().Name, SPITracingLogLevel._move_under_ApiCall)
+            cFuncTrace = cSPI.SPI_RoutinePush(ModuleName & "." & MethodBase.GetCurrentMethod().Name, -2)
             cSPI.TraceDLLVersion()
 
             ' The shared theme is assigned before the check below, so it is replaced even when
