@@ -21,11 +21,11 @@ Partial Module SyncEndpointGlobals
    ''' </summary>
    Private Sub PerformLocalUpdates(ByVal ImportDB As DBTables)
       Const cProcName As String = "PerformLocalUpdates"
-      Dim Id As Integer
+      Dim RoutineId As Integer
       Try
-         ' The Id returned here must be passed to SPI_RoutinePop in the Finally block, so push and
+         ' The RoutineId returned here must be passed to SPI_RoutinePop in the Finally block, so push and
          ' pop stay paired on every path.
-         Id = cSPI.SPI_RoutinePush("SyncEndpointGlobals." & cProcName, -2)
+         RoutineId = cSPI.SPI_RoutinePush("SyncEndpointGlobals." & cProcName, -2)
          ' The matching ReleaseMutex is in the Finally block, so the lock is released on both
          ' normal and exceptional exit.
          LockDBUpdates()
@@ -1072,7 +1072,7 @@ Partial Module SyncEndpointGlobals
          SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cSPI.SPI_RoutinePop(Id)
+         cSPI.SPI_RoutinePop(RoutineId)
          g_LockDBUpdates.ReleaseMutex()
       End Try
    End Sub

@@ -139,14 +139,14 @@ Partial Friend Module SyncEndpointGlobals
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub LoadServersList()
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
         Dim NewList As List(Of SchedulerServiceItem)
         Dim SvrList As List(Of ServiceConfig)
 
         Try
             ' The value from RoutinePush goes back to RoutinePop in Finally, so the trace stack
             ' unwinds on every exit path, including the rethrow.
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".LoadServersList")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".LoadServersList")
             ConnectToLocalStatusService(False)
             NewList = New List(Of SchedulerServiceItem)
             SvrList = ServiceSet.clsSPIComConfig.ServiceConfigList()
@@ -213,15 +213,15 @@ Partial Friend Module SyncEndpointGlobals
             ' The error is logged, then rethrown so the caller still sees the failure.
             Throw
         Finally
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub SendSubscribeToScheduler(SchedItem As SchedulerServiceItem, ComService As ComServiceItem)
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
 
         Try
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".SendSubscribeToScheduler")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".SendSubscribeToScheduler")
 
             Dim ExSPI As SPIException = Nothing
             ' A connect failure is raised here so it takes the same SPIException path as a failed
@@ -287,29 +287,29 @@ Partial Friend Module SyncEndpointGlobals
                     SPI_Msg(5357),
                     ToolTipIcon.Warning)
         Finally
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Sub
 
     Private Sub ServiceSet_AgentDiscovered(ServiceItem As ComServiceItem) Handles ServiceSet.AgentDiscovered
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
 
         Try
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_AgentDiscovered")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_AgentDiscovered")
 
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub ServiceSet_ConnectionEstablished(ServiceItem As ComServiceItem) Handles ServiceSet.ConnectionEstablished
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
 
         Try
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionEstablished")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionEstablished")
             ' Events that arrive during shutdown are ignored, so no work is queued against a
             ' closing window.
             If SyncEndpointWindow.ShutDown Then Return
@@ -323,15 +323,15 @@ Partial Friend Module SyncEndpointGlobals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
     Private Sub ServiceSet_ConnectionLost(ServiceItem As ComServiceItem, exSPI As SPIException, ServiceName As String) Handles ServiceSet.ConnectionLost
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
 
         Try
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionLost")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ServiceSet_ConnectionLost")
             If SyncEndpointWindow.ShutDown Then Return
             If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("Connection lost to {0}, StatusClientState={1}", ServiceItem.DisplayTraceName, ServiceItem.StatusClientState) & vbNewLine & SPIException.MELRADEX_ExceptionMessage(exSPI))
 
@@ -354,7 +354,7 @@ Partial Friend Module SyncEndpointGlobals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -364,10 +364,10 @@ Partial Friend Module SyncEndpointGlobals
     ''' <param name="ServiceItem"></param>
     ''' <remarks></remarks>
     Private Sub ProcessServiceSet_ConnectionLost(ServiceItem As ComServiceItem)
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
 
         Try
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".ProcessServiceSet_ConnectionLost")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ProcessServiceSet_ConnectionLost")
 
             ' The tooltip and status are updated for each matching item. The loop stops after the
             ' first match that was reported connected, so at most one lost-connection notice is
@@ -395,7 +395,7 @@ Partial Friend Module SyncEndpointGlobals
         Catch ex As Exception
             g_WPFThemes.DebugNotify(ex)
         Finally
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
@@ -417,7 +417,7 @@ Partial Friend Module SyncEndpointGlobals
     ''' <param name="ServiceItem"></param>
     ''' <remarks></remarks>
     Public Sub ProcessServiceSet(ServiceItem As ComServiceItem, OnlyIfNew As Boolean)
-        Dim lCurrent As Integer
+        Dim RoutineId As Integer
 
         'This list is used for protecting the ProcessServiceSet from the agent found event(s). When there is a sudden increase of the connectivity
         'this event handler will saturate the Registry with multiple connections that are being processed at the same time. This collection will
@@ -430,7 +430,7 @@ Partial Friend Module SyncEndpointGlobals
             ServiceItemBeingProcessed.Add(ServiceItem)
         End SyncLock
         Try
-            lCurrent = cSPI.SPI_RoutinePush(ModuleName & ".ProcessServiceSet")
+            RoutineId = cSPI.SPI_RoutinePush(ModuleName & ".ProcessServiceSet")
 
             If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("{0} AutoDiscovered={1}, ServiceConfigsFlags={2}", ServiceItem.DisplayName, ServiceItem.AutoDiscovered, ServiceItem.ComputerConfig.ServiceConfigsFlags))
             Dim ExSPI As SPIException = Nothing
@@ -461,7 +461,7 @@ Partial Friend Module SyncEndpointGlobals
             SyncLock ServiceItemBeingProcessed
                 ServiceItemBeingProcessed.Remove(ServiceItem)
             End SyncLock
-            cSPI.SPI_RoutinePop(lCurrent)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Sub
 
