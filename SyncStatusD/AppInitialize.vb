@@ -23,7 +23,7 @@ Friend Class AppInitialize
         Dim RoutinePopCount As Integer
 
         Try
-            RoutinePopCount = cSPI.SPI_RoutinePush(RoutineName, MsgKeyDefault)
+            RoutinePopCount = cSPI.SPI_RoutinePush(RoutineName, -2)
 
             ' Status starts with the ready-to-start message, empty names and DateNothing times,
             ' and no job or statistics data.
@@ -107,7 +107,7 @@ Friend Class AppInitialize
         Dim RoutinePopCount As Integer
 
         Try
-            RoutinePopCount = cSPI.SPI_RoutinePush(RoutineName, MsgKeyDefault)
+            RoutinePopCount = cSPI.SPI_RoutinePush(RoutineName, -2)
 
             CmdOperands = Command()
             CmdOperandsSave = CmdOperands
