@@ -20,10 +20,10 @@ Friend Class AppInitialize
         Dim clsSPIComConfig As SPIComConfig
 
         Const RoutineName As String = ModuleName & ".AppInit"
-        Dim RoutinePopCount As Integer
+        Dim RoutineId As Integer
 
         Try
-            RoutinePopCount = cSPI.SPI_RoutinePush(RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(RoutineName, -2)
 
             ' Status starts with the ready-to-start message, empty names and DateNothing times,
             ' and no job or statistics data.
@@ -66,7 +66,7 @@ Friend Class AppInitialize
         Finally
             ' Pop runs on every exit, including early Return False, keeping the routine stack
             ' balanced with the push above.
-            cSPI.SPI_RoutinePop(RoutinePopCount)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
 
     End Function
@@ -104,10 +104,10 @@ Friend Class AppInitialize
         Dim dwPromptOps As String = ""
 
         Const RoutineName = ModuleName & ".ProcessCommandLine"
-        Dim RoutinePopCount As Integer
+        Dim RoutineId As Integer
 
         Try
-            RoutinePopCount = cSPI.SPI_RoutinePush(RoutineName, -2)
+            RoutineId = cSPI.SPI_RoutinePush(RoutineName, -2)
 
             CmdOperands = Command()
             CmdOperandsSave = CmdOperands
@@ -722,7 +722,7 @@ Friend Class AppInitialize
             g_WPFThemes.DebugNotify(New SPIException(cSPI, ex))
 
         Finally
-            cSPI.SPI_RoutinePop(RoutinePopCount)
+            cSPI.SPI_RoutinePop(RoutineId)
         End Try
     End Function
 
