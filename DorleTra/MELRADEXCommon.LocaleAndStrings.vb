@@ -305,7 +305,7 @@ Partial Public Class MELRADEXCommon
         ' Path = Input path
         ' Return value = UNC if resolved, or trimmed Path otherwise
 
-        Dim Proc As Integer
+        Dim EnterId As Integer
         Dim Drive As String
         Dim Rest As String
         Dim PathLen As Integer = CMaxPath
@@ -315,7 +315,7 @@ Partial Public Class MELRADEXCommon
 
         Try
             ' Indicate routine being entered.
-            Proc = MELRADEXEnter("MELRADEXCommon.MELRADEX_UNCPath", MELRADEXCommon.EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.MELRADEX_UNCPath", MELRADEXCommon.EnterExitTraceLevels.Normal)
             ' The return value is set before the early Exit Function statements, so those exits
             ' return the trimmed path.
             MELRADEX_UNCPath = Trim$(Path)
@@ -345,7 +345,7 @@ Partial Public Class MELRADEXCommon
             ' Free any memory allocated.
             If ResultPtr <> IntPtr.Zero Then MELRADEX_MemoryFree(ResultPtr)
             ' Indicate exiting routine.
-            MELRADEXExit(Proc)
+            MELRADEXExit(EnterId)
         End Try
     End Function
 
@@ -786,12 +786,12 @@ Partial Public Class MELRADEXCommon
         '  Title = Title for the message window. If this parameter is left off, it defaults to the product name, version
         '          and current program name.
 
-        Dim Proc As Integer
+        Dim EnterId As Integer
 
         Try
 
             ' trace the code before perfoming possible code executed logic.
-            Proc = MELRADEXEnter("MELRADEXCommon.MELRADEXMsgBox", MELRADEXCommon.EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.MELRADEXMsgBox", MELRADEXCommon.EnterExitTraceLevels.Normal)
 
             If Len(Title) = 0 Then
                 Title = m_ProductName & " " & m_ProductVersion & " - " & m_ProgramName
@@ -873,7 +873,7 @@ Partial Public Class MELRADEXCommon
             Throw
         Finally
             ' Indicate exiting routine
-            MELRADEXExit(Proc)
+            MELRADEXExit(EnterId)
         End Try
 
     End Function
@@ -902,12 +902,12 @@ Partial Public Class MELRADEXCommon
         ' Remarks
         ' When both xpos and ypos are provided, the dialog is displayed in the specified location. When only one of them is supplied, then the missing coordinates will use the screen's default location.
 
-        Dim Proc As Integer = 0
+        Dim EnterId As Integer = 0
         MELRADEX_InputBox = DefaultResponse
 
         Try
             ' trace the code before perfoming possible code executed logic.
-            Proc = MELRADEXEnter("MELRADEXCommon.MELRADEX_InputBox", MELRADEXCommon.EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.MELRADEX_InputBox", MELRADEXCommon.EnterExitTraceLevels.Normal)
 
             ' Get response from user.
             MELRADEX_InputBox = InputBox(Prompt, Title, DefaultResponse, XPos, YPos)
@@ -924,7 +924,7 @@ Partial Public Class MELRADEXCommon
             Throw
         Finally
             ' Indicate exiting routine
-            MELRADEXExit(Proc)
+            MELRADEXExit(EnterId)
         End Try
 
     End Function

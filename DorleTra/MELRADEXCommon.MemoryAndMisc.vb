@@ -121,10 +121,10 @@ Partial Public Class MELRADEXCommon
 #Region "Diagnostic Memory Report"
     Public Function MELRADEX_MemoryReport() As String
         MELRADEX_MemoryReport = ""
-        Dim Indent As Integer
+        Dim EnterId As Integer
         Dim Result As New StringBuilder(4096)
         Try
-            Indent = MELRADEXEnter("MELRADEXCommon.MELRADEX_MemoryReport", EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.MELRADEX_MemoryReport", EnterExitTraceLevels.Normal)
             With Result
                 .Append("Unmanaged memory allocations:")
                 .Append(System.Environment.NewLine)
@@ -148,7 +148,7 @@ Partial Public Class MELRADEXCommon
             Throw
         Finally
             MELRADEX_MemoryReport = Result.ToString
-            MELRADEXExit(Indent)
+            MELRADEXExit(EnterId)
         End Try
     End Function
 #End Region
@@ -157,9 +157,9 @@ Partial Public Class MELRADEXCommon
     'Ver 6.3.2
     Public Function MELRADEX_BytesInFolder(FolderPath As String, Optional ProcessSubfolders As Boolean = True) As Long
         MELRADEX_BytesInFolder = 0
-        Dim Indent As Integer
+        Dim EnterId As Integer
         Try
-            Indent = MELRADEXEnter("MELRADEXCommon.MELRADEX_BytesInFolder", EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.MELRADEX_BytesInFolder", EnterExitTraceLevels.Normal)
             Dim SearchType As SearchOption = SearchOption.AllDirectories
             If Not ProcessSubfolders Then SearchType = SearchOption.TopDirectoryOnly
             Dim NumFiles As Integer = 0
@@ -177,7 +177,7 @@ Partial Public Class MELRADEXCommon
             MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            MELRADEXExit(Indent)
+            MELRADEXExit(EnterId)
         End Try
     End Function
 #End Region
@@ -186,9 +186,9 @@ Partial Public Class MELRADEXCommon
     'Ver 7.0.0
     Public Function MELRADEX_LookupCulture(CultureName As String) As CultureInfo
         MELRADEX_LookupCulture = Nothing
-        Dim Indent As Integer
+        Dim EnterId As Integer
         Try
-            Indent = MELRADEXEnter("MELRADEXCommon.MELRADEX_LookupCulture", EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.MELRADEX_LookupCulture", EnterExitTraceLevels.Normal)
             ' An empty or Nothing name returns Nothing. Any exception returns CurrentCulture
             ' instead.
             If Len(CultureName) = 0 Then Exit Function
@@ -210,7 +210,7 @@ Partial Public Class MELRADEXCommon
             MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
             MELRADEX_LookupCulture = CultureInfo.CurrentCulture
         Finally
-            MELRADEXExit(Indent)
+            MELRADEXExit(EnterId)
         End Try
     End Function
 #End Region
@@ -296,16 +296,16 @@ Partial Public Class MELRADEXCommon
 
     'Regular expression-based email address validator
     Public Function ValidEMailAddress(ByVal EMailAddress As String) As Boolean
-        Dim Indent As Integer
+        Dim EnterId As Integer
         Try
-            Indent = MELRADEXEnter("MELRADEXCommon.ValidEMailAddress", EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.ValidEMailAddress", EnterExitTraceLevels.Normal)
             If Len(EMailAddress) = 0 Then Return False
             Return Regex.IsMatch(EMailAddress, "^\w+([-+.']\w+)*@\w+([-.]\w+)*\.\w+([-.]\w+)*\z")
         Catch ex As Exception
             MELRADEXCommonSource.MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
-            MELRADEXExit(Indent)
+            MELRADEXExit(EnterId)
         End Try
     End Function
 
@@ -366,13 +366,13 @@ Partial Public Class MELRADEXCommon
         Dim UserSIDPtr As IntPtr = IntPtr.Zero
         Dim SIDStringPtr As IntPtr = IntPtr.Zero
         MELRADEX_GetLocalComputerSID = ""
-        Dim Indent As Integer
+        Dim EnterId As Integer
         Dim SIDSize As Integer
         Dim NameUnused As StringBuilder
         Dim NameSize As Integer
         Dim SIDUse As Integer
         Try
-            Indent = MELRADEXEnter("MELRADEXCommon.GetLocalComputerSID", EnterExitTraceLevels.Normal)
+            EnterId = MELRADEXEnter("MELRADEXCommon.GetLocalComputerSID", EnterExitTraceLevels.Normal)
             'Direct .NET says a SID with 2 subauthorities will require 16 characters
             'Our present Windows platforms support up to 15 sub authorities, so
             '   allow for  (15 * 4) + 12  bytes
@@ -433,7 +433,7 @@ Partial Public Class MELRADEXCommon
         Finally
             If UserSIDPtr <> IntPtr.Zero Then MELRADEX_MemoryFree(UserSIDPtr)
             If SIDStringPtr <> IntPtr.Zero Then LocalFree(SIDStringPtr)
-            MELRADEXExit(Indent)
+            MELRADEXExit(EnterId)
         End Try
     End Function
 #End Region
