@@ -335,7 +335,7 @@ namespace SyviRel
         public int ExecuteCmd(string SQL, bool NeedLock, [Optional, DefaultParameterValue(CommandType.Text)] CommandType CommandType, [Optional, DefaultParameterValue(600)] int CommandTimeout, [Optional, DefaultParameterValue(null)] object[] Params, [Optional, DefaultParameterValue(null)] string[] ParamNames, [Optional, DefaultParameterValue(null)] ref object ScalarValue, bool ReturnScalar = false)
         {
             int RecAffected = 0;
-            int SPCallRet = 0;
+            int RoutineId = 0;
             bool OpenDB = false;
             bool Retry = true;
             DateTime RetryTimeOutAt = DateTime.UtcNow.AddMinutes(12);
@@ -344,7 +344,7 @@ namespace SyviRel
             bool CloseThisTransaction = false;
             try
             {
-                SPCallRet = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ExecuteCmd", -2);
+                RoutineId = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ExecuteCmd", -2);
                 if (NeedLock)
                 {
                     LockAdoNet.WaitOne();
@@ -519,7 +519,7 @@ namespace SyviRel
             }
             finally
             {
-                MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(SPCallRet);
+                MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId);
                 if (NeedLock)
                 {
                     LockAdoNet.ReleaseMutex();
@@ -538,7 +538,7 @@ namespace SyviRel
         public int ExecutePreparedCmd(string SQL, [Optional, DefaultParameterValue(null)] ref SqlCommand SQLCommand, [Optional, DefaultParameterValue(null)] ref OleDbCommand OleCommand, [Optional, DefaultParameterValue(60)] int CommandTimeout, [Optional, DefaultParameterValue(null)] object[] Params, [Optional, DefaultParameterValue(null)] string[] ParamNames, [Optional, DefaultParameterValue(null)] ref object ScalarValue, bool ReturnScalar = false)
         {
             int RecAffected = 0;
-            int SPCallRet = 0;
+            int RoutineId = 0;
             bool OpenDB = false;
             bool CloseThisTransaction = false;
             bool Retry = true;
@@ -548,7 +548,7 @@ namespace SyviRel
             try
             {
                 LockAdoNet.WaitOne();
-                SPCallRet = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ExecutePreparedCmd", -2);
+                RoutineId = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ExecutePreparedCmd", -2);
                 // Because the ref commands are cleared here, the "Prepared SQL" branches below are
                 // reached only on a retry within the same call.
                 SQLCommand = null;
@@ -753,7 +753,7 @@ namespace SyviRel
                 // Here the mutex is released before RoutinePop. That is the reverse of the order
                 // used in the other methods, and both steps still run on every exit.
                 LockAdoNet.ReleaseMutex();
-                MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(SPCallRet);
+                MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId);
             }
 
             return RecAffected;

@@ -115,12 +115,12 @@ namespace SyviRel
 
         public int OpenDatabase([Optional, DefaultParameterValue("")] string ConnectionString, [Optional, DefaultParameterValue(false)] ref bool DBOpened, bool RaiseError = true)
         {
-            int ThreadId = default;
+            int RoutineId = default;
             int r = 1010;
             bool b = default;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush("MELRADEXAdoNet.OpenDatabase");
+                RoutineId = MELRADEX_RoutinePush("MELRADEXAdoNet.OpenDatabase");
                 DBOpened = false;
                 if (Len(ConnectionString) == 0) { // No connect string given, use existing
                     ConnectionString = m_DBConnString;
@@ -408,7 +408,7 @@ namespace SyviRel
                 }
                 return r;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }
@@ -548,10 +548,10 @@ namespace SyviRel
 
         public void StmtCacheAdd(string SQL)
         {
-            int ThreadId = default;
+            int RoutineId = default;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush("MELRADEXAdoNet.StmtCacheAdd");
+                RoutineId = MELRADEX_RoutinePush("MELRADEXAdoNet.StmtCacheAdd");
                 // SQL statements accumulate in the statement cache.
                 // Flush when the cache exceeds 16,000 characters. Ease up on non SQL Server use.
                 m_StmtCache.Append(SQL);
@@ -564,7 +564,7 @@ namespace SyviRel
                 MELRADEX_AssertErrAttach(E1);
                 throw;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }
@@ -572,10 +572,10 @@ namespace SyviRel
 
         public void StmtCacheFlush()
         {
-            int ThreadId = default;
+            int RoutineId = default;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush("MELRADEXAdoNet.StmtCacheFlush");
+                RoutineId = MELRADEX_RoutinePush("MELRADEXAdoNet.StmtCacheFlush");
                 if (m_StmtCache.Length > 0) {
                     string ECmd;
                     ECmd = m_StmtCache.ToString();
@@ -588,7 +588,7 @@ namespace SyviRel
                 m_StmtCache.Remove(0, m_StmtCache.Length);
                 throw;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }

@@ -207,10 +207,10 @@ namespace SyviRel
         /// </summary>
         public void WriteConnectionInfo(string Folder = "", string FileName = "")
         {
-            int ThreadId = 0;
+            int RoutineId = 0;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush("MELRADEXAdoNet.WriteConnectionInfo");
+                RoutineId = MELRADEX_RoutinePush("MELRADEXAdoNet.WriteConnectionInfo");
                 if (Strings.Len(Folder) == 0) {
                     Folder = DBInfoFolder;
                 }
@@ -238,7 +238,7 @@ namespace SyviRel
                 MELRADEX_AssertErrAttach(e1);
                 throw;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }
@@ -252,10 +252,10 @@ namespace SyviRel
         /// </summary>
         public void CloseDB(bool ClearPool = false)
         {
-            int ThreadId = 0;
+            int RoutineId = 0;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush("MELRADEXAdoNet.CloseDB");
+                RoutineId = MELRADEX_RoutinePush("MELRADEXAdoNet.CloseDB");
                 if (TransactionActive) {
                     if (!ClearPool) {
                         if (cMELRADEXLog.LogIsActive) {
@@ -285,7 +285,7 @@ namespace SyviRel
                 MELRADEX_AssertErrAttach(e1);
                 throw;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }
@@ -350,10 +350,10 @@ namespace SyviRel
         /// </summary>
         public void BeginTransaction(System.Transactions.IsolationLevel IsolationLevel = System.Transactions.IsolationLevel.Unspecified, int TimeoutSeconds = -1)
         {
-            int ThreadId = 0;
+            int RoutineId = 0;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush("MELRADEXAdoNet.BeginTransaction");
+                RoutineId = MELRADEX_RoutinePush("MELRADEXAdoNet.BeginTransaction");
                 System.Data.IsolationLevel DataIsolation = (System.Data.IsolationLevel)Enum.Parse(typeof(System.Data.IsolationLevel), IsolationLevel.ToString());
                 if (m_TransNestIndex < 0) {
                     bool Opened = false;
@@ -403,7 +403,7 @@ namespace SyviRel
                 MELRADEX_AssertErrAttach(e1);
                 throw;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }
@@ -426,10 +426,10 @@ namespace SyviRel
 
         private void EndTransaction(bool AllLevels, bool Commit)
         {
-            int ThreadId = 0;
+            int RoutineId = 0;
             try {
                 LockAdoNet.WaitOne();
-                ThreadId = MELRADEX_RoutinePush(Commit ? "MELRADEXAdoNet.CommitTransaction" : "MELRADEXAdoNet.RollbackTransaction");
+                RoutineId = MELRADEX_RoutinePush(Commit ? "MELRADEXAdoNet.CommitTransaction" : "MELRADEXAdoNet.RollbackTransaction");
                 while (m_TransNestIndex >= 0) {
                     try {
                         if (m_SQLServer && m_TransactionScope.Count > 0) {
@@ -482,7 +482,7 @@ namespace SyviRel
                 MELRADEX_AssertErrAttach(e1);
                 throw;
             } finally {
-                MELRADEX_RoutinePop(ThreadId);
+                MELRADEX_RoutinePop(RoutineId);
                 LockAdoNet.ReleaseMutex();
             }
         }

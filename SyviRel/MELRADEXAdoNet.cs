@@ -166,13 +166,13 @@ namespace SyviRel
 			checked
 			{
 				string result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					// WaitOne runs inside try, so if it throws, finally still calls ReleaseMutex
 					// on a mutex that was never acquired.
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					object ValueEx = null;
 					ExecutePreparedCmd("SELECT StringValue FROM MELRADEX_Control WHERE ItemName = @ItemName", ref m_CmdSQLGetString, ref m_CmdOleGetString, 60, new object[]
 					{
@@ -204,7 +204,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -215,11 +215,11 @@ namespace SyviRel
 			checked
 			{
 				int result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					object ValueEx = null;
 					ExecutePreparedCmd("SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName = @ItemName", ref m_CmdSQLGetInt, ref m_CmdOleGetInt, 60, new object[]
 					{
@@ -251,7 +251,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -266,11 +266,11 @@ namespace SyviRel
 			checked
 			{
 				bool result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					object ValueEx = null;
 					ExecutePreparedCmd("SELECT IntegerValue FROM MELRADEX_Control WHERE ItemName = @ItemName", ref m_CmdSQLGetInt, ref m_CmdOleGetInt, 60, new object[]
 					{
@@ -302,7 +302,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -313,11 +313,11 @@ namespace SyviRel
 			checked
 			{
 				DateTime result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					object ValueEx = null;
 					ExecutePreparedCmd("SELECT DateValue FROM MELRADEX_Control WHERE ItemName = @ItemName", ref m_CmdSQLGetDate, ref m_CmdOleGetDate, 60, new object[]
 					{
@@ -349,7 +349,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -360,11 +360,11 @@ namespace SyviRel
 			checked
 			{
 				double result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					object ValueEx = null;
 					// FloatValue has no cached prepared command, so this overload runs an ad-hoc
 					// command with a 600-second timeout, unlike the other getters, which use 60.
@@ -398,7 +398,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -409,11 +409,11 @@ namespace SyviRel
 			checked
 			{
 				decimal result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					object ValueEx = null;
 					ExecutePreparedCmd("SELECT CurrencyValue FROM MELRADEX_Control WHERE ItemName = @ItemName", ref m_CmdSQLGetDec, ref m_CmdOleGetDec, 60, new object[]
 					{
@@ -445,7 +445,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -461,13 +461,13 @@ namespace SyviRel
 			checked
 			{
 				long result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				DataTable dt = new DataTable();
 				string SqlStmt = "";
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueGet", -2);
 					DataTable ReturnTable = null;
 					int RowsFilled = 0;
 					SqlCommand SqlCmd = null;
@@ -517,7 +517,7 @@ namespace SyviRel
 						dt.Dispose();
 						dt = null;
 					}
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -528,11 +528,11 @@ namespace SyviRel
 			checked
 			{
 				bool result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
 					if (Strings.Len(NetUserId) == 0)
 					{
 						NetUserId = cMELRADEX.MELRADEX_GetLogonId();
@@ -647,7 +647,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -658,11 +658,11 @@ namespace SyviRel
 			checked
 			{
 				bool result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
 					if (Strings.Len(NetUserId) == 0)
 					{
 						NetUserId = cMELRADEX.MELRADEX_GetLogonId();
@@ -769,7 +769,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
@@ -780,11 +780,11 @@ namespace SyviRel
 			checked
 			{
 				bool result;
-				int nRsp = 0;
+				int RoutineId = 0;
 				try
 				{
 					LockAdoNet.WaitOne();
-					nRsp = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
+					RoutineId = cMELRADEX.MELRADEX_RoutinePush("MELRADEXAdoNet.ControlValueSet", -2);
 					if (Strings.Len(NetUserId) == 0)
 					{
 						NetUserId = cMELRADEX.MELRADEX_GetLogonId();
@@ -888,7 +888,7 @@ namespace SyviRel
 				}
 				finally
 				{
-					cMELRADEX.MELRADEX_RoutinePop(nRsp);
+					cMELRADEX.MELRADEX_RoutinePop(RoutineId);
 					LockAdoNet.ReleaseMutex();
 				}
 				return result;
