@@ -90,15 +90,15 @@ Public Class MELRADEXStatusBus
 
 	Public Shared Function Publish(ByVal PublisherInfo As PublisherInfo) As MELRADEXExceptionData
 		Dim OldTaskId As String
-		Dim Request As Guid
+		Dim RequestId As Guid
 		Dim Publisher As PublisherInfo
 
 		OldTaskId = cMELRADEX.LogTaskId
 		' The RequestId is read from the incoming object and written back onto the clone, so the
 		' handler sees the caller's id whatever Clone does with that field.
-		Request = PublisherInfo.RequestId
+		RequestId = PublisherInfo.RequestId
 		Publisher = PublisherInfo.Clone
-		Publisher.RequestId = Request
+		Publisher.RequestId = RequestId
 		' ViaServiceBus marks the request as having come through this relay. It is set on the
 		' clone, never on the caller's object.
 		Publisher.ViaServiceBus = True
