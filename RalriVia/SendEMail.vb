@@ -54,10 +54,10 @@ Public Class SendEMail
     ''' </summary>
     Public Sub New(ByVal clsMELRADEX As DorleTra.MELRADEXCommon)
         MELRADEXCommonSource.cMELRADEX = clsMELRADEX
-        Dim intTkn As Integer
+        Dim RoutineId As Integer
         Try
 
-            intTkn = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
+            RoutineId = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & "." & System.Reflection.MethodInfo.GetCurrentMethod.Name)
 
             MELRADEXCommonSource.cMELRADEX.TraceDLLVersion()
 
@@ -67,7 +67,7 @@ Public Class SendEMail
             MELRADEX_AssertErrAttach(ex)
             Throw
         Finally
-            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(intTkn)
+            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
 
         End Try
     End Sub
@@ -288,7 +288,7 @@ Public Class SendEMail
                               Optional ByVal MsgBCC As String = "",
                               Optional ByRef NumMsgsSent As Integer = Nothing) As Boolean
 
-        Dim intTkn As Integer
+        Dim RoutineId As Integer
         Dim blnReturn As Boolean
         Dim strAddress As String = ""
         Dim strDisplayName As String = ""
@@ -296,7 +296,7 @@ Public Class SendEMail
 
         Try
 
-            intTkn = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendEmail")
+            RoutineId = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendEmail")
 
             ErrorMessage = ""
             blnReturn = False
@@ -594,7 +594,7 @@ Public Class SendEMail
             If EmailMsg IsNot Nothing Then
                 EmailMsg = Nothing
             End If
-            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(intTkn)
+            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return blnReturn
@@ -740,14 +740,14 @@ Public Class SendEMail
     ''' </summary>
     Public Function AddAttachment(ByVal AttachmentPath As String) As Boolean
 
-        Dim intTkn As Integer = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".AddAttachment")
+        Dim RoutineId As Integer = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".AddAttachment")
         Dim boolReturn As Boolean = False
         If Me.m_Attachments Is Nothing Then
             Me.m_Attachments = New List(Of String)
         End If
         Me.m_Attachments.Add(AttachmentPath)
         boolReturn = True
-        MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(intTkn)
+        MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         Return boolReturn
     End Function
 
@@ -867,7 +867,7 @@ Public Class SendEMail
     ''' MailboxAddress, since the lists are cast.
     ''' </summary>
     Public Function SendBatch(ByVal EmailMessage As MimeMessage, ByVal ToDescription As String, ByRef ErrorMessages As String, Optional MailClient As SmtpClient = Nothing) As Integer
-        Dim intTkn As Integer
+        Dim RoutineId As Integer
         ErrorMessages = ""
         Dim NumMessagesSentOK As Integer = 0
         Dim NeedsSingleUseConnection As Boolean
@@ -875,7 +875,7 @@ Public Class SendEMail
         Dim intBccPtr As Integer
 
         Try
-            intTkn = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendBatch")
+            RoutineId = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SendBatch")
 
 
             If EmailMessage Is Nothing Then
@@ -1110,7 +1110,7 @@ Public Class SendEMail
                 MailClient.Dispose()
                 MailClient = Nothing
             End If
-            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(intTkn)
+            MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
         Return NumMessagesSentOK
@@ -1295,9 +1295,9 @@ Public Class SendEMail
             If FromFinalize Then
                 MELRADEXCommonSource.cMELRADEX.cMELRADEXLog.InsertMsg("SendEMail.Finalize called")
             Else
-                Dim intTkn As Integer = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose")
+                Dim RoutineId As Integer = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose")
                 Me.m_Attachments = Nothing
-                MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(intTkn)
+                MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePop(RoutineId)
             End If
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex)
