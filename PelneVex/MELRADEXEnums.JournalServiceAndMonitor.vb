@@ -19,11 +19,6 @@ Partial Public Class MELRADEXEnums
     EnhancedQA = 0
   End Enum
 
-  ''' <summary>Trace argument of MELRADEX_RoutinePush: -2 traces the routine as its caller is traced.</summary>
-  Public Enum eFCNProtectionLevels As Integer
-    Preserve_Err = -2
-  End Enum
-
   ''' <summary>The kind of object a status row stands for (JobStatusItem.JobType).</summary>
   Public Enum SyncObjectTypes As Integer
     eNone = 0

@@ -39,7 +39,7 @@ Friend Class JournalIO
         Dim iRoutineKey As Integer
         If Not Me.disposedValue Then
             Try
-                iRoutineKey = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", eFCNProtectionLevels.Preserve_Err)
+                iRoutineKey = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".Dispose", -2)
                 If disposing Then
                     ' A pending overlapped read still writes into the journal buffer and signals
                     ' the wait handle, so it is cancelled before the handle, event and buffers
@@ -103,7 +103,7 @@ Friend Class JournalIO
             ' Each instance tags its routine names with the job and drive, e.g. a suffix ending "
             ' C:]" for drive C.
             ModuleName &= "[" & Job.JobDisplayId & " " & Volume.DriveLetter & ":]"
-            iRoutineKey = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New", eFCNProtectionLevels.Preserve_Err)
+            iRoutineKey = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".New", -2)
             m_Job = Job
             m_Volume = Volume
             m_JournalId = JournalId
