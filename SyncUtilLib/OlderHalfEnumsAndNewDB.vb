@@ -31,15 +31,6 @@ Friend Enum Msg As Integer
     SourceMsg_MERGEIN_CreateTable = 9005
 End Enum
 
-''' <summary>Trace levels the older routines pass to SPI_RoutinePush: the default (-2) of the others.</summary>
-Friend Enum SPIProcessCodes As Integer
-    cOld2New = -2
-End Enum
-
-Friend Enum SPITracingLogLevel As Integer
-    _move_under_ApiCall = -2
-End Enum
-
 ''' <summary>The key number of a stored string for UpgradeTranslations (Symmetric.TranslateFrom/To).</summary>
 Friend Enum UpgradeStringTypes As Integer
     Password = 2
