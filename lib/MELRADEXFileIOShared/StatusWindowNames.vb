@@ -51,11 +51,6 @@ Public Enum MsgKey As Integer
     Msg_SS_BadEndpointOrInvalidDet2 = 9040
 End Enum
 
-Public Module MsgKeys
-    ''' <summary>The routine-push argument the status window passes: its default (TraceFilterDefault).</summary>
-    Public Const MsgKeyDefault As Integer = MELRADEXCommon.TraceFilters.TraceFilterDefault
-End Module
-
 ''' <summary>The status window's name of a subscription's detail bits (SubscribeRequest.DetailsNeeded).</summary>
 <Flags()> Public Enum SubscriptionDetailsNeeded As Long
     ''' <summary>The job's statistics: the bit the hub serves statistics for.</summary>
