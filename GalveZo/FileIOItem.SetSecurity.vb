@@ -82,12 +82,12 @@ Partial Friend Class FileIOItem
                     RV = True
                     GoTo ExitFunction
                 End If
-                Dim DateOffset As Integer
+                Dim HeaderSize As Integer
 
                 Dim SDStream As WinAPIs.MELRADEX_SimStream
-                ' DateOffset is the marshaled size of the header, which is also the count of
+                ' HeaderSize is the marshaled size of the header, which is also the count of
                 ' header bytes written ahead of the descriptor.
-                DateOffset = Marshal.SizeOf(SDStream)
+                HeaderSize = Marshal.SizeOf(SDStream)
                 With SDStream
                     .DataLength = MelradexSD.SecurityDescriptor.BinaryLength
                     .NameLength = 0
@@ -99,8 +99,8 @@ Partial Friend Class FileIOItem
                 ' header has the exact native layout. pPath is freed in Finally.
                 Marshal.StructureToPtr(SDStream, pPath, False)
 
-                Dim HeaderBuffer(DateOffset - 1) As Byte
-                Marshal.Copy(pPath, HeaderBuffer, 0, DateOffset)
+                Dim HeaderBuffer(HeaderSize - 1) As Byte
+                Marshal.Copy(pPath, HeaderBuffer, 0, HeaderSize)
 
                 Dim SDBuffer(MelradexSD.SecurityDescriptor.BinaryLength - 1) As Byte
                 MelradexSD.SecurityDescriptor.GetBinaryForm(SDBuffer, 0)
@@ -108,7 +108,7 @@ Partial Friend Class FileIOItem
                 Try
                     ' The header must precede the descriptor, and its DataLength equals the number
                     ' of descriptor bytes that follow. A write failure is logged and reported.
-                    m_FileStream.Write(HeaderBuffer, 0, DateOffset)
+                    m_FileStream.Write(HeaderBuffer, 0, HeaderSize)
                     m_FileStream.Write(SDBuffer, 0, SDBuffer.Length)
                     RV = True
                 Catch ex As Exception
@@ -279,7 +279,7 @@ Partial Friend Class FileIOItem
             ' When the owner is requested, the target's current owner is read first. If it already
             ' matches, the owner bit is dropped so the owner is not rewritten.
             If (CInt(MelradexSD.SecInfo) And WinAPIs.SECURITY_INFORMATION.OWNER_SECURITY_INFORMATION) Then
-                Dim GetSidLen As Integer
+                Dim SDLength As Integer
                 If cMELRADEX.cMELRADEXLog.LogIsActive() Then
                     cMELRADEX.cMELRADEXLog.InsertMsg("Issuing GetFileSecurity (1) ...", True, True)
                 End If
@@ -319,11 +319,11 @@ Partial Friend Class FileIOItem
                         m_LastError = WinAPIs.APIErrors.NOERROR
                     Else
                         m_LastError = WinAPIs.APIErrors.NOERROR
-                        GetSidLen = WinAPIs.GetSecurityDescriptorLength(pSDBytes)
+                        SDLength = WinAPIs.GetSecurityDescriptorLength(pSDBytes)
                         ' GetSecurityDescriptorLength limits the copy to the descriptor's own
                         ' bytes, not the whole buffer.
-                        Dim SDBytes2(GetSidLen - 1) As Byte
-                        Marshal.Copy(pSDBytes, SDBytes2, 0, GetSidLen)
+                        Dim SDBytes2(SDLength - 1) As Byte
+                        Marshal.Copy(pSDBytes, SDBytes2, 0, SDLength)
                         WinSD = New CommonSecurityDescriptor(IsFolder, False, SDBytes2, 0)
                         ReDim SDBytes2(-1)
                     End If

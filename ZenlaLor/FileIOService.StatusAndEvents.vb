@@ -119,7 +119,7 @@ Partial Public Class FileIOService
 				Exit Try
 			End If
 
-			Dim BrowserStatus As JobStateItem = Nothing
+			Dim RequesterJob As JobStateItem = Nothing
 
 			Dim Status As New Text.StringBuilder(2048)
 			' The three locks in this method are taken one after another and never nested.
@@ -135,7 +135,7 @@ Partial Public Class FileIOService
                             ' Because this runs before the format below, that job prints the
                             ' current time.
                             Item.LastJobReference = Date.UtcNow
-                            BrowserStatus = Item
+                            RequesterJob = Item
                         End If
                     End If
 
@@ -172,7 +172,7 @@ Partial Public Class FileIOService
                 ' Full per-task dumps need either DebugMode, or a matching job for this requester
                 ' together with the FileIOService detail bit in the log level.
                 If cMELRADEX.DebugMode _
-                    OrElse (BrowserStatus IsNot Nothing _
+                    OrElse (RequesterJob IsNot Nothing _
                      AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                         Then
                     For Each Item In m_FileTaskPool.Values
@@ -190,7 +190,7 @@ Partial Public Class FileIOService
                 Status.AppendLine()
                 Status.AppendFormat("m_CopyBlockTasksForRemotes.Count={0:n0}", m_CopyBlockTasksForRemotes.Count)
                 If cMELRADEX.DebugMode _
-                    OrElse (BrowserStatus IsNot Nothing _
+                    OrElse (RequesterJob IsNot Nothing _
                      AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                         Then
                     For Each Item In m_CopyBlockTasksForRemotes.Values
@@ -201,7 +201,7 @@ Partial Public Class FileIOService
             End SyncLock
 
             If cMELRADEX.DebugMode _
-                OrElse (BrowserStatus IsNot Nothing _
+                OrElse (RequesterJob IsNot Nothing _
                  AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                     Then
                 Status.AppendLine()
@@ -210,7 +210,7 @@ Partial Public Class FileIOService
             End If
 
             If cMELRADEX.DebugMode _
-                OrElse (BrowserStatus IsNot Nothing _
+                OrElse (RequesterJob IsNot Nothing _
                  AndAlso (cMELRADEXLog.DetailLevel And MsgDetailLevels.MsgDetail_FileIOService) <> 0) _
                     Then
                 If cMELRADEXLog.LogIsActive Then
