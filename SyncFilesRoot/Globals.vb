@@ -744,10 +744,10 @@ PermissionsDone:
   End Sub
 
   Private Sub ProcessTraceRequest(ByVal Command As SPIFileIOShared.CommandRequest)
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ProcessTraceRequest")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ProcessTraceRequest")
       Dim Req As SPIFileIOShared.RequestTrace = Command.RequestTrace
 
       If (Req.LogDetailLevel And SPIFileIOShared.LogTraceItems.eJournalIO) <> 0 Then
@@ -793,15 +793,15 @@ PermissionsDone:
       SPICommonSource.SPI_AssertErrAttach(ex)
       Throw
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Private Sub ProcessBrowseRequest(ByVal Command As SPIFileIOShared.CommandRequest)
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ProcessBrowseRequest")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ProcessBrowseRequest")
 
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(Command.ToString, True, True)
 
@@ -820,15 +820,15 @@ PermissionsDone:
         CurJobItem.CurrentNodeItem = Nothing
       End If
 
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Private Sub ProcessVersionsRequest(ByVal Command As SPIFileIOShared.CommandRequest)
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ProcessVersionsRequest")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ProcessVersionsRequest")
 
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(Command.ToString, True, True)
 
@@ -853,16 +853,16 @@ PermissionsDone:
         CurJobItem.CurrentNodeItem = Nothing
       End If
 
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Friend Function DeleteDBHistory(ByVal AllowFolderDelete As Boolean, Optional Force As Boolean = False) As Boolean
     DeleteDBHistory = False
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".DeleteDBHistory")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".DeleteDBHistory")
 
       g_LockFileTables.WaitOne()
       If ActnFileActionsRow Is Nothing Then
@@ -908,19 +908,19 @@ PermissionsDone:
       AssertDebugNotify(ex)
       Return False
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
       g_LockFileTables.ReleaseMutex()
     End Try
 
   End Function
 
   Friend Sub VerifyHistory()
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     If g_NeedHistoryVerify AndAlso (Len(ActnFileName) <> 0) AndAlso
       g_ActiveNode IsNot Nothing Then
       Try
-        ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".VerifyHistory")
+        EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".VerifyHistory")
 
         g_LockFileTables.WaitOne()
 
@@ -952,7 +952,7 @@ PermissionsDone:
         SPICommonSource.SPI_AssertErrAttach(ex)
         Throw
       Finally
-        SPICommonSource.cSPI.SPIExit(ThreadId)
+        SPICommonSource.cSPI.SPIExit(EnterId)
         g_LockFileTables.ReleaseMutex()
       End Try
     End If
@@ -995,25 +995,25 @@ PermissionsDone:
     End If
   End Sub
   Private Sub cSyncCommon_EventLogged(EventSeverity As SPIBase.EventSeverity, ByVal EventCategory As SPIBase.EventCategory, ByVal CallingProgram As String) Handles cSyncCommon.EventLogged
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".cSyncCommon_EventLogged")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".cSyncCommon_EventLogged")
       If cProgress IsNot Nothing Then
         cProgress.IncrementErrors(EventSeverity)
       End If
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Private Sub cSyncCommon_JobFailed(Sender As SyncCommonLib.SyncCommon, ByVal Severity As SPIBase.EventSeverity) Handles cSyncCommon.JobFailed
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".cSyncCommon_JobFailed")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".cSyncCommon_JobFailed")
       'Cancel the job and code will eventually Exit().
       If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
         If cSyncWatch Is Nothing Then
@@ -1025,20 +1025,20 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.cSPI.SPI_ErrAttach(0, "", Exception:=ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
 #Region " Connection Management "
   Private Sub ServiceSet_ConnectionEstablished(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem) Handles ServiceSet.ConnectionEstablished
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     If JobSet Is Nothing OrElse cSyncWatch Is Nothing Then
       Return
     End If
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_ConnectionEstablished")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_ConnectionEstablished")
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("The connection established to {0}. ", ServiceItem.DisplayTraceName), True, True)
 
       Dim PendingLockRefresh As Boolean = False
@@ -1069,18 +1069,18 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Private Sub ServiceSet_ConnectionLost(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal exSPI As SPIException, ByVal ServiceName As String) Handles ServiceSet.ConnectionLost
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     If TerminateProg OrElse SPICommonSource.cSPI.MELRADEX_TerminateProgram Then Return
     If JobSet Is Nothing Then Return
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_ConnectionLost")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_ConnectionLost")
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then
         If exSPI IsNot Nothing Then
           SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("Connection loss detected by {0} on {1}. ", ServiceName, ServiceItem.DisplayTraceName) & ControlChars.NewLine & exSPI.ToString, True, True)
@@ -1111,19 +1111,19 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Private Sub ServiceSet_ConnectionRecovered(ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByVal ServiceName As String) Handles ServiceSet.ConnectionRecovered
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     If JobSet Is Nothing OrElse cSyncWatch Is Nothing Then
       Return
     End If
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_ConnectionRecovered")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_ConnectionRecovered")
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("The connection to {0} for the service {1} was signaled as recovered. ", ServiceItem.DisplayTraceName, ServiceName), True, True)
       For Each job As JobItem In JobSet.InitializedJobs
         If ServiceName = ServiceSet.clsSPIComConfig.ServiceName_JrnlService AndAlso Not job.UseChangeJournal Then
@@ -1156,7 +1156,7 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
@@ -1196,7 +1196,7 @@ PermissionsDone:
   End Sub
 
   Private Sub ServiceSet_MonitorEvents(ByVal ResponseMon As SPIFileIOShared.ResponseMonitorEvents, ByRef SendMoreEvents As Boolean) Handles ServiceSet.MonitorEvents
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
     Dim ServiceName As String = ""
     SendMoreEvents = False
     Dim JrnlCount As Integer
@@ -1209,7 +1209,7 @@ PermissionsDone:
 
     Try
       SPICommonSource.cSPI.cSPILog.BufferedLinesMax = 30
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_MonitorEvents")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_MonitorEvents")
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then SPICommonSource.cSPI.cSPILog.InsertMsg(ResponseMon.ToString(False), True, True)
 
       If ResponseMon.JobId <> ServiceSet.JobId Then
@@ -1323,7 +1323,7 @@ PermissionsDone:
       If SPICommonSource.cSPI.cSPILog.LogIsActive Then
         SPICommonSource.cSPI.cSPILog.InsertMsg(String.Format("ServiceName={0}, SendMoreEvents={1}, JrnlCount={2:n0}", ServiceName, SendMoreEvents, JrnlCount), True, True)
       End If
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
       SPICommonSource.cSPI.cSPILog.BufferedLinesMax = 0
     End Try
   End Sub
@@ -1363,11 +1363,11 @@ PermissionsDone:
   End Sub
 
   Private Sub ServiceSet_StatusCommand(ByVal CommandRequest As SPIFileIOShared.CommandRequest, ByVal ComServiceId As Guid) Handles ServiceSet.StatusCommand
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
     Static LastCancelAllTime As Date = SPIBase.DBDateZero
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_StatusCommand")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_StatusCommand")
       SyncLock g_LockCommandQueue
         If CommandRequest.CommandType = SPIFileIOShared.CommandRequest.CommandTypes.eStartSync AndAlso SyncRunMode = SureSyncEnums.SyncRunModes.PreviewThenRun Then
           If cSyncCommon.SyncStatus < SureSyncEnums.SyncStsTypes.eiPauseImmediate Then
@@ -1403,19 +1403,19 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
   Private Sub ServiceSet_StatusObjectChange(ByVal ObjectChange As SPIFileIOShared.ObjectChange, ByVal ComServiceId As Guid) Handles ServiceSet.StatusObjectChange
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_StatusObjectChange")
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & ".ServiceSet_StatusObjectChange")
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
@@ -1426,7 +1426,7 @@ PermissionsDone:
   End Sub
 
   Private Sub ProcessMonitorEvent(ByVal MonEvent As SPIFileIOShared.MonitorEvent, ByVal ServiceItem As SPIComServiceSetLib.ComServiceItem, ByRef AllowMoreEvents As Boolean)
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
     Dim EventTime As Date
     Dim IsFolderRename As Boolean
     Dim MergedRename As Boolean
@@ -1438,7 +1438,7 @@ PermissionsDone:
     Static StartTime As Date = Date.UtcNow.AddSeconds(-1)
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
       With MonEvent
         Job = JobSet.JobItemForRelationId(.RelationId)
         If Job Is Nothing Then
@@ -1695,7 +1695,7 @@ PermissionsDone:
       ElseIf SPICommonSource.cSPI.cSPILog.LogIsActive Then
         SPICommonSource.cSPI.cSPILog.InsertMsg("--->Queuing " & TraceMsg, True, True)
       End If
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
@@ -1802,10 +1802,10 @@ PermissionsDone:
   End Function
 
   Private Sub AbortJournalRequests()
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
       Threading.Thread.Sleep(5000)
       SyncLock m_LockStartRequests
         For Each RequestItem As JrnlRequestItem In m_StartedRequests.Values
@@ -1815,7 +1815,7 @@ PermissionsDone:
     Catch ex As Exception
       SPICommonSource.SPI_AssertNotify(ex)
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
@@ -2295,10 +2295,10 @@ PermissionsDone:
   End Function
 
   Friend Sub DeleteDBHistoryRecords(ByVal FileActionsRow As SyncSQLDBLib.FileAction, ByVal AllowFolderDelete As Boolean, ByVal JobItem As JobItem)
-    Dim ThreadId As Integer
+    Dim EnterId As Integer
 
     Try
-      ThreadId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+      EnterId = SPICommonSource.cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
       ' The item's history rows still waiting to be written are dropped rather than written just
       ' before they are deleted (written as new, they would meet the rows an earlier run left).
       Using SPILockWait As New SPIMutexWait(g_LockFileTables)
@@ -2349,7 +2349,7 @@ PermissionsDone:
       SPICommonSource.SPI_AssertErrAttach(ex)
       Throw
     Finally
-      SPICommonSource.cSPI.SPIExit(ThreadId)
+      SPICommonSource.cSPI.SPIExit(EnterId)
     End Try
   End Sub
 
