@@ -146,12 +146,12 @@ Friend Class JobItemsSet
         ' A Static local in an instance method lives per instance. It stops the first-time init
         ' task and the monitor schedule read from repeating on a later call to the same object.
         Static m_Initializing As Boolean
-        Dim Status As Integer
+        Dim EnterId As Integer
 
         Try
             Dim Initialized As Boolean
 
-            Status = cSPI.SPIEnter("JobItemsSet.InitializeRelSet")
+            EnterId = cSPI.SPIEnter("JobItemsSet.InitializeRelSet")
             Initialized = m_Initialized
             JobRequestedTracing = False
             ' Trace runs keep the existing job list, because the trace branch below reuses
@@ -590,7 +590,7 @@ Friend Class JobItemsSet
             SPI_AssertErrAttach(ex)
             cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Error, SPIBase.EventCategory.evc_Folder, String.Format(SPI_Msg(SyncFilesMsgId.JobInitError), SyncObjTypeName), , , , , , , , -1, , False, , , , , AlertFilter_FilterTypes.FilterType_Job)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Function
@@ -598,9 +598,9 @@ Friend Class JobItemsSet
     Public Sub ChangeMonitorStatus(ByVal NewStatus As String)
 
         If SyncObjType = SyncObjectTypes.Monitor Then
-            Dim Status As Integer
+            Dim EnterId As Integer
             Try
-                Status = cSPI.SPIEnter("JobItemsSet.ChangeMonitorStatus")
+                EnterId = cSPI.SPIEnter("JobItemsSet.ChangeMonitorStatus")
                 cSyncCommon.LockTables.WaitOne()
 
 
@@ -620,7 +620,7 @@ Friend Class JobItemsSet
             Catch ex As Exception
                 cSyncCommon.DebugNotify(ex)
             Finally
-                cSPI.SPIExit(Status)
+                cSPI.SPIExit(EnterId)
                 cSyncCommon.LockTables.ReleaseMutex()
             End Try
         End If
@@ -645,10 +645,10 @@ Friend Class JobItemsSet
     ''' ProcessClosingLogEntries and Destructor follow in Finally.
     ''' </summary>
     Public Sub Completed()
-        Dim Status As Integer
+        Dim EnterId As Integer
         Try
 
-            Status = cSPI.SPIEnter("JobItemsSet.Completed")
+            EnterId = cSPI.SPIEnter("JobItemsSet.Completed")
             CurJobItem = Nothing
             JobSet.PurgeObsoleteNodesForAllJobs(True)  ' this should eliminate more items from the list so our attached lists should be empty
             If SyncObjType = SyncObjectTypes.Monitor Then
@@ -716,7 +716,7 @@ Friend Class JobItemsSet
             Catch ex As Exception
                 AssertDebugNotify(ex)
             Finally
-                cSPI.SPIExit(Status)
+                cSPI.SPIExit(EnterId)
             End Try
         End Try
     End Sub
@@ -782,10 +782,10 @@ Friend Class JobItemsSet
     ''' </summary>
     Public Sub New()
 
-        Dim Status As Integer
+        Dim EnterId As Integer
 
         Try
-            Status = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
+            EnterId = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name)
             m_JobList.Add(Nothing) ' load job item zero
             EOJAlertRecord = New Alert
             With EOJAlertRecord
@@ -811,7 +811,7 @@ Friend Class JobItemsSet
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -822,13 +822,13 @@ Friend Class JobItemsSet
     ''' 0 and returns Nothing. Every later call then returns Nothing.
     ''' </summary>
     Public Function NextRelationToProcess() As JobItem
-        Dim SPIStatus As Integer
+        Dim EnterId As Integer
         'zoek de volgende relatie die moet runnen en
         'return the selected relationship
 
         Try
 
-            SPIStatus = cSPI.SPIEnter("JobItemsSet.NextRelationToProcess")
+            EnterId = cSPI.SPIEnter("JobItemsSet.NextRelationToProcess")
 
             If SyncObjType = SyncObjectTypes.Monitor Then
                 Throw New ApplicationException("Routine invalid for a Real-Time Monitor.")
@@ -875,7 +875,7 @@ Friend Class JobItemsSet
             ' list.
             NextRelationToProcess = Nothing
         Finally
-            cSPI.SPIExit(SPIStatus)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Function
@@ -887,10 +887,10 @@ Friend Class JobItemsSet
     Public Sub CloseRelation(ByVal Ordinal As Integer)
         ' bewaard dat we klaar is met dat relatie
 
-        Dim Status As Integer
+        Dim EnterId As Integer
 
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.CloseRelation")
+            EnterId = cSPI.SPIEnter("JobItemsSet.CloseRelation")
             CurJobItem = Nothing
             If Not m_JobList(Ordinal) Is Nothing Then
                 ' Dispose runs outside LockJobList. Only the slot write is done under the lock.
@@ -910,7 +910,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -921,10 +921,10 @@ Friend Class JobItemsSet
     Private Sub Destructor()
         ' de objecten weer vrijgeven,
 
-        Dim Status As Integer
+        Dim EnterId As Integer
         Dim item As JobItem
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.Destructor")
+            EnterId = cSPI.SPIEnter("JobItemsSet.Destructor")
             CurJobItem = Nothing
             If Not m_JobList Is Nothing Then
                 ' Items are disposed before LockJobList is taken. Their slots are cleared under
@@ -975,7 +975,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             AssertDebugNotify(ex)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Sub
@@ -992,10 +992,10 @@ Friend Class JobItemsSet
     ''' scripts are sent to agents, and local ones are started through Shell.
     ''' </summary>
     Private Sub RunScript(ByVal Script As ScriptData)
-        Dim Status As Integer
+        Dim EnterId As Integer
         Dim Command As String, Parms As String
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.RunScript")
+            EnterId = cSPI.SPIEnter("JobItemsSet.RunScript")
 
             Dim ComServiceSet As List(Of ComServiceItem) = ServiceSet.CloneAgentList()
 
@@ -1106,7 +1106,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             AssertDebugNotify(ex, SPI_Msg(SyncFilesMsgId.ScriptExecutionFailure))
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -1116,8 +1116,8 @@ Friend Class JobItemsSet
     ''' ScriptOnFinish creates no ScriptData, and only the start script carries a Wait value.
     ''' </summary>
     Private Sub LoadScripts()
-        Dim Status As Integer
-        Status = cSPI.SPIEnter("JobItemsSet.LoadScripts")
+        Dim EnterId As Integer
+        EnterId = cSPI.SPIEnter("JobItemsSet.LoadScripts")
 
         ' we need to prevent scripts from running in these modes
         If SyncRunMode <> SyncRunModes.Preview AndAlso SyncRunMode <> SyncRunModes.Restore AndAlso SyncRunMode <> SyncRunModes.TestAndTrace AndAlso SyncObjType <> SyncObjectTypes.RTM_JobPackage Then
@@ -1161,7 +1161,7 @@ Friend Class JobItemsSet
                 End If
             End Using
         End If
-        cSPI.SPIExit(Status)
+        cSPI.SPIExit(EnterId)
     End Sub
 
     ''' <summary>
@@ -1170,10 +1170,10 @@ Friend Class JobItemsSet
     ''' alert is written only when its message is not empty.
     ''' </summary>
     Private Sub ProcessClosingLogEntries()
-        Dim Status As Integer
+        Dim EnterId As Integer
         Dim ErrMsg As String
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.ProcessClosingLogEntries")
+            EnterId = cSPI.SPIEnter("JobItemsSet.ProcessClosingLogEntries")
             Dim LogEventSeverity As SPIBase.EventSeverity
             LogEventSeverity = SPIBase.EventSeverity.sev_Info
             If SyncObjType <> SyncObjectTypes.Monitor Then
@@ -1325,7 +1325,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -1336,10 +1336,10 @@ Friend Class JobItemsSet
     ''' </summary>
     Public Sub WriteStatistics(ByVal NumBytesDeleted As Long, ByVal BytesTransmitted As Long, ByVal SourceBytes As Long, ByVal DeltaBytes As Long, ByVal LocalDeltaBytes As Long, ByVal DeltaModeBytes As Long, ByVal RelItem As JobItem, Optional ByVal ForInterval As Boolean = False)
 
-        Dim Status As Integer
+        Dim EnterId As Integer
         Try
 
-            Status = cSPI.SPIEnter("JobItemsSet.WriteStatistics")
+            EnterId = cSPI.SPIEnter("JobItemsSet.WriteStatistics")
             cSyncCommon.LockTables.WaitOne()
             ' Without an execution id or progress object there is nothing to attach statistics to,
             ' so nothing is written.
@@ -1451,7 +1451,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
@@ -1463,12 +1463,12 @@ Friend Class JobItemsSet
     ''' </summary>
     Private Sub UpdateStatusAndReschedule(ByRef NextExecution As Date)
         ' this routine is called from Completed()
-        Dim Status As Integer
+        Dim EnterId As Integer
         Dim EventSeverity As SPIBase.EventSeverity, EventCategory As SPIBase.EventCategory
         Dim ErrMsg As String = ""
         Try
 
-            Status = cSPI.SPIEnter("JobItemsSet.UpdateStatusAndReschedule")
+            EnterId = cSPI.SPIEnter("JobItemsSet.UpdateStatusAndReschedule")
             cSyncCommon.LockTables.WaitOne()
             NextExecution = SPIBase.DBDateZero
 
@@ -1681,7 +1681,7 @@ Friend Class JobItemsSet
             ' rethrowing.
             cSyncCommon.LogEvent(SPIBase.EventSeverity.sev_Error, SPIBase.EventCategory.evc_Internal, SPI_Msg(SyncFilesMsgId.BackupFailure),,, False,,, 0, 0)
         End Try
-        cSPI.SPIExit(Status)
+        cSPI.SPIExit(EnterId)
 
         cSyncCommon.LockTables.ReleaseMutex()
 
@@ -1729,9 +1729,9 @@ Friend Class JobItemsSet
                 ' OR FINALIZE() FUNCTIONS BECAUSE THEY MAY ALREADY BE DISPOSED
                 cSPI.cSPILog.InsertMsg("JobItemsSet.Finalize called", True)
             Else
-                Dim SPIStatus As Integer
+                Dim EnterId As Integer
 
-                SPIStatus = cSPI.SPIEnter("JobItemsSet.Dispose")
+                EnterId = cSPI.SPIEnter("JobItemsSet.Dispose")
                 ' After Completed, m_NumRelItems is 0, so this database part runs only when the
                 ' job is disposed without completing. Destructor still runs in every case.
                 If m_NumRelItems > 0 Then
@@ -1792,7 +1792,7 @@ Friend Class JobItemsSet
                 EndJournalJobs()
                 ' Called to prevent the finalize code from being called after the Dispose() call explicitly
                 GC.SuppressFinalize(Me)
-                cSPI.SPIExit(SPIStatus)
+                cSPI.SPIExit(EnterId)
             End If
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
@@ -1810,10 +1810,10 @@ Friend Class JobItemsSet
         ' Routine is called when we want to abort as it removes all remaining
         ' jobs with the service
 
-        Dim Status As Integer
+        Dim EnterId As Integer
         Dim ComServiceSet As List(Of ComServiceItem)
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.EndJournalJobs")
+            EnterId = cSPI.SPIEnter("JobItemsSet.EndJournalJobs")
 
             ComServiceSet = ServiceSet.CloneAgentList()
             ' A cancel that keeps locks must not send EndJob, so the agents' journal jobs stay in
@@ -1848,7 +1848,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             SPI_AssertNotify(ex, "", "")
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -1858,10 +1858,10 @@ Friend Class JobItemsSet
     ''' 0.
     ''' </summary>
     Public Sub LogBetweenIntervals(Optional ByRef ClearStats As Boolean = True)
-        Dim Status As Integer
+        Dim EnterId As Integer
 
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.LogBetweenIntervals")
+            EnterId = cSPI.SPIEnter("JobItemsSet.LogBetweenIntervals")
             Dim JobStats As JobStatistics = cProgress.CurrentRelationStatistics
 
             Const ForInterval As Boolean = True
@@ -1891,7 +1891,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             AssertDebugNotify(ex, , , , , MsgBoxStyle.Exclamation)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -1900,9 +1900,9 @@ Friend Class JobItemsSet
     ''' holding LockTables.
     ''' </summary>
     Public Sub DeleteOldPreviewRecords(ByVal RelationId As Integer)
-        Dim Status As Integer
+        Dim EnterId As Integer
         Try
-            Status = cSPI.SPIEnter("JobItemsSet.DeleteOldPreviewRecords")
+            EnterId = cSPI.SPIEnter("JobItemsSet.DeleteOldPreviewRecords")
             cSyncCommon.LockTables.WaitOne()
             cProgress.StartInitTask(SPI_Msg(SyncFilesMsgId.DeleteOldPreviews), False)
             For Each RelItem In InitializedJobs
@@ -1914,7 +1914,7 @@ Friend Class JobItemsSet
         Catch ex As Exception
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(Status)
+            cSPI.SPIExit(EnterId)
             cSyncCommon.LockTables.ReleaseMutex()
         End Try
 
