@@ -251,16 +251,16 @@ Friend Class MigratePro
   ''' Only brackets the trace. The shared context is created later, on first use.
   ''' </summary>
   Public Sub New()
-    Dim Ret As Integer
+    Dim EnterId As Integer
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.New")
+      EnterId = cSPI.SPIEnter("MigratePro.New")
 
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     End Try
 
-    cSPI.SPIExit(Ret)   '  SPIExit
+    cSPI.SPIExit(EnterId)   '  SPIExit
 
   End Sub
 
@@ -269,10 +269,10 @@ Friend Class MigratePro
   ''' GetServerContext creates a new one.
   ''' </summary>
   Public Sub Destructor()
-    Dim Ret As Integer
+    Dim EnterId As Integer
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.Destructor")
+      EnterId = cSPI.SPIEnter("MigratePro.Destructor")
 
       g_ServerContext.Dispose()
       g_ServerContext = Nothing
@@ -284,7 +284,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
     End Try
 
-    cSPI.SPIExit(Ret)   '  SPIExit
+    cSPI.SPIExit(EnterId)   '  SPIExit
 
   End Sub
 
@@ -317,7 +317,7 @@ Friend Class MigratePro
   ''' failure; exceptions are logged and rethrown.
   ''' </summary>
   Private Shared Function AddShare(ServerName As String, ByRef SH502 As WinAPIs.SHARE_INFO_502) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
 
     Dim RetBool As Boolean = False
     Dim LocalServer As String = Nothing
@@ -325,7 +325,7 @@ Friend Class MigratePro
     Dim ParmError As Integer = 0
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.AddShare")
+      EnterId = cSPI.SPIEnter("MigratePro.AddShare")
 
       RetBool = False
 
@@ -385,7 +385,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetBool
@@ -397,7 +397,7 @@ Friend Class MigratePro
   ''' </summary>
   ''' <returns>True if share successfully deleted; otherwise returns False</returns>
   Friend Shared Function DeleteShares(ServerItem As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, LocalPathName As String) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim RetBool As Boolean = True
 
     Dim LocalServer As String = Nothing
@@ -405,7 +405,7 @@ Friend Class MigratePro
     Dim ParmError As Integer = 0
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.DeleteShare")
+      EnterId = cSPI.SPIEnter("MigratePro.DeleteShare")
 
       If ((ServerItem.ServerName IsNot Nothing) AndAlso (ServerItem.ServerName.Length > 0)) Then
         LocalServer = "\\" + ServerItem.ServerName
@@ -495,7 +495,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetBool
@@ -508,14 +508,14 @@ Friend Class MigratePro
   ''' returned.
   ''' </summary>
   Private Shared Function GetShareInfo(ServerName As String, Sharename As String, level As Integer, ByRef BufPtr As IntPtr) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
 
     Dim RetBool As Boolean = False
     Dim LocalServer As String = Nothing
     Dim NewError As Integer
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetShareInfo")
+      EnterId = cSPI.SPIEnter("MigratePro.GetShareInfo")
 
       If (Not String.IsNullOrEmpty(ServerName)) Then
         LocalServer = "\\" + ServerName
@@ -535,7 +535,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetBool
@@ -547,7 +547,7 @@ Friend Class MigratePro
   ''' added to the log only for ERROR_INVALID_PARAMETER.
   ''' </summary>
   Private Shared Function SetShareInfo(ServerName As String, Sharename As String, level As Integer, BufPtr As IntPtr) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
 
     Dim RetBool As Boolean = False
     Dim LocalServer As String = Nothing
@@ -555,7 +555,7 @@ Friend Class MigratePro
     Dim ParmError As Integer
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.SetShareInfo")
+      EnterId = cSPI.SPIEnter("MigratePro.SetShareInfo")
 
       If (Not String.IsNullOrEmpty(ServerName)) Then
         LocalServer = "\\" + ServerName
@@ -581,7 +581,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetBool
@@ -611,7 +611,7 @@ Friend Class MigratePro
   ''' </summary>
   Friend Shared Function CompareShare(SourceServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
 
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim RetBool As Boolean = False
     Dim SourceShare As ShareItem = Nothing
     Dim SharesColl As List(Of ShareItem)
@@ -626,7 +626,7 @@ Friend Class MigratePro
     Dim SourcePathFileName As String
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.CompareShare")
+      EnterId = cSPI.SPIEnter("MigratePro.CompareShare")
 
       ' Get list of shares that point to 'SourcePath'
       Dim UncPathParts As SPIBaseW.MELRADEXPathParts = Nothing
@@ -799,7 +799,7 @@ Friend Class MigratePro
         WinAPIs.NetApiBufferFree(DestNetShareInfo)
         DestNetShareInfo = IntPtr.Zero
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetBool
@@ -814,7 +814,7 @@ Friend Class MigratePro
   ''' at once.
   ''' </summary>
   Friend Shared Function MigrateShare(SourceServer As SPIServerItem, SourceAgent As SPIComServiceSetLib.ComServiceItem, DestServer As SPIServerItem, DestAgent As SPIComServiceSetLib.ComServiceItem, SourcePath As String, DestPath As String, CurRule As RuleItem) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim ErrCount As Integer = 0
     Dim RetBool As Boolean = False
     Dim SharesColl As List(Of ShareItem)
@@ -831,7 +831,7 @@ Friend Class MigratePro
     Dim ForceDACL As Boolean = False
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.MigrateShare")
+      EnterId = cSPI.SPIEnter("MigratePro.MigrateShare")
 
       RetBool = False
 
@@ -1209,7 +1209,7 @@ Friend Class MigratePro
       If GCHDestSecDesc.IsAllocated Then
         GCHDestSecDesc.Free()
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
     Return RetBool
 
@@ -1222,11 +1222,11 @@ Friend Class MigratePro
   ''' </summary>
   Friend Shared Function GetSDLength(ByRef pSecurityDescriptor As IntPtr) As Integer
 
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim SDLenBuff As Integer = 0
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetSDLength")
+      EnterId = cSPI.SPIEnter("MigratePro.GetSDLength")
 
       ' Is the passed pointer set?
       If pSecurityDescriptor.ToInt64 = 0 Then
@@ -1248,7 +1248,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
     Return SDLenBuff
   End Function
@@ -1265,11 +1265,11 @@ Friend Class MigratePro
   ''' indexes give "unknown".
   ''' </summary>
   Private Shared Function AddShareParmNumToString(ParmNum As Integer) As String
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim Name As String = "unknown"
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.AddShareParmNumToString")
+      EnterId = cSPI.SPIEnter("MigratePro.AddShareParmNumToString")
       Select Case ParmNum
         Case SHARE_NETNAME_PARMNUM
           Name = "SHARE_NETNAME_PARMNUM"
@@ -1312,7 +1312,7 @@ Friend Class MigratePro
       Dim tmpStr As String = "********** AddShareParmNumToString exception: " + Ex.ToString
       cSPIW.SPI_LogEvent(tmpStr, EventLogEntryType.Error)
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return Name
@@ -1324,7 +1324,7 @@ Friend Class MigratePro
   ''' </summary>
   Private Shared Function CopyLocalGroup(SourceServerName As String, DestServerName As String, SourceGroupName As String, DestGroupName As String) As Boolean
 
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
     Dim ServerContext As PrincipalContext = Nothing
     Dim destContext As PrincipalContext = Nothing
@@ -1332,7 +1332,7 @@ Friend Class MigratePro
     Dim DestGroup As GroupPrincipal = Nothing
     Dim GroupMembers As PrincipalCollection = Nothing
     Try
-      Ret = cSPI.SPIEnter("MigratePro.CopyLocalGroup")
+      EnterId = cSPI.SPIEnter("MigratePro.CopyLocalGroup")
 
       xRet = False
       ServerContext = GetServerContext(SourceServerName)
@@ -1374,7 +1374,7 @@ Friend Class MigratePro
         DestGroup.Dispose()
         DestGroup = Nothing
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1390,13 +1390,13 @@ Friend Class MigratePro
   ''' untouched.
   ''' </summary>
   Private Shared Function AddGroupToServer(GroupName As String, TargetServer As String) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
     Dim ServerContext As PrincipalContext = Nothing
     Dim GroupAcct As GroupPrincipal = Nothing
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.AddGroupToServer")
+      EnterId = cSPI.SPIEnter("MigratePro.AddGroupToServer")
 
       xRet = False
 
@@ -1430,7 +1430,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1441,12 +1441,12 @@ Friend Class MigratePro
   ''' is Nothing. Returns True only when a group was found and deleted.
   ''' </summary>
   Private Shared Function DeleteGroupFromServer(GroupName As String, TargetServer As String) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
     Dim GroupAcct As GroupPrincipal = Nothing
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.DeleteGroupFromServer")
+      EnterId = cSPI.SPIEnter("MigratePro.DeleteGroupFromServer")
 
       xRet = False
 
@@ -1472,7 +1472,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1483,11 +1483,11 @@ Friend Class MigratePro
   ''' "unknown", and an exception returns its own text.
   ''' </summary>
   Private Shared Function AddLocalGroupParmNumToString(ParmNum As Integer) As String
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim retstr As String = "unknown"
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.AddLocalGroupParmNumToString")
+      EnterId = cSPI.SPIEnter("MigratePro.AddLocalGroupParmNumToString")
       Select Case ParmNum
         Case LOCALGROUP_NAME_PARMNUM
           retstr = "LOCALGROUP_NAME_PARMNUM"
@@ -1503,7 +1503,7 @@ Friend Class MigratePro
       cSPIW.SPI_LogEvent(tmpstr, EventLogEntryType.Error)
       retstr = tmpstr
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return retstr
@@ -1516,7 +1516,7 @@ Friend Class MigratePro
   ''' False.
   ''' </summary>
   Private Shared Function CheckUserLocalGroups(SourceServerName As String, DestServerName As String, LocalUserName As String, DestUserName As String, ptrTransUserSids As IntPtr, NewUser As Boolean, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim ErrorVar As Integer = ERROR_SUCCESS
     Dim xRet As Boolean = False
     Dim buffer As IntPtr = IntPtr.Zero
@@ -1531,7 +1531,7 @@ Friend Class MigratePro
     Dim transGroupCount As Integer = 0
     Dim destGroups As New List(Of String)
     Try
-      Ret = cSPI.SPIEnter("MigratePro.CheckUserGroups")
+      EnterId = cSPI.SPIEnter("MigratePro.CheckUserGroups")
 
       ' Get the SID for the destination user name by performing a translate
       Dim retstr As New Text.StringBuilder(255)
@@ -1698,7 +1698,7 @@ Friend Class MigratePro
       If memberData <> IntPtr.Zero Then
         cSPIW.SPI_MemoryFree(memberData)
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1713,11 +1713,11 @@ Friend Class MigratePro
   ''' reports. The caller frees the buffer with NetApiBufferFree.
   ''' </summary>
   Private Shared Function GetLocalGroupMembers(ServerName As String, LocalGroupName As String, ByRef MembersInfo0 As IntPtr, ByRef TotalMemberCnt As Integer) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetLocalGroupMembers")
+      EnterId = cSPI.SPIEnter("MigratePro.GetLocalGroupMembers")
 
       Dim NErr As Integer
       Dim EntryCount As Integer = 0
@@ -1737,7 +1737,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1748,11 +1748,11 @@ Friend Class MigratePro
   ''' in MembersInfo0. Members not in the list are removed.
   ''' </summary>
   Private Shared Function SetLocalGroupMembers(ServerName As String, LocalGroupName As String, ByRef MembersInfo0 As IntPtr, ByRef TotalMemberCnt As Integer) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.SetLocalGroupMembers")
+      EnterId = cSPI.SPIEnter("MigratePro.SetLocalGroupMembers")
 
       Dim NErr As Integer
       NErr = WinAPIs.NetLocalGroupSetMembers("\\" + ServerName, LocalGroupName, 0, MembersInfo0, TotalMemberCnt)
@@ -1770,7 +1770,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1781,14 +1781,14 @@ Friend Class MigratePro
   ''' buffer.
   ''' </summary>
   Private Shared Function SetUserGroups(ServerName As String, UserName As String, buffer As IntPtr, GroupCount As Integer) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean
     Dim ErrorVar As Integer
     Dim UNCServer As String = Nothing
 
     xRet = False
     Try
-      Ret = cSPI.SPIEnter("MigratePro.SetUserGroups")
+      EnterId = cSPI.SPIEnter("MigratePro.SetUserGroups")
 
       If (Not String.IsNullOrEmpty(ServerName)) Then
         UNCServer = "\\" + ServerName
@@ -1809,7 +1809,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1820,13 +1820,13 @@ Friend Class MigratePro
   ''' group name or an invalid SID raises an exception before any API call.
   ''' </summary>
   Private Shared Function DeleteLocalGroupMember(ServerName As String, LocalGroupName As String, ByRef LGMInfo1 As WinAPIs.LOCALGROUP_MEMBERS_INFO_1) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim RetBool As Boolean = False
     Dim LocalServer As String = Nothing
     Dim NewError As Integer = 0
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.DeleteLocalGroupMember")
+      EnterId = cSPI.SPIEnter("MigratePro.DeleteLocalGroupMember")
 
       RetBool = False
       If (ServerName IsNot Nothing) AndAlso (ServerName.Length > 0) Then
@@ -1869,7 +1869,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetBool
@@ -1880,7 +1880,7 @@ Friend Class MigratePro
   ''' On success the caller owns ptrGroups and must free it with NetApiBufferFree.
   ''' </summary>
   Private Shared Function GetUserGroups(ServerName As String, UserName As String, ByRef ptrGroups As IntPtr, ByRef GroupCount As Integer) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean
     Dim ErrorVar As Integer
     Dim UNCServer As String = Nothing
@@ -1889,7 +1889,7 @@ Friend Class MigratePro
     xRet = False
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetUserGroups")
+      EnterId = cSPI.SPIEnter("MigratePro.GetUserGroups")
 
       If (Not String.IsNullOrEmpty(ServerName)) Then
         UNCServer = "\\" + ServerName
@@ -1911,7 +1911,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -1923,14 +1923,14 @@ Friend Class MigratePro
   ''' result.
   ''' </summary>
   Private Shared Function GetUserInfo(ServerName As String, UserName As String, level As Integer, ByRef BuffPtr As IntPtr) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean
     Dim ErrorVar As Integer
     Dim UNCServer As String = Nothing
 
     xRet = False
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetUserInfo")
+      EnterId = cSPI.SPIEnter("MigratePro.GetUserInfo")
 
       If (Not String.IsNullOrEmpty(ServerName)) Then
         UNCServer = "\\" + ServerName
@@ -1960,21 +1960,21 @@ Friend Class MigratePro
         WinAPIs.NetApiBufferFree(BuffPtr)
         BuffPtr = IntPtr.Zero
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
   End Function
 
   Private Shared Function GetLocalGroupInfo(ServerName As String, GroupName As String, ByRef GroupInfo1 As WinAPIs.LOCALGROUP_INFO_1) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean
     Dim ErrorVar As Integer
     Dim pGroupInfo As IntPtr = IntPtr.Zero
 
     xRet = False
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetLocalGroupInfo")
+      EnterId = cSPI.SPIEnter("MigratePro.GetLocalGroupInfo")
 
       Dim UNCServer As String = Nothing
 
@@ -2006,7 +2006,7 @@ Friend Class MigratePro
         WinAPIs.NetApiBufferFree(pGroupInfo)
         pGroupInfo = IntPtr.Zero
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -2017,12 +2017,12 @@ Friend Class MigratePro
   ''' <returns>Return True if the account was created, otherwise return False.
   ''' </returns>
   Private Shared Function CreateUser(SrcServer As SPIServerItem, DestServer As SPIServerItem, CurRule As RuleItem, NewAcctName As String, SourceAcctName As String, ptrTransUserSids As IntPtr, Flags As SPIEnums.SIDTransform_Flags) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
 
     Dim retbool As Boolean = True
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.CreateUser")
+      EnterId = cSPI.SPIEnter("MigratePro.CreateUser")
 
       retbool = AddUser(NewAcctName, DestServer.ServerName, CurRule)
 
@@ -2030,7 +2030,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return retbool
@@ -2043,14 +2043,14 @@ Friend Class MigratePro
   ''' when one is set, otherwise from NewAccountPassword.
   ''' </summary>
   Private Shared Function AddUser(UserName As String, TargetServer As String, CurRule As RuleItem) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
     Dim ServerContext As PrincipalContext = Nothing
     Dim UserAcct As UserPrincipal = Nothing
     Dim XPassword As String = Nothing
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.AddUser")
+      EnterId = cSPI.SPIEnter("MigratePro.AddUser")
 
       xRet = False
       Dim LServer As String = MachineName.LocalMachine.ComputerName
@@ -2096,7 +2096,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -2130,12 +2130,12 @@ Friend Class MigratePro
   ''' Nothing. Returns True only when an account was found and deleted.
   ''' </summary>
   Private Shared Function DeleteUser(UserName As String, TargetServer As String) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean = False
     Dim UserAcct As UserPrincipal = Nothing
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.DeleteUser")
+      EnterId = cSPI.SPIEnter("MigratePro.DeleteUser")
 
       xRet = False
       Dim LServer As String = MachineName.LocalMachine.ComputerName
@@ -2161,7 +2161,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -2173,11 +2173,11 @@ Friend Class MigratePro
   ''' exception text is returned in place of a name.
   ''' </summary>
   Friend Shared Function NetAPIErrorToString(NetRet As Integer) As String
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim ErrorString As String = "unknown"
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.NetAPIErrorToString")
+      EnterId = cSPI.SPIEnter("MigratePro.NetAPIErrorToString")
 
       Select Case NetRet
         Case ERROR_ACCESS_DENIED
@@ -2227,7 +2227,7 @@ Friend Class MigratePro
       cSPIW.SPI_LogEvent(tmpstr, EventLogEntryType.Error)
       ErrorString = tmpstr
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return ErrorString
@@ -2237,16 +2237,16 @@ Friend Class MigratePro
                                     SourceAgent As SPIComServiceSetLib.ComServiceItem, SourceServer As SPIServerItem,
                                     CurrRule As RuleItem, ptrSourceSecurityDesc As Security.AccessControl.CommonSecurityDescriptor,
                                     ByRef ptrModSecurityDesc As Security.AccessControl.CommonSecurityDescriptor, ByRef LenNewDescriptor As Integer, ByRef Flags As SPIEnums.SIDTransform_Flags) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim xRet As Boolean
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.TranslateSecurity")
+      EnterId = cSPI.SPIEnter("MigratePro.TranslateSecurity")
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return xRet
@@ -2274,13 +2274,13 @@ Friend Class MigratePro
   ''' </summary>
   Private Shared Function ParsePath(Path As String, ByRef PathParts As SPIBaseW.MELRADEXPathParts, Optional ParseOptions As SPIBaseW.PathPartFlags = SPIBaseW.PathPartFlags.PathFlag_Parent_Name,
                                     Optional ConvertToUNC As Boolean = False) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim Overwrite As Boolean = True
     Dim outputStr As String = ""
     Dim RetVal As Boolean = False
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.ParsePath")
+      EnterId = cSPI.SPIEnter("MigratePro.ParsePath")
 
       If Path.Contains("%") Then
         Dim InToken As Boolean = False
@@ -2322,7 +2322,7 @@ Friend Class MigratePro
     Catch ex As Exception
       SPI_AssertErrAttach(ex)
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetVal
@@ -2336,7 +2336,7 @@ Friend Class MigratePro
   Private Shared Function CompareSecurityDescriptors(SecDesc1 As Security.AccessControl.CommonSecurityDescriptor,
                                               SecDesc2 As Security.AccessControl.CommonSecurityDescriptor,
                                               CompareOptions As WinAPIs.SECURITY_INFORMATION) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim RetVal As Boolean
     Dim OwnersMatch As Boolean = False
     Dim DACLsMatch As Boolean = False
@@ -2345,7 +2345,7 @@ Friend Class MigratePro
 
     RetVal = False
     Try
-      Ret = cSPI.SPIEnter("MigratePro.CompareSecurityDescriptors")
+      EnterId = cSPI.SPIEnter("MigratePro.CompareSecurityDescriptors")
 
       If (SecDesc1 Is Nothing) OrElse (SecDesc2 Is Nothing) Then
         Exit Try
@@ -2434,7 +2434,7 @@ Friend Class MigratePro
         LogLine += " Return value=" + RetVal.ToString
         cSPI.cSPILog.InsertMsg(LogLine, True)
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetVal
@@ -2448,7 +2448,7 @@ Friend Class MigratePro
   ''' still matches ACL2 with one.
   ''' </summary>
   Private Shared Function CompareACLs(ACL1 As Security.AccessControl.CommonAcl, ACL2 As Security.AccessControl.CommonAcl) As Boolean
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim x As Integer = 0
     Dim y As Integer = 0
     Dim ACE1 As Security.AccessControl.GenericAce = Nothing
@@ -2459,7 +2459,7 @@ Friend Class MigratePro
     Dim FoundInherit2 As Boolean = False
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.CompareACLs")
+      EnterId = cSPI.SPIEnter("MigratePro.CompareACLs")
 
       RetVal = False
 
@@ -2531,7 +2531,7 @@ Friend Class MigratePro
       If cSPI.cSPILog.LogIsActive Then
         cSPI.cSPILog.InsertMsg("Return value=" + RetVal.ToString, True)
       End If
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetVal
@@ -2544,12 +2544,12 @@ Friend Class MigratePro
   ''' object, so do not hold a context across a call that may target another server.
   ''' </summary>
   Private Shared Function GetServerContext(ServerName As String) As PrincipalContext
-    Dim Ret As Integer
+    Dim EnterId As Integer
     Dim RetValue As PrincipalContext
     Dim lServerName As String = Nothing
 
     Try
-      Ret = cSPI.SPIEnter("MigratePro.GetServerContext")
+      EnterId = cSPI.SPIEnter("MigratePro.GetServerContext")
 
       lServerName = MachineName.LocalMachine.ComputerName
       If ServerName IsNot Nothing AndAlso ServerName.Length > 0 Then
@@ -2571,7 +2571,7 @@ Friend Class MigratePro
       SPI_AssertErrAttach(ex)
       Throw
     Finally
-      cSPI.SPIExit(Ret)
+      cSPI.SPIExit(EnterId)
     End Try
 
     Return RetValue
