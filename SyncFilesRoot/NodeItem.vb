@@ -187,12 +187,12 @@ Friend Class NodeItem
     ''' </summary>
     Public Sub ReadFileHistory(SearchKey As String, TriggerRequest As FileTaskRequest)
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Dim hasArchiveRoot As Boolean
         Const c_ModName As String = "ReadFileHistory"
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & "." & c_ModName)
+            EnterId = cSPI.SPIEnter(ModuleName & "." & c_ModName)
             If cSPI.cSPILog.LogIsActive Then
                 cSPI.cSPILog.InsertMsg(String.Format("SearchKey={0}",
                                         SearchKey))
@@ -314,7 +314,7 @@ Friend Class NodeItem
             Globals.cSyncWatch.CancelJob()
         Finally
             LastAccess = DateTime.UtcNow
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
     ''' <summary>
@@ -326,11 +326,11 @@ Friend Class NodeItem
     Friend Function BrowseFolderContents(Command As CommandRequest) As List(Of FileVersion)
 
         Dim rslt As New List(Of FileVersion)
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const c_ModName As String = "BrowseFolderContents"
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & "." & c_ModName)
+            EnterId = cSPI.SPIEnter(ModuleName & "." & c_ModName)
 
             ' If m_FolderContents is Nothing, a fresh read is forced even when the caller asked
             ' for a continuation, as on first use of this node.
@@ -449,7 +449,7 @@ Friend Class NodeItem
             If Command.ExData IsNot Nothing Then
                 Command.Flags = Command.Flags And Not CommandRequest.CommandFlags.CONTINUATION
             End If
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
         Return rslt
@@ -463,12 +463,12 @@ Friend Class NodeItem
     ''' </summary>
     Private Sub PlaceHistoryRecsInCache(SearchKey As String)
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const c_ModName As String = "PlaceHistoryRecsInCache"
         Dim rtnDataList As List(Of HistoryQueryItem)
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & "." & c_ModName)
+            EnterId = cSPI.SPIEnter(ModuleName & "." & c_ModName)
             g_LockFileTables.WaitOne()
 
             If SyncRunMode = SureSyncEnums.SyncRunModes.EXEC_BACKUP_THIN Then Exit Sub
@@ -677,7 +677,7 @@ Friend Class NodeItem
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
             g_LockFileTables.ReleaseMutex()
         End Try
 
@@ -688,12 +688,12 @@ Friend Class NodeItem
     ''' </summary>
     Public Function FindSubNode(FolderName As String) As NodeItem
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const c_ModName As String = "." & NameOf(FindSubNode)
         Dim rtn As NodeItem = Nothing
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & c_ModName, EnterExitTraceLevels.PUBLIC_INTERFACE)
+            EnterId = cSPI.SPIEnter(ModuleName & c_ModName, EnterExitTraceLevels.PUBLIC_INTERFACE)
 
             Dim NodeNameUpperCase As String = FolderName.ToUpperInvariant
 
@@ -709,7 +709,7 @@ Friend Class NodeItem
                 cSPI.cSPILog.InsertMsg(String.Format("Found FolderId={0:n0} for {1}",
                                        rtn.FolderId, FolderName))
             End If
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
         Return rtn
@@ -722,12 +722,12 @@ Friend Class NodeItem
     ''' </summary>
     Public Function AddSubfolderFromName(FolderName As String, AllowCaseCorrection As Boolean) As NodeItem
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const c_ModName As String = ".AddSubfolderFromName"
         Dim rtn As NodeItem = Nothing
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & c_ModName & String.Format(" FolderName={0}", FolderName),
+            EnterId = cSPI.SPIEnter(ModuleName & c_ModName & String.Format(" FolderName={0}", FolderName),
                                      EnterExitTraceLevels.PUBLIC_INTERFACE)
 
             ' A Nothing name becomes "" here.
@@ -842,7 +842,7 @@ Friend Class NodeItem
             Globals.cSyncWatch.CancelJob()
         Finally
             LastAccess = DateTime.UtcNow
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
         Return rtn
@@ -854,12 +854,12 @@ Friend Class NodeItem
     ''' </summary>
     Public Function AddSubfolderFromFileAction(NewActionsRecord As FileAction) As NodeItem
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const c_ModName As String = ".AddSubfolderFromFileAction"
         Dim rtn As NodeItem = Nothing
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & c_ModName)
+            EnterId = cSPI.SPIEnter(ModuleName & c_ModName)
 
             SyncLock m_SubNodes
                 If m_SubNodes.TryGetValue(NewActionsRecord.FileNameKey, rtn) Then
@@ -900,7 +900,7 @@ Friend Class NodeItem
             Globals.cSyncWatch.CancelJob()
         Finally
             LastAccess = DateTime.UtcNow
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
         Return rtn
@@ -1326,13 +1326,13 @@ Friend Class NodeItem
         Dim ListToProcess As SortedList(Of String, FileCacheForName) = Nothing
         Dim CacheEntryName As FileCacheForName
         Dim rtn As Boolean
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Dim ValidHistory As Boolean
         Const c_ModName As String = ".NextFile"
 
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & c_ModName)
+            EnterId = cSPI.SPIEnter(ModuleName & c_ModName)
             Globals.cSyncWatch.SendMonitorAlert(False)   'This call will reset the monitor counter in SyncWatch. 
             ListToProcess = m_FileList
 
@@ -2087,7 +2087,7 @@ Friend Class NodeItem
             UpdateNodeCount()
 
             LastAccess = DateTime.UtcNow
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
         Return rtn
     End Function
@@ -2119,11 +2119,11 @@ Friend Class NodeItem
     ''' <param name="EventIdxTriggerRoot">The current data member being used for updating other database settings. </param>
     Public Sub SaveUpdatedFileInfo(EventIdxTriggerRoot As Integer)
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const ModMethName As String = ".SaveUpdatedFileInfo for "
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & ModMethName & Globals.ActnFileName)
+            EnterId = cSPI.SPIEnter(ModuleName & ModMethName & Globals.ActnFileName)
 
 
             ' Copies each root's RootFileHist and the Actn* globals back into the cache entries
@@ -2235,7 +2235,7 @@ Friend Class NodeItem
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
             Globals.cSyncWatch.CancelJob(SureSyncEnums.SyncStsTypes.EXEC_ROOTPATH)
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Sub
@@ -2276,14 +2276,14 @@ Friend Class NodeItem
     ''' </summary>
     Public Sub RenameNode(NewName As String, NewParentNode As NodeItem)
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const ModMethName As String = ".RenameNode"
         Dim NodeNameUpperCase As String
         Dim NewNodeNameUpperCase As String
         Dim CurNodeFolderName As String
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & ModMethName)
+            EnterId = cSPI.SPIEnter(ModuleName & ModMethName)
             g_LockFileTables.WaitOne()
 
 
@@ -2480,7 +2480,7 @@ Friend Class NodeItem
             AssertDebugNotify(ex)
             Globals.cSyncWatch.CancelJob()
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
             Globals.g_LockFileTables.ReleaseMutex()
         End Try
     End Sub
@@ -2511,10 +2511,10 @@ Friend Class NodeItem
     Protected Sub RemoveSubNode(FolderNameUpper As String)
         'Removes if empty and no More SubNodes
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & ".RemoveSubNode " & FolderNameUpper)
+            EnterId = cSPI.SPIEnter(ModuleName & ".RemoveSubNode " & FolderNameUpper)
 
             SyncLock m_SubNodes
                 'Check if this is the last subfile to be processed
@@ -2558,7 +2558,7 @@ Friend Class NodeItem
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
 
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
 
         End Try
 
@@ -2570,11 +2570,11 @@ Friend Class NodeItem
     ''' </summary>
     Public Function DisposeIfNotInUse() As Boolean
         ' Terminates the purge process by releasing the node if it is no longer needed. 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
 
         If disposedValue Then Return False
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & ".DisposeIfNotInUse")
+            EnterId = cSPI.SPIEnter(ModuleName & ".DisposeIfNotInUse")
 
             ' Without an aging entry the node is not a purge candidate; it has children or was
             ' taken out of the list.
@@ -2622,7 +2622,7 @@ Friend Class NodeItem
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
 
         End Try
     End Function
@@ -2648,10 +2648,10 @@ Friend Class NodeItem
     ''' </summary>
     Public Sub New(ParentNode As NodeItem, JobItem As JobItem, FileActionsRow As FileAction)
 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
 
         Try
-            EventIdx = cSPI.SPIEnter(ModuleName & ".New")
+            EnterId = cSPI.SPIEnter(ModuleName & ".New")
             m_ParentNodeItem = ParentNode
             m_JobItem = JobItem
             NodeFileActionsRow = FileActionsRow
@@ -2713,7 +2713,7 @@ Friend Class NodeItem
             AssertDebugNotify(ex, "", "", "", True, MsgBoxStyle.OkOnly)
             Globals.cSyncWatch.CancelJob()
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Sub
@@ -2725,14 +2725,14 @@ Friend Class NodeItem
                                   FileHistoryRow As FileHistory)
         'This method comes into play when processing threads have completed; 
         'it includes instances when history is available. 
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Const c_ModName As String = ".UpdateCacheForFile"
         Dim CacheEntryByName As FileCacheForName
         Dim CacheEntryForRoot As FileCacheForRoot
 
         Try
 
-            EventIdx = cSPI.SPIEnter(ModuleName & c_ModName)
+            EnterId = cSPI.SPIEnter(ModuleName & c_ModName)
             SyncLock m_FileList
                 If m_FileList.Count = 0 Then Exit Try 'Remove locks if there is no history being processed
                 'Update the file history link to the file item provided. 
@@ -2757,7 +2757,7 @@ Friend Class NodeItem
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Sub
@@ -2788,10 +2788,10 @@ Friend Class NodeItem
     ''' </summary>
     Public Shared Sub OrphanWaitHandle(WaitHandle As WaitHandle)
         Static OrphanedWaitHandles As New List(Of WaitHandle)
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
 
         Try
-            EventIdx = cSPI.SPIEnter("NodeItem.OrphanWaitHandle", EnterExitTraceLevels.PUBLIC_INTERFACE)
+            EnterId = cSPI.SPIEnter("NodeItem.OrphanWaitHandle", EnterExitTraceLevels.PUBLIC_INTERFACE)
             SyncLock OrphanedWaitHandles
                 OrphanedWaitHandles.Add(WaitHandle)
                 If cSPI.cSPILog.LogIsActive Then
@@ -2802,7 +2802,7 @@ Friend Class NodeItem
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(EventIdx)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
@@ -2820,14 +2820,14 @@ Friend Class NodeItem
         'folder bit set, it will not go back to the database to read the next history record.
         If SyncRunMode <> SureSyncEnums.SyncRunModes.EXEC_BACKUP_THIN Then
 
-            Dim EventIdx As Integer
+            Dim EnterId As Integer
             Const ModMethName As String = ".AddMissingFolders"
             Dim NewFolderReaderQuery As List(Of FileAction)
             Dim AddCount As Integer
             Dim CacheEntry As FileCacheForName
 
             Try
-                EventIdx = cSPI.SPIEnter(ModuleName & ModMethName)
+                EnterId = cSPI.SPIEnter(ModuleName & ModMethName)
                 g_LockFileTables.WaitOne()
 
                 Using cntxt As SureSyncEntities = cSyncDBAccess.CreateDBContext(IsolationLevel.ReadCommitted)
@@ -2870,7 +2870,7 @@ Friend Class NodeItem
                 SPI_AssertErrAttach(ex)
                 Throw
             Finally
-                cSPI.SPIExit(EventIdx)
+                cSPI.SPIExit(EnterId)
                 g_LockFileTables.ReleaseMutex()
             End Try
         End If
@@ -2879,13 +2879,13 @@ Friend Class NodeItem
     Private disposedValue As Boolean        'To detect redundant calls
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
-        Dim EventIdx As Integer
+        Dim EnterId As Integer
         Dim cleanupDeferred As Boolean
 
         If Not disposedValue Then
             If disposing Then
                 Try
-                    EventIdx = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
+                    EnterId = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name)
                     ' m_JobItem is Nothing only after the cleanup below has already run.
                     If m_JobItem Is Nothing Then
                         'Class is already disposed.
@@ -2991,7 +2991,7 @@ Friend Class NodeItem
                 Catch ex As Exception
                     SPI_AssertNotify(ex)
                 Finally
-                    cSPI.SPIExit(EventIdx)
+                    cSPI.SPIExit(EnterId)
                 End Try
 
             End If
