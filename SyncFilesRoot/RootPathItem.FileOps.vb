@@ -22,11 +22,11 @@ Partial Friend Class RootPathItem
 	''' raised to the caller; any other error is rethrown.
 	''' </summary>
 	Private Function NextFile(ByVal AllowNewFindData As Boolean) As SPIFindDataMember
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Dim NextElement As SPIFindDataMember = Nothing
 		
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".NextFile", 0)
+			EnterId = cSPI.SPIEnter(ModuleName & ".NextFile", 0)
 			NextElement = FindNextElement(AllowNewFindData)
 		Catch ex As Exception
 			cSPI.SPI_ErrAttach(0, "", False, -1, False, 0, 0, ex, "")
@@ -61,7 +61,7 @@ Partial Friend Class RootPathItem
 			' Only reached for file not found, which is raised again to the caller.
 			cSPI.SPI_ErrRaise()
 		Finally
-			cSPI.SPIExit(SenderMethod)
+			cSPI.SPIExit(EnterId)
 		End Try
 		
 		Return NextElement
@@ -73,9 +73,9 @@ Partial Friend Class RootPathItem
 	''' returns False and leaves the error attached to the thread, where callers read its number.
 	''' </summary>
 	Private Function DeleteFile(ByVal SubFolderPath As String, ByVal FileName As String, Optional ByVal SuperOpenParms As SPIFileRequest2 = Nothing) As Boolean
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(ModuleName & "." & MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			Dim DeleteReq As SPIFileIOShared.FileTaskRequest = Nothing
 			
@@ -138,7 +138,7 @@ Partial Friend Class RootPathItem
 		Catch ex As Exception
 			SPI_AssertNotify(ex, "", "")
 		Finally
-			cSPI.SPIExit(SenderMethod)
+			cSPI.SPIExit(EnterId)
 		End Try
 	End Function
 	
@@ -148,11 +148,11 @@ Partial Friend Class RootPathItem
 	''' RelItem.
 	''' </summary>
 	Public Function FileExists(ByVal SubDirAndFileName As String) As Boolean
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Dim FileFindRequest As SPIFileIOShared.FileTaskRequest
 		
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".FileExists", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(ModuleName & ".FileExists", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			FileFindRequest = New SPIFileIOShared.FileTaskRequest(1)
 			FileFindRequest.RequestId = Guid.NewGuid
@@ -206,7 +206,7 @@ Partial Friend Class RootPathItem
 			cSyncCommon.LogEvent(SPIBase.EventSeverity.SpiEvent_Error, SPIEnums.SyncEventCategory.SPISyncEventCat_SourceData_file, SPI_Msg(4465), Nothing, PathWithSubstitutions & SubDirAndFileName, False, ComServiceName, False, 0, 0, RelItem.RelationId, False, True, Nothing, RootPathId, CurJobItem.CurrentNodeItem.FolderId, Me(False) & SubDirAndFileName, MFTEnums.AlertFilter_FilterTypes.SPIAlertFilter_AlertType_ProblemFiles)
 			RelItem.InvalidatePath(Me, True)
 		Finally
-			cSPI.SPIExit(SenderMethod)
+			cSPI.SPIExit(EnterId)
 		End Try
 	End Function
 	
@@ -218,9 +218,9 @@ Partial Friend Class RootPathItem
 	''' the whole load and released in the Finally.
 	''' </summary>
 	Public Sub LoadFTPProfile()
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(ModuleName & ".LoadFTPProfile", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			cSyncCommon.LockTables.WaitOne()
 			' A new object is built on each call, so nothing from an earlier profile carries over.
 			FTPInfo = New SPIFtpProperties
@@ -295,7 +295,7 @@ Partial Friend Class RootPathItem
 			Globals.AssertDebugNotify(Ex, "", ComService.DisplayName(False), PathWithSubstitutions, True, MsgBoxStyle.OkOnly)
 			Throw
 		Finally
-			cSPI.SPIExit(SenderMethod)
+			cSPI.SPIExit(EnterId)
 			cSyncCommon.LockTables.ReleaseMutex()
 		End Try
 	End Sub
@@ -306,9 +306,9 @@ Partial Friend Class RootPathItem
 	''' match, leaves its earlier value unchanged.
 	''' </summary>
 	Public Sub GetSQLDatabase()
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".GetSQLDatabase", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(ModuleName & ".GetSQLDatabase", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			If String.IsNullOrEmpty(SqlServerName) Then
 				SqlDatabase = Nothing
@@ -366,7 +366,7 @@ Partial Friend Class RootPathItem
 		Catch Ex As Exception
 			SPI_AssertNotify(Ex, "", "")
 		Finally
-			cSPI.SPIExit(SenderMethod)
+			cSPI.SPIExit(EnterId)
 		End Try
 	End Sub
 	
@@ -377,9 +377,9 @@ Partial Friend Class RootPathItem
 	''' </summary>
 	Private Sub DisableDirectoryScanThisLevel(ByVal LogError As Boolean, ByVal FileSpec As String, ByVal TriggerRequest As SPIFileIOShared.FileTaskRequest)
 		Dim EvtSeverity As SPIBase.EventSeverity
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".DisableDirectoryScanThisLevel", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(ModuleName & ".DisableDirectoryScanThisLevel", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			If LogError Then
 				EvtSeverity = SPIBase.EventSeverity.SpiEvent_Error
 				' For CyreFX objects, an error is logged as information while fewer than 10
@@ -415,7 +415,7 @@ Partial Friend Class RootPathItem
 			AssertDebugNotify(ex, "", ComService.DisplayName(False), PathWithSubstitutions, True, MsgBoxStyle.OkOnly)
 		End Try
 		
-		cSPI.SPIExit(SenderMethod)
+		cSPI.SPIExit(EnterId)
 	End Sub
 	
 
@@ -467,9 +467,9 @@ Partial Friend Class RootPathItem
 	''' </summary>
 	Private Sub ArchiveThinSubIntervals(ByVal YoungestEntryIndex As Integer, ByVal OldestEntryIndex As Integer, ByVal NumVersionsToRemove As Integer, ByVal LastInterval As Boolean)
 		Dim SenderMethod As String = ModuleName & ".ArchiveThinSubIntervals"
-		Dim SenderId As Integer
+		Dim EnterId As Integer
 		Try
-			SenderId = cSPI.SPIEnter(SenderMethod, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(SenderMethod, SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			'* Figure out which versions to remove
 			Dim VerToRemove As Integer
@@ -546,7 +546,7 @@ Partial Friend Class RootPathItem
 		End Try
 
 
-		cSPI.SPIExit(SenderId)
+		cSPI.SPIExit(EnterId)
 	End Sub
 	
 
@@ -557,9 +557,9 @@ Partial Friend Class RootPathItem
 	''' Any other error logs a problem file and stops, leaving the remaining versions in place.
 	''' </summary>
 	Friend Sub DeleteNoRuleArchiveFiles()
-		Dim SenderMethod As Integer
+		Dim EnterId As Integer
 		Try
-			SenderMethod = cSPI.SPIEnter(ModuleName & ".DeleteNoRuleArchiveFiles", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
+			EnterId = cSPI.SPIEnter(ModuleName & ".DeleteNoRuleArchiveFiles", SPIBase.EnterExitTraceLevels.SPI_EnterAndExitAtTraceLevel_Low)
 			
 			Dim ArchFileName As String
 			If RelItem.CurrentNodeItem.NumArchiveVersions(Me) = 0 Then
@@ -610,7 +610,7 @@ Partial Friend Class RootPathItem
 		Catch Ex As Exception
 			SPI_AssertNotify(Ex, "", "")
 		Finally
-			cSPI.SPIExit(SenderMethod)
+			cSPI.SPIExit(EnterId)
 		End Try
 	End Sub
 #End Region

@@ -712,9 +712,9 @@ Partial Friend Class RootPathItem
       ' This starts at the zero date until a purge time is assigned.
       SelfGenFilterPurgeTime = SPIBase.DBDateZero
 
-      Dim ModId As Integer
+      Dim EnterId As Integer
       Try
-         ModId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.cSillyTrace)
+         EnterId = cSPI.SPIEnter(ModuleName & "." & Reflection.MethodInfo.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.cSillyTrace)
          m_RootPathRow = RootPathRow
 
          ' Indexes start at 1 and only grow, so each instance gets a distinct key and the
@@ -730,7 +730,7 @@ Partial Friend Class RootPathItem
          SPI_AssertErrAttach(ex, "", "")
          Throw
       Finally
-         cSPI.SPIExit(ModId)
+         cSPI.SPIExit(EnterId)
       End Try
    End Sub
 
