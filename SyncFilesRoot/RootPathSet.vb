@@ -20,10 +20,10 @@ Friend Class RootPathSet
     Public Property SQLProtectSourceRoot As RootPathItem = Nothing
     Public Property SQLProtectDestRoot As RootPathItem = Nothing
     Public Sub BuildPathList(ByVal RelationItem As JobItem)
-        Dim APIret As Integer
+        Dim EnterId As Integer
         Dim bNewEngineCreated As Boolean = False
         Try
-            APIret = cSPI.SPIEnter("RootPathSet.BuildPathList")
+            EnterId = cSPI.SPIEnter("RootPathSet.BuildPathList")
             ' Rebuilding releases the previous set first.
             If (RootPathDictionary.Count > 0) Then
                 Me.Destructor()
@@ -403,13 +403,13 @@ Friend Class RootPathSet
             AssertDebugNotify(ex, SPI_Msg(608), "", "", True, MsgBoxStyle.OkOnly)
             Destructor()
         Finally
-            cSPI.SPIExit(APIret)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
     Public Sub ConnectRoots()
-        Dim APIret As Integer
+        Dim EnterId As Integer
         Try
-            APIret = (cSPI.SPIEnter("RootPathSet.ConnectRoots"))
+            EnterId = (cSPI.SPIEnter("RootPathSet.ConnectRoots"))
             For Each cRootPath As RootPathItem In RootPathDictionary.Values
                 If cRootPath.IsFtp Then m_RelItem.FTPPathPresent = True
                 If cRootPath.IsArchiveRoot Then m_RelItem.HasArchiveRoots = True
@@ -428,7 +428,7 @@ Friend Class RootPathSet
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(APIret)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
     Public ReadOnly Property NumValidPaths As Integer
@@ -437,9 +437,9 @@ Friend Class RootPathSet
         End Get
     End Property
     Friend Sub Destructor()
-        Dim APIret As Integer
+        Dim EnterId As Integer
         Try
-            APIret = (cSPI.SPIEnter("RootPathSet.Destructor"))
+            EnterId = (cSPI.SPIEnter("RootPathSet.Destructor"))
             If clsThinBackups IsNot Nothing Then
                 clsThinBackups.Dispose()
                 clsThinBackups = Nothing
@@ -461,7 +461,7 @@ Friend Class RootPathSet
             ' The flag is reset even when disposal throws.
             m_Initialized = False
             GC.SuppressFinalize(Me)
-            cSPI.SPIExit(APIret)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
     Private Function GetRootInfo() As Boolean
@@ -469,9 +469,9 @@ Friend Class RootPathSet
         ' name-length warning is logged at most once for each set, even if ConnectRoots is called
         ' again.
         Static bNameLenWarned As Boolean
-        Dim APIret As Integer
+        Dim EnterId As Integer
         Try
-            APIret = cSPI.SPIEnter("RootPathSet.GetRootInfo")
+            EnterId = cSPI.SPIEnter("RootPathSet.GetRootInfo")
             m_RelItem.LicServerFlags = 0
             If RootPathDictionary.Count = 0 Then
                 cSPI.cSPILog.InsertMsg("Aborting. There are no root paths defined.", True, True)
@@ -550,13 +550,13 @@ Friend Class RootPathSet
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(APIret)
+            cSPI.SPIExit(EnterId)
         End Try
     End Function
     Friend Sub CheckForVolumeChanges()
-        Dim APIret As Integer
+        Dim EnterId As Integer
         Try
-            APIret = (cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name))
+            EnterId = (cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name))
             For Each rp In RootPathDictionary.Values
                 ' Invalid roots are skipped.
                 If rp.IsValid Then
@@ -567,7 +567,7 @@ Friend Class RootPathSet
             SPI_AssertErrAttach(ex)
             Throw
         Finally
-            cSPI.SPIExit(APIret)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 #Region "IDisposable Support"
@@ -575,14 +575,14 @@ Friend Class RootPathSet
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                Dim APIret As Integer
+                Dim EnterId As Integer
                 Try
-                    APIret = (cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name))
+                    EnterId = (cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name))
                     Me.Destructor()
                 Catch ex As Exception
                     SPI_AssertNotify(ex)
                 Finally
-                    cSPI.SPIExit(APIret)
+                    cSPI.SPIExit(EnterId)
                 End Try
             End If
         End If
