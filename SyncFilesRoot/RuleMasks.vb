@@ -48,7 +48,7 @@ Friend Class RuleMasks
     '
     ' Sets up file masks or mask from main program.
     ' 
-    Dim ase As Integer                               ' step enter trap, calls
+    Dim EnterId As Integer                               ' step enter trap, calls
     Dim DirMask As String                               ' Deconstructed mask being processed
     Dim Delimiter As String                          ' Mask delimiter if any
     Dim i As Integer
@@ -61,7 +61,7 @@ Friend Class RuleMasks
 
     Try
       '
-      ase = cSPI.SPIEnter(ModuleName & ".Initialize", Normal)
+      EnterId = cSPI.SPIEnter(ModuleName & ".Initialize", Normal)
 
       '******************  Begin initialization of local structures and variables 
       ProcessSubDirs = DoSubs
@@ -245,7 +245,7 @@ Friend Class RuleMasks
       ' error, and ApplyToDir keeps its previous value.
       AssertDebugNotify(ex, SPI_Msg(2442), "", "", True, MsgBoxStyle.OkOnly)
     End Try
-    cSPI.SPIExit(ase)
+    cSPI.SPIExit(EnterId)
   End Sub
   Public ReadOnly Property ApplyRuleToDir As Boolean
     Get
@@ -385,10 +385,10 @@ Friend Class RuleMasks
   Public Sub RemoveChildFolders(ParentFolder As String)
     Dim i As Integer, j As Integer
     Dim ErrMsg As String
-    Dim ase As Integer
+    Dim EnterId As Integer
     Dim IsModified As Boolean
     '
-    ase = cSPI.SPIEnter(ModuleName & ".RemoveChildFolders", Normal)
+    EnterId = cSPI.SPIEnter(ModuleName & ".RemoveChildFolders", Normal)
     '
     ' Convert mask characters to "real" except for wildcards
     ParentFolder = cSPI.SPI_RemoveLikeCharacters(ParentFolder.ToUpperInvariant) & "*"
@@ -418,14 +418,14 @@ Friend Class RuleMasks
       Next i
     Loop While IsModified       ' Continue executing until we have gone through the 
     ' masks with no change
-    cSPI.SPIExit(ase)
+    cSPI.SPIExit(EnterId)
   End Sub
   Public Sub RemoveFolder(ByVal SubFolder As String)
     Dim i As Integer, j As Integer
-    Dim ase As Integer
+    Dim EnterId As Integer
     Dim IsModified As Boolean
 
-    ase = cSPI.SPIEnter(ModuleName & ".RemoveFolder", Normal)
+    EnterId = cSPI.SPIEnter(ModuleName & ".RemoveFolder", Normal)
     ' This is an exact match against DirPath in its normalised form. "\Docs\" matches, but "Docs"
     ' does not. Every copy is removed.
     SubFolder = SubFolder.ToUpperInvariant()
@@ -448,16 +448,16 @@ Friend Class RuleMasks
       Next i
     Loop While IsModified       ' Continue executing until we have gone through the 
     ' masks with no change
-    cSPI.SPIExit(ase)
+    cSPI.SPIExit(EnterId)
   End Sub
   '  
   Public Sub AddFolder(ByVal SubFolder As String,
                        ByVal Exclude As Boolean)
     ' 
     ' This procedure adds a folder mask to the list of folder masks.
-    Dim ase As Integer
+    Dim EnterId As Integer
 
-    ase = cSPI.SPIEnter(ModuleName & ".AddFolder", Normal)
+    EnterId = cSPI.SPIEnter(ModuleName & ".AddFolder", Normal)
 
     ' Unlike Initialize, this does not validate, add the leading or trailing backslash, or check
     ' for duplicates. The caller must pass the normalised "\Folder\" form.
@@ -473,7 +473,7 @@ Friend Class RuleMasks
       If ProcessSubDirs Then .SubDirMask &= "*"
       .Exclude = Exclude
     End With
-    cSPI.SPIExit(ase)
+    cSPI.SPIExit(EnterId)
   End Sub
   '
   Public Function TestSubFolder(ByVal NewDirectory As String) As Boolean
