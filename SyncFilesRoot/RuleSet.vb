@@ -66,9 +66,9 @@ Friend Class RuleSet
 
     '-----------------------------------------------
     Public Sub AddRuleMap(ByVal RuleFrom As SureSyncEnums.RuleMethods, ByVal RuleTo As SureSyncEnums.RuleMethods)
-        Dim lSubName As Integer
+        Dim EnterId As Integer
         Try
-            lSubName = cSPI.SPIEnter("RuleSet.AddRuleMap", SPIBase.EnterExitTraceLevels.Exec)
+            EnterId = cSPI.SPIEnter("RuleSet.AddRuleMap", SPIBase.EnterExitTraceLevels.Exec)
 
             ' Only logs warning 614 for the first rule that uses RuleFrom; no rule is changed.
             For Each tRuleItem As RuleItem In RulesList
@@ -91,16 +91,16 @@ Friend Class RuleSet
         Catch Ex As Exception
             SPI_AssertNotify(Ex, "", "")
         Finally
-            cSPI.SPIExit(lSubName)
+            cSPI.SPIExit(EnterId)
         End Try
     End Sub
 
     '-----------------------------------------------
     Public Function Initialize(ByVal RelationItem As JobItem) As Boolean
-        Dim lSubName As Integer
+        Dim EnterId As Integer
         Dim HasOtherRule As Boolean
         Try
-            lSubName = cSPI.SPIEnter("RuleSet.Initialize", SPIBase.EnterExitTraceLevels.Exec)
+            EnterId = cSPI.SPIEnter("RuleSet.Initialize", SPIBase.EnterExitTraceLevels.Exec)
             ' Rules from an earlier load are disposed before reloading.
             If RulesList.Count > 0 Then
                 For Each RuleItem As RuleItem In RulesList
@@ -591,7 +591,7 @@ Friend Class RuleSet
             SPI_AssertErrAttach(Ex, "", "")
             Throw
         Finally
-            cSPI.SPIExit(lSubName)
+            cSPI.SPIExit(EnterId)
         End Try
     End Function
 
@@ -942,13 +942,13 @@ FileIsValid:
 
     '-----------------------------------------------
     Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-        Dim lsubname As Integer
+        Dim EnterId As Integer
         ' Rule items are disposed but stay in RulesList. Errors during cleanup are reported and
         ' not rethrown.
         If Not Me.disposedValue Then
             If disposing Then
                 Try
-                    lsubname = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.Exec)
+                    EnterId = cSPI.SPIEnter(ModuleName & "." & System.Reflection.MethodBase.GetCurrentMethod.Name, SPIBase.EnterExitTraceLevels.Exec)
 
                     Me.m_RelItem = Nothing
                     For Each RuleItem As RuleItem In RulesList
@@ -960,7 +960,7 @@ FileIsValid:
 
                     DebugNotify("", EventLogEntryType.Error, False)
                 Finally
-                    cSPI.SPIExit(lsubname)
+                    cSPI.SPIExit(EnterId)
                 End Try
             End If
 
