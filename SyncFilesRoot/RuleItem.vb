@@ -405,18 +405,18 @@ Namespace SyncFilesRoot
 
         ' IDisposable
         Protected Overridable Sub Dispose(ByVal disposing As Boolean)
-            Dim MELRADEXEntry_Counter As Integer
+            Dim EnterId As Integer
             If Not Me.disposedValue Then
                 If disposing Then
                     Try
-                        MELRADEXEntry_Counter = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Flow)
+                        EnterId = cMELRADEX.MELRADEXEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, MELRADEXBase.EnterExitTraceLevels.Flow)
                         ' Clears the masks reference. After this, anything that reads FileMasks
                         ' members gets a null reference.
                         FileMasks = Nothing
                     Catch ex As Exception
                         MELRADEX_AssertNotify(ex, "", "")
                     Finally
-                        cMELRADEX.MELRADEXExit(MELRADEXEntry_Counter)
+                        cMELRADEX.MELRADEXExit(EnterId)
                     End Try
                 End If
                 ' Set even when disposing is False, so a later Dispose(True) does not clear
