@@ -11,11 +11,11 @@ Partial Module SyncFiles
 #Region "SharePaths Migrate support"
 
     Friend Sub MigrateNeededShares()
-        Dim HResult As Integer
+        Dim EnterId As Integer
         Dim SharesMigrated As Integer
 
         Try
-            HResult = cSPI.SPIEnter("SyncFiles.MigrateNeededShares")
+            EnterId = cSPI.SPIEnter("SyncFiles.MigrateNeededShares")
 
             For Each SharePath As RootPathItem In ActnRuleItem.DestRootsForRule
                 If Not SharePath.IsValid Then
@@ -90,7 +90,7 @@ Partial Module SyncFiles
             ' remaining roots and the source deletion.
             SPI_AssertNotify(ex)
         Finally
-            cSPI.SPIExit(HResult)
+            cSPI.SPIExit(EnterId)
         End Try
 
     End Sub
@@ -108,11 +108,11 @@ Partial Module SyncFiles
     ''' <returns>True if request could be queued, false otherwise</returns>
     ''' <remarks></remarks>
     Friend Function SplitAndQueueRequest(ftRequest As FileTaskRequest) As Boolean
-        Dim HResult As Integer
+        Dim EnterId As Integer
         Dim RequestQueued As Boolean = False
 
         Try
-            HResult = cSPI.SPIEnter("SyncFiles.SplitAndQueueRequest")
+            EnterId = cSPI.SPIEnter("SyncFiles.SplitAndQueueRequest")
             Dim DestCount As Integer
             Dim HasAnFTP As Boolean
 
@@ -326,7 +326,7 @@ Partial Module SyncFiles
             ' caller sees the failure.
             Throw
         Finally
-            cSPI.SPIExit(HResult)
+            cSPI.SPIExit(EnterId)
         End Try
         Return RequestQueued
     End Function
