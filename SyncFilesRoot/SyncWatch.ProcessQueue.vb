@@ -27,7 +27,7 @@ Namespace SyncFilesRoot
         ''' and releases the request only for WaitForNotify and WaitForScanNotify actions.
         ''' </summary>
         Private Sub ProcessQueue(ByVal ftRequest As FileTaskRequest)
-            Dim logEntered As Int32 = cSPI.SPIEnter("SyncWatch.ProcessQueue", EnterExitTraceLevels.ParentChildren)
+            Dim EnterId As Int32 = cSPI.SPIEnter("SyncWatch.ProcessQueue", EnterExitTraceLevels.ParentChildren)
             Dim CurJobItem As JobItem
             Dim cServerItem As SPIComServiceSetLib.ComServiceItem
             Try
@@ -327,7 +327,7 @@ Namespace SyncFilesRoot
                         ftRequest = Nothing
                     End If
                 End If
-                cSPI.SPIExit(logEntered)
+                cSPI.SPIExit(EnterId)
             End Try
         End Sub
 

@@ -28,9 +28,9 @@ Partial Friend Class SyncWatch
    '
    '~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~
    Private Sub StartMonitoringRelation(ByVal RelationIndex As Integer)
-      Dim Tag As Integer = 0
+      Dim EnterId As Integer = 0
       Try
-         Tag = cSPI.SPIEnter("SyncWatch.StartMonitoringRelation")
+         EnterId = cSPI.SPIEnter("SyncWatch.StartMonitoringRelation")
          Dim cItem As JobItem = JobSet(RelationIndex, False)
          ' A relation that does not use the change journal starts no monitoring at all.
          If cItem.UseChangeJournal = False Then Return
@@ -155,13 +155,13 @@ Partial Friend Class SyncWatch
          ' An exception here is only reported. Roots after the failing one are not started.
          AssertDebugNotify(ex)
       Finally
-         cSPI.SPIExit(Tag)
+         cSPI.SPIExit(EnterId)
       End Try
    End Sub
    Private Sub SaveQueuedJrnlItems()
-      Dim Tag As Integer = 0
+      Dim EnterId As Integer = 0
       Try
-         Tag = cSPI.SPIEnter("SyncWatch.SaveQueuedJrnlItems")
+         EnterId = cSPI.SPIEnter("SyncWatch.SaveQueuedJrnlItems")
          Dim NextWorkItem As DateTime
          Dim JrnlWork As SPIFileIOShared.FileTaskRequest
          Do
@@ -198,7 +198,7 @@ Partial Friend Class SyncWatch
          SPI_AssertErrAttach(ex)
          Throw
       Finally
-         cSPI.SPIExit(Tag)
+         cSPI.SPIExit(EnterId)
       End Try
    End Sub
 
@@ -231,9 +231,9 @@ Partial Friend Class SyncWatch
          ' NextCheck moves forward before any work is tried, so a failed trim is not retried until
          ' the next check.
          NextCheck = Date.UtcNow.AddDays(1)
-         Dim Tag As Integer = 0
+         Dim EnterId As Integer = 0
          Try
-            Tag = cSPI.SPIEnter("SyncWatch." & Reflection.MethodBase.GetCurrentMethod.Name)
+            EnterId = cSPI.SPIEnter("SyncWatch." & Reflection.MethodBase.GetCurrentMethod.Name)
             Using DBContext = cSyncDBAccess.CreateDBContext
                'Trim rootpaths which havent responded with a pathlisting for more than 8 days
                'Get the only one to trim
@@ -290,7 +290,7 @@ Partial Friend Class SyncWatch
          Catch ex As Exception
             SPI_AssertNotify(ex)
          Finally
-            cSPI.SPIExit(Tag)
+            cSPI.SPIExit(EnterId)
          End Try
       End If
    End Sub
