@@ -27,7 +27,7 @@ Partial Module SyncFiles
         Dim ttlEfficiency As Single
         Dim iErr As Integer
         Dim iWarn As Integer
-        Dim CopyGehinaQueued As Boolean = False
+        Dim CopyFileQueued As Boolean = False
         Dim OpenRetries As Integer = 1
         Dim FileRetries As Integer = 1
         Dim CopyFromReadFail As Boolean = False
@@ -542,7 +542,7 @@ Partial Module SyncFiles
                                     ' ModifyItem share it. It also makes the follow-up block after
                                     ' the loop skip queuing a RemoveItem.
                                     ftRequest.FileAction = FileTaskRequest.ActionRequests.CopyFile
-                                    CopyGehinaQueued = True
+                                    CopyFileQueued = True
                                 End If
                             End If
 
@@ -1099,7 +1099,7 @@ Partial Module SyncFiles
                            CP.ActionResult = ActionPath.ActionResults.SkippedDueToError OrElse
                         (CP.IsSourcePath AndAlso (CP.OpenFlags And SPIFileRequest.SPI_File_Request_Flags.dwFlagsAndAttributes_SPI_FILE_FLAG_NO_OPLOCK) <> 0) Then
                         ftRequest.FileAction = FileTaskRequest.ActionRequests.CopyFile
-                        CopyGehinaQueued = True
+                        CopyFileQueued = True
                         Exit For
                     End If
                 Next
@@ -1230,7 +1230,7 @@ Partial Module SyncFiles
                             CP.IsSourcePath Then
                         ' The ModifyItem was turned into a full copy because the source was opened
                         ' with NO_OPLOCK, so that is logged as a warning.
-                        If CopyGehinaQueued AndAlso (CP.OpenFlags And
+                        If CopyFileQueued AndAlso (CP.OpenFlags And
                                 SPIFileRequest.SPI_File_Request_Flags.dwFlagsAndAttributes_SPI_FILE_FLAG_NO_OPLOCK) <> 0 Then
                             Dim CPRP As RootPathItem = RootPathItem.s_RootPathFromRootIndex(CP.RootIndex)
                             cSyncCommon.LogEvent _
@@ -1286,7 +1286,7 @@ Partial Module SyncFiles
             ' PrismProtection requests never get a retry scan, checkpoint or node disposal here.
             If ttlRetryTime <> SPIBase.DBDateZero AndAlso (ftRequest.Flags And FileTaskRequest.RequestFlags.PrismProtection) = 0 Then
 
-                If CopyGehinaQueued Then
+                If CopyFileQueued Then
                     ' ModifyItem is restored only when a retry is scheduled, so the retry scan is
                     ' built from a ModifyItem request. With no retry the request keeps CopyFile
                     ' for the rest of this method.
