@@ -15,7 +15,7 @@ Partial Friend Class SyncWatch
         Const cFunctionName As String = "ProcessIdle"
         Dim lIdx As Integer
         Dim CkptResetTime As Date
-        Dim NumJrnlRequests As Date
+        Dim LowJrnlDate As Date
         Try
             lIdx = cSPI.SPIEnter("SyncWatch." & cFunctionName, EnterExitTraceLevels.Normal)
             SyncFiles.ProcessCompletedFileTasks("")
@@ -33,10 +33,10 @@ Partial Friend Class SyncWatch
                 End If
             Next
             CkptResetTime = Date.UtcNow.AddHours(1)
-            cQueueMgr.JrnlWorkQueueCount(NumJrnlRequests)
-            ' The idle checkpoint update runs only when the next queued scan and NumJrnlRequests
+            cQueueMgr.JrnlWorkQueueCount(LowJrnlDate)
+            ' The idle checkpoint update runs only when the next queued scan and LowJrnlDate
             ' both fall more than an hour after now. Otherwise a normal checkpoint is written.
-            CheckpointChangeJournals((ScanManager.NextQueuedScanDate() > CkptResetTime) AndAlso (NumJrnlRequests > CkptResetTime))
+            CheckpointChangeJournals((ScanManager.NextQueuedScanDate() > CkptResetTime) AndAlso (LowJrnlDate > CkptResetTime))
 
             ' Mark a time in the log when we are going into an idle state 
             cSyncCommon.LogEvent(EventSeverity.SEV_INFO, EventCategory.CAT_NOTIFY, "", Nothing, "", False, "", False, 0, 0, -1, True, True, Nothing, Nothing, 0, "", AlertFilter_FilterTypes.Filter_None)
