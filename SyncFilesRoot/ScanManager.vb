@@ -1568,7 +1568,7 @@ Public Class ScanManager
     ''' <remarks>Throw.  Blocking.</remarks>
     Friend Shared Function RootScanPendingOrActive() As Boolean
         Dim IdxProc As Integer
-        Dim RootPathActiveCount As Boolean = False
+        Dim RootPathActive As Boolean = False
 
         Try
             IdxProc = cSPI.SPIEnter(ModuleName & "." & MethodBase.GetCurrentMethod.Name, EnterExitTraceLevels.LogOnly)
@@ -1576,14 +1576,14 @@ Public Class ScanManager
             Using CDB As SureSyncEntities = Globals.cSyncDBAccess.CreateDBContext()
                 ' The result is true if a full-sub root scan "\" is queued and not parked at
                 ' DBDateSafeMax, for any relation in the job set.
-                RootPathActiveCount = EntityHelper.ExecuteLinqQuery(Function() _
+                RootPathActive = EntityHelper.ExecuteLinqQuery(Function() _
                     (From r In CDB.QueuedScans.AsNoTracking
                      Where Globals.JobSet.RelationIdList.Contains(r.RelationId) AndAlso
                          r.RelativeScanPathKey = "\" AndAlso
                          (r.Flags And CInt(QueuedScan_Flags.qsf_FullSub)) <> 0 AndAlso
                          r.WhenToScan < DBDateSafeMax
                      Select True).FirstOrDefault, "RootScanPendingOrActive")
-                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("RootScanPendingOrActive={0}", RootPathActiveCount), True)
+                If cSPI.cSPILog.LogIsActive Then cSPI.cSPILog.InsertMsg(String.Format("RootScanPendingOrActive={0}", RootPathActive), True)
             End Using
         Catch ex As Exception
             SPI_AssertErrAttach(ex)
@@ -1592,7 +1592,7 @@ Public Class ScanManager
             cSPI.SPIExit(IdxProc)
         End Try
 
-        Return RootPathActiveCount
+        Return RootPathActive
     End Function
 End Class
 End Namespace
