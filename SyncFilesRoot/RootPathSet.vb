@@ -32,7 +32,7 @@ Friend Class RootPathSet
                 m_RelItem = RelationItem
                 CurJobItem = RelationItem
                 SourceRootPathForFile = Nothing
-                Dim bmpMappedMain As Boolean = True
+                Dim LocalConfigNeeded As Boolean = True
                 ' Backup roots are keyed by RootPathId so that main roots can find them through
                 ' BackupRootPathId. Rows flagged Added are excluded here and from the main roots.
                 m_BackupRoots = EntityHelper.ExecuteLinqQuery(Of Dictionary(Of Guid, RootPath))(Function() (From r In cSyncDBCtx.RootPaths.AsNoTracking
@@ -238,7 +238,7 @@ Friend Class RootPathSet
                                 ' configuration. The block after the loop sends it only when no
                                 ' root did.
                                 If .ComService Is ServiceSet.LocalServiceItem Then
-                                    bmpMappedMain = False
+                                    LocalConfigNeeded = False
                                 End If
                             Catch ex As Exception
                                 SPI_AssertErrAttach(ex)
@@ -367,7 +367,7 @@ Friend Class RootPathSet
                     End With
                 Next
                 'For the new engine the local server configuration must be reported to the master
-                If bmpMappedMain Then
+                If LocalConfigNeeded Then
                     SendConfigToAgent(ServiceSet.LocalServiceItem, ServerSet.LocalServer)
                     Dim cFileCred As New SPICredentials
                     If cSPI.ProductCategory = SPIBase.ProductCategories.CloudBackup Then
