@@ -249,13 +249,12 @@ Namespace SyncFilesRoot
                                         .DurationOfLastScan = TimeSpan.Zero
                                     Else
                                         PerformanceMsg &= Environment.NewLine & String.Format("{0:n0} items scanned, duration={1}, for {2}", .NumItemsInLastScan, TimeSpanDisplayShort(.DurationOfLastScan), cPath.Item(False))
-                                        ' ONE_SECOND is used here as an item count of 1000. A
-                                        ' warning needs more than 1000 items, a run longer than 5
+                                        ' A warning needs more than 1000 items, a run longer than 5
                                         ' minutes and under 500 items a minute. For example, 3,000
                                         ' items in 10 minutes is 300 a minute and warns. The
                                         ' division cannot be by zero because TotalMinutes is above
                                         ' 5.
-                                        If (.NumItemsInLastScan + .NumSubfoldersInLastScan) > ONE_SECOND AndAlso .DurationOfLastScan.TotalMinutes > 5 AndAlso ((.NumItemsInLastScan + .NumSubfoldersInLastScan) / .DurationOfLastScan.TotalMinutes) < 500 Then
+                                        If (.NumItemsInLastScan + .NumSubfoldersInLastScan) > 1000 AndAlso .DurationOfLastScan.TotalMinutes > 5 AndAlso ((.NumItemsInLastScan + .NumSubfoldersInLastScan) / .DurationOfLastScan.TotalMinutes) < 500 Then
                                             PerformanceMsg &= Environment.NewLine & String.Format("Machine performance issue: {0:n0} items scanned/minute on {1}", (.NumItemsInLastScan + .NumSubfoldersInLastScan) / .DurationOfLastScan.TotalMinutes, cPath.Item(False))
                                             AlertSeverity = EventSeverity.Warning
                                         End If
