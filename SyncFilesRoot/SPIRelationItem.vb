@@ -1431,9 +1431,9 @@ Friend Class SPIRelationItem
 
         If .Server Is Nothing Then
           If .RootPathParts.IsUNC OrElse .RootPathParts.IsFTP Then
-            Server = ServerSet.AddServer(.Server.ServerName, , , Nothing, MonitorAgent, .RootPathParts.IsFTP())
+            Server = ServerSet.AddServer(.RootPathParts.ServerName, , , Nothing, MonitorAgent, .RootPathParts.IsFTP())
           Else
-            Server = ServerSet.AddServer(.Server.ServerName, MonitorAgent.AgentAccessName, , Nothing, MonitorAgent, .RootPathParts.IsFTP())
+            Server = ServerSet.AddServer(.RootPathParts.ServerName, MonitorAgent.AgentAccessName, , Nothing, MonitorAgent, .RootPathParts.IsFTP())
           End If
           If Server Is Nothing Then Exit Try
         Else
