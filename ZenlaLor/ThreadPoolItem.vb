@@ -582,6 +582,8 @@ SkipForKnownCredentials:
             If m_CurrentImpersonationContext IsNot Nothing Then m_CurrentImpersonationContext = m_CurrentUserIdentity.Impersonate()
 
         Catch ex As Exception
+            ' The thread goes back to its job's identity also when the mapping could not be made.
+            If m_CurrentImpersonationContext IsNot Nothing Then m_CurrentImpersonationContext = m_CurrentUserIdentity.Impersonate()
             MELRADEX_AssertErrAttach(ex)
 
         Finally
