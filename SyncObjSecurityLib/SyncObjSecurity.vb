@@ -44,9 +44,9 @@ Public Class SyncObjSecurity
                 ScheduleId = 0
             End If
             If GroupString Is Nothing Then
-                DomainUserGroup = GetUserGroups() & ","
+                DomainUserGroup = "," & GetUserGroups() & ","
             Else
-                DomainUserGroup = GroupString & ","
+                DomainUserGroup = "," & GroupString & ","
             End If
             If Len(DomainUserGroup) = 0 Then
                 DomainUserGroup = "'<NoGroup>'"
@@ -82,7 +82,7 @@ Public Class SyncObjSecurity
                         GroupName = SecurityRow.GroupName
                     End If
                     SID = SecurityRow.SID.Split("|".ToCharArray)(0)
-                    Dim Match1 As String = String.Format("{0},", SecurityRow.GroupName.ToLower)
+                    Dim Match1 As String = String.Format(",{0},", SecurityRow.GroupName.ToLower)
                     Dim Match2 As String = String.Format("{0}/{{{1}}},", DomainName.ToLower, SID.ToLower)
                     If DomainUserGroup.Contains(Match1) OrElse DomainUserGroup.Contains(Match2) Then
                         With SecurityRow  'use this to reduce the length of statements below
@@ -131,7 +131,7 @@ Public Class SyncObjSecurity
                     GroupName = SecurityRow.GroupName
                 End If
                 SID = SecurityRow.SID.Split("|".ToCharArray)(0)
-                Dim Match1 As String = String.Format("{0},", SecurityRow.GroupName.ToLower)
+                Dim Match1 As String = String.Format(",{0},", SecurityRow.GroupName.ToLower)
                 Dim Match2 As String = String.Format("{0}/{{{1}}},", DomainName.ToLower, SID.ToLower)
                 If DomainUserGroup.Contains(Match1) OrElse DomainUserGroup.Contains(Match2) Then
                     With SecurityRow 'use this to reduce the length of statements below

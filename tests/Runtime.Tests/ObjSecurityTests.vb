@@ -26,4 +26,17 @@ Public Class ObjSecurityTests
             Assert.Equal(PermissionGrantedFlags.None, Security.EffectiveRights(0, 5, 0, Rows, False, "other/{s-1-5-21-1}"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EffectiveRights_GroupNameMatchesWholeEntriesOnly()
+        Init()
+        Dim Common As New SyncCommon(cMELRADEX, False, NewDBAccess(NewModelDatabase()))
+        Using Security As New SyncObjSecurity(cMELRADEX, Common)
+            Dim Rows As New SyncDBLib.DBTables.SecurityDataTable
+            Rows.AddSecurityRow(Date.UtcNow, "t", 0, 0, "SALES/Managers", Permissions_.FullControl, 0, 7, 1, "S-1-5-21-9-513|x")
+            ' A group of the same name in the domain BIGSALES is another group.
+            Assert.Equal(PermissionGrantedFlags.None, Security.EffectiveRights(0, 7, 0, Rows, False, "bigsales/user,bigsales/managers"))
+            Assert.Equal(CType(MELRADEXCommon.SPI_CONST_ENABLE_ALL_RIGHTS, PermissionGrantedFlags), Security.EffectiveRights(0, 7, 0, Rows, False, "sales/user,sales/managers"))
+        End Using
+    End Sub
 End Class
