@@ -1222,16 +1222,16 @@ namespace ValnoVel
 		/// Removes the password from the string passed to it.
 		private string RemovePasswordFromString(string debugStr)
 		{
-			// Cuts from "-passwd " up to the next space after its value. For example, -host "h"
-			// -passwd "pw" -mode UDP becomes -host "h"  -mode UDP, keeping both the space before
-			// -passwd and the space after the value. The search for the end starts one character
-			// past the value's first character, which is the opening quote that EscapeArgument
-			// adds. The string comes back unchanged if "-passwd " is absent or no space follows
-			// the value.
+			// Cuts "-passwd " and the value as GenerateParameters writes it (quoted by
+			// EscapeArgument), so a value holding spaces or quotes goes whole. For example, -host "h"
+			// -passwd "p w" -mode UDP becomes -host "h"  -mode UDP, keeping both the space before
+			// -passwd and the space after the value. The string comes back unchanged if that
+			// text is absent.
 			if (debugStr.Equals(""))
 				return debugStr;
-			int iPasswd = debugStr.IndexOf("-passwd ");
-			int iEnd = debugStr.IndexOf(' ', iPasswd + ("-passwd ".Length) + 1);
+			string passwd = "-passwd " + EscapeArgument(Password);
+			int iPasswd = debugStr.IndexOf(passwd);
+			int iEnd = iPasswd + passwd.Length;
 			if (iPasswd > 0 && iEnd > iPasswd)
 			{
 				string s1 = debugStr.Substring(0, iPasswd);

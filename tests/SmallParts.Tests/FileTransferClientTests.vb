@@ -70,4 +70,48 @@ Public Class FileTransferRunTests
         Assert.False(hook.TransferComplete)
         Assert.StartsWith("Java was not detected", hook.ErrorMessage)
     End Sub
+
+    ''' <summary>
+    ''' Runs c in debug mode with a stand-in client (a script named java, first on the search path)
+    ''' that reports SUCCESS and ends a second later; returns once the run's debug log is written, with its text.
+    ''' </summary>
+    Private Shared Function RunWithStandInClient(c As FCClient, hook As TransferHook) As String
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "fcclient-" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "logs"))
+        Dim java = IO.Path.Combine(dir, "java")
+        IO.File.WriteAllText(java, "#!/bin/sh" & vbLf & "echo SUCCESS" & vbLf & "sleep 1" & vbLf)
+        Diagnostics.Process.Start("chmod", "+x " & java).WaitForExit()
+        c.Debug = True
+        c.LogLocation = IO.Path.Combine(dir, "logs")
+        ' The client starts in the folder of the assembly's code base read as a Windows path: here a
+        ' path relative to the current folder, made for the run when it is missing.
+        Dim codeBase = GetType(FCClient).Assembly.CodeBase.Replace("file:///", String.Empty)
+        Dim top = IO.Path.GetFullPath(codeBase.Split("/"c)(0))
+        Dim madeTop = Not IO.Directory.Exists(top)
+        IO.Directory.CreateDirectory(New IO.FileInfo(codeBase).DirectoryName)
+        Dim path = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", dir & IO.Path.PathSeparator & path)
+        Dim logs As String() = {}
+        Try
+            c.Upload(hook)
+            Dim until = Date.Now.AddSeconds(20)
+            Do While logs.Length = 0 AndAlso Date.Now < until
+                Threading.Thread.Sleep(50)
+                logs = IO.Directory.GetFiles(dir, "*fcapi*", IO.SearchOption.AllDirectories)
+            Loop
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+            If madeTop Then IO.Directory.Delete(top, True)
+        End Try
+        Threading.Thread.Sleep(200)
+        Return IO.File.ReadAllText(logs.Single())
+    End Function
+
+    <Fact>
+    Public Sub DebugLog_LeavesOutAPasswordWithASpace()
+        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user", .Password = "secret word"}
+        Dim log = RunWithStandInClient(c, New TransferHook())
+        Assert.Contains("-host ""files.example""", log)
+        Assert.DoesNotContain("word", log)
+    End Sub
 End Class
