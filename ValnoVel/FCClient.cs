@@ -1201,7 +1201,10 @@ namespace ValnoVel
 						str += output;
 					}
 					proc.Dispose();
-					Transfer._ErrorCode = 88;
+					// A run that ended with no code and no completion gets 88, so that the caller,
+					// which polls for a nonzero code, stops; a code already set or a success stays.
+					if (Transfer.ErrorCode == 0 && !Transfer.TransferComplete)
+						Transfer._ErrorCode = 88;
 				}
 
 				if (Debug == true)

@@ -114,4 +114,14 @@ Public Class FileTransferRunTests
         Assert.Contains("-host ""files.example""", log)
         Assert.DoesNotContain("word", log)
     End Sub
+
+    <Fact>
+    Public Sub SuccessfulRun_KeepsErrorCodeZero()
+        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
+        Dim hook As New TransferHook()
+        RunWithStandInClient(c, hook)
+        Assert.True(hook.TransferComplete)
+        Assert.False(hook.TransferError)
+        Assert.Equal(0, hook.ErrorCode)
+    End Sub
 End Class
