@@ -443,10 +443,10 @@ skipemit:
 
                 ' In a hub system, clear these flags as only the hubs care about these and so that we don't forward this info.
                 If cMELRADEX.IsMFT Then
-                    .StatusChange = (.StatusChange And (Not PublisherInfo.StatusChangeFlags.JobStatisticsL))
+                    .StatusChange = (.StatusChange And (Not PublisherInfo.StatusChangeFlags.JobStatistics))
                     .JobStatistics = Nothing
                 Else
-                    .StatusChange = (.StatusChange And (Not PublisherInfo.StatusChangeFlags.JobStatistics))
+                    .StatusChange = (.StatusChange And (Not PublisherInfo.StatusChangeFlags.JobStatisticsL))
                     .JobStatisticsL = Nothing
                 End If
                 If (.StatusChange And PublisherInfo.StatusChangeFlags.FileActionStatuses) <> PublisherInfo.StatusChangeFlags.None Then
