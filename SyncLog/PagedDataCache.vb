@@ -400,7 +400,7 @@ Friend Class MELRADEXJobLogDataRetriever
                     m_CurReaderPos += 1
                     ' Rows before the requested boundary are read and discarded, because the Jet
                     ' query has no paging of its own.
-                    If (m_CurReaderPos >= lowerPageBoundary) Then
+                    If (m_CurReaderPos > lowerPageBoundary) Then
                         'Start at requested row #
                         rowsLeftToRetrieve -= 1
                         Dim cols(m_jetReader.VisibleFieldCount - 1) As Object
