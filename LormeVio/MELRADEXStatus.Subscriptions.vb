@@ -322,7 +322,7 @@ Partial Public Class MELRADEXStatus
                         .Flags = PublisherInfo.Flags
 
                         If PublisherInfo.JobStatistics IsNot Nothing _
-                            AndAlso (PublisherInfo.StatusChange And PublisherInfo.StatusChangeFlags.ObjectCountChange) <> 0 Then
+                            AndAlso (PublisherInfo.StatusChange And PublisherInfo.StatusChangeFlags.JobStatistics) <> 0 Then
                             .JobStatistics = PublisherInfo.JobStatistics
                         End If
 
