@@ -28,10 +28,10 @@ namespace SyncFilesRoot
 		private static LinkedList< QueuedScanWrapper > s_ReadyScans = new LinkedList< QueuedScanWrapper >();
 		private static LinkedList< QueuedScanWrapper > s_DelayedScans = new LinkedList< QueuedScanWrapper >();
 		/// <summary>
-		/// Holds one entry per path across the ready, delayed and busy states. This is what
-		/// enforces a single queued scan per path.
+		/// Holds one entry per relation and path across the ready, delayed and busy states. This
+		/// is what enforces a single queued scan per path of a relation.
 		/// </summary>
-		private static Dictionary< string, QueuedScanWrapper > s_ScansByPath = new Dictionary< string, QueuedScanWrapper >( StringComparer.Ordinal );
+		private static Dictionary< Tuple< int, string >, QueuedScanWrapper > s_ScansByPath = new Dictionary< Tuple< int, string >, QueuedScanWrapper >();
 		private static HashSet<string> s_CompletedTrialScanKeys = new HashSet<string>();
 		private static Dictionary< Guid, QueuedScanWrapper > s_BusyScans = new Dictionary< Guid, QueuedScanWrapper >();
 
@@ -202,7 +202,7 @@ namespace SyncFilesRoot
 					ScanWrapper.InDelayedList = false;
 					// The path entry is removed first because AddScanToReadyQueue re-adds it.
 					// Without this step the scan would be treated as a duplicate of itself.
-					s_ScansByPath.Remove( ScanItem.RelativeScanPath );
+					s_ScansByPath.Remove( Tuple.Create( ScanItem.RelationId, ScanItem.RelativeScanPath ) );
 
 					// A dated delayed scan was counted when it was first queued. Its count is
 					// undone here because AddScanToReadyQueue counts it again.
@@ -331,7 +331,7 @@ namespace SyncFilesRoot
 
 						s_BusyScans.Remove( ScanWrapper.ScanEntity.QueuedScanId );
 						ScanWrapper.IsBusy = false;
-						s_ScansByPath.Remove( ScanWrapper.ScanEntity.RelativeScanPath );
+						s_ScansByPath.Remove( Tuple.Create( ScanWrapper.ScanEntity.RelationId, ScanWrapper.ScanEntity.RelativeScanPath ) );
 
 						// The duplicate was busy, so it already sits in no ready or delayed list.
 						// Removing it from the busy set and the path map is enough in memory.
@@ -493,7 +493,7 @@ namespace SyncFilesRoot
 
 				// The matching keys are copied to a list because s_ScansByPath is changed inside
 				// the loop.
-				foreach ( string RelPath in s_ScansByPath.Keys.Where( s => s.StartsWith( ScanPathUpper ) ).ToList() )
+				foreach ( Tuple< int, string > RelPath in s_ScansByPath.Keys.Where( s => s.Item2.StartsWith( ScanPathUpper ) ).ToList() )
 				{
 					QueuedScanWrapper ScanWrapper = s_ScansByPath[ RelPath ];
 					if ( ScanWrapper.IsBusy ) continue;
@@ -607,7 +607,7 @@ namespace SyncFilesRoot
 				s_BusyScans.Remove( QueuedScanId );
 				ScanWrapper.IsBusy = false;
 
-				s_ScansByPath.Remove( ScanWrapper.ScanEntity.RelativeScanPath );
+				s_ScansByPath.Remove( Tuple.Create( ScanWrapper.ScanEntity.RelationId, ScanWrapper.ScanEntity.RelativeScanPath ) );
 
 				// The counters are undone here because every requeue below goes through
 				// AddScanToReadyQueue, which counts the scan again.
@@ -822,7 +822,7 @@ namespace SyncFilesRoot
 
 				// Keys are compared ordinally, so the path is upper-cased to match keys stored in
 				// upper case. Parked and thinning scans do not count as retries.
-				if ( !s_ScansByPath.TryGetValue( SubfolderPath.ToUpperInvariant(), out ScanWrapper ) ) return false;
+				if ( !s_ScansByPath.TryGetValue( Tuple.Create( RelId, SubfolderPath.ToUpperInvariant() ), out ScanWrapper ) ) return false;
 
 				QueuedScan ScanItem = ScanWrapper.ScanEntity;
 				return ScanItem.WhenToScan != SPIBase.DBDateSafeMax &&
@@ -967,9 +967,9 @@ namespace SyncFilesRoot
 		/// <summary>
 		/// Keeps the ready queue sorted by WhenToScan, and returns false when the scan is not
 		/// queued: it belongs to a completed trial run key, or it was merged into an existing entry
-		/// for the same path. When AlreadyInDB is true and the scan is merged, this method deletes
-		/// the incoming row itself, so callers must only insert into the database when it returns
-		/// true.
+		/// for the same relation and path. When AlreadyInDB is true and the scan is merged, this
+		/// method deletes the incoming row itself, so callers must only insert into the database
+		/// when it returns true.
 		/// </summary>
 		private static bool AddScanToReadyQueue( QueuedScan ScanItem, bool FavorEnd, bool AlreadyInDB )
 		{
@@ -997,7 +997,7 @@ namespace SyncFilesRoot
 
 			QueuedScanWrapper ScanWrapper = new QueuedScanWrapper();
 			ScanWrapper.ScanEntity = ScanItem;
-			s_ScansByPath.Add(ScanWrapper.ScanEntity.RelativeScanPath, ScanWrapper);
+			s_ScansByPath.Add(Tuple.Create(ScanWrapper.ScanEntity.RelationId, ScanWrapper.ScanEntity.RelativeScanPath), ScanWrapper);
 
 			string ScanListName = "s_ReadyScans";
 
@@ -1136,15 +1136,15 @@ namespace SyncFilesRoot
 		}
 		
 		/// <summary>
-		/// Merges a new scan into an existing one with the same RelativeScanPath. Returning true
-		/// means the new scan was absorbed and must not be queued. Returning false means either no
-		/// scan exists for the path, or a delayed or busy one was dropped so that the new scan
-		/// replaces it.
+		/// Merges a new scan into an existing one of the same relation with the same
+		/// RelativeScanPath. Returning true means the new scan was absorbed and must not be queued.
+		/// Returning false means either no scan exists for the path, or a delayed or busy one was
+		/// dropped so that the new scan replaces it.
 		/// </summary>
 		private static bool UpdateAnyExistingScan( QueuedScan NewQueuedScan )
 		{
 			QueuedScanWrapper ScanWrapper = null;
-			if ( !s_ScansByPath.TryGetValue(NewQueuedScan.RelativeScanPath, out ScanWrapper) ) return false;
+			if ( !s_ScansByPath.TryGetValue(Tuple.Create(NewQueuedScan.RelationId, NewQueuedScan.RelativeScanPath), out ScanWrapper) ) return false;
 
 			QueuedScan FoundQueuedScan = ScanWrapper.ScanEntity;
 			if ( SPIBaseSource.cSPI.cSPILog.LogIsActive )
@@ -1178,7 +1178,7 @@ namespace SyncFilesRoot
 					ScanWrapper.IsBusy = false;
 				}
 
-				s_ScansByPath.Remove( NewQueuedScan.RelativeScanPath );
+				s_ScansByPath.Remove( Tuple.Create( NewQueuedScan.RelationId, NewQueuedScan.RelativeScanPath ) );
 
 				// Scans with WhenToScan at DBDateSafeMax were never counted when they were queued,
 				// so they must not be uncounted here either, or the counters would go negative.
