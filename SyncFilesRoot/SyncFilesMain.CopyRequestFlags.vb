@@ -316,7 +316,7 @@ Namespace SyncFilesRoot
                            CBool(SourceFileActn.OpenFlags And SPIFileRequest.SPI_File_Request_Flags.SPI_Open_Encrypted) AndAlso Not _
                            SourceFileActn.IsFTP AndAlso Not CBool(.Flags And SPIFileRequest2.SPI_File_Request_Flags2.File_Request2_IsLargeFile) AndAlso
                         Right(Request.PrimaryFileName, 4).ToUpperInvariant() <> ".MDB" AndAlso
-                        Right(Request.PrimaryFileName, 5).ToUpperInvariant() <> ".ACCDB" Then
+                        Right(Request.PrimaryFileName, 6).ToUpperInvariant() <> ".ACCDB" Then
                             .Flags = .Flags Or SPIFileRequest2.SPI_File_Request_Flags2.File_Request2_AttribsNoSecurity
                         End If
 
