@@ -178,9 +178,11 @@ Namespace SyncFilesRoot
                                 ' The item is missing in this root.
                                 RootHasModDateDiffs = True
                             End If
-                            ' KnownFileNewFile is cleared when the trigger root's item was
-                            ' modified or created after the volume's last journal event.
+                            ' KnownFileNewFile is set when the trigger root holds the file that
+                            ' the trigger names, and cleared when that item was modified or
+                            ' created after the volume's last journal event.
                             If TriggerRoot IsNot Nothing AndAlso R Is TriggerRoot Then
+                                KnownFileNewFile = R.RootFileHist.ModificationDate <> DBDateZero AndAlso String.Equals(ActnFileName, TriggerRequest.PrimaryFileName, StringComparison.InvariantCultureIgnoreCase)
                                 If KnownFileNewFile AndAlso Not CurJobItem.SavesHistory Then
                                     Dim TriggerVolume As VolumeInfo = TriggerRoot.Volume
                                     If TriggerVolume IsNot Nothing Then
