@@ -485,14 +485,15 @@ Partial Public Class FileIOService
                     If Request Is Nothing Then m_ReceviedRequestAvailable.Reset()
                 End SyncLock
 
-                ' Pending job ids are cleared under the UNC connection mutex. The list is
-                ' copied first so the HashSet is not changed while it is being enumerated.
+                ' Pending job ids are cleared, and their UNC connections released, under the UNC
+                ' connection mutex. The list is copied first so the HashSet is not changed while it
+                ' is being enumerated.
                 If m_JobIdsToReleaseUNCConnections.Count > 0 Then
                     Using New MELRADEXMutexWait(m_LockUNCPathConnections)
                         Dim JobIdsList As New List(Of Guid)(m_JobIdsToReleaseUNCConnections)
                         For Each JobId As Guid In JobIdsList
                             m_JobIdsToReleaseUNCConnections.Remove(JobId)
-
+                            ReleaseUNCConnections(JobId)
                         Next
                     End Using
                 End If

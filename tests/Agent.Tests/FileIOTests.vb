@@ -241,6 +241,23 @@ Public Class FileIOTests
         Assert.Contains("NOCONFIGHOST", Result.Message)
     End Sub
 
+    <Fact>
+    Public Sub JobQueuedForUNCReleaseIsDroppedFromItsConnectionsAtTheNextRequest()
+        ' A share connection of this job as ConnectToPath records it, and the job queued for the release of its connections.
+        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
+            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
+        Dim FileIOService As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim Field = Function(Name As String) ServiceType.GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(FileIOService)
+        Dim Connection As Object = Activator.CreateInstance(ServiceType.GetNestedType("UNCPathConnection", Reflection.BindingFlags.NonPublic))
+        Connection.GetType.GetProperty("PathKey").SetValue(Connection, "\\NOSERVER\SHARE")
+        CType(Connection.GetType.GetProperty("JobIds").GetValue(Connection), HashSet(Of Guid)).Add(m_Client.JobId)
+        Dim Connections = CType(Field("m_UNCPathConnections"), IDictionary)
+        Connections.Add("\\NOSERVER\SHARE", Connection)
+        CType(Field("m_JobIdsToReleaseUNCConnections"), HashSet(Of Guid)).Add(m_Client.JobId)
+        Done(Send(FileTaskRequest.ActionRequests.Create_File_Dest, -1, "made", True, NewPath(0, NewFolder("work"), "made", False)))
+        Assert.False(Connections.Contains("\\NOSERVER\SHARE"))
+    End Sub
+
     ' The Agent tests' FTP server (ftp/start-ftp.sh, which .ci/run starts): its one login, and the folder it serves.
     Private Const FtpPort As Integer = 2121
     Private Shared ReadOnly FtpRoot As String = If(Environment.GetEnvironmentVariable("AGENT_FTP_ROOT"), "/tmp/Agent.ftp")
