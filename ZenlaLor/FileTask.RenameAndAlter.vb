@@ -466,8 +466,9 @@ Partial Friend Class FileTask
                     'Change the file times if needed.
                     If (m_CurActionPath.SuperOpenParams.NewCreateDate <> #1/1/1900#) OrElse
                        (m_CurActionPath.SuperOpenParams.CurModificationDate <> m_CurActionPath.SuperOpenParams.NewModificationDate) Then
-                        ' A FileIOItem is created here for each path that needs a time change; the
-                        ' Finally disposes the one held when the loop ends.
+                        ' A FileIOItem is created here for each path that needs a time change, after
+                        ' the previous path's is disposed; the Finally disposes the one held when the loop ends.
+                        FileIOItem.DisposeFileIOClass(ioItem)
                         ioItem = FileIOItem.CreateFileIOItem(JobState, m_TaskId, DataBlockSize)
                         Dim er As Integer = ioItem.SetFileTimes(ObjectPathInfo, m_CurActionPath.SuperOpenParams)
                         If er <> 0 Then
@@ -500,7 +501,7 @@ Partial Friend Class FileTask
             CreateTaskException(ex) 'Handles logging the error.
 
         Finally
-            If ioItem IsNot Nothing Then ioItem.Dispose() : ioItem = Nothing
+            FileIOItem.DisposeFileIOClass(ioItem)
 
             cSPI.SPI_RoutinePop(intEntryID)
 

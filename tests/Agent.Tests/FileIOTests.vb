@@ -209,6 +209,32 @@ Public Class FileIOTests
         Assert.False(File.Exists(Path.Combine(Folder, "two.txt")))
     End Sub
 
+    <Fact>
+    Public Sub AlterOfSeveralFilesTimesSetsEachAndKeepsNoFileItem()
+        Dim Folder = NewFolder("alter")
+        Dim Stamp As New Date(2019, 3, 4, 5, 6, 7, DateTimeKind.Utc)
+        Dim Names = {"one.txt", "two.txt", "three.txt"}
+        Dim Paths As New List(Of ActionPath)
+        For Each Name In Names
+            File.WriteAllText(Path.Combine(Folder, Name), Name)
+            Dim AlterPath = NewPath(Paths.Count, Folder, Name, False)
+            AlterPath.SuperOpenParams.NewModificationDate = Stamp
+            Paths.Add(AlterPath)
+        Next
+        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
+            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
+        Dim FileIOService As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Dim JobState As Object = CType(ServiceType.GetField("m_JobStates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(FileIOService), IDictionary)(m_Client.JobId)
+        Dim ItemsBefore As Integer = CInt(JobState.NumActiveFileIOClasses)
+
+        Done(Send(FileTaskRequest.ActionRequests.Alter_File_Dest, -1, Names(0), False, Paths.ToArray))
+        For Each Name In Names
+            Assert.Equal(Stamp, File.GetLastWriteTimeUtc(Path.Combine(Folder, Name)))
+        Next
+        ' The file item that each path's times were set through is released with the request.
+        Assert.Equal(ItemsBefore, CInt(JobState.NumActiveFileIOClasses))
+    End Sub
+
     ''' <summary>A request the service completed without an error of its own or of a path (events at most informational).</summary>
     Private Shared Sub Done(Request As FileTaskRequest)
         Assert.True(Request.ex Is Nothing, If(Request.ex Is Nothing, "", Request.ex.ToString))
