@@ -1206,7 +1206,10 @@ ReturnList:
       m_ActivityCheckEvent.Reset()
       Do
         If m_ActivityCheckEvent.WaitOne(10000) OrElse m_RestoreObj.AsyncStatus.ExecutionStatus = Smo.ExecutionStatus.Succeeded Then
-          Exit Do
+          ' The Complete handler can end the wait before SMO records the outcome, so the restore's
+          ' end is awaited and a failure goes on to the check below.
+          m_RestoreObj.Wait()
+          If m_RestoreObj.AsyncStatus.ExecutionStatus <> Smo.ExecutionStatus.Failed Then Exit Do
         End If
         If m_RestoreObj.AsyncStatus.ExecutionStatus = Smo.ExecutionStatus.Failed Then
           Throw m_RestoreObj.AsyncStatus.LastException
