@@ -963,7 +963,10 @@ ReturnList:
           ' seconds. Reset runs after the async start, so a Complete raised in between is cleared,
           ' and the Succeeded status check then ends the loop on the next poll.
           If m_ActivityCheckEvent.WaitOne(10000) OrElse m_BackupObj.AsyncStatus.ExecutionStatus = Smo.ExecutionStatus.Succeeded Then
-            Exit Do
+            ' The Complete handler can end the wait before SMO records the outcome, so the
+            ' backup's end is awaited and a failure goes on to the check below.
+            m_BackupObj.Wait()
+            If m_BackupObj.AsyncStatus.ExecutionStatus <> Smo.ExecutionStatus.Failed Then Exit Do
           End If
           ' A failed backup surfaces here as the exception SMO recorded, and DoBackup rethrows it
           ' to the caller.
