@@ -1678,7 +1678,10 @@ ReturnList:
       m_ActivityCheckEvent.Reset()
       Do
         If m_ActivityCheckEvent.WaitOne(10000) OrElse rst.AsyncStatus.ExecutionStatus = Smo.ExecutionStatus.Succeeded Then
-          Exit Do
+          ' The Complete handler can end the wait before SMO records the outcome, so the
+          ' verify's end is awaited and a failure goes on to the check below.
+          rst.Wait()
+          If rst.AsyncStatus.ExecutionStatus <> Smo.ExecutionStatus.Failed Then Exit Do
         End If
         If rst.AsyncStatus.ExecutionStatus = Smo.ExecutionStatus.Failed Then
           Throw rst.AsyncStatus.LastException
