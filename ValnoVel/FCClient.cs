@@ -918,11 +918,12 @@ namespace ValnoVel
 				// Redirecting standard output requires UseShellExecute to be false, which
 				// overrides the earlier assignment.
 				this.procInfo.UseShellExecute = false;
+				Process proc;
 				try
 				{
-					// proc is an instance field, so starting a second transfer on the same client
-					// replaces the process that StopTransfer acts on.
-					proc = Process.Start(this.procInfo);
+					// This thread keeps its own process in proc; the field holds the most recently
+					// started one, which StopTransfer acts on.
+					this.proc = proc = Process.Start(this.procInfo);
 				}
 				catch (System.ComponentModel.Win32Exception)
 				{

@@ -124,4 +124,42 @@ Public Class FileTransferRunTests
         Assert.False(hook.TransferError)
         Assert.Equal(0, hook.ErrorCode)
     End Sub
+
+    ''' <summary>
+    ''' Two runs on one client, the second started while the first runs: a stand-in client (java)
+    ''' reports SUCCESS, then ends with code 1 a second later on its first run and with code 2 at
+    ''' once on the next. Each run reports its own client's code.
+    ''' </summary>
+    <Fact>
+    Public Sub TwoRunsOnOneClient_EachReportsItsOwnClient()
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "fcclient-" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim java = IO.Path.Combine(dir, "java")
+        IO.File.WriteAllText(java, "#!/bin/sh" & vbLf & "echo SUCCESS" & vbLf & "[ -e ""$0.ran"" ] && exit 2" & vbLf & "touch ""$0.ran""" & vbLf & "sleep 1" & vbLf & "exit 1" & vbLf)
+        Diagnostics.Process.Start("chmod", "+x " & java).WaitForExit()
+        Dim codeBase = GetType(FCClient).Assembly.CodeBase.Replace("file:///", String.Empty)
+        Dim top = IO.Path.GetFullPath(codeBase.Split("/"c)(0))
+        Dim madeTop = Not IO.Directory.Exists(top)
+        IO.Directory.CreateDirectory(New IO.FileInfo(codeBase).DirectoryName)
+        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
+        Dim first As New TransferHook(), second As New TransferHook()
+        Dim path = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", dir & IO.Path.PathSeparator & path)
+        Try
+            c.Upload(first)
+            Dim until = Date.Now.AddSeconds(20)
+            Do Until first.TransferComplete OrElse Date.Now > until
+                Threading.Thread.Sleep(20)
+            Loop
+            c.Upload(second)
+            Do Until (first.ErrorCode <> 0 AndAlso second.ErrorCode <> 0) OrElse Date.Now > until
+                Threading.Thread.Sleep(50)
+            Loop
+        Finally
+            Environment.SetEnvironmentVariable("PATH", path)
+            If madeTop Then IO.Directory.Delete(top, True)
+        End Try
+        Assert.Equal(1, first.ErrorCode)
+        Assert.Equal(2, second.ErrorCode)
+    End Sub
 End Class
