@@ -17,6 +17,7 @@ Public Class SyncObjSecurity
         Static LastScheduleId As Int32
         Static LastRelationId As Int32
         Static LastFolderId As Int32
+        Static LastInherit As Boolean
 
         Static LastPermissionsGranted As PelneVex.MELRADEXEnums.PermissionGrantedFlags
         Dim PermissionsGranted As PelneVex.MELRADEXEnums.PermissionGrantedFlags
@@ -53,7 +54,7 @@ Public Class SyncObjSecurity
             End If
             DomainUserGroup = DomainUserGroup.ToLower
             m_LockSecurity.WaitOne()
-            If DomainUserGroup = LastGroupString AndAlso RelationId = LastRelationId AndAlso ScheduleId = LastScheduleId AndAlso FolderId = LastFolderId AndAlso LastPermissionsGranted <> 0 Then
+            If DomainUserGroup = LastGroupString AndAlso RelationId = LastRelationId AndAlso ScheduleId = LastScheduleId AndAlso FolderId = LastFolderId AndAlso Inherit = LastInherit AndAlso LastPermissionsGranted <> 0 Then
                 EffectiveRights = LastPermissionsGranted
                 Exit Function
             End If
@@ -61,6 +62,7 @@ Public Class SyncObjSecurity
             LastFolderId = FolderId
             LastScheduleId = ScheduleId
             LastRelationId = RelationId
+            LastInherit = Inherit
             DV = New DataView(SecurityTbl)
             If Inherit AndAlso (ScheduleId <> 0 OrElse RelationId <> 0) Then
                 '-- we are accesing a child with relation or schedule ID.

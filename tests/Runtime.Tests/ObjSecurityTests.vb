@@ -39,4 +39,18 @@ Public Class ObjSecurityTests
             Assert.Equal(CType(MELRADEXCommon.SPI_CONST_ENABLE_ALL_RIGHTS, PermissionGrantedFlags), Security.EffectiveRights(0, 7, 0, Rows, False, "sales/user,sales/managers"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub EffectiveRights_InheritTakesTheFolderRowsOnARepeatedCall()
+        Init()
+        Dim Common As New SyncCommon(cMELRADEX, False, NewDBAccess(NewModelDatabase()))
+        Using Security As New SyncObjSecurity(cMELRADEX, Common)
+            Dim Rows As New SyncDBLib.DBTables.SecurityDataTable
+            ' Folder 4 lets the group read; schedule 8 lets it write.
+            Rows.AddSecurityRow(Date.UtcNow, "t", 4, 0, "SALES/Managers", Permissions_.Read, 0, 0, 1, "S-1-5-21-9-513|x")
+            Rows.AddSecurityRow(Date.UtcNow, "t", 0, 0, "SALES/Managers", Permissions_.Write, 0, 8, 2, "S-1-5-21-9-513|x")
+            Assert.Equal(PermissionGrantedFlags.Write, Security.EffectiveRights(4, 8, 0, Rows, False, "sales/managers"))
+            Assert.Equal(PermissionGrantedFlags.Read Or PermissionGrantedFlags.Write, Security.EffectiveRights(4, 8, 0, Rows, True, "sales/managers"))
+        End Using
+    End Sub
 End Class
