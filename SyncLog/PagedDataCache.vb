@@ -341,7 +341,7 @@ Friend Class MELRADEXJobLogDataRetriever
     Public Function SupplyPageOfData(lowerPageBoundary As Integer, rowsPerPage As Integer) As DataTable Implements IDataPageRetriever.SupplyPageOfData
         Dim sql As String
         Dim RoutineId As Integer
-        Dim dtJobLog As DataTable = Nothing
+        Dim dtJobLog As DataTable = New DBTables.JobLogDataTable()
         Try
             RoutineId = cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".SupplyPageOfData", -2)
 
@@ -433,7 +433,7 @@ Friend Class MELRADEXJobLogDataRetriever
             cMELRADEX.MELRADEX_RoutinePop(RoutineId)
         End Try
 
-        ' This returns Nothing when any step throws. The exception is reported, not rethrown.
+        ' This returns an empty page when any step throws. The exception is reported, not rethrown.
         Return dtJobLog
     End Function
 

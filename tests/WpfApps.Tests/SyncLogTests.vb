@@ -83,4 +83,22 @@ Public Class SyncLogTests
             Assert.Equal(16, CInt(page.Rows(9)("EventNum")))
         End Using
     End Sub
+
+    ''' <summary>A database that cannot give the log's pages (it has no JobLog table): the error is
+    ''' reported and the page comes back empty, so a cache over it starts.</summary>
+    <Fact>
+    Public Sub APageThatTheDatabaseCannotGive_ComesBackEmpty()
+        Using ado = NewDatabase()
+            SetGlobal(Program, "SyncLog.Globals", "cAdoNet", ado)
+            SetGlobal(Program, "SyncLog.Globals", "g_WPFThemes", New GalbeTec.WPFTheme(MELRADEXCommonSource.cMELRADEX, Nothing, ""))
+            Try
+                Dim r = Retriever(7, ado)
+                Dim cache As New Global.SyncLog.PagedDataCache(CType(r, Global.SyncLog.IDataPageRetriever), 10, 1)
+                Assert.Equal(0, CType(r.SupplyPageOfData(0, 10), DataTable).Rows.Count)
+            Finally
+                ' The reported error counts as a warning, which sets the process-wide terminate flag.
+                MELRADEXCommonSource.cMELRADEX.MELRADEX_TerminateProgram = False
+            End Try
+        End Using
+    End Sub
 End Class
