@@ -101,13 +101,18 @@ Friend Class RuleSet
         Dim HasOtherRule As Boolean
         Try
             EnterId = cSPI.SPIEnter("RuleSet.Initialize", SPIBase.EnterExitTraceLevels.Exec)
-            ' Rules from an earlier load are disposed before reloading.
+            ' Rules from an earlier load are disposed, and the flags gathered from them reset,
+            ' before reloading.
             If RulesList.Count > 0 Then
                 For Each RuleItem As RuleItem In RulesList
                     RuleItem.Dispose()
                 Next
                 RulesList.Clear()
             End If
+            m_HasMultiWayRule = False
+            m_HasRestoreRule = False
+            m_HasRuleProcessingSecurity = False
+            m_SecurityRequired = RuleItem.PermissionMaskEnum.RuleCopyNoSecurity
 
 
             m_RelItem = RelationItem

@@ -182,4 +182,30 @@ Public Class WorkerTests
                 cSyncWatch.Mainline() ' the job runs on to its end
             End Sub)
     End Sub
+
+    ''' <summary>
+    ''' The rules loaded again into the same set (RuleSet.Initialize) after the job's rule copied
+    ''' permissions and no longer does: the reload reports no security to process.
+    ''' </summary>
+    <Fact>
+    Public Sub RuleSetInitialize_AgainAfterARuleThatCopiedPermissions_HasNoSecurityToProcess()
+        Dim Db = NewWorkerDatabase()
+        WorkerRunTests.WithAgent(
+            Sub()
+                WorkerRunTests.StartRun(Db)
+                CurJobItem = JobSet.Item(1, True) ' the relation initialized, its rules loaded
+                Dim Reload = Sub(Flags As SureSyncEnums.RulesFlags)
+                                 Using ctx = NewContext(Db.Name)
+                                     ctx.RelationRules.Single.Flags = CInt(Flags)
+                                     ctx.SaveChanges()
+                                 End Using
+                                 CurJobItem.Rules.Initialize(CurJobItem)
+                             End Sub
+                Reload(SureSyncEnums.RulesFlags.RulesFlagCopyPermissions)
+                Assert.True(CurJobItem.Rules.HasRuleProcessingSecurity)
+                Reload(0)
+                Assert.False(CurJobItem.Rules.HasRuleProcessingSecurity)
+                cSyncWatch.Mainline() ' the job runs on to its end
+            End Sub)
+    End Sub
 End Class
