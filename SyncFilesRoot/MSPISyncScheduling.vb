@@ -320,7 +320,8 @@ nextsched:
                 '  Advance day by day until a date matches the allowed
                 '   weekdays, days, weeks and months
                 CurrDate = .BaseDate.Date
-                ' The loop has no upper bound, so the combined flags must allow some date.
+                ' Flags that allow no date before DBDateSafeMax end the search there, so that
+                ' date stands for no run.
                 Do
                     '   By weekday
                     If .SchedByWeekday Then
@@ -358,7 +359,7 @@ nextsched:
                     Exit Do
                     '  Process the next day
 NextDate:           CurrDate = CurrDate.AddDays(1)
-                Loop
+                Loop While CurrDate < DBDateSafeMax
                 GetNextExecutionDate = CurrDate
             End With
             cSPI.SPI_RoutinePop(Stack)

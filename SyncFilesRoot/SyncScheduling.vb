@@ -306,7 +306,8 @@ NextPass:
         Dim SPITD As Int32 = cSPI.SPIEnter(ModuleName & ".GetNextExecutionDate")
 
         ' The search starts at midnight of BaseDate and moves forward one day at a time. The date
-        ' it returns always has a zero time part.
+        ' it returns always has a zero time part. Flags that allow no date before DBDateSafeMax
+        ' end the search there, so that date stands for no run.
         EndTime = Schedule.BaseDate.Date
 
         Do
@@ -338,7 +339,7 @@ NextPass:
 
             EndTime = EndTime.AddDays(1)
 
-        Loop
+        Loop While EndTime < DBDateSafeMax
 
         GetNextExecutionDate = EndTime
 

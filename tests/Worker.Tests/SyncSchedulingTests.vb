@@ -25,4 +25,19 @@ Public Class SyncSchedulingTests
         SyncScheduling.Reschedule(Severity, Category, Text, Item)
         Assert.Equal(Today.AddHours(22), Item.NextExecution)
     End Sub
+
+    ''' <summary>Date masks that no day meets (only the 30th, only in February): the search for the
+    ''' next run ends, at DBDateSafeMax, the date that stands for no run.</summary>
+    <Fact>
+    Public Sub Reschedule_WhenNoDayMeetsTheDateMasks_EndsAtDBDateSafeMax()
+        InitWorker()
+        Dim Item As New Schedule With {.ScheduleName = "Never", .Status = SureSyncEnums.ScheduleStatus_Waiting, .SchedInterval = 1,
+                                       .Weekdays = "", .Days = New String("0"c, 29) & "100", .Weeks = "", .Months = "010000000000",
+                                       .Repeat = 0, .RunTime = 8 * 3600, .NextExecution = Today, .Terminate = SPIBase.DBDateZero}
+        Dim Severity As SPIBase.EventSeverity
+        Dim Category As SPIBase.EventCategory
+        Dim Text As String = ""
+        Assert.True(Threading.Tasks.Task.Run(Sub() SyncScheduling.Reschedule(Severity, Category, Text, Item)).Wait(TimeSpan.FromSeconds(30)))
+        Assert.Equal(SPIBase.DBDateSafeMax, Item.NextExecution.Date)
+    End Sub
 End Class
