@@ -354,8 +354,9 @@ KeepTrying:
                         End If
                         ' For SPISync the broken Jet file is deleted and the outer loop restarts
                         ' with an empty JetPath. The default branch then recreates the file when
-                        ' SQLDBName is also empty and prompting is not forced.
-                        If cSPI.MELRADEXProgramId = SPICommon.MELRADEXProgramIds.SyncFiles Then
+                        ' SQLDBName is also empty and prompting is not forced. A SQL Server
+                        ' database has no file to recreate, so it takes the prompt below.
+                        If cSPI.MELRADEXProgramId = SPICommon.MELRADEXProgramIds.SyncFiles AndAlso Not cAdoNet.IsSqlServer Then
                             cSPI.MELRADEX_LogEvent(
                                 String.Format(SPI_Msg(2827), cSPI.ProductName) & Environment.NewLine & "The database will be recreated." &
                                 Environment.NewLine & ErrorMsg, EventLogEntryType.Error, 0)
@@ -365,7 +366,8 @@ KeepTrying:
                             JetPath = ""
                             GoTo KeepTrying
                         Else
-                            ' Other programs show the error and loop again with the prompt forced.
+                            ' Other programs, and SPISync on SQL Server, show the error and loop
+                            ' again with the prompt forced.
                             g_WPFThemes.DisplayAlert(String.Format(SPI_Msg(2827), cSPI.ProductName) & Environment.NewLine & ErrorMsg, Nothing, Nothing, System.Windows.WindowStartupLocation.CenterOwner, Nothing, 400)
                             Prompt = PromptOptions.PromptAlways
                             newOptions = newOptions Or 16
