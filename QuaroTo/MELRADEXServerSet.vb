@@ -784,6 +784,12 @@ Public Class MELRADEXServerSet
             MELRADEX_AssertErrAttach(ex, "", "")
             Throw
         Finally
+            ' A write that failed before the commit ends the transaction it began and closes
+            ' what it opened.
+            If InTNS AndAlso cAdoNet.TransactionActive Then
+                cAdoNet.RollbackTransaction(True)
+                If DBOpened Then cAdoNet.CloseDB(False)
+            End If
             cMELRADEX.MELRADEX_RoutinePop(Routine)
         End Try
     End Function

@@ -44,6 +44,29 @@ Public Class ServerSetTests
     End Sub
 
     <Fact>
+    Public Sub UpdateDatabase_AfterAWriteThatFoundItsRowGone_SavesTheNextWrite()
+        Init()
+        Dim Name As String = NewModelDatabase()
+        Dim ServerSet As MELRADEXServerSet = NewServerSet(Name)
+        ServerSet.InitializeFromDatabase()
+        Dim Gone As MELRADEXServerItem = ServerSet.FindOrAddServer("GONEPC", 0, "")
+        Assert.True(ServerSet.UpdateDatabase())
+        ' Another program deletes the row, so this set's change to it updates no row.
+        Using ctx = NewContext(Name)
+            ctx.Servers.Remove(ctx.Servers.Single(Function(s) s.ServerName = "GONEPC"))
+            ctx.SaveChanges()
+        End Using
+        Gone.AgentTracePath = "C:\Trace\"
+        Assert.False(ServerSet.UpdateDatabase())
+
+        ServerSet.FindOrAddServer("NEWPC", 0, "")
+        Assert.True(ServerSet.UpdateDatabase())
+        Using ctx = NewContext(Name)
+            Assert.True(ctx.Servers.Any(Function(s) s.ServerName = "NEWPC"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ServerItem_FindsTheConnectionItAddedForAConfig_AndKeepsItsSavedConnectionsOnRejectChanges()
         Init()
         Dim ServerSet As MELRADEXServerSet = NewServerSet(NewModelDatabase())
