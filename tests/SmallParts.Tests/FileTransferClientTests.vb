@@ -72,17 +72,15 @@ Public Class FileTransferRunTests
     End Sub
 
     ''' <summary>
-    ''' Runs c in debug mode with a stand-in client (a script named java, first on the search path)
-    ''' that reports SUCCESS and ends a second later; returns once the run's debug log is written, with its text.
+    ''' Calls run with a stand-in client (a script named java with the given lines, first on the
+    ''' search path) in a new folder, which run is given.
     ''' </summary>
-    Private Shared Function RunWithStandInClient(c As FCClient, hook As TransferHook) As String
+    Private Shared Sub WithStandInClient(script As String, run As Action(Of String))
         Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "fcclient-" & Guid.NewGuid.ToString("N"))
-        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "logs"))
+        IO.Directory.CreateDirectory(dir)
         Dim java = IO.Path.Combine(dir, "java")
-        IO.File.WriteAllText(java, "#!/bin/sh" & vbLf & "echo SUCCESS" & vbLf & "sleep 1" & vbLf)
+        IO.File.WriteAllText(java, "#!/bin/sh" & vbLf & script)
         Diagnostics.Process.Start("chmod", "+x " & java).WaitForExit()
-        c.Debug = True
-        c.LogLocation = IO.Path.Combine(dir, "logs")
         ' The client starts in the folder of the assembly's code base read as a Windows path: here a
         ' path relative to the current folder, made for the run when it is missing.
         Dim codeBase = GetType(FCClient).Assembly.CodeBase.Replace("file:///", String.Empty)
@@ -91,18 +89,31 @@ Public Class FileTransferRunTests
         IO.Directory.CreateDirectory(New IO.FileInfo(codeBase).DirectoryName)
         Dim path = Environment.GetEnvironmentVariable("PATH")
         Environment.SetEnvironmentVariable("PATH", dir & IO.Path.PathSeparator & path)
-        Dim logs As String() = {}
         Try
-            c.Upload(hook)
-            Dim until = Date.Now.AddSeconds(20)
-            Do While logs.Length = 0 AndAlso Date.Now < until
-                Threading.Thread.Sleep(50)
-                logs = IO.Directory.GetFiles(dir, "*fcapi*", IO.SearchOption.AllDirectories)
-            Loop
+            run(dir)
         Finally
             Environment.SetEnvironmentVariable("PATH", path)
             If madeTop Then IO.Directory.Delete(top, True)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs c in debug mode with a stand-in client that reports SUCCESS and ends a second later;
+    ''' returns once the run's debug log is written, with its text.
+    ''' </summary>
+    Private Shared Function RunWithStandInClient(c As FCClient, hook As TransferHook) As String
+        Dim logs As String() = {}
+        WithStandInClient("echo SUCCESS" & vbLf & "sleep 1" & vbLf,
+            Sub(dir)
+                c.Debug = True
+                c.LogLocation = IO.Directory.CreateDirectory(IO.Path.Combine(dir, "logs")).FullName
+                c.Upload(hook)
+                Dim until = Date.Now.AddSeconds(20)
+                Do While logs.Length = 0 AndAlso Date.Now < until
+                    Threading.Thread.Sleep(50)
+                    logs = IO.Directory.GetFiles(dir, "*fcapi*", IO.SearchOption.AllDirectories)
+                Loop
+            End Sub)
         Threading.Thread.Sleep(200)
         Return IO.File.ReadAllText(logs.Single())
     End Function
@@ -132,33 +143,20 @@ Public Class FileTransferRunTests
     ''' </summary>
     <Fact>
     Public Sub TwoRunsOnOneClient_EachReportsItsOwnClient()
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "fcclient-" & Guid.NewGuid.ToString("N"))
-        IO.Directory.CreateDirectory(dir)
-        Dim java = IO.Path.Combine(dir, "java")
-        IO.File.WriteAllText(java, "#!/bin/sh" & vbLf & "echo SUCCESS" & vbLf & "[ -e ""$0.ran"" ] && exit 2" & vbLf & "touch ""$0.ran""" & vbLf & "sleep 1" & vbLf & "exit 1" & vbLf)
-        Diagnostics.Process.Start("chmod", "+x " & java).WaitForExit()
-        Dim codeBase = GetType(FCClient).Assembly.CodeBase.Replace("file:///", String.Empty)
-        Dim top = IO.Path.GetFullPath(codeBase.Split("/"c)(0))
-        Dim madeTop = Not IO.Directory.Exists(top)
-        IO.Directory.CreateDirectory(New IO.FileInfo(codeBase).DirectoryName)
         Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
         Dim first As New TransferHook(), second As New TransferHook()
-        Dim path = Environment.GetEnvironmentVariable("PATH")
-        Environment.SetEnvironmentVariable("PATH", dir & IO.Path.PathSeparator & path)
-        Try
-            c.Upload(first)
-            Dim until = Date.Now.AddSeconds(20)
-            Do Until first.TransferComplete OrElse Date.Now > until
-                Threading.Thread.Sleep(20)
-            Loop
-            c.Upload(second)
-            Do Until (first.ErrorCode <> 0 AndAlso second.ErrorCode <> 0) OrElse Date.Now > until
-                Threading.Thread.Sleep(50)
-            Loop
-        Finally
-            Environment.SetEnvironmentVariable("PATH", path)
-            If madeTop Then IO.Directory.Delete(top, True)
-        End Try
+        WithStandInClient("echo SUCCESS" & vbLf & "[ -e ""$0.ran"" ] && exit 2" & vbLf & "touch ""$0.ran""" & vbLf & "sleep 1" & vbLf & "exit 1" & vbLf,
+            Sub(dir)
+                c.Upload(first)
+                Dim until = Date.Now.AddSeconds(20)
+                Do Until first.TransferComplete OrElse Date.Now > until
+                    Threading.Thread.Sleep(20)
+                Loop
+                c.Upload(second)
+                Do Until (first.ErrorCode <> 0 AndAlso second.ErrorCode <> 0) OrElse Date.Now > until
+                    Threading.Thread.Sleep(50)
+                Loop
+            End Sub)
         Assert.Equal(1, first.ErrorCode)
         Assert.Equal(2, second.ErrorCode)
     End Sub
