@@ -32,6 +32,18 @@ Public Class FileIOTests
         Directory.CreateDirectory(m_Folder)
     End Sub
 
+    ''' <summary>The agent's file-IO service (a Friend class of ZenlaLor), its running instance and its fields, reached by reflection.</summary>
+    Private Shared ReadOnly FileIOServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
+        Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
+
+    Private Shared Function FileIOServiceInstance() As Object
+        Return FileIOServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+    End Function
+
+    Private Shared Function FileIOServiceField(Name As String) As Object
+        Return FileIOServiceType.GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(FileIOServiceInstance())
+    End Function
+
     ''' <summary>
     ''' The job's file tasks run as its caller's Windows identity (the service's UseWindowsCredential
     ''' path; logging on with the agent credentials is advapi32's LogonUser, Windows only). The
@@ -40,11 +52,7 @@ Public Class FileIOTests
     ''' connect would (Mono impersonates it where the process runs as root).
     ''' </summary>
     Private Sub UseCallersIdentity()
-        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
-            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
-        Dim Service As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-        Dim JobStates As IDictionary = CType(ServiceType.GetField("m_JobStates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Service), IDictionary)
-        Dim JobState As Object = JobStates(m_Client.JobId)
+        Dim JobState As Object = CType(FileIOServiceField("m_JobStates"), IDictionary)(m_Client.JobId)
         JobState.GetType.GetField("UseWindowsCredential").SetValue(JobState, True)
         JobState.GetType.GetField("WinId").SetValue(JobState, Security.Principal.WindowsIdentity.GetCurrent())
     End Sub
@@ -221,10 +229,7 @@ Public Class FileIOTests
             AlterPath.SuperOpenParams.NewModificationDate = Stamp
             Paths.Add(AlterPath)
         Next
-        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
-            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
-        Dim FileIOService As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-        Dim JobState As Object = CType(ServiceType.GetField("m_JobStates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(FileIOService), IDictionary)(m_Client.JobId)
+        Dim JobState As Object = CType(FileIOServiceField("m_JobStates"), IDictionary)(m_Client.JobId)
         Dim ItemsBefore As Integer = CInt(JobState.NumActiveFileIOClasses)
 
         Done(Send(FileTaskRequest.ActionRequests.Alter_File_Dest, -1, Names(0), False, Paths.ToArray))
@@ -257,10 +262,7 @@ Public Class FileIOTests
     Public Sub ConfigurationOnlyTestOfAComputerWithoutConfigurationIsRefused()
         ' Options flag 1 (TestConfigurationOnly), as a job sends it: only that the configuration for
         ' the other computer is present is checked; this one has none for it.
-        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
-            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
-        Dim FileIOService As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-        Dim Result = CType(ServiceType.GetMethod("TestOutboundConnection").Invoke(FileIOService, New Object() {Guid.NewGuid, m_Client.JobDisplayId, "NOCONFIGHOST", Guid.Empty,
+        Dim Result = CType(FileIOServiceType.GetMethod("TestOutboundConnection").Invoke(FileIOServiceInstance(), New Object() {Guid.NewGuid, m_Client.JobDisplayId, "NOCONFIGHOST", Guid.Empty,
                                                                                                        CInt(PelneVex.MFTEnums.TestConnection_Options.TestConfigurationOnly)}), MELRADEXExceptionData)
         Assert.NotNull(Result)
         Assert.Equal(1010, Result.ErrNumber)
@@ -270,16 +272,12 @@ Public Class FileIOTests
     <Fact>
     Public Sub JobQueuedForUNCReleaseIsDroppedFromItsConnectionsAtTheNextRequest()
         ' A share connection of this job as ConnectToPath records it, and the job queued for the release of its connections.
-        Dim ServiceType As Type = GetType(SyncEndpointAgent.SyncEndpointAgent).Assembly.GetReferencedAssemblies.
-            Where(Function(a) a.Name = "ZenlaLor").Select(Function(a) Reflection.Assembly.Load(a).GetType("ZenlaLor.FileIOService")).First
-        Dim FileIOService As Object = ServiceType.GetField("cFileIOService", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
-        Dim Field = Function(Name As String) ServiceType.GetField(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(FileIOService)
-        Dim Connection As Object = Activator.CreateInstance(ServiceType.GetNestedType("UNCPathConnection", Reflection.BindingFlags.NonPublic))
+        Dim Connection As Object = Activator.CreateInstance(FileIOServiceType.GetNestedType("UNCPathConnection", Reflection.BindingFlags.NonPublic))
         Connection.GetType.GetProperty("PathKey").SetValue(Connection, "\\NOSERVER\SHARE")
         CType(Connection.GetType.GetProperty("JobIds").GetValue(Connection), HashSet(Of Guid)).Add(m_Client.JobId)
-        Dim Connections = CType(Field("m_UNCPathConnections"), IDictionary)
+        Dim Connections = CType(FileIOServiceField("m_UNCPathConnections"), IDictionary)
         Connections.Add("\\NOSERVER\SHARE", Connection)
-        CType(Field("m_JobIdsToReleaseUNCConnections"), HashSet(Of Guid)).Add(m_Client.JobId)
+        CType(FileIOServiceField("m_JobIdsToReleaseUNCConnections"), HashSet(Of Guid)).Add(m_Client.JobId)
         Done(Send(FileTaskRequest.ActionRequests.Create_File_Dest, -1, "made", True, NewPath(0, NewFolder("work"), "made", False)))
         Assert.False(Connections.Contains("\\NOSERVER\SHARE"))
     End Sub
