@@ -335,10 +335,9 @@ Partial Friend Class FileTask
                                     End If
                                 End If
                                 ' The check above guarantees the source hash is set here. A
-                                ' destination hash of Nothing makes SequenceEqual throw
-                                ' ArgumentNullException, which ends the whole compare through
-                                ' the Catch below.
-                                If Not m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).CopyStats.HashValue.SequenceEqual(.CopyStats.HashValue) Then
+                                ' destination whose hash is Nothing cannot be shown to match, so
+                                ' it fails as a mismatch and the other destinations are still judged.
+                                If .CopyStats.HashValue Is Nothing OrElse Not m_TaskRequest.ActionPaths(m_TaskRequest.SourcePathIdx).CopyStats.HashValue.SequenceEqual(.CopyStats.HashValue) Then
                                     CreatePathEvent(DestPath, EventSeverity.Warning, EventCategory.ComServer_DestinationFailure, "Destination data does not match source data. ")
                                     .ActionResult = ActionPath.ActionResults.Err_Network
                                     DestHasError = True
