@@ -994,7 +994,8 @@ namespace ValnoVel
 							// The token count decides how a line is read. 29 means a full progress
 							// record, and 1 to 4 mean status words. For any count from 5 up other
 							// than 29, the line is an error unless its first token is
-							// "Transferring". A quoted field counts as one token, so a filename
+							// "Transferring". A line with no token (empty or blank) is logged
+							// only. A quoted field counts as one token, so a filename
 							// with spaces must arrive quoted to keep a record at 29.
 							if (result.Length == 29)
 							{
@@ -1109,7 +1110,7 @@ namespace ValnoVel
 									Transfer.CurrentFilename = result[1].ToString();
 								}
 							}
-							else
+							else if (result.Length != 0)
 							{
 								string actionWord = result[0].ToString();
 
