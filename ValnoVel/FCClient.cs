@@ -943,6 +943,9 @@ namespace ValnoVel
 					return;
 				}
 				System.IO.StreamReader stdText = proc.StandardOutput;
+				// The error stream is read in the background and dropped, so the client never
+				// blocks on a full pipe while only standard output is read below.
+				proc.BeginErrorReadLine();
 				str += prefix + param + "\n";
 				//debug password removal
 				str = RemovePasswordFromString(str);

@@ -157,6 +157,27 @@ Public Class FileTransferRunTests
     End Sub
 
     ''' <summary>
+    ''' A stand-in client that writes some 100 KB to its error stream before SUCCESS (more than a pipe
+    ''' holds): it is not held up writing them, and the run ends as a success.
+    ''' </summary>
+    <Fact>
+    Public Sub LongErrorOutput_DoesNotHoldUpTheClient()
+        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
+        Dim hook As New TransferHook()
+        WithStandInClient("i=0; while [ $i -lt 2000 ]; do echo ""warning $i: a line of the client's error output"" >&2; i=$((i+1)); done" & vbLf &
+                          "echo SUCCESS" & vbLf & "sleep 1" & vbLf,
+            Sub(dir)
+                c.Upload(hook)
+                Dim until = Date.Now.AddSeconds(20)
+                Do Until hook.TransferComplete OrElse hook.ErrorCode <> 0 OrElse Date.Now > until
+                    Threading.Thread.Sleep(50)
+                Loop
+            End Sub)
+        Assert.True(hook.TransferComplete)
+        Assert.False(hook.TransferError)
+    End Sub
+
+    ''' <summary>
     ''' Two runs on one client, the second started while the first runs: a stand-in client (java)
     ''' reports SUCCESS, then ends with code 1 a second later on its first run and with code 2 at
     ''' once on the next. Each run reports its own client's code.
