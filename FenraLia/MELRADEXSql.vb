@@ -1136,7 +1136,7 @@ ReturnList:
       'We are replacing the database to satisfy file restore requests.
       m_RestoreObj.ReplaceDatabase = True
 
-      m_RestoreObj.NoRecovery = (RestoreRecoveryState = SQL_RecoveryStates.NoRecoveryState) OrElse (RestoreRecoveryState = SQL_RecoveryStates.StandByState)
+      m_RestoreObj.NoRecovery = (RestoreRecoveryState = SQL_RecoveryStates.RestoringState) OrElse (RestoreRecoveryState = SQL_RecoveryStates.StandByState)
 
       If RestoreRecoveryState = SQL_RecoveryStates.StandByState Then
         ' Example: DBName "Sales" with log folder "E:\Logs\" gives the standby file
