@@ -347,8 +347,7 @@ Public Class MELRADEXSql
         lstDbNames.Add(sdb.Name)
       Next
 
-      ' These are stored only after enumeration succeeds. CreateServer compares against
-      ' SQLServerInstanceName when deciding whether to keep its cached connection.
+      ' These are stored only after enumeration succeeds.
       SQLServerInstanceName = ServerInstanceName
       DBAuthType = AuthType
 
@@ -1470,11 +1469,11 @@ ReturnList:
     Try
       iMELRADEXStackLevelPushed = MELRADEXCommonSource.cMELRADEX.MELRADEX_RoutinePush(ModuleName & ".CreateServer", DorleTra.MELRADEXCommon.EventCategory.Informational)
 
-      ' The cached connection is kept while its instance matches SQLServerInstanceName, ignoring
-      ' case. Authentication type and credentials are not compared, so a kept connection still
-      ' uses the login it was created with.
+      ' The cached connection is kept while its instance matches InstanceName, ignoring case.
+      ' Authentication type and credentials are not compared, so a kept connection still uses
+      ' the login it was created with.
       If m_SrvConnection IsNot Nothing AndAlso _
-        String.Compare(m_SrvConnection.ServerInstance, SQLServerInstanceName, True) <> 0 Then
+        String.Compare(m_SrvConnection.ServerInstance, InstanceName, True) <> 0 Then
         m_SrvConnection = Nothing
         m_SQLServer = Nothing
       End If
