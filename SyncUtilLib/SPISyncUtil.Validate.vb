@@ -528,7 +528,7 @@ KeepTrying:
             'better be stored at the RelationRoot or Connection level.
             If Not bOpenForm1 Then
                 Dim lockFolder As String = cSyncDBAccess.ControlValueGet("LockFolder", "")
-                If Len(lockFolder) = 0 OrElse lockFolder.ToUpperInvariant().StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)) Then
+                If Len(lockFolder) = 0 OrElse lockFolder.ToUpperInvariant().StartsWith(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData).ToUpperInvariant()) Then
                     bOpenForm1 = True
                 End If
             End If

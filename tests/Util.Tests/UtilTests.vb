@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports Xunit
 Imports DorleTra
 Imports SyncUtilLib
@@ -44,6 +45,21 @@ Public Class UtilTests
         Dim Name As String = NewUtilityDatabase()
         Dim ErrorMsg As String = ""
         Assert.True(Validate(Name, ErrorMsg) = 0, ErrorMsg)
+    End Sub
+
+    <Fact>
+    Public Sub ValidateDB_WithTheLockFolderInTheSharedDataFolder_AsksForItAgain()
+        Init()
+        Dim Name As String = NewUtilityDatabase()
+        Using cn As New SqlConnection(ProviderConnectionString(Name)), cm As New SqlCommand("UPDATE MELRADEX_Control SET StringValue=@Folder WHERE ItemName='LockFolder'", cn)
+            cm.Parameters.AddWithValue("@Folder", cMELRADEX.SharedDataFolderForProductVersion)
+            cn.Open()
+            cm.ExecuteNonQuery()
+        End Using
+        Dim ErrorMsg As String = ""
+        ' The lock folder's window cannot open here, so reaching it ends the call with its error.
+        Assert.Equal(1010, Validate(Name, ErrorMsg))
+        Assert.Contains("System.Windows", ErrorMsg)
     End Sub
 
     <Fact>
