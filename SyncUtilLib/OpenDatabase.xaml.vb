@@ -630,8 +630,9 @@ Public Class OpenDatabase
 
 
             If saveDialog.ShowDialog(Me) = True Then
-                ' Here an existing file is deleted whatever the selected format.
-                If IO.File.Exists(saveDialog.FileName) Then
+                ' For Access only, an existing file is deleted once the user confirms it in the save
+                ' dialog. A SQL data file chosen here is left in place.
+                If rbExistingAccess.IsChecked AndAlso IO.File.Exists(saveDialog.FileName) Then
                     Try
                         DeleteFileWithRetry(saveDialog.FileName)
                     Catch ex As Exception
