@@ -857,14 +857,15 @@ FilePassesRuleMask:
                     ' The window is half-open: a write time equal to the low bound passes, and one
                     ' equal to the high bound fails.
                     If FileData.ftLastWriteTime < RuleItemDateLow OrElse FileData.ftLastWriteTime >= RuleItemDateHigh Then
-                        ' When a relative window rejects a file, NextRelDate gives the moment the
-                        ' file will enter the window. Example: RelDateLow of 1 day and RelDateHigh
-                        ' of 7 days give, after the swap, dStart = now minus 7 days and dEnd = now
-                        ' minus 1 day. A file written 1 hour ago fails the high bound and gets
-                        ' NextRelDate = now plus 23 hours. Each rejecting relative rule overwrites
-                        ' the value, and any value other than DBDateZero makes ProcessFile return
-                        ' True.
-                        If RuleItem.DateRelative AndAlso (Date.UtcNow > dStart) Then
+                        ' When a relative window rejects a file as too new, NextRelDate gives the
+                        ' moment the file will enter the window. Example: RelDateLow of 1 day and
+                        ' RelDateHigh of 7 days give, after the swap, dStart = now minus 7 days and
+                        ' dEnd = now minus 1 day. A file written 1 hour ago fails the high bound and
+                        ' gets NextRelDate = now plus 23 hours; a file older than the window never
+                        ' enters it and gets none. Each relative rule that rejects a file as too new
+                        ' overwrites the value, and any value other than DBDateZero makes
+                        ' ProcessFile return True.
+                        If RuleItem.DateRelative AndAlso (FileData.ftLastWriteTime >= RuleItemDateHigh) Then
                             'recalc next NextRelDate
                             NextRelDate = Date.UtcNow.Add(FileData.Modified - dEnd)
                         End If

@@ -208,4 +208,34 @@ Public Class WorkerTests
                 cSyncWatch.Mainline() ' the job runs on to its end
             End Sub)
     End Sub
+
+    ''' <summary>
+    ''' A rule whose relative window takes files written one to seven days ago, and a file written
+    ''' thirty days ago (RuleSet.ProcessFile): the file is older than the window and never enters
+    ''' it, so it gets no date to be tried again at (NextRelDate stays DBDateZero).
+    ''' </summary>
+    <Fact>
+    Public Sub RuleSetProcessFile_OfAFileOlderThanARelativeWindow_GivesItNoRetryDate()
+        Dim Db = NewWorkerDatabase()
+        Using ctx = NewContext(Db.Name)
+            With ctx.RelationRules.Single
+                .DateRelative = True
+                .DateLow = SPIBase.DBDateZero.AddDays(1)
+                .DateHigh = SPIBase.DBDateZero.AddDays(7)
+            End With
+            ctx.SaveChanges()
+        End Using
+        WorkerRunTests.WithAgent(
+            Sub()
+                WorkerRunTests.StartRun(Db)
+                CurJobItem = JobSet.Item(1, True) ' the relation initialized, its rules loaded
+                Dim Written As Date = Date.UtcNow.AddDays(-30)
+                Dim Old As New MELRADEXFileIOShared.MELRADEXFindDataMember With {.FileName = "old.txt", .Modified = Written, .ftLastWriteTime = Written.ToFileTimeUtc,
+                                                                                .dwFileAttributes = PelneVex.WinAPIs.FileAttributes.Archive}
+                Dim NextRelDate As Date
+                CurJobItem.Rules.ProcessFile(Old, "OLD.TXT", False, False, 0, Nothing, SPIEnums.ArchInternalTypes.eNotArchive, "\", NextRelDate)
+                Assert.Equal(SPIBase.DBDateZero, NextRelDate)
+                cSyncWatch.Mainline() ' the job runs on to its end
+            End Sub)
+    End Sub
 End Class
