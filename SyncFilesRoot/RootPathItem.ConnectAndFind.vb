@@ -127,7 +127,8 @@ Partial Friend Class RootPathItem
 
   ''' <summary>
   ''' Returns Nothing when this is not a SQL protection path and no database name is set. Otherwise
-  ''' it lists only root paths whose file scan has finished and that are not pending deletion.
+  ''' it lists only the root paths of this database (its instance and name) whose file scan has
+  ''' finished and that are not pending deletion.
   ''' </summary>
   Public Function GetSqlDbFiles() As SqlFileItem()
     ' Get the sql file list for this database
@@ -146,7 +147,8 @@ Partial Friend Class RootPathItem
         With CurDbContext.RootPaths
           'See if this database is loaded yet
           NewFiles = .Where(Function(p) (p.Flags And SureSyncEnums.RootPathFlags.FileScanFinished) <> 0 AndAlso _
-                    (p.Flags And SureSyncEnums.RootPathFlags.DeleteRequested) = 0).Select(Function(p) New SqlFileItem With {.FileName = p.Path, _
+                    (p.Flags And SureSyncEnums.RootPathFlags.DeleteRequested) = 0 AndAlso _
+                    p.SQLInstance = SqlServerName AndAlso p.SQLDatabase = SqlDbName).Select(Function(p) New SqlFileItem With {.FileName = p.Path, _
                   .Flags = 0, _
                   .GroupName = p.FtpRegister2, _
                   .IsLogFile = ((p.Flags And SureSyncEnums.RootPathFlags.IsLogFile) <> 0), _

@@ -238,4 +238,35 @@ Public Class WorkerTests
                 cSyncWatch.Mainline() ' the job runs on to its end
             End Sub)
     End Sub
+
+    ''' <summary>
+    ''' A root path of database Sales on SQL1 and, beside it, the scanned file of another database
+    ''' (RootPathItem.GetSqlDbFiles, the files that a restore relocates): only the file of Sales is
+    ''' listed.
+    ''' </summary>
+    <Fact>
+    Public Sub GetSqlDbFiles_WithAnotherDatabasesFileScanned_ListsOnlyTheFilesOfItsOwnDatabase()
+        Dim Db = NewWorkerDatabase()
+        Using ctx = NewContext(Db.Name)
+            For Each DbFile In {(3S, "Sales"), (4S, "Other")}
+                ctx.RootPaths.Add(New SyncSQLDBLib.RootPath With {.RelationId = Db.RelationId, .RootNumber = DbFile.Item1, .RootPathId = Guid.NewGuid, .Path = "C:\Data\" & DbFile.Item2 & ".mdf",
+                                  .Flags = CInt(SureSyncEnums.RootPathFlags.FileScanFinished), .SQLDatabase = DbFile.Item2, .SQLInstance = "SQL1",
+                                  .ServerId = 1, .AgentId = 1, .AlertDefnId = "", .AltRootPath = "", .ConnectionName = "", .ConnectionName2 = "", .FtpRegister1 = "", .FtpRegister2 = "",
+                                  .LastVolumeName = "", .StorageType = 0, .AlterDate = Date.UtcNow, .AlterUser = "t"})
+            Next
+            ctx.SaveChanges()
+        End Using
+        WorkerRunTests.WithAgent(
+            Sub()
+                WorkerRunTests.StartRun(Db)
+                CurJobItem = JobSet.Item(1, True) ' the relation initialized, its roots made
+                Dim Root = CurJobItem.Roots.RootPathDictionary(Db.DestRootId)
+                With CType(GetField(Root, "m_RootPathRow"), SyncSQLDBLib.RootPath)
+                    .SQLDatabase = "Sales"
+                    .SQLInstance = "SQL1"
+                End With
+                Assert.Equal({"C:\Data\Sales.mdf"}, Root.GetSqlDbFiles.Select(Function(f) f.FileName))
+                cSyncWatch.Mainline() ' the job runs on to its end
+            End Sub)
+    End Sub
 End Class
