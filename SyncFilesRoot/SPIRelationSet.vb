@@ -1145,9 +1145,10 @@ Friend Class SPIRelationSet
 
    ''' <summary>
    ''' An open handle is disconnected before reconnecting. An empty RasEntryName disconnects only.
-   ''' The count rises only for new connections, not when AlreadyConnected comes back True.
+   ''' The count rises only for new connections, not when AlreadyConnected comes back True. hRAS
+   ''' comes back holding the connection's handle, by which it is closed later.
    ''' </summary>
-   Public Function RasConnect(ByVal RasEntryName As String, ByVal hRAS As IntPtr, Optional ByRef AlreadyConnected As Boolean = False) As Boolean
+   Public Function RasConnect(ByVal RasEntryName As String, ByRef hRAS As IntPtr, Optional ByRef AlreadyConnected As Boolean = False) As Boolean
       Dim OpenConnection As Boolean
 
       Dim iRoutine As Integer = SyncFilesRoot.SPIMsgManager.cSPI.SPI_RoutinePush("SPIRelationSet.RasConnect", -2)

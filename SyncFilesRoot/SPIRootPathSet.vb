@@ -251,8 +251,10 @@ Friend Class SPIRootPathSet
                     .OriginalMonitorDir = .MonitorDir
                     'Get the the RAS connection if connection is needed
                     If Not (MSPIFileSync.SyncObjType = SyncObjectTypes.tFTPSSProject) Then
-                        ' Only non-FTP projects dial RAS. hRAS and tb are filled by reference and
-                        ' reused for each root.
+                        ' Only non-FTP projects dial RAS. hRAS and tb are filled by reference;
+                        ' hRAS starts at zero for each root, so RasConnect does not take the
+                        ' previous root's open connection for this root's and hang it up.
+                        hRAS = IntPtr.Zero
                         RelSet.RasConnect(.RasEntryName, hRAS, tb)
                         .hRAS = hRAS
                         .RasAlreadyConnected = tb
