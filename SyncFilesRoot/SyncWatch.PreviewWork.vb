@@ -124,6 +124,9 @@ Namespace SyncFilesRoot
             End If
             tDestRootPath = Nothing
             tDestRootPath = Globals.CurJobItem.Roots.RootPathDictionary.Values.FirstOrDefault(Function(r) r.RootNumber = tPreviewEnm.Current.DestRootIdx)
+            ' A row whose destination root is not one of the job's roots has no path to act on, so
+            ' it is skipped as a row whose destination root is not valid.
+            If tDestRootPath Is Nothing Then Continue While
 
             If Not tDestRootPath Is Nothing Then
               If tDestRootPath.InvalidateRequested Then
@@ -213,9 +216,8 @@ Namespace SyncFilesRoot
                   .IdxPath = lPath
                   ' RootIndex is one-based: path 0 is root index 1.
                   .RootIndex = lPath + 1
-                  ' tDestRootPath is used here without a null check, so every row that reaches
-                  ' this point needs a destination root present in RootPathDictionary, including
-                  ' rows with only a source side.
+                  ' tDestRootPath is used here without a null check: rows without a destination
+                  ' root in RootPathDictionary were skipped above.
                   If tDestRootPath.UseChangeJournal Then
                     .Flags = .Flags Or ActionPath.ActionPathFlags.UseChangeJournal
                   End If

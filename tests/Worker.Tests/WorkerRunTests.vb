@@ -217,6 +217,38 @@ Public Class WorkerRunTests
     End Sub
 
     <Fact>
+    Public Sub RunFromPreview_SkipsARowWhoseDestinationRootIsNotTheJobs_AndQueuesTheRowsAfterIt()
+        Dim Db = NewWorkerDatabase()
+        File.WriteAllText(Path.Combine(Db.SourcePath, "a.txt"), "first")
+        File.WriteAllText(Path.Combine(Db.SourcePath, "b.txt"), "second file")
+        WithAgent(
+            Sub()
+                Dim PreviewId As Guid = Guid.NewGuid
+                StartRun(Db, PreviewId)
+                Dim DBGuid As New Guid(cSyncCommon.GetDatabaseGUID(False))
+                Dim Scheduler As New StatusClient(PreviewId)
+                Dim Moved As String = Nothing
+                Dim Server = Task.Run(
+                    Sub()
+                        Dim Asked = Scheduler.Take(MELRADEXFileIOShared.CommandRequest.CommandTypes.rsMonitorBldPrev, 120)
+                        ' the first listed row names a destination root (9) that the job does not have
+                        Using ctx = NewContext(Db.Name)
+                            Dim First As Preview = (From p In ctx.Previews Order By p.EventId Select p).First
+                            First.DestRootIdx = 9S
+                            Moved = First.FileName
+                            ctx.SaveChanges()
+                        End Using
+                        Scheduler.Send(New MELRADEXFileIOShared.CommandRequest With {
+                            .CommandType = MELRADEXFileIOShared.CommandRequest.CommandTypes.eStartSync, .JobId = Asked.RequestorJobId, .DBGuid = DBGuid})
+                    End Sub)
+                cSyncWatch.Mainline()
+                Server.Wait()
+                Dim Other As String = If(Moved = "a.txt", "b.txt", "a.txt")
+                Assert.True(File.Exists(Path.Combine(Db.DestPath, Other)), AllLogs(Db))
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Run_LeavesOutAFolderExcludedWithASpaceAfterTheMinus()
         Dim Db = NewWorkerDatabase()
         Using ctx = NewContext(Db.Name)
