@@ -191,7 +191,7 @@ Namespace SyncFilesRoot
                     .OpenFlags = .OpenFlags Or SPIFileRequest.SPI_File_Request_Flags.SPI_Open_DestRead_AWO ' Request read-access for destination, even if not needed
 
                     If (Not OpenPathInfo Is Nothing) AndAlso (CBool(OpenPathInfo.SuperOpenParams.CurAttributes And WinAPIs.FileAttributes.FILE_ATTRIBUTE_SPARSE_FILE)) Then
-                        .OpenFlags = .OpenFlags Or SPIFileRequest.SPI_File_Request_Flags.SPI_Open_IsDir
+                        .OpenFlags = .OpenFlags Or SPIFileRequest.MELRADEX_File_Request_Flags.SparseFile
                     End If
                     ' The volume type is compared as an exact string, and only NTFS and ReFS
                     ' destinations get these archive flags.
