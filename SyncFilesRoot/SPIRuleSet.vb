@@ -351,7 +351,9 @@ Namespace SyncFilesRoot
                             ' Do this by seeing when the time between the start of the
                             ' range and the file timestamp will be zero.
                             If m_Rules(RuleCount).DateRelative Then
-                                If DateTime.UtcNow > StartOfRange Then
+                                ' Only a file at or after the end of the range will enter it;
+                                ' an older one never does.
+                                If FileData.ftModified >= DateHighLocal Then
                                     ' The difference between the file time and EndOfRange is added
                                     ' to the current time. Example: RelDateHigh=3600 puts
                                     ' EndOfRange one hour ago. A file modified 30 minutes ago
