@@ -494,7 +494,8 @@ Friend Class MELRADEXJobLogDataRetriever
             sbSQL.AppendFormat("{0} (FileName LIKE '{1}')", IIf(anyWhere, " AND ", ""), Replace(m_FileNameFilter, "'", "''"))
             anyWhere = True
         End If
-        Return sbSQL.ToString
+        ' With no filter at all the WHERE keyword is left out, so the query takes every row.
+        Return If(anyWhere, sbSQL.ToString, "")
     End Function
 
     Private Function buildSQLServerCmd(startRow As Integer, numberOfRows As Integer) As String

@@ -56,6 +56,17 @@ Public Class SyncLogTests
         End Using
     End Sub
 
+    ''' <summary>No run chosen (ExecId -1) and no other filter: the query has no WHERE and takes every
+    ''' run's lines.</summary>
+    <Fact>
+    Public Sub WithoutAnyFilter_CountsAndPagesEveryRunsLines()
+        Using ado = LogDatabase()
+            Dim r = Retriever(-1, ado)
+            Assert.Equal(28, r.RowCount)
+            Assert.Equal(10, CType(r.SupplyPageOfData(0, 10), DataTable).Rows.Count)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LevelOfDetailKeepsHigherLinesAndTheChosenFileActions()
         Using ado = LogDatabase()
