@@ -532,9 +532,13 @@ Friend Class MELRADEXJobLogDataRetriever
         If Me.SortDirection <> Telerik.Windows.Controls.SortingState.None Then
             sortOn = Me.SortColumn
             If Me.SortDirection = Telerik.Windows.Controls.SortingState.Descending Then
-                ' Here DESC is appended once after the whole sort string, so it applies only to
-                ' the last column named.
-                sortOn = sortOn & " DESC"
+                ' As on SQL Server, the default pair needs DESC on both columns. Appending it once
+                ' would reverse only EventNum.
+                If sortOn = "EventTime, EventNum" Then
+                    sortOn = "EventTime desc, EventNum desc"
+                Else
+                    sortOn = sortOn & " DESC"
+                End If
             End If
             sortOn = sortOn & ", " & m_DefaultSortColumns
         End If

@@ -95,6 +95,19 @@ Public Class SyncLogTests
         End Using
     End Sub
 
+    ''' <summary>The Jet path's query (its reader needs OLE DB, which is not here, so the query is run on
+    ''' the stand-in): descending on the default columns puts the latest line first.</summary>
+    <Fact>
+    Public Sub JetQuerySortsTheDefaultColumnsDescending()
+        Using ado = LogDatabase()
+            Dim r = Retriever(7, ado)
+            r.SortDirection = Telerik.Windows.Controls.SortingState.Descending
+            Dim page As DataTable = Nothing
+            ado.FillDataTable(CStr(r.GetType().GetMethod("buildJetServerCmd", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(r, New Object() {0, 10})), page)
+            Assert.Equal(25, CInt(page.Rows(0)("EventNum")))
+        End Using
+    End Sub
+
     ''' <summary>A database that cannot give the log's pages (it has no JobLog table): the error is
     ''' reported and the page comes back empty, so a cache over it starts.</summary>
     <Fact>
