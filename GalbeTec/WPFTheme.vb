@@ -531,8 +531,18 @@ Optional DoPanel As Boolean = False)
             pRegKey.SetValue("Theme", NewThemeName)
             pRegKey.Close()
             pRegKey = Nothing
-            ' Reapplies the Telerik application theme and the brush fields. Entries already in the
-            ' resource dictionary are not replaced here.
+            ' SetApplicationTheme sets only some brush fields, so all go back first to the start's
+            ' values in the dictionary (warning and exception as the start's theme left them there);
+            ' then it reapplies the Telerik application theme and the new theme's brushes. Entries
+            ' already in the resource dictionary are not replaced here.
+            m_MELRADEXBackgroundBrush = CType(m_DynRsrcDictionary("MELRADEXBlueBackgroundBrush"), Brush)
+            m_MELRADEXForegroundBrush = Nothing
+            m_MELRADEXHorizontalDottedLineBrush = CType(m_DynRsrcDictionary("MELRADEXHorizontalDottedLineDarkBrush"), Brush)
+            m_MELRADEXVerticalSplitterBrush = CType(m_DynRsrcDictionary("MELRADEXVerticalSplitterDarkBrush"), Brush)
+            m_MELRADEXHorizontalSplitterBrush = CType(m_DynRsrcDictionary("MELRADEXHorizontalSplitterDarkBrush"), Brush)
+            m_MELRADEXBorderBrush = CType(m_DynRsrcDictionary("MELRADEXBorderDfltBrush"), Brush)
+            m_MELRADEXWarningBrush = CType(m_DynRsrcDictionary("MELRADEXWarningBrush"), Brush)
+            m_MELRADEXExceptionBrush = CType(m_DynRsrcDictionary("MELRADEXExceptionBrush"), Brush)
             SetApplicationTheme()
         Catch ex As Exception
             MELRADEX_AssertErrAttach(ex, "", "")
