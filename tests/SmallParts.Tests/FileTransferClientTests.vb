@@ -118,6 +118,24 @@ Public Class FileTransferRunTests
         Return IO.File.ReadAllText(logs.Single())
     End Function
 
+    ''' <summary>
+    ''' Uploads with a stand-in client of the given lines; returns the run's hook once the run has
+    ''' completed or failed (at most 20 seconds).
+    ''' </summary>
+    Private Shared Function UploadWithStandInClient(script As String) As TransferHook
+        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
+        Dim hook As New TransferHook()
+        WithStandInClient(script,
+            Sub(dir)
+                c.Upload(hook)
+                Dim until = Date.Now.AddSeconds(20)
+                Do Until hook.TransferComplete OrElse hook.ErrorCode <> 0 OrElse Date.Now > until
+                    Threading.Thread.Sleep(50)
+                Loop
+            End Sub)
+        Return hook
+    End Function
+
     <Fact>
     Public Sub DebugLog_LeavesOutAPasswordWithASpace()
         Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user", .Password = "secret word"}
@@ -142,16 +160,7 @@ Public Class FileTransferRunTests
     ''' </summary>
     <Fact>
     Public Sub BlankOutputLines_AreOnlyLogged()
-        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
-        Dim hook As New TransferHook()
-        WithStandInClient("echo" & vbLf & "echo '   '" & vbLf & "echo SUCCESS" & vbLf & "sleep 1" & vbLf,
-            Sub(dir)
-                c.Upload(hook)
-                Dim until = Date.Now.AddSeconds(20)
-                Do Until hook.TransferComplete OrElse hook.ErrorCode <> 0 OrElse Date.Now > until
-                    Threading.Thread.Sleep(50)
-                Loop
-            End Sub)
+        Dim hook = UploadWithStandInClient("echo" & vbLf & "echo '   '" & vbLf & "echo SUCCESS" & vbLf & "sleep 1" & vbLf)
         Assert.True(hook.TransferComplete)
         Assert.False(hook.TransferError)
     End Sub
@@ -162,17 +171,8 @@ Public Class FileTransferRunTests
     ''' </summary>
     <Fact>
     Public Sub LongErrorOutput_DoesNotHoldUpTheClient()
-        Dim c As New FCClient("files.example") With {.FileToTransfer = "a.txt", .UserName = "user"}
-        Dim hook As New TransferHook()
-        WithStandInClient("i=0; while [ $i -lt 2000 ]; do echo ""warning $i: a line of the client's error output"" >&2; i=$((i+1)); done" & vbLf &
-                          "echo SUCCESS" & vbLf & "sleep 1" & vbLf,
-            Sub(dir)
-                c.Upload(hook)
-                Dim until = Date.Now.AddSeconds(20)
-                Do Until hook.TransferComplete OrElse hook.ErrorCode <> 0 OrElse Date.Now > until
-                    Threading.Thread.Sleep(50)
-                Loop
-            End Sub)
+        Dim hook = UploadWithStandInClient("i=0; while [ $i -lt 2000 ]; do echo ""warning $i: a line of the client's error output"" >&2; i=$((i+1)); done" & vbLf &
+                                           "echo SUCCESS" & vbLf & "sleep 1" & vbLf)
         Assert.True(hook.TransferComplete)
         Assert.False(hook.TransferError)
     End Sub
