@@ -124,9 +124,6 @@ Namespace SyncFilesRoot
             End If
             tDestRootPath = Nothing
             tDestRootPath = Globals.CurJobItem.Roots.RootPathDictionary.Values.FirstOrDefault(Function(r) r.RootNumber = tPreviewEnm.Current.DestRootIdx)
-            ' A row whose destination root is not one of the job's roots has no path to act on, so
-            ' it is skipped as a row whose destination root is not valid.
-            If tDestRootPath Is Nothing Then Continue While
 
             If Not tDestRootPath Is Nothing Then
               If tDestRootPath.InvalidateRequested Then
@@ -187,6 +184,10 @@ Namespace SyncFilesRoot
               If Not tSourceRootPath Is Nothing Then
                 CanCopySecurity(tSourceRootPath, tDestRootPath, False, False)
               End If
+            Else
+              ' A row whose destination root is not one of the job's roots has no path to act on, so
+              ' it is skipped as a row whose destination root is not valid.
+              Continue While
             End If
 
             ' The request holds one action path per root.
